@@ -1,0 +1,25 @@
+''' <summary>
+''' Holds a source and destination HID; both are set only in the constructor and exposed
+''' read-only.
+''' </summary>
+Public Class CopyEntryCommandParameter
+  Private m_Source As ISHObjectLibrary.HID
+  Private m_Dest As ISHObjectLibrary.HID
+
+  Public Sub New(ByVal source As ISHObjectLibrary.HID, ByVal dest As ISHObjectLibrary.HID)
+    m_Source = source
+    m_Dest = dest
+  End Sub
+
+  Public ReadOnly Property Source() As ISHObjectLibrary.HID
+    Get
+      Return m_Source
+    End Get
+  End Property
+
+  Public ReadOnly Property Dest() As ISHObjectLibrary.HID
+    Get
+      Return m_Dest
+    End Get
+  End Property
+End Class

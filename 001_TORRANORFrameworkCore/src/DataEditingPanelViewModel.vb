@@ -1,0 +1,93 @@
+Imports System.ComponentModel
+Imports System.Windows
+Imports System.Windows.Controls
+Imports System.Windows.Data
+
+Imports ISH.ObjectLibrary
+Imports ISH.XMLStructure
+
+Imports Microsoft.Practices.Unity
+Imports Microsoft.Practices.Prism.Events
+Imports Microsoft.Practices.Prism.Commands
+
+Imports TORRANOR.Framework.Core.Commands
+Imports TORRANOR.Framework.Core.Events
+Imports TORRANOR.Framework.Core.GenericControls
+
+
+''' <summary>
+''' Rebuilds the fields panel from the selected element's object type.
+''' </summary>
+Public Class DataEditingPanelViewModel
+    Inherits ViewModelBase
+
+
+#Region "Constructor"
+
+    Public Sub New(ByVal eventaggregator As IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As IUnityContainer, ByVal ds As ISHDataSource)
+        MyBase.New(eventaggregator, appSpace, container, ds)
+        ' This builds nothing while ParentControl is unset. The ParentControl setter rebuilds
+        ' later.
+        LoadInputControls()
+    End Sub
+
+#End Region
+
+#Region "Notifcation"
+
+    Protected Overrides Sub OnCommandExecuted(e As CommandExecutedEventArgs)
+        MyBase.OnCommandExecuted(e)
+
+        ' Only edit and view rebuild the fields. Other commands leave them as they are.
+        If e.Command.Name = "TORRANOR_Object_Edit" OrElse e.Command.Name = "TORRANOR_Object_View" Then
+            LoadInputControls()
+        End If
+    End Sub
+
+#End Region
+
+    Private m_ParentControl As Panel
+    Public Property ParentControl As Panel
+        Get
+            Return m_ParentControl
+        End Get
+        Set(value As Panel)
+            m_ParentControl = value
+            LoadInputControls()
+        End Set
+    End Property
+
+    Private Sub LoadInputControls()
+        If ParentControl IsNot Nothing Then
+            If m_SelectedElement IsNot Nothing Then
+                Dim oType As ObjectType = m_AppSpace.ObjectTypes(m_SelectedElement.TypeId)
+
+                ' Clearing first drops the previous element's fields. One control is added per
+                ' field, in the order of Fields.Values.
+                ParentControl.Children.Clear()
+
+                For Each fdef As ObjectTypeFieldDefinition In oType.Fields.Values
+                    Dim cntrl As New TORRANOR.Framework.Core.GenericControls.GenericControl
+
+                    cntrl.ContentType = GenericControls.GenericControlContentType.TextBox
+                    cntrl.Header = fdef.DisplayName
+                    cntrl.HeaderOrientation = Orientation.Horizontal
+                    cntrl.Margin = New Thickness(5)
+
+                    ' The path is the field name, resolved against the DataContext the control
+                    ' inherits, because none is set here.
+                    Dim oBinding As New Binding(fdef.Name)
+                    BindingOperations.SetBinding(cntrl, GenericControls.GenericControl.BindingProperty, oBinding)
+
+                    cntrl.IsReadOnly = fdef.IsReadOnly
+
+                    ParentControl.Children.Add(cntrl)
+                Next
+            Else
+                ' With no selection, the panel is emptied rather than left with stale fields.
+                ParentControl.Children.Clear()
+            End If
+        End If
+    End Sub
+
+End Class

@@ -1,0 +1,2 @@
+Partial Public Class ObjectList
+End Class

@@ -1,0 +1,39 @@
+Imports TORTERIO.PlugInLib
+Imports TORTERIO.RKVView.BLL
+Imports TORTERIO.XMLStructure
+''' <summary>
+''' VM does not set the DataContext; the caller must bind the control.
+''' </summary>
+Public Class RKVIMerkmal
+  Inherits System.Windows.Controls.UserControl
+  Private m_ds As TORTERIODataSource
+  Private m_UserId As Integer
+  Private m_ViewModel As RKVIMerkmalViewModel
+  Public Property VM() As RKVIMerkmalViewModel
+    Get
+      Return m_ViewModel
+    End Get
+    Set(ByVal value As RKVIMerkmalViewModel)
+      m_ViewModel = value
+    End Set
+  End Property
+
+  Public Sub New(ds As TORTERIODataSource)
+
+    ' Dieser Aufruf ist für den Designer erforderlich.
+    InitializeComponent()
+
+    ' Fügen Sie Initialisierungen nach dem InitializeComponent()-Aufruf hinzu.
+    m_ds = ds
+    ' Needs a logged-in user when the control is built.
+    m_UserId = PlugInManager.Instance.SecurityProvider.CurrentUser.ID
+
+  End Sub
+#Region "Routed Events Handlers"
+  Private Sub RKVIMain_Loaded(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+
+  End Sub
+#End Region
+
+
+End Class

@@ -1,0 +1,45 @@
+Imports Microsoft.Practices.Prism.Events
+Imports System.ComponentModel
+Imports Microsoft.Practices.Unity
+Imports TORRANOR.Framework.Core
+Imports TORRANOR.Framework.Core.DataElements
+Imports TORTERIO.Wpf.Common
+Imports TORTERIO.PlugInLib
+Imports System.Windows.Media.Animation
+Imports TORTERIO.XMLStructure
+Imports System.Windows
+
+
+''' <summary>
+''' Read-only dialog listing the recorded changes of one element. The data comes entirely from the
+''' bound view model.
+''' </summary>
+Public Class InventurChanges
+    Inherits TORRANOR.Framework.Core.DialogUIPart
+
+    Dim m_ViewModel As InventurChangesViewModel
+    Dim m_ds As TORTERIODataSource
+
+    Public Sub New(Container As IUnityContainer, eventaggregator As IEventAggregator, ds As TORTERIODataSource, pm As PlugInManager)
+        ' This call is required by the designer.
+        InitializeComponent()
+        Me.m_ds = ds
+    End Sub
+
+    Private Sub OnViewModelPropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)
+    End Sub
+
+
+    ''' <summary>
+    ''' The view model is captured only from the first non-null DataContext. Later DataContext
+    ''' changes are ignored, so the handler is attached only once.
+    ''' </summary>
+    Private Sub GeraeteList_DataContextChanged(sender As Object, e As System.Windows.DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
+        If Not IsNothing(DataContext) AndAlso IsNothing(m_ViewModel) Then
+            m_ViewModel = DataContext
+            AddHandler m_ViewModel.PropertyChanged, AddressOf Me.OnViewModelPropertyChanged
+        End If
+
+    End Sub
+
+End Class
