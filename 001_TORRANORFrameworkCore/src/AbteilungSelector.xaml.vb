@@ -1,8 +1,8 @@
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.ComponentModel
-Imports TORTERIO
-Imports TORTERIO.BLL
+Imports ISH
+Imports ISH.BLL
 Imports Microsoft.Practices.Unity
 
 
@@ -18,7 +18,7 @@ Public Class AbteilungSelector
     ''' the same departments.
     ''' </summary>
     Private m_RKVID As String = String.Empty
-    Private m_ds As XMLStructure.TORTERIODataSource
+    Private m_ds As XMLStructure.ISHDataSource
     Private m_AppSpace As ApplicationSpace
     ''' <summary>
     ''' True while OnAbteilungIdChanged sets the selection, so SelectionChanged does not write it
@@ -78,7 +78,7 @@ Public Class AbteilungSelector
             Dim regionmanageer As TORRANORRegionManager = TORRANORRegionManager.FindRegionManager(Me)
             If regionmanageer IsNot Nothing Then
                 m_AppSpace = regionmanageer.AppSpace
-                m_ds = regionmanageer.AppSpace.UnityContainer.Resolve(Of XMLStructure.TORTERIODataSource)()
+                m_ds = regionmanageer.AppSpace.UnityContainer.Resolve(Of XMLStructure.ISHDataSource)()
 
                 Dim propertyDescriptor As System.ComponentModel.DependencyPropertyDescriptor
 

@@ -2,9 +2,9 @@ Imports System.Data
 Imports System.ComponentModel
 Imports System.Windows
 Imports Microsoft.Practices.Unity
-Imports TORTERIO
-Imports TORTERIO.BLL
-Imports TORTERIO.XMLStructure
+Imports ISH
+Imports ISH.BLL
+Imports ISH.XMLStructure
 
 ''' <summary>
 ''' Interaction logic for CompanySelector.xaml
@@ -14,7 +14,7 @@ Partial Public Class CompanySelector
     ''' Data source for all lookups. It is set in Loaded and stays Nothing if neither a region
     ''' manager nor an active project supplies one.
     ''' </summary>
-    Private m_ds As TORTERIODataSource
+    Private m_ds As ISHDataSource
     Private m_Container As IUnityContainer
 #Region "Properties"
     ''' <summary>
@@ -118,12 +118,12 @@ Partial Public Class CompanySelector
             Dim RegionManager As TORRANORRegionManager = TORRANORRegionManager.FindRegionManager(Me)
             If RegionManager IsNot Nothing Then
                 m_Container = RegionManager.AppSpace.UnityContainer
-                m_ds = RegionManager.AppSpace.UnityContainer.Resolve(Of TORTERIODataSource)()
+                m_ds = RegionManager.AppSpace.UnityContainer.Resolve(Of ISHDataSource)()
             Else
                 m_ds = XMLProject.ActiveProject?.DefaultDataSource
                 If m_ds IsNot Nothing Then
                     m_Container = New UnityContainer()
-                    m_Container.RegisterInstance(Of TORTERIODataSource)(m_ds)
+                    m_Container.RegisterInstance(Of ISHDataSource)(m_ds)
                 End If
             End If
             ' Without a data source no change handlers are attached and the text box stays empty.
@@ -221,7 +221,7 @@ Partial Public Class CompanySelector
                 TmpPostMailId = New Nullable(Of Integer)(PostMailIdForm)
             End If
             ' CompanyId is passed unconverted, so a PNR string also reaches the dialog.
-            Dim CompanySel As New TORTERIO.BLL.CompanySelector(CompanyId, TmpResposibleId, TmpPostMailId, GewerkFilter, UsePNR)
+            Dim CompanySel As New ISH.BLL.CompanySelector(CompanyId, TmpResposibleId, TmpPostMailId, GewerkFilter, UsePNR)
             ' The bound values change only when the dialog is confirmed.
             If CompanySel.ShowDialog Then
                 ' All three ids are written together so contact and mailbox match the chosen

@@ -2,10 +2,10 @@ Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Data
 Imports System.Windows.Media
-Imports TORTERIO
-Imports TORTERIO.TORTERIO2DEngine.TORTERIODocuments
-Imports TORTERIO.TORTERIOGeometrics
-Imports TORTERIO.XMLStructure
+Imports ISH
+Imports ISH.ISH2DEngine.ISHDocuments
+Imports ISH.ISHGeometrics
+Imports ISH.XMLStructure
 
 ''' <summary>
 ''' Interaction logic for CoordinateSelector.xaml
@@ -160,12 +160,12 @@ Partial Public Class CoordinateSelector
         ' matching event ends the pick, whether it is a commit or an abort.
         If cmdSelectCoords.Tag IsNot Nothing AndAlso
            e.CommandText = ISHGDocument.DrawCommands.PointId AndAlso
-           TypeOf e.CommandObj Is TORTERIOPoint Then
+           TypeOf e.CommandObj Is ISHPoint Then
             cmdSelectCoords.Background = CType(cmdSelectCoords.Tag, Brush)
             cmdSelectCoords.Tag = Nothing
             ' Only a commit writes values; an abort just restores the button.
             If e.RealCommandText = ISHGDocument.DrawCommands.Commit Then
-                Dim Point As TORTERIOPoint = CType(e.CommandObj, TORTERIOPoint)
+                Dim Point As ISHPoint = CType(e.CommandObj, ISHPoint)
                 ' Coordinates are rounded to three decimals before storing, e.g. 12.34567 becomes
                 ' 12.346.
                 SetBoundDependencyPropertyValue(CoordXProperty, Me, Math.Round(Point.X, 3))

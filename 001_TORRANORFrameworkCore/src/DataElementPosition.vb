@@ -1,6 +1,6 @@
 Imports System.IO
-Imports TORTERIO.XMLStructure
-Imports TORTERIO.BLL
+Imports ISH.XMLStructure
+Imports ISH.BLL
 Imports system.data.common
 Public Class DataElementPosition
 		Inherits Data
@@ -11,7 +11,7 @@ Public Class DataElementPosition
 	''' parent representation, then the representation's default, falling back to the parent's
 	''' default. Only one parent level is checked. Returns "" when nothing matches.
 	''' </summary>
-	Public Shared Function SelectAssignedMarkupSymbolName(ByVal ds As TORTERIODataSource, ByVal typeUid As Guid, ByVal representation As Guid) As String
+	Public Shared Function SelectAssignedMarkupSymbolName(ByVal ds As ISHDataSource, ByVal typeUid As Guid, ByVal representation As Guid) As String
 		Dim strSql As String = "
 													declare @result nvarchar(max)
 													declare @DefaultSymbolName nvarchar(max)
@@ -19,12 +19,12 @@ Public Class DataElementPosition
 
 													select @ParentRepUid = rep.PARENT_UID
 													, @DefaultSymbolName = COALESCE(rep.DEFAULT_SYMBOL_NAME, prep.DEFAULT_SYMBOL_NAME)
-													from TORTERIO_torranor.[MARKUP_SYMBOL_REPRESENTATION] rep
-													left join TORTERIO_torranor.[MARKUP_SYMBOL_REPRESENTATION] prep on rep.PARENT_UID = prep.UID
+													from ISH_torranor.[MARKUP_SYMBOL_REPRESENTATION] rep
+													left join ISH_torranor.[MARKUP_SYMBOL_REPRESENTATION] prep on rep.PARENT_UID = prep.UID
 													where rep.[UID] = @repuid	
 
 													SELECT @result=symb.SYMBOL_NAME
-													FROM TORTERIO_torranor.TYPE_MARKUP_SYMBOLS symb
+													FROM ISH_torranor.TYPE_MARKUP_SYMBOLS symb
 													where TYPE_UID=@typeUid and 
 													symb.REPRESENTATION_UID = @repUid
 
@@ -32,7 +32,7 @@ Public Class DataElementPosition
 													begin
 
 														SELECT @result=symb.SYMBOL_NAME
-														FROM TORTERIO_torranor.TYPE_MARKUP_SYMBOLS symb
+														FROM ISH_torranor.TYPE_MARKUP_SYMBOLS symb
 														where TYPE_UID=@typeUid and 
 														symb.REPRESENTATION_UID = @ParentRepUid
 
@@ -51,7 +51,7 @@ Public Class DataElementPosition
 	''' Same lookup order as SelectAssignedMarkupSymbolName, applied to the script icon handler
 	''' name.
 	''' </summary>
-	Public Shared Function SelectAssignedScriptHandler(ByVal ds As TORTERIODataSource, ByVal typeUid As Guid, ByVal representation As Guid) As String
+	Public Shared Function SelectAssignedScriptHandler(ByVal ds As ISHDataSource, ByVal typeUid As Guid, ByVal representation As Guid) As String
 		Dim strSql As String = "
 													declare @result nvarchar(max)
 													declare @DefaultScriptIconHandlerName nvarchar(max)
@@ -59,12 +59,12 @@ Public Class DataElementPosition
 
 													select @ParentRepUid = rep.PARENT_UID
 													, @defaultScriptIconHandlerName = COALESCE(rep.DEFAULT_SCRIPTICON_HANDLER_NAME, prep.DEFAULT_SCRIPTICON_HANDLER_NAME)
-													from TORTERIO_torranor.[MARKUP_SYMBOL_REPRESENTATION] rep
-													left join TORTERIO_torranor.[MARKUP_SYMBOL_REPRESENTATION] prep on rep.PARENT_UID = prep.UID
+													from ISH_torranor.[MARKUP_SYMBOL_REPRESENTATION] rep
+													left join ISH_torranor.[MARKUP_SYMBOL_REPRESENTATION] prep on rep.PARENT_UID = prep.UID
 													where rep.[UID] = @repuid	
 
 													SELECT @result=symb.SCRIPTICON_HANDLER_NAME
-													FROM TORTERIO_torranor.TYPE_MARKUP_SYMBOLS symb
+													FROM ISH_torranor.TYPE_MARKUP_SYMBOLS symb
 													where TYPE_UID=@typeUid and 
 													symb.REPRESENTATION_UID = @repUid
 
@@ -72,7 +72,7 @@ Public Class DataElementPosition
 													begin
 
 														SELECT @result=symb.SCRIPTICON_HANDLER_NAME
-														FROM TORTERIO_torranor.TYPE_MARKUP_SYMBOLS symb
+														FROM ISH_torranor.TYPE_MARKUP_SYMBOLS symb
 														where TYPE_UID=@typeUid and 
 														symb.REPRESENTATION_UID = @ParentRepUid
 
@@ -91,7 +91,7 @@ Public Class DataElementPosition
 	''' An empty or Nothing path counts as no file (Nothing = "" holds in VB), and both its path and
 	''' name columns are stored as NULL.
 	''' </summary>
-	Public Shared Sub InsertPosition(ByVal ds As TORTERIODataSource, ByVal pidxUid As Guid, ByVal dwgFullPath As String, ByVal dwfFullPath As String, ByVal x As Double, ByVal y As Double, ByVal zrel As Double, ByVal coordSystem As String, ByVal zuRkvId As String, ByVal zuRkvIdGewerk As Integer?)
+	Public Shared Sub InsertPosition(ByVal ds As ISHDataSource, ByVal pidxUid As Guid, ByVal dwgFullPath As String, ByVal dwfFullPath As String, ByVal x As Double, ByVal y As Double, ByVal zrel As Double, ByVal coordSystem As String, ByVal zuRkvId As String, ByVal zuRkvIdGewerk As Integer?)
 		Dim dwgPath As Object = System.DBNull.Value
 		Dim dwgName As Object = System.DBNull.Value
 		Dim dwfPath As Object = System.DBNull.Value
@@ -109,7 +109,7 @@ Public Class DataElementPosition
 			dwfName = DwfFileNameFromPath(dwfFullPath)
 		End If
 
-		Dim insert As New InsertUpateManager(ds, "TORTERIO_TORRANOR.PIDX_POSITION")
+		Dim insert As New InsertUpateManager(ds, "ISH_TORRANOR.PIDX_POSITION")
 		insert.AddDataParameter("POS_UID", Guid.NewGuid)
 		insert.AddDataParameter("PIDX_UID", pidxUid)
 		insert.AddDataParameter("DWG_PATH", dwgPath)
@@ -126,8 +126,8 @@ Public Class DataElementPosition
 		insert.AddDataParameter("ZU_RKV_GEWERK_ID", zuRkvIdGewerk)
 		insert.PerformInsert()
 	End Sub
-	Public Shared Sub UpdatePosition(ByVal ds As TORTERIODataSource, ByVal posUid As Guid, ByVal x As Double, ByVal y As Double, ByVal zrel As Double, ByVal coordSystem As String, ByVal zuRkvId As String, ByVal zuRkvIdGewerk As Integer?)
-		Dim update As New InsertUpateManager(ds, "TORTERIO_TORRANOR.PIDX_POSITION")
+	Public Shared Sub UpdatePosition(ByVal ds As ISHDataSource, ByVal posUid As Guid, ByVal x As Double, ByVal y As Double, ByVal zrel As Double, ByVal coordSystem As String, ByVal zuRkvId As String, ByVal zuRkvIdGewerk As Integer?)
+		Dim update As New InsertUpateManager(ds, "ISH_TORRANOR.PIDX_POSITION")
 		update.AddDataParameter("X", x)
 		update.AddDataParameter("Y", y)
 		update.AddDataParameter("Z_REL", zrel)
@@ -142,8 +142,8 @@ Public Class DataElementPosition
 	''' Unlike the other overload, this one leaves ZU_RKV_ID and ZU_RKV_GEWERK_ID unchanged. Neither
 	''' overload touches PIDX_UID or the file columns.
 	''' </summary>
-	Public Shared Sub UpdatePosition(ByVal ds As TORTERIODataSource, ByVal posUid As Guid, ByVal x As Double, ByVal y As Double, ByVal zrel As Double, ByVal coordSystem As String)
-		Dim update As New InsertUpateManager(ds, "TORTERIO_TORRANOR.PIDX_POSITION")
+	Public Shared Sub UpdatePosition(ByVal ds As ISHDataSource, ByVal posUid As Guid, ByVal x As Double, ByVal y As Double, ByVal zrel As Double, ByVal coordSystem As String)
+		Dim update As New InsertUpateManager(ds, "ISH_TORRANOR.PIDX_POSITION")
 		update.AddDataParameter("X", x)
 		update.AddDataParameter("Y", y)
 		update.AddDataParameter("Z_REL", zrel)
@@ -153,13 +153,13 @@ Public Class DataElementPosition
 
 	End Sub
 
-	Public Shared Sub DeletePosition(ByVal ds As TORTERIODataSource, ByVal posUid As Guid)
-		ds.ExcecuteNonQuery("DELETE FROM torterio_torranor.pidx_position where pos_uid=@posid", ds.GetNewParameter("posid", posUid))
+	Public Shared Sub DeletePosition(ByVal ds As ISHDataSource, ByVal posUid As Guid)
+		ds.ExcecuteNonQuery("DELETE FROM ish_torranor.pidx_position where pos_uid=@posid", ds.GetNewParameter("posid", posUid))
 	End Sub
 
 	'Liest die Elemente der Position aus welche auf der angemeldeten DWF sind und den Markup Symbol Handler der representation
 	'haben. Also die die gezeichnet werden sollen.
-	Public Shared Function SelectPositionsByDwfName(ByVal ds As TORTERIODataSource, ByVal dwfName As String, ByVal handlerName As String, ByVal representatuinUid As Guid) As DataTable
+	Public Shared Function SelectPositionsByDwfName(ByVal ds As ISHDataSource, ByVal dwfName As String, ByVal handlerName As String, ByVal representatuinUid As Guid) As DataTable
 		' Only elements with STATE 10 are returned. Handler, layer and symbol name come from the
 		' type's entry for the representation, then its entry for the parent representation, then
 		' the defaults. The scales are multiplied, and a missing factor counts as 1. Example:
@@ -180,8 +180,8 @@ Public Class DataElementPosition
 			, @DefaultTextScale = COALESCE(rep.DEFAULT_TEXT_SCALE,1) * COALESCE(prep.DEFAULT_TEXT_SCALE,1)
 			, @DefaultSymbolName = COALESCE(rep.DEFAULT_SYMBOL_NAME, prep.DEFAULT_SYMBOL_NAME)
 			, @DefaultLayerName = COALESCE(rep.DEFAULT_LAYER_NAME, prep.DEFAULT_LAYER_NAME)
-			from TORTERIO_torranor.[MARKUP_SYMBOL_REPRESENTATION] rep
-			left join TORTERIO_torranor.[MARKUP_SYMBOL_REPRESENTATION] prep on rep.PARENT_UID = prep.UID
+			from ISH_torranor.[MARKUP_SYMBOL_REPRESENTATION] rep
+			left join ISH_torranor.[MARKUP_SYMBOL_REPRESENTATION] prep on rep.PARENT_UID = prep.UID
 			where rep.[UID] = @repuid	
 
 			select pos.* ,p.*, 
@@ -192,11 +192,11 @@ Public Class DataElementPosition
 			,(isnull(symb.TEXTSCALE,1) * isnull(symbParent.TEXTSCALE,1) * @DefaultTextScale) TEXTSCALE
 			,COALESCE(symb.SYMBOL_NAME,symbParent.SYMBOL_NAME,@DefaultSymbolName) SYMBOL_NAME
 
-			from torterio_torranor.pidx_position As pos
-			inner join torterio_torranor.PIDX as p on pos.PIDX_UID = p.[UID]
-			inner join torterio_torranor.TYPES As t On p.TYPE_UID = t.TYPE_UID
-			left join torterio_torranor.TYPE_MARKUP_SYMBOLS as symb on p.TYPE_UID = symb.TYPE_UID and symb.REPRESENTATION_UID=@repuid
-			left join torterio_torranor.TYPE_MARKUP_SYMBOLS as symbParent on p.TYPE_UID = symbParent.TYPE_UID and symbParent.REPRESENTATION_UID=@ParentRepUid
+			from ish_torranor.pidx_position As pos
+			inner join ish_torranor.PIDX as p on pos.PIDX_UID = p.[UID]
+			inner join ish_torranor.TYPES As t On p.TYPE_UID = t.TYPE_UID
+			left join ish_torranor.TYPE_MARKUP_SYMBOLS as symb on p.TYPE_UID = symb.TYPE_UID and symb.REPRESENTATION_UID=@repuid
+			left join ish_torranor.TYPE_MARKUP_SYMBOLS as symbParent on p.TYPE_UID = symbParent.TYPE_UID and symbParent.REPRESENTATION_UID=@ParentRepUid
 			where  p.[STATE] = 10 and pos.dwf_name=@dwfname and COALESCE(symb.SCRIPTICON_HANDLER_NAME,symbParent.SCRIPTICON_HANDLER_NAME,@defaultScriptIconHandlerName) = @handlername
 
 "
@@ -208,13 +208,13 @@ Public Class DataElementPosition
 	''' folder also match. Z_REL comes back as 0 when it is NULL. Only STATE 10 elements are
 	''' returned.
 	''' </summary>
-	Public Shared Function SelectPosition(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal dwfPath As String, ByVal pidxUid As Guid, ByVal representatuinUid As Guid) As DataTable
+	Public Shared Function SelectPosition(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal dwfPath As String, ByVal pidxUid As Guid, ByVal representatuinUid As Guid) As DataTable
 		Dim strSql As String = "select isnull(Z_REL,0) Z_REL, pos.*,p.*" & Chr(13) & Chr(10)
 
 
-		strSql &= "from torterio_torranor.pidx_position As pos" & Chr(13) & Chr(10)
-		strSql &= "inner join torterio_torranor.PIDX as p on pos.PIDX_UID = p.[UID]" & Chr(13) & Chr(10)
-		strSql &= "inner join torterio_torranor.TYPES As t On p.TYPE_UID = t.TYPE_UID" & Chr(13) & Chr(10)
+		strSql &= "from ish_torranor.pidx_position As pos" & Chr(13) & Chr(10)
+		strSql &= "inner join ish_torranor.PIDX as p on pos.PIDX_UID = p.[UID]" & Chr(13) & Chr(10)
+		strSql &= "inner join ish_torranor.TYPES As t On p.TYPE_UID = t.TYPE_UID" & Chr(13) & Chr(10)
 
 		strSql &= "where pos.dwf_name=@dwfname and p.[STATE] = 10" & Chr(13) & Chr(10)
 
@@ -243,7 +243,7 @@ Public Class DataElementPosition
 	''' NULL so that lookups fall back to the parent representation and the defaults. A missing
 	''' scale is stored as 1, which leaves the scale product unchanged.
 	''' </summary>
-	Public Shared Sub InsertUpdateTypeMarkupSymbol(ByVal ds As TORTERIODataSource, ByVal row As DataRow)
+	Public Shared Sub InsertUpdateTypeMarkupSymbol(ByVal ds As ISHDataSource, ByVal row As DataRow)
 		Dim TypeUid As Guid = CType(row("TYPE_UID"), Guid)
 		Dim RepUid As Guid = CType(row("UID"), Guid)
 		Dim sriptIconHandlerName As String = row("SCRIPTICON_HANDLER_NAME").ToString
@@ -255,7 +255,7 @@ Public Class DataElementPosition
 
 		Dim bExistsTypeMarkupSymbol As Boolean = ExistsTypeMarkupSymbol(ds, TypeUid, RepUid)
 
-		Dim insertupdate As New InsertUpateManager(ds, "TORTERIO_TORRANOR.TYPE_MARKUP_SYMBOLS")
+		Dim insertupdate As New InsertUpateManager(ds, "ISH_TORRANOR.TYPE_MARKUP_SYMBOLS")
 		insertupdate.AddDataParameter("SYMBOL_NAME", If(symbolnName <> String.Empty, CType(symbolnName, Object), DBNull.Value))
 		insertupdate.AddDataParameter("SCRIPTICON_HANDLER_NAME", If(sriptIconHandlerName <> String.Empty, CType(sriptIconHandlerName, Object), DBNull.Value))
 		insertupdate.AddDataParameter("LAYER_NAME", If(layerName <> String.Empty, CType(layerName, Object), DBNull.Value))
@@ -275,17 +275,17 @@ Public Class DataElementPosition
 		End If
 	End Sub
 
-	Public Shared Function ExistsTypeMarkupSymbol(ByVal ds As TORTERIODataSource, ByVal typeUid As Guid, ByVal representatuinUid As Guid) As Boolean
+	Public Shared Function ExistsTypeMarkupSymbol(ByVal ds As ISHDataSource, ByVal typeUid As Guid, ByVal representatuinUid As Guid) As Boolean
 		' Existence means GetValue returned something other than Nothing.
-		Return (ds.GetValue("select type_uid from TORTERIO_TORRANOR.TYPE_MARKUP_SYMBOLS where type_uid=@typeuid and REPRESENTATION_UID = @repuid", New DbParameter() {ds.GetNewParameter("typeuid", typeUid), ds.GetNewParameter("repuid", representatuinUid)}) IsNot Nothing)
+		Return (ds.GetValue("select type_uid from ISH_TORRANOR.TYPE_MARKUP_SYMBOLS where type_uid=@typeuid and REPRESENTATION_UID = @repuid", New DbParameter() {ds.GetNewParameter("typeuid", typeUid), ds.GetNewParameter("repuid", representatuinUid)}) IsNot Nothing)
 	End Function
 
-	Public Shared Sub DeleteTypeMarkupSymbol(ByVal ds As TORTERIODataSource, ByVal typeUid As Guid, ByVal representatuinUid As Guid)
-		ds.ExcecuteNonQuery("delete from TORTERIO_TORRANOR.TYPE_MARKUP_SYMBOLS where type_uid=@typeuid and REPRESENTATION_UID = @repuid", New DbParameter() {ds.GetNewParameter("typeuid", typeUid), ds.GetNewParameter("repuid", representatuinUid)})
+	Public Shared Sub DeleteTypeMarkupSymbol(ByVal ds As ISHDataSource, ByVal typeUid As Guid, ByVal representatuinUid As Guid)
+		ds.ExcecuteNonQuery("delete from ISH_TORRANOR.TYPE_MARKUP_SYMBOLS where type_uid=@typeuid and REPRESENTATION_UID = @repuid", New DbParameter() {ds.GetNewParameter("typeuid", typeUid), ds.GetNewParameter("repuid", representatuinUid)})
 	End Sub
 
-	Public Shared Function SelectTypeMarkupSymbols(ByVal ds As TORTERIODataSource) As DataTable
-		Dim strSql As String = "select * from TORTERIO_TORRANOR.TYPE_MARKUP_SYMBOLS"
+	Public Shared Function SelectTypeMarkupSymbols(ByVal ds As ISHDataSource) As DataTable
+		Dim strSql As String = "select * from ISH_TORRANOR.TYPE_MARKUP_SYMBOLS"
 		Return ds.RunQuery(strSql)
 	End Function
 #End Region

@@ -1,5 +1,5 @@
 Imports System.Data.Common
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 
 Partial Public Class DataElements
     Inherits Data
@@ -8,7 +8,7 @@ Partial Public Class DataElements
     ''' <summary>
     ''' Sucht in einer Type For Each Field nach einem Suchtext
     ''' </summary>
-    Public Shared Function SelectElementsByFilterOld(ByVal ds As TORTERIODataSource, ByVal appSpace As ApplicationSpace, typeUid As Guid, Field As ObjectTypeFieldDefinition, FilterText As String, CaseSensitive As Boolean, ByVal TableName As String, Optional RootHID As String = "", Optional SelectDeleted As Boolean = False) As HashSet(Of FoundElement)
+    Public Shared Function SelectElementsByFilterOld(ByVal ds As ISHDataSource, ByVal appSpace As ApplicationSpace, typeUid As Guid, Field As ObjectTypeFieldDefinition, FilterText As String, CaseSensitive As Boolean, ByVal TableName As String, Optional RootHID As String = "", Optional SelectDeleted As Boolean = False) As HashSet(Of FoundElement)
 
 
         ' Only the filter text is lowered; the column values are compared as stored.
@@ -34,8 +34,8 @@ Partial Public Class DataElements
         ' An empty RootHID matches every HID.
         SqlABFelder &= "WHERE PIDX.HID like '" & Replace(RootHID, "'", "''") & "%'" & vbCrLf
         SqlABFelder &= "group by TYPE_UID) as PIDX" & vbCrLf
-        SqlABFelder &= "inner join torterio_torranor.TYPES on PIDX.TYPE_UID = types.TYPE_UID" & vbCrLf
-        SqlABFelder &= "inner join torterio_torranor.TYPE_FIELDS on TYPES.TYPE_UID = TYPE_FIELDS.[TYPE_UID]" & vbCrLf
+        SqlABFelder &= "inner join ish_torranor.TYPES on PIDX.TYPE_UID = types.TYPE_UID" & vbCrLf
+        SqlABFelder &= "inner join ish_torranor.TYPE_FIELDS on TYPES.TYPE_UID = TYPE_FIELDS.[TYPE_UID]" & vbCrLf
         SqlABFelder &= "WHERE (1=1)" & vbCrLf
 
         ' An Id of -1000 searches all fields. Any other Id restricts the search to that field's
@@ -184,7 +184,7 @@ Partial Public Class DataElements
     End Function
 
     'Sucht in einer Liste an zu durchsuchenden HIDs/Types/Fields nach einem bestimmten Text und gibt gefundene Elemente zurück
-    Public Shared Function SelectElementsByFilter(ByVal ds As TORTERIODataSource, ByVal appSpace As ApplicationSpace, typeUid As Guid, Field As ObjectTypeFieldDefinition, FilterText As String, CaseSensitive As Boolean, ByVal TableName As String, Optional RootHID As String = "", Optional SelectDeleted As Boolean = False) As HashSet(Of FoundElement)
+    Public Shared Function SelectElementsByFilter(ByVal ds As ISHDataSource, ByVal appSpace As ApplicationSpace, typeUid As Guid, Field As ObjectTypeFieldDefinition, FilterText As String, CaseSensitive As Boolean, ByVal TableName As String, Optional RootHID As String = "", Optional SelectDeleted As Boolean = False) As HashSet(Of FoundElement)
 
         If CaseSensitive = False Then
             FilterText = FilterText.ToLower
@@ -198,7 +198,7 @@ Partial Public Class DataElements
         ' root HID, rows are filtered one by one further down.
         If IsNothing(RootHID) OrElse RootHID = String.Empty Then
             whereHID = appSpace.SecurityProvider.IsHidAssignedSQL("T")
-            If Not whereHID = String.Empty Then whereHID = "UID in (select UID from TORTERIO_TORRANOR.PIDX AS T WHERE " & whereHID & ")"
+            If Not whereHID = String.Empty Then whereHID = "UID in (select UID from ISH_TORRANOR.PIDX AS T WHERE " & whereHID & ")"
         End If
 
         '#####################################################
@@ -211,9 +211,9 @@ Partial Public Class DataElements
 
         'SQL um alle Tabellen zu bekommen, in denen Inhalte der durchsuchbaren Tabelle gespeichert sein können
         'Weist der RootHID eine Templates-HID zu? Dann werden nur Tabellen der jeweiligen Templates-Typen dazugenommen
-        Dim sqlTableNames As String = "select distinct t.TABLENAME from torterio_torranor."
+        Dim sqlTableNames As String = "select distinct t.TABLENAME from ish_torranor."
         sqlTableNames &= QuoteIdentifier(TableName) & " as p" & vbCrLf
-        sqlTableNames &= "inner join torterio_torranor.TYPES as t on p.TYPE_UID = t.TYPE_UID" & vbCrLf
+        sqlTableNames &= "inner join ish_torranor.TYPES as t on p.TYPE_UID = t.TYPE_UID" & vbCrLf
         sqlTableNames &= "where t.TABLENAME is not null" & vbCrLf
 
         '### DurchsuchbareTabelle hat einen RootPath?
@@ -384,7 +384,7 @@ Partial Public Class DataElements
         Return "[" & name.Replace("]", "]]") & "]"
     End Function
 
-    Public Shared Function SelectMaxElementHID(ByVal ds As TORTERIODataSource, ParentHID As String) As String
+    Public Shared Function SelectMaxElementHID(ByVal ds As ISHDataSource, ParentHID As String) As String
 
         ' MAX compares the HIDs as strings, so the highest child is the lexically highest one
         ' below the parent prefix.
@@ -394,7 +394,7 @@ Partial Public Class DataElements
 
     End Function
 
-    Public Shared Function SelectRecursiveNameFromElement(ds As TORTERIODataSource, HID As HID, nodeDelimiter As String) As String
+    Public Shared Function SelectRecursiveNameFromElement(ds As ISHDataSource, HID As HID, nodeDelimiter As String) As String
         Dim sqlFunct = "Select @schema.GetFullElementName(@hid,@del,0)"
 
         Dim tname = ds.GetValue(PrepareSql(sqlFunct), ds.GetNewParameter("@hid", HID.ToString()), ds.GetNewParameter("@del", nodeDelimiter))
@@ -408,7 +408,7 @@ Partial Public Class DataElements
 
     End Function 'SelectRecursiveNameFromElement
 
-    Public Shared Function HasChilds(ByVal ds As TORTERIODataSource, ByVal HID As HID) As Integer
+    Public Shared Function HasChilds(ByVal ds As ISHDataSource, ByVal HID As HID) As Integer
 
 
         ' Static, so the SQL is prepared once and shared by all calls. The returned count is 0
@@ -422,10 +422,10 @@ Partial Public Class DataElements
 
     End Function
 
-    Public Shared Function HasParent(ByVal ds As TORTERIODataSource, ByVal HID As HID) As Integer
+    Public Shared Function HasParent(ByVal ds As ISHDataSource, ByVal HID As HID) As Integer
 
         ' Counts only a parent in state None. The result is 0 or a count, not a Boolean.
-        Static sql As String = PrepareSql("SELECT COUNT(*) FROM @schema.PIDX WHERE HID=TORTERIO_TORRANOR.GetHIDParent(@hid) AND HID <> @hid AND STATE = @state")
+        Static sql As String = PrepareSql("SELECT COUNT(*) FROM @schema.PIDX WHERE HID=ISH_TORRANOR.GetHIDParent(@hid) AND HID <> @hid AND STATE = @state")
 
         Return ds.GetValue(sql, ds.GetNewParameter("@hid", HID.ToString),
                             ds.GetNewParameter("@state", PIDXEntryState.None))

@@ -1,8 +1,8 @@
 Imports System.Linq
 Imports System.Data.Common
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports TORRANOR.Framework.Core.Interfaces
-Imports TORTERIO.BLL
+Imports ISH.BLL
 
 Partial Public Class DataElements
     Inherits Data
@@ -14,7 +14,7 @@ Partial Public Class DataElements
     ''' Returns how many links of this type the element has, on the side or sides given by the key
     ''' types.
     ''' </summary>
-    Public Shared Function HasAssigns(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal AssignTypeID As System.Guid, ByVal Id As String, ByVal appSpace As ApplicationSpace) As Integer
+    Public Shared Function HasAssigns(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal AssignTypeID As System.Guid, ByVal Id As String, ByVal appSpace As ApplicationSpace) As Integer
         Dim sql As String = Nothing
         Dim currentAssignType = appSpace.AssignTypes(AssignTypeID)
         ' The combined left and right key types decide which ID column holds the element id. In
@@ -34,7 +34,7 @@ Partial Public Class DataElements
         Return CInt(ds.GetValue(sql, params))
     End Function
 
-    Public Shared Function ExsitsAssign(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal AssignType As System.Guid, ByVal Id1 As String, ByVal Id2 As String) As Boolean
+    Public Shared Function ExsitsAssign(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal AssignType As System.Guid, ByVal Id1 As String, ByVal Id2 As String) As Boolean
         ' The SQL text is built on the first call and reused by all later calls.
         Static sql As String = PrepareSql("SELECT COUNT(*) FROM @schema.PIDX_ASSIGNS WHERE XID=@xid AND ID1=@id1 AND ID2=@id2")
 
@@ -60,7 +60,7 @@ Partial Public Class DataElements
 
 #Region "Delete"
 
-    Public Shared Sub DeleteAssigns(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal AssignType As System.Guid, ByVal Id As String, ByVal Side As DataElements.Side, ByVal userId As Integer)
+    Public Shared Sub DeleteAssigns(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal AssignType As System.Guid, ByVal Id As String, ByVal Side As DataElements.Side, ByVal userId As Integer)
         ' The numeric value of Side is appended to "ID", so it must be 1 or 2 to name an existing
         ' column.
         Dim sql As String = "SELECT * FROM @schema.PIDX_ASSIGNS WHERE XID=@xid AND ID" & CType(Side, String) & "=@id"
@@ -74,7 +74,7 @@ Partial Public Class DataElements
         Next
     End Sub
 
-    Public Shared Function DeleteAssign(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal AssignType As System.Guid, ByVal Id1 As String, ByVal Id2 As String, ByVal userId As Integer) As Boolean
+    Public Shared Function DeleteAssign(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal AssignType As System.Guid, ByVal Id1 As String, ByVal Id2 As String, ByVal userId As Integer) As Boolean
         Static sql As String = PrepareSql("DELETE FROM @schema.PIDX_ASSIGNS WHERE XID=@xid AND ID1=@id1 AND ID2=@id2")
 
         'Add to History
@@ -96,7 +96,7 @@ Partial Public Class DataElements
         Return success
     End Function
 
-    Public Shared Function DeleteAssignByHID(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal AssignTypeID As System.Guid, ByVal hid As String, ByVal appSpace As ApplicationSpace) As Boolean
+    Public Shared Function DeleteAssignByHID(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal AssignTypeID As System.Guid, ByVal hid As String, ByVal appSpace As ApplicationSpace) As Boolean
         Dim sql As String
         Dim currentAssignType = appSpace.AssignTypes(AssignTypeID)
         Select Case currentAssignType.LeftKey & "-" & currentAssignType.RightKey
@@ -134,7 +134,7 @@ Partial Public Class DataElements
     End Function
 
 
-    Public Shared Function SetAssignStateDeleted(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal AssignType As System.Guid, ByVal Id1 As String, ByVal Id2 As String) As Boolean
+    Public Shared Function SetAssignStateDeleted(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal AssignType As System.Guid, ByVal Id1 As String, ByVal Id2 As String) As Boolean
         ' STATE is set to 30 while the row is kept. No history entry is written.
         Static sql As String = PrepareSql("UPDATE @schema.PIDX_ASSIGNS SET STATE=" & CStr(30) & " WHERE XID=@xid AND ID1=@id1 AND ID2=@id2")
 
@@ -150,7 +150,7 @@ Partial Public Class DataElements
 
 #Region "Assign Management"
 
-    Public Shared Function ValidateAssign(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal AssignType As System.Guid, ByVal Id1 As String, ByVal Id2 As String, ByVal Type1 As ObjectType, ByVal Type2 As ObjectType, ByVal appSpace As ApplicationSpace) As ValidateAssignResult
+    Public Shared Function ValidateAssign(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal AssignType As System.Guid, ByVal Id1 As String, ByVal Id2 As String, ByVal Type1 As ObjectType, ByVal Type2 As ObjectType, ByVal appSpace As ApplicationSpace) As ValidateAssignResult
         Try
             'Prüfung auf existierenden Verweis!
             If Not ExsitsAssign(ds, AssignType, Id1, Id2) Then
@@ -180,7 +180,7 @@ Partial Public Class DataElements
     End Function
 
 
-    Public Shared Function ValidateMultipleAssigns(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, _
+    Public Shared Function ValidateMultipleAssigns(ByVal ds As ISH.XMLStructure.ISHDataSource, _
                                          ByVal AssignType As System.Guid, _
                                          ByVal Id1 As String, _
                                          ByVal RightIDs As List(Of String), _
@@ -216,7 +216,7 @@ Partial Public Class DataElements
 
 
     Public Shared Sub InsertAssign(ByVal userId As Integer, _
-                                   ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, _
+                                   ByVal ds As ISH.XMLStructure.ISHDataSource, _
                                    ByVal AssignType As System.Guid, _
                                    ByVal Id1 As String, _
                                    ByVal Id2 As String, _
@@ -232,8 +232,8 @@ Partial Public Class DataElements
         mgr.AddDataParameter("id1", Id1)
         mgr.AddDataParameter("id2", Id2)
         ' A missing date is stored as DBNull. Any other date goes through ToX14DateNulled.
-        mgr.AddDataParameter("date_from", If(DateFrom Is Nothing, CObj(System.DBNull.Value), TORTERIO.BLL.FMCommon.ToX14DateNulled(DateFrom.Value)))
-        mgr.AddDataParameter("date_to", If(DateTo Is Nothing, CObj(System.DBNull.Value), TORTERIO.BLL.FMCommon.ToX14DateNulled(DateTo.Value)))
+        mgr.AddDataParameter("date_from", If(DateFrom Is Nothing, CObj(System.DBNull.Value), ISH.BLL.FMCommon.ToX14DateNulled(DateFrom.Value)))
+        mgr.AddDataParameter("date_to", If(DateTo Is Nothing, CObj(System.DBNull.Value), ISH.BLL.FMCommon.ToX14DateNulled(DateTo.Value)))
         mgr.PerformInsert()
 
         ' The insert does not return the new ID, so it is read back here. Because the check above
@@ -251,7 +251,7 @@ Partial Public Class DataElements
     ''' Leerer String entfernt die Zuweisung.
     ''' Eine RKV Id ersetzt bestehende Zuweisungen oder erstellt die erste Zuweisung.
     ''' </summary>
-    Public Shared Function UpdateElementAssign(ds As TORTERIO.XMLStructure.TORTERIODataSource, hid As String, typeUid As System.Guid, assignType As Guid, rkvId As String, oldRkvId As String, appSpace As ApplicationSpace) As ValidateAssignResult
+    Public Shared Function UpdateElementAssign(ds As ISH.XMLStructure.ISHDataSource, hid As String, typeUid As System.Guid, assignType As Guid, rkvId As String, oldRkvId As String, appSpace As ApplicationSpace) As ValidateAssignResult
         If Not appSpace.ObjectTypes.ContainsKey(typeUid) Then
             Return New ValidateAssignResult With {.Msg = "Objekttyp für Element nicht vorhanden!"}
         End If
@@ -287,7 +287,7 @@ Partial Public Class DataElements
         End If
     End Function
 
-    Public Shared Function SelectAssignID(ds As TORTERIO.XMLStructure.TORTERIODataSource, AssignName As String) As Guid
+    Public Shared Function SelectAssignID(ds As ISH.XMLStructure.ISHDataSource, AssignName As String) As Guid
         Static sql As String = PrepareSql("SELECT ID FROM @schema.PIDX_ASSIGN_TYPES WHERE NAME=@name")
         Dim id = ds.GetValue(sql, ds.GetNewParameter("@name", AssignName))
         ' When no name matches, Guid.Empty is returned.
@@ -297,14 +297,14 @@ Partial Public Class DataElements
         Return CType(id, Guid)
     End Function
 
-    Public Shared Function SelectAssignHistory(ds As TORTERIO.XMLStructure.TORTERIODataSource, keyType As String, key As String) As DataTable
+    Public Shared Function SelectAssignHistory(ds As ISH.XMLStructure.ISHDataSource, keyType As String, key As String) As DataTable
         Dim sql As String = "SELECT hist.*,isnull(ixuser.name,'Gelöscht') as [UserName] FROM @schema.PIDX_ASSIGNS_HISTORY AS Hist" & vbNewLine
         sql += "LEFT JOIN ixUser on hist.chuid=ixuser.id" & vbNewLine
         sql += "WHERE (Hist.LEFT_KEY=@keyType AND Hist.ID1=@key) OR (Hist.RIGHT_KEY=@keyType AND Hist.ID2=@key)" & vbNewLine
         Return ds.RunQuery(PrepareSql(sql), ds.GetNewParameter("@keyType", keyType), ds.GetNewParameter("@key", key))
     End Function
 
-    Public Shared Function SelectAssignHistoryAsTable(ds As TORTERIO.XMLStructure.TORTERIODataSource, keyType As String, key As String) As DataTable
+    Public Shared Function SelectAssignHistoryAsTable(ds As ISH.XMLStructure.ISHDataSource, keyType As String, key As String) As DataTable
         Dim dt = SelectAssignHistory(ds, keyType, key)
 
         If Not dt Is Nothing AndAlso dt.Rows.Count > 0 Then
@@ -357,7 +357,7 @@ Partial Public Class DataElements
         End If
     End Function
 
-    Private Shared Sub UpdateAssignHistory(ds As TORTERIO.XMLStructure.TORTERIODataSource, action As String, assignId As Integer, userId As Integer)
+    Private Shared Sub UpdateAssignHistory(ds As ISH.XMLStructure.ISHDataSource, action As String, assignId As Integer, userId As Integer)
         ' Rows(0) requires the link row to still exist, so this must run before any delete.
         Dim row = ds.RunQuery(PrepareSql("SELECT * FROM @schema.PIDX_ASSIGNS WHERE ID='" & assignId.ToString & "'")).Rows(0)
         Dim assignTypeRow = SelectAssignType(ds, CType(row.Item("XID"), Guid)).Rows(0)
@@ -385,7 +385,7 @@ Partial Public Class DataElements
                 assignText = rkvTable.Rows(0)("ATTRIBUTES").ToString.Replace("\n", "{\n}")
             ElseIf rkvId.Length >= 10 Then 'FM ID, bzw noch keine Zuweisung vorhanden AzNr
                 assignText = "{\n}RAUM_ID:" + rkvId.Substring(0, 10) + "{\n}"
-                If TORTERIO.PropertyService.Get(Of String)("RKVView.Costumer", "").ToUpper = "JALLERIX" Then
+                If ISH.PropertyService.Get(Of String)("RKVView.Costumer", "").ToUpper = "JALLERIX" Then
                     assignText = assignText + "JALLERIX-RAUM_JALLERIX-LANGBEZEICHNUNG:keine Raumzuweisung{\n}"
                 End If
 
@@ -420,14 +420,14 @@ Partial Public Class DataElements
         mgr.PerformInsert()
     End Sub
 
-    Public Shared Function SelectElementPredecessor(ds As TORTERIO.XMLStructure.TORTERIODataSource, HID As String) As String
+    Public Shared Function SelectElementPredecessor(ds As ISH.XMLStructure.ISHDataSource, HID As String) As String
         Dim sql As String = "SELECT PREDECESSOR FROM @schema.PIDX WHERE HID=@hid"
         Dim ret As Object = ds.GetValue(PrepareSql(sql), ds.GetNewParameter("@hid", HID))
         ' An empty string means no predecessor, as HasElementPredecessor reads it.
         Return ret.ToString
     End Function
 
-    Public Shared Function SelectElementSuccessor(ds As TORTERIO.XMLStructure.TORTERIODataSource, HID As String) As String
+    Public Shared Function SelectElementSuccessor(ds As ISH.XMLStructure.ISHDataSource, HID As String) As String
         Dim sql As String = "SELECT HID FROM @schema.PIDX WHERE PREDECESSOR=@hid"
         Dim table = ds.RunQuery(PrepareSql(sql), ds.GetNewParameter("@hid", HID))
         If table.Rows.Count > 0 Then
@@ -439,24 +439,24 @@ Partial Public Class DataElements
         Return String.Empty
     End Function
 
-    Public Shared Function HasElementPredecessor(ds As TORTERIO.XMLStructure.TORTERIODataSource, HID As String) As Boolean
+    Public Shared Function HasElementPredecessor(ds As ISH.XMLStructure.ISHDataSource, HID As String) As Boolean
         Return Not SelectElementPredecessor(ds, HID) = String.Empty
     End Function
 
-    Public Shared Function HasElementSuccessor(ds As TORTERIO.XMLStructure.TORTERIODataSource, HID As String) As Boolean
+    Public Shared Function HasElementSuccessor(ds As ISH.XMLStructure.ISHDataSource, HID As String) As Boolean
         Return Not SelectElementSuccessor(ds, HID) = String.Empty
     End Function
 
     ''' <summary>
-    ''' Hole Assign aus View torterio_torranor.PIDX_ASSIGN_VIEW
+    ''' Hole Assign aus View ish_torranor.PIDX_ASSIGN_VIEW
     ''' </summary>
     ''' <remarks>
     ''' Die View wurde erstellt, um eine Möglichkeit zu erstellen, aus einem CUSTOM PLUGIN, die Structur von TORRANOR nicht modifizieren zu müssen.
     ''' Sollten es Änderungen in TORRANOR geben, welche die View beeinflussen, müssen diese nachgezogen werden.
     ''' </remarks>
-    Public Shared Function SelectAssignFromRoomInfoView(ds As TORTERIO.XMLStructure.TORTERIODataSource, hid As String, assignTypeUid As Guid) As DataTable
+    Public Shared Function SelectAssignFromRoomInfoView(ds As ISH.XMLStructure.ISHDataSource, hid As String, assignTypeUid As Guid) As DataTable
         ' The schema name is fixed here, so the text does not go through PrepareSql.
-        Return ds.RunQuery("select * from torterio_torranor.PIDX_ASSIGN_VIEW where ASSIGN_TYPE_UID=@typeuid and ASSIGN_HID=@hid", _
+        Return ds.RunQuery("select * from ish_torranor.PIDX_ASSIGN_VIEW where ASSIGN_TYPE_UID=@typeuid and ASSIGN_HID=@hid", _
                            ds.GetNewParameter("@typeuid", assignTypeUid), _
                            ds.GetNewParameter("@hid", hid))
     End Function

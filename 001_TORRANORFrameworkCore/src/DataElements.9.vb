@@ -1,4 +1,4 @@
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports System.Windows
 Imports System.Data.OleDb
 Imports System.Data.Common

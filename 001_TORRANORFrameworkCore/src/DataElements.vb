@@ -8,7 +8,7 @@ Partial Public Class DataElements
     ''' Looks up one entry by UID in PIDX or in the given view. Only the first matching row is used,
     ''' and Nothing is returned when none matches.
     ''' </summary>
-    Public Shared Function SelectElement(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal GUID As String, Optional ByVal View As String = "") As PIDXEntry
+    Public Shared Function SelectElement(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal GUID As String, Optional ByVal View As String = "") As PIDXEntry
         Dim Sql As String = PrepareSql("SELECT * FROM @schema." & If(View <> String.Empty, View, "PIDX") & " WHERE UID=@uid")
         Dim TempTable As DataTable = ds.RunQuery(Sql, {ds.GetNewParameter("@uid", GUID)})
 
@@ -29,7 +29,7 @@ Partial Public Class DataElements
     ''' Loads several entries by UID and returns them keyed by GUID. The result is empty when
     ''' nothing matches.
     ''' </summary>
-    Public Shared Function SelectElements(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal GUIDs As List(Of String), Optional ByVal View As String = "") As Dictionary(Of String, PIDXEntry)
+    Public Shared Function SelectElements(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal GUIDs As List(Of String), Optional ByVal View As String = "") As Dictionary(Of String, PIDXEntry)
         Dim result As New Dictionary(Of String, PIDXEntry)
         Dim Sql As String = PrepareSql("SELECT * FROM @schema." & If(View <> String.Empty, View, "PIDX") & " WHERE ") & vbNewLine
         ' All UIDs travel as one ';'-joined parameter, so the list length does not change the
@@ -62,7 +62,7 @@ Partial Public Class DataElements
     ''' <summary>
     ''' Lookup by hierarchy code. A Nothing HID returns Nothing without querying.
     ''' </summary>
-    Public Shared Function SelectElement(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal HID As HID, Optional ByVal View As String = "") As PIDXEntry
+    Public Shared Function SelectElement(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal HID As HID, Optional ByVal View As String = "") As PIDXEntry
         If Not HID Is Nothing Then
             Dim Sql As String = PrepareSql("SELECT * FROM @schema." & If(View <> String.Empty, View, "PIDX") & " WHERE HID=@hid")
             Dim TempTable As DataTable = ds.RunQuery(Sql, {ds.GetNewParameter("@hid", HID.ToString)})
@@ -84,7 +84,7 @@ Partial Public Class DataElements
     ''' Matches ORIG_HID inside a view. A Nothing HID or an empty view returns Nothing without
     ''' querying.
     ''' </summary>
-    Public Shared Function SelectViewElementByOrigHID(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal HID As HID, ByVal View As String) As PIDXEntry
+    Public Shared Function SelectViewElementByOrigHID(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal HID As HID, ByVal View As String) As PIDXEntry
         If Not HID Is Nothing AndAlso View <> String.Empty Then
             Dim Sql As String = PrepareSql("SELECT * FROM @schema." & If(View <> String.Empty, View, "PIDX") & " WHERE ORIG_HID=@hid")
             Dim TempTable As DataTable = ds.RunQuery(Sql, {ds.GetNewParameter("@hid", HID.ToString)})
@@ -105,7 +105,7 @@ Partial Public Class DataElements
     ''' <summary>
     ''' Always returns a view entry with View_Name set to the given view.
     ''' </summary>
-    Public Shared Function SelectElementByOriginalHID(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal OriginalHID As HID, ByVal View As String) As PIDXViewEntry
+    Public Shared Function SelectElementByOriginalHID(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal OriginalHID As HID, ByVal View As String) As PIDXViewEntry
         Dim Sql As String = PrepareSql("SELECT * FROM @schema." & View & " WHERE ORIG_HID=@hid")
         Dim TempTable As DataTable = ds.RunQuery(Sql, {ds.GetNewParameter("@hid", OriginalHID.ToString)})
 
@@ -120,7 +120,7 @@ Partial Public Class DataElements
     ''' Reads the entry's PIDX or view row joined with its type table and adds the display-name
     ''' expression as NAME_EXPR. Returns Nothing when no row matches.
     ''' </summary>
-    Public Shared Function SelectFullElement(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal appSpace As ApplicationSpace, ByVal Entry As PIDXEntry) As DataRow
+    Public Shared Function SelectFullElement(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal appSpace As ApplicationSpace, ByVal Entry As PIDXEntry) As DataRow
         Dim Sql As String
         Dim TrgTable As String = DataTypes.SelectTableNameFromTypeId(ds, Entry.TypeId)
         ' SET CONCAT_NULL_YIELDS_NULL OFF must run in the same batch before the SELECT. Otherwise
@@ -171,7 +171,7 @@ Partial Public Class DataElements
     ''' This overload always reads PIDX and takes the name expression from the stored type row, not
     ''' from an ApplicationSpace. A Nothing entry returns Nothing.
     ''' </summary>
-    Public Shared Function SelectFullElement(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal Entry As PIDXEntry) As DataRow
+    Public Shared Function SelectFullElement(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal Entry As PIDXEntry) As DataRow
         Dim Sql As String
 
         If Not Entry Is Nothing Then
@@ -211,7 +211,7 @@ Partial Public Class DataElements
     ''' <summary>
     ''' Returns the PIDX columns plus NAME_EXPR for all entries, merged into one table.
     ''' </summary>
-    Public Shared Function SelectElementsNameExpression(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal entries As List(Of PIDXEntry)) As DataTable
+    Public Shared Function SelectElementsNameExpression(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal entries As List(Of PIDXEntry)) As DataTable
         Dim Sql As String
         Dim ResultTable As New DataTable
 
@@ -277,20 +277,20 @@ Partial Public Class DataElements
     ''' Delegates to a database scalar function that builds the name from the HID up to
     ''' anchestorDepth ancestors.
     ''' </summary>
-    Public Shared Function SelectFullElementName(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal hid As String, ByVal nodeDelimiter As String, ByVal anchestorDepth As Integer) As String
+    Public Shared Function SelectFullElementName(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal hid As String, ByVal nodeDelimiter As String, ByVal anchestorDepth As Integer) As String
         Dim Parameters(2) As System.Data.Common.DbParameter
         Parameters(0) = ds.GetNewParameter("@hid", hid)
         Parameters(1) = ds.GetNewParameter("@delimter", nodeDelimiter)
         Parameters(2) = ds.GetNewParameter("@depth", anchestorDepth)
 
-        Dim temp = ds.GetValue("select torterio_torranor.GetFullElementName(@hid,@delimter,@depth)", Parameters)
+        Dim temp = ds.GetValue("select ish_torranor.GetFullElementName(@hid,@delimter,@depth)", Parameters)
 
         Return CStr(temp)
     End Function
-    Public Shared Function SelectFullElements(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal HIDs As List(Of String), ByVal viewName As String) As DataSet
+    Public Shared Function SelectFullElements(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal HIDs As List(Of String), ByVal viewName As String) As DataSet
         Return SelectFullElements(ds, HIDs, viewName, True)
     End Function
-    Public Shared Function SelectFullElements(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal HIDs As List(Of String), ByVal viewName As String, ByVal includePidxCols As Boolean) As DataSet
+    Public Shared Function SelectFullElements(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal HIDs As List(Of String), ByVal viewName As String, ByVal includePidxCols As Boolean) As DataSet
         Dim result As DataSet = Nothing
 
         ' An empty HID list returns Nothing rather than an empty DataSet.
@@ -347,7 +347,7 @@ Partial Public Class DataElements
     ''' <summary>
     ''' Builds a blank row that has the same columns as a full element of this type.
     ''' </summary>
-    Public Shared Function SelectEmptyElement(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal infrastructureContainer As InfrastructureContainer, ByVal Entry As PIDXEntry) As DataRow
+    Public Shared Function SelectEmptyElement(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal infrastructureContainer As InfrastructureContainer, ByVal Entry As PIDXEntry) As DataRow
         Dim Sql As String
         Dim TrgTable As String = DataTypes.SelectTableNameFromTypeId(ds, Entry.TypeId)
         Sql = "SET CONCAT_NULL_YIELDS_NULL OFF" & vbCrLf
@@ -386,7 +386,7 @@ Partial Public Class DataElements
     ''' Returns every entry of one type with its type-table columns. The table is empty when none
     ''' exist.
     ''' </summary>
-    Public Shared Function SelectAllFullElements(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal appSpace As ApplicationSpace, ByVal typeUid As Guid) As DataTable
+    Public Shared Function SelectAllFullElements(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal appSpace As ApplicationSpace, ByVal typeUid As Guid) As DataTable
         Dim Sql As String
         Dim TrgTable As String = DataTypes.SelectTableNameFromTypeId(ds, typeUid)
         Sql = "SET CONCAT_NULL_YIELDS_NULL OFF" & vbCrLf

@@ -1,5 +1,5 @@
 Imports System.Drawing.Imaging
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports System.Data.Common
 Imports System.IO
 Imports System.Windows.Media.Imaging
@@ -33,7 +33,7 @@ Public Class DataImages
     ''' <param name="ds">Datasource des images</param>
     ''' <param name="id">Id des images</param>
     ''' <returns></returns>
-    Public Shared Function SelectImage(ds As TORTERIODataSource, id As Guid) As TORRANORImage
+    Public Shared Function SelectImage(ds As ISHDataSource, id As Guid) As TORRANORImage
 
         ' Guid.ToString() yields the 36-character hyphenated form, which is what the ID comparison
         ' matches.
@@ -51,12 +51,12 @@ Public Class DataImages
         End If
     End Function
 
-    Public Shared Function SelectImages(ds As TORTERIODataSource) As Dictionary(Of Guid, TORRANORImage)
+    Public Shared Function SelectImages(ds As ISHDataSource) As Dictionary(Of Guid, TORRANORImage)
 
         ' DISTINCT is needed because an image linked several times would otherwise come back once
         ' per link, and images.Add throws on a repeated ID.
-        Dim sql As String = "select distinct i.* from torterio_torranor.IMAGES_ASSIGN as asg" + vbCrLf
-        sql += "left join torterio_torranor.IMAGES as i on asg.IMAGEID = i.ID" + vbCrLf
+        Dim sql As String = "select distinct i.* from ish_torranor.IMAGES_ASSIGN as asg" + vbCrLf
+        sql += "left join ish_torranor.IMAGES as i on asg.IMAGEID = i.ID" + vbCrLf
         ' In LIKE the underscores are single-character wildcards, so they match any character at
         ' those positions, not just an underscore.
         sql += "where not asg.xkey like 'IMG_PRESENTER_%'" + vbCrLf
@@ -74,11 +74,11 @@ Public Class DataImages
 
     End Function
 
-    Public Shared Function SelectAllImages(ds As TORTERIODataSource) As Dictionary(Of Guid, TORRANORImage)
+    Public Shared Function SelectAllImages(ds As ISHDataSource) As Dictionary(Of Guid, TORRANORImage)
 
         ' One entry per IMAGES row, whether or not the image is linked. The dictionary is empty
         ' when the table is.
-        Dim sql As String = "select * from torterio_torranor.IMAGES" + vbCrLf
+        Dim sql As String = "select * from ish_torranor.IMAGES" + vbCrLf
 
         Dim data = ds.RunQuery(PrepareSql(sql))
         Dim images As New Dictionary(Of Guid, TORRANORImage)
@@ -100,7 +100,7 @@ Public Class DataImages
     ''' <param name="container">Der Infrastructure Container</param>
     ''' <param name="imageFile">Bitmapimage des images</param>
     ''' <returns>Guid der Erstellten Id</returns>
-    Public Shared Function InsertImage(ds As TORTERIODataSource, container As InfrastructureContainer, imageFile As String) As Guid
+    Public Shared Function InsertImage(ds As ISHDataSource, container As InfrastructureContainer, imageFile As String) As Guid
         Dim bitmapImage = ImageFromFile(imageFile)
         ' For "logo.png", name becomes "logo" and extension ".png", including the dot.
         Dim name = Path.GetFileNameWithoutExtension(imageFile)
@@ -118,7 +118,7 @@ Public Class DataImages
     ''' <param name="extension">Dateiendung des images</param>
     ''' <param name="image">Bitmapimage des images</param>
     ''' <returns>Guid der Erstellten Id</returns>
-    Public Shared Function InsertImage(ds As TORTERIODataSource, container As InfrastructureContainer, name As String, extension As String, image As BitmapImage) As Guid
+    Public Shared Function InsertImage(ds As ISHDataSource, container As InfrastructureContainer, name As String, extension As String, image As BitmapImage) As Guid
         Dim sql As String = "INSERT INTO @schema.IMAGES (ID,NAME,EXT,IMAGEDATA,WIDTH,HEIGHT) VALUES "
         sql += "(@id,@name,@ext,@img,@width,@height)"
         ' The id is generated here, so it is known without querying after the insert.
@@ -154,7 +154,7 @@ Public Class DataImages
     ''' <param name="container">Der Infrastructure Container</param>
     ''' <param name="id">Guid des images</param>
     ''' <param name="imageFile">Bitmapimage des images</param>
-    Public Shared Sub UpdateImage(ds As TORTERIODataSource, container As InfrastructureContainer, id As Guid, imageFile As String)
+    Public Shared Sub UpdateImage(ds As ISHDataSource, container As InfrastructureContainer, id As Guid, imageFile As String)
         Dim bitmapImage = ImageFromFile(imageFile)
         Dim name = Path.GetFileNameWithoutExtension(imageFile)
         Dim extension = Path.GetExtension(imageFile)
@@ -171,7 +171,7 @@ Public Class DataImages
     ''' <param name="name">Name des images</param>
     ''' <param name="extension">Dateiendung des images</param>
     ''' <param name="image">Bitmapimage des images</param>
-    Public Shared Sub UpdateImage(ds As TORTERIODataSource, container As InfrastructureContainer, id As Guid, name As String, extension As String, image As BitmapImage)
+    Public Shared Sub UpdateImage(ds As ISHDataSource, container As InfrastructureContainer, id As Guid, name As String, extension As String, image As BitmapImage)
         UpdateImage(ds, container, id, name, extension, BufferFromImage(image))
     End Sub
 
@@ -184,7 +184,7 @@ Public Class DataImages
     ''' <param name="name">Name des images</param>
     ''' <param name="extension">Dateiendung des images</param>
     ''' <param name="image">Bitmapimage des images</param>
-    Public Shared Sub UpdateImage(ds As TORTERIODataSource, container As InfrastructureContainer, id As Guid, name As String, extension As String, image As Byte())
+    Public Shared Sub UpdateImage(ds As ISHDataSource, container As InfrastructureContainer, id As Guid, name As String, extension As String, image As Byte())
         Dim sql = "UPDATE @schema.IMAGES SET IMAGEDATA = @img, NAME=@name, EXT=@ext WHERE ID = '" + id.ToString() + "'"
 
         Dim upParams As New List(Of DbParameter)
@@ -205,7 +205,7 @@ Public Class DataImages
     ''' <param name="ds">Datasource des images</param>
     ''' <param name="container">Der Infrastructure Container</param>
     ''' <param name="imageId">Guid des images</param>
-    Public Shared Sub DeleteImage(ds As TORTERIODataSource, container As InfrastructureContainer, imageId As Guid)
+    Public Shared Sub DeleteImage(ds As ISHDataSource, container As InfrastructureContainer, imageId As Guid)
         ' An image is removed only once no link of any key refers to it. Callers must delete the
         ' links first or this throws.
         If Not HasImageAssignes(ds, imageId) Then
@@ -227,7 +227,7 @@ Public Class DataImages
     ''' <param name="container">Infrastructure container der imagezuweisung</param>
     ''' <param name="id">Guid der imagezuweisung</param>
     ''' <returns></returns>
-    Public Shared Function SelectImageAssign(ds As TORTERIODataSource, container As InfrastructureContainer, id As Guid) As TORRANORImageAssign
+    Public Shared Function SelectImageAssign(ds As ISHDataSource, container As InfrastructureContainer, id As Guid) As TORRANORImageAssign
 
         Dim sql = "SELECT * FROM @schema.IMAGES_ASSIGN WHERE ID='" + id.ToString() + "'"
 
@@ -250,7 +250,7 @@ Public Class DataImages
         End If
     End Function
 
-    Public Shared Function SelectImageAssign(ds As TORTERIODataSource, appSpace As ApplicationSpace, xkey As String, xid As String) As TORRANORImageAssign
+    Public Shared Function SelectImageAssign(ds As ISHDataSource, appSpace As ApplicationSpace, xkey As String, xid As String) As TORRANORImageAssign
 
         Dim sql = "SELECT imga.* FROM @schema.IMAGES AS IMG" + vbCrLf
         ' The WHERE on imga columns drops every image without a matching link, so the LEFT JOIN
@@ -274,7 +274,7 @@ Public Class DataImages
         End If
     End Function
 
-    Public Shared Function SelectImageAssignes(ds As TORTERIODataSource, infrastructureContainer As InfrastructureContainer) As Dictionary(Of Guid, TORRANORImageAssign)
+    Public Shared Function SelectImageAssignes(ds As ISHDataSource, infrastructureContainer As InfrastructureContainer) As Dictionary(Of Guid, TORRANORImageAssign)
 
         Dim sql = "SELECT * FROM @schema.IMAGES_ASSIGN"
 
@@ -298,7 +298,7 @@ Public Class DataImages
 
     End Function
 
-    Public Shared Function SelectImageAssignes(ds As TORTERIODataSource, container As InfrastructureContainer, xkey As String, imageId As Guid, xid As String) As Dictionary(Of Guid, TORRANORImageAssign)
+    Public Shared Function SelectImageAssignes(ds As ISHDataSource, container As InfrastructureContainer, xkey As String, imageId As Guid, xid As String) As Dictionary(Of Guid, TORRANORImageAssign)
 
         Dim sql = "SELECT * FROM @schema.IMAGES_ASSIGN WHERE xkey=@xkey and imageid=@imageid and xid=@xid"
 
@@ -337,7 +337,7 @@ Public Class DataImages
     ''' <param name="xkey">ObjectDependencies.Key</param>
     ''' <param name="xid">ObjectDependencies.ID</param>
     ''' <returns></returns>
-    Public Shared Function SelectAssignedImage(ds As TORTERIODataSource, xkey As String, xid As String) As Dictionary(Of Guid, BitmapImage)
+    Public Shared Function SelectAssignedImage(ds As ISHDataSource, xkey As String, xid As String) As Dictionary(Of Guid, BitmapImage)
 
         Dim sql = "SELECT img.* FROM @schema.IMAGES AS IMG" + vbCrLf
         sql += "Left JOIN @schema.images_assign as imga on img.id = imga.imageid" + vbCrLf
@@ -370,7 +370,7 @@ Public Class DataImages
     ''' <param name="xkey">Der key zu dem das image zugewiesen werden soll</param>
     ''' <param name="xid">Der Id zu dem das image zugewiesen werden soll</param>
     ''' <returns>Guid der neu erstellten imagezuweisung</returns>
-    Public Shared Function InsertAndAssignImage(ds As TORTERIODataSource, container As InfrastructureContainer, fileName As String, xkey As String, xid As String) As Guid
+    Public Shared Function InsertAndAssignImage(ds As ISHDataSource, container As InfrastructureContainer, fileName As String, xkey As String, xid As String) As Guid
         Dim bitmapImage = ImageFromFile(fileName)
         Dim name = Path.GetFileNameWithoutExtension(fileName)
         Dim extension = Path.GetExtension(fileName)
@@ -389,7 +389,7 @@ Public Class DataImages
     ''' <param name="xkey">Der key zu dem das image zugewiesen werden soll</param>
     ''' <param name="xid">Der Id zu dem das image zugewiesen werden soll</param>
     ''' <returns>Guid der neu erstellten imagezuweisung</returns>
-    Public Shared Function InsertAndAssignImage(ds As TORTERIODataSource, container As InfrastructureContainer, name As String, extension As String, image As BitmapImage, xkey As String, xid As String) As Guid
+    Public Shared Function InsertAndAssignImage(ds As ISHDataSource, container As InfrastructureContainer, name As String, extension As String, image As BitmapImage, xkey As String, xid As String) As Guid
 
         ' All images linked to the pair are returned. The first key is treated as the current
         ' image.
@@ -410,7 +410,7 @@ Public Class DataImages
         Return imageId
     End Function
 
-    Public Shared Sub AssignImage(ds As TORTERIODataSource, container As InfrastructureContainer, xkey As String, imageId As Guid, xid As String)
+    Public Shared Sub AssignImage(ds As ISHDataSource, container As InfrastructureContainer, xkey As String, imageId As Guid, xid As String)
 
         Dim sql As String = "INSERT INTO @schema.IMAGES_ASSIGN (ID,XKEY,IMAGEID,XID) VALUES "
         sql += "(@id,@xkey,@imageid,@xid)"
@@ -440,7 +440,7 @@ Public Class DataImages
     ''' <param name="xkey">Der key zu dem das image zugewiesen ist</param>
     ''' <param name="imageId">Die imageid der image assign</param>
     ''' <param name="xid">Der Id zu dem das image zugewiesen ist</param>
-    Public Shared Sub DeleteImageAssign(ds As TORTERIODataSource, container As InfrastructureContainer, xkey As String, imageId As Guid, xid As String)
+    Public Shared Sub DeleteImageAssign(ds As ISHDataSource, container As InfrastructureContainer, xkey As String, imageId As Guid, xid As String)
 
         ' Cached entries are removed before the database rows are deleted.
         Dim imga = SelectImageAssignes(ds, container, xkey, imageId, xid)
@@ -466,7 +466,7 @@ Public Class DataImages
     ''' <summary>
     ''' Removes every link of the key/id pair, then every image that is no longer linked anywhere.
     ''' </summary>
-    Public Shared Sub DeleteImageAssignAndImage(ds As TORTERIODataSource, container As InfrastructureContainer, xkey As String, xid As String)
+    Public Shared Sub DeleteImageAssignAndImage(ds As ISHDataSource, container As InfrastructureContainer, xkey As String, xid As String)
 
         Dim imgs = SelectAssignedImage(ds, xkey, xid)
 
@@ -491,7 +491,7 @@ Public Class DataImages
     ''' <param name="imageId">Imageid </param>
     ''' <param name="xid">Images_assign.XID - ObjectDependencies.ID</param>
     ''' <returns>True wenn eine Zuweisung noch besteht</returns>
-    Public Shared Function HasImageAssignes(ds As TORTERIODataSource, xkey As String, imageId As Guid, xid As String)
+    Public Shared Function HasImageAssignes(ds As ISHDataSource, xkey As String, imageId As Guid, xid As String)
 
         ' True only for this exact key, image and id combination.
         Dim sql = "SELECT ISNull(COUNT(*),0) FROM @schema.IMAGES_ASSIGN WHERE XKEY=@xkey AND IMAGEID=@imageid AND XID=@xid"
@@ -513,7 +513,7 @@ Public Class DataImages
     ''' <param name="xkey">Images_assign.XKEY - ObjectDependencies.Key</param>
     ''' <param name="xid">Images_assign.XID - ObjectDependencies.ID</param>
     ''' <returns>True wenn noch Zuweisungen bestehen</returns>
-    Public Shared Function HasImageAssignes(ds As TORTERIODataSource, xkey As String, xid As String)
+    Public Shared Function HasImageAssignes(ds As ISHDataSource, xkey As String, xid As String)
 
         ' True if the key/id pair still has any image linked.
         Dim sql = "SELECT ISNull(COUNT(*),0) FROM @schema.IMAGES_ASSIGN WHERE XKEY=@xkey AND XID=@xid"
@@ -532,7 +532,7 @@ Public Class DataImages
     ''' <param name="ds">Datasource</param>
     ''' <param name="imageId">Imageid </param>
     ''' <returns>True wenn eine Zuweisung noch besteht</returns>
-    Public Shared Function HasImageAssignes(ds As TORTERIODataSource, imageId As Guid)
+    Public Shared Function HasImageAssignes(ds As ISHDataSource, imageId As Guid)
 
         ' True if the image is still linked under any key/id pair.
         Dim sql = "SELECT ISNull(COUNT(*),0) FROM @schema.IMAGES_ASSIGN WHERE imageid='" + imageId.ToString() + "'"

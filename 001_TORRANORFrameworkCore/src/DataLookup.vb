@@ -1,10 +1,10 @@
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports System.Data.Common
 
 Public Class DataLookup
     Inherits Data
 
-    Public Shared Function SelectLookupValues(ByVal ds As TORTERIODataSource, ByVal berId As String, ByVal appSpaceId As Guid?) As DataTable
+    Public Shared Function SelectLookupValues(ByVal ds As ISHDataSource, ByVal berId As String, ByVal appSpaceId As Guid?) As DataTable
 
         ' Returns the rows for the given workspace plus the rows with no workspace. When
         ' appSpaceId is Nothing, @appid is DBNull, "APPSPACE_UID=NULL" matches no row, and
@@ -19,7 +19,7 @@ Public Class DataLookup
     ''' The next id is the highest LOOKUPID across all lookup values plus one. For example, a
     ''' maximum of 41 gives 42, and an empty table gives 1.
     ''' </summary>
-    Public Shared Function GetNextLookupId(ByVal ds As TORTERIODataSource, ByVal Table As String, ByVal Field As String) As Integer
+    Public Shared Function GetNextLookupId(ByVal ds As ISHDataSource, ByVal Table As String, ByVal Field As String) As Integer
 
         Dim id As Object = ds.GetValue(Data.PrepareSql("SELECT Max(LOOKUPID) FROM @schema.LOOKUP_VALUES"))
 

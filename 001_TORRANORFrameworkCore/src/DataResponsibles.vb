@@ -1,4 +1,4 @@
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports System.Data.Common
 
 ''' <summary>
@@ -10,7 +10,7 @@ Public Class DataResponsibles
     ''' <summary>
     ''' The inner join drops responsibles whose HID has no PIDX row.
     ''' </summary>
-    Public Shared Function SelectResponsibles(ByVal ds As TORTERIODataSource) As DataTable
+    Public Shared Function SelectResponsibles(ByVal ds As ISHDataSource) As DataTable
 
         Dim sql As String = "SELECT RES.*, PIDX.NAME AS ElementName FROM @schema.OT_MT_RESPONSIBLES AS RES" & vbCrLf
         sql &= "INNER JOIN @schema.PIDX AS PIDX ON RES.HID=PIDX.HID" & vbCrLf
@@ -23,7 +23,7 @@ Public Class DataResponsibles
     ''' <summary>
     ''' Inserts a placeholder row with PersonType 10, an empty PNR and GewerkId 0.
     ''' </summary>
-    Public Shared Sub InsertResponsibleElement(ByVal ds As TORTERIODataSource, ByVal HID As String)
+    Public Shared Sub InsertResponsibleElement(ByVal ds As ISHDataSource, ByVal HID As String)
 
         Dim sql As String = "INSERT INTO @schema.OT_MT_RESPONSIBLES (HID,PersonType,PNR,GewerkId) VALUES (@hid,10,'',0)"
 
@@ -34,7 +34,7 @@ Public Class DataResponsibles
     ''' <summary>
     ''' pnrs is stored as given, in the single PNR column.
     ''' </summary>
-    Public Shared Sub InsertResponsibleElement(ByVal ds As TORTERIODataSource, ByVal HID As String, ByVal pnrs As String, ByVal personType As Integer)
+    Public Shared Sub InsertResponsibleElement(ByVal ds As ISHDataSource, ByVal HID As String, ByVal pnrs As String, ByVal personType As Integer)
 
         Dim sql As String = "INSERT INTO @schema.OT_MT_RESPONSIBLES (HID,PersonType,PNR) VALUES (@hid,@ptyp,@pnr)"
 
@@ -42,7 +42,7 @@ Public Class DataResponsibles
 
     End Sub
 
-    Public Shared Sub UpdateResponsibles(ByVal ds As TORTERIODataSource, ByVal Id As Integer, ByVal PNR As String, ByVal PersType As Integer, ByVal GewerkId As Integer)
+    Public Shared Sub UpdateResponsibles(ByVal ds As ISHDataSource, ByVal Id As Integer, ByVal PNR As String, ByVal PersType As Integer, ByVal GewerkId As Integer)
 
         Dim sql As String = "update @schema.OT_MT_RESPONSIBLES SET PersonType=@ptype,PNR=@pnr,GewerkId=@gid WHERE ID=@id"
 
@@ -50,7 +50,7 @@ Public Class DataResponsibles
 
     End Sub
 
-    Public Shared Sub DeleteResponsibles(ByVal ds As TORTERIODataSource, ByVal Id As Integer)
+    Public Shared Sub DeleteResponsibles(ByVal ds As ISHDataSource, ByVal Id As Integer)
 
         Dim sql As String = "delete from @schema.OT_MT_RESPONSIBLES WHERE ID=@id"
 
@@ -63,7 +63,7 @@ Public Class DataResponsibles
     ''' HID that has one of the given PNRs as a responsible. Because the match is on a prefix, a
     ''' responsible of a parent element also covers its children.
     ''' </summary>
-    Public Shared Sub ResponsiblesFilterList(ByVal ds As TORTERIODataSource, ByVal hidPropertyName As String, ByVal pnrs As String, ByVal table As DataTable)
+    Public Shared Sub ResponsiblesFilterList(ByVal ds As ISHDataSource, ByVal hidPropertyName As String, ByVal pnrs As String, ByVal table As DataTable)
 
         Dim responsibles As DataTable = SelectResponsibles(ds)
         ' HID to semicolon-joined PNRs. For example, rows (H1,"A") and (H1,"B") give "A;B".
@@ -82,8 +82,8 @@ Public Class DataResponsibles
         Next
 
         ' An empty pnrs falls back to the current user's PNR, when there is a current user.
-        If pnrs = String.Empty AndAlso TORTERIO.PlugInLib.PlugInManager.Instance.SecurityProvider.CurrentUser IsNot Nothing Then
-            pnrs = TORTERIO.PlugInLib.PlugInManager.Instance.SecurityProvider.CurrentUser.PNR
+        If pnrs = String.Empty AndAlso ISH.PlugInLib.PlugInManager.Instance.SecurityProvider.CurrentUser IsNot Nothing Then
+            pnrs = ISH.PlugInLib.PlugInManager.Instance.SecurityProvider.CurrentUser.PNR
         End If
 
         pnrList = pnrs.Split(";"c)
@@ -115,7 +115,7 @@ Public Class DataResponsibles
 
     End Sub
 
-    Public Shared Function SelectElementResponsibles(ByVal ds As TORTERIODataSource, ByVal HID As String) As String
+    Public Shared Function SelectElementResponsibles(ByVal ds As ISHDataSource, ByVal HID As String) As String
 
         Dim sql As String = "SELECT PNR FROM @schema.OT_MT_RESPONSIBLES WHERE HID=LEFT(@hid,LEN(HID))"
 
@@ -139,7 +139,7 @@ Public Class DataResponsibles
 
     End Function
 
-    Public Shared Function SelectElementResponsiblesTable(ByVal ds As TORTERIODataSource, ByVal hid As String, ByVal personType As Integer) As DataTable
+    Public Shared Function SelectElementResponsiblesTable(ByVal ds As ISHDataSource, ByVal hid As String, ByVal personType As Integer) As DataTable
 
         Return SelectElementResponsiblesTable(ds, hid, personType, False)
 
@@ -149,7 +149,7 @@ Public Class DataResponsibles
     ''' With IgnoreParents, only rows for exactly this HID are returned. Otherwise, rows of
     ''' ancestor HIDs (prefixes of hid) are included too.
     ''' </summary>
-    Public Shared Function SelectElementResponsiblesTable(ByVal ds As TORTERIODataSource, ByVal hid As String, ByVal personType As Integer, ByVal IgnoreParents As Boolean) As DataTable
+    Public Shared Function SelectElementResponsiblesTable(ByVal ds As ISHDataSource, ByVal hid As String, ByVal personType As Integer, ByVal IgnoreParents As Boolean) As DataTable
 
         Dim sql As String = "SELECT * FROM @schema.OT_MT_RESPONSIBLES as res" & vbCrLf
 
@@ -168,7 +168,7 @@ Public Class DataResponsibles
     ''' <summary>
     ''' Returns the element's own and its ancestors' rows, for every PersonType.
     ''' </summary>
-    Public Shared Function SelectElementResponsiblesTable(ByVal ds As TORTERIODataSource, ByVal hid As String) As DataTable
+    Public Shared Function SelectElementResponsiblesTable(ByVal ds As ISHDataSource, ByVal hid As String) As DataTable
 
         Dim sql As String = "SELECT * FROM @schema.OT_MT_RESPONSIBLES as res" & vbCrLf
         sql &= "WHERE res.HID=LEFT(@hid,LEN(res.HID))"
@@ -180,7 +180,7 @@ Public Class DataResponsibles
     ''' <summary>
     ''' Returns the substitute rows of pnr with RES_DVNR '1' in the given workspace.
     ''' </summary>
-    Public Shared Function SelectResponsibleSurrogate(ByVal ds As TORTERIODataSource, ByVal pnr As String, ByVal personType As Integer, ByVal appSpaceId As Integer) As DataTable
+    Public Shared Function SelectResponsibleSurrogate(ByVal ds As ISHDataSource, ByVal pnr As String, ByVal personType As Integer, ByVal appSpaceId As Integer) As DataTable
 
         Dim sql As String = "SELECT * FROM @schema.OT_MT_RESPONSIBLES_STV as res" & vbCrLf
         sql &= "WHERE res.RES_PNR=@pnr and res.RES_DVNR='1' and APPSPACE_ID=@appid" & vbCrLf
@@ -189,7 +189,7 @@ Public Class DataResponsibles
 
     End Function
 
-    Public Shared Function SelectResponsiblesTypes(ByVal ds As TORTERIODataSource) As DataTable
+    Public Shared Function SelectResponsiblesTypes(ByVal ds As ISHDataSource) As DataTable
 
         Return ds.RunQuery(Data.PrepareSql("SELECT * FROM @schema.OT_MT_RESPONSIBLES_TYPES"))
 
@@ -198,7 +198,7 @@ Public Class DataResponsibles
     ''' <summary>
     ''' When TypeId is duplicated, the first row read wins and later ones are ignored.
     ''' </summary>
-    Public Shared Function SelectResponsiblesTypesDict(ByVal ds As TORTERIODataSource) As Dictionary(Of Integer, DataRow)
+    Public Shared Function SelectResponsiblesTypesDict(ByVal ds As ISHDataSource) As Dictionary(Of Integer, DataRow)
 
         Dim types As DataTable = SelectResponsiblesTypes(ds)
         Dim result As New Dictionary(Of Integer, DataRow)
@@ -213,7 +213,7 @@ Public Class DataResponsibles
 
     End Function
 
-    Public Shared Function SelectGewerke(ByVal ds As TORTERIODataSource) As DataTable
+    Public Shared Function SelectGewerke(ByVal ds As ISHDataSource) As DataTable
 
         Return ds.RunQuery(Data.PrepareSql("select LOOKUPID, VALUE from @schema.LOOKUP_VALUES where LOOKUP_BERID = 'WI_QUAL_MAINTAIN' order by VALUE"))
 

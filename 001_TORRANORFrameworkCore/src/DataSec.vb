@@ -1,4 +1,4 @@
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 
 Public Class DataSec
   Inherits Data
@@ -8,7 +8,7 @@ Public Class DataSec
     ''' GUID stored as text) to a group (ID2). Returns those groups of the user that belong to the
     ''' given space.
     ''' </summary>
-    Public Shared Function SelectSecGroups(ByVal ds As TORTERIODataSource, ByVal uid As Integer, ByVal appSpaceId As Guid) As Dictionary(Of Integer, SecGroup)
+    Public Shared Function SelectSecGroups(ByVal ds As ISHDataSource, ByVal uid As Integer, ByVal appSpaceId As Guid) As Dictionary(Of Integer, SecGroup)
         Dim sql As String = "SELECT GROUPS.* FROM @schema.SEC_ASSIGN AS XTAB" & vbNewLine
         sql &= "INNER JOIN (SELECT convert(uniqueidentifier,ID1) AS APPSPACE_UID, ID2 as GROUPID FROM @schema.SEC_ASSIGN WHERE XID=3) AS ASSIGN ON XTAB.ID2=ASSIGN.GROUPID" & vbNewLine
         sql &= "INNER JOIN @schema.GROUPS AS GROUPS ON XTAB.ID2=GROUPS.ID" & vbNewLine
@@ -28,7 +28,7 @@ Public Class DataSec
     End Function
 
 
-    Public Shared Function SelectSecGroups(ByVal ds As TORTERIODataSource, appSpaceId As Guid) As Dictionary(Of Integer, SecGroup)
+    Public Shared Function SelectSecGroups(ByVal ds As ISHDataSource, appSpaceId As Guid) As Dictionary(Of Integer, SecGroup)
         Dim sql As String = "SELECT GROUPS.* FROM @schema.GROUPS AS GROUPS" & vbNewLine
         sql &= "INNER JOIN (SELECT convert(uniqueidentifier,ID1) AS APPSPACE_UID, ID2 as GROUPID FROM @schema.SEC_ASSIGN WHERE XID=3) AS ASSIGN ON GROUPS.ID=ASSIGN.GROUPID" & vbNewLine
         sql &= "WHERE ASSIGN.APPSPACE_UID='" & appSpaceId.ToString & "'"
@@ -42,7 +42,7 @@ Public Class DataSec
         Return dic
     End Function
 
-    Public Shared Function SelectSecAssigment(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal XID As Integer) As DataTable
+    Public Shared Function SelectSecAssigment(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal XID As Integer) As DataTable
         Dim sql As String = PrepareSql("SELECT * FROM @schema.SEC_ASSIGN WHERE @schema.SEC_ASSIGN.XID=@xid")
         Dim Parameters(0) As Common.DbParameter
         Parameters(0) = ds.GetNewParameter("@xid", XID)
@@ -52,7 +52,7 @@ Public Class DataSec
     ''' <summary>
     ''' Both bounds are inclusive.
     ''' </summary>
-    Public Shared Function SelectSecAssigment(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal XidMin As Integer, ByVal XidMax As Integer) As DataTable
+    Public Shared Function SelectSecAssigment(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal XidMin As Integer, ByVal XidMax As Integer) As DataTable
         Dim sql As String = PrepareSql("SELECT * FROM @schema.SEC_ASSIGN WHERE @schema.SEC_ASSIGN.XID>=@xidmin AND @schema.SEC_ASSIGN.XID<=@xidmax")
         Dim Parameters(1) As Common.DbParameter
         Parameters(0) = ds.GetNewParameter("@xidmin", XidMin)
@@ -63,7 +63,7 @@ Public Class DataSec
     ''' <summary>
     ''' Proverava da pripada HID root ID-u koji je vezan za prostor, ako je tako vraca true, jer je dozvoljen pristup
     ''' </summary>
-    Public Shared Function IsRootHIDAssigned(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal HID As String, ByVal AppSpaceUID As Guid) As Boolean
+    Public Shared Function IsRootHIDAssigned(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal HID As String, ByVal AppSpaceUID As Guid) As Boolean
         ' XID=10 rows link a PIDX node UID (ID1) to an application space (ID2). The condition on
         ' PIDX.HID drops unmatched rows, so the LEFT JOIN acts as an inner join.
         Dim sql As String = "SELECT * FROM @schema.SEC_ASSIGN" & vbNewLine
@@ -76,7 +76,7 @@ Public Class DataSec
         Return dt.Rows.Count > 0
     End Function
 
-    Public Shared Function SelectAssignedAppSpaceByRootHID(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal HID As String) As String
+    Public Shared Function SelectAssignedAppSpaceByRootHID(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal HID As String) As String
         Dim sql As String = "SELECT @schema.SEC_ASSIGN.id2 FROM @schema.SEC_ASSIGN" & vbNewLine
         sql &= "LEFT JOIN @schema.PIDX on @schema.SEC_ASSIGN.ID1 = @schema.PIDX.UID" & vbNewLine
         sql &= "WHERE @schema.SEC_ASSIGN.XID=10 And @schema.PIDX.HID=@hid"
@@ -95,7 +95,7 @@ Public Class DataSec
     ''' XID=2 rows link a command (ID1) to a group (ID2). A command reachable through several of the
     ''' user's groups is returned once per group, and GRPID tells these rows apart.
     ''' </summary>
-    Public Shared Function SelectCommands(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal uid As Integer, ByVal appSpaceId As Guid) As DataTable
+    Public Shared Function SelectCommands(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal uid As Integer, ByVal appSpaceId As Guid) As DataTable
         Dim sql As String = "SELECT CMD.*, XTAB_USER.ID2 AS GRPID FROM @schema.SEC_ASSIGN AS XTAB_USER" & vbNewLine
         sql &= "INNER JOIN (SELECT convert(uniqueidentifier,ID1) AS APPSPACE_UID, ID2 as GROUPID FROM @schema.SEC_ASSIGN WHERE XID=3) AS ASSIGN ON XTAB_USER.ID2=ASSIGN.GROUPID" & vbNewLine
         sql &= "INNER JOIN @schema.SEC_ASSIGN AS XTAB_CMD ON XTAB_CMD.ID2=XTAB_USER.ID2" & vbNewLine
@@ -112,7 +112,7 @@ Public Class DataSec
     ''' InfoPoint is set to 10, 20, 30, 40 and 50 as steps complete, so after an empty result the
     ''' caller can tell how far the method got. Any exception is swallowed and yields an empty list.
     ''' </summary>
-    Public Shared Function SelectUsers(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal HID As String, ByRef InfoPoint As Integer) As List(Of String)
+    Public Shared Function SelectUsers(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal HID As String, ByRef InfoPoint As Integer) As List(Of String)
         Try
             Dim hidObject As New HID(HID)
             Dim sql As String
@@ -212,8 +212,8 @@ Public Class DataSec
     ''' No duplicate check is made here; IsHIDAssigned tests the same XID, Id1, Id2 triple. The
     ''' schema name is written literally, not through PrepareSql.
     ''' </summary>
-    Public Shared Sub AssignHID(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal HID As String, ByVal GroupID As Integer, ByVal XID As Integer)
-        Dim sql As String = "INSERT INTO TORTERIO_TORRANOR.SEC_ASSIGN (XID,Id1,Id2) VALUES (@xid,@id1,@id2)"
+    Public Shared Sub AssignHID(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal HID As String, ByVal GroupID As Integer, ByVal XID As Integer)
+        Dim sql As String = "INSERT INTO ISH_TORRANOR.SEC_ASSIGN (XID,Id1,Id2) VALUES (@xid,@id1,@id2)"
         Dim param(2) As Common.DbParameter
         param(0) = ds.GetNewParameter("@xid", XID)
         ' Id1 holds both group ids and GUIDs, so the group id is passed as a string.
@@ -222,8 +222,8 @@ Public Class DataSec
         ds.ExcecuteNonQuery(sql, param)
     End Sub
 
-    Public Shared Function IsHIDAssigned(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal HID As String, ByVal GroupID As Integer, ByVal XID As Integer) As Boolean
-        Dim sql As String = "SELECT Count(*) FROM TORTERIO_TORRANOR.SEC_ASSIGN WHERE XID = @xid AND Id1=@id1 AND Id2=@id2"
+    Public Shared Function IsHIDAssigned(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal HID As String, ByVal GroupID As Integer, ByVal XID As Integer) As Boolean
+        Dim sql As String = "SELECT Count(*) FROM ISH_TORRANOR.SEC_ASSIGN WHERE XID = @xid AND Id1=@id1 AND Id2=@id2"
         Dim param(2) As Common.DbParameter
         param(0) = ds.GetNewParameter("@xid", XID)
         param(1) = ds.GetNewParameter("@id1", CStr(GroupID))
@@ -235,7 +235,7 @@ Public Class DataSec
     ''' <summary>
     ''' Insert u @schema.SEC_ASSIGN
     ''' </summary>
-    Public Shared Sub InsertSecAssign(ByVal ds As TORTERIODataSource, ByVal xid As SecAssignEnum, ByVal id1 As String, ByVal id2 As String)
+    Public Shared Sub InsertSecAssign(ByVal ds As ISHDataSource, ByVal xid As SecAssignEnum, ByVal id1 As String, ByVal id2 As String)
         Dim sql As String = "INSERT INTO @schema.SEC_ASSIGN (XID,ID1,ID2) VALUES (@xid,@id1,@id2)"
         Dim param(2) As Common.DbParameter
         param(0) = ds.GetNewParameter("@xid", xid)
@@ -247,7 +247,7 @@ Public Class DataSec
     ''' <summary>
     ''' Delete iz @schema.SEC_ASSIGN
     ''' </summary>
-    Public Shared Sub DeleteSecAssign(ByVal ds As TORTERIODataSource, ByVal xid As SecAssignEnum, ByVal id1 As String, ByVal id2 As String)
+    Public Shared Sub DeleteSecAssign(ByVal ds As ISHDataSource, ByVal xid As SecAssignEnum, ByVal id1 As String, ByVal id2 As String)
         ' Every row matching the triple is removed, duplicates included.
         Dim sql As String = "DELETE FROM @schema.SEC_ASSIGN WHERE XID=@xid AND ID1=@id1 AND ID2=@id2"
         Dim param(2) As Common.DbParameter
@@ -257,11 +257,11 @@ Public Class DataSec
         ds.ExcecuteNonQuery(PrepareSql(sql), param)
     End Sub
 
-    Public Shared Function SelectMarkupSymbRepresentations(ds As TORTERIODataSource, appSpaceId As String) As DataTable
+    Public Shared Function SelectMarkupSymbRepresentations(ds As ISHDataSource, appSpaceId As String) As DataTable
         ' Every type is paired with every representation visible in the space, so the result has
         ' types × representations rows; for example 3 types and 4 representations give 12 rows. A
         ' representation with no XID=11 row passes the isnull filter for any space.
-        Dim sql As String = "select t.TYPE_UID, rep.*, symb.LAYER_NAME,symb.REPRESENTATION_UID,isnull(symb.SCALE,1) SCALE, symb.SCRIPTICON_HANDLER_NAME, symb.SYMBOL_NAME, symb.TYPE_UID, isnull(symb.TEXTSCALE,1) TEXTSCALE from TORTERIO_TORRANOR.TYPES t" & vbNewLine
+        Dim sql As String = "select t.TYPE_UID, rep.*, symb.LAYER_NAME,symb.REPRESENTATION_UID,isnull(symb.SCALE,1) SCALE, symb.SCRIPTICON_HANDLER_NAME, symb.SYMBOL_NAME, symb.TYPE_UID, isnull(symb.TEXTSCALE,1) TEXTSCALE from ISH_TORRANOR.TYPES t" & vbNewLine
         sql &= "cross join(" & vbNewLine
         sql &= "SELECT srep.*, sas.Id2 APPID " & vbNewLine
         sql &= "FROM @schema.[MARKUP_SYMBOL_REPRESENTATION] srep" & vbNewLine
@@ -277,7 +277,7 @@ Public Class DataSec
         Return ds.RunQuery(sql, New Common.DbParameter() {ds.GetNewParameter("@appid", appSpaceId)})
     End Function
 
-    Public Shared Function SelectSymbRepresentations(ds As TORTERIODataSource, appSpaceId As Guid, onlyParents As Boolean) As DataTable
+    Public Shared Function SelectSymbRepresentations(ds As ISHDataSource, appSpaceId As Guid, onlyParents As Boolean) As DataTable
         ' IS_DEFAULT is always 0 here, while IS_DEFAULT_SYMB marks one fixed representation UID.
         Dim sql As String = "SELECT  *, convert(bit,0) IS_DEFAULT, (convert(bit,case when [UID] = 'a1a3b4bb-df87-4656-9641-a6b5d04ad346' then 1 else 0 end)) IS_DEFAULT_SYMB  FROM @schema.[MARKUP_SYMBOL_REPRESENTATION] srep" & vbNewLine
         sql &= "left join @schema.SEC_ASSIGN sas on (srep.UID = sas.Id1 and sas.XID = 11)" & vbNewLine
@@ -296,7 +296,7 @@ Public Class DataSec
         Return ds.RunQuery(sql, New Common.DbParameter() {ds.GetNewParameter("@appid", appSpaceId)})
     End Function
 
-    Public Shared Function GetSymbRepresentations(ds As TORTERIODataSource) As Dictionary(Of Guid, String)
+    Public Shared Function GetSymbRepresentations(ds As ISHDataSource) As Dictionary(Of Guid, String)
         Dim result As New Dictionary(Of Guid, String)
         ' Without the space filter, a representation linked to several spaces comes back once per
         ' XID=11 row, so only the first name per UID is kept.
@@ -312,10 +312,10 @@ Public Class DataSec
     End Function
 
 
-    Public Shared Function InsertUpdateSymbolRepresentation(ds As TORTERIODataSource, ByRef row As DataRow, appspaceId As Guid) As Guid
+    Public Shared Function InsertUpdateSymbolRepresentation(ds As ISHDataSource, ByRef row As DataRow, appspaceId As Guid) As Guid
         Dim uid As Guid = If(IsDBNull(row("UID")), Guid.Empty, CType(row("UID"), Guid))
 
-        Dim iup As New TORTERIO.BLL.InsertUpateManager(ds, "torterio_torranor.MARKUP_SYMBOL_REPRESENTATION")
+        Dim iup As New ISH.BLL.InsertUpateManager(ds, "ish_torranor.MARKUP_SYMBOL_REPRESENTATION")
         iup.AddDataParameter("NAME", row("NAME"))
         iup.AddDataParameter("DESCRIPTION", row("DESCRIPTION"))
         iup.AddDataParameter("DEFAULT_SYMBOL_NAME", row("DEFAULT_SYMBOL_NAME"))
@@ -348,14 +348,14 @@ Public Class DataSec
         Return uid
     End Function
 
-    Public Shared Sub DeleteSymbolRepresentation(ds As TORTERIODataSource, uid As String)
+    Public Shared Sub DeleteSymbolRepresentation(ds As ISHDataSource, uid As String)
         Dim sql As String = "delete from @schema.[MARKUP_SYMBOL_REPRESENTATION] where [UID] = @uid"
         sql = PrepareSql(sql)
         ds.RunQuery(sql, New Common.DbParameter() {ds.GetNewParameter("@uid", uid)})
     End Sub
 
-    Public Shared Sub AssignSymbRepresentationToAppspace(ds As TORTERIODataSource, symbRepId As Guid, appspaceId As Guid)
-        Dim iup As New TORTERIO.BLL.InsertUpateManager(ds, "torterio_torranor.SEC_ASSIGN")
+    Public Shared Sub AssignSymbRepresentationToAppspace(ds As ISHDataSource, symbRepId As Guid, appspaceId As Guid)
+        Dim iup As New ISH.BLL.InsertUpateManager(ds, "ish_torranor.SEC_ASSIGN")
         iup.AddDataParameter("XID", 11)
         iup.AddDataParameter("ID1", symbRepId)
         iup.AddDataParameter("ID2", appspaceId)

@@ -1,22 +1,22 @@
-Imports TORTERIO.XMLStructure
-Imports TORTERIO.BLL
+Imports ISH.XMLStructure
+Imports ISH.BLL
 Imports System.Data.Common
 
 Public Class DataSettings
     Inherits Data
 
     ''' <summary>
-    ''' Delegates to TORTERIO.BLL.FMTorranor.DataSettings.
+    ''' Delegates to ISH.BLL.FMTorranor.DataSettings.
     ''' </summary>
-    Public Shared Function SelectSetting(ByVal ds As TORTERIODataSource, ByVal key As String, ByVal name As String, ByVal appSpaceId As Guid) As String
+    Public Shared Function SelectSetting(ByVal ds As ISHDataSource, ByVal key As String, ByVal name As String, ByVal appSpaceId As Guid) As String
 
-        Return TORTERIO.BLL.FMTorranor.DataSettings.SelectSetting(ds, key, name, appSpaceId)
+        Return ISH.BLL.FMTorranor.DataSettings.SelectSetting(ds, key, name, appSpaceId)
 
     End Function
 
-    Public Shared Function SelectSetting(ByVal ds As TORTERIODataSource, ByVal key As String, ByVal name As String, ByVal appSpaceId As Guid, ByVal userId As Integer) As String
+    Public Shared Function SelectSetting(ByVal ds As ISHDataSource, ByVal key As String, ByVal name As String, ByVal appSpaceId As Guid, ByVal userId As Integer) As String
 
-        Return TORTERIO.BLL.FMTorranor.DataSettings.SelectSetting(ds, key, name, appSpaceId, userId)
+        Return ISH.BLL.FMTorranor.DataSettings.SelectSetting(ds, key, name, appSpaceId, userId)
 
     End Function
 
@@ -24,13 +24,13 @@ Public Class DataSettings
     ''' -1 adds no USER_ID condition, so every user's entry and the workspace-wide entry are all
     ''' deleted.
     ''' </summary>
-    Public Shared Sub DeleteSetting(ByVal ds As TORTERIODataSource, ByVal key As String, ByVal name As String, ByVal appSpaceId As Guid)
+    Public Shared Sub DeleteSetting(ByVal ds As ISHDataSource, ByVal key As String, ByVal name As String, ByVal appSpaceId As Guid)
 
         DeleteSetting(ds, key, name, appSpaceId, -1)
 
     End Sub
 
-    Public Shared Sub DeleteSetting(ByVal ds As TORTERIODataSource, ByVal key As String, ByVal name As String, ByVal appSpaceId As Guid, ByVal userId As Integer)
+    Public Shared Sub DeleteSetting(ByVal ds As ISHDataSource, ByVal key As String, ByVal name As String, ByVal appSpaceId As Guid, ByVal userId As Integer)
 
         Dim sql As String = "DELETE FROM @schema.SETTINGS WHERE [KEY] = @key AND NAME = @name AND APPSPACE_UID = @appid"
         Dim parameters As New List(Of DbParameter)
@@ -59,7 +59,7 @@ Public Class DataSettings
     ''' result is an empty string. The second query has no ORDER BY, so when both kinds exist,
     ''' the one returned is not fixed.
     ''' </summary>
-    Public Shared Function SelectSetting(ByVal ds As TORTERIODataSource, ByVal key As String, ByVal name As String, ByVal appSpaceId As Guid, ByVal typeUID As Guid) As String
+    Public Shared Function SelectSetting(ByVal ds As ISHDataSource, ByVal key As String, ByVal name As String, ByVal appSpaceId As Guid, ByVal typeUID As Guid) As String
 
         Dim result As String
         Dim sql As String = "SELECT * FROM @schema.SETTINGS WHERE [KEY]=@key AND NAME=@name AND APPSPACE_UID=@appid AND TYPE_UID=@typeid"
@@ -136,7 +136,7 @@ Public Class DataSettings
         ''' Resolves for the current user of the workspace's security provider, which must be
         ''' set.
         ''' </summary>
-        Public Shared Function GetSymbRepresentation(ByVal ds As TORTERIODataSource, ByVal appspace As ApplicationSpace) As Guid
+        Public Shared Function GetSymbRepresentation(ByVal ds As ISHDataSource, ByVal appspace As ApplicationSpace) As Guid
 
             Return GetSymbRepresentation(ds, appspace.Id, appspace.SecurityProvider.RKVSecurityProperty.CurrentUser.ID)
 
@@ -148,7 +148,7 @@ Public Class DataSettings
         ''' longer available to the workspace falls back to FixedGUIDs.SymbolRepresentation, and
         ''' that id skips the existence check.
         ''' </summary>
-        Public Shared Function GetSymbRepresentation(ByVal ds As TORTERIODataSource, ByVal appspaceId As Guid, ByVal userId As Integer) As Guid
+        Public Shared Function GetSymbRepresentation(ByVal ds As ISHDataSource, ByVal appspaceId As Guid, ByVal userId As Integer) As Guid
 
             Dim symbRepId As Guid = FixedGUIDs.SymbolRepresentation
             Dim value As String = DataSettings.SelectSetting(ds, Keys.TORRANOR_SYMB, Names.SYMB_REPRESENTATION, appspaceId, userId)
@@ -168,11 +168,11 @@ Public Class DataSettings
 
         End Function
 
-        Public Shared Function ExistsSymbRepresentation(ByVal ds As TORTERIODataSource, ByVal symbRepId As Guid, ByVal appspaceId As Guid) As Object
+        Public Shared Function ExistsSymbRepresentation(ByVal ds As ISHDataSource, ByVal symbRepId As Guid, ByVal appspaceId As Guid) As Object
 
             Dim exists As Boolean = False
-            Dim sql As String = "SELECT  srep.UID FROM TORTERIO_torranor.[MARKUP_SYMBOL_REPRESENTATION] srep" & vbCrLf
-            sql &= "left join TORTERIO_torranor.SEC_ASSIGN sas on (srep.UID = sas.Id1 and sas.XID = 11)" & vbCrLf
+            Dim sql As String = "SELECT  srep.UID FROM ISH_torranor.[MARKUP_SYMBOL_REPRESENTATION] srep" & vbCrLf
+            sql &= "left join ISH_torranor.SEC_ASSIGN sas on (srep.UID = sas.Id1 and sas.XID = 11)" & vbCrLf
             sql &= "where srep.UID = @uid and isnull(sas.Id2,@app) = @app"
 
             Dim result As Object = ds.GetValue(sql, New DbParameter() {ds.GetNewParameter("@uid", symbRepId), ds.GetNewParameter("@app", appspaceId)})
@@ -185,7 +185,7 @@ Public Class DataSettings
 
         End Function
 
-        Public Shared Sub SetSymbRepresentationDefaultUser(ByVal ds As TORTERIODataSource, ByVal symbRepId As Guid, ByVal appspaceId As Guid, ByVal userid As Integer)
+        Public Shared Sub SetSymbRepresentationDefaultUser(ByVal ds As ISHDataSource, ByVal symbRepId As Guid, ByVal appspaceId As Guid, ByVal userid As Integer)
 
             SetSymbRepresentationDefault(ds, symbRepId, appspaceId, userid)
 
@@ -196,11 +196,11 @@ Public Class DataSettings
         ''' workspace-wide row is replaced and no USER_ID is written. A negative userid first
         ''' deletes every user's row and then writes a workspace-wide row.
         ''' </summary>
-        Public Shared Sub SetSymbRepresentationDefault(ByVal ds As TORTERIODataSource, ByVal symbRepId As Guid, ByVal appspaceId As Guid, Optional ByVal userid As Integer = 0)
+        Public Shared Sub SetSymbRepresentationDefault(ByVal ds As ISHDataSource, ByVal symbRepId As Guid, ByVal appspaceId As Guid, Optional ByVal userid As Integer = 0)
 
             DataSettings.DeleteSetting(ds, Keys.TORRANOR_SYMB, Names.SYMB_REPRESENTATION, appspaceId, userid)
 
-            Dim manager As New InsertUpateManager(ds, "torterio_torranor.SETTINGS")
+            Dim manager As New InsertUpateManager(ds, "ish_torranor.SETTINGS")
             manager.AddDataParameter("KEY", Keys.TORRANOR_SYMB)
             manager.AddDataParameter("NAME", Names.SYMB_REPRESENTATION)
             manager.AddDataParameter("APPSPACE_UID", appspaceId)

@@ -1,5 +1,5 @@
-Imports TORTERIO
-Imports TORTERIO.XMLStructure
+Imports ISH
+Imports ISH.XMLStructure
 Imports Microsoft.Practices.Prism
 
 Public Class DocumentViewerViewModel
@@ -372,7 +372,7 @@ Public Class DocumentViewerViewModel
             ' Without a region the filters are empty, and callers fall back to FilterCatConfig and
             ' FilterWordConfig.
             If Me.RegionId <> String.Empty Then
-                Return TORTERIO.XMLServer.DataRegions.SelectRegionParameter(m_ds, Me.RegionId, "DOC_CATEGORIES", m_AppSpace.Id)
+                Return ISH.XMLServer.DataRegions.SelectRegionParameter(m_ds, Me.RegionId, "DOC_CATEGORIES", m_AppSpace.Id)
             Else
                 Return String.Empty
             End If
@@ -382,7 +382,7 @@ Public Class DocumentViewerViewModel
     Private ReadOnly Property FilterWords As String
         Get
             If Me.RegionId <> String.Empty Then
-                Return TORTERIO.XMLServer.DataRegions.SelectRegionParameter(m_ds, Me.RegionId, "DOC_WORDS", m_AppSpace.Id)
+                Return ISH.XMLServer.DataRegions.SelectRegionParameter(m_ds, Me.RegionId, "DOC_WORDS", m_AppSpace.Id)
             Else
                 Return String.Empty
             End If
@@ -394,7 +394,7 @@ Public Class DocumentViewerViewModel
             Dim category As Integer = 0
             ' DefaultCategory is 0 when no region is known or the setting is not an integer.
             If Me.RegionId <> String.Empty AndAlso
-                Integer.TryParse(TORTERIO.XMLServer.DataRegions.SelectRegionParameter(m_ds, Me.RegionId, "DOC_DEFAULTCATEGORY", m_AppSpace.Id), category) Then
+                Integer.TryParse(ISH.XMLServer.DataRegions.SelectRegionParameter(m_ds, Me.RegionId, "DOC_DEFAULTCATEGORY", m_AppSpace.Id), category) Then
                 Return category
             End If
             Return category
@@ -446,7 +446,7 @@ Public Class DocumentViewerViewModel
     End Property
 
     Private Function GetSelectedDefaultCategoryType(ByVal hid As HID, typeUid As Guid) As String
-        Dim regionCategoryType As String = TORTERIO.XMLServer.DataRegions.SelectRegionParameter(m_ds, Me.RegionId, "DOC_SELECTEDDEFAULTCATEGORYTYPE", m_AppSpace.Id, typeUid.ToString())
+        Dim regionCategoryType As String = ISH.XMLServer.DataRegions.SelectRegionParameter(m_ds, Me.RegionId, "DOC_SELECTEDDEFAULTCATEGORYTYPE", m_AppSpace.Id, typeUid.ToString())
         ' Walks up the parent chain, using each ancestor's own type UID, until a value is found or
         ' the root is reached.
         If regionCategoryType = String.Empty AndAlso Not hid.Parent Is Nothing Then
@@ -461,7 +461,7 @@ Public Class DocumentViewerViewModel
 #End Region
 
 #Region "Constructor"
-    Sub New(ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal appSpace As ApplicationSpace, ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal ds As TORTERIODataSource)
+    Sub New(ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal appSpace As ApplicationSpace, ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
         m_ControlId = Guid.NewGuid()
         m_Dispatcher = System.Windows.Threading.Dispatcher.CurrentDispatcher
@@ -488,7 +488,7 @@ Public Class DocumentViewerViewModel
             FillDefaultDocumentWords()
 
             'Einstellungen laden
-            Dim sOpenInEditMode As String = TORTERIO.XMLServer.DataSettings.SelectSetting(ds, "DOCVIEWER", "DOC_OPENINEDITMODE", appSpace.Id)
+            Dim sOpenInEditMode As String = ISH.XMLServer.DataSettings.SelectSetting(ds, "DOCVIEWER", "DOC_OPENINEDITMODE", appSpace.Id)
             ' Edit mode is on only for the setting value "true", compared case-insensitively. Any
             ' other value opens documents read-only.
             Me.OpenInEditMode = sOpenInEditMode.ToLower = "true"
@@ -911,7 +911,7 @@ Public Class DocumentViewerViewModel
                             Return
                         End If
 
-                        Dim assign As New TORTERIO.BLL.Documents.DocumentAssign()
+                        Dim assign As New ISH.BLL.Documents.DocumentAssign()
                         assign.DocId = docId
                         assign.AssignType = BLL.Documents.DocumentAssignType.HID
                         assign.AssignKey = m_CurrentHID
@@ -1336,11 +1336,11 @@ Public Class DocumentViewerViewModel
 #End Region
 
 #Region "Dataview Commands"
-    Public Sub LoadView(ByVal dg As TORTERIO.Wpf.Controls.DataGrid)
+    Public Sub LoadView(ByVal dg As ISH.Wpf.Controls.DataGrid)
         BLL.FMWPFLayer.ApplyListenansicht(m_ds, m_AppSpace.Name, "DocumentViewer", PlugInLib.PlugInManager.Instance.SecurityProvider.CurrentUser.ID, dg)
     End Sub
-    Public Sub SaveView(ByVal dg As TORTERIO.Wpf.Controls.DataGrid)
-        For Each column As TORTERIO.Wpf.Controls.DataGridColumn In dg.Columns
+    Public Sub SaveView(ByVal dg As ISH.Wpf.Controls.DataGrid)
+        For Each column As ISH.Wpf.Controls.DataGridColumn In dg.Columns
             If Not column.Header Is Nothing AndAlso TypeOf column.Header Is String Then
                 ' Width and display order are stored per header text, app space and user. Columns
                 ' with non-string headers are not saved.

@@ -3,10 +3,10 @@ Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Data
 Imports Microsoft.Practices.Unity
-Imports TORTERIO.Data.Interfaces
-Imports TORTERIO.XMLStructure
-Imports TORTERIO.PlugInLib
-Imports TORTERIO.LogHandler
+Imports ISH.Data.Interfaces
+Imports ISH.XMLStructure
+Imports ISH.PlugInLib
+Imports ISH.LogHandler
 Imports TORRANOR.RKVView.BLL
 
 ''' <summary>
@@ -18,7 +18,7 @@ Public Class ElementSelectorBox
   Public Delegate Sub ElementChangedEventHandler(elementUid As Object, elementHid As Object)
   Public Event ElementChanged As ElementChangedEventHandler
 
-  Dim m_ds As TORTERIODataSource
+  Dim m_ds As ISHDataSource
   Dim m_Container As Microsoft.Practices.Unity.IUnityContainer
 
   ''' <summary>
@@ -99,7 +99,7 @@ Public Class ElementSelectorBox
       If rm IsNot Nothing Then
         ' Datenschicht übernehmen
         m_Container = rm.AppSpace.UnityContainer
-        m_ds = rm.AppSpace.UnityContainer.Resolve(Of TORTERIODataSource)
+        m_ds = rm.AppSpace.UnityContainer.Resolve(Of ISHDataSource)
       Else
         ' Es wurden noch keine AppSpace geladen...
         m_ds = XMLProject.ActiveProject?.DefaultDataSource
@@ -107,7 +107,7 @@ Public Class ElementSelectorBox
           ' m_Container is handed to the selection dialog, so it is built here even when no app
           ' space is loaded.
           m_Container = New Microsoft.Practices.Unity.UnityContainer
-          m_Container.RegisterInstance(Of TORTERIODataSource)(m_ds)
+          m_Container.RegisterInstance(Of ISHDataSource)(m_ds)
 
         End If
       End If
@@ -196,7 +196,7 @@ Public Class ElementSelectorBox
           strToolTip &= String.Format("{0}{1}", vbCrLf, wiCommon)
           strToolTip = strToolTip.TrimEnd()
         Catch ex As Exception
-          TORTERIO.LogHandler.LogInfo(Me.GetType, $"Konnte OTWICOMMON-Element nicht zu Tooltip hinzufügen: {ex}")
+          ISH.LogHandler.LogInfo(Me.GetType, $"Konnte OTWICOMMON-Element nicht zu Tooltip hinzufügen: {ex}")
         Finally
           txtElement.ToolTip = strToolTip
         End Try
@@ -470,7 +470,7 @@ Public Class ElementSelectorBox
       End If
 
     Catch ex As Exception
-      TORTERIO.LogHandler.LogError(Me.GetType, "ElementSelectorBox_Unloaded", ex)
+      ISH.LogHandler.LogError(Me.GetType, "ElementSelectorBox_Unloaded", ex)
     End Try
 
   End Sub

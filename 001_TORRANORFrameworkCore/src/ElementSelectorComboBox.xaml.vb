@@ -1,7 +1,7 @@
 Imports System.Windows
 Imports System.Windows.Controls
-Imports TORTERIO
-Imports TORTERIO.XMLStructure
+Imports ISH
+Imports ISH.XMLStructure
 
 ''' <summary>
 ''' Benutzt man als Input Control innerhalb von Faltblaettern
@@ -161,7 +161,7 @@ Public Class ElementSelectorComboBox
             ' selection.
             m_ElementHID = ElementHID
 
-            Dim m_ds As TORTERIODataSource = XMLProject.ActiveProject.DefaultDataSource
+            Dim m_ds As ISHDataSource = XMLProject.ActiveProject.DefaultDataSource
 
             If Not m_ds Is Nothing AndAlso Not StoredProcedureName Is Nothing AndAlso Not StoredProcedureName Is String.Empty Then
                 m_Data = m_ds.ExcecuteProcedureQuery(CStr(StoredProcedureName))

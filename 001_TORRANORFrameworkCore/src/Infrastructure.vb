@@ -1,9 +1,9 @@
 Imports System.Data.Common
 Imports System.Windows
 Imports System.Windows.Controls
-Imports TORTERIO
+Imports ISH
 Imports Microsoft.Practices.Unity
-Imports TORRANOR.Framework.Core.TORTERIOHelper
+Imports TORRANOR.Framework.Core.ISHHelper
 
 ''' <summary>
 ''' Infrastructure to make Data handling easier
@@ -23,14 +23,14 @@ Public Class Infrastructure
     ''' Builds the container once. A later call rebuilds only when none exists or IsInitialized is
     ''' False, so a failed start is retried with a fresh container. Errors are logged, not thrown.
     ''' </summary>
-    Public Shared Sub Initialize(ByVal ds As XMLStructure.TORTERIODataSource, ByVal PM As PlugInLib.PlugInManager)
+    Public Shared Sub Initialize(ByVal ds As XMLStructure.ISHDataSource, ByVal PM As PlugInLib.PlugInManager)
         Try
             If m_InfrastructureContainer Is Nothing OrElse Not m_InfrastructureContainer.IsInitialized Then
                 m_InfrastructureContainer = New InfrastructureContainer
                 m_InfrastructureContainer.Initialize(ds, PM)
             End If
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(Infrastructure), "Fehler beim Initialisieren von TORRANOR.", ex)
+            ISH.LogHandler.LogError(GetType(Infrastructure), "Fehler beim Initialisieren von TORRANOR.", ex)
         End Try
     End Sub
 
@@ -78,7 +78,7 @@ Public Class Infrastructure
     ''' instance resolved from Container. Created controls are collected in UIParts across all
     ''' levels.
     ''' </summary>
-    Friend Shared Sub ReplacePlaceholdersByUIParts(ByVal ds As XMLStructure.TORTERIODataSource, ByRef Control As Object, ByRef UIParts As List(Of UserControl), ByVal Container As Microsoft.Practices.Unity.UnityContainer)
+    Friend Shared Sub ReplacePlaceholdersByUIParts(ByVal ds As XMLStructure.ISHDataSource, ByRef Control As Object, ByRef UIParts As List(Of UserControl), ByVal Container As Microsoft.Practices.Unity.UnityContainer)
         Dim enumerableChildren As IEnumerable = System.Windows.LogicalTreeHelper.GetChildren(Control)
 
         ' The children are copied first because the loop removes and adds panel children, which

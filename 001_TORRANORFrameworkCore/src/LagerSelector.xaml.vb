@@ -1,7 +1,7 @@
 Imports System.ComponentModel
 Imports System.Windows
 
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports TORRANOR.Framework.Core.ModuleLayers.ITDoc
 
 ''' <summary>
@@ -20,7 +20,7 @@ Public Class LagerSelector
     End Property
 
 
-    Public Sub New(ByVal ds As TORTERIODataSource)
+    Public Sub New(ByVal ds As ISHDataSource)
         InitializeComponent()
         CloseOnOK = True
         Dim dv As DataView = DBLayerITDoc.SelectLager(ds).DefaultView

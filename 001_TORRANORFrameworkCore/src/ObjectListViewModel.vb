@@ -1,4 +1,4 @@
-Imports TORTERIO.Wpf.Controls
+Imports ISH.Wpf.Controls
 Imports System.Collections.ObjectModel
 Imports System.Data
 Imports Microsoft.Practices.Prism.Commands
@@ -158,7 +158,7 @@ Public Class ObjectListViewModel
 
     Public Sub New(ByVal container As Microsoft.Practices.Unity.IUnityContainer _
         , ByVal appSpace As ApplicationSpace _
-        , ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource _
+        , ByVal ds As ISH.XMLStructure.ISHDataSource _
         , ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator)
 
         MyBase.New(eventaggregator, appSpace, container, ds)
@@ -687,7 +687,7 @@ Public Class ObjectListViewModel
         Catch ex As Exception
             ' A failure in either path is reported here. Elements then keeps whatever it held
             ' before the failing assignment.
-            TORTERIO.LogHandler.ShowError(GetType(ObjectListViewModel), "Fehler beim Laden der Daten." & vbNewLine & ex.Message, ex)
+            ISH.LogHandler.ShowError(GetType(ObjectListViewModel), "Fehler beim Laden der Daten." & vbNewLine & ex.Message, ex)
         End Try
     End Sub
 
@@ -898,11 +898,11 @@ Public Class ObjectListViewModel
                         tardr("MT_DEF_PERS_FUNKT") = mtdr("Funktionstraeger")
                         tardr("MT_DEF_PERS_DURCH") = mtdr("Durchfuehrender")
                         tardr("MT_INS_ID") = mtdr("INS_ID")
-                        tardr("MT_INS_DATE_START") = TORTERIO.BLL.FMCommon.FromX14Date(mtdr("INS_DATESTART").ToString)
-                        tardr("MT_INS_DATE_LAST") = TORTERIO.BLL.FMCommon.FromX14Date(mtdr("INS_DATELAST").ToString)
-                        tardr("MT_INS_DATE_MT") = TORTERIO.BLL.FMCommon.FromX14Date(mtdr("INS_DATEMT").ToString)
-                        tardr("MT_INS_DATE_REMIND") = TORTERIO.BLL.FMCommon.FromX14Date(mtdr("INS_DATEREMIND").ToString)
-                        tardr("MT_INS_DATE_LAST_PROC") = TORTERIO.BLL.FMCommon.FromX14Date(mtdr("INS_DATEPLASTROCESSED").ToString)
+                        tardr("MT_INS_DATE_START") = ISH.BLL.FMCommon.FromX14Date(mtdr("INS_DATESTART").ToString)
+                        tardr("MT_INS_DATE_LAST") = ISH.BLL.FMCommon.FromX14Date(mtdr("INS_DATELAST").ToString)
+                        tardr("MT_INS_DATE_MT") = ISH.BLL.FMCommon.FromX14Date(mtdr("INS_DATEMT").ToString)
+                        tardr("MT_INS_DATE_REMIND") = ISH.BLL.FMCommon.FromX14Date(mtdr("INS_DATEREMIND").ToString)
+                        tardr("MT_INS_DATE_LAST_PROC") = ISH.BLL.FMCommon.FromX14Date(mtdr("INS_DATEPLASTROCESSED").ToString)
                         tardr("MT_INS_COMMENT") = mtdr("INS_COMMENT")
                         tardr("MT_INS_ATV_NUM") = mtdr("ATV_AUFTRAGSNUMMER")
                         tardr("MT_INS_ATV_STATUS") = mtdr("ATV_STATUSTEXT")
@@ -928,13 +928,13 @@ Public Class ObjectListViewModel
 select p.UID,p.HID,case when (ppos.POS_UID is null and rkvref.id is null) then 0 else 1 end as IS_ASSIGNED,
 case when (ppos.POS_UID is null) then 0 else 1 end as IS_ASSIGNED_POS,
 case when (rkvref.id is null) then 0 else 1 end as IS_ASSIGNED_DRAWINGREF
-from torterio_torranor.PIDX p
-left join torterio_torranor.PIDX_POSITION ppos on ppos.PIDX_UID = p.UID
+from ish_torranor.PIDX p
+left join ish_torranor.PIDX_POSITION ppos on ppos.PIDX_UID = p.UID
 left join rkv.T_ITEMS_DRAWING_REF rkvref on p.HID = rkvref.HID and rkvref.END_DATE is null
 where p.REF_TEMPLATE_UID in
 (
-	select p.UID from TORTERIO_torranor.MATRIX_DATA m
-	inner join torterio_torranor.PIDX p on lower(p.UID) = m.LEFT_VALUE
+	select p.UID from ISH_torranor.MATRIX_DATA m
+	inner join ish_torranor.PIDX p on lower(p.UID) = m.LEFT_VALUE
 	where m.ASSIGN_TYPE_UID = '{0}'
 	and m.TOP_VALUE = '{1}'
 	and m.VALUE = 'True'
@@ -999,7 +999,7 @@ where p.REF_TEMPLATE_UID in
     End Function
 
     Private Function AddColumnSR(dt As DataTable, name As String, resourceKey As String, category As String, columnType As Type) As DataColumn
-        Dim resourceValue = CType(TORTERIO.BLL.Localization.TORTERIOResourceManager.SR.GetResource(resourceKey), Object)
+        Dim resourceValue = CType(ISH.BLL.Localization.ISHResourceManager.SR.GetResource(resourceKey), Object)
         Dim col As DataColumn = dt.Columns.Add(name, columnType)
 
         col.Caption = resourceValue

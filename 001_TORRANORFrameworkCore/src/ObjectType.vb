@@ -1,5 +1,5 @@
 Imports System.Data.Common
-Imports TORTERIO
+Imports ISH
 
 ''' <summary>
 ''' Type definition of a business object, built from a type row plus its field rows. Fields are
@@ -32,7 +32,7 @@ Public Class ObjectType
     Private m_Properties As Dictionary(Of String, ObjectTypeFieldDefinition)
     Private m_Aggregations As SortedDictionary(Of String, ObjectTypeFieldDefinition)
 
-    Public Sub New(ByVal ds As XMLStructure.TORTERIODataSource, ByVal infrastructureContainer As InfrastructureContainer, _
+    Public Sub New(ByVal ds As XMLStructure.ISHDataSource, ByVal infrastructureContainer As InfrastructureContainer, _
                    ByVal TypeUid As Guid, ByVal Name As String, ByVal Description As String, ByVal TableName As String, _
                    ByVal NewHid As String, ByVal NameExression As String, ByVal MaxAssign As String, ByVal EditId As Nullable(Of Guid), ByVal DefaultFieldsAreProperties As Boolean, ByVal AllowSubElements As Boolean, _
                    ByVal NewEditId As Nullable(Of Guid), ByVal spezEditUid As Nullable(Of Guid))
@@ -74,7 +74,7 @@ Public Class ObjectType
         Next
     End Sub
 
-    Private Sub ResolveTypeInformation(ByVal ds As XMLStructure.TORTERIODataSource, ByVal infrastructureContainer As InfrastructureContainer)
+    Private Sub ResolveTypeInformation(ByVal ds As XMLStructure.ISHDataSource, ByVal infrastructureContainer As InfrastructureContainer)
         Try
 
             Dim drlFieldDefs() As DataRow = DataTypes.SelectObjectTypeFields(ds, m_TypeUid, TableName)
@@ -129,7 +129,7 @@ Public Class ObjectType
     End Sub
 
 
-    Friend Shared Function FromRow(ByVal ds As XMLStructure.TORTERIODataSource, ByVal infrastructureContainer As InfrastructureContainer, ByVal dr As DataRow) As ObjectType
+    Friend Shared Function FromRow(ByVal ds As XMLStructure.ISHDataSource, ByVal infrastructureContainer As InfrastructureContainer, ByVal dr As DataRow) As ObjectType
         ' A DBNull EDIT_UID or NEWEDIT_UID becomes Guid.Empty, so HasValue is True. A DBNull
         ' SPEZ_EDIT_UID below gives no value instead.
         Dim editUid As Nullable(Of Guid) = If(IsDBNull(dr("EDIT_UID")), Guid.Empty, dr("EDIT_UID"))
@@ -164,7 +164,7 @@ Public Class ObjectType
     ''' SPEZ_EDIT_UID and DEFAULTFIELDS_ARE_PROPERTIES are not read here and keep their values.
     ''' Unlike FromRow, a DBNull edit ID becomes no value here.
     ''' </summary>
-    Friend Sub UpdateFromRow(ByVal ds As XMLStructure.TORTERIODataSource, ByVal infrastructureContainer As InfrastructureContainer, ByVal dr As DataRow)
+    Friend Sub UpdateFromRow(ByVal ds As XMLStructure.ISHDataSource, ByVal infrastructureContainer As InfrastructureContainer, ByVal dr As DataRow)
         m_Name = dr("NAME")
         m_Description = dr("DESCRIPTION").ToString
         m_TableName = dr("TABLENAME").ToString
@@ -368,21 +368,21 @@ Public Class ObjectType
     ''' <summary>
     ''' Gets a new HID - when there is a special need for the ParentViewHID, use the overload with ParentHID and ParentViewHID
     ''' </summary>
-    ''' <param name="ds">An XMLStructure.TORTERIODataSource to use</param>
+    ''' <param name="ds">An XMLStructure.ISHDataSource to use</param>
     ''' <param name="ParentHID">The ParentHID to use, empty string for root node</param>
     ''' <returns>The new HID</returns>
-    Public Function GetNewHid(ByVal ds As XMLStructure.TORTERIODataSource, ByVal ParentHID As String) As String
+    Public Function GetNewHid(ByVal ds As XMLStructure.ISHDataSource, ByVal ParentHID As String) As String
         Return GetNewHid(ds, ParentHID, String.Empty)
     End Function
 
     ''' <summary>
     ''' Gets a new HID - when there is a special need for the ParentViewHID, use the overload with ParentHID and ParentViewHID
     ''' </summary>
-    ''' <param name="ds">An XMLStructure.TORTERIODatasource to use</param>
+    ''' <param name="ds">An XMLStructure.ISHDatasource to use</param>
     ''' <param name="parentHID">The HID of the parent</param>
     ''' <param name="parentViewHid">The View-HID of the parent</param>
     ''' <returns>A new HID</returns>
-    Public Function GetNewHid(ByVal ds As XMLStructure.TORTERIODataSource, ByVal parentHID As String, ByVal parentViewHid As String) As String
+    Public Function GetNewHid(ByVal ds As XMLStructure.ISHDataSource, ByVal parentHID As String, ByVal parentViewHid As String) As String
         ' A Nothing NewHid also compares equal to String.Empty in VB and throws here. The prefix
         ' checks below ignore case.
         If m_NewHid = String.Empty Then Throw New InvalidOperationException("Neue HID kann nicht erstellt werden, da keine Funktion hinterlegt wurde.")

@@ -1,6 +1,6 @@
 Imports TORRANOR.Framework.Core.UI
-Imports TORTERIO.Wpf.Controls.VTreeView
-Imports TORTERIO.XMLStructure
+Imports ISH.Wpf.Controls.VTreeView
+Imports ISH.XMLStructure
 Imports System.Windows
 Imports Microsoft.Practices.Unity
 
@@ -150,7 +150,7 @@ Public Class ObjectViewTreeViewModel
     End Property
     Private m_UseFMSRights As Boolean = False
 
-    Public Sub New(ds As TORTERIODataSource, appSpace As ApplicationSpace, treeData As TreeData, ev As Microsoft.Practices.Prism.Events.EventAggregator, container As Microsoft.Practices.Unity.UnityContainer)
+    Public Sub New(ds As ISHDataSource, appSpace As ApplicationSpace, treeData As TreeData, ev As Microsoft.Practices.Prism.Events.EventAggregator, container As Microsoft.Practices.Unity.UnityContainer)
         MyBase.New(ds, appSpace, treeData, ev, container)
     End Sub
 
@@ -179,7 +179,7 @@ Public Class ObjectViewTreeViewModel
             If UseFMSRights Then
                 'Status-Rechte filtern
                 ' Berechtigung für Projekt ermitteln
-                Dim projectTable As DataTable = TORTERIO.BLL.FMCommon.GetProjectsByUserID(m_ds, TORTERIO.PlugInLib.PlugInManager.Instance.SecurityProvider.CurrentUser.ID)
+                Dim projectTable As DataTable = ISH.BLL.FMCommon.GetProjectsByUserID(m_ds, ISH.PlugInLib.PlugInManager.Instance.SecurityProvider.CurrentUser.ID)
                 'Selektierte Projekte in eine HashTable hinzufügen
                 Dim projHashset As New HashSet(Of String)
                 If projectTable.Rows.Count > 0 Then
@@ -189,7 +189,7 @@ Public Class ObjectViewTreeViewModel
                 End If
 
                 ' Berechtigung für FunktionDefinitionen ermitteln
-                Dim teamTable As DataTable = TORTERIO.BLL.FMCommon.GetOTYPByPNR(m_ds, TORTERIO.PlugInLib.PlugInManager.Instance.SecurityProvider.CurrentUser.PNR)
+                Dim teamTable As DataTable = ISH.BLL.FMCommon.GetOTYPByPNR(m_ds, ISH.PlugInLib.PlugInManager.Instance.SecurityProvider.CurrentUser.PNR)
                 Dim FktHashset As New HashSet(Of Integer)
                 If teamTable.Rows.Count > 0 Then
                     For Each prj As DataRow In teamTable.Rows
@@ -431,7 +431,7 @@ Public Class ObjectViewTreeViewModel
             FilterSearchResult(True, ViewName)
 
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(Object), "Fehler beim Suchen.", ex)
+            ISH.LogHandler.ShowError(GetType(Object), "Fehler beim Suchen.", ex)
         End Try
     End Sub
 

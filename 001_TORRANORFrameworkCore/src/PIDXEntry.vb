@@ -1,6 +1,6 @@
-Imports TORTERIO
-Imports TORTERIO.BLL
-Imports TORTERIO.XMLStructure
+Imports ISH
+Imports ISH.BLL
+Imports ISH.XMLStructure
 
 ''' <summary>
 ''' One node of the object index, read from a PIDX row or reader and written back with
@@ -296,7 +296,7 @@ Public Class PIDXEntry
        ''' and fails. Errors are logged and swallowed, and children added before the failure stay
        ''' in the dictionary.
        ''' </summary>
-       Public Overridable Sub LoadChildren(ds As TORTERIODataSource, appSpace As ApplicationSpace, force As Boolean)
+       Public Overridable Sub LoadChildren(ds As ISHDataSource, appSpace As ApplicationSpace, force As Boolean)
            Try
                If Me.m_ChildCount > 0 OrElse force Then
                    If force Then
@@ -433,8 +433,8 @@ Public Class PIDXEntry
        ''' description, comment, state and the change stamp. SERIALNR, AMOUNT, the sort fields,
        ''' RKV_ID, PREDECESSOR, AUSDAT and NAMEWE are never written.
        ''' </summary>
-       Public Sub WriteToDB(ds As TORTERIODataSource, Optional mode As InsertUpateManager.Mode = InsertUpateManager.Mode.Insert)
-           Dim pidx As New InsertUpateManager(ds, "TORTERIO_TORRANOR.PIDX")
+       Public Sub WriteToDB(ds As ISHDataSource, Optional mode As InsertUpateManager.Mode = InsertUpateManager.Mode.Insert)
+           Dim pidx As New InsertUpateManager(ds, "ISH_TORRANOR.PIDX")
            If mode = InsertUpateManager.Mode.Insert Then
                pidx.AddDataParameter(PIDXEntry.PIDXFields.HID, Me.HID.ToString)
                pidx.AddDataParameter(PIDXEntry.PIDXFields.HID_TYPEID, Me.HIDTypeId)
@@ -466,8 +466,8 @@ Public Class PIDXEntry
        ''' of state or child count alone is not saved. A Nothing existingData counts as changed.
        ''' Description and comment are never written by this overload.
        ''' </summary>
-       Public Sub WriteToDB(ds As TORTERIODataSource, existingData As PIDXEntry, Optional mode As InsertUpateManager.Mode = InsertUpateManager.Mode.Insert)
-           Dim pidx As New InsertUpateManager(ds, "TORTERIO_TORRANOR.PIDX")
+       Public Sub WriteToDB(ds As ISHDataSource, existingData As PIDXEntry, Optional mode As InsertUpateManager.Mode = InsertUpateManager.Mode.Insert)
+           Dim pidx As New InsertUpateManager(ds, "ISH_TORRANOR.PIDX")
            Dim somethingToUpdate As Boolean = False
 
            If mode = InsertUpateManager.Mode.Insert Then

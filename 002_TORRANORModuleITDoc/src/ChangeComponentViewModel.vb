@@ -1,9 +1,9 @@
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.Events
 Imports Microsoft.Practices.Prism.Commands
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports TORRANOR.Framework.Core.ModuleLayers.ITDoc
-Imports TORTERIO
+Imports ISH
 
 ''' <summary>
 ''' Swaps component numbers one pair at a time or in validated batches, moves a component into
@@ -102,7 +102,7 @@ Public Class ChangeComponentViewModel
         End Get
     End Property
 
-    Public Sub New(container As Microsoft.Practices.Unity.IUnityContainer, appSpace As TORRANOR.Framework.Core.ApplicationSpace, eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ds As TORTERIO.XMLStructure.TORTERIODataSource)
+    Public Sub New(container As Microsoft.Practices.Unity.IUnityContainer, appSpace As TORRANOR.Framework.Core.ApplicationSpace, eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ds As ISH.XMLStructure.ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
         ' The columns must exist before rows are added or the RowDeleting handler is wired.
         InitMultiChangeTable()

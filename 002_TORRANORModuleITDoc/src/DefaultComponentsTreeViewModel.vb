@@ -17,19 +17,19 @@ Imports System.ComponentModel
 Imports TORRANOR.WebService.Objekt
 
 Imports CommonUIControls
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports TORRANOR.Framework.Core.ModuleLayers.ITDoc
 
-Imports TORTERIO.BLL
+Imports ISH.BLL
 Imports TORRANOR.WebService.Autorisierung.AutorisierungWS
-Imports TORTERIO.PlugIn
+Imports ISH.PlugIn
 Imports TORRANOR.Framework.Core.ModuleLayers
 Imports TORRANOR.Framework.Core.UI
 Imports System.Collections.Generic
 Imports Microsoft.Practices.Prism.ViewModel
 Imports Microsoft.Practices.Prism.Commands
 Imports Microsoft.Practices.Prism.Events
-Imports TORTERIO.Wpf.Controls
+Imports ISH.Wpf.Controls
 Imports System.Windows.Threading
 Imports TD2DLL.IO
 
@@ -61,7 +61,7 @@ Public Class DefaultComponentsTreeViewModel
         End Set
     End Property
 
-    Public Sub New(container As Microsoft.Practices.Unity.IUnityContainer, appSpace As ApplicationSpace, eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ds As TORTERIODataSource)
+    Public Sub New(container As Microsoft.Practices.Unity.IUnityContainer, appSpace As ApplicationSpace, eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
         Me.TreeViewModel = container.Resolve(Of DefaultComponentsObjectViewTreeViewModel)()
     End Sub
@@ -121,7 +121,7 @@ Public Class DefaultComponentsTreeViewModel
             Next
 
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(TORRANOR.Framework.Core.ObjectList), "Fehler beim öffnen des kopierdialoges.", ex)
+            ISH.LogHandler.ShowError(GetType(TORRANOR.Framework.Core.ObjectList), "Fehler beim öffnen des kopierdialoges.", ex)
             Return
         End Try
     End Sub
@@ -150,7 +150,7 @@ End Class
 Public Class DefaultComponentsObjectViewTreeViewModel
     Inherits ObjectViewTreeViewModel
 
-    Public Sub New(ds As TORTERIODataSource, appSpace As ApplicationSpace, treeData As TORTERIO.Wpf.Controls.VTreeView.TreeData, ev As Microsoft.Practices.Prism.Events.IEventAggregator, container As Microsoft.Practices.Unity.IUnityContainer)
+    Public Sub New(ds As ISHDataSource, appSpace As ApplicationSpace, treeData As ISH.Wpf.Controls.VTreeView.TreeData, ev As Microsoft.Practices.Prism.Events.IEventAggregator, container As Microsoft.Practices.Unity.IUnityContainer)
         MyBase.New(ds, appSpace, treeData, ev, container)
 
     End Sub

@@ -1,5 +1,5 @@
 Imports Microsoft.CAL
-Imports TORTERIO
+Imports ISH
 
 ''' <summary>
 ''' Interaction logic for IPCalculator.xaml

@@ -2,8 +2,8 @@ Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.ModuleLayers.ITDoc
 Imports Microsoft.Practices.Unity
 Imports Microsoft.Practices.Prism.Events
-Imports TORTERIO
-Imports TORTERIO.XMLStructure
+Imports ISH
+Imports ISH.XMLStructure
 Imports Microsoft.Practices.Prism.Commands
 Imports System.Diagnostics.CodeAnalysis
 
@@ -84,7 +84,7 @@ Public Class IPVerwaltungViewModel
     End Property
 
     <SuppressMessage("Microsoft.Globalization", "CA1303:Zeichenfolgenliterale als lokalisierte Parameter übergeben", MessageId:="TORRANOR.Framework.Core.MessageBoxes.show(System.String)")>
-    Public Sub New(ByVal container As IUnityContainer, appSpace As ApplicationSpace, eventaggregator As IEventAggregator, ds As TORTERIO.XMLStructure.TORTERIODataSource)
+    Public Sub New(ByVal container As IUnityContainer, appSpace As ApplicationSpace, eventaggregator As IEventAggregator, ds As ISH.XMLStructure.ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
     End Sub
 

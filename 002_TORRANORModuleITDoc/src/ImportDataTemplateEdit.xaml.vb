@@ -9,7 +9,7 @@ Public Class ImportDataTemplateEdit
     Inherits Window
     Implements INotifyPropertyChanged
 
-    Private ds As TORTERIO.XMLStructure.TORTERIODataSource
+    Private ds As ISH.XMLStructure.ISHDataSource
     Public Property ITTemplateParents As List(Of DeviceTemplateParent)
         Get
             Return _ITTemplateParents
@@ -70,7 +70,7 @@ Public Class ImportDataTemplateEdit
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(Name))
         End Sub
     End Class
-    Public Sub New(ds As TORTERIO.XMLStructure.TORTERIODataSource)
+    Public Sub New(ds As ISH.XMLStructure.ISHDataSource)
         InitializeComponent()
         Me.ds = ds
 
@@ -90,7 +90,7 @@ Public Class ImportDataTemplateEdit
 								FROM di.API_JALVOTIA_ITDoc
 									where matnr NOT IN (
 										SELECT sapmatnrtemplate
-										FROM torterio_torranor.ot_it_komponente
+										FROM ish_torranor.ot_it_komponente
 										where SAPMATNRTemplate is not null
 										)
                                         group by MATNR
@@ -109,7 +109,7 @@ Public Class ImportDataTemplateEdit
         ' too. Only entries with state 10 are offered, sorted by name.
         Dim t As DataTable = ds.RunQuery($"SELECT hid
 									,name
-								FROM TORTERIO_TORRANOR.pidx
+								FROM ISH_TORRANOR.pidx
 								WHERE TYPE_UID = 'ecabf95d-2b4d-496c-a1af-c4bae86eb453'
 									AND left(hid, 17) = '@Standardgeraete-'
 								and state = 10
@@ -123,7 +123,7 @@ Public Class ImportDataTemplateEdit
         ' Unchanged rows are written as well. The update matches on matnr, so every import row
         ' with that material number gets the same template.
         For Each APIDevice In APIDevices
-            Dim iu As New TORTERIO.BLL.InsertUpateManager(ds, "di.API_JALVOTIA_ITDoc")
+            Dim iu As New ISH.BLL.InsertUpateManager(ds, "di.API_JALVOTIA_ITDoc")
             iu.AddDataParameter("API_ParentTemplate", APIDevice.TemplateParent)
             iu.AddWhereParameter("matnr", APIDevice.Materialnummer)
 

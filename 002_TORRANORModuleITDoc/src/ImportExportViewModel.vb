@@ -1,5 +1,5 @@
 Imports Microsoft.Practices.Unity
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports System.IO
 Imports System.Drawing
 Imports TORRANOR.Framework.Core
@@ -9,7 +9,7 @@ Imports TORRANOR.Framework.Core.ModuleLayers.ITDoc
 Imports TORRANOR.Framework.Core.ModuleLayers.ITDoc.DBLayerITDoc
 Imports Microsoft.Win32
 Imports System.Globalization
-Imports TORTERIO.BLL
+Imports ISH.BLL
 Imports Spire.DataExport.TXT
 Imports Spire.DataExport.Common
 
@@ -25,7 +25,7 @@ Public Class ImportExportViewModel
     Private m_ExportDeleted As Boolean = False
     Private m_CreateNewFirmen = False
 
-    Public Sub New(ByVal container As IUnityContainer, ByVal appSpace As ApplicationSpace, ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal ds As TORTERIODataSource)
+    Public Sub New(ByVal container As IUnityContainer, ByVal appSpace As ApplicationSpace, ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
 
 
@@ -869,11 +869,11 @@ Public Class ImportExportViewModel
 
                             m_ds.CommitTransaction()
 
-                            TORTERIO.LogHandler.ShowInfo(GetType(ImportExportViewModel), "Erfolgreich importiert.", "Import")
+                            ISH.LogHandler.ShowInfo(GetType(ImportExportViewModel), "Erfolgreich importiert.", "Import")
 
                         End If
                     Else
-                        TORTERIO.LogHandler.ShowInfo(GetType(ImportExportViewModel), "Nicht Erfolgreich.", "Import")
+                        ISH.LogHandler.ShowInfo(GetType(ImportExportViewModel), "Nicht Erfolgreich.", "Import")
                     End If
 
                 End If
@@ -885,7 +885,7 @@ Public Class ImportExportViewModel
 
         Catch ex As Exception
             m_ds.RollbackTransaction()
-            TORTERIO.LogHandler.ShowError(GetType(ImportExportViewModel), "Fehler beim Importieren.", ex)
+            ISH.LogHandler.ShowError(GetType(ImportExportViewModel), "Fehler beim Importieren.", ex)
         End Try
 
 
@@ -996,10 +996,10 @@ Public Class ImportExportViewModel
 
                 textExport.SaveToFile(wd.FileName)
 
-                TORTERIO.LogHandler.ShowInfo(GetType(ImportExportViewModel), "Erfolgreich exportiert.", "Export")
+                ISH.LogHandler.ShowInfo(GetType(ImportExportViewModel), "Erfolgreich exportiert.", "Export")
             End If
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(ImportExportViewModel), "Fehler beim Exportieren.", ex)
+            ISH.LogHandler.ShowError(GetType(ImportExportViewModel), "Fehler beim Exportieren.", ex)
         End Try
 
 
@@ -1016,7 +1016,7 @@ Public Class ImportExportViewModel
             ' after the report has run.
             m_Container.RegisterInstance(Of String)("CallingModule", "ITDOC")
             Dim dlg As FDialog = FDialog.CreateDialog(Of Reports)("Berichte IT-Dokumentation", m_Container)
-            Dim repC As TORTERIO.BLL.Reporting.ucReports = (CType(CType(dlg.UIPart, Framework.Core.Reports).DataContext, Framework.Core.ReportsViewModel).ReportContent)
+            Dim repC As ISH.BLL.Reporting.ucReports = (CType(CType(dlg.UIPart, Framework.Core.Reports).DataContext, Framework.Core.ReportsViewModel).ReportContent)
 
             CType(dlg.UIPart, Framework.Core.Reports).HideAuswahl()
             ' The handler must be attached before RunReport so the QR codes are added to the
@@ -1034,29 +1034,29 @@ Public Class ImportExportViewModel
             ' Nicht wahnsinnig elegant, aber in diesem Fall praktikabel
             m_Container.RegisterInstance(Of String)("CallingModule", String.Empty)
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(ITDocModule), "Fehler beim öffnen der Berichte.", ex)
+            ISH.LogHandler.ShowError(GetType(ITDocModule), "Fehler beim öffnen der Berichte.", ex)
         End Try
     End Sub
 
-    Private Sub UpdateReportDataSet(sender As Object, e As TORTERIO.BLL.Reporting.UpdateReportDataSetEventArgs)
+    Private Sub UpdateReportDataSet(sender As Object, e As ISH.BLL.Reporting.UpdateReportDataSetEventArgs)
         Try
             ' Only the report named "Label" is changed; other reports keep their data.
-            If IO.Path.GetFileNameWithoutExtension(CType(e, TORTERIO.BLL.DRARALIO.UpdateReportDataSetEventArgs).ReportName).ToLower = "Label".ToLower Then
+            If IO.Path.GetFileNameWithoutExtension(CType(e, ISH.BLL.DRARALIO.UpdateReportDataSetEventArgs).ReportName).ToLower = "Label".ToLower Then
                 ' Works on a copy; an existing QRCode column is replaced by a byte array column.
-                CType(e, TORTERIO.BLL.DRARALIO.UpdateReportDataSetEventArgs).UpdatedData = CType(e, TORTERIO.BLL.DRARALIO.UpdateReportDataSetEventArgs).Data.Copy
-                If CType(e, TORTERIO.BLL.DRARALIO.UpdateReportDataSetEventArgs).UpdatedData.Columns.Contains("QRCode") = True Then
-                    CType(e, TORTERIO.BLL.DRARALIO.UpdateReportDataSetEventArgs).UpdatedData.Columns.Remove("QRCode")
+                CType(e, ISH.BLL.DRARALIO.UpdateReportDataSetEventArgs).UpdatedData = CType(e, ISH.BLL.DRARALIO.UpdateReportDataSetEventArgs).Data.Copy
+                If CType(e, ISH.BLL.DRARALIO.UpdateReportDataSetEventArgs).UpdatedData.Columns.Contains("QRCode") = True Then
+                    CType(e, ISH.BLL.DRARALIO.UpdateReportDataSetEventArgs).UpdatedData.Columns.Remove("QRCode")
                 End If
-                CType(e, TORTERIO.BLL.DRARALIO.UpdateReportDataSetEventArgs).UpdatedData.Columns.Add("QRCode", GetType(Byte()))
-                For Each dr As DataRow In CType(e, TORTERIO.BLL.DRARALIO.UpdateReportDataSetEventArgs).UpdatedData.Rows
+                CType(e, ISH.BLL.DRARALIO.UpdateReportDataSetEventArgs).UpdatedData.Columns.Add("QRCode", GetType(Byte()))
+                For Each dr As DataRow In CType(e, ISH.BLL.DRARALIO.UpdateReportDataSetEventArgs).UpdatedData.Rows
                     ' The QR text has six lines: name, component number, serial number,
                     ' manufacturer, model and supplier, at size 220 without border.
-                    Dim qrsource As Bitmap = TORTERIO.QRCode.QRCode.GetQRCode("" & dr("NAME").ToString & vbCrLf &
+                    Dim qrsource As Bitmap = ISH.QRCode.QRCode.GetQRCode("" & dr("NAME").ToString & vbCrLf &
                                                               dr("kom_komponente").ToString & vbCrLf &
                                                               dr("SERIALNR2").ToString & vbCrLf &
                                                               dr("kom_hersteller").ToString & vbCrLf &
                                                               dr("Model").ToString & vbCrLf &
-                                                              dr("kom_lieferant").ToString, 220, TORTERIO.QRCode.QRCode.BorderSize.none)
+                                                              dr("kom_lieferant").ToString, 220, ISH.QRCode.QRCode.BorderSize.none)
                     ' Converted to 1 bit per pixel; the source bitmap is disposed right after the
                     ' clone.
                     Using qr As Bitmap = qrsource.Clone(New Rectangle(0, 0, qrsource.Width, qrsource.Height), Imaging.PixelFormat.Format1bppIndexed)
@@ -1073,7 +1073,7 @@ Public Class ImportExportViewModel
                     End Using
                 Next
                 ' Marks the added images as unchanged in the copied table.
-                CType(e, TORTERIO.BLL.DRARALIO.UpdateReportDataSetEventArgs).UpdatedData.AcceptChanges()
+                CType(e, ISH.BLL.DRARALIO.UpdateReportDataSetEventArgs).UpdatedData.AcceptChanges()
             End If
         Catch ex As Exception
             MsgBox("Fehler beim ausarbeiten der Berichtsinformationen!" & vbCrLf & ex.ToString, MsgBoxStyle.Exclamation, "")

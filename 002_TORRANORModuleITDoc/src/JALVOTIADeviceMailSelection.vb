@@ -1,4 +1,4 @@
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 
 ''' <summary>
 ''' Reads the selection from a newly built SendITDeviceMail window without showing it.
@@ -9,7 +9,7 @@ Public Class JALVOTIADeviceMailSelection
     Private _PNRs As String
     Private _Personen As String
 
-    Public ds As TORTERIODataSource
+    Public ds As ISHDataSource
 
     Public Property Abteilungen As String
             Get

@@ -2,16 +2,16 @@ Imports TORRANOR.Framework.Core
 Imports System.Data
 Imports Microsoft.Practices.Unity
 Imports TORRANOR.Framework
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports System.ComponentModel
-Imports TORTERIO.PlugIn
-Imports TORTERIO.PlugInLib
-Imports TORTERIO.IO
+Imports ISH.PlugIn
+Imports ISH.PlugInLib
+Imports ISH.IO
 Imports System.Data.SqlClient
 Imports Microsoft.Practices.Prism.Events
 Imports GarlaRen
 Imports TORRANOR.Framework.Core.ModuleLayers
-Imports TORTERIO.BLL
+Imports ISH.BLL
 Imports System.Windows
 
 ''' <summary>
@@ -90,7 +90,7 @@ Public Class LagerverwaltungViewModel
         End Set
     End Property
 
-    Public Sub New(container As IUnityContainer, appSpace As ApplicationSpace, eventaggregator As IEventAggregator, ds As TORTERIODataSource)
+    Public Sub New(container As IUnityContainer, appSpace As ApplicationSpace, eventaggregator As IEventAggregator, ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
 
         RegisterCommand(Of Object)("InsertCurrentCommand", AddressOf OnInsertCurrent, AddressOf OnCanInsertCurrent)
@@ -145,7 +145,7 @@ Public Class LagerverwaltungViewModel
 
             FilterLager()
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(LagerverwaltungViewModel), "Fehler beim Laden der Lager.", ex)
+            ISH.LogHandler.LogError(GetType(LagerverwaltungViewModel), "Fehler beim Laden der Lager.", ex)
         End Try
     End Sub
 
@@ -163,7 +163,7 @@ Public Class LagerverwaltungViewModel
                 MindestBestand = Nothing
             End If
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(LagerverwaltungViewModel), "Fehler beim Laden der Mindestbestände.", ex)
+            ISH.LogHandler.LogError(GetType(LagerverwaltungViewModel), "Fehler beim Laden der Mindestbestände.", ex)
         End Try
     End Sub
 
@@ -294,7 +294,7 @@ Public Class LagerverwaltungViewModel
                                 ' transaction being rolled back.
                                 ModuleLayers.ITDoc.DBLayerITDoc.UnDeleteLager(m_ds, param("ID"))
                                 m_ds.RollbackTransaction()
-                                TORTERIO.LogHandler.ShowError(GetType(LagerverwaltungViewModel), "Beim Auflösen des Lagers ist ein Fehler aufgetreten, die Änderungen werden rückgängig gemacht.", "Lager auflösen...", ex)
+                                ISH.LogHandler.ShowError(GetType(LagerverwaltungViewModel), "Beim Auflösen des Lagers ist ein Fehler aufgetreten, die Änderungen werden rückgängig gemacht.", "Lager auflösen...", ex)
                             End Try
                         Else
                             ModuleLayers.ITDoc.DBLayerITDoc.UnDeleteLager(m_ds, param("ID"))
@@ -304,7 +304,7 @@ Public Class LagerverwaltungViewModel
                         ModuleLayers.ITDoc.DBLayerITDoc.DeleteLager(m_ds, param("ID"))
                     End If
                 Catch ex As Exception
-                    TORTERIO.LogHandler.LogError(GetType(LagerverwaltungViewModel), ex.Message, ex)
+                    ISH.LogHandler.LogError(GetType(LagerverwaltungViewModel), ex.Message, ex)
                 End Try
             End If
         End If

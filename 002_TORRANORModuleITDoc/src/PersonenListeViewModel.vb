@@ -1,32 +1,32 @@
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.Events
-Imports TORTERIO
-Imports TORTERIO.XMLStructure
-Imports TORTERIO.LogHandler
+Imports ISH
+Imports ISH.XMLStructure
+Imports ISH.LogHandler
 Imports Microsoft.Practices.Prism.Events
 Imports System.Reflection
 Imports Microsoft.Practices.Unity
 Imports Microsoft.Practices.Prism.Regions
-Imports TORTERIO.IO
-Imports TORTERIO.IO.DirectoryEx
-Imports TORTERIO.Interop
-Imports TORTERIO.Windows
+Imports ISH.IO
+Imports ISH.IO.DirectoryEx
+Imports ISH.Interop
+Imports ISH.Windows
 Imports System.Data.OleDb
 Imports TORRANOR.Framework.Core.ModuleLayers
 Imports System.Data.SqlClient
-Imports TORTERIO.IO.FileInfoEx
-Imports TORTERIO.Windows.ProgressDialogEx
+Imports ISH.IO.FileInfoEx
+Imports ISH.Windows.ProgressDialogEx
 Imports TORRANOR.Framework.Core.Helper
 Imports TORRANOR.Framework.Core.ModuleLayers.WI
 Imports TORRANOR.Framework.Core.ModuleLayers.ITDoc
-Imports TORTERIO.DB
+Imports ISH.DB
 Imports System.Security.Cryptography
 
 Public Class PersonenListeViewModel : Inherits ViewModelBase
 
 #Region "Constructor"
 
-	Public Sub New(container As IUnityContainer, appSpace As ApplicationSpace, eventaggregator As IEventAggregator, ds As TORTERIODataSource)
+	Public Sub New(container As IUnityContainer, appSpace As ApplicationSpace, eventaggregator As IEventAggregator, ds As ISHDataSource)
 		MyBase.New(eventaggregator, appSpace, container, ds)
 
 		'Registrierung der Commands 

@@ -1,11 +1,11 @@
 Imports System.Net.Mail
-Imports TORTERIO.PM.Runtime.ClientInterface
+Imports ISH.PM.Runtime.ClientInterface
 Imports GarlaRen
 Imports System.Windows
 Imports System.Windows.Interop
 Imports System.Windows.Forms
-Imports TORTERIO.LogHandler
-Imports TORTERIO.XMLStructure
+Imports ISH.LogHandler
+Imports ISH.XMLStructure
 
 
 ''' <summary>
@@ -18,7 +18,7 @@ Public Class SendITDeviceMail
     Public Abteilungen As New List(Of String)
     Public Personalbereich As New List(Of String)
     Public Personalteilbereich As New List(Of String)
-    Public ds As TORTERIODataSource
+    Public ds As ISHDataSource
     Private _Abteilungen As String = ""
     Private _Personen As String = ""
     Private _PNR As String = ""
@@ -89,7 +89,7 @@ Public Class SendITDeviceMail
         End Set
     End Property
 
-    Sub New(ds As TORTERIODataSource)
+    Sub New(ds As ISHDataSource)
 
         ' Dieser Aufruf ist für den Designer erforderlich.
         InitializeComponent()
@@ -113,7 +113,7 @@ Public Class SendITDeviceMail
     Private Sub OpenPersonSelectionDialog()
         ' Only a dialog that ends with OK replaces the names. Cancelling keeps the earlier
         ' selection.
-        Dim selform = New TORTERIO.BLL.FPersauswahl(ds, "", 100, TORTERIO.BLL.FPersauswahl.ExternalActions.None)
+        Dim selform = New ISH.BLL.FPersauswahl(ds, "", 100, ISH.BLL.FPersauswahl.ExternalActions.None)
         selform.ShowVirtuellePersonen = True
         selform.StartPosition = Forms.FormStartPosition.CenterParent
         If selform.ShowDialog() = Forms.DialogResult.OK Then
@@ -195,12 +195,12 @@ Public Class SendITDeviceMail
     ''' Distinct departments that occur on IT components. This query has no ORDER BY, so the list
     ''' comes in database order, unlike the other two lists.
     ''' </summary>
-    Private Function GetAbteilungen(ds As TORTERIODataSource) As List(Of String)
+    Private Function GetAbteilungen(ds As ISHDataSource) As List(Of String)
 
         Dim elements As New List(Of String)
         Dim sql As String = ""
 
-        sql &= "select distinct Abteilung from torterio_torranor.OT_IT_KOMPONENTE" & vbNewLine
+        sql &= "select distinct Abteilung from ish_torranor.OT_IT_KOMPONENTE" & vbNewLine
         sql &= "where not Abteilung is NULL" & vbNewLine
 
         ' Null values are excluded in the SQL, so CStr never sees DBNull. A query error is not
@@ -214,7 +214,7 @@ Public Class SendITDeviceMail
     End Function
 
 
-    Private Function GetPersonalbereich(ds As TORTERIODataSource) As List(Of String)
+    Private Function GetPersonalbereich(ds As ISHDataSource) As List(Of String)
         Dim elements As New List(Of String)
         Dim sql As String = ""
 
@@ -227,7 +227,7 @@ Public Class SendITDeviceMail
         Next
         Return elements
     End Function
-    Private Function GetPersonalteilbereich(ds As TORTERIODataSource) As List(Of String)
+    Private Function GetPersonalteilbereich(ds As ISHDataSource) As List(Of String)
         Dim elements As New List(Of String)
         Dim sql As String = ""
 
@@ -244,7 +244,7 @@ Public Class SendITDeviceMail
     ''' <summary>
     ''' Errors are shown to the user rather than rethrown.
     ''' </summary>
-    Public Sub WINewEmailTo(ds As TORTERIODataSource, PNRs As String, Abteilung As String, Personalbereich As String, Personalteilbereich As String, Email As String)
+    Public Sub WINewEmailTo(ds As ISHDataSource, PNRs As String, Abteilung As String, Personalbereich As String, Personalteilbereich As String, Email As String)
         Try
             PMClient.CreateEventAbortExsisting(ds, "WI", "GeraeteBestaetigung", "WI",
                                    Nothing,

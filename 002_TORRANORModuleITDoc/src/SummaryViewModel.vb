@@ -1,7 +1,7 @@
 Imports System.Windows
 Imports System.Windows.Threading
-Imports TORTERIO.LogHandler
-Imports TORTERIO.BLL.Report
+Imports ISH.LogHandler
+Imports ISH.BLL.Report
 
 Public Class SummaryViewModel
     Inherits TORRANOR.Framework.Core.ViewModelBase
@@ -120,7 +120,7 @@ Public Class SummaryViewModel
 
     Dim m_TableNamesRKVIDs As New Dictionary(Of String, String)
 
-    Public Sub New(ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal appSpace As TORRANOR.Framework.Core.ApplicationSpace, ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource)
+    Public Sub New(ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal appSpace As TORRANOR.Framework.Core.ApplicationSpace, ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal ds As ISH.XMLStructure.ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
         ' QueryComponents is not awaited here; the views are filled once its queries finish.
         RaiseCanExecuteChanged()
@@ -190,7 +190,7 @@ Public Class SummaryViewModel
     Private Sub ImportFromAPI(ByVal param As Object)
         ' The import is not run here; only the named event is handed to the client with these
         ' arguments.
-        TORTERIO.PM.Runtime.ClientInterface.PMClient.CreateEventAbortExsisting(m_ds, "API", "IT_ImportDevices", "1")
+        ISH.PM.Runtime.ClientInterface.PMClient.CreateEventAbortExsisting(m_ds, "API", "IT_ImportDevices", "1")
     End Sub
 
     '--- ComboBox Element
@@ -243,7 +243,7 @@ Public Class SummaryViewModel
                     Dim ds As New DataSet
                     ds.Tables.Add(t)
                     Dim cfg As New ExcelReportConfig("IT-Verwaltung Lagerdetailliste")
-                    TORTERIO.BLL.Report.Excel.WriteExcel(m_ds, ds, cfg, True)
+                    ISH.BLL.Report.Excel.WriteExcel(m_ds, ds, cfg, True)
 
                     If MsgBox("Die Lagerliste wurde erfolgreich erstellt." & vbNewLine & "Wollen Sie die Liste öffnen?", MsgBoxStyle.Information + MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                         ' Opens the written file with the program the system assigns to it.
@@ -254,7 +254,7 @@ Public Class SummaryViewModel
                     Dim ds As New DataSet
                     ds.Tables.Add(t)
                     Dim cfg As New ExcelReportConfig("Inventarmanagement Lagerdetailliste")
-                    TORTERIO.BLL.Report.Excel.WriteExcel(m_ds, ds, cfg, True)
+                    ISH.BLL.Report.Excel.WriteExcel(m_ds, ds, cfg, True)
 
                     If MsgBox("Die Lagerliste wurde erfolgreich erstellt." & vbNewLine & "Wollen Sie die Liste öffnen?", MsgBoxStyle.Information + MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                         Process.Start(cfg.OutPutPath)

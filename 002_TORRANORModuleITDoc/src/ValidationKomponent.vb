@@ -23,7 +23,7 @@ Public Class BarcodeValidationRule
             ' The data source comes from the container of the region manager found for the
             ' bound element. If no manager is found, ds stays Nothing and the check below is
             ' skipped.
-            Dim ds As TORTERIO.XMLStructure.TORTERIODataSource = If(veLocalRegionManager Is Nothing, Nothing, veLocalRegionManager.AppSpace.UnityContainer.Resolve(Of TORTERIO.XMLStructure.TORTERIODataSource)())
+            Dim ds As ISH.XMLStructure.ISHDataSource = If(veLocalRegionManager Is Nothing, Nothing, veLocalRegionManager.AppSpace.UnityContainer.Resolve(Of ISH.XMLStructure.ISHDataSource)())
             If Not ds Is Nothing AndAlso Not element.DataContext Is Nothing AndAlso TypeOf (element.DataContext) Is DataRowViewWrapper Then
                 ' Errors are set on the underlying DataRow itself, so anything else bound to
                 ' that row sees the same column error.
@@ -63,7 +63,7 @@ Public Class KomponentennummerValidationRule
         If TypeOf (ExtendedBindingP.Target) Is FrameworkElement Then
             Dim element As FrameworkElement = CType(ExtendedBindingP.Target, FrameworkElement)
             Dim veLocalRegionManager As TORRANORRegionManager = TORRANORRegionManager.FindRegionManager(element)
-            Dim ds As TORTERIO.XMLStructure.TORTERIODataSource = If(veLocalRegionManager Is Nothing, Nothing, veLocalRegionManager.AppSpace.UnityContainer.Resolve(Of TORTERIO.XMLStructure.TORTERIODataSource)())
+            Dim ds As ISH.XMLStructure.ISHDataSource = If(veLocalRegionManager Is Nothing, Nothing, veLocalRegionManager.AppSpace.UnityContainer.Resolve(Of ISH.XMLStructure.ISHDataSource)())
             If Not ds Is Nothing AndAlso Not element.DataContext Is Nothing AndAlso TypeOf (element.DataContext) Is DataRowViewWrapper Then
                 Dim rowb As System.Data.DataRow = CType(element.DataContext, DataRowViewWrapper).Row.Row
                 If Not DBLayerITDoc.IsKomponentennummerUnique(ds, rowb, value) Then
@@ -89,7 +89,7 @@ Public Class SeriennrValidationRule
         If TypeOf (ExtendedBindingP.Target) Is FrameworkElement Then
             Dim element As FrameworkElement = CType(ExtendedBindingP.Target, FrameworkElement)
             Dim veLocalRegionManager As TORRANORRegionManager = TORRANORRegionManager.FindRegionManager(element)
-            Dim ds As TORTERIO.XMLStructure.TORTERIODataSource = If(veLocalRegionManager Is Nothing, Nothing, veLocalRegionManager.AppSpace.UnityContainer.Resolve(Of TORTERIO.XMLStructure.TORTERIODataSource)())
+            Dim ds As ISH.XMLStructure.ISHDataSource = If(veLocalRegionManager Is Nothing, Nothing, veLocalRegionManager.AppSpace.UnityContainer.Resolve(Of ISH.XMLStructure.ISHDataSource)())
             If Not ds Is Nothing AndAlso Not element.DataContext Is Nothing AndAlso TypeOf (element.DataContext) Is DataRowViewWrapper Then
                 Dim rowb As System.Data.DataRow = CType(element.DataContext, DataRowViewWrapper).Row.Row
                 If Not DBLayerITDoc.IsSeriennummerUnique(ds, rowb, value) Then

@@ -1,7 +1,7 @@
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Shapes
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports System.Data
 Imports TORRANOR.Framework.Core
 
@@ -10,13 +10,13 @@ Imports TORRANOR.Framework.Core
 ''' reads it.
 ''' </summary>
 Public Class LookupManager
-    Private m_ds As TORTERIODataSource
+    Private m_ds As ISHDataSource
 
     Private m_AppSpace As ApplicationSpace
 
     Public Property Path As String
 
-    Public Sub New(appSpace As ApplicationSpace, ds As TORTERIODataSource)
+    Public Sub New(appSpace As ApplicationSpace, ds As ISHDataSource)
 
         ' This call is required by the designer.
         InitializeComponent()

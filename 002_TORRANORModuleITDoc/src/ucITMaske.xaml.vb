@@ -1,7 +1,7 @@
 Imports System.Data
 Imports System.Windows.Controls
-Imports TORTERIO.Common
-Imports TORTERIO.XMLStructure
+Imports ISH.Common
+Imports ISH.XMLStructure
 Imports TORRANOR.Framework.Core.ModuleLayers.ITDoc
 Imports TORRANOR.Framework.Core
 
@@ -146,7 +146,7 @@ Public Class ucITMaske
 
                 Catch ex As Exception
                     ' Failures are only logged here. The user sees no message.
-                    TORTERIO.LogHandler.LogError(GetType(ChangeComponentViewModel), ex.Message, ex)
+                    ISH.LogHandler.LogError(GetType(ChangeComponentViewModel), ex.Message, ex)
                 End Try
 
             End If
@@ -234,7 +234,7 @@ Public Class ucITMaske
                             ' count as not "true".
                             If DatenausMandantFüllen?.ToLower = "true" AndAlso m_Context("Abteilung").ToString = String.Empty Then
 
-                                Dim mandantName As String = TORTERIO.BLL.FMPerson.GetMandantName(oepViewModel.DataSource, newValue)
+                                Dim mandantName As String = ISH.BLL.FMPerson.GetMandantName(oepViewModel.DataSource, newValue)
                                 If mandantName <> String.Empty Then
 
 
@@ -254,7 +254,7 @@ Public Class ucITMaske
                             If DatenausAnwenderFüllen?.ToLower = "true" Then
 
                                 'Standort zuweisen
-                                Dim Raum = TORTERIO.BLL.FMBelegungLayer.GetUserBelegungRaum(oepViewModel.DataSource, newValue)
+                                Dim Raum = ISH.BLL.FMBelegungLayer.GetUserBelegungRaum(oepViewModel.DataSource, newValue)
 
 
                                 'Attach StandortSelector
@@ -314,7 +314,7 @@ Public Class ucITMaske
         Catch ex As Exception
 
             ' Unlike the button handlers, errors here are shown to the user.
-            TORTERIO.LogHandler.ShowError(GetType(ucITMaske), "Fehler beim verarbeiten einer Datenänderung der IT-Komponente." & vbNewLine & ex.Message, ex)
+            ISH.LogHandler.ShowError(GetType(ucITMaske), "Fehler beim verarbeiten einer Datenänderung der IT-Komponente." & vbNewLine & ex.Message, ex)
 
         End Try
     End Sub

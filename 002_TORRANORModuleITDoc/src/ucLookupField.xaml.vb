@@ -4,8 +4,8 @@ Imports System.Windows.Controls.Primitives
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.ModuleLayers.ITDoc
 Imports TORRANOR.Framework.Core.ModuleLayers.ITDoc.DBLayerITDoc
-Imports TORTERIO.Wpf.Controls
-Imports TORTERIO.XMLStructure
+Imports ISH.Wpf.Controls
+Imports ISH.XMLStructure
 Imports Microsoft.Practices.Unity
 
 ''' <summary>
@@ -56,7 +56,7 @@ Public Class ucLookupField
         End Set
     End Property
 
-    Private m_ds As TORTERIODataSource
+    Private m_ds As ISHDataSource
     Private m_AppSpace As ApplicationSpace
     Private m_RegionManager As TORRANORRegionManager
 
@@ -67,7 +67,7 @@ Public Class ucLookupField
     ''' <summary>
     ''' With both services passed in, Loaded does not look them up through the region manager.
     ''' </summary>
-    Public Sub New(appSpace As ApplicationSpace, ds As TORTERIODataSource)
+    Public Sub New(appSpace As ApplicationSpace, ds As ISHDataSource)
         InitializeComponent()
         m_ds = ds
         m_AppSpace = appSpace
@@ -77,7 +77,7 @@ Public Class ucLookupField
     Private m_SelectedValue As String
     Private m_Wnd As Window
     Private m_ListView As System.Windows.Controls.ListView
-    Private m_DataGrid As TORTERIO.Wpf.Controls.DataGrid
+    Private m_DataGrid As ISH.Wpf.Controls.DataGrid
     Private m_ValueList As DataTable
 
     Private Sub btnLookup_Click(sender As Object, e As RoutedEventArgs) Handles btnLookup.Click
@@ -108,7 +108,7 @@ Public Class ucLookupField
                 m_ValueList = DBLayerITDoc.SelectLookupValuesDataView(m_ds, LookupName).Table
             End If
             ' Classic 
-            Dim dgTmp As New TORTERIO.Wpf.Controls.DataGrid
+            Dim dgTmp As New ISH.Wpf.Controls.DataGrid
             dgTmp.CanUserAddRows = False
             dgTmp.CanUserDeleteRows = False
             dgTmp.AutoGenerateColumns = False
@@ -134,12 +134,12 @@ Public Class ucLookupField
 
             ' Reuses m_ValueList from Loaded or DataContextChanged, the same table behind
             ' dgValues, so checks made here show in the field at once.
-            Dim dgTmp As New TORTERIO.Wpf.Controls.DataGrid
+            Dim dgTmp As New ISH.Wpf.Controls.DataGrid
             dgTmp.CanUserAddRows = False
             dgTmp.CanUserDeleteRows = False
             dgTmp.AutoGenerateColumns = False
 
-            Dim cCheck As New TORTERIO.Wpf.Controls.DataGridCheckBoxColumn
+            Dim cCheck As New ISH.Wpf.Controls.DataGridCheckBoxColumn
             cCheck.Binding = New System.Windows.Data.Binding("Checked")
 
             Dim cValue2 As New ExtendedTextBoxColumn
@@ -235,7 +235,7 @@ Public Class ucLookupField
 
 
     Private Sub ListView_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
-        m_SelectedValue = CType(sender, TORTERIO.Wpf.Controls.DataGrid).SelectedValue
+        m_SelectedValue = CType(sender, ISH.Wpf.Controls.DataGrid).SelectedValue
     End Sub
 
     Private Sub ButtonClick(sender As Object, e As EventArgs)
@@ -359,7 +359,7 @@ Public Class ucLookupField
                 End If
                 If Not m_RegionManager Is Nothing Then
                     m_AppSpace = m_RegionManager.AppSpace
-                    m_ds = m_AppSpace.UnityContainer.Resolve(Of TORTERIODataSource)
+                    m_ds = m_AppSpace.UnityContainer.Resolve(Of ISHDataSource)
                 End If
 
             End If

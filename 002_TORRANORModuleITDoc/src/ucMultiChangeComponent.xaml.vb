@@ -77,7 +77,7 @@ Public Class ucMultiChangeComponent
         Dim vm As ChangeComponentViewModel = DirectCast(DataContext, ChangeComponentViewModel)
 
         ' The drag payload is read as a TreeNode array, and each element is cast to PIDXNode.
-        Dim Nodes() As TORTERIO.Wpf.Controls.VTreeView.TreeNode = DirectCast(e.Data.GetData(GetType(TORTERIO.Wpf.Controls.VTreeView.TreeNode())), TORTERIO.Wpf.Controls.VTreeView.TreeNode())
+        Dim Nodes() As ISH.Wpf.Controls.VTreeView.TreeNode = DirectCast(e.Data.GetData(GetType(ISH.Wpf.Controls.VTreeView.TreeNode())), ISH.Wpf.Controls.VTreeView.TreeNode())
         Dim newNodes As List(Of PIDXNode) = Nodes.Select(Function(tNode) CType(tNode, PIDXNode)).ToList()
 
         If row Is Nothing Then 'Neue Zeile einfügen dazu einfügen

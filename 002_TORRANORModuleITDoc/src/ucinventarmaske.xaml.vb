@@ -3,8 +3,8 @@ Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.ModuleLayers.ITDoc
 Imports TORRANOR.Framework.Core.UI
 Imports TORRANOR.Module.FM
-Imports TORTERIO.BLL
-Imports TORTERIO.LogHandler
+Imports ISH.BLL
+Imports ISH.LogHandler
 Imports GarlaRen
 Imports GarlaRen.DRARALIOSecurityProvider
 

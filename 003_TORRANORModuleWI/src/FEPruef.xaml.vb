@@ -330,7 +330,7 @@ Public Class FEPruef
             End If
         Catch ex As Exception
             ' The dialog stays open after an error, and DialogResult is not set.
-            TORTERIO.LogHandler.ShowError(GetType(FEPruef), "Fehler beim Speichern der Eingangsprüfung." & vbCrLf & ex.Message, ex)
+            ISH.LogHandler.ShowError(GetType(FEPruef), "Fehler beim Speichern der Eingangsprüfung." & vbCrLf & ex.Message, ex)
 
         End Try
     End Sub
@@ -344,7 +344,7 @@ Public Class FEPruef
     ''' Call only after the dialog returned True, because DurchgefuehrtAm needs a date. Returns the
     ''' Guid from the database layer.
     ''' </summary>
-    Public Function InsertUpdateEPruef(ds As TORTERIO.XMLStructure.TORTERIODataSource, HID As String) As Guid
+    Public Function InsertUpdateEPruef(ds As ISH.XMLStructure.ISHDataSource, HID As String) As Guid
         ' Arguments are matched by position, so their order must follow the
         ' DBlayerGEPruef.InsertUpdateEPruef signature exactly. Nothing, False and String.Empty are
         ' passed as fixed values.

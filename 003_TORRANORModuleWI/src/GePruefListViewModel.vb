@@ -6,12 +6,12 @@ Imports System.Windows.Input
 Imports TORRANOR.Framework.Core.Events
 Imports TORRANOR.Framework.Core.ModuleLayers
 Imports TORRANOR.Framework.Core.ModuleLayers.WI.DBlayerGEPruef
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports System.Data
-Imports TORTERIO.Types
+Imports ISH.Types
 Imports System.Windows.Forms
 Imports TORRANOR.Framework.Core.ModuleLayers.WI
-Imports TORTERIO.BLL.Reporting
+Imports ISH.BLL.Reporting
 Imports Microsoft.Practices.Unity
 
 ''' <summary>
@@ -141,7 +141,7 @@ Public Class GePruefListViewModel
 
 #End Region
 
-    Public Sub New(ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal ds As TORTERIODataSource)
+    Public Sub New(ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
 
         RegisterCommand(Of Object)("CommandCreateEPruef", AddressOf OnCreateEPruef, AddressOf OnCanCreateEPruef)
@@ -324,7 +324,7 @@ Public Class GePruefListViewModel
         Return m_SelectedEPruefRow IsNot Nothing AndAlso CanWrite AndAlso CanEditEPruef
     End Function
 
-    Friend Shared Sub ShowReportEPruef(ds As TORTERIODataSource, appSpace As ApplicationSpace, dialog As FDialog, ucReports As TORTERIO.BLL.Reporting.ucReports, selectedEPruefRows As Object, selectedEPruefRow As DataRowView, selectedHID As String, selectedElementUID As Guid, selectedTypeUid As Guid)
+    Friend Shared Sub ShowReportEPruef(ds As ISHDataSource, appSpace As ApplicationSpace, dialog As FDialog, ucReports As ISH.BLL.Reporting.ucReports, selectedEPruefRows As Object, selectedEPruefRow As DataRowView, selectedHID As String, selectedElementUID As Guid, selectedTypeUid As Guid)
         Dim dtTarget As DataTable
 
         If selectedEPruefRows IsNot Nothing Then
@@ -481,7 +481,7 @@ Public Class GePruefListViewModel
         ' Only the first assigned element is used for the room name.
         If assignedElements IsNot Nothing AndAlso assignedElements.Rows.Count > 0 Then
             Dim tmp As String = assignedElements.Rows(0).Item("ID2").ToString
-            raum = TORTERIO.BLL.FMRKVLayer.GetRoomName(ds, tmp, True, "")
+            raum = ISH.BLL.FMRKVLayer.GetRoomName(ds, tmp, True, "")
         End If
 
         For Each dr As DataRow In dtTarget.Rows
@@ -550,11 +550,11 @@ Public Class GePruefListViewModel
         Dim sqlHID As String = Replace(selectedHID, "'", "''")
 
         ucReports.DataSources.Add("TORRANOR_WI_GEPRUEF", dtTarget)
-        ucReports.SQLParameters("@rootHids") = "(SELECT HID FROM TORTERIO_TORRANOR.PIDX WHERE (HID='" & sqlHID & "'))"
+        ucReports.SQLParameters("@rootHids") = "(SELECT HID FROM ISH_TORRANOR.PIDX WHERE (HID='" & sqlHID & "'))"
         ' The length is taken from the unescaped HID, which matches the literal once the SQL
         ' is parsed. For example, "A.B" gives LEFT(HID,3)='A.B', selecting that HID and every
         ' HID that starts with it.
-        ucReports.SQLParameters("@selectedHids") = "(SELECT HID FROM TORTERIO_TORRANOR.PIDX WHERE (HID='" & sqlHID & "' OR LEFT(HID," & Len(selectedHID) & ")='" & sqlHID & "'))"
+        ucReports.SQLParameters("@selectedHids") = "(SELECT HID FROM ISH_TORRANOR.PIDX WHERE (HID='" & sqlHID & "' OR LEFT(HID," & Len(selectedHID) & ")='" & sqlHID & "'))"
 
 
         If ListeText <> String.Empty Then
@@ -594,12 +594,12 @@ Public Class GePruefListViewModel
             ' the report fails, because the error is caught.
             m_Container.RegisterInstance("CallingModule", "WI_IM_MGD")
             Dim dlg As FDialog = Reports.CreateReportWindow("Berichte Elektroprüfdaten...", m_Container)
-            Dim ucReports As TORTERIO.BLL.Reporting.ucReports = CType(CType(dlg.UIPart, Reports).DataContext, ReportsViewModel).ReportContent
+            Dim ucReports As ISH.BLL.Reporting.ucReports = CType(CType(dlg.UIPart, Reports).DataContext, ReportsViewModel).ReportContent
             ' Uses the selected element, not a list row, so an element must be selected, and
             ' its GUID must be a parseable GUID string.
             ShowReportEPruef(m_ds, m_AppSpace, dlg, ucReports, SelectedEPruefRows, SelectedEPruefRow, m_SelectedElement.HID.ToString(), New Guid(m_SelectedElement.GUID), SelectedTypeUid.Value)
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(MGDListViewModel), "Fehler beim Öffnen des Berichts.", ex)
+            ISH.LogHandler.ShowError(GetType(MGDListViewModel), "Fehler beim Öffnen des Berichts.", ex)
         End Try
         m_Container.RegisterInstance("CallingModule", "")
     End Sub
@@ -636,14 +636,14 @@ Public Class GePruefListViewModel
         Dim dokwordID As Integer = 1
 
         ' Create temp Category for IDX - this is normally done with Document Mgt and Categories
-        TORTERIO.BLL.FMDocuments.CreateCategory(m_ds, CStr(categoryID), "Elektrisches Gerät", "GERAETE", "TORRANOR_WI")
+        ISH.BLL.FMDocuments.CreateCategory(m_ds, CStr(categoryID), "Elektrisches Gerät", "GERAETE", "TORRANOR_WI")
 
         ' create dokword
-        TORTERIO.BLL.FMDocuments.CreateWord(m_ds, categoryID, dokwordID, "Prüfung")
+        ISH.BLL.FMDocuments.CreateWord(m_ds, categoryID, dokwordID, "Prüfung")
 
         ' OpenDialog
         Dim edmswhere As String = "MGD_ID__" & DirectCast(param, DataRowView)("ID").ToString
-        Dim docDialog As New TORTERIO.BLL.DRARALIO.FDoc(m_ds, TORTERIO.PlugInLib.PlugInManager.Instance, categoryID, dokwordID, edmswhere, True, Path.Combine(m_AppSpace.DocumentRootFolder, "ElektrischePruefzettel"))
+        Dim docDialog As New ISH.BLL.DRARALIO.FDoc(m_ds, ISH.PlugInLib.PlugInManager.Instance, categoryID, dokwordID, edmswhere, True, Path.Combine(m_AppSpace.DocumentRootFolder, "ElektrischePruefzettel"))
         docDialog.ShowDialog()
     End Sub
 

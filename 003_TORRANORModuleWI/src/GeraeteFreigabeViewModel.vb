@@ -1,5 +1,5 @@
 Imports TORRANOR.Framework.Core
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports System.Data
 Imports Microsoft.Practices.Prism.Commands
 Imports Microsoft.Practices.Unity
@@ -8,10 +8,10 @@ Imports TORRANOR.Framework.Core.ModuleLayers
 Imports System.Windows.Media
 Imports TORRANOR.Framework.Core.Events
 Imports TORRANOR.Framework.Core.UI
-Imports TORTERIO.PM.Runtime.ClientInterface
-Imports TORTERIO.PlugInLib
-Imports TORTERIO.BLL
-Imports TORTERIO.LogHandler
+Imports ISH.PM.Runtime.ClientInterface
+Imports ISH.PlugInLib
+Imports ISH.BLL
+Imports ISH.LogHandler
 Imports GarlaRen
 
 ''' <summary>
@@ -65,7 +65,7 @@ Public Class GeraeteFreigabeViewModel
 		End Set
 	End Property
 
-	Public Sub New(ByVal eventaggregator As IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As IUnityContainer, ByVal ds As TORTERIODataSource)
+	Public Sub New(ByVal eventaggregator As IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As IUnityContainer, ByVal ds As ISHDataSource)
 		MyBase.New(eventaggregator, appSpace, container, ds)
 		RegisterCommand(Of Object)("CommandYes", AddressOf OnYes, AddressOf OnCanYes)
 		RegisterCommand(Of Object)("CommandNo", AddressOf OnNo, AddressOf OnCanNo)

@@ -12,17 +12,17 @@ Imports System.Windows.Shell
 Imports System.Xml.Serialization
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.Events
-Imports TORTERIO
-Imports TORTERIO.BLL
-Imports TORTERIO.LogHandler
-Imports TORTERIO.PlugInLib
-Imports TORTERIO.XMLStructure
+Imports ISH
+Imports ISH.BLL
+Imports ISH.LogHandler
+Imports ISH.PlugInLib
+Imports ISH.XMLStructure
 Imports Microsoft.Practices.Prism.Events
 Imports Microsoft.Practices.Prism.Commands
 Imports Microsoft.Practices.Unity
 Imports OfficeOpenXml
 Imports OfficeOpenXml.FormulaParsing.Excel.Functions.RefAndLookup
-Imports TORTERIO.PM.Runtime.ClientInterface
+Imports ISH.PM.Runtime.ClientInterface
 Imports ADECommon
 
 
@@ -127,7 +127,7 @@ Public Class GeraeteListViewModel
     ''' The status and type filters exist from the start. Departments are built only after devices
     ''' load, because they come from the loaded rows.
     ''' </summary>
-    Public Sub New(Container As IUnityContainer, appSpace As ApplicationSpace, eventaggregator As IEventAggregator, ByVal ds As TORTERIODataSource, pm As PlugInLib.PlugInManager)
+    Public Sub New(Container As IUnityContainer, appSpace As ApplicationSpace, eventaggregator As IEventAggregator, ByVal ds As ISHDataSource, pm As PlugInLib.PlugInManager)
         MyBase.New(eventaggregator, appSpace, Container, ds)
 
 
@@ -604,7 +604,7 @@ Public Class GeraeteListViewModel
                     ' Covers the loaded parent and every HID that starts with it. LEFT uses the
                     ' parent's length; for example, a length of 3 compares the first three
                     ' characters.
-                    params.Add("@selectedHids", "(SELECT HID FROM TORTERIO_TORRANOR.PIDX WHERE (HID='" & m_LastParentHID.Replace("'", "''") & "' OR LEFT(HID," & Len(m_LastParentHID) & ")='" & m_LastParentHID.Replace("'", "''") & "'))")
+                    params.Add("@selectedHids", "(SELECT HID FROM ISH_TORRANOR.PIDX WHERE (HID='" & m_LastParentHID.Replace("'", "''") & "' OR LEFT(HID," & Len(m_LastParentHID) & ")='" & m_LastParentHID.Replace("'", "''") & "'))")
 
                     Dim sAbteilungen = ""
                     For Each rowview As DataRowView In m_Abteilungen
@@ -1479,7 +1479,7 @@ Public Class GeraeteListViewModel
 
         End If
         DataElements.UpdateDataElements(m_ds, m_AppSpace.InfrastructureContainer, m_targetRow.Table, False, m_AppSpace.SecurityProvider.UID)
-        TORTERIO.BLL.FMTicketLayer.UpdateTicketStatus(m_ds, FixedGUIDs.IGP_Internes_Geraet_TicketType.ToString, m_SelectedGeraetEntry.HID.ToString, "Abgeschlossen")
+        ISH.BLL.FMTicketLayer.UpdateTicketStatus(m_ds, FixedGUIDs.IGP_Internes_Geraet_TicketType.ToString, m_SelectedGeraetEntry.HID.ToString, "Abgeschlossen")
 
         PMClient.CreateEventAbortExsisting(m_ds, "IGP", "Geraet_Erstpruefung", m_SelectedGeraetEntry.HID.ToString, Accept, GarlaRen.DRARALIOSecurityProvider.CurrentUser.ID)
 

@@ -1,13 +1,13 @@
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.Events
 Imports TORRANOR.Framework.Core.ModuleLayers.WI
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports Microsoft.Practices.Unity
 Imports Microsoft.Practices.Prism.Events
-Imports TORTERIO.LogHandler
+Imports ISH.LogHandler
 Imports System.Data
-Imports TORTERIO.BLL.FMCommon
-Imports TORTERIO.PlugInLib
+Imports ISH.BLL.FMCommon
+Imports ISH.PlugInLib
 
 ''' <summary>
 ''' View model for the periodic inspection of an approved device. It shows the last processed
@@ -38,7 +38,7 @@ Public Class GeraetePruefungViewModel
 		End Set
 	End Property
 
-	Public Sub New(ByVal eventaggregator As IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As IUnityContainer, ByVal ds As TORTERIODataSource)
+	Public Sub New(ByVal eventaggregator As IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As IUnityContainer, ByVal ds As ISHDataSource)
 		MyBase.New(eventaggregator, appSpace, container, ds)
 		RegisterCommand(Of Object)("CommandPruefen", AddressOf OnPruefen, AddressOf OnCanPruefen)
 	End Sub

@@ -6,7 +6,7 @@ Imports TORRANOR.Framework.Core.ModuleLayers.WI
 ''' </summary>
 Public Class MGDElement
 
-    Private m_ds As TORTERIO.XMLStructure.TORTERIODataSource
+    Private m_ds As ISH.XMLStructure.ISHDataSource
     Private m_row As DataRowView
     Private m_PrefPos As DataView
 
@@ -179,7 +179,7 @@ Public Class MGDElement
         End Get
     End Property
 
-    Public Sub New(ds As TORTERIO.XMLStructure.TORTERIODataSource, row As DataRowView)
+    Public Sub New(ds As ISH.XMLStructure.ISHDataSource, row As DataRowView)
         Me.m_ds = ds
         Me.m_row = row
     End Sub

@@ -1,6 +1,6 @@
 Imports TORRANOR.Framework.Core
-Imports TORTERIO.XMLStructure
-Imports TORTERIO.LogHandler
+Imports ISH.XMLStructure
+Imports ISH.LogHandler
 Imports Microsoft.Practices.Prism.Commands
 Imports Microsoft.Practices.Prism.Events
 Imports Microsoft.Practices.Unity
@@ -32,7 +32,7 @@ Public Class MGDJumpToListViewModel
 
 
 #Region "Constructor"
-    Public Sub New(eventaggregator As IEventAggregator, appSpace As ApplicationSpace, container As IUnityContainer, ds As TORTERIODataSource)
+    Public Sub New(eventaggregator As IEventAggregator, appSpace As ApplicationSpace, container As IUnityContainer, ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
         m_CommandJumpToList = New DelegateCommand(Of Object)(AddressOf OnJumpToList)
 

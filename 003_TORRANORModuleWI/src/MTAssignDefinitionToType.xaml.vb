@@ -1,10 +1,10 @@
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.[Module].WI.MTDefinitionsViewModel
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports Microsoft.Practices.Unity
 Imports TORRANOR.Framework.Core.Controls
 Imports System.Windows
-Imports TORTERIO.Wpf.Controls
+Imports ISH.Wpf.Controls
 
 Public Class MTAssignDefinitionToType
 	Inherits DialogUIPart

@@ -1,7 +1,7 @@
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.ModuleLayers.WI
-Imports TORTERIO
-Imports TORTERIO.XMLStructure
+Imports ISH
+Imports ISH.XMLStructure
 
 ''' <summary>
 ''' Lists the definitions for one type. Rows with DEF_ASSIGNED set are saved as links. Cleared
@@ -71,7 +71,7 @@ Public Class MTAssignDefinitionToTypeViewModel
 
     Public Sub New(ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator,
                    ByVal appSpace As ApplicationSpace, ByVal container As Microsoft.Practices.Unity.IUnityContainer,
-                   ByVal ds As TORTERIODataSource)
+                   ByVal ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
         m_CommandSave = New Microsoft.Practices.Prism.Commands.DelegateCommand(Of String)(AddressOf OnSave, AddressOf OnCanSave)
     End Sub

@@ -1,8 +1,8 @@
 Imports TORRANOR.Framework.Core
-Imports TORTERIO.Wpf.Controls
+Imports ISH.Wpf.Controls
 Imports System.Windows
 Imports TORRANOR.[Module].WI.MTDefinitionsViewModel
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports Microsoft.Practices.Unity
 
 ''' <summary>
@@ -31,7 +31,7 @@ Public Class MTDefinitions
 		Framework.Core.FrameworkElementLanguageProperty.SetToCurrentLanguage()
 
 		' Abhängigkeiten auflösen
-		Dim m_TORTERIODataSource As TORTERIODataSource = container.Resolve(Of TORTERIODataSource)()
+		Dim m_ISHDataSource As ISHDataSource = container.Resolve(Of ISHDataSource)()
 
 		m_ViewModel = container.Resolve(Of MTDefinitionsViewModel)()
 

@@ -1,7 +1,7 @@
 Imports TORRANOR.Framework.Core
 Imports System.Windows
 Imports System.Windows.Controls
-Imports TORTERIO.Wpf.Controls.TreeGrid
+Imports ISH.Wpf.Controls.TreeGrid
 Imports System.ComponentModel
 
 

@@ -1,11 +1,11 @@
 Option Explicit On
-Imports TORTERIO
-Imports TORTERIO.XMLStructure
+Imports ISH
+Imports ISH.XMLStructure
 Imports TORRANOR.Framework.Core.ModuleLayers.WI
-Imports TORTERIO.XMLStructure.Elements
-Imports TORTERIO.Wpf.Controls.TreeGrid
+Imports ISH.XMLStructure.Elements
+Imports ISH.Wpf.Controls.TreeGrid
 Imports TORRANOR.Framework.Core
-Imports TORTERIO.Wpf.Controls
+Imports ISH.Wpf.Controls
 Imports TORRANOR.Module.[Shared]
 Imports System.Collections.Generic
 
@@ -139,7 +139,7 @@ Public Class MTDefinitionsTreeViewModel
     Public Sub New(ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator,
                    ByVal appSpace As ApplicationSpace,
                    ByVal container As Microsoft.Practices.Unity.IUnityContainer,
-                   ByVal ds As TORTERIODataSource)
+                   ByVal ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
 
         m_CommandNewMT = New Microsoft.Practices.Prism.Commands.DelegateCommand(Of String)(AddressOf OnNewMT, AddressOf OnCanNewMT)
@@ -252,7 +252,7 @@ Public Class MTDefinitionsTreeViewModel
     ''' type node takes the image of the object type registered in the application space. It
     ''' gets no icon when the type is unknown or has no image.
     ''' </summary>
-    Private Sub OnGetNodeIcon(ByVal sender As Object, ByVal e As TORTERIO.Wpf.Controls.TreeGrid.GetNodeIconEventArgs)
+    Private Sub OnGetNodeIcon(ByVal sender As Object, ByVal e As ISH.Wpf.Controls.TreeGrid.GetNodeIconEventArgs)
         Select Case e.Node.Row("IconType").ToString
             Case "TG"  ' Gruppe
                 If Me.m_OTypeGroupIcon Is Nothing Then
@@ -454,19 +454,19 @@ Public Class MTDefinitionsTreeViewModel
             strBuildQuery += ",def.[MTTYPE_ID],def.[MTTYPE_TYPENAME],def.[MTGRUNDLAGE_ID],def.[MTGRUNDLAGE_Name],def.[ITYPE_INTERVALLNAME]" & vbCrLf
             strBuildQuery += ",def.[ITYPE_ID],def.[ITYPE_CONFIG],def.[ITYPE_DATEPART],def.[ITYPE_TIMESPAN],def.[ASSIGN_UID],def.[PIDX_UID],def.[TYPE_UID]," & vbCrLf
             strBuildQuery += "p.NAME PIDX_NAME," & vbCrLf
-            strBuildQuery += "torterio_torranor.GetFullElementName(p.HID,'|',0) PIDX_FULLNAME," & vbCrLf
+            strBuildQuery += "ish_torranor.GetFullElementName(p.HID,'|',0) PIDX_FULLNAME," & vbCrLf
             strBuildQuery += "t.NAME as [TYPE_NAME]," & vbCrLf
             strBuildQuery += "tg1.NAME GRUPPE_NAME," & vbCrLf
             strBuildQuery += "tg2.NAME GRUPPE_NAME2" & vbCrLf
-            strBuildQuery += "from torterio_torranor.MT_DEF_ASSIGN_LIST def" & vbCrLf
-            strBuildQuery += "left join torterio_torranor.PIDX p on def.PIDX_UID = p.UID" & vbCrLf
-            strBuildQuery += "left join torterio_torranor.TYPES t on def.TYPE_UID = t.TYPE_UID" & vbCrLf
-            strBuildQuery += "left join torterio_torranor.TYPE_GROUPS tg1 on t.GROUP_UID = tg1.GROUP_UID" & vbCrLf
-            strBuildQuery += "left join torterio_torranor.TYPE_GROUPS tg2 on tg1.REF_GROUP_UID = tg2.GROUP_UID" & vbCrLf
+            strBuildQuery += "from ish_torranor.MT_DEF_ASSIGN_LIST def" & vbCrLf
+            strBuildQuery += "left join ish_torranor.PIDX p on def.PIDX_UID = p.UID" & vbCrLf
+            strBuildQuery += "left join ish_torranor.TYPES t on def.TYPE_UID = t.TYPE_UID" & vbCrLf
+            strBuildQuery += "left join ish_torranor.TYPE_GROUPS tg1 on t.GROUP_UID = tg1.GROUP_UID" & vbCrLf
+            strBuildQuery += "left join ish_torranor.TYPE_GROUPS tg2 on tg1.REF_GROUP_UID = tg2.GROUP_UID" & vbCrLf
 
             Dim dt As DataTable = m_ds.RunQuery(strBuildQuery)
-            Dim oExport As TORTERIO.BLL.DatenExport.ExcelExport
-            oExport = New TORTERIO.BLL.DatenExport.ExcelExport(dt)
+            Dim oExport As ISH.BLL.DatenExport.ExcelExport
+            oExport = New ISH.BLL.DatenExport.ExcelExport(dt)
             oExport.ExportData()
 
         Catch ex As Exception

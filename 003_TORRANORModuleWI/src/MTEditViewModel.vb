@@ -5,7 +5,7 @@ Imports System.Collections.Generic
 Imports System.Windows
 Imports Microsoft.Practices.Prism.Mvvm
 Imports Microsoft.Practices.Prism.Commands
-Imports TORTERIO.LogHandler
+Imports ISH.LogHandler
 
 ''' <summary>
 ''' This is the view model of the dialog for a scheduled maintenance task. Without an MTAssignId
@@ -265,10 +265,10 @@ Public Class MTEditViewModel
     ''' The constructor loads all selection lists and sets the defaults. Interval 1 and type 6
     ''' are used unless FillValues overwrites them.
     ''' </summary>
-    Public Sub New(eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, appSpace As ApplicationSpace, container As Microsoft.Practices.Unity.IUnityContainer, ds As TORTERIO.XMLStructure.TORTERIODataSource)
+    Public Sub New(eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, appSpace As ApplicationSpace, container As Microsoft.Practices.Unity.IUnityContainer, ds As ISH.XMLStructure.ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
 
-        Firmen = TORTERIO.BLL.FMFirmen.GetFirmenListSimple(m_ds).DefaultView
+        Firmen = ISH.BLL.FMFirmen.GetFirmenListSimple(m_ds).DefaultView
 
         ' Daten selektieren
         MTTypes = ModuleLayers.WI.DBLayerWI.SelectMaintainTypes(m_ds, m_AppSpace).DefaultView

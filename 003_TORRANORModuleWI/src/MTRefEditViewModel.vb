@@ -3,8 +3,8 @@ Imports Microsoft.Practices.Unity
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.ModuleLayers.WI
 Imports TORRANOR.Framework
-Imports TORTERIO
-Imports TORTERIO.Wpf.Controls.VTreeView
+Imports ISH
+Imports ISH.Wpf.Controls.VTreeView
 Imports TORRANOR.Framework.Core.Interfaces
 
 ''' <summary>
@@ -142,7 +142,7 @@ Public Class MTRefEditViewModel
 
 #Region "CONSTRUCTOR"
 
-    Public Sub New(ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource)
+    Public Sub New(ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal ds As ISH.XMLStructure.ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
 
         ' The tree model has to exist before MTAssignId is set, because setting it calls

@@ -60,7 +60,7 @@ Public Class MTRefFilterResultListViewModel
         End Set
     End Property
 
-    Sub New(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource)
+    Sub New(ByVal ds As ISH.XMLStructure.ISHDataSource)
         m_ds = ds
         m_AssignId = Guid.Empty
         m_HID = String.Empty

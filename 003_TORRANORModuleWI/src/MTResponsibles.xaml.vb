@@ -6,28 +6,28 @@ Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Data
 Imports System.Windows.Input
-Imports TORTERIO
-Imports TORTERIO.XMLStructure
+Imports ISH
+Imports ISH.XMLStructure
 Imports TORRANOR.Framework.Core
 Imports System.Data
-Imports TORTERIO.BLL
+Imports ISH.BLL
 Imports Microsoft.Practices.Unity
 Imports Microsoft.Practices.Prism.Events
-Imports TORTERIO.BLL.Persons
+Imports ISH.BLL.Persons
 ''' <summary>
 ''' Dialog listing each element with its responsible persons, role and trade. Every change is
 ''' written to the data source as soon as it is made.
 ''' </summary>
 Public Class MTResponsibles
     Inherits DialogUIPart
-    Private m_ds As TORTERIODataSource
+    Private m_ds As ISHDataSource
     Private m_SelectedEntry As PIDXEntry
     Private m_AppSpace As ApplicationSpace
     Private m_dt As DataTable
     Private m_dataView As DataView
     Private m_personsDictionary As New Dictionary(Of String, String)
 
-    Public Sub New(ByVal ds As TORTERIODataSource, container As IUnityContainer)
+    Public Sub New(ByVal ds As ISHDataSource, container As IUnityContainer)
         MyBase.New()
         InitializeComponent()
 
@@ -211,7 +211,7 @@ Public Class MTResponsibles
         End If
     End Sub
 
-    Private Sub dgPersons_CellEditEnding(sender As Object, e As TORTERIO.Wpf.Controls.DataGridCellEditEndingEventArgs) Handles dgPersons.CellEditEnding
+    Private Sub dgPersons_CellEditEnding(sender As Object, e As ISH.Wpf.Controls.DataGridCellEditEndingEventArgs) Handles dgPersons.CellEditEnding
         Dim rV As DataRowView = CType(dgPersons.SelectedItem, DataRowView)
 
         If e.Column Is colGewerk Then

@@ -4,15 +4,15 @@ Imports TORRANOR.Framework.Core
 Public Class MTStartOptions
     Implements IDialogUIPart
 
-    Private m_ds As TORTERIO.XMLStructure.TORTERIODataSource
+    Private m_ds As ISH.XMLStructure.ISHDataSource
 
-    Sub New(ds As TORTERIO.XMLStructure.TORTERIODataSource)
+    Sub New(ds As ISH.XMLStructure.ISHDataSource)
         InitializeComponent()
         m_ds = ds
     End Sub
 
     Private Sub cmdAddPNR_Click(sender As Object, e As RoutedEventArgs)
-        Dim ps As New TORTERIO.BLL.Persons.PersonSelector(Me.txtPNRs.Tag, 20, m_ds, TORTERIO.BLL.Persons.PersonSelector.FormContent.MT, TORTERIO.BLL.Persons.PersonSelector.FormInitialState.Normal, TORTERIO.BLL.Persons.PersonSelector.ExternalActions.None, Nothing)
+        Dim ps As New ISH.BLL.Persons.PersonSelector(Me.txtPNRs.Tag, 20, m_ds, ISH.BLL.Persons.PersonSelector.FormContent.MT, ISH.BLL.Persons.PersonSelector.FormInitialState.Normal, ISH.BLL.Persons.PersonSelector.ExternalActions.None, Nothing)
         If ps.ShowSelector(Nothing) = Windows.Forms.DialogResult.OK Then
             ' Tag keeps the selected PNRs so the next selector call starts from them, while Text
             ' shows only the names.

@@ -1,7 +1,7 @@
 Imports TORRANOR.Framework.Core
-Imports TORTERIO.BLL.Localization
-Imports TORTERIO.Localization
-Imports TORTERIO
+Imports ISH.BLL.Localization
+Imports ISH.Localization
+Imports ISH
 
 ''' <summary>
 ''' Dialog model for starting, continuing or stopping maintenance. CheckDates has to pass before the
@@ -289,20 +289,20 @@ Public Class MTStartOptionsViewModel
         If Me.ShowDateProcessed Then
             If Me.DateProcessed IsNot Nothing Then
                 If Me.DateProcessed > Date.Now Then
-                    If MsgBox(DirectCast(TORTERIOResourceManager.SR, ResourceManager).GetResource("TORRANOR.Modules.WI.MessageText$QUESTION_PROCDT_NEWER"), MsgBoxStyle.YesNo Or MsgBoxStyle.Question) = MsgBoxResult.No Then Return False
+                    If MsgBox(DirectCast(ISHResourceManager.SR, ResourceManager).GetResource("TORRANOR.Modules.WI.MessageText$QUESTION_PROCDT_NEWER"), MsgBoxStyle.YesNo Or MsgBoxStyle.Question) = MsgBoxResult.No Then Return False
                 End If
             End If
         End If
 
         If Not IsLast AndAlso DateNextLast.HasValue AndAlso DateRemind.HasValue Then
             If DateRemind > DateNextLast Then
-                If MsgBox(DirectCast(TORTERIOResourceManager.SR, ResourceManager).GetResource("TORRANOR.Modules.WI.MessageText$QUESTION_REMINDDT_NEWER"), MsgBoxStyle.YesNo Or MsgBoxStyle.Question) = MsgBoxResult.No Then Return False
+                If MsgBox(DirectCast(ISHResourceManager.SR, ResourceManager).GetResource("TORRANOR.Modules.WI.MessageText$QUESTION_REMINDDT_NEWER"), MsgBoxStyle.YesNo Or MsgBoxStyle.Question) = MsgBoxResult.No Then Return False
             End If
         End If
 
         If Not Me.StopMT AndAlso Me.ShowNewDates Then
             If Not DateNextLast.HasValue OrElse Not DateRemind.HasValue Then
-                MsgBox(DirectCast(TORTERIOResourceManager.SR, ResourceManager).GetResource("TORRANOR.Modules.WI.MessageText$ERROR_START_DATES_INCORRECT"), MsgBoxStyle.Exclamation, DirectCast(TORTERIOResourceManager.SR, ResourceManager).GetResource("TORRANOR.Modules.WI.DialogHeader$START_MT"))
+                MsgBox(DirectCast(ISHResourceManager.SR, ResourceManager).GetResource("TORRANOR.Modules.WI.MessageText$ERROR_START_DATES_INCORRECT"), MsgBoxStyle.Exclamation, DirectCast(ISHResourceManager.SR, ResourceManager).GetResource("TORRANOR.Modules.WI.DialogHeader$START_MT"))
                 Return False
             End If
         End If

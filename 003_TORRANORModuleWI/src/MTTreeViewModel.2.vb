@@ -8,12 +8,12 @@ Imports RKVView.BLL
 Imports ADECommon.Basics
 Imports ADECommon.Entities
 Imports ADECommon.Imports
-Imports TORTERIO.BLL
+Imports ISH.BLL
 Imports System.Threading
-Imports TORTERIO.Localization
-Imports TORTERIO.XMLStructure.Interface
-Imports TORTERIO.PlugInLib
-Imports TORTERIO.Wpf.Controls.TreeGrid
+Imports ISH.Localization
+Imports ISH.XMLStructure.Interface
+Imports ISH.PlugInLib
+Imports ISH.Wpf.Controls.TreeGrid
 
 #End Region
 
@@ -207,7 +207,7 @@ Partial Public Class MTTreeViewModel
                     End If
                     If foundRows.Length > 0 Then
                         dr("INS_DATEMT") = foundRows(0)("INS_DATEMT")
-                        Dim dmsinstext As String = DirectCast(TORTERIO.BLL.Localization.TORTERIOResourceManager.SR, TORTERIO.Localization.ResourceManager).GetResource("TORRANOR.Modules.WI.ControlText$MT_FROM_DOCUMENT") & foundRows(0).Item("INS_DATEMTFORMATTED")
+                        Dim dmsinstext As String = DirectCast(ISH.BLL.Localization.ISHResourceManager.SR, ISH.Localization.ResourceManager).GetResource("TORRANOR.Modules.WI.ControlText$MT_FROM_DOCUMENT") & foundRows(0).Item("INS_DATEMTFORMATTED")
                         ' The "durchgeführt am" part appears only when a processed date exists.
                         ' The status text is always appended.
                         If foundRows(0)("INS_DATEPROCESSEDFORMATTED").ToString <> String.Empty Then
@@ -311,7 +311,7 @@ Partial Public Class MTTreeViewModel
 
         If m_SelectedMaintains IsNot Nothing Then
             ' Only the first selected node is used for the sub-steps.
-            Dim currentDataRow As DataRow = DirectCast(m_SelectedMaintains(0), TORTERIO.Wpf.Controls.TreeGrid.HierachicalDataViewTreeNode).Row
+            Dim currentDataRow As DataRow = DirectCast(m_SelectedMaintains(0), ISH.Wpf.Controls.TreeGrid.HierachicalDataViewTreeNode).Row
 
             Dim resuttable = DBLayerWI.SelectSubMaintainDefinition(m_ds, CType(currentDataRow("DEF_UID"), System.Guid))
             SubMaintainList = resuttable.DefaultView
@@ -354,7 +354,7 @@ Partial Public Class MTTreeViewModel
             AuflistungVorlagen = dt.DefaultView
 
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(MTTreeViewModel), "Fehler beim Befüllen der Excelvorlagen " & vbNewLine & ex.Message, ex)
+            ISH.LogHandler.ShowError(GetType(MTTreeViewModel), "Fehler beim Befüllen der Excelvorlagen " & vbNewLine & ex.Message, ex)
         End Try
 
     End Sub

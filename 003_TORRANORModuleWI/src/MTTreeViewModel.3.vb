@@ -1,15 +1,15 @@
 Imports System.Windows
 Imports System.Windows.Threading
-Imports TORTERIO
-Imports TORTERIO.BLL
-Imports TORTERIO.BLL.Localization
-Imports TORTERIO.Wpf.Controls.TreeGrid
+Imports ISH
+Imports ISH.BLL
+Imports ISH.BLL.Localization
+Imports ISH.Wpf.Controls.TreeGrid
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.ModuleLayers.WI
 Imports TORRANOR.Framework.Core.ModuleLayers
 Imports Microsoft.Practices.Unity
 Imports TORRANOR.Framework.Core.ModuleLayers.DocumentManagement
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 
 Partial Public Class MTTreeViewModel : Inherits ViewModelBase
 
@@ -24,7 +24,7 @@ Partial Public Class MTTreeViewModel : Inherits ViewModelBase
     ' Any failure is shown as a start error, and the tree is then not reloaded.
     Try
       ' Show dialog for MtTypes
-      Dim DlgStartOptions As FDialog = FDialog.CreateDialog(Of MTStartOptions)(CType(TORTERIOResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$START_MT"), String), m_Container)
+      Dim DlgStartOptions As FDialog = FDialog.CreateDialog(Of MTStartOptions)(CType(ISHResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$START_MT"), String), m_Container)
 
       'Ausblenden STOP MT Checkbox
       CType(DlgStartOptions.UIPart, MTStartOptions).chkStopMT.Visibility = Visibility.Collapsed
@@ -89,10 +89,10 @@ Partial Public Class MTTreeViewModel : Inherits ViewModelBase
           ' again.
           Exit While
         Else
-          MsgBox("Bitte prüfen Sie ihre Eingaben da ein Datum nicht berechnet werden konnte.", MsgBoxStyle.Exclamation, TORTERIOResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$START_MT"))
+          MsgBox("Bitte prüfen Sie ihre Eingaben da ein Datum nicht berechnet werden konnte.", MsgBoxStyle.Exclamation, ISHResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$START_MT"))
 
           'wieder neu aufrufen
-          DlgStartOptions = FDialog.CreateDialog(Of MTStartOptions)(CType(TORTERIOResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$START_MT"), String), m_Container)
+          DlgStartOptions = FDialog.CreateDialog(Of MTStartOptions)(CType(ISHResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$START_MT"), String), m_Container)
           ' A new dialog is built for the retry, but the existing view model is attached so the
           ' user's inputs survive.
           CType(DlgStartOptions.UIPart, IUIPart).ViewModel = StartOptionsVM
@@ -105,7 +105,7 @@ Partial Public Class MTTreeViewModel : Inherits ViewModelBase
       ' Command states are refreshed because the selection's open tasks may have changed.
       RaiseCanExecuteChanged()
     Catch ex As Exception
-      LogHandler.ShowError(GetType(MTTreeViewModel), CStr(TORTERIOResourceManager.SR.GetResource("TORRANOR.Modules.WI.MessageText$ERROR_START_MT")), ex)
+      LogHandler.ShowError(GetType(MTTreeViewModel), CStr(ISHResourceManager.SR.GetResource("TORRANOR.Modules.WI.MessageText$ERROR_START_MT")), ex)
     End Try
   End Sub
 
@@ -118,7 +118,7 @@ Partial Public Class MTTreeViewModel : Inherits ViewModelBase
     ' the method only reloads the tree.
     If Me.SelectedMaintains.Count = 1 Then
 
-      Dim DlgStartOptions As FDialog = FDialog.CreateDialog(Of MTStartOptions)(CType(TORTERIOResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$CLOSE_MT"), String), m_Container)
+      Dim DlgStartOptions As FDialog = FDialog.CreateDialog(Of MTStartOptions)(CType(ISHResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$CLOSE_MT"), String), m_Container)
       CType(DlgStartOptions.UIPart, IUIPart).ViewModel = m_Container.Resolve(Of MTStartOptionsViewModel)()
       CType(DlgStartOptions.UIPart, MTStartOptions).cmdOK.Content = "OK"
 
@@ -220,10 +220,10 @@ Partial Public Class MTTreeViewModel : Inherits ViewModelBase
 
           Exit While
         Else
-          MsgBox("Bitte prüfen Sie ihre Eingaben da ein Datum nicht berechnet werden konnte.", MsgBoxStyle.Exclamation, TORTERIOResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$START_MT"))
+          MsgBox("Bitte prüfen Sie ihre Eingaben da ein Datum nicht berechnet werden konnte.", MsgBoxStyle.Exclamation, ISHResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$START_MT"))
 
           'wieder neu aufrufen
-          DlgStartOptions = FDialog.CreateDialog(Of MTStartOptions)(CType(TORTERIOResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$START_MT"), String), m_Container)
+          DlgStartOptions = FDialog.CreateDialog(Of MTStartOptions)(CType(ISHResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$START_MT"), String), m_Container)
           CType(DlgStartOptions.UIPart, IUIPart).ViewModel = StartOptionsVM
 
         End If
@@ -251,7 +251,7 @@ Partial Public Class MTTreeViewModel : Inherits ViewModelBase
       ' No entry ends, so all of them are closed together. The flag passed is True unless the
       ' user chose to stop.
       If warning.Count = 0 Then
-        Dim DlgStartOptions As FDialog = FDialog.CreateDialog(Of MTStartOptions)(CType(TORTERIOResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$CLOSE_MT"), String), m_Container)
+        Dim DlgStartOptions As FDialog = FDialog.CreateDialog(Of MTStartOptions)(CType(ISHResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$CLOSE_MT"), String), m_Container)
         CType(DlgStartOptions.UIPart, IUIPart).ViewModel = m_Container.Resolve(Of MTStartOptionsViewModel)()
         CType(DlgStartOptions.UIPart, MTStartOptions).cmdOK.Content = "OK"
 
@@ -275,7 +275,7 @@ Partial Public Class MTTreeViewModel : Inherits ViewModelBase
 
       ElseIf warning.Count = SelectedMaintains.Count Then
         ' Abschließen wirklich abgeschlossen wird
-        Dim DlgStartOptions As FDialog = FDialog.CreateDialog(Of MTStartOptions)(CType(TORTERIOResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$END_MT"), String), m_Container)
+        Dim DlgStartOptions As FDialog = FDialog.CreateDialog(Of MTStartOptions)(CType(ISHResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$END_MT"), String), m_Container)
         CType(DlgStartOptions.UIPart, IUIPart).ViewModel = m_Container.Resolve(Of MTStartOptionsViewModel)()
         CType(DlgStartOptions.UIPart, MTStartOptions).cmdOK.Content = "OK"
 
@@ -297,7 +297,7 @@ Partial Public Class MTTreeViewModel : Inherits ViewModelBase
       Else
         ' If some entries end and others continue, nothing is closed. The user gets the list of
         ' entries that end.
-        MsgBox(TORTERIOResourceManager.SR.GetResource("TORRANOR.Modules.WI.MessageText$ERROR_MULTICLOSE_MT") & vbCrLf & Join(warning.ToArray, vbCrLf), MsgBoxStyle.Exclamation, TORTERIOResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$CLOSE_MT"))
+        MsgBox(ISHResourceManager.SR.GetResource("TORRANOR.Modules.WI.MessageText$ERROR_MULTICLOSE_MT") & vbCrLf & Join(warning.ToArray, vbCrLf), MsgBoxStyle.Exclamation, ISHResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$CLOSE_MT"))
       End If
 
     End If
@@ -316,7 +316,7 @@ Partial Public Class MTTreeViewModel : Inherits ViewModelBase
     Try
 
       ' Answering No leaves every task unchanged and skips the reload.
-      If MsgBox(TORTERIOResourceManager.SR.GetResource("TORRANOR.Modules.WI.MessageText$QUESTION_CLOSE_ALL_MT"), MsgBoxStyle.Question Or MsgBoxStyle.YesNo, TORTERIOResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$FINALIZE_MT")) = MsgBoxResult.No Then
+      If MsgBox(ISHResourceManager.SR.GetResource("TORRANOR.Modules.WI.MessageText$QUESTION_CLOSE_ALL_MT"), MsgBoxStyle.Question Or MsgBoxStyle.YesNo, ISHResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$FINALIZE_MT")) = MsgBoxResult.No Then
         Exit Sub
       End If
 
@@ -358,7 +358,7 @@ Partial Public Class MTTreeViewModel : Inherits ViewModelBase
       QueryMaintainNodes()
       RaiseCanExecuteChanged()
     Catch ex As Exception
-      LogHandler.ShowError(GetType(MTDefinitionsViewModel), CStr(TORTERIOResourceManager.SR.GetResource("TORRANOR.Modules.WI.MessageText$ERROR_CLOSE_MT")), ex)
+      LogHandler.ShowError(GetType(MTDefinitionsViewModel), CStr(ISHResourceManager.SR.GetResource("TORRANOR.Modules.WI.MessageText$ERROR_CLOSE_MT")), ex)
     End Try
   End Sub
 
@@ -368,7 +368,7 @@ Partial Public Class MTTreeViewModel : Inherits ViewModelBase
   Private Sub OnAbortMT(param As String)
 
     ' Only Yes aborts. The tree is reloaded only in that case.
-    If MsgBox(TORTERIOResourceManager.SR.GetResource("TORRANOR.Modules.WI.MessageText$QUESTION_ABORT_MT"), MsgBoxStyle.Question Or MsgBoxStyle.Critical Or MsgBoxStyle.YesNo, TORTERIOResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$ABORT_MT")) = MsgBoxResult.Yes Then
+    If MsgBox(ISHResourceManager.SR.GetResource("TORRANOR.Modules.WI.MessageText$QUESTION_ABORT_MT"), MsgBoxStyle.Question Or MsgBoxStyle.Critical Or MsgBoxStyle.YesNo, ISHResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$ABORT_MT")) = MsgBoxResult.Yes Then
 
       For Each MaintainNode As HierachicalDataViewTreeNode In SelectedMaintains
         Dim SelectedMaintain As DataRow = MaintainNode.Row

@@ -2,14 +2,14 @@ Imports System.Windows
 Imports TORRANOR.Framework.Core.Extension
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.ModuleLayers.WI
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports System.Xaml.Permissions
 Imports TORRANOR.Framework.Core.ViewModelBase
 Imports System.Diagnostics.CodeAnalysis
-Imports TORTERIO.BLL
-Imports TORTERIO.BLL.Localization
-Imports TORTERIO.LogHandler
-Imports TORTERIO.Wpf.Controls.TreeGrid
+Imports ISH.BLL
+Imports ISH.BLL.Localization
+Imports ISH.LogHandler
+Imports ISH.Wpf.Controls.TreeGrid
 Imports System.Windows.Controls
 
 Partial Public Class MTTreeViewModel
@@ -27,7 +27,7 @@ Partial Public Class MTTreeViewModel
             End If
 
             If SelectedMaintains IsNot Nothing AndAlso SelectedMaintains.Count > 0 Then
-                For Each node As TORTERIO.Wpf.Controls.TreeGrid.HierachicalDataViewTreeNode In SelectedMaintains
+                For Each node As ISH.Wpf.Controls.TreeGrid.HierachicalDataViewTreeNode In SelectedMaintains
 
                     Dim row As System.Data.DataRow = node.Row
 
@@ -154,7 +154,7 @@ Partial Public Class MTTreeViewModel
             End If
 
             If SelectedMaintains IsNot Nothing AndAlso SelectedMaintains.Count > 0 Then
-                For Each node As TORTERIO.Wpf.Controls.TreeGrid.HierachicalDataViewTreeNode In SelectedMaintains
+                For Each node As ISH.Wpf.Controls.TreeGrid.HierachicalDataViewTreeNode In SelectedMaintains
                     Dim row As System.Data.DataRow = node.Row
 
 
@@ -203,16 +203,16 @@ Partial Public Class MTTreeViewModel
                 ' user-defined action only when exactly one node is selected.
                 If SelectedMaintains(0)("USERDEFINED_ACTION") IsNot Nothing AndAlso Not IsDBNull(SelectedMaintains(0)("USERDEFINED_ACTION")) Then
                     If CType(SelectedMaintains(0)("USERDEFINED_ACTION"), System.Guid) = FixedGUIDs.WI_UDA_MonthMTGeneration Then
-                        Dim ModalDlg4 As FDialog = TORRANOR.Framework.Core.FDialog.CreateDialog(Of MTUdaMonthMTGen, MTUdaMonthMTGenViewModel)(TORTERIOResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$GEN_MT"), m_Container)
-                        CType(ModalDlg4.UIPart.ViewModel, MTUdaMonthMTGenViewModel).MTDefUid = CType(CType(SelectedMaintains(0), TORTERIO.Wpf.Controls.TreeGrid.HierachicalDataViewTreeNode).Row("DEF_UID"), Guid)
-                        CType(ModalDlg4.UIPart.ViewModel, MTUdaMonthMTGenViewModel).HID = CStr(CType(SelectedMaintains(0), TORTERIO.Wpf.Controls.TreeGrid.HierachicalDataViewTreeNode).Row("PIDX_HID"))
+                        Dim ModalDlg4 As FDialog = TORRANOR.Framework.Core.FDialog.CreateDialog(Of MTUdaMonthMTGen, MTUdaMonthMTGenViewModel)(ISHResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$GEN_MT"), m_Container)
+                        CType(ModalDlg4.UIPart.ViewModel, MTUdaMonthMTGenViewModel).MTDefUid = CType(CType(SelectedMaintains(0), ISH.Wpf.Controls.TreeGrid.HierachicalDataViewTreeNode).Row("DEF_UID"), Guid)
+                        CType(ModalDlg4.UIPart.ViewModel, MTUdaMonthMTGenViewModel).HID = CStr(CType(SelectedMaintains(0), ISH.Wpf.Controls.TreeGrid.HierachicalDataViewTreeNode).Row("PIDX_HID"))
                         If CType(ModalDlg4, Window).ShowDialog() Then
 
                         End If
                     End If
                 Else
 
-                    Dim ModalDlg2 As FDialog = TORRANOR.Framework.Core.FDialog.CreateDialog(Of MTStartOptions, MTStartOptionsViewModel)(TORTERIOResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$CLOSE_MT"), m_Container)
+                    Dim ModalDlg2 As FDialog = TORRANOR.Framework.Core.FDialog.CreateDialog(Of MTStartOptions, MTStartOptionsViewModel)(ISHResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$CLOSE_MT"), m_Container)
                     CType(ModalDlg2.UIPart, MTStartOptions).cmdOK.Content = "Durchführen"
                     Dim vm2 As MTStartOptionsViewModel = CType(ModalDlg2.UIPart.ViewModel, MTStartOptionsViewModel)
                     vm2.ShowDateOptions = False
@@ -228,7 +228,7 @@ Partial Public Class MTTreeViewModel
                             Exit Do
                         Else
                             MsgBox("Bitte geben Sie ein gültiges Durchführungsdatum ein.", vbInformation)
-                            ModalDlg2 = TORRANOR.Framework.Core.FDialog.CreateDialog(Of MTStartOptions, MTStartOptionsViewModel)(TORTERIOResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$CLOSE_MT"), m_Container)
+                            ModalDlg2 = TORRANOR.Framework.Core.FDialog.CreateDialog(Of MTStartOptions, MTStartOptionsViewModel)(ISHResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$CLOSE_MT"), m_Container)
                             CType(ModalDlg2.UIPart, MTStartOptions).cmdOK.Content = "Durchführen"
                             vm2 = CType(ModalDlg2.UIPart.ViewModel, MTStartOptionsViewModel)
                             vm2.ShowDateOptions = False
@@ -240,7 +240,7 @@ Partial Public Class MTTreeViewModel
                         ' All selected rows are recorded in one transaction, so a failure on
                         ' any node rolls back the rows already written for the others.
                         m_ds.BeginTransaction()
-                        For Each node As TORTERIO.Wpf.Controls.TreeGrid.HierachicalDataViewTreeNode In SelectedMaintains
+                        For Each node As ISH.Wpf.Controls.TreeGrid.HierachicalDataViewTreeNode In SelectedMaintains
                             Dim row As System.Data.DataRow = node.Row
                             ' Each performed task is inserted as a new instance and closed
                             ' immediately with the same date. The param text goes in as the
@@ -258,7 +258,7 @@ Partial Public Class MTTreeViewModel
             Catch ex As Exception
                 m_ds.RollbackTransaction()
 
-                ShowError(GetType(MTTreeViewModel), TORTERIOResourceManager.SR.GetResource("TORRANOR.Modules.WI.MessageText$ERROR_PERFORM_MT"), ex)
+                ShowError(GetType(MTTreeViewModel), ISHResourceManager.SR.GetResource("TORRANOR.Modules.WI.MessageText$ERROR_PERFORM_MT"), ex)
             End Try
         End If
         ' The tree is reloaded even after cancel or error, so the displayed rows reflect the
@@ -296,7 +296,7 @@ Partial Public Class MTTreeViewModel
             Dim ModalDlg As FDialog = TORRANOR.Framework.Core.FDialog.CreateDialog(Of EditComment)("Kommentar bearbeiten...", m_Container)
             CType(ModalDlg.UIPart, EditComment).Comment = SelectedMaintain.Item("INS_COMMENT").ToString
             If CType(ModalDlg, Window).ShowDialog() Then
-                For Each node As TORTERIO.Wpf.Controls.TreeGrid.HierachicalDataViewTreeNode In SelectedMaintains
+                For Each node As ISH.Wpf.Controls.TreeGrid.HierachicalDataViewTreeNode In SelectedMaintains
                     ' Rows with an instance get the comment on the instance. Rows without one
                     ' store it on the assignment as extended attribute EXT_COMMENT.
                     If Not IsDBNull(node.Item("INS_ID")) AndAlso node.Item("INS_ID") IsNot Nothing Then
@@ -329,7 +329,7 @@ Partial Public Class MTTreeViewModel
     Private Sub OnEditMTRemindDT(param As String)
         Try
             Dim ModalDlg As FDialog = TORRANOR.Framework.Core.FDialog.CreateDialog(Of EditMTRemindDate)("Erinnerungsdatum bearbeiten...", m_Container)
-            CType(ModalDlg.UIPart, EditMTRemindDate).dtMTRemind.SelectedDate = TORTERIO.BLL.FMCommon.FromX14Date(SelectedMaintain.Item("INS_DATEREMIND"))
+            CType(ModalDlg.UIPart, EditMTRemindDate).dtMTRemind.SelectedDate = ISH.BLL.FMCommon.FromX14Date(SelectedMaintain.Item("INS_DATEREMIND"))
             ' The picker starts at tomorrow. The check below still rejects any date before the
             ' current moment.
             CType(ModalDlg.UIPart, EditMTRemindDate).dtMTRemind.DisplayDateStart = Now.AddDays(1)
@@ -345,7 +345,7 @@ Partial Public Class MTTreeViewModel
                 Else
                     x14date = FMCommon.ToX14Date(newdt)
                     _space = newdt.ToString("dd.MM.yyyy")
-                    For Each node As TORTERIO.Wpf.Controls.TreeGrid.HierachicalDataViewTreeNode In SelectedMaintains
+                    For Each node As ISH.Wpf.Controls.TreeGrid.HierachicalDataViewTreeNode In SelectedMaintains
                         ' Rows without an instance have no reminder and are skipped.
                         If Not IsDBNull(node.Item("INS_ID")) Then
                             DBLayerWI.UpdateMaintainInstanceDateRemind(m_ds, node.Item("INS_ID"), newdt, m_AppSpace.SecurityProvider.UID)
@@ -358,7 +358,7 @@ Partial Public Class MTTreeViewModel
                     Exit While
                 End If
                 ModalDlg = TORRANOR.Framework.Core.FDialog.CreateDialog(Of EditMTRemindDate)("Erinnerungsdatum bearbeiten...", m_Container)
-                CType(ModalDlg.UIPart, EditMTRemindDate).dtMTRemind.SelectedDate = TORTERIO.BLL.FMCommon.FromX14Date(SelectedMaintain.Item("INS_DATEREMIND"))
+                CType(ModalDlg.UIPart, EditMTRemindDate).dtMTRemind.SelectedDate = ISH.BLL.FMCommon.FromX14Date(SelectedMaintain.Item("INS_DATEREMIND"))
                 CType(ModalDlg.UIPart, EditMTRemindDate).dtMTRemind.DisplayDateStart = Now.AddDays(1)
             End While
 
@@ -382,10 +382,10 @@ Partial Public Class MTTreeViewModel
     End Function
     Private Sub OnEditInstance(param As String)
         Try
-            Dim ModalDlg As FDialog = TORRANOR.Framework.Core.FDialog.CreateDialog(Of MTInstanceEdit)(TORTERIOResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$EDIT_MT_INSTANCE"), m_Container)
+            Dim ModalDlg As FDialog = TORRANOR.Framework.Core.FDialog.CreateDialog(Of MTInstanceEdit)(ISHResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$EDIT_MT_INSTANCE"), m_Container)
             CType(ModalDlg, Window).ShowDialog()
         Catch ex As Exception
-            ShowError(GetType(MTTreeViewModel), TORTERIOResourceManager.SR.GetResource("TORRANOR.Modules.WI.MessageText$ERROR_EDIT_MT_INSTANCE"), ex)
+            ShowError(GetType(MTTreeViewModel), ISHResourceManager.SR.GetResource("TORRANOR.Modules.WI.MessageText$ERROR_EDIT_MT_INSTANCE"), ex)
         End Try
     End Sub
     Private Function OnCanEditInstance(param As String) As Boolean

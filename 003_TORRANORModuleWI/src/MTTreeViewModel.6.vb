@@ -2,16 +2,16 @@ Imports ADECommon
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.ModuleLayers.WI
 Imports TORRANOR.Framework.Core.TreeNodes
-Imports TORTERIO
-Imports TORTERIO.BLL
-Imports TORTERIO.BLL.Localization
-Imports TORTERIO.BLL.Report.SQLFilter
-Imports TORTERIO.BLL.Reporting
-Imports TORTERIO.Localization
-Imports TORTERIO.PM.Runtime.ClientInterface
-Imports TORTERIO.PlugInLib
-Imports TORTERIO.UI
-Imports TORTERIO.XMLStructure
+Imports ISH
+Imports ISH.BLL
+Imports ISH.BLL.Localization
+Imports ISH.BLL.Report.SQLFilter
+Imports ISH.BLL.Reporting
+Imports ISH.Localization
+Imports ISH.PM.Runtime.ClientInterface
+Imports ISH.PlugInLib
+Imports ISH.UI
+Imports ISH.XMLStructure
 Imports GarlaRen
 Imports Microsoft.Practices.Unity
 Imports System.ComponentModel
@@ -41,7 +41,7 @@ Partial Public Class MTTreeViewModel
 			' Show, so "IM_WI" is only set while this report dialog is built and shown.
 			m_Container.RegisterInstance(Of String)("CallingModule", "IM_WI")
 
-			Dim DefLst As FDialog = FDialog.CreateDialog(Of Reports)(CStr(CType(TORTERIOResourceManager.SR, ResourceManager).GetResource("TORRANOR.Modules.WI.DialogHeader$REPORTS")),
+			Dim DefLst As FDialog = FDialog.CreateDialog(Of Reports)(CStr(CType(ISHResourceManager.SR, ResourceManager).GetResource("TORRANOR.Modules.WI.DialogHeader$REPORTS")),
 														 m_Container)
 
 			Dim rep = CType(CType(CType(DefLst.UIPart, Reports).DataContext, ReportsViewModel).ReportContent, ucReports)
@@ -145,12 +145,12 @@ Partial Public Class MTTreeViewModel
 
 				Case "Wartungsübersicht gruppiert nach Personen"
 					'SQL-Parameter für Report festlegen
-					rep.SQLParameters("@rootHids") = "(SELECT HID FROM TORTERIO_TORRANOR.PIDX WHERE (HID='" & Replace(CStr(ElementSelection.OriginalHID), "'", "''") & "'))"
+					rep.SQLParameters("@rootHids") = "(SELECT HID FROM ISH_TORRANOR.PIDX WHERE (HID='" & Replace(CStr(ElementSelection.OriginalHID), "'", "''") & "'))"
 					' The subquery strings are spliced into the report SQL, so every quote inside
 					' a HID is doubled. LEFT(HID, n), with n the length of the selected HID,
 					' matches the element itself and every HID that starts with it; with an
 					' 8-character HID, the first 8 characters of each PIDX row are compared.
-					rep.SQLParameters("@selectedHids") = "(SELECT HID FROM TORTERIO_TORRANOR.PIDX WHERE (HID='" & Replace(CStr(ElementSelection.OriginalHID), "'", "''") & "' OR LEFT(HID," & Len(m_SelectedElement.HID.ToString()) & ")='" & Replace(m_SelectedElement.HID.ToString(), "'", "''") & "'))"
+					rep.SQLParameters("@selectedHids") = "(SELECT HID FROM ISH_TORRANOR.PIDX WHERE (HID='" & Replace(CStr(ElementSelection.OriginalHID), "'", "''") & "' OR LEFT(HID," & Len(m_SelectedElement.HID.ToString()) & ")='" & Replace(m_SelectedElement.HID.ToString(), "'", "''") & "'))"
 					rep.SQLParameters("@dateFrom") = FMCommon.ToX14DateNulled(DateFrom)
 					rep.SQLParameters("@dateTo") = FMCommon.ToX14DateNulled(DateTo)
 
@@ -197,7 +197,7 @@ Partial Public Class MTTreeViewModel
 	End Function
 
 	Private Sub OnExportToExcel(param As String)
-		Dim progress = WProgress.ShowProgress(CStr(CType(TORTERIOResourceManager.SR, ResourceManager).GetResource("TORRANOR.Modules.WI.DialogHeader$EXPORT_MT_LIST_PROGRESS")))
+		Dim progress = WProgress.ShowProgress(CStr(CType(ISHResourceManager.SR, ResourceManager).GetResource("TORRANOR.Modules.WI.DialogHeader$EXPORT_MT_LIST_PROGRESS")))
 		Dim data As Tuple(Of DataTable, Dictionary(Of String, String)) = Nothing
 
 		m_TaskExportToExcel = TaskHelper(Of Object).Create(
@@ -382,7 +382,7 @@ Partial Public Class MTTreeViewModel
 		End If
 
 		' The maintenance is passed with state IN_PROGRESS and the current time.
-		Dim Maint As New TORTERIO.BLL.WIMaintain(SelectedMaintain("INS_ID"), SelectedMaintain("ASSIGN_UID"), False, SelectedMaintain("PIDX_HID"), -1, Now, WiLastInterval, BLL.FMCommon.FromX14Date(SelectedMaintain("INS_DATEMT").ToString), BLL.FMCommon.FromX14Date(SelectedMaintain("INS_DATEREMIND").ToString),
+		Dim Maint As New ISH.BLL.WIMaintain(SelectedMaintain("INS_ID"), SelectedMaintain("ASSIGN_UID"), False, SelectedMaintain("PIDX_HID"), -1, Now, WiLastInterval, BLL.FMCommon.FromX14Date(SelectedMaintain("INS_DATEMT").ToString), BLL.FMCommon.FromX14Date(SelectedMaintain("INS_DATEREMIND").ToString),
 						MTStates.IN_PROGRESS, SelectedMaintain("INS_REMINDPNR").ToString, SelectedMaintain("INS_REMINDMAIL").ToString, SelectedMaintain("INS_COMMENT").ToString)
 
 		Dim selectedElement As PIDXEntry = DataElements.SelectElement(m_ds, New HID(CType(SelectedMaintain("PIDX_HID"), String)), "")

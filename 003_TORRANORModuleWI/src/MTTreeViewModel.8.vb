@@ -53,7 +53,7 @@ Partial Public Class MTTreeViewModel
                     ' Finds assignments of the known assign types whose ID2 lies under this RKV id
                     ' but whose ID1 is outside the selected element's HID. Quotes in both values
                     ' are doubled for the SQL literal.
-                    Dim sSQL = "select * FROM [TORTERIO_torranor].PIDX_ASSIGNS WHERE XID in (" & sXID & ") AND ID1 not like '" & cPIDXHID.Replace("'", "''") & "%' AND ID2 like '" & cRkvId.Replace("'", "''") & "%'"
+                    Dim sSQL = "select * FROM [ISH_torranor].PIDX_ASSIGNS WHERE XID in (" & sXID & ") AND ID1 not like '" & cPIDXHID.Replace("'", "''") & "%' AND ID2 like '" & cRkvId.Replace("'", "''") & "%'"
                     Dim dt = m_ds.RunQuery(sSQL)
 
                     'Prüfen, ob Versorgungsobjekte an den Exportdaten dran henkt
@@ -308,7 +308,7 @@ Partial Public Class MTTreeViewModel
 
                     If dr("INS_DATEMT").ToString <> String.Empty Then
                         If curMtSate = MTStates.Open OrElse curMtSate = MTStates.FollowAfterExecution Then
-                            Dim dtMTNext = TORTERIO.BLL.FMCommon.FromX14Date(dr("INS_DATEMT"))
+                            Dim dtMTNext = ISH.BLL.FMCommon.FromX14Date(dr("INS_DATEMT"))
                             Dim intervTypeID As Integer = dr("ITYPE_ID")
                             Dim intevall As Single = dr("INTERVALL")
 
@@ -452,7 +452,7 @@ Partial Public Class MTTreeViewModel
             'Wenn Verträge ausgegeben werden sollen, das hier ausgeben
             If ExportExcelShowVertrag Then
                 'Add the columns of the table
-                Dim dtPMassign As DataTable = TORTERIO.BLL.FMProzessDokumente.GetDoc_AssignDoc(m_ds)
+                Dim dtPMassign As DataTable = ISH.BLL.FMProzessDokumente.GetDoc_AssignDoc(m_ds)
 
                 Dim dict As New Dictionary(Of String, DataRow)
 
@@ -551,7 +551,7 @@ Partial Public Class MTTreeViewModel
                 dictExportNames.Add("MappenNr", "Mappen Nr")
                 dictExportNames.Add("SapAnlagenNr", "SapAnlagen Nr")
 
-                Dim dtLiegCompact As DataTable = TORTERIO.BLL.FMLiegenschaftsLayer.GetAlleLiegenschaften(m_ds, "LIEGID")
+                Dim dtLiegCompact As DataTable = ISH.BLL.FMLiegenschaftsLayer.GetAlleLiegenschaften(m_ds, "LIEGID")
 
 
                 For Each dr In dtExport.Rows
@@ -598,22 +598,22 @@ Partial Public Class MTTreeViewModel
 
                 If Not dtExport Is Nothing AndAlso dtExport.Rows.Count > 0 Then
 
-                    Dim firmenConverter As New TORTERIO.BLL.FirmaConverter(m_ds)
+                    Dim firmenConverter As New ISH.BLL.FirmaConverter(m_ds)
                     For Each drExport In dtExport.Rows
 
                         ' The template is looked up by assign UID and by the key "hid@assign_uid",
                         ' both lower-cased.
-                        Dim dtAssignedAtvTemplate As DataTable = TORTERIO.BLL.FMAuftragsverwaltung.GetAssignedAuftrag(m_ds, "MTASSIGNUID", drExport("ASSIGN_UID").ToString.ToLower, drExport("PIDX_HID").ToString.ToLower & "@" & drExport("ASSIGN_UID").ToString.ToLower)
+                        Dim dtAssignedAtvTemplate As DataTable = ISH.BLL.FMAuftragsverwaltung.GetAssignedAuftrag(m_ds, "MTASSIGNUID", drExport("ASSIGN_UID").ToString.ToLower, drExport("PIDX_HID").ToString.ToLower & "@" & drExport("ASSIGN_UID").ToString.ToLower)
 
                         If Not dtAssignedAtvTemplate Is Nothing AndAlso dtAssignedAtvTemplate.Rows.Count > 0 Then
 
                             Dim auftragsID = dtAssignedAtvTemplate.Rows(0).Item("AuftragID").ToString
 
                             If Not String.IsNullOrWhiteSpace(auftragsID) Then
-                                Dim auftrag = TORTERIO.BLL.FMAuftragsverwaltung.GetAuftragFromID(m_ds, CInt(auftragsID))
+                                Dim auftrag = ISH.BLL.FMAuftragsverwaltung.GetAuftragFromID(m_ds, CInt(auftragsID))
                                 If Not auftrag Is Nothing Then
 
-                                    Dim dtPosOfAuftrag As DataTable = TORTERIO.BLL.FMAuftragsverwaltung.GetPositions(m_ds, auftragsID)
+                                    Dim dtPosOfAuftrag As DataTable = ISH.BLL.FMAuftragsverwaltung.GetPositions(m_ds, auftragsID)
 
                                     drExport("ATV_TEMPL_AUFTRAGSNUMMER") = auftrag("AuftragsNummer").ToString
                                     If Not dtPosOfAuftrag Is Nothing AndAlso dtPosOfAuftrag.Rows.Count > 0 Then
@@ -719,7 +719,7 @@ Partial Public Class MTTreeViewModel
             ' The error is kept on the view model and shown. The function returns Nothing in every
             ' case.
             Me.lastError = ex
-            TORTERIO.LogHandler.ShowError(GetType(MTTreeViewModel), "Fehler beim Excelexport." & ex.Message, ex)
+            ISH.LogHandler.ShowError(GetType(MTTreeViewModel), "Fehler beim Excelexport." & ex.Message, ex)
 
         End Try
         DateFrom = tmpDateFrom

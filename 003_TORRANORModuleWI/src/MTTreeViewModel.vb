@@ -1,17 +1,17 @@
 Imports TORRANOR.Framework.Core
-Imports TORTERIO
-Imports TORTERIO.BLL
-Imports TORTERIO.XMLStructure
+Imports ISH
+Imports ISH.BLL
+Imports ISH.XMLStructure
 Imports Microsoft.Practices.Prism.Events
 Imports Microsoft.Practices.Unity
-Imports TORTERIO.Wpf.Controls.TreeGrid
+Imports ISH.Wpf.Controls.TreeGrid
 Imports System.Windows
 
 Partial Public Class MTTreeViewModel
     Inherits ViewModelBase
 
 #Region "Variables"
-    Private m_RootMaintainNode As TORTERIO.Wpf.Controls.TreeGrid.TreeNode
+    Private m_RootMaintainNode As ISH.Wpf.Controls.TreeGrid.TreeNode
     Private m_MaintainList As DataView
     Private m_MaintainHistoryList As DataView
     Private m_SubMaintainList As DataView
@@ -149,11 +149,11 @@ Partial Public Class MTTreeViewModel
     ''' <summary>
     ''' Kategorienliste im Treestore
     ''' </summary>
-    Public Property RootMaintainNode() As TORTERIO.Wpf.Controls.TreeGrid.TreeNode
+    Public Property RootMaintainNode() As ISH.Wpf.Controls.TreeGrid.TreeNode
         Get
             Return m_RootMaintainNode
         End Get
-        Set(ByVal value As TORTERIO.Wpf.Controls.TreeGrid.TreeNode)
+        Set(ByVal value As ISH.Wpf.Controls.TreeGrid.TreeNode)
             m_RootMaintainNode = value
             OnPropertyChanged("RootMaintainNode")
 
@@ -846,7 +846,7 @@ Partial Public Class MTTreeViewModel
     Public Sub New(ByVal eventaggregator As IEventAggregator,
                    ByVal appSpace As ApplicationSpace,
                    ByVal container As IUnityContainer,
-                   ByVal ds As TORTERIODataSource)
+                   ByVal ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
 
         ' Shared counter over all MTTreeViewModel instances, and nothing here decrements it.

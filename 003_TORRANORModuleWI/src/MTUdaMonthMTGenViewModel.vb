@@ -2,13 +2,13 @@ Imports System.Threading
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.ModuleLayers.WI
 Imports TORRANOR.Framework.Core.UserControlModels
-Imports TORTERIO.BLL
-Imports TORTERIO.PlugInLib
+Imports ISH.BLL
+Imports ISH.PlugInLib
 Imports Microsoft.Practices.Prism.Commands
 Imports Microsoft.Practices.Prism.Events
 Imports Microsoft.Practices.Unity
 Imports System.Data.Common
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 
 ''' <summary>
 ''' Dialog model for the monthly order run: OK starts GenerateATV through TaskHelper, and
@@ -44,7 +44,7 @@ Public Class MTUdaMonthMTGenViewModel
 
 #Region "Instance"
 
-    Public Sub New(eventaggregator As IEventAggregator, appSpace As ApplicationSpace, container As IUnityContainer, ds As TORTERIODataSource)
+    Public Sub New(eventaggregator As IEventAggregator, appSpace As ApplicationSpace, container As IUnityContainer, ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
 
         ' Defaults to the first day of next month; AddMonths rolls the year, so any day in
@@ -130,14 +130,14 @@ Public Class MTUdaMonthMTGenViewModel
             sql &= "pidx_anl.NAME as NAME_ANLAGE, pidx_anl.HID as HID_ANLAGE," & vbCrLf
             sql &= "pidx_par.NAME as ParentName," & vbCrLf
             sql &= "* " & vbCrLf
-            sql &= "from [TORTERIO_TORRANOR].[fnGet_MTList_Continued](@datefrom , @dateto ,@parenthid) as mt" & vbCrLf
+            sql &= "from [ISH_TORRANOR].[fnGet_MTList_Continued](@datefrom , @dateto ,@parenthid) as mt" & vbCrLf
             sql &= "Left Join" & vbCrLf
             sql &= "(" & vbCrLf
-            sql &= vbTab & "select hid,name from TORTERIO_TORRANOR.PIDX where HID like 'lwia-%' and INTEND = 3" & vbCrLf
+            sql &= vbTab & "select hid,name from ISH_TORRANOR.PIDX where HID like 'lwia-%' and INTEND = 3" & vbCrLf
             ' A task joins a plant when its INS_HID equals the plant HID or lies below it: plant
             ' 'A' matches 'A' and 'A-2', not 'A2'.
             sql &= ") as pidx_anl on (mt.INS_HID like pidx_anl.HID + '-%' or mt.INS_HID = pidx_anl.HID)" & vbCrLf
-            sql &= "left join TORTERIO_TORRANOR.PIDX as pidx_par on TORTERIO_TORRANOR.GetHIDParent(mt.PIDX_HID)=pidx_par.HID" & vbCrLf
+            sql &= "left join ISH_TORRANOR.PIDX as pidx_par on ISH_TORRANOR.GetHIDParent(mt.PIDX_HID)=pidx_par.HID" & vbCrLf
             ' Drops tasks with no matching plant and tasks of category 'Fremdfirma'.
             sql &= "WHERE pidx_anl.hid is not null and mt.category not in ('Fremdfirma')"
 
@@ -284,7 +284,7 @@ Public Class MTUdaMonthMTGenViewModel
                 auftragMain("StatusNum") = 70
                 FMAuftragsverwaltung.SaveAuftragIgnorePM(m_ds, auftragMain, userID)
             End If
-            TORTERIO.LogHandler.ShowError(GetType(MTUdaMonthMTGenViewModel), "Fehler beim generieren der Aufträge." & vbCrLf & ex.Message, ex)
+            ISH.LogHandler.ShowError(GetType(MTUdaMonthMTGenViewModel), "Fehler beim generieren der Aufträge." & vbCrLf & ex.Message, ex)
         End Try
         Return Nothing
     End Function

@@ -1,16 +1,16 @@
-Imports TORTERIO.BLL
-Imports TORTERIO.Common
-Imports TORTERIO.PlugInLib
-Imports TORTERIO.RKVView.BLL
-Imports TORTERIO.Wpf.Controls
-Imports TORTERIO.XMLStructure
+Imports ISH.BLL
+Imports ISH.Common
+Imports ISH.PlugInLib
+Imports ISH.RKVView.BLL
+Imports ISH.Wpf.Controls
+Imports ISH.XMLStructure
 Imports System.Collections.Specialized
 Imports System.Windows
 
 
 Public Class RKVIGruppe
   Inherits System.Windows.Controls.UserControl
-  Private m_ds As TORTERIODataSource
+  Private m_ds As ISHDataSource
   Private m_UserId As Integer
   ''' <summary>
   ''' Das Datagrid mit eigenen Columns füllen.
@@ -37,7 +37,7 @@ Public Class RKVIGruppe
 
   Public Property Selectors() As ucMultiObjektLiegenschaftSelector
 
-  Public Sub New(ds As TORTERIODataSource)
+  Public Sub New(ds As ISHDataSource)
 
     ' Dieser Aufruf ist für den Designer erforderlich.
     InitializeComponent()

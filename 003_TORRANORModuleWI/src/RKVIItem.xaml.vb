@@ -1,12 +1,12 @@
-Imports TORTERIO.PlugInLib
-Imports TORTERIO.XMLStructure
+Imports ISH.PlugInLib
+Imports ISH.XMLStructure
 
 ''' <summary>
 ''' VM does not set the DataContext, so the caller must bind the grid.
 ''' </summary>
 Public Class RKVIItem
   Inherits System.Windows.Controls.UserControl
-  Private m_ds As TORTERIODataSource
+  Private m_ds As ISHDataSource
   Private m_UserId As Integer
   Private m_ViewModel As RKVIItemViewModel
   Public Property VM() As RKVIItemViewModel
@@ -18,7 +18,7 @@ Public Class RKVIItem
     End Set
   End Property
 
-  Public Sub New(ds As TORTERIODataSource)
+  Public Sub New(ds As ISHDataSource)
 
     ' Dieser Aufruf ist für den Designer erforderlich.
     InitializeComponent()

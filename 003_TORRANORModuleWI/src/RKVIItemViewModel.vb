@@ -1,7 +1,7 @@
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.ModuleLayers.RKVI
-Imports TORTERIO.PlugInLib
-Imports TORTERIO.XMLStructure
+Imports ISH.PlugInLib
+Imports ISH.XMLStructure
 ''' <summary>
 ''' Editor for an item's free-text attributes, stored as one string of NAME:VALUE entries.
 ''' </summary>
@@ -34,7 +34,7 @@ Public Class RKVIItemViewModel
     Public Sub New(eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator,
                    appSpace As ApplicationSpace,
                    container As Microsoft.Practices.Unity.IUnityContainer,
-                   ds As TORTERIODataSource)
+                   ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
 
         RegisterCommand(Of String)("CommandSaveAttributes", AddressOf OnSaveAttributes, AddressOf OnCanSaveAttributes)
@@ -44,7 +44,7 @@ Public Class RKVIItemViewModel
             Dim tAttributes As String = DBLayerRKVI.GetAttributes(m_ds, m_SelectedElement.GUID)
             Attributes = AttributesToTable(tAttributes).DefaultView
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(RKVIMerkmalViewModel), "Fehler beim Laden der Attribute!", ex)
+            ISH.LogHandler.ShowError(GetType(RKVIMerkmalViewModel), "Fehler beim Laden der Attribute!", ex)
         End Try
     End Sub
     Protected Overrides Sub OnObjectTreeSelectionChanged(e As MultiEntryCommandParameter)
@@ -115,7 +115,7 @@ Public Class RKVIItemViewModel
             LoadAttributes()
             MsgBox("Attribute gespeichert!")
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(RKVIMainViewModel), "Fehler beim Speichern der Attribute!", ex)
+            ISH.LogHandler.ShowError(GetType(RKVIMainViewModel), "Fehler beim Speichern der Attribute!", ex)
         End Try
     End Sub
     Private Function OnCanSaveAttributes(param As String) As Boolean

@@ -2,8 +2,8 @@ Imports System.Windows
 Imports System.Windows.Forms
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.ModuleLayers.RKVI
-Imports TORTERIO.PlugInLib
-Imports TORTERIO.XMLStructure
+Imports ISH.PlugInLib
+Imports ISH.XMLStructure
 Imports Microsoft.Practices.Unity
 ''' <summary>
 ''' Main view: lists versions, creates them, and assigns or removes properties for the selected
@@ -60,7 +60,7 @@ Public Class RKVIMainViewModel
     Public Sub New(eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator,
                    appSpace As ApplicationSpace,
                    container As Microsoft.Practices.Unity.IUnityContainer,
-                   ds As TORTERIODataSource)
+                   ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
 
         RegisterCommand(Of String)("CommandCreateVersion", AddressOf OnCreateVersion, AddressOf OnCanCreateVersion)
@@ -102,7 +102,7 @@ Public Class RKVIMainViewModel
             If Not tFDialog.ShowDialog Then
                 Return
             End If
-            Dim tNorm As String = CStr(TORTERIO.SessionService.Get("FLMan_SelectedNorm", Nothing))
+            Dim tNorm As String = CStr(ISH.SessionService.Get("FLMan_SelectedNorm", Nothing))
             ' MultiCreate is set to False above, so tVM.Amount is passed as the amount.
             DataElements.InsertElement(m_ds, tVM.NewHID, FixedGUIDs.RKVI_TypeID_Version, tVM.Name, tVM.Description, tVM.Comment, tVM.SerialNr, CInt(If(tVM.MultiCreate, 1, tVM.Amount)), "", m_AppSpace.SecurityProvider.UID, tNorm)
             ' Each new version also gets a "-TF" child group named Teilflächen.
@@ -111,7 +111,7 @@ Public Class RKVIMainViewModel
             ' The list reloads only after both inserts succeed.
             LoadVersions()
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(RKVIMainViewModel), "Fehler beim Erstellen der neuen Version!", ex)
+            ISH.LogHandler.ShowError(GetType(RKVIMainViewModel), "Fehler beim Erstellen der neuen Version!", ex)
         End Try
     End Sub
     Private Function OnCanCreateVersion(param As String) As Boolean
@@ -119,14 +119,14 @@ Public Class RKVIMainViewModel
     End Function
     Private Sub OnAssignLieg(param As String)
         Try
-            Dim table = TORTERIO.BLL.FMLiegenschaftsLayer.SelectLiegList(m_ds, True, PlugInManager.Instance.SecurityProvider)
-            Dim DtSpalten As TORTERIO.BLL.dtSpalten = New TORTERIO.BLL.dtSpalten()
+            Dim table = ISH.BLL.FMLiegenschaftsLayer.SelectLiegList(m_ds, True, PlugInManager.Instance.SecurityProvider)
+            Dim DtSpalten As ISH.BLL.dtSpalten = New ISH.BLL.dtSpalten()
             DtSpalten.AddNeueSpalte("colLiegID", "LIEGID", "Liegid", 80, DataGridViewAutoSizeColumnMode.None)
             DtSpalten.AddNeueSpalte("colLiegenschaft", "Wirtschaftskoerper", "NAME", 180, DataGridViewAutoSizeColumnMode.Fill)
 
-            Dim dlg = New TORTERIO.BLL.FAuswahl(m_ds, "Auswahl Liegenschaften", Nothing, "Liegenschaftsauswahl", table, DtSpalten, "LIEGID")
+            Dim dlg = New ISH.BLL.FAuswahl(m_ds, "Auswahl Liegenschaften", Nothing, "Liegenschaftsauswahl", table, DtSpalten, "LIEGID")
             dlg.Mehrfachauswahl = True
-            dlg.RueckgabeNumericOrString = TORTERIO.BLL.EnumRueckgabeNumericOrString.StringOnly
+            dlg.RueckgabeNumericOrString = ISH.BLL.EnumRueckgabeNumericOrString.StringOnly
             CType(dlg, Form).StartPosition = FormStartPosition.CenterParent
             CType(dlg, Form).ShowDialog()
             ' An empty selection, including closing the dialog, changes nothing.
@@ -160,7 +160,7 @@ Public Class RKVIMainViewModel
                 LoadLigAssigns()
             End If
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(RKVIMainViewModel), "Fehler beim Zuweisen der Liegenschaften!", ex)
+            ISH.LogHandler.ShowError(GetType(RKVIMainViewModel), "Fehler beim Zuweisen der Liegenschaften!", ex)
         End Try
     End Sub
     Private Function OnCanAssignLieg(param As String) As Boolean
@@ -170,7 +170,7 @@ Public Class RKVIMainViewModel
         Try
             LoadVersions()
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(RKVIMainViewModel), "Fehler beim Laden der Versionen!", ex)
+            ISH.LogHandler.ShowError(GetType(RKVIMainViewModel), "Fehler beim Laden der Versionen!", ex)
         End Try
     End Sub
     Private Function OnCanReloadVersions(param As String) As Boolean
@@ -188,7 +188,7 @@ Public Class RKVIMainViewModel
             ' The list reloads even when the user answers No.
             LoadLigAssigns()
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(RKVIMainViewModel), "Fehler beim Löschen der Zuweisung!", ex)
+            ISH.LogHandler.ShowError(GetType(RKVIMainViewModel), "Fehler beim Löschen der Zuweisung!", ex)
         End Try
     End Sub
     Private Function OnCanDeleteLiegAssign(param As String) As Boolean

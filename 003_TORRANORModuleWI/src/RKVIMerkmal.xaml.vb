@@ -1,12 +1,12 @@
-Imports TORTERIO.PlugInLib
-Imports TORTERIO.RKVView.BLL
-Imports TORTERIO.XMLStructure
+Imports ISH.PlugInLib
+Imports ISH.RKVView.BLL
+Imports ISH.XMLStructure
 ''' <summary>
 ''' VM does not set the DataContext; the caller must bind the control.
 ''' </summary>
 Public Class RKVIMerkmal
   Inherits System.Windows.Controls.UserControl
-  Private m_ds As TORTERIODataSource
+  Private m_ds As ISHDataSource
   Private m_UserId As Integer
   Private m_ViewModel As RKVIMerkmalViewModel
   Public Property VM() As RKVIMerkmalViewModel
@@ -18,7 +18,7 @@ Public Class RKVIMerkmal
     End Set
   End Property
 
-  Public Sub New(ds As TORTERIODataSource)
+  Public Sub New(ds As ISHDataSource)
 
     ' Dieser Aufruf ist für den Designer erforderlich.
     InitializeComponent()

@@ -1,6 +1,6 @@
 Imports System.ComponentModel
 Imports TORRANOR.Framework.Core
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 
 ''' <summary>
 ''' Editor for a characteristic: picks a usage category and then a usage, both filtered by the
@@ -69,7 +69,7 @@ Public Class RKVIMerkmalViewModel
     Public Sub New(eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator,
                    appSpace As ApplicationSpace,
                    container As Microsoft.Practices.Unity.IUnityContainer,
-                   ds As TORTERIODataSource)
+                   ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
 
         GetSetNorm()
@@ -94,7 +94,7 @@ Public Class RKVIMerkmalViewModel
             End If
             Kats.RowFilter = String.Format("FLNUTZKAT_NORM = {0}", m_Norm)
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(RKVIMerkmalViewModel), "Fehler beim Laden der Kategorien!", ex)
+            ISH.LogHandler.ShowError(GetType(RKVIMerkmalViewModel), "Fehler beim Laden der Kategorien!", ex)
         End Try
     End Sub
     Private Sub LoadNutzung()
@@ -114,7 +114,7 @@ Public Class RKVIMerkmalViewModel
                 Nutzung.RowFilter = "1=2"
             End If
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(RKVIMerkmalViewModel), "Fehler beim Laden der Nutzung!", ex)
+            ISH.LogHandler.ShowError(GetType(RKVIMerkmalViewModel), "Fehler beim Laden der Nutzung!", ex)
         End Try
     End Sub
     Public Sub FillView()
@@ -137,7 +137,7 @@ Public Class RKVIMerkmalViewModel
                 End If
             End If
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(RKVIMerkmalViewModel), "Fehler beim Laden der Nutzung!", ex)
+            ISH.LogHandler.ShowError(GetType(RKVIMerkmalViewModel), "Fehler beim Laden der Nutzung!", ex)
         End Try
     End Sub
 

@@ -1,12 +1,12 @@
 Imports TORRANOR.Framework.Core
-Imports TORTERIO.BLL
-Imports TORTERIO.PlugInLib
-Imports TORTERIO.XMLStructure
+Imports ISH.BLL
+Imports ISH.PlugInLib
+Imports ISH.XMLStructure
 Imports Microsoft.Practices.Prism.Regions
 Imports Microsoft.Practices.Unity
 Public Class RKVIVersion
   Inherits System.Windows.Controls.UserControl
-  Private m_ds As TORTERIODataSource
+  Private m_ds As ISHDataSource
   Private m_UserId As Integer
   Private m_ViewModel As RKVIVersionViewModel
   Public Property VM() As RKVIVersionViewModel
@@ -18,7 +18,7 @@ Public Class RKVIVersion
     End Set
   End Property
 
-  Public Sub New(ds As TORTERIODataSource)
+  Public Sub New(ds As ISHDataSource)
 
     ' Dieser Aufruf ist für den Designer erforderlich.
     InitializeComponent()
@@ -38,7 +38,7 @@ Public Class RKVIVersion
       ' DirectCast throw.
       Dim manager = DirectCast(RegionManager.GetRegionManager(Me), TORRANORRegionManager)
       If manager IsNot Nothing Then
-        m_ds = manager.AppSpace.UnityContainer.Resolve(Of TORTERIODataSource)()
+        m_ds = manager.AppSpace.UnityContainer.Resolve(Of ISHDataSource)()
         m_UserId = PlugInManager.Instance.SecurityProvider.CurrentUser.ID
       End If
     End If

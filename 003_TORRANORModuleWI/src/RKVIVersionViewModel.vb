@@ -1,8 +1,8 @@
 Imports System.Windows
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.ModuleLayers.RKVI
-Imports TORTERIO.PlugInLib
-Imports TORTERIO.XMLStructure
+Imports ISH.PlugInLib
+Imports ISH.XMLStructure
 Imports Microsoft.Practices.Unity
 ''' <summary>
 ''' Lists the norms and copies the selected version into a new sibling version.
@@ -25,7 +25,7 @@ Public Class RKVIVersionViewModel
     Public Sub New(eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator,
                    appSpace As ApplicationSpace,
                    container As Microsoft.Practices.Unity.IUnityContainer,
-                   ds As TORTERIODataSource)
+                   ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
 
         RegisterCommand(Of String)("CommandCopyVersion", AddressOf OnCopyVersion, AddressOf OnCanCopyVersion)
@@ -37,7 +37,7 @@ Public Class RKVIVersionViewModel
             Dim dt = m_ds.RunQuery("SELECT FLNORM_ID,FLNORM_TEXT,defaultNorm FROM T_FLNORM order by FLNORM_TEXT")
             Norm = dt.DefaultView
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(RKVIMerkmalViewModel), "Fehler beim Laden der Norm!", ex)
+            ISH.LogHandler.ShowError(GetType(RKVIMerkmalViewModel), "Fehler beim Laden der Norm!", ex)
         End Try
     End Sub
     Private Sub OnCopyVersion(param As String)
@@ -81,7 +81,7 @@ Public Class RKVIVersionViewModel
             If m_ds.HasTransaction Then
                 m_ds.RollbackTransaction()
             End If
-            TORTERIO.LogHandler.ShowError(GetType(RKVIMainViewModel), "Fehler beim Kopieren der neuen Version!", ex)
+            ISH.LogHandler.ShowError(GetType(RKVIMainViewModel), "Fehler beim Kopieren der neuen Version!", ex)
         End Try
     End Sub
     Private Function OnCanCopyVersion(param As String) As Boolean

@@ -2,7 +2,7 @@ Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.DialogModels
 Imports Microsoft.Practices.Unity
 Imports System.Windows.Controls
-Imports TORTERIO.BLL
+Imports ISH.BLL
 
 Public Partial Class ValidateSample
     Inherits UserControl

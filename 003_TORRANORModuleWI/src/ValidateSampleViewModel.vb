@@ -1,5 +1,5 @@
 Imports TORRANOR.Framework.Core
-Imports TORTERIO.BLL
+Imports ISH.BLL
 
 Public Class ValidateSampleViewModel
     Inherits ViewModelBase

@@ -1,7 +1,7 @@
 Imports System.Collections.ObjectModel
 Imports System.ComponentModel
 Imports TORRANOR.Framework.Core
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 
 Public Class WIMilestoneMatrixAssignAdapter
     Implements IMatrixAssignAdapter
@@ -13,7 +13,7 @@ Public Class WIMilestoneMatrixAssignAdapter
     Public Const RangeMatrixUid As String = "F608D8E2-2CB9-4603-98BB-03B23814D702"
 
 
-    Private m_ds As TORTERIODataSource
+    Private m_ds As ISHDataSource
     Private m_AppSpace As ApplicationSpace
     Private m_FilterComboBoxData As DataView
     Private m_FilterSelectedValue As Object
@@ -147,27 +147,27 @@ Public Class WIMilestoneMatrixAssignAdapter
 
     End Property
     Public Function GetFilterComboBoxData() As DataView
-        Return TORTERIO.BLL.FMProjektLayer.GetProjektMatrixFilter(m_ds, False).DefaultView
+        Return ISH.BLL.FMProjektLayer.GetProjektMatrixFilter(m_ds, False).DefaultView
     End Function
 
     Public Function GetItemComboBoxData() As DataView
         ' CInt(Nothing) is 0, so before a filter is chosen this asks for project 0.
-        Return TORTERIO.BLL.FMProjektLayer.GetMileStonesForMatrix(m_ds, CInt(FilterSelectedValue), False).DefaultView
+        Return ISH.BLL.FMProjektLayer.GetMileStonesForMatrix(m_ds, CInt(FilterSelectedValue), False).DefaultView
     End Function
 
-    Public Sub New(ds As TORTERIODataSource, appSpace As ApplicationSpace)
+    Public Sub New(ds As ISHDataSource, appSpace As ApplicationSpace)
         m_ds = ds
         m_AppSpace = appSpace
 
         Dim strSQL As String
-        strSQL = "select (case when INTEND > 2 then torterio_torranor.GetFullElementName(p.hid,' | ',INTEND-3) else name end) NAME, p.UID,p.HID" & vbCrLf
-        strSQL &= "from TORTERIO_torranor.pidx p " & vbCrLf
+        strSQL = "select (case when INTEND > 2 then ish_torranor.GetFullElementName(p.hid,' | ',INTEND-3) else name end) NAME, p.UID,p.HID" & vbCrLf
+        strSQL &= "from ISH_torranor.pidx p " & vbCrLf
         strSQL &= "inner join" & vbCrLf
         strSQL &= "(" & vbCrLf
         strSQL &= vbTab & "select  HID " & vbCrLf
-        strSQL &= vbTab & "from torterio_torranor.SEC_ASSIGN sec" & vbCrLf
-        strSQL &= vbTab & "left join torterio_torranor.pidx ptempl on sec.Id1 = lower(ptempl.UID)" & vbCrLf
-        strSQL &= vbTab & "left join TORTERIO_torranor.APPSPACES app on sec.Id2 = lower(app.APPSPACE_UID)" & vbCrLf
+        strSQL &= vbTab & "from ish_torranor.SEC_ASSIGN sec" & vbCrLf
+        strSQL &= vbTab & "left join ish_torranor.pidx ptempl on sec.Id1 = lower(ptempl.UID)" & vbCrLf
+        strSQL &= vbTab & "left join ISH_torranor.APPSPACES app on sec.Id2 = lower(app.APPSPACE_UID)" & vbCrLf
         strSQL &= vbTab & "where sec.XID=7 and Id2 = @appspace" & vbCrLf
         ' Keeps every element whose HID starts with the HID of an element assigned to the
         ' application space, which includes that element itself.
@@ -230,8 +230,8 @@ Public Class WIMilestoneMatrixAssignAdapter
         MatrixData = dtMatrixDef
     End Sub
 
-    Private Function SelectMatrixData(ds As TORTERIODataSource, typeUid As Guid, projectID As Integer) As DataTable
-        Dim strSQL As String = "SELECT * FROM TORTERIO_TORRANOR.MATRIX_DATA WHERE ASSIGN_TYPE_UID=@typeuid and FILTER_VALUE=@fvalue"
+    Private Function SelectMatrixData(ds As ISHDataSource, typeUid As Guid, projectID As Integer) As DataTable
+        Dim strSQL As String = "SELECT * FROM ISH_TORRANOR.MATRIX_DATA WHERE ASSIGN_TYPE_UID=@typeuid and FILTER_VALUE=@fvalue"
         Return ds.RunQuery(strSQL,
                 ds.GetNewParameter("@typeuid", AssignTypeUid),
                 ds.GetNewParameter("@fvalue", projectID))
@@ -278,7 +278,7 @@ Public Class WIMilestoneMatrixAssignAdapter
         params(0).Direction = ParameterDirection.InputOutput
         params(0).DbType = DbType.Guid
 
-        m_ds.ExcecuteProcedure("torterio_torranor.spInsertUpdateMatrixData", params.ToArray)
+        m_ds.ExcecuteProcedure("ish_torranor.spInsertUpdateMatrixData", params.ToArray)
         If Not IsDBNull(params(0).Value) Then
             Return CType(params(0).Value, Guid)
         Else

@@ -6,16 +6,16 @@ Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.Events
 Imports System.Windows.Input
 Imports Microsoft.Practices.Prism.Commands
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Drawing
 Imports MahApps.Metro.Controls
-Imports TORTERIO.PlugInLib
-Imports TORTERIO.BLL.DRARALIO
-Imports TORTERIO.BLL.Reporting
+Imports ISH.PlugInLib
+Imports ISH.BLL.DRARALIO
+Imports ISH.BLL.Reporting
 Imports System.IO
-Imports TORTERIO.QRCode
+Imports ISH.QRCode
 Imports TORRANOR.Framework.Core.ModuleLayers.WI
 Imports System.Windows.Threading
 Imports TORRANORRegions = TORRANOR.Framework.Core.Regions
@@ -32,9 +32,9 @@ Public Class WIModule
     Private m_Regionmanager As IRegionManager
     Private m_Registry As IRegionViewRegistry
     Private m_EventAggregator As IEventAggregator
-    Private m_ds As TORTERIODataSource
+    Private m_ds As ISHDataSource
 
-    Private m_TempImageFolder As String = Path.Combine(TORTERIO.PlugInLib.PlugInManager.AppDataPath, "Reports\TempPfeilerImage\")
+    Private m_TempImageFolder As String = Path.Combine(ISH.PlugInLib.PlugInManager.AppDataPath, "Reports\TempPfeilerImage\")
 
     Private m_ShowResponsiblesCommand As DelegateCommand(Of Object)
     Private m_ShowMaintainCommand As DelegateCommand(Of Object)
@@ -64,7 +64,7 @@ Public Class WIModule
     ''' All dependencies come from Unity. Commands are created here, so toolbar buttons can register
     ''' them whenever the toolbar region appears.
     ''' </summary>
-    Public Sub New(ByVal container As IUnityContainer, ByVal appsSpace As ApplicationSpace, ByVal regionmanager As IRegionManager, ByVal registry As IRegionViewRegistry, ByVal eventaggregator As IEventAggregator, ByVal ds As TORTERIODataSource)
+    Public Sub New(ByVal container As IUnityContainer, ByVal appsSpace As ApplicationSpace, ByVal regionmanager As IRegionManager, ByVal registry As IRegionViewRegistry, ByVal eventaggregator As IEventAggregator, ByVal ds As ISHDataSource)
         m_Container = container
         m_AppsSpace = appsSpace
         m_Regionmanager = regionmanager
@@ -107,7 +107,7 @@ Public Class WIModule
         If (PlugInManager.Instance Is Nothing OrElse Infrastructure.AppSpaces Is Nothing) Then Return
         If (Not Infrastructure.AppSpaces.Count > 0) Then Return
         If (MaintenanceSearchProvider.Instance Is Nothing) Then
-            MaintenanceSearchProvider.Instance = New MaintenanceSearchProvider(TORTERIO.XMLStructure.XMLProject.ActiveProject.DefaultDataSource)
+            MaintenanceSearchProvider.Instance = New MaintenanceSearchProvider(ISH.XMLStructure.XMLProject.ActiveProject.DefaultDataSource)
             Call PlugInManager.Instance.SearchProviders.Add(MaintenanceSearchProvider.Instance.Id, MaintenanceSearchProvider.Instance)
         End If
     End Sub
@@ -354,12 +354,12 @@ Public Class WIModule
                                         ' from the instance's planned due date (INS_DATEMT), not
                                         ' from the processed date. A late close therefore does not
                                         ' shift the schedule, unless the caller supplies DateLast.
-                                        Dim dtLast = If(param.DateLast.HasValue, param.DateLast.Value, TORTERIO.BLL.FMCommon.FromX14Date(drMT("INS_DATEMT")))
+                                        Dim dtLast = If(param.DateLast.HasValue, param.DateLast.Value, ISH.BLL.FMCommon.FromX14Date(drMT("INS_DATEMT")))
                                         Dim dtNextMT = If(param.DateMT.HasValue, param.DateMT.Value, DBLayerWI.CalculateNextDate(m_ds, iCircle, itype, dtLast, "", ""))
                                         ' The new reminder is the old reminder date moved forward
                                         ' by one interval. The 14-day rule used on start is not
                                         ' applied here.
-                                        Dim dtRemind = If(param.DateRemind.HasValue, CType(param.DateRemind.Value, Date?), DBLayerWI.CalculateNextDate(m_ds, iCircle, itype, TORTERIO.BLL.FMCommon.FromX14Date(drMT("INS_DATEREMIND")), "", ""))
+                                        Dim dtRemind = If(param.DateRemind.HasValue, CType(param.DateRemind.Value, Date?), DBLayerWI.CalculateNextDate(m_ds, iCircle, itype, ISH.BLL.FMCommon.FromX14Date(drMT("INS_DATEREMIND")), "", ""))
 
                                         Dim dtProcessed As DateTime = If(param.DateProcessed.HasValue, param.DateProcessed.Value, Now)
                                         ' The current instance is closed before the follow-up is
@@ -399,9 +399,9 @@ Public Class WIModule
                                         dvWork = New DataView(dtHist, "INS_STATE = 90", "INS_DATESTART DESC", DataViewRowState.CurrentRows)
                                     End If
                                     If (dvWork IsNot Nothing AndAlso dvWork.Count > 0) Then
-                                        param.DateProcessed = TORTERIO.BLL.FMCommon.FromX14Date(dvWork(0)("INS_DATEPROCESSED").ToString())
+                                        param.DateProcessed = ISH.BLL.FMCommon.FromX14Date(dvWork(0)("INS_DATEPROCESSED").ToString())
                                     ElseIf (Not IsDBNull(aryRes(0)("INS_ID"))) Then
-                                        param.DateProcessed = TORTERIO.BLL.FMCommon.FromX14Date(aryRes(0)("INS_DATELAST").ToString())
+                                        param.DateProcessed = ISH.BLL.FMCommon.FromX14Date(aryRes(0)("INS_DATELAST").ToString())
                                     End If
                                 End If
                             End If
@@ -409,7 +409,7 @@ Public Class WIModule
                     End If
             End Select
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(WIModule), "OnCommandExecuted", ex)
+            ISH.LogHandler.LogError(GetType(WIModule), "OnCommandExecuted", ex)
         End Try
     End Sub
 
@@ -444,7 +444,7 @@ Public Class WIModule
                         e.Reasons.Add("Element hat aktive Wartungen.")
                     End If
                 Next
-            Catch ex As Exception : TORTERIO.LogHandler.ShowError(GetType(WIModule), "Fehler beim auswerten der Löschberechtigung.", ex)
+            Catch ex As Exception : ISH.LogHandler.ShowError(GetType(WIModule), "Fehler beim auswerten der Löschberechtigung.", ex)
             End Try
         ElseIf (e.CommandName Like "WI_Request*") Then
             Try
@@ -482,7 +482,7 @@ Public Class WIModule
                         End If
                     End If
                 End If
-            Catch ex As Exception : TORTERIO.LogHandler.ShowError(GetType(WIModule), "Fehler beim auswerten der Wartungsberechtigung.", ex)
+            Catch ex As Exception : ISH.LogHandler.ShowError(GetType(WIModule), "Fehler beim auswerten der Wartungsberechtigung.", ex)
             End Try
         End If
     End Sub
@@ -533,7 +533,7 @@ Public Class WIModule
             dlg.Height = 600
             dlg.Width = 1024
             dlg.ShowDialog()
-        Catch ex As Exception : TORTERIO.LogHandler.ShowError(GetType(WIModule), "Fehler beim Anzeigen der Definitionen." + vbCrLf + ex.Message, ex)
+        Catch ex As Exception : ISH.LogHandler.ShowError(GetType(WIModule), "Fehler beim Anzeigen der Definitionen." + vbCrLf + ex.Message, ex)
         End Try
     End Sub
 
@@ -543,15 +543,15 @@ Public Class WIModule
             ' value is cleared again while the reports dialog is still open.
             m_Container.RegisterInstance(Of String)("CallingModule", "WI")
             Dim dlg = FDialog.CreateDialog(Of TORRANOR.Framework.Core.Reports)("Berichte Wartung / Instandhaltung", m_Container)
-            AddHandler CType(CType(CType(dlg.UIPart, TORRANOR.Framework.Core.Reports).DataContext, ReportsViewModel).ReportContent, TORTERIO.BLL.Reporting.ucReports).UpdateReportDataSetEvent, AddressOf UpdateReportDataSet
+            AddHandler CType(CType(CType(dlg.UIPart, TORRANOR.Framework.Core.Reports).DataContext, ReportsViewModel).ReportContent, ISH.BLL.Reporting.ucReports).UpdateReportDataSetEvent, AddressOf UpdateReportDataSet
             dlg.Show()
 
             m_Container.RegisterInstance(Of String)("CallingModule", String.Empty)
-        Catch ex As Exception : TORTERIO.LogHandler.ShowError(GetType(WIModule), "Fehler beim öffnen der Berichte.", ex)
+        Catch ex As Exception : ISH.LogHandler.ShowError(GetType(WIModule), "Fehler beim öffnen der Berichte.", ex)
         End Try
     End Sub
 
-    Private Sub UpdateReportDataSet(ByVal sender As Object, ByVal e As TORTERIO.BLL.Reporting.UpdateReportDataSetEventArgs)
+    Private Sub UpdateReportDataSet(ByVal sender As Object, ByVal e As ISH.BLL.Reporting.UpdateReportDataSetEventArgs)
         Try
             Dim reportname As String = IO.Path.GetFileNameWithoutExtension(e.ReportName)
             ' The temporary image folder is deleted and recreated on every report data update, so
@@ -577,7 +577,7 @@ Public Class WIModule
                 If Not reportname.ToLower.EndsWith("nurhid") Then
                     RKVViewQRLink = DataSettings.SelectSetting(m_ds, "WI", "REPORT_RKVVIEWWEB_URL", m_AppsSpace.Id)
                     ' The module setting takes priority. The web layer URL is only the fallback.
-                    If String.IsNullOrEmpty(RKVViewQRLink) Then RKVViewQRLink = TORTERIO.BLL.FMWebLayer.GetRKVViewWebURL(m_ds)
+                    If String.IsNullOrEmpty(RKVViewQRLink) Then RKVViewQRLink = ISH.BLL.FMWebLayer.GetRKVViewWebURL(m_ds)
                     If (RKVViewQRLink = "") Then
                         MsgBox("Der Link für RKV-View Web wurde nicht gefunden.", MsgBoxStyle.Information)
                     ElseIf (Not RKVViewQRLink.Trim.EndsWith("/")) Then
@@ -630,7 +630,7 @@ Public Class WIModule
             ' Help is shown relative to the first open Windows Forms form. If none is open, the
             ' call throws and the error is shown.
             PlugInManager.ShowHelp(CType(System.Windows.Forms.Application.OpenForms.Item(0), System.Windows.Forms.Control), m_AppsSpace.HelpLink)
-        Catch ex As Exception : TORTERIO.LogHandler.ShowError(GetType(WIModule), "Fehler beim öffnen der Hilfe.", ex)
+        Catch ex As Exception : ISH.LogHandler.ShowError(GetType(WIModule), "Fehler beim öffnen der Hilfe.", ex)
         End Try
     End Sub
 
@@ -709,7 +709,7 @@ Select New With {
                     End If
                 Next
             End If
-        Catch ex As Exception : TORTERIO.LogHandler.ShowError(GetType(WIModule), "Fehler beim auswerten des ADE-Feldes.", ex)
+        Catch ex As Exception : ISH.LogHandler.ShowError(GetType(WIModule), "Fehler beim auswerten des ADE-Feldes.", ex)
         End Try
 
     End Sub

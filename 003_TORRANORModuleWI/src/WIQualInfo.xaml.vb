@@ -1,4 +1,4 @@
-Imports TORTERIO.Wpf.Controls
+Imports ISH.Wpf.Controls
 Imports TORRANOR.Framework.Core
 ''' <summary>
 ''' Dialog view whose grid lists the Qualifications of its data context.

@@ -1,7 +1,7 @@
 Imports TORRANOR.Framework.Core
 Imports Microsoft.Practices.Prism.Commands
 Imports System.Data.SqlClient
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports TORRANOR.Framework.Core.ModuleLayers.WI
 Imports Microsoft.Practices.Prism.Events
 Imports Microsoft.Practices.Unity
@@ -40,7 +40,7 @@ Public Class WIQualInfoViewModel
 #End Region
 
 
-  Public Sub New(eventaggregator As IEventAggregator, appSpace As ApplicationSpace, container As IUnityContainer, ds As TORTERIODataSource)
+  Public Sub New(eventaggregator As IEventAggregator, appSpace As ApplicationSpace, container As IUnityContainer, ds As ISHDataSource)
     MyBase.New(eventaggregator, appSpace, container, ds)
     Me.m_CommandClose = New DelegateCommand(Of String)(AddressOf OnClose)
 

@@ -5,15 +5,15 @@ Imports Microsoft.Practices.Unity
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.ModuleLayers.WI
 
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 
-Imports TORTERIO.BLL
+Imports ISH.BLL
 
 Public Class WIQualificationViewModel
     Inherits DialogViewModel
 
 #Region " Constructor"
-    Public Sub New(ByVal eventaggregator As IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As IUnityContainer, ByVal ds As TORTERIODataSource)
+    Public Sub New(ByVal eventaggregator As IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As IUnityContainer, ByVal ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
         ' Commands are created after loading. The RowChanged handler is attached only after the
         ' table is filled, so filling it never reaches the still-unset command fields.

@@ -94,7 +94,7 @@ Public Class ucAuftragTemplateAssignViewModel
 
 #Region "Constructor"
 
-    Public Sub New(eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, appSpace As ApplicationSpace, container As Microsoft.Practices.Unity.IUnityContainer, ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource)
+    Public Sub New(eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, appSpace As ApplicationSpace, container As Microsoft.Practices.Unity.IUnityContainer, ByVal ds As ISH.XMLStructure.ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
         m_CommandSelectTemplateATV = New Microsoft.Practices.Prism.Commands.DelegateCommand(Of Object)(AddressOf OnAssignAuftrag, AddressOf OnCanAssignAuftrag)
         m_CommandRemoveTemplateATV = New Microsoft.Practices.Prism.Commands.DelegateCommand(Of Object)(AddressOf OnRemoveAuftrag, AddressOf OnCanRemoveAuftrag)
@@ -129,13 +129,13 @@ Public Class ucAuftragTemplateAssignViewModel
             ' In VB a Nothing string compares equal to String.Empty, so unset IDs also take
             ' the else branch.
             If AssignHID <> String.Empty AndAlso AssignUID <> String.Empty Then
-                dt = TORTERIO.BLL.FMAuftragsverwaltung.GetAssignedAuftrag(m_ds, "MTASSIGNUID", AssignUID, AssignHID & "@" & AssignUID)
+                dt = ISH.BLL.FMAuftragsverwaltung.GetAssignedAuftrag(m_ds, "MTASSIGNUID", AssignUID, AssignHID & "@" & AssignUID)
                 If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
                     ' Only the first assigned work order is used.
                     auftragID = dt.Rows(0)("AuftragID")
-                    SelectedTemplateAuftrag = TORTERIO.BLL.FMAuftragsverwaltung.GetAuftragFromID(m_ds, auftragID)
-                    Dim positionen As DataTable = TORTERIO.BLL.FMAuftragsverwaltung.GetPositions(m_ds, auftragID.ToString)
-                    Dim TabelleEinheiten As DataTable = TORTERIO.BLL.FMAuftragsverwaltung.GetEinheiten(m_ds)
+                    SelectedTemplateAuftrag = ISH.BLL.FMAuftragsverwaltung.GetAuftragFromID(m_ds, auftragID)
+                    Dim positionen As DataTable = ISH.BLL.FMAuftragsverwaltung.GetPositions(m_ds, auftragID.ToString)
+                    Dim TabelleEinheiten As DataTable = ISH.BLL.FMAuftragsverwaltung.GetEinheiten(m_ds)
 
                     If positionen IsNot Nothing Then
                         positionen.Columns.Add("EinheitText", GetType(String))
@@ -177,7 +177,7 @@ Public Class ucAuftragTemplateAssignViewModel
             m_CommandRemoveTemplateATV.RaiseCanExecuteChanged()
             m_CommandSelectTemplateATV.RaiseCanExecuteChanged()
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(ucVertragAssignView), "Fehler beim Laden der Verträge. " & ex.Message, ex)
+            ISH.LogHandler.ShowError(GetType(ucVertragAssignView), "Fehler beim Laden der Verträge. " & ex.Message, ex)
         End Try
     End Sub
 
@@ -190,7 +190,7 @@ Public Class ucAuftragTemplateAssignViewModel
 
     Public Sub Row_DoubleClick()
         If m_SelectedTemplateAuftrag IsNot Nothing Then
-            TORTERIO.PlugInLib.PlugInManager.PluginSwitch.SwitchPluginProzessDokumente(m_SelectedTemplateAuftrag("AutoID"))
+            ISH.PlugInLib.PlugInManager.PluginSwitch.SwitchPluginProzessDokumente(m_SelectedTemplateAuftrag("AutoID"))
         End If
     End Sub
 
@@ -204,27 +204,27 @@ Public Class ucAuftragTemplateAssignViewModel
 
     Private Sub OnAssignAuftrag(param As Object)
         Try
-            Dim columns As New TORTERIO.BLL.dtSpalten
+            Dim columns As New ISH.BLL.dtSpalten
             columns.AddNeueSpalte("colAuftragsnummer", "Auftragsnummer", "sort", 120, System.Windows.Forms.DataGridViewAutoSizeColumnMode.None)
             columns.AddNeueSpalte("colAuftragsKurztitel", "Auftragstitel", "kurztitel", 200, System.Windows.Forms.DataGridViewAutoSizeColumnMode.Fill)
             columns.AddNeueSpalte("colAuftragsnrIntern", "Auftragsnummer-Intern", "auftragsnummer", 100, System.Windows.Forms.DataGridViewAutoSizeColumnMode.None)
             columns.AddNeueSpalte("colAuftragsnrintern", "Nummer-Intern", "NummerIntern", 100, System.Windows.Forms.DataGridViewAutoSizeColumnMode.None)
 
-            Dim auftrage As DataTable = TORTERIO.BLL.FMAuftragsverwaltung.GetAuftragAndPositionsForSelection(m_ds, True)
+            Dim auftrage As DataTable = ISH.BLL.FMAuftragsverwaltung.GetAuftragAndPositionsForSelection(m_ds, True)
             ' The dialog returns the value of the "id" column as AuswahlID, and this value is
             ' the one that gets assigned.
-            Dim AuswahlAuftrag As New TORTERIO.BLL.FAuswahl(m_ds, "Auswahl Auftrag", Nothing, "Auftragsauswahl", auftrage, columns, "id")
+            Dim AuswahlAuftrag As New ISH.BLL.FAuswahl(m_ds, "Auswahl Auftrag", Nothing, "Auftragsauswahl", auftrage, columns, "id")
             AuswahlAuftrag.ShowButtonZuweisungEntfernen = True
             AuswahlAuftrag.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent
             AuswahlAuftrag.Icon = Nothing
             If AuswahlAuftrag.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
-                TORTERIO.BLL.FMAuftragsverwaltung.AssignHID(m_ds, AuswahlAuftrag.AuswahlID, AssignHID & "@" & AssignUID, "MTASSIGNUID", AssignUID)
+                ISH.BLL.FMAuftragsverwaltung.AssignHID(m_ds, AuswahlAuftrag.AuswahlID, AssignHID & "@" & AssignUID, "MTASSIGNUID", AssignUID)
                 ' Reload so the positions, standard times and command states match the new
                 ' assignment.
                 LoadTemplateAuftrag()
             End If
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(ucAuftragTemplateAssignViewModel), "Fehler beim zuweisen des Vorlageauftrages.", ex)
+            ISH.LogHandler.ShowError(GetType(ucAuftragTemplateAssignViewModel), "Fehler beim zuweisen des Vorlageauftrages.", ex)
         End Try
 
     End Sub
@@ -238,7 +238,7 @@ Public Class ucAuftragTemplateAssignViewModel
 
             If MsgBox("Wollen Sie die Zuweisung zu dem Vorlageauftrag wirklich löschen?", vbQuestion + vbYesNo, "Zuweisung löschen...") = vbYes Then
                 ' The assignment is deleted by the ID of the selected work order row.
-                TORTERIO.BLL.FMAuftragsverwaltung.DeleteAssignedHID(m_ds, SelectedTemplateAuftrag.Item("ID"), AssignHID & "@" & AssignUID, "MTASSIGNUID", AssignUID)
+                ISH.BLL.FMAuftragsverwaltung.DeleteAssignedHID(m_ds, SelectedTemplateAuftrag.Item("ID"), AssignHID & "@" & AssignUID, "MTASSIGNUID", AssignUID)
                 ' Cleared before reloading, because a failed reload only logs and would
                 ' otherwise leave the removed template selected.
                 SelectedTemplateAuftrag = Nothing
@@ -246,7 +246,7 @@ Public Class ucAuftragTemplateAssignViewModel
             End If
 
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(ucAuftragTemplateAssignViewModel), "Fehler beim lösen des Vorlageauftrages.", ex)
+            ISH.LogHandler.ShowError(GetType(ucAuftragTemplateAssignViewModel), "Fehler beim lösen des Vorlageauftrages.", ex)
         End Try
     End Sub
 

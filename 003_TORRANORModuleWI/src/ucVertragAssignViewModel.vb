@@ -5,17 +5,17 @@ Imports Microsoft.Practices.Unity
 Imports Microsoft.Practices.Prism.Commands
 
 
-Imports TORTERIO
-Imports TORTERIO.XMLStructure
-Imports TORTERIO.PlugInLib
-Imports TORTERIO.BLL
+Imports ISH
+Imports ISH.XMLStructure
+Imports ISH.PlugInLib
+Imports ISH.BLL
 Imports GarlaRen
 Imports TORRANOR.Framework.Core
 
 Public Class ucVertragAssignViewModel
     Inherits ViewModelBase
 
-    Public Sub New(ByVal eventaggregator As IEventAggregator, ByVal appSpace As TORRANOR.Framework.Core.ApplicationSpace, ByVal container As IUnityContainer, ByVal ds As TORTERIODataSource)
+    Public Sub New(ByVal eventaggregator As IEventAggregator, ByVal appSpace As TORRANOR.Framework.Core.ApplicationSpace, ByVal container As IUnityContainer, ByVal ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
 
         m_CommandAssignExistingDoc = New DelegateCommand(Of Object)(AddressOf OnAssignDoc, AddressOf OnCanAssignDoc)

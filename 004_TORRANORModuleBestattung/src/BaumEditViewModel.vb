@@ -1,5 +1,5 @@
 Imports System.ComponentModel
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports Microsoft.Practices.Prism.Commands
 
 ''' <summary>
@@ -8,7 +8,7 @@ Imports Microsoft.Practices.Prism.Commands
 Public Class BaumEditViewModel
     Implements INotifyPropertyChanged
 
-    Private m_ds As TORTERIODataSource
+    Private m_ds As ISHDataSource
     Private m_CommandSave As DelegateCommand(Of Object)
     Public ReadOnly Property CommandSave As DelegateCommand(Of Object)
         Get
@@ -71,7 +71,7 @@ Public Class BaumEditViewModel
         End Set
     End Property
 
-    Public Sub New(ds As TORTERIODataSource, Baeume As Dictionary(Of String, String))
+    Public Sub New(ds As ISHDataSource, Baeume As Dictionary(Of String, String))
         Me.m_ds = ds
         Me.Baeume = Baeume
 

@@ -1,17 +1,17 @@
 Imports System.Drawing
 Imports System.Windows
-Imports TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects
-Imports TORTERIO.TORTERIO2DEngine.TORTERIODocuments.ISHGDocument
-Imports TORTERIO.XMLStructure.XMLDocument
-Imports TORTERIO.XMLStructure
+Imports ISH.ISH2DEngine.ISHGraphObjects
+Imports ISH.ISH2DEngine.ISHDocuments.ISHGDocument
+Imports ISH.XMLStructure.XMLDocument
+Imports ISH.XMLStructure
 
-Imports TORTERIO.PlugInLib
-Imports TORTERIO.TORTERIO2DEngine.TORTERIODocuments
+Imports ISH.PlugInLib
+Imports ISH.ISH2DEngine.ISHDocuments
 Imports System.Drawing.Drawing2D
-Imports TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjectsTools
+Imports ISH.ISH2DEngine.ISHGraphObjectsTools
 Imports System.Security.Cryptography
 Imports TORRANOR.Framework.Core
-Imports TORTERIO.XMLStructure.XMLDocument.XMLDoc
+Imports ISH.XMLStructure.XMLDocument.XMLDoc
 Imports Microsoft.Practices.Prism.Modularity
 Imports TORRANOR.Framework.Core.Events
 Imports Microsoft.Practices.Prism.Commands
@@ -21,8 +21,8 @@ Imports Microsoft.Practices.Unity
 Imports System.ComponentModel
 Imports System.Windows.Forms
 Imports System.Reflection
-Imports TORTERIO.BLL.Reporting
-Imports TORTERIO.Iori
+Imports ISH.BLL.Reporting
+Imports ISH.Iori
 Imports <xmlns:ns="TORRANOR">
 
 
@@ -42,7 +42,7 @@ Public Class BestattungModule
  ''' them.
  ''' </summary>
  Public Shared m_DataProvider As BestDataProvider
- Public Shared m_ds As TORTERIODataSource
+ Public Shared m_ds As ISHDataSource
  Public Shared m_PManager As PlugInManager
 
  Private m_ShowReportsCommand As DelegateCommand(Of Object)
@@ -55,7 +55,7 @@ Public Class BestattungModule
  Private m_Main As BestMain
 
  Public Sub New(ByVal container As IUnityContainer, ByVal appSpace As ApplicationSpace, ByVal regionmanager As IRegionManager _
-               , ByVal registry As IRegionViewRegistry, ByVal eventaggregator As IEventAggregator, ByVal ds As TORTERIODataSource)
+               , ByVal registry As IRegionViewRegistry, ByVal eventaggregator As IEventAggregator, ByVal ds As ISHDataSource)
    m_Container = container
    m_AppSpace = appSpace
    m_Regionmanager = regionmanager
@@ -206,7 +206,7 @@ Public Class BestattungModule
  Private Sub ExternalDraw(ByVal sender As Object, ByVal e As ExternalDrawObjectsEventArgs)
    If e.OverlayDrawMode = ISHGDocument.OverlayDrawModeEnum.Normal Then
      ' A missing session value converts to False.
-     Dim printMode As Boolean = CBool(TORTERIO.SessionService.Get("RKVView_Print_WindowOpen"))
+     Dim printMode As Boolean = CBool(ISH.SessionService.Get("RKVView_Print_WindowOpen"))
      If Zuweisungen.ShowGrave IsNot Nothing AndAlso Zuweisungen.ShowGrave.Selected Then
        ' The selected ShowGrave is filled black only while the print window is open.
        If printMode Then
@@ -271,7 +271,7 @@ Public Class BestattungModule
      End If
      m_Container.RegisterInstance(Of String)("CallingModule", String.Empty)
    Catch ex As Exception
-     TORTERIO.LogHandler.ShowError(GetType(BestattungModule), "Fehler beim Öffnen der Berichte.", ex)
+     ISH.LogHandler.ShowError(GetType(BestattungModule), "Fehler beim Öffnen der Berichte.", ex)
    End Try
  End Sub
 
@@ -280,7 +280,7 @@ Public Class BestattungModule
 
      ' All updates share one transaction; any exception rolls back every row changed so far.
      m_ds.BeginTransaction()
-     Dim sql As String = "SELECT * FROM TORTERIO_TORRANOR.OT_BEST_PERSONS WHERE ISNULL(Bestattungsdatum,'')<>''"
+     Dim sql As String = "SELECT * FROM ISH_TORRANOR.OT_BEST_PERSONS WHERE ISNULL(Bestattungsdatum,'')<>''"
      Dim dat As System.Data.DataTable = m_ds.RunQuery(sql)
      dat.Columns.Add("BESTDATE", GetType(DateTime))
 
@@ -301,14 +301,14 @@ Public Class BestattungModule
      For Each drv As System.Data.DataRowView In dv
        ' Quotes are doubled because the value goes into a DataTable.Select filter expression.
        For Each dr As System.Data.DataRow In dt_ass.Select("ID1='" & drv("HID").ToString.Replace("'", "''") & "'")
-         Dim DATE_FROM As String = TORTERIO.BLL.FMCommon.ToX14Date(CDate(drv("BESTDATE")))
+         Dim DATE_FROM As String = ISH.BLL.FMCommon.ToX14Date(CDate(drv("BESTDATE")))
          Dim DATE_TO As String = ""
 
          Dim strId As String = dr("ID2").ToString
          Dim dtGraves As System.Data.DataTable = TORRANOR.Framework.Core.ModuleLayers.Best.DBlayerBest.SelectPersonForGrab(m_ds, "'" & strId & "'", AssignTypes.Bestatteter)
          ' Matches every assignment whose ID2 starts with the same 22 characters, skipping STATE
          ' 30 and rows without DATE_TO.
-         dtGraves = m_ds.RunQuery("SELECT distinct DATE_TO FROM TORTERIO_TORRANOR.PIDX_ASSIGNS WHERE ID2 like '" & Left(strId, 22).Replace("'", "''") & "%' AND (STATE<>30 OR STATE IS NULL) AND DATE_TO IS NOT NULL")
+         dtGraves = m_ds.RunQuery("SELECT distinct DATE_TO FROM ISH_TORRANOR.PIDX_ASSIGNS WHERE ID2 like '" & Left(strId, 22).Replace("'", "''") & "%' AND (STATE<>30 OR STATE IS NULL) AND DATE_TO IS NOT NULL")
          For Each drGrave As System.Data.DataRow In dtGraves.Rows
            ' DATE_TO starts empty, so the first non-null value wins and the loop keeps the
            ' greatest one.
@@ -325,14 +325,14 @@ Public Class BestattungModule
            End If
          End If
          ' DATE_FROM is overwritten with the burial date as well as DATE_TO.
-         m_ds.ExcecuteNonQuery("UPDATE TORTERIO_TORRANOR.PIDX_ASSIGNS SET DATE_TO = '" & DATE_TO.Replace("'", "''") & "', DATE_FROM = '" & DATE_FROM & "' WHERE ID = " & dr("ID"))
+         m_ds.ExcecuteNonQuery("UPDATE ISH_TORRANOR.PIDX_ASSIGNS SET DATE_TO = '" & DATE_TO.Replace("'", "''") & "', DATE_FROM = '" & DATE_FROM & "' WHERE ID = " & dr("ID"))
        Next
      Next
      m_ds.CommitTransaction()
      MsgBox("Fertig!")
    Catch ex As Exception
      m_ds.RollbackTransaction()
-     TORTERIO.LogHandler.ShowError(GetType(BestattungModule), ex.ToString(), ex)
+     ISH.LogHandler.ShowError(GetType(BestattungModule), ex.ToString(), ex)
    End Try
  End Sub
 
@@ -354,7 +354,7 @@ Public Class BestattungModule
  Private Shared Sub tsbConvertToGrab_Click(ByVal sender As Object, ByVal e As EventArgs)
    ' GRAEBER is created first because GRAB and GRABBEREICH name it as their parent layer.
    If Not CurrentXMLDoc.GraphDoc.LayerManager.AllLayers.ContainsKey("GRAEBER") Then
-     CurrentXMLDoc.GraphDoc.LayerManager.AddLayer("GRAEBER", "TORTERIO").Color = Color.FromArgb(128, 248, 80, 58)
+     CurrentXMLDoc.GraphDoc.LayerManager.AddLayer("GRAEBER", "ISH").Color = Color.FromArgb(128, 248, 80, 58)
    End If
    If Not CurrentXMLDoc.GraphDoc.LayerManager.AllLayers.ContainsKey("GRAB") Then
      CurrentXMLDoc.GraphDoc.LayerManager.AddLayer("GRAB", "GRAEBER").Color = Color.FromArgb(58, 0, 192, 0)
@@ -372,7 +372,7 @@ Public Class BestattungModule
      ob.AcadHandle = "MAN_" & Guid.NewGuid().ToString()
      ob.LayerName = "GRAB"
      ob.IsReadonly = True
-     CType(ob.AttachedObjects, TORTERIOGraphNode).ThemeStr = "GRAB"
+     CType(ob.AttachedObjects, ISHGraphNode).ThemeStr = "GRAB"
      ob.RKVId = dlg.RKVID
      ' The area row is written before the document is saved, and the new grave is then published
      ' to the data provider.

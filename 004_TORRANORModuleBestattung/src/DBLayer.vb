@@ -1,9 +1,9 @@
 Imports System.Data.Common
 Imports TORRANOR.Framework.Core
-Imports TORTERIO.XMLStructure
-Imports TORTERIO.BLL
-Imports TORTERIO.PlugInLib
-Imports TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects
+Imports ISH.XMLStructure
+Imports ISH.BLL
+Imports ISH.PlugInLib
+Imports ISH.ISH2DEngine.ISHGraphObjects
 
 ''' <summary>
 ''' Shared data-access methods for the burial module: persons, assignments to graves, tree quality,
@@ -14,7 +14,7 @@ Public Class DBLayer
     Public Const PersonPrefix = "BEST-"
     Public Shared PersonTypeID As Guid = New Guid("55db4d3d-4db5-490f-bb7f-d7c50f485260")
 #Region "Person"
-    Public Shared Function SelectPersons(ds As TORTERIODataSource) As DataTable
+    Public Shared Function SelectPersons(ds As ISHDataSource) As DataTable
         Return DataElements.SelectRootElements(ds, PersonTypeID)
     End Function
 
@@ -22,7 +22,7 @@ Public Class DBLayer
     ''' When no row matches, the returned view is an uncommitted AddNew row with only PNR filled. It
     ''' joins the table only once the caller ends the edit.
     ''' </summary>
-    Public Shared Function SelectEditPerson(ds As TORTERIODataSource, PNR As String) As DataRowView
+    Public Shared Function SelectEditPerson(ds As ISHDataSource, PNR As String) As DataRowView
         Dim sql = "SELECT * FROM @schema.OT_BEST_PERSONS WHERE PNR=@pnr"
         Dim tbl = ds.RunQuery(Data.PrepareSql(sql), New DbParameter() {ds.GetNewParameter("@pnr", PNR)})
         If tbl.Rows.Count > 0 Then
@@ -34,7 +34,7 @@ Public Class DBLayer
         End If
     End Function
 
-    Public Shared Sub SavePerson(ds As TORTERIODataSource, PersonRow As DataRow)
+    Public Shared Sub SavePerson(ds As ISHDataSource, PersonRow As DataRow)
         Dim sql = ""
         ' A row without ID has never been saved and is inserted into PIDX with HID_TYPEID 1 and
         ' STATE 10. Any other row only gets its name and change stamp updated.
@@ -63,7 +63,7 @@ Public Class DBLayer
         Call FMPerson.SaveBestattungFMSPerson(ds, PersonRow)
     End Sub
 
-    Public Shared Sub DeletePerson(ds As TORTERIODataSource, Person As DataRow, userId As Integer)
+    Public Shared Sub DeletePerson(ds As ISHDataSource, Person As DataRow, userId As Integer)
 
         ' Deletion runs only when HID1 is set; otherwise the call does nothing.
         If Not IsDBNull(Person.Item("HID1")) Then
@@ -78,10 +78,10 @@ Public Class DBLayer
         End If
     End Sub
 
-    Public Shared Function SelectNewPersonRow(ds As TORTERIODataSource, Person As PIDXEntry) As DataRowView
+    Public Shared Function SelectNewPersonRow(ds As ISHDataSource, Person As PIDXEntry) As DataRowView
         ' TOP 0 fetches only the column layout of the joined tables. AcceptChanges marks the new
         ' row Unchanged, so later edits are the only changes tracked.
-        Dim tblPerson = ds.RunQuery(Data.PrepareSql("SELECT TOP 0 * FROM @schema.OT_BEST_PERSONS AS OT INNER JOIN TORTERIO_TORRANOR.PIDX as PIDX ON PIDX.UID=OT.UID"))
+        Dim tblPerson = ds.RunQuery(Data.PrepareSql("SELECT TOP 0 * FROM @schema.OT_BEST_PERSONS AS OT INNER JOIN ISH_TORRANOR.PIDX as PIDX ON PIDX.UID=OT.UID"))
         Dim rowPerson = tblPerson.NewRow
         rowPerson.Item("UID") = Person.GUID
         rowPerson.Item("HID") = Person.HID.ToString
@@ -101,7 +101,7 @@ Public Class DBLayer
 #End Region
 
 #Region "Zuweisungen"
-    Public Shared Function SelectZuweisungen(ds As TORTERIODataSource, Person As String, Optional AssignType As Guid? = Nothing) As DataTable
+    Public Shared Function SelectZuweisungen(ds As ISHDataSource, Person As String, Optional AssignType As Guid? = Nothing) As DataTable
         Dim queryDate = FMCommon.ToX14DateNulled(Now)
         Dim sql As String = "SELECT asg.*,"
         ' When the ID matches a grave plot, the plot columns win over the grave columns;
@@ -122,7 +122,7 @@ Public Class DBLayer
     End Function
 
 
-    Public Shared Function SelectAllZuweisungen(ds As TORTERIODataSource, Optional AssignType As Guid? = Nothing) As DataTable
+    Public Shared Function SelectAllZuweisungen(ds As ISHDataSource, Optional AssignType As Guid? = Nothing) As DataTable
         Dim queryDate = FMCommon.ToX14DateNulled(Now)
         ' Only persons of this module are selected, since their ID1 carries the "BEST-" prefix.
         Dim sql As String = "SELECT * FROM @schema.PIDX_ASSIGNS WHERE ID1 like 'BEST-%' AND (STATE<>30 OR STATE IS NULL) " & If(Not AssignType.HasValue, "ORDER BY XID", "AND XID='" & AssignType.ToString & "'")
@@ -132,17 +132,17 @@ Public Class DBLayer
     ''' <summary>
     ''' Returns the number of assignments, not a flag; 0 means none.
     ''' </summary>
-    Public Shared Function HasZuweisungen(ds As TORTERIODataSource, Person As String, Optional AssignType As Guid? = Nothing) As Integer
+    Public Shared Function HasZuweisungen(ds As ISHDataSource, Person As String, Optional AssignType As Guid? = Nothing) As Integer
         Return SelectZuweisungen(ds, Person, AssignType).Rows.Count
     End Function
 
-    Public Shared Function HasGrabZuweisungen(ds As TORTERIODataSource, Grab As String) As Boolean
+    Public Shared Function HasGrabZuweisungen(ds As ISHDataSource, Grab As String) As Boolean
         Dim queryDate = FMCommon.ToX14DateNulled(Now)
         Dim sql As String = "SELECT * FROM @schema.PIDX_ASSIGNS WHERE ID2=@id2 AND (STATE<>30 OR STATE IS NULL)"
         Return ds.RunQuery(Data.PrepareSql(sql), New DbParameter() {ds.GetNewParameter("@id2", If(Grab, ""))}).Rows.Count > 0
     End Function
 
-    Public Shared Function ExistsZuweisung(ds As TORTERIODataSource, Person As String, Grab As String, AssignType As Guid) As Boolean
+    Public Shared Function ExistsZuweisung(ds As ISHDataSource, Person As String, Grab As String, AssignType As Guid) As Boolean
         Dim queryDate = FMCommon.ToX14DateNulled(Now)
         Dim sql As String = "SELECT COUNT(*) FROM @schema.PIDX_ASSIGNS WHERE ID1=@id1 AND ID2=@id2 AND XID=@xid AND (STATE<>30 OR STATE IS NULL)"
         Dim listParams As New List(Of DbParameter)
@@ -154,7 +154,7 @@ Public Class DBLayer
         Return ds.GetValue(Data.PrepareSql(sql), listParams.ToArray())
     End Function
 
-    Public Shared Sub InsertZuweisung(ds As TORTERIODataSource, AssignType As Guid, Id1 As String, Id2 As String,
+    Public Shared Sub InsertZuweisung(ds As ISHDataSource, AssignType As Guid, Id1 As String, Id2 As String,
                                       Optional DateFrom As DateTime? = Nothing, Optional DateTo As DateTime? = Nothing)
         Dim sql As String = "INSERT INTO @schema.PIDX_ASSIGNS (XID,ID1,ID2,DATE_FROM,DATE_TO) VALUES (@xid,@id1,@id2,@datefrom,@dateto)"
         sql = Data.PrepareSql(sql)
@@ -169,7 +169,7 @@ Public Class DBLayer
     End Sub
 
     'EDIT BESTATTUNG
-    Public Shared Function SelectAssignedGraves(ds As TORTERIODataSource) As String
+    Public Shared Function SelectAssignedGraves(ds As ISHDataSource) As String
         Dim tblGraves As DataTable
         Dim queryDate = FMCommon.ToX14DateNulled(Now)
         ' Builds a quoted, comma-separated list for use inside an IN clause. Example: IDs A and B
@@ -183,7 +183,7 @@ Public Class DBLayer
         result = result.TrimEnd(",")
         Return result
     End Function
-    Public Shared Function SelectAssignedGravesTable(ds As TORTERIODataSource) As DataTable
+    Public Shared Function SelectAssignedGravesTable(ds As ISHDataSource) As DataTable
         Dim tblGraves As DataTable
         Dim queryDate = FMCommon.ToX14DateNulled(Now)
         ' AssignKey is "xid_id2_flag" in lower case. The flag is '1' when DATE_TO is set and
@@ -197,7 +197,7 @@ Public Class DBLayer
 											THEN '1'
 										ELSE '0'
 										END AS AssignKey
-								FROM TORTERIO_TORRANOR.PIDX_ASSIGNS
+								FROM ISH_TORRANOR.PIDX_ASSIGNS
 								WHERE XID IN ('00000000-0000-0000-0009-000000000040', '00000000-0000-0000-0009-000000000050', '00000000-0000-0000-0009-000000000060')
 									AND (
 										STATE <> 30
@@ -207,7 +207,7 @@ Public Class DBLayer
         Return tblGraves
     End Function
 
-    Public Shared Function SelectBaumQualitaeten(ds As TORTERIODataSource, BaumIDs As String()) As DataTable
+    Public Shared Function SelectBaumQualitaeten(ds As ISHDataSource, BaumIDs As String()) As DataTable
         Dim tblBaeume As DataTable
         ' Single quotes in the IDs are doubled because the IDs are placed in the SQL text, not
         ' passed as parameters.
@@ -216,7 +216,7 @@ Public Class DBLayer
         Return tblBaeume
     End Function
 
-    Public Shared Sub UpdateBaumQualitaeten(ds As TORTERIODataSource, Baeume As Dictionary(Of String, String), Qualitaet As String)
+    Public Shared Sub UpdateBaumQualitaeten(ds As ISHDataSource, Baeume As Dictionary(Of String, String), Qualitaet As String)
         Dim tblBaeume As DataTable
         ' Which trees already exist is read before the update, so the loop below inserts only the
         ' keys that had no row at all. Existing rows are updated in one statement; missing ones
@@ -233,7 +233,7 @@ Public Class DBLayer
         Next
     End Sub
 
-    Public Shared Sub UpdateBaumQualitaeten(ds As TORTERIODataSource, BaumList As DataTable)
+    Public Shared Sub UpdateBaumQualitaeten(ds As ISHDataSource, BaumList As DataTable)
         For Each row In BaumList.Rows
             Dim sql = ""
             ' GetValue returning Nothing means no row for this RKVID, so the row is inserted;
@@ -252,7 +252,7 @@ Public Class DBLayer
     End Sub
 
     'BASISMODUL
-    Public Shared Sub GetAssigns(ds As TORTERIODataSource, AssignType As Guid, Person As DataRowView)
+    Public Shared Sub GetAssigns(ds As ISHDataSource, AssignType As Guid, Person As DataRowView)
         Dim arttext = ""
         ' The type is chosen by the last two characters of the GUID text. Only the suffixes 40,
         ' 50, 60 and 80 map to a target column.
@@ -281,11 +281,11 @@ Public Class DBLayer
         End If
     End Sub
 
-    Public Shared Function SelectAllAssigns(ds As TORTERIODataSource) As DataTable
+    Public Shared Function SelectAllAssigns(ds As ISHDataSource) As DataTable
         Dim queryDate = FMCommon.ToX14DateNulled(Now)
         Dim sql As String = "SELECT pers.hid,asg.*,grab.nummer" & vbNewLine
-        sql += "from TORTERIO_TORRANOR.OT_BEST_PERSONS as pers" & vbNewLine
-        sql += "left join TORTERIO_TORRANOR.PIDX_ASSIGNS as asg on pers.hid = asg.id1 " & vbNewLine
+        sql += "from ISH_TORRANOR.OT_BEST_PERSONS as pers" & vbNewLine
+        sql += "left join ISH_TORRANOR.PIDX_ASSIGNS as asg on pers.hid = asg.id1 " & vbNewLine
         sql += "left join RKV.QRR_GRAB as grab on asg.id2 = grab.rkv_id" & vbNewLine
         ' Requiring asg.ID drops persons without an assignment, so the left join acts like an
         ' inner join.
@@ -293,7 +293,7 @@ Public Class DBLayer
         Return ds.RunQuery(sql)
     End Function
 
-    Public Shared Function SelectGrabArt(ds As TORTERIODataSource, RKV_ID As String) As String
+    Public Shared Function SelectGrabArt(ds As ISHDataSource, RKV_ID As String) As String
         ' A null RKV_ID is sent as an empty string. A missing grave gives String.Empty.
         Dim grabArt = ds.GetValue("SELECT Art FROM RKV.QRR_GRAB WHERE RKV_ID = @rkvid", New DbParameter() {ds.GetNewParameter("@rkvid", If(RKV_ID, ""))})
 
@@ -305,7 +305,7 @@ Public Class DBLayer
 
     End Function
 
-    Public Shared Sub InsertIntoT_ITEMS_AREA(ds As TORTERIODataSource, Item As ISHGBase)
+    Public Shared Sub InsertIntoT_ITEMS_AREA(ds As ISHDataSource, Item As ISHGBase)
         Dim sql As String = "INSERT INTO T_ITEMS_AREA (GEWERK_ID,CONFIG_ID,RKV_ID,DWG_NAME,HANDLE,LAYERNAME,UPDATE_DATE,UPDATE_TIME,UPDATE_USER,END_DATE,AREA_X1,AREA_X2,AREA_Y1,AREA_Y2,ATTRIBUTES,AREA,FMS_EDIT,RKV_EDIT)" & vbNewLine
         sql += "VALUES (@gewid,@confid,@rkvid,@dwgname,@handle,@layer,@updt,@upti,@upus,@enddt,@arx1,@arx2,@ary1,@ary2,@attr,@area,@fmsedit,@rkvedit)"
 
@@ -333,13 +333,13 @@ Public Class DBLayer
         ds.ExcecuteNonQuery(sql, listParams.ToArray())
     End Sub
 
-    Public Shared Sub DeleteFromT_ITEMS_AREA(ds As TORTERIODataSource, Item As ISHGBase)
+    Public Shared Sub DeleteFromT_ITEMS_AREA(ds As ISHDataSource, Item As ISHGBase)
         Dim sql As String = "DELETE FROM T_ITEMS_AREA WHERE RKV_ID=@rkvid"
         ' Every row with this RKV_ID is removed, whatever its handle.
         ds.RunQuery(sql, New DbParameter() {ds.GetNewParameter("@rkvid", If(Item.RKVId, ""))})
     End Sub
 
-    Public Shared Function SelectNextGraveID(ds As TORTERIODataSource, LiegID As String, BerID As String) As Integer
+    Public Shared Function SelectNextGraveID(ds As ISHDataSource, LiegID As String, BerID As String) As Integer
         ' The next number is the highest numeric three-character suffix among manual (HANDLE
         ' 'MAN%') RKV_IDs starting with "LiegID-BerID", plus one, or 1 when none match. Example:
         ' prefix "L-B" with "L-B-007" and "L-B-012" gives 13. The last three characters of every
@@ -350,7 +350,7 @@ Public Class DBLayer
         Return nextID
     End Function
 
-    Public Shared Function IsGraveIDFree(ds As TORTERIODataSource, RKVID As String) As Boolean
+    Public Shared Function IsGraveIDFree(ds As ISHDataSource, RKVID As String) As Boolean
         Dim sql = "SELECT Count(*) FROM T_ITEMS_AREA WHERE HANDLE like 'MAN%' and RKV_ID = @rkvid"
         ' Only rows with a manual handle count, so an ID used by other handles is still reported
         ' free.
@@ -360,11 +360,11 @@ Public Class DBLayer
 #End Region
 
 #Region "Report"
-    Public Shared Function SelectReportDataRechnung(ds As TORTERIODataSource, HID As String) As DataTable
-        Return ds.RunQuery("SELECT * FROM [TORTERIO_TORRANOR].[QRR_BEST_RECHNUNG_Albezo] WHERE HID = @hid", New DbParameter() {ds.GetNewParameter("@hid", HID)})
+    Public Shared Function SelectReportDataRechnung(ds As ISHDataSource, HID As String) As DataTable
+        Return ds.RunQuery("SELECT * FROM [ISH_TORRANOR].[QRR_BEST_RECHNUNG_Albezo] WHERE HID = @hid", New DbParameter() {ds.GetNewParameter("@hid", HID)})
     End Function
 
-    Public Shared Function SelectReportDataBrief(ds As TORTERIODataSource, HID As String, IsKunde As String) As DataTable
+    Public Shared Function SelectReportDataBrief(ds As ISHDataSource, HID As String, IsKunde As String) As DataTable
         Dim sql As String
         ' IsKunde is converted to Boolean, so it must hold a value such as "True" or "False". The
         ' customer branch can return several rows; the other branch returns at most one.
@@ -383,8 +383,8 @@ Public Class DBLayer
 "	bestattete.Sterbedatum," & vbNewLine &
 "	bestattete.RKVID" & vbNewLine &
 ",	grab.NUMMER" & vbNewLine &
-"FROM torterio_torranor.OT_BEST_PERSONS kunden" & vbNewLine &
-"LEFT JOIN torterio_torranor.ot_best_persons Bestattete ON kunden.rkvid = Bestattete.rkvid" & vbNewLine &
+"FROM ish_torranor.OT_BEST_PERSONS kunden" & vbNewLine &
+"LEFT JOIN ish_torranor.ot_best_persons Bestattete ON kunden.rkvid = Bestattete.rkvid" & vbNewLine &
 "	AND Bestattete.perstype = '00000000-0000-0000-0009-000000000060'" & vbNewLine &
 "left join RKV.QRR_GRAB grab on grab.RKV_ID = bestattete.rkvid" & vbNewLine &
 "WHERE kunden.perstype = '00000000-0000-0000-0009-000000000040'" & vbNewLine &
@@ -403,12 +403,12 @@ Public Class DBLayer
 								,bestattete.FNAM as BEST_FNAM
 								,bestattete.Sterbedatum
 								,bestattete.RKVID
-								from TORTERIO_TORRANOR.OT_BEST_PERSONS kunden 
-								left join torterio_torranor.pidx_assigns ass on ass.id1 = kunden.hid and perstype = '00000000-0000-0000-0009-000000000040'
+								from ISH_TORRANOR.OT_BEST_PERSONS kunden 
+								left join ish_torranor.pidx_assigns ass on ass.id1 = kunden.hid and perstype = '00000000-0000-0000-0009-000000000040'
 								left join 
-								(select verstorbene.*, ass2.id2, ass2.DATE_FROM, ass2.DATE_TO from torterio_torranor.ot_best_persons verstorbene left join TORTERIO_TORRANOR.PIDX_ASSIGNS ass2 on verstorbene.hid = ass2.id1 where PersType = '00000000-0000-0000-0009-000000000060') as bestattete
+								(select verstorbene.*, ass2.id2, ass2.DATE_FROM, ass2.DATE_TO from ish_torranor.ot_best_persons verstorbene left join ISH_TORRANOR.PIDX_ASSIGNS ass2 on verstorbene.hid = ass2.id1 where PersType = '00000000-0000-0000-0009-000000000060') as bestattete
 								on bestattete.id2 = ass.id2
-								left join TORTERIO_TORRANOR.LOOKUP_VALUES as best_art on bestattete.BEST_ART = best_art.LOOKUPID
+								left join ISH_TORRANOR.LOOKUP_VALUES as best_art on bestattete.BEST_ART = best_art.LOOKUPID
 								where bestattete.HID = @HID"
         End Select
         Return ds.RunQuery(sql, New DbParameter() {ds.GetNewParameter("@HID", HID)})
@@ -416,39 +416,39 @@ Public Class DBLayer
 #End Region
 
 #Region "Rechnung"
-    Public Shared Function GetBestatter(ds As TORTERIODataSource) As DataTable
-        Dim sql = "SELECT * FROM TORTERIO_TORRANOR.OT_BEST_Bestatter"
+    Public Shared Function GetBestatter(ds As ISHDataSource) As DataTable
+        Dim sql = "SELECT * FROM ISH_TORRANOR.OT_BEST_Bestatter"
         Dim result = ds.RunQuery(sql)
         Return result
     End Function
 
-    Public Shared Function GetTodesfaelle(ds As TORTERIODataSource) As DataTable
-        Dim sql = "SELECT * FROM TORTERIO_TORRANOR.OT_BEST_Todesfaelle order by Jahr"
+    Public Shared Function GetTodesfaelle(ds As ISHDataSource) As DataTable
+        Dim sql = "SELECT * FROM ISH_TORRANOR.OT_BEST_Todesfaelle order by Jahr"
         Dim result = ds.RunQuery(sql)
         Return result
     End Function
 
-    Public Shared Function GetBestatterPreise(ds As TORTERIODataSource) As DataTable
+    Public Shared Function GetBestatterPreise(ds As ISHDataSource) As DataTable
         ' The left join keeps prices whose grave type has no lookup entry.
-        Dim sql = "SELECT * FROM TORTERIO_TORRANOR.OT_BEST_Bestatter_Preise preis left JOIN [TORTERIO_TORRANOR].[LOOKUP_VALUES] lid on lid.LOOKUPID = preis.grabart"
+        Dim sql = "SELECT * FROM ISH_TORRANOR.OT_BEST_Bestatter_Preise preis left JOIN [ISH_TORRANOR].[LOOKUP_VALUES] lid on lid.LOOKUPID = preis.grabart"
         Dim result = ds.RunQuery(sql)
         Return result
     End Function
 
-    Public Shared Function GetGrabArten(ds As TORTERIODataSource) As DataTable
-        Dim sql = "SELECT * FROM [TORTERIO_TORRANOR].[LOOKUP_VALUES] where name = 'BEST_ART'"
+    Public Shared Function GetGrabArten(ds As ISHDataSource) As DataTable
+        Dim sql = "SELECT * FROM [ISH_TORRANOR].[LOOKUP_VALUES] where name = 'BEST_ART'"
         Dim result = ds.RunQuery(sql)
         Return result
     End Function
 
 
-    Public Shared Sub SaveBestatter(ds As TORTERIODataSource, bestatters As List(Of EditBestatterViewModel.Bestatter))
+    Public Shared Sub SaveBestatter(ds As ISHDataSource, bestatters As List(Of EditBestatterViewModel.Bestatter))
         ' All undertakers and their prices are written in one transaction; any failure rolls back
         ' the whole list and rethrows.
         ds.BeginTransaction()
         Try
             For Each bestatter In bestatters
-                Dim uptQuery = New InsertUpateManager(ds, "TORTERIO_TORRANOR.OT_BEST_Bestatter")
+                Dim uptQuery = New InsertUpateManager(ds, "ISH_TORRANOR.OT_BEST_Bestatter")
                 uptQuery.AddDataParameter("Ansprechpartner", bestatter.Name)
                 uptQuery.AddDataParameter("PLZ", bestatter.PLZ)
                 uptQuery.AddDataParameter("Ort", bestatter.Ort)
@@ -463,10 +463,10 @@ Public Class DBLayer
                 End If
 
                 'PREISE
-                ds.RunQuery("DELETE FROM TORTERIO_TORRANOR.OT_BEST_Bestatter_Preise WHERE BESTATTER = @bestatter", New DbParameter() {ds.GetNewParameter("@bestatter", bestatter.ID)})
+                ds.RunQuery("DELETE FROM ISH_TORRANOR.OT_BEST_Bestatter_Preise WHERE BESTATTER = @bestatter", New DbParameter() {ds.GetNewParameter("@bestatter", bestatter.ID)})
 
                 For Each preis In bestatter.Preise
-                    Dim uptQuery2 = New InsertUpateManager(ds, "TORTERIO_TORRANOR.OT_BEST_Bestatter_Preise")
+                    Dim uptQuery2 = New InsertUpateManager(ds, "ISH_TORRANOR.OT_BEST_Bestatter_Preise")
                     uptQuery2.AddDataParameter("Bestatter", bestatter.ID)
                     uptQuery2.AddDataParameter("grabart", preis.GrabArtID)
                     ' A price without a value is stored as 0.
@@ -481,11 +481,11 @@ Public Class DBLayer
         End Try
     End Sub
 
-    Public Shared Sub SaveTodesfaelle(ds As TORTERIODataSource, rows As DataTable)
+    Public Shared Sub SaveTodesfaelle(ds As ISHDataSource, rows As DataTable)
         ds.BeginTransaction()
         Try
             For Each row In rows.Rows
-                Dim uptQuery = New InsertUpateManager(ds, "TORTERIO_TORRANOR.OT_BEST_Todesfaelle")
+                Dim uptQuery = New InsertUpateManager(ds, "ISH_TORRANOR.OT_BEST_Todesfaelle")
                 uptQuery.AddDataParameter("Anzahl", row("Anzahl"))
                 uptQuery.AddDataParameter("Jahr", row("Jahr"))
                 ' A row without ID is new and is inserted; the others are updated by ID.

@@ -2,7 +2,7 @@ Imports System.ComponentModel
 Imports System.Windows
 Imports System.Windows.Controls
 Imports TORRANOR.Framework.Core
-Imports TORTERIO
+Imports ISH
 
 Public Class EditBestatter
     Inherits DialogUIPart
@@ -29,7 +29,7 @@ Public Class EditBestatterViewModel
 
     Implements INotifyPropertyChanged
 
-    Public ds As TORTERIO.XMLStructure.TORTERIODataSource
+    Public ds As ISH.XMLStructure.ISHDataSource
     Public Property Bestatters As New List(Of Bestatter)
     ''' <summary>
     ''' Shared across all instances, so every dialog sees the grave types from the most recent Init,

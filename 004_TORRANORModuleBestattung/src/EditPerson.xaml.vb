@@ -4,8 +4,8 @@ Imports System.Data
 Imports TORRANOR.Framework.Core
 Imports System.Windows
 Imports System.Windows.Controls
-Imports TORTERIO.XMLStructure
-Imports TORTERIO.PropertyService
+Imports ISH.XMLStructure
+Imports ISH.PropertyService
 
 Public Class EditPerson
 
@@ -37,7 +37,7 @@ Public Class EditPerson
         FillBestatter()
 
         'Hauptmenu laden
-        Dim BlacklistedReports() As String = TORTERIO.PropertyService.Get(Of String)("RKVView.Bestattung.BlacklistedReports", String.Empty).Split(","c)
+        Dim BlacklistedReports() As String = ISH.PropertyService.Get(Of String)("RKVView.Bestattung.BlacklistedReports", String.Empty).Split(","c)
         ' Except also drops duplicates; a blacklist entry that is not one of these names has no
         ' effect.
         Dim WhitelistedReports As List(Of String) = PossibleReports.Except(BlacklistedReports).ToList()

@@ -1,6 +1,6 @@
 Imports System.Windows.Data
 Imports System.Globalization
-Imports TORTERIO.BLL
+Imports ISH.BLL
 Imports TORRANOR.Framework.Core.ModuleLayers.Best
 
 

@@ -1,13 +1,13 @@
 Imports TORRANOR.Framework.Core
 Imports System.Windows
 Imports System.Windows.Controls
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 
 Public Class Laufzeit
     Dim m_Id1 As String
     Dim m_Id2 As String
     Dim m_AssignType As Guid
-    Dim m_ds As TORTERIODataSource
+    Dim m_ds As ISHDataSource
 
     Public Property Years As Integer
     Public Property DateFrom As Date?
@@ -27,7 +27,7 @@ Public Class Laufzeit
         End Set
     End Property
 
-    Public Sub New(Id1 As String, Id2 As String, AssignType As Guid, ds As TORTERIODataSource)
+    Public Sub New(Id1 As String, Id2 As String, AssignType As Guid, ds As ISHDataSource)
 
         MyBase.New()
         InitializeComponent()

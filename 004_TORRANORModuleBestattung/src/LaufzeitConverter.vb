@@ -1,5 +1,5 @@
 Imports System.Windows.Data
-Imports TORTERIO.BLL
+Imports ISH.BLL
 Imports TORRANOR.Framework.Core.ModuleLayers.Best
 
 ''' <summary>

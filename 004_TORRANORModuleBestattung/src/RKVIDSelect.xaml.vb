@@ -1,6 +1,6 @@
 Imports System.Windows
-Imports TORTERIO.XMLStructure
-Imports TORTERIO.BLL
+Imports ISH.XMLStructure
+Imports ISH.BLL
 Imports Microsoft.Windows.Controls
 
 Public Class RKVIDSelect
@@ -15,9 +15,9 @@ Public Class RKVIDSelect
         End Set
     End Property
 
-    Private m_ds As TORTERIODataSource
+    Private m_ds As ISHDataSource
 
-    Public Sub New(ByVal ds As TORTERIODataSource)
+    Public Sub New(ByVal ds As ISHDataSource)
 
         InitializeComponent()
 

@@ -92,7 +92,7 @@ Partial Public Class ATListTab
     ''' Load failures are shown to the user and not rethrown, so the control is still
     ''' constructed.
     ''' </summary>
-    Public Sub New(ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource)
+    Public Sub New(ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal ds As ISH.XMLStructure.ISHDataSource)
         MyBase.New()
 
         ' This call is required by the Windows Form Designer.
@@ -102,7 +102,7 @@ Partial Public Class ATListTab
             GarlaRen.ATVMain.DataSource = ds
             Call GarlaRen.ATVMain.InitializeSecPolicy()
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(ATListTab), "Fehler beim laden der Auftragsverwaltungsintegration.", ex)
+            ISH.LogHandler.ShowError(GetType(ATListTab), "Fehler beim laden der Auftragsverwaltungsintegration.", ex)
         End Try
 
     End Sub
@@ -161,7 +161,7 @@ Partial Public Class ATListTab
                     End If
                 End If
             Catch ex As Exception
-                TORTERIO.LogHandler.LogError(GetType(ATListTab), ex.ToString, ex)
+                ISH.LogHandler.LogError(GetType(ATListTab), ex.ToString, ex)
             End Try
         End If
     End Sub

@@ -1,11 +1,11 @@
 Imports TORRANOR.Framework.Core
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports Microsoft.Practices.Prism.Events
 Imports Microsoft.Practices.Unity
 Imports GarlaRen
-Imports TORTERIO.BLL
+Imports ISH.BLL
 Imports System.ComponentModel
-Imports TORTERIO.PlugInLib
+Imports ISH.PlugInLib
 Imports System.IO
 Imports System.Reflection
 Imports System.Runtime.InteropServices
@@ -20,7 +20,7 @@ Public Class ATListTabViewModel
 
 
     Public Event TabItemHeaderBindingValueChanged As EventHandler
-    Sub New(eventaggregator As IEventAggregator, appSpace As ApplicationSpace, container As IUnityContainer, ds As TORTERIODataSource)
+    Sub New(eventaggregator As IEventAggregator, appSpace As ApplicationSpace, container As IUnityContainer, ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
         '- -- - -- - -- - -- - -- - -- - -- - -- - -- - -- - -- - -- - -- - -- -
     End Sub
@@ -154,7 +154,7 @@ Public Class ATListTabViewModel
             m_AuftragVM.AssignID = ""
             AuftragList = Nothing
             Header = "Aufträge"
-            TORTERIO.LogHandler.ShowError(GetType(ATListTabViewModel), "Fehler beim Abfragen der Aufträge." & vbNewLine & ex.Message, "Aufträge...", ex)
+            ISH.LogHandler.ShowError(GetType(ATListTabViewModel), "Fehler beim Abfragen der Aufträge." & vbNewLine & ex.Message, "Aufträge...", ex)
         End Try
     End Sub
 
@@ -233,7 +233,7 @@ Public Class ATListTabViewModel
             ' Raised after Header is set, so listeners read the new text.
             RaiseEvent TabItemHeaderBindingValueChanged(Me, EventArgs.Empty)
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(ATListTabViewModel), "Fehler beim Abfragen der Auftragsstatus Übersicht: " & ex.Message, "Auftragsstatus Übersicht", ex)
+            ISH.LogHandler.ShowError(GetType(ATListTabViewModel), "Fehler beim Abfragen der Auftragsstatus Übersicht: " & ex.Message, "Auftragsstatus Übersicht", ex)
         End Try
     End Sub
 

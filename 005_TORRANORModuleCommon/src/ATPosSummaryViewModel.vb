@@ -1,12 +1,12 @@
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.Events
-Imports TORTERIO
-Imports TORTERIO.XMLStructure
+Imports ISH
+Imports ISH.XMLStructure
 Imports Microsoft.Practices.Prism.Events
 Imports Microsoft.Practices.Unity
 Imports System.Text
 Imports Microsoft.Practices.Prism.Commands
-Imports TORTERIO.PlugInLib
+Imports ISH.PlugInLib
 
 ''' <summary>
 ''' Lists the open work-order items assigned to the selected element or any element below it,
@@ -38,7 +38,7 @@ Public Class ATPosSummaryViewModel
     ''' Read from the active project on every access, so queries run against that project's
     ''' default data source, not the one passed to the constructor.
     ''' </summary>
-    Private ReadOnly Property DS As TORTERIODataSource
+    Private ReadOnly Property DS As ISHDataSource
         Get
             Return XMLProject.ActiveProject.DefaultDataSource
         End Get
@@ -66,7 +66,7 @@ Public Class ATPosSummaryViewModel
         eventaggregator As IEventAggregator,
         appSpace As ApplicationSpace,
         container As IUnityContainer,
-        ds As TORTERIODataSource)
+        ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
         m_CommandRefreshSummary = New DelegateCommand(Of Object)(AddressOf OnRefreshSummary, AddressOf OnCanRefreshSummary)
     End Sub
@@ -125,7 +125,7 @@ Public Class ATPosSummaryViewModel
         Dim data As DataView = Nothing
         Try
             Dim cmd As New System.Text.StringBuilder
-            cmd.Append("select p.HID,p.name,kat.Kategorie,auf.Kosten , torterio_torranor.GetFullElementName(p.hid,' - ',p.intend - 2) as Anlagenbezeichnung,atv_pos.Kurztitel,a.StatusNum,")
+            cmd.Append("select p.HID,p.name,kat.Kategorie,auf.Kosten , ish_torranor.GetFullElementName(p.hid,' - ',p.intend - 2) as Anlagenbezeichnung,atv_pos.Kurztitel,a.StatusNum,")
             ' Every fragment ends with a line break. The "--" fragment below comments out only
             ' its own line; without the breaks it would swallow the rest of the query.
             cmd.AppendLine()
@@ -145,7 +145,7 @@ Public Class ATPosSummaryViewModel
             cmd.AppendLine()
             cmd.Append("(case when atv_pos.Bemerkung is NULL or  atv_pos.Bemerkung ='' then a.Bemerkung else atv_pos.Bemerkung end) as Bemerkung")
             cmd.AppendLine()
-            cmd.Append("from torterio_torranor.PIDX as p")
+            cmd.Append("from ish_torranor.PIDX as p")
             cmd.AppendLine()
             cmd.Append("inner join ATV_Auftrag_Zuw as zuw on p.HID = zuw.HID")
             cmd.AppendLine()
@@ -178,11 +178,11 @@ Public Class ATPosSummaryViewModel
             ' Only elements whose type has a matching type group are included.
             cmd.Append("and p.TYPE_UID in")
             cmd.AppendLine()
-            cmd.Append("(  select t.TYPE_UID from torterio_torranor.TYPES as t")
+            cmd.Append("(  select t.TYPE_UID from ish_torranor.TYPES as t")
             cmd.AppendLine()
-            cmd.Append("--inner join torterio_torranor.TYPE_GROUPS_ASSIGN as asg on t.TYPEID = asg.TYPEID")
+            cmd.Append("--inner join ish_torranor.TYPE_GROUPS_ASSIGN as asg on t.TYPEID = asg.TYPEID")
             cmd.AppendLine()
-            cmd.Append("inner join torterio_torranor.TYPE_GROUPS as g on t.GROUP_UID = g.GROUP_UID")
+            cmd.Append("inner join ish_torranor.TYPE_GROUPS as g on t.GROUP_UID = g.GROUP_UID")
             cmd.AppendLine()
             cmd.Append(")")
             cmd.AppendLine()

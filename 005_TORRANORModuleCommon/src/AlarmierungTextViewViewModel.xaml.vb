@@ -1,7 +1,7 @@
 Imports TORRANOR.Framework.Core.ApplicationSpace
 Imports TORRANOR.Framework.Core.Events
 Imports TORRANOR.Framework.Core
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports Microsoft.Practices.Prism.Events
 Imports Microsoft.Practices.Prism.Regions
 Imports Microsoft.Practices.Unity
@@ -21,7 +21,7 @@ Public Class AlarmierungTextViewViewModel
             _AlarmText = value
         End Set
     End Property
-    Public Sub New(eventaggregator As IEventAggregator, appSpace As ApplicationSpace, container As IUnityContainer, ds As TORTERIODataSource)
+    Public Sub New(eventaggregator As IEventAggregator, appSpace As ApplicationSpace, container As IUnityContainer, ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
 
     End Sub

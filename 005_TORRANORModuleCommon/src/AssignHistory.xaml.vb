@@ -1,8 +1,8 @@
 Imports TORRANOR.Framework.Core
 Imports Microsoft.Practices.Prism.Events
 Imports Microsoft.Practices.Unity
-Imports TORTERIO.XMLStructure
-Imports TORTERIO.PlugInLib
+Imports ISH.XMLStructure
+Imports ISH.PlugInLib
 Imports System.ComponentModel
 
 ''' <summary>
@@ -29,7 +29,7 @@ Public Class AssignHistory
         End Set
     End Property
 #End Region
-    Public Sub New(Container As IUnityContainer, eventaggregator As IEventAggregator, ds As TORTERIODataSource, pm As PlugInLib.PlugInManager)
+    Public Sub New(Container As IUnityContainer, eventaggregator As IEventAggregator, ds As ISHDataSource, pm As PlugInLib.PlugInManager)
 
         ' Dieser Aufruf ist für den Designer erforderlich.
         InitializeComponent()

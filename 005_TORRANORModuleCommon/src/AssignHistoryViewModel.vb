@@ -1,4 +1,4 @@
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports TORRANOR.Framework.Core
 Imports Microsoft.Practices.Prism.Events
 Imports Microsoft.Practices.Unity
@@ -6,7 +6,7 @@ Imports Microsoft.Practices.Unity
 Public Class AssignHistoryViewModel
     Inherits ViewModelBase
 
-    Sub New(container As IUnityContainer, appSpace As ApplicationSpace, eventAggregator As IEventAggregator, ds As TORTERIODataSource)
+    Sub New(container As IUnityContainer, appSpace As ApplicationSpace, eventAggregator As IEventAggregator, ds As ISHDataSource)
         MyBase.New(eventAggregator, appSpace, container, ds)
     End Sub
 

@@ -1,8 +1,8 @@
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.ApplicationSpace
 Imports TORRANOR.Framework.Core.Events
-Imports TORTERIO
+Imports ISH
 Imports Microsoft.Practices.Prism.Events
 
 ''' <summary>
@@ -10,7 +10,7 @@ Imports Microsoft.Practices.Prism.Events
 ''' driven by the region configuration.
 ''' </summary>
 Public Class AssignedElementInfoBox
-    Private m_ds As TORTERIODataSource
+    Private m_ds As ISHDataSource
     Private m_AppSpace As ApplicationSpace
     Private m_Image As TORRANORImageAssign
     Private m_Region As RegionAddedEventArgs
@@ -28,7 +28,7 @@ Public Class AssignedElementInfoBox
         End Set
     End Property
 
-    Public Sub New(ds As TORTERIODataSource, appSpace As ApplicationSpace, eventaggregator As IEventAggregator)
+    Public Sub New(ds As ISHDataSource, appSpace As ApplicationSpace, eventaggregator As IEventAggregator)
 
         ' Dieser Aufruf ist für den Designer erforderlich.
         InitializeComponent()

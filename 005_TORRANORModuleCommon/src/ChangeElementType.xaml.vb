@@ -1,6 +1,6 @@
 Imports System.Windows
 Imports TORRANOR.Framework.Core.UIParts
-Imports TORTERIO.TORTERIO2DEngine
+Imports ISH.ISH2DEngine
 Imports TORRANOR.Framework.Core
 Imports Microsoft.Practices.Unity
 

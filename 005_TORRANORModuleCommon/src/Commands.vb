@@ -1,4 +1,4 @@
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports TORRANOR.Framework.Core
 
 ''' <summary>
@@ -68,7 +68,7 @@ Public Structure Commands
     ''' description. Captions and descriptions are only display text, so the key is what identifies
     ''' a command.
     ''' </summary>
-    Public Shared Sub RegisterCommands(ds As TORTERIODataSource, appSpace As ApplicationSpace)
+    Public Shared Sub RegisterCommands(ds As ISHDataSource, appSpace As ApplicationSpace)
         ' Five commands share the caption "Berichte" (IGP, CAM, INV, ALLG, RKVI). Only the key and
         ' the description tell them apart, so a menu that shows captions alone lists them
         ' identically.

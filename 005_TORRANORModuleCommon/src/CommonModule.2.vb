@@ -5,11 +5,11 @@ Imports System.Windows.Data
 Imports System.Windows.Markup
 Imports ATSTypes
 Imports TORRANOR.Framework.Core
-Imports TORTERIO.Models.Common
-Imports TORTERIO.Models.Core
-Imports TORTERIO.Wpf.Common
-Imports TORTERIOUtils
-Imports TORTERIOUtils.DO_Entities
+Imports ISH.Models.Common
+Imports ISH.Models.Core
+Imports ISH.Wpf.Common
+Imports ISHUtils
+Imports ISHUtils.DO_Entities
 Imports log4net
 Imports Microsoft.Practices.Prism.Commands
 Imports Microsoft.Practices.Prism.Events
@@ -212,7 +212,7 @@ Partial Public Class CommonModule
                     rm.AddControlToRegionStatic(Of PictureCarousel, PictureCarouselViewModel)(e, m_AppSpace)
             End Select
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(CommonModule), "Fehler beim hinzufügen einer Ansicht zur Region " & e.RegionName & ".", ex)
+            ISH.LogHandler.ShowError(GetType(CommonModule), "Fehler beim hinzufügen einer Ansicht zur Region " & e.RegionName & ".", ex)
         End Try
     End Sub
 
@@ -276,7 +276,7 @@ Partial Public Class CommonModule
             RemoveHandler standortSelector.StandortChanged, AddressOf Me.OnStandortSelectorStandortChanged
             AddHandler standortSelector.StandortChanged, AddressOf Me.OnStandortSelectorStandortChanged
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(CommonModule), "Fehler beim Hinzugügen der Standortauswahl.", ex)
+            ISH.LogHandler.LogError(GetType(CommonModule), "Fehler beim Hinzugügen der Standortauswahl.", ex)
         End Try
     End Sub
 
@@ -293,7 +293,7 @@ Partial Public Class CommonModule
             RemoveHandler standortSelector.StandortChanged, AddressOf Me.OnStandortSelectorStandortChanged
             AddHandler standortSelector.StandortChanged, AddressOf Me.OnStandortSelectorStandortChanged
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(CommonModule), "Fehler beim Hinzufügen der Standortauswahl.", ex)
+            ISH.LogHandler.LogError(GetType(CommonModule), "Fehler beim Hinzufügen der Standortauswahl.", ex)
         End Try
     End Sub
 

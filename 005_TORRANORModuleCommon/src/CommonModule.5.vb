@@ -1,11 +1,11 @@
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports Microsoft.Practices.Prism.Modularity
 Imports Microsoft.Practices.Prism.Logging
 Imports Microsoft.Practices.Unity
-Imports TORTERIO.BLL
-Imports TORTERIO.BLL.Reporting
+Imports ISH.BLL
+Imports ISH.BLL.Reporting
 Imports System.IO.Path
-Imports TORTERIO.DAL
+Imports ISH.DAL
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.DomainModel.torranor.common
 Imports TORRANOR.DomainModel.torranor
@@ -118,7 +118,7 @@ Partial Public Class CommonModule
             If System.Windows.MessageBox.Show("Wollen Sie wirklich Daten der Musterliegenschaft zu den anderen Daten synchronisieren?", "Synchronisieren", MessageBoxButton.YesNo, MessageBoxImage.Question) = MessageBoxResult.Yes Then
                 ' The progress form is handed to the completion callback, which is the only
                 ' place here that receives it after the sync starts.
-                Dim prg As New TORTERIO.FProgress With {.Caption = "Liegenschaften werden synchronisiert...", .ShowInTaskbar = True}
+                Dim prg As New ISH.FProgress With {.Caption = "Liegenschaften werden synchronisiert...", .ShowInTaskbar = True}
                 ' Continuous style makes the bar show the values passed to ReportProgress.
                 prg.prgMain.Style = ProgressBarStyle.Continuous
                 prg.Show()

@@ -1,12 +1,12 @@
 Imports Auftrag.Core
 Imports TORRANOR.Framework.Core
-Imports TORTERIO
-Imports TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects
-Imports TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGScriptIconManager
-Imports TORTERIO.ObjectLibrary
-Imports TORTERIO.Wpf.Common
-Imports TORTERIO.PlugInLib
-Imports TORTERIO.XMLStructure
+Imports ISH
+Imports ISH.ISH2DEngine.ISHGraphObjects
+Imports ISH.ISH2DEngine.ISHGraphObjects.ISHGScriptIconManager
+Imports ISH.ObjectLibrary
+Imports ISH.Wpf.Common
+Imports ISH.PlugInLib
+Imports ISH.XMLStructure
 Imports Microsoft.Practices
 Imports Microsoft.Practices.Prism.Modularity
 Imports Microsoft.Practices.Unity
@@ -25,7 +25,7 @@ Partial Public Class CommonModule
     Private m_Regionmanager As Prism.Regions.IRegionManager
     Private m_Registry As Prism.Regions.IRegionViewRegistry
     Private m_EventAggregator As Prism.Events.IEventAggregator
-    Private m_ds As TORTERIODataSource
+    Private m_ds As ISHDataSource
     Private m_ElementHandler As ElementHandling
     Private m_SelectedElement As PIDXEntry
     Private m_CopyElementCommand As Prism.Commands.DelegateCommand(Of CopyEntryCommandParameter)
@@ -80,12 +80,12 @@ Partial Public Class CommonModule
     Private m_CopyForm As FCopyElement = Nothing
     Private m_ElementeHervorhebenListeVerwaltenDialog As FDialog
     Private m_TemplateWindow As System.Windows.Window
-    Private m_TempImageFolder As String = IO.Path.Combine(TORTERIO.PlugInLib.PlugInManager.AppDataPath, "Reports\TempPfeilerImage\")
+    Private m_TempImageFolder As String = IO.Path.Combine(ISH.PlugInLib.PlugInManager.AppDataPath, "Reports\TempPfeilerImage\")
     Private SyncBackgroundWorker As New BackgroundWorker
 
     Public Sub New(ByVal container As IUnityContainer, appSpace As ApplicationSpace,
                    ByVal eventaggregator As Prism.Events.IEventAggregator, ByVal regionmanager As Prism.Regions.IRegionManager,
-                   ByVal registry As Prism.Regions.IRegionViewRegistry, ByVal ds As TORTERIODataSource)
+                   ByVal registry As Prism.Regions.IRegionViewRegistry, ByVal ds As ISHDataSource)
         m_Container = container
         m_AppSpace = appSpace
         m_Regionmanager = regionmanager
@@ -96,7 +96,7 @@ Partial Public Class CommonModule
 
         ' SessionValueChanged is a Shared event, so this handler keeps the module instance
         ' alive. It is attached in the constructor and fires even before Initialize has run.
-        AddHandler TORTERIO.SessionService.SessionValueChanged, AddressOf OnSessionValueChanged
+        AddHandler ISH.SessionService.SessionValueChanged, AddressOf OnSessionValueChanged
 
     End Sub
 
@@ -309,7 +309,7 @@ Partial Public Class CommonModule
         End Try
     End Sub
 
-    Private Sub OnSessionValueChanged(sender As Object, e As TORTERIO.SessionValueChangedEventArgs)
+    Private Sub OnSessionValueChanged(sender As Object, e As ISH.SessionValueChangedEventArgs)
 
         ' Changes posted by this module or by ElementHighlightDataProvider are ignored, so a
         ' highlight state this side wrote itself is not read back and applied a second time.
@@ -319,7 +319,7 @@ Partial Public Class CommonModule
             Select Case e.Key
 
                 Case "TORRANOR_DataHighlight_ActiveEntries"
-                    Dim items = TORTERIO.SessionService.Get("TORRANOR_DataHighlight_ActiveEntries")
+                    Dim items = ISH.SessionService.Get("TORRANOR_DataHighlight_ActiveEntries")
 
                     If items <> String.Empty Then
                         ' The session value is a ";"-separated list, and only the text before

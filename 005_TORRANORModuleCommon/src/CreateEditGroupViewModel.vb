@@ -11,7 +11,7 @@ Public Class CreateEditGroupViewModel
     Private m_SaveCommand As DelegateCommand(Of Object)
     Private m_ObjectGroup As TORRANOR.Framework.Core.ObjectTypeGroup
 
-    Public Sub New(<Dependency()> ds As TORTERIO.XMLStructure.TORTERIODataSource, <Dependency("GroupId")> GroupId As Guid, <Dependency("RefGroupId")> RefGroupId As Guid, appSpace As ApplicationSpace)
+    Public Sub New(<Dependency()> ds As ISH.XMLStructure.ISHDataSource, <Dependency("GroupId")> GroupId As Guid, <Dependency("RefGroupId")> RefGroupId As Guid, appSpace As ApplicationSpace)
         m_ds = ds
         m_AppSpace = appSpace
 

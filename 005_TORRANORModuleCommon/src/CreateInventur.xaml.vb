@@ -3,11 +3,11 @@ Imports System.ComponentModel
 Imports Microsoft.Practices.Unity
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.DataElements
-Imports TORTERIO.Wpf.Common
-Imports TORTERIO.Wpf.Controls
-Imports TORTERIO.PlugInLib
+Imports ISH.Wpf.Common
+Imports ISH.Wpf.Controls
+Imports ISH.PlugInLib
 Imports System.Windows.Media.Animation
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports System.Windows
 Imports System.Windows.Controls
 
@@ -20,16 +20,16 @@ Public Class CreateInventur
     Inherits TORRANOR.Framework.Core.DialogUIPart
 
     Dim m_ViewModel As CreateInventurViewModel
-    Dim m_ds As TORTERIODataSource
+    Dim m_ds As ISHDataSource
     Public Property Result As Boolean = False
 
-    Public Sub New(Container As IUnityContainer, eventaggregator As IEventAggregator, ds As TORTERIODataSource, pm As PlugInManager)
+    Public Sub New(Container As IUnityContainer, eventaggregator As IEventAggregator, ds As ISHDataSource, pm As PlugInManager)
         ' This call is required by the designer.
         InitializeComponent()
         Me.m_ds = ds
         ' The drop handler below has one branch for each of these formats. A format added here
         ' without a matching branch is accepted but dropped silently.
-        Dim avSupportedDataType() As Type = {GetType(TORRANOR.Framework.Core.PIDXEntry), GetType(TORRANOR.Framework.Core.PIDXNode), GetType(TORTERIO.Wpf.Controls.VTreeView.TreeNode()), GetType(IEnumerable), GetType(FoundElement), GetType(FoundElement())}
+        Dim avSupportedDataType() As Type = {GetType(TORRANOR.Framework.Core.PIDXEntry), GetType(TORRANOR.Framework.Core.PIDXNode), GetType(ISH.Wpf.Controls.VTreeView.TreeNode()), GetType(IEnumerable), GetType(FoundElement), GetType(FoundElement())}
         DragDropHandler.Register(lstSourceItems, ListView.SelectedItemProperty, True, DragDropEffects.Move Or DragDropEffects.Copy, avSupportedDataType)
     End Sub
 

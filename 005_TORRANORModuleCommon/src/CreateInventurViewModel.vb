@@ -3,9 +3,9 @@ Imports Microsoft.Practices.Prism.Events
 Imports Microsoft.Practices.Prism.Commands
 Imports System.ComponentModel
 Imports Microsoft.Practices.Unity
-Imports TORTERIO.XMLStructure
-Imports TORTERIO.PlugInLib
-Imports TORTERIO.Wpf.Controls.VTreeView
+Imports ISH.XMLStructure
+Imports ISH.PlugInLib
+Imports ISH.Wpf.Controls.VTreeView
 Imports System.Data
 Imports TORRANOR.Framework.Core
 
@@ -47,7 +47,7 @@ Public Class CreateInventurViewModel
             Return New System.Windows.Data.CollectionView(SourceItems)
         End Get
     End Property
-    Public Sub New(Container As IUnityContainer, appSpace As ApplicationSpace, eventaggregator As IEventAggregator, ds As TORTERIODataSource, pm As PlugInManager)
+    Public Sub New(Container As IUnityContainer, appSpace As ApplicationSpace, eventaggregator As IEventAggregator, ds As ISHDataSource, pm As PlugInManager)
         MyBase.New(eventaggregator, appSpace, Container, ds)
     End Sub
 

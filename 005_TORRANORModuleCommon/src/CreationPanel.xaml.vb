@@ -3,8 +3,8 @@ Imports System.Windows.Controls
 Imports System.Windows.Data
 Imports System.Windows.Input
 Imports System.Windows.Media
-Imports TORTERIO.Wpf.Controls.VTreeView
-Imports TORTERIO.Wpf.Controls
+Imports ISH.Wpf.Controls.VTreeView
+Imports ISH.Wpf.Controls
 Imports TORRANOR.Framework.Core
 
 ''' <summary>
@@ -13,10 +13,10 @@ Imports TORRANOR.Framework.Core
 ''' </summary>
 Public Class CreationPanel
 
-    Private m_ds As TORTERIO.XMLStructure.TORTERIODataSource
+    Private m_ds As ISH.XMLStructure.ISHDataSource
     Private m_AppSpace As TORRANOR.Framework.Core.ApplicationSpace
 
-    Public Sub New(ds As TORTERIO.XMLStructure.TORTERIODataSource, appSpace As TORRANOR.Framework.Core.ApplicationSpace)
+    Public Sub New(ds As ISH.XMLStructure.ISHDataSource, appSpace As TORRANOR.Framework.Core.ApplicationSpace)
         InitializeComponent()
         m_ds = ds
         m_AppSpace = appSpace
@@ -122,7 +122,7 @@ Public Class CreationPanel
         Try
             LoadObjectTypeRootGroups()
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(CreationPanel),
+            ISH.LogHandler.ShowError(GetType(CreationPanel),
                                      "Fehler beim neuladen der Elementvorlagen.", ex)
         End Try
 

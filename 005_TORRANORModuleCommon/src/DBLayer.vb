@@ -1,9 +1,9 @@
 Imports TORRANOR.Framework.Core
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 
 Public Class DBLayer
 
-    Public Shared Sub QuadrigaElementUpdateRKVID(ds As TORTERIODataSource, HID As String, RKVID As String, AppSpace As ApplicationSpace, typeUid As Guid)
+    Public Shared Sub QuadrigaElementUpdateRKVID(ds As ISHDataSource, HID As String, RKVID As String, AppSpace As ApplicationSpace, typeUid As Guid)
     End Sub
 
     ''' <summary>
@@ -11,7 +11,7 @@ Public Class DBLayer
     ''' #Sync_ot_wi_common. The template's Parent(1) supplies its Liegenschaft ID and its Part
     ''' supplies the object ID.
     ''' </summary>
-    Public Shared Sub SyncLiegenschaftFromTemplate(ds As TORTERIODataSource, template As HID, targetLiegID As String, targetObjID As String)
+    Public Shared Sub SyncLiegenschaftFromTemplate(ds As ISHDataSource, template As HID, targetLiegID As String, targetObjID As String)
         ' The EXCEPT maps the target's existing HIDs back to template form, so only template HIDs
         ' the target lacks are copied and a rerun copies nothing twice. The target RKV ID is '01-'
         ' + liegid + '-' + objid, and LEFT(hid, 13) matches it only when that string has 13
@@ -95,10 +95,10 @@ Public Class DBLayer
 			, [AUSDAT]
 			, [TYPE_UID]
 			, [REF_TEMPLATE_UID]
-		FROM TORTERIO_TORRANOR.pidx
+		FROM ISH_TORRANOR.pidx
 		WHERE hid IN (
 				SELECT hid
-				FROM TORTERIO_TORRANOR.pidx
+				FROM ISH_TORRANOR.pidx
 				WHERE hid = @templateLiegID
 					OR left(hid, 13) = @templaterkvid
 		
@@ -111,7 +111,7 @@ Public Class DBLayer
 							THEN replace(hid, @targetrkvid, @templaterkvid)
 						ELSE replace(hid, @targetrkvid + '-', @templaterkvid + '-')
 						END hid
-				FROM TORTERIO_TORRANOR.PIDX
+				FROM ISH_TORRANOR.PIDX
 				WHERE hid = '01-' + @liegid
 					OR left(hid, 13) = @targetrkvid
 				)
@@ -211,12 +211,12 @@ SELECT pidx.uid
 	, [Eichfaehig]
 	, [Nennleistung]
 	, [Volumen]
-FROM TORTERIO_TORRANOR.OT_WI_COMMON wi
+FROM ISH_TORRANOR.OT_WI_COMMON wi
 LEFT JOIN #Sync_PIDX pidx ON (pidx.hid = replace(wi.hid, @templateliegid, @liegid))
 	OR pidx.hid = replace(wi.hid, @templaterkvid, @targetrkvid)
 WHERE wi.hid IN (
 		SELECT hid
-		FROM TORTERIO_TORRANOR.OT_WI_COMMON
+		FROM ISH_TORRANOR.OT_WI_COMMON
 		WHERE hid = @templateLiegID
 			OR left(hid, 13) = @templaterkvid
 		
@@ -229,7 +229,7 @@ WHERE wi.hid IN (
 					THEN replace(hid, @targetrkvid, @templaterkvid)
 				ELSE replace(hid, @targetrkvid + '-', @templaterkvid + '-')
 				END hid
-		FROM TORTERIO_TORRANOR.OT_WI_COMMON
+		FROM ISH_TORRANOR.OT_WI_COMMON
 		WHERE hid = '01-' + @liegid
 			OR left(hid, 13) = @targetrkvid
 		)
@@ -252,7 +252,7 @@ select @@rowcount
         Next
     End Sub
 
-    Public Shared Function QueryDataHistory(ds As TORTERIODataSource, UID As String, TableName As String) As DataTable
+    Public Shared Function QueryDataHistory(ds As ISHDataSource, UID As String, TableName As String) As DataTable
         ' Zeitpunkt is formatted as dd.mm.yyyy hh:mi:ss (styles 104 and 108), and the raw
         ' UpdateDate stays as the last column. Fields without a TYPE_FIELDS entry show their raw
         ' name.

@@ -1,4 +1,4 @@
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports System.Reflection
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.Data
@@ -12,18 +12,18 @@ Public Class DBLayerSchilder
 
 #Region "Selects"
 
-    Public Shared Function SelectAnmerkungen(ds As TORTERIODataSource) As List(Of String)
+    Public Shared Function SelectAnmerkungen(ds As ISHDataSource) As List(Of String)
         ' DISTINCT yields each COMMENT once. A NULL comment becomes an empty string through
         ' ToString.
         Dim rows = ds.RunQuery(Data.PrepareSql("SELECT distinct COMMENT FROM @schema.OT_HW_SCHILDER")).Rows.Cast(Of Object).Select(Function(dr) CType(dr, DataRow))
         Return rows.Select(Function(dr) dr("COMMENT").ToString).ToList
     End Function
 
-    Public Shared Function SelectSchilderTypen(ds As TORTERIODataSource) As DataTable
+    Public Shared Function SelectSchilderTypen(ds As ISHDataSource) As DataTable
         Return ds.RunQuery(Data.PrepareSql("SELECT * FROM @schema.OT_HW_SCHILDER_TYPEN order by Name"))
     End Function
 
-    Public Shared Function SelectSchilder(ds As TORTERIODataSource, ByVal HID As String, ByVal ShowInactive As Boolean) As DataTable
+    Public Shared Function SelectSchilder(ds As ISHDataSource, ByVal HID As String, ByVal ShowInactive As Boolean) As DataTable
         Dim sql As String = "SELECT s.*,st.NAME as ART FROM @schema.OT_HW_SCHILDER as s" & vbCrLf
         sql += "INNER JOIN @schema.OT_HW_SCHILDER_TYPEN as st on s.TYP = st.ID" & vbCrLf
         sql += "WHERE PFEILER = @hid and s.[STATE]=10 and"
@@ -36,7 +36,7 @@ Public Class DBLayerSchilder
 
         Return ds.RunQuery(Data.PrepareSql(sql), ds.GetNewParameter("@hid", HID))
     End Function
-    Public Shared Function SelectSchilderActive(ds As TORTERIODataSource, ByVal HID As String, ByVal ShowInactive As Boolean, ByVal ShowActive As Boolean) As DataTable
+    Public Shared Function SelectSchilderActive(ds As ISHDataSource, ByVal HID As String, ByVal ShowInactive As Boolean, ByVal ShowActive As Boolean) As DataTable
         ' Active is 1 or 0 by the same test, whichever filter is chosen.
         Dim sql As String = "SELECT s.*,st.NAME as ART, case when((s.LZ_VON <= GETDATE() or s.LZ_VON is NULL) and (s.LZ_BIS >= GETDATE() or s.LZ_BIS is NULL)) then 1 else 0 end as Active " & " FROM @schema.OT_HW_SCHILDER as s" & vbCrLf
         sql += "INNER JOIN @schema.OT_HW_SCHILDER_TYPEN as st on s.TYP = st.ID" & vbCrLf
@@ -50,9 +50,9 @@ Public Class DBLayerSchilder
         Return ds.RunQuery(Data.PrepareSql(sql), ds.GetNewParameter("@hid", HID))
 
     End Function
-    Public Shared Function SelectSchilder(ds As TORTERIODataSource, ByVal DateFrom As DateTime?, ByVal DateTo As DateTime?) As DataTable
+    Public Shared Function SelectSchilder(ds As ISHDataSource, ByVal DateFrom As DateTime?, ByVal DateTo As DateTime?) As DataTable
 
-        Dim sql As String = "select pidx.HID,pidx.COMMENT as Grundeigentuemer, hp.Strasse, hp.HausNr, hp.Standort,hp.Art,st.NAME as Schild,bes.VALUE as Bestandnehmer,s.BESTANDNEHMER as BestandneherID,s.COMMENT as Anmerkung,s.LZ_VON,s.LZ_BIS,s.Exclude as 'nicht verrechnen' from TORTERIO_TORRANOR.PIDX" & vbCrLf
+        Dim sql As String = "select pidx.HID,pidx.COMMENT as Grundeigentuemer, hp.Strasse, hp.HausNr, hp.Standort,hp.Art,st.NAME as Schild,bes.VALUE as Bestandnehmer,s.BESTANDNEHMER as BestandneherID,s.COMMENT as Anmerkung,s.LZ_VON,s.LZ_BIS,s.Exclude as 'nicht verrechnen' from ISH_TORRANOR.PIDX" & vbCrLf
         sql += "left join @schema.OT_HW_HINWEISPFEILER as hp on pidx.uid = hp.UID" & vbCrLf
         sql += "left join @schema.OT_HW_SCHILDER as s on hp.HID = s.PFEILER" & vbCrLf
         sql += "left join @schema.OT_HW_SCHILDER_TYPEN as st on s.TYP = st.ID" & vbCrLf
@@ -77,7 +77,7 @@ Public Class DBLayerSchilder
         Return ds.RunQuery(Data.PrepareSql(sql), ds.GetNewParameter("@dtvon", If(DateFrom.HasValue = False, "", DateFrom.Value)), ds.GetNewParameter("@dtbis", If(DateTo.HasValue = False, "", DateTo.Value)))
     End Function
 
-    Public Shared Function SelectNichtVerrechnet(ds As TORTERIODataSource, ByVal years As List(Of Integer)) As DataTable
+    Public Shared Function SelectNichtVerrechnet(ds As ISHDataSource, ByVal years As List(Of Integer)) As DataTable
         Dim ret As DataTable = Nothing
         Dim sql As String = "select @yer as Jahr, min(bes.BNName) as Bestandnehmer,min(bes.BNStraße + ' ' + bes.BNOrt) as Adresse, min(bes.BNStraße) as Strasse,min(bes.BNOrt) as Ort,min(sct.NAME) as Schildtyp, Count(sch.UID) as AnzahlSchilder," & vbCrLf
         ' Rows are grouped per tenant and sign type. Tarif is the yearly price and Summe adds it
@@ -122,7 +122,7 @@ Public Class DBLayerSchilder
         Return ret
     End Function
 
-    Public Shared Function SelectYearConfigs(ds As TORTERIODataSource) As List(Of Integer)
+    Public Shared Function SelectYearConfigs(ds As ISHDataSource) As List(Of Integer)
         Dim ret As New List(Of Integer)
         Dim sql As String = "select distinct JAHR from @schema.[OT_HW_SCHILDTYP_KONFIG] where ISNULL(ISDELETED,0) = 0 order by JAHR"
         Dim dt = ds.RunQuery(Data.PrepareSql(sql))
@@ -135,44 +135,44 @@ Public Class DBLayerSchilder
         If ret.Contains(Now.Year) = False Then ret.Add(Now.Year)
         Return ret
     End Function
-    Public Shared Function SelectVerrechnungsliste(ds As TORTERIODataSource) As DataTable
+    Public Shared Function SelectVerrechnungsliste(ds As ISHDataSource) As DataTable
         Dim sql As String = "select ver.* from @schema.[OT_HW_VERRECHNUNGSLISTE] as ver" & vbCrLf
         Return ds.RunQuery(Data.PrepareSql(sql))
     End Function
 
 
-    Public Shared Function SelectBestandnehmer(ds As TORTERIODataSource) As DataTable
+    Public Shared Function SelectBestandnehmer(ds As ISHDataSource) As DataTable
         Dim sql As String = "SELECT convert(nvarchar(max),LOOKUPID) as Nummer, VALUE + ' (' + convert(nvarchar(max),LOOKUPID) + ')' as Name FROM @schema.LOOKUP_BESTANDNEHMER order by VALUE"
         Return ds.RunQuery(Data.PrepareSql(sql))
     End Function
-    Public Shared Function SelectSchildTypKonfig(ds As TORTERIODataSource, ByVal schildTypId As Integer) As DataTable
+    Public Shared Function SelectSchildTypKonfig(ds As ISHDataSource, ByVal schildTypId As Integer) As DataTable
         Dim sql As String = "select * from @schema.OT_HW_SCHILDTYP_KONFIG where ISNULL(ISDELETED,0) = 0 and SchildTypID = " & schildTypId & " order by JAHR"
         Return ds.RunQuery(Data.PrepareSql(sql))
     End Function
-    Public Shared Function SelectSchildTypKonfig(ds As TORTERIODataSource, ByVal schildTypId As Integer, ByVal year As Integer) As DataTable
+    Public Shared Function SelectSchildTypKonfig(ds As ISHDataSource, ByVal schildTypId As Integer, ByVal year As Integer) As DataTable
         Dim sql As String = "select * from @schema.OT_HW_SCHILDTYP_KONFIG where ISNULL(ISDELETED,0) = 0 and SchildTypID = " & schildTypId & " and JAHR = " & year
         Return ds.RunQuery(Data.PrepareSql(sql))
     End Function
-    Public Shared Function SelectSchilderTypen(ds As TORTERIODataSource, ByVal verrechnen As Boolean) As DataTable
+    Public Shared Function SelectSchilderTypen(ds As ISHDataSource, ByVal verrechnen As Boolean) As DataTable
         ' In VB CInt(True) is -1. Math.Abs turns it into 1 to match VERRECHNEN = 1.
         Dim sql As String = "select * from @schema.OT_HW_SCHILDER_TYPEN where VERRECHNEN = " & Math.Abs(CInt(verrechnen))
         Return ds.RunQuery(Data.PrepareSql(sql))
     End Function
-    Public Shared Function SelectSchilderTypen(ds As TORTERIODataSource, ByVal name As String) As DataTable
+    Public Shared Function SelectSchilderTypen(ds As ISHDataSource, ByVal name As String) As DataTable
         Return ds.RunQuery(Data.PrepareSql("SELECT * FROM @schema.OT_HW_SCHILDER_TYPEN where NAME = @nam order by Name"), ds.GetNewParameter("@nam", name))
     End Function
-    Public Shared Function SelectSchilderTypenByID(ds As TORTERIODataSource, ByVal id As Integer) As DataTable
+    Public Shared Function SelectSchilderTypenByID(ds As ISHDataSource, ByVal id As Integer) As DataTable
         Return ds.RunQuery(Data.PrepareSql("SELECT * FROM @schema.OT_HW_SCHILDER_TYPEN where ID = " & id))
     End Function
-    Public Shared Function SelectSchilderTypenConfig(ds As TORTERIODataSource, ByVal schildTypID As Integer, ByVal year As Integer) As DataTable
+    Public Shared Function SelectSchilderTypenConfig(ds As ISHDataSource, ByVal schildTypID As Integer, ByVal year As Integer) As DataTable
         Return ds.RunQuery(Data.PrepareSql("SELECT * FROM @schema.OT_HW_SCHILDTYP_KONFIG where ISNULL(ISDELETED,0) = 0 and SCHILDTYPID = " & schildTypID & " and JAHR = " & year))
     End Function
-    Public Shared Function SelectNewRechnungsID(ds As TORTERIODataSource, Optional inserted As Boolean = False) As Integer
+    Public Shared Function SelectNewRechnungsID(ds As ISHDataSource, Optional inserted As Boolean = False) As Integer
         ' IDENT_CURRENT gives the last identity value issued for the table. Adding 1 predicts the
         ' ID the next invoice row will get.
-        Return ds.GetValue(Data.PrepareSql("SELECT IDENT_CURRENT('TORTERIO_TORRANOR.OT_HW_RECHNUNGEN')+1"))
+        Return ds.GetValue(Data.PrepareSql("SELECT IDENT_CURRENT('ISH_TORRANOR.OT_HW_RECHNUNGEN')+1"))
     End Function
-    Public Shared Function SelectNewRechnungsNr(ds As TORTERIODataSource, ByVal year As Integer) As Integer
+    Public Shared Function SelectNewRechnungsNr(ds As ISHDataSource, ByVal year As Integer) As Integer
         ' The running number within a year is the highest NUMMER of non-deleted invoices plus 1.
         ' With numbers 1 to 4 it gives 5, and the first invoice of a year gets 1. Numbers of
         ' cancelled invoices do not count.
@@ -183,7 +183,7 @@ Public Class DBLayerSchilder
     ''' type, no exclusion, STATE 10, a term touching the year, a live price row for the year, and
     ''' no line in a live invoice. Sorting by tenant lets the caller build one invoice per tenant.
     ''' </summary>
-    Public Shared Function SelectVerrechungsSchilder(ds As TORTERIODataSource, ByVal year As Integer, ByVal typ As Integer) As DataTable
+    Public Shared Function SelectVerrechungsSchilder(ds As ISHDataSource, ByVal year As Integer, ByVal typ As Integer) As DataTable
         Dim sql As String = "select * from @schema.[OT_HW_SCHILDER]  as sch" & vbCrLf
         sql += "inner join @schema.[OT_HW_SCHILDTYP_KONFIG] as stc on sch.TYP = stc.[SchildTypID] and stc.jahr = @yer and ISNULL(ISDELETED,0) = 0" & vbCrLf
         sql += "inner join @schema.[OT_HW_SCHILDER_TYPEN] as sct on stc.SchildTypID = sct.ID" & vbCrLf
@@ -203,7 +203,7 @@ Public Class DBLayerSchilder
     ''' True when any live invoice of that year holds a sign of this type. A price change would then
     ''' touch billed lines.
     ''' </summary>
-    Public Shared Function IsSchildTypConfigUsed(ds As TORTERIODataSource, ByVal schildType As Integer, ByVal year As Integer) As Boolean
+    Public Shared Function IsSchildTypConfigUsed(ds As ISHDataSource, ByVal schildType As Integer, ByVal year As Integer) As Boolean
         Dim ret As Boolean = False
         Dim sql As String = "select * from @schema.[OT_HW_VERRECHNUNG]  as ver" & vbCrLf
         sql += "  inner join @schema.[OT_HW_SCHILDER] as sch on ver.SCHILDUID = sch.UID" & vbCrLf
@@ -216,25 +216,25 @@ Public Class DBLayerSchilder
     ''' <summary>
     ''' A type counts as used when any sign has it or a non-deleted price row refers to it.
     ''' </summary>
-    Public Shared Function IsSchildTypUsed(ds As TORTERIODataSource, ByVal schildType As Integer) As Boolean
+    Public Shared Function IsSchildTypUsed(ds As ISHDataSource, ByVal schildType As Integer) As Boolean
         Dim ret As Boolean = False
         Dim sql As String = "select TYP from @schema.[OT_HW_SCHILDER]" & vbCrLf
         sql += "where TYP = " & schildType & vbCrLf
         sql += "union" & vbCrLf
-        sql += "select SchildTypID from torterio_torranor.OT_HW_SCHILDTYP_KONFIG " & vbCrLf
+        sql += "select SchildTypID from ish_torranor.OT_HW_SCHILDTYP_KONFIG " & vbCrLf
         sql += "where ISNULL(ISDELETED,0) = 0 and SchildTypID = " & schildType & vbCrLf
         Dim dt = ds.RunQuery(Data.PrepareSql(sql))
         If dt IsNot Nothing Then If dt.Rows.Count > 0 Then ret = True
         Return ret
     End Function
-    Public Shared Function SelectBestandnehmerConfig(ds As TORTERIODataSource) As DataTable
+    Public Shared Function SelectBestandnehmerConfig(ds As ISHDataSource) As DataTable
         Dim sql As String = "select * from @schema.OT_HW_BESTANDNEHMER order by BNName" & vbCrLf
         Return ds.RunQuery(Data.PrepareSql(sql))
     End Function
     ''' <summary>
     ''' True only if OT_HW_BESTANDNEHMER exists as a user table (sys.objects type 'U').
     ''' </summary>
-    Public Shared Function IsBestandnehmerTable(ds As TORTERIODataSource) As Boolean
+    Public Shared Function IsBestandnehmerTable(ds As ISHDataSource) As Boolean
         Dim ret As Boolean = False
         Dim sql As String = "select type from sys.objects" & vbCrLf
         sql += "where name = 'OT_HW_BESTANDNEHMER'" & vbCrLf
@@ -250,12 +250,12 @@ Public Class DBLayerSchilder
 #End Region
 #Region "Inserts"
 
-    Public Shared Sub InsertSchildType(ds As TORTERIODataSource, ByVal name As String, Optional ByVal verrechnen As Boolean = True)
+    Public Shared Sub InsertSchildType(ds As ISHDataSource, ByVal name As String, Optional ByVal verrechnen As Boolean = True)
         ' The new ID is the highest ID plus 1, or 1 for an empty table.
         Dim sql As String = "insert into @schema.OT_HW_SCHILDER_TYPEN (ID,NAME,VERRECHNEN) values ((select case when max(ID)+1 is NULL then 1 else max(ID)+1 end from @schema.OT_HW_SCHILDER_TYPEN),@nam, " & CInt(verrechnen) & ")"
         ds.RunQuery(Data.PrepareSql(sql), ds.GetNewParameter("@nam", name))
     End Sub
-    Public Shared Sub SaveSchild(ds As TORTERIODataSource, ByVal dr As DataRow)
+    Public Shared Sub SaveSchild(ds As ISHDataSource, ByVal dr As DataRow)
         Dim sql As String = ""
         ' A DBNull UID marks a new sign. The new GUID and STATE 10 are written back into dr so the
         ' caller holds the stored key. An insert always stores STATE 10 and Exclude 0. An update
@@ -282,7 +282,7 @@ Public Class DBLayerSchilder
         para.Add(ds.GetNewParameter("@ex", dr("Exclude")))
         ds.ExcecuteNonQuery(Data.PrepareSql(sql), para.ToArray)
     End Sub
-    Public Shared Sub SaveSchildConfig(ds As TORTERIODataSource, ByVal dr As DataRow)
+    Public Shared Sub SaveSchildConfig(ds As ISHDataSource, ByVal dr As DataRow)
         Dim sql As String = ""
         'Update
         If SelectSchildTypKonfig(ds, dr("SchildTypID"), dr("JAHR")).Rows.Count = 0 Then
@@ -300,7 +300,7 @@ Public Class DBLayerSchilder
         para.Add(ds.GetNewParameter("@ref", dr("RECHNUNGSNRFORMEL")))
         ds.ExcecuteNonQuery(Data.PrepareSql(sql), para.ToArray)
     End Sub
-    Public Shared Sub SaveSchildTyp(ds As TORTERIODataSource, ByVal dr As DataRow)
+    Public Shared Sub SaveSchildTyp(ds As ISHDataSource, ByVal dr As DataRow)
         Dim sql As String = ""
         Dim dt = SelectSchilderTypenByID(ds, dr("ID"))
         Dim isUpdate As Boolean = False
@@ -320,7 +320,7 @@ Public Class DBLayerSchilder
         para.Add(ds.GetNewParameter("@ver", dr("VERRECHNEN")))
         ds.ExcecuteNonQuery(Data.PrepareSql(sql), para.ToArray)
     End Sub
-    Public Shared Sub InsertRechnung(ds As TORTERIODataSource, ByVal rechnungsNr As String,
+    Public Shared Sub InsertRechnung(ds As ISHDataSource, ByVal rechnungsNr As String,
                                      ByVal year As Integer, ByVal beschreibung As String,
                                      ByVal nummer As Integer, ByVal bestandnehmer As String)
         Dim sql As String = ""
@@ -336,7 +336,7 @@ Public Class DBLayerSchilder
         para.Add(ds.GetNewParameter("@bsn", bestandnehmer))
         ds.ExcecuteNonQuery(Data.PrepareSql(sql), para.ToArray)
     End Sub
-    Public Shared Sub InsertVerRechnung(ds As TORTERIODataSource, ByVal rechnungsId As String, ByVal schildUID As Guid, ByVal verbucht As Boolean, ByVal kosten As Double, ByVal jahr As Integer)
+    Public Shared Sub InsertVerRechnung(ds As ISHDataSource, ByVal rechnungsId As String, ByVal schildUID As Guid, ByVal verbucht As Boolean, ByVal kosten As Double, ByVal jahr As Integer)
         Dim sql As String = ""
         sql = "INSERT INTO @schema.OT_HW_VERRECHNUNG (SCHILDUID,RECHNUNGSID,KOSTEN,JAHR)" & vbCrLf
         sql += "VALUES (@sch,@rec,@kos,@jar)"
@@ -347,7 +347,7 @@ Public Class DBLayerSchilder
         para.Add(ds.GetNewParameter("@jar", jahr))
         ds.ExcecuteNonQuery(Data.PrepareSql(sql), para.ToArray)
     End Sub
-    Public Shared Sub InsertBestandnehmer(ds As TORTERIODataSource, ByVal row As DataRow)
+    Public Shared Sub InsertBestandnehmer(ds As ISHDataSource, ByVal row As DataRow)
         Dim sql As String
         sql = "insert into @schema.[OT_HW_BESTANDNEHMER]" & vbCrLf
         sql += "(BNBNundOBNr, BNName, BNStraße, BNOrt, BNZustName, BNZustStraße, BNZustOrt, BNEinz, BNAusz, BNBemerk, ANMERKUNG,BNSBKZ,BNSBKZ2)" & vbCrLf
@@ -371,7 +371,7 @@ Public Class DBLayerSchilder
     End Sub
 #End Region
 #Region "Updates and Deletes"
-    Public Shared Sub DeleteSchildTypConfig(ds As TORTERIODataSource, ByVal typId As Integer, ByVal year As Integer)
+    Public Shared Sub DeleteSchildTypConfig(ds As ISHDataSource, ByVal typId As Integer, ByVal year As Integer)
         ' Soft delete: every row for type and year is flagged. All readers here skip rows with
         ' ISDELETED = 1.
         Dim sql As String = "UPDATE @schema.OT_HW_SCHILDTYP_KONFIG SET ISDELETED = 1 where SchildTypID = @typ and JAHR = @yer"
@@ -380,7 +380,7 @@ Public Class DBLayerSchilder
         para.Add(ds.GetNewParameter("@yer", year))
         ds.ExcecuteNonQuery(Data.PrepareSql(sql), para.ToArray)
     End Sub
-    Public Shared Sub DeleteSchildTyp(ds As TORTERIODataSource, ByVal id As Integer)
+    Public Shared Sub DeleteSchildTyp(ds As ISHDataSource, ByVal id As Integer)
         Dim sql As String = ""
         ' Hard delete. Signs and price rows referring to the ID are not touched here.
         ' IsSchildTypUsed tells whether any exist.
@@ -393,7 +393,7 @@ Public Class DBLayerSchilder
     ''' Flags invoices of the year as deleted, all of them when rechnungsNummer is empty. An invoice
     ''' qualifies if it has no lines (left join) or at least one line with VERBUCHT NULL.
     ''' </summary>
-    Public Shared Sub DeleteVerrechung(ds As TORTERIODataSource, ByVal year As Integer, Optional rechnungsNummer As String = "")
+    Public Shared Sub DeleteVerrechung(ds As ISHDataSource, ByVal year As Integer, Optional rechnungsNummer As String = "")
         Dim sql As String = "UPDATE @schema.[OT_HW_RECHNUNGEN]" & vbCrLf
         sql += "set ISDELETED = 1" & vbCrLf
         sql += "from @schema.[OT_HW_RECHNUNGEN] as rec" & vbCrLf
@@ -411,7 +411,7 @@ Public Class DBLayerSchilder
     ''' Rewrites the cost on every billing line of that year and sign type, whether or not its
     ''' invoice is flagged deleted.
     ''' </summary>
-    Public Shared Sub UpdateVerrechnungKosten(ds As TORTERIODataSource, ByVal kosten As Double, ByVal typId As Integer, ByVal year As Integer)
+    Public Shared Sub UpdateVerrechnungKosten(ds As ISHDataSource, ByVal kosten As Double, ByVal typId As Integer, ByVal year As Integer)
         Dim sql As String = ""
         sql = "update @schema.[OT_HW_VERRECHNUNG] " & vbCrLf
         sql += "set kosten = @kos" & vbCrLf
@@ -424,7 +424,7 @@ Public Class DBLayerSchilder
         para.Add(ds.GetNewParameter("@typ", typId))
         ds.ExcecuteNonQuery(Data.PrepareSql(sql), para.ToArray)
     End Sub
-    Public Shared Sub UpdateBestandnehmer(ds As TORTERIODataSource, ByVal row As DataRow)
+    Public Shared Sub UpdateBestandnehmer(ds As ISHDataSource, ByVal row As DataRow)
         Dim sql As String
         sql = "update @schema.[OT_HW_BESTANDNEHMER]" & vbCrLf
         sql += "set BNName = @bna, BNStraße = @str, BNOrt = @ort, BNZustName = @zna, BNZustStraße = @zst, BNZustOrt = @zor, BNEinz = @ein, BNAusz = @aus, BNBemerk = @bem, ANMERKUNG = @anm" & vbCrLf
@@ -446,10 +446,10 @@ Public Class DBLayerSchilder
     ''' <summary>
     ''' The procedure runs only if it exists. The return value is the first value of its result.
     ''' </summary>
-    Public Shared Function Verbuchen(ds As TORTERIODataSource, ByVal Jahr As Integer) As String
+    Public Shared Function Verbuchen(ds As ISHDataSource, ByVal Jahr As Integer) As String
         Dim cmd As String = "if exists (select * from sys.procedures where name='spVerbuchen')" & vbCrLf
         cmd += "begin" & vbCrLf
-        cmd += vbTab & "EXEC	[TORTERIO_TORRANOR].[spVerbuchen]" & vbCrLf
+        cmd += vbTab & "EXEC	[ISH_TORRANOR].[spVerbuchen]" & vbCrLf
         cmd += "  @Jahr" & vbCrLf
         cmd += "end" & vbCrLf
         Return ds.GetValue(cmd, ds.GetNewParameter("@Jahr", Jahr))

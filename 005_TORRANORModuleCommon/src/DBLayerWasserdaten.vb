@@ -4,7 +4,7 @@ Imports System.Data.Common
 ''' Nothing.
 ''' </summary>
 Public Class DBLayerWasserdaten
-    Public Shared Function GetWasserdaten(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource) As DataTable
+    Public Shared Function GetWasserdaten(ByVal ds As ISH.XMLStructure.ISHDataSource) As DataTable
         Try
             Dim sql As String = ""
             sql += "select " & vbNewLine
@@ -14,7 +14,7 @@ Public Class DBLayerWasserdaten
             sql += "where notwendig=2" & vbNewLine
             Return ds.RunQuery(sql)
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(DBLayerWasserdaten), "Fehler beim Auslesen der Wasserdaten " & vbNewLine & ex.Message, ex)
+            ISH.LogHandler.ShowError(GetType(DBLayerWasserdaten), "Fehler beim Auslesen der Wasserdaten " & vbNewLine & ex.Message, ex)
             Return Nothing
         End Try
     End Function
@@ -23,7 +23,7 @@ Public Class DBLayerWasserdaten
     ''' ShowAlle True returns every plant. False returns only plants whose key is not yet in
     ''' OT_ANLAGEN_WASSERDATEN. liegid is always empty here.
     ''' </summary>
-    Public Shared Function GetWasserdatenNeueAnalgen(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal ShowAlle As Boolean) As DataTable
+    Public Shared Function GetWasserdatenNeueAnalgen(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal ShowAlle As Boolean) As DataTable
         Try
             Dim sql As String = ""
             sql += "select GANR,WANR,WATNR,Wasserbuch,Anlagename,Anlagetyp,Anlageteilname,Anlageteiltyp,'' as liegid,'' as Uebernahme" + vbNewLine
@@ -31,13 +31,13 @@ Public Class DBLayerWasserdaten
             If Not ShowAlle Then
                 ' The key is built as text, so GANR 1, WANR 23, WATNR 4 compares as '1-23-4'.
                 sql += " where convert(nvarchar,ganr) + '-' + convert(nvarchar,wanr) + '-' + convert(nvarchar,WATNR) " & vbNewLine
-                sql += "not in (select  distinct convert(nvarchar,ganr) + '-' + convert(nvarchar,wanr) + '-' + convert(nvarchar,WATNR)  from TORTERIO_torranor.OT_ANLAGEN_WASSERDATEN)" & vbNewLine
+                sql += "not in (select  distinct convert(nvarchar,ganr) + '-' + convert(nvarchar,wanr) + '-' + convert(nvarchar,WATNR)  from ISH_torranor.OT_ANLAGEN_WASSERDATEN)" & vbNewLine
             End If
             ' Both branches end in a newline, so the order clause always starts on its own line.
             sql += "order by ganr,wanr,watnr"
             Return ds.RunQuery(sql)
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(DBLayerWasserdaten), "Fehler beim Auslesen der Wasserdaten(von den neuen Anlagen) " & vbNewLine & ex.Message, ex)
+            ISH.LogHandler.ShowError(GetType(DBLayerWasserdaten), "Fehler beim Auslesen der Wasserdaten(von den neuen Anlagen) " & vbNewLine & ex.Message, ex)
             Return Nothing
         End Try
     End Function

@@ -1,8 +1,8 @@
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 
 Public Class DBLayer_ElementSheet
 
-    Public Shared Function SelectElementAssignInfo(ds As TORTERIODataSource, hids() As String) As DataTable
+    Public Shared Function SelectElementAssignInfo(ds As ISHDataSource, hids() As String) As DataTable
         ' Doubles single quotes and wraps each HID in quotes for inlining, e.g. {"A","O'B"} gives
         ' 'A','O''B'.
         Dim strHIDsInDBFormat As String = "'" & Join(hids.Select(Function(hid) Replace(hid, "'", "''")).ToArray, "','") & "'"
@@ -23,8 +23,8 @@ Public Class DBLayer_ElementSheet
         sql += vbTab & "case when asgt.LEFT_KEY = 'HID' then asg.ID1 else case when asgt.RIGHT_KEY='HID' then asg.ID2 else NULL END END AS HID," & vbCrLf
         sql += vbTab & "case when asgt.LEFT_KEY = 'RKV' then asg.ID1 else case when asgt.RIGHT_KEY='RKV' then asg.ID2 else NULL END END AS RKV_ID," & vbCrLf
         sql += vbTab & "asgt.ID as ASSIGN_TYPE,asgt.DISPLAY_NAME as ASSIGN_NAME" & vbCrLf
-        sql += vbTab & "from TORTERIO_torranor.PIDX_ASSIGNS as asg" & vbCrLf
-        sql += vbTab & "inner join torterio_torranor.PIDX_ASSIGN_TYPES as asgt on asg.XID = asgt.ID" & vbCrLf
+        sql += vbTab & "from ISH_torranor.PIDX_ASSIGNS as asg" & vbCrLf
+        sql += vbTab & "inner join ish_torranor.PIDX_ASSIGN_TYPES as asgt on asg.XID = asgt.ID" & vbCrLf
         sql += ") as assigns" & vbCrLf
         ' Properties, buildings and floors are matched on RKV_ID prefixes of 6, 10 and 14
         ' characters.

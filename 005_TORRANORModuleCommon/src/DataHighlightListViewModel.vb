@@ -3,8 +3,8 @@ Imports System.Linq
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Media
-Imports TORTERIO.PlugInLib
-Imports TORTERIO.XMLStructure
+Imports ISH.PlugInLib
+Imports ISH.XMLStructure
 Imports Microsoft.Practices.Prism.Events
 Imports Microsoft.Practices.Unity
 Imports TORRANOR.Framework.Core
@@ -22,7 +22,7 @@ Public Class DataHighlightListViewModel
     Public Property SelectedInfo As DataHighlightInfo.DataHighlightInfo
 
 
-    Public Sub New(ByVal container As IUnityContainer, ByVal appSpace As ApplicationSpace, ByVal eventaggregator As IEventAggregator, ByVal ds As TORTERIODataSource)
+    Public Sub New(ByVal container As IUnityContainer, ByVal appSpace As ApplicationSpace, ByVal eventaggregator As IEventAggregator, ByVal ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
         RegisterCommand("OkCommand", AddressOf OnOK)
         RegisterCommand("CancelCommand", AddressOf OnCancel)

@@ -4,14 +4,14 @@ Imports System.ComponentModel
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Input
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports TORRANOR.Framework.Core
 Imports System.Data
-Imports TORTERIO.PlugInLib
+Imports ISH.PlugInLib
 
 Public Class DataHighlightOptions
     Implements IDialogUIPart
-    Private m_ds As TORTERIODataSource
+    Private m_ds As ISHDataSource
     Private m_AppSpace As ApplicationSpace
 
     Public ReadOnly Property AssignType As Guid
@@ -80,7 +80,7 @@ Public Class DataHighlightOptions
     End Property
 
 
-    Public Sub New(ByVal ds As TORTERIODataSource, ByVal appSpace As ApplicationSpace)
+    Public Sub New(ByVal ds As ISHDataSource, ByVal appSpace As ApplicationSpace)
         ' Dieser Aufruf ist für den Designer erforderlich.
         InitializeComponent()
         ' Add any initialization after the InitializeComponent() call.
@@ -122,7 +122,7 @@ Public Class DataHighlightOptions
             DialogResult = New Boolean?(True)
             RaiseEvent CloseDialog(Me, e)
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(SetMaxAssign), "Fehler beim Speichern der Zuweisungslimits.", ex)
+            ISH.LogHandler.ShowError(GetType(SetMaxAssign), "Fehler beim Speichern der Zuweisungslimits.", ex)
         End Try
     End Sub
 

@@ -1,9 +1,9 @@
 Imports TORRANOR.Framework.Core
 Imports System.ComponentModel ' CancelEventArgs
 Imports Microsoft.Practices.Prism.Events
-Imports TORTERIO.PlugInLib
-Imports TORTERIO.Wpf.Common
-Imports TORTERIO.XMLStructure
+Imports ISH.PlugInLib
+Imports ISH.Wpf.Common
+Imports ISH.XMLStructure
 Imports Microsoft.Practices.Unity
 Imports System.Windows
 Imports System.Windows.Controls
@@ -15,7 +15,7 @@ Partial Public Class DataHistory
     Inherits UserControl
     Implements IDialogUIPart
 
-    Public Sub New(Container As IUnityContainer, eventaggregator As IEventAggregator, ds As TORTERIODataSource, pm As PlugInManager)
+    Public Sub New(Container As IUnityContainer, eventaggregator As IEventAggregator, ds As ISHDataSource, pm As PlugInManager)
         InitializeComponent()
     End Sub
 
@@ -37,7 +37,7 @@ Partial Public Class DataHistory
         End Set
     End Property
 
-    Private Sub DataGrid_AutoGeneratingColumn(ByVal sender As Object, ByVal e As TORTERIO.Wpf.Controls.DataGridAutoGeneratingColumnEventArgs)
+    Private Sub DataGrid_AutoGeneratingColumn(ByVal sender As Object, ByVal e As ISH.Wpf.Controls.DataGridAutoGeneratingColumnEventArgs)
         ' Columns are generated automatically, so the update date column is dropped here by
         ' cancelling its generation; the header is lowercased first, so any casing matches.
         If e.Column.Header.ToString.ToLower = "updatedate" Then  'Verstecken der Datebase spalte

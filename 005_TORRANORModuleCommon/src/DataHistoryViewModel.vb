@@ -1,9 +1,9 @@
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.DocumentObjects
 Imports TORRANOR.Framework.Core.Events
-Imports TORTERIO
-Imports TORTERIO.PlugInLib
-Imports TORTERIO.XMLStructure
+Imports ISH
+Imports ISH.PlugInLib
+Imports ISH.XMLStructure
 Imports Microsoft.Practices.Prism.Commands
 Imports Microsoft.Practices.Prism.Events
 Imports Microsoft.Practices.Unity
@@ -27,7 +27,7 @@ Public Class DataHistoryViewModel
     End Property
 #End Region
 
-    Public Sub New(container As IUnityContainer, appSpace As ApplicationSpace, eventaggregator As IEventAggregator, ds As TORTERIODataSource)
+    Public Sub New(container As IUnityContainer, appSpace As ApplicationSpace, eventaggregator As IEventAggregator, ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
     End Sub
 
@@ -86,7 +86,7 @@ Public Class DataHistoryViewModel
                         histdata.Merge(histdataPIDX)
                     End If
 
-                    Dim toPersNumConverter As New TORTERIO.BLL.PNRNameConverter
+                    Dim toPersNumConverter As New ISH.BLL.PNRNameConverter
                     If Not histdata Is Nothing Then
                         For Each row In histdata.Rows
                             ' Brackets are removed for the field lookup, e.g. "[Anwender]"

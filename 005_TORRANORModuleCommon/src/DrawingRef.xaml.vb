@@ -34,7 +34,7 @@ Partial Public Class DrawingRef
     ''' We use the Unity containter to resolve our UI view.
     ''' </summary>
     Public Sub New(Container As Microsoft.Practices.Unity.IUnityContainer, eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator,
-                   ds As TORTERIO.XMLStructure.TORTERIODataSource, pm As TORTERIO.PlugInLib.PlugInManager)
+                   ds As ISH.XMLStructure.ISHDataSource, pm As ISH.PlugInLib.PlugInManager)
         MyBase.New()
 
         Me.InitializeComponent()

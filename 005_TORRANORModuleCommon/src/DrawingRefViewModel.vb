@@ -1,15 +1,15 @@
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.Events
-Imports TORTERIO.BLL
-Imports TORTERIO.LogHandler
+Imports ISH.BLL
+Imports ISH.LogHandler
 Imports System.IO
-Imports TORTERIO.PlugInLib
+Imports ISH.PlugInLib
 Imports System.Threading
 Imports Microsoft.Practices.Prism.Commands
 Imports Microsoft.Practices.Prism.Events
 Imports System.ComponentModel
 Imports Microsoft.Practices.Unity
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports System.Linq
 
 
@@ -119,7 +119,7 @@ Public Class DrawingRefViewModel : Inherits ViewModelBase
 
 #End Region
 
-    Public Sub New(ByVal Container As IUnityContainer, ByVal appSpace As ApplicationSpace, ByVal eventaggregator As IEventAggregator, ByVal ds As TORTERIODataSource, ByVal pm As PlugInManager)
+    Public Sub New(ByVal Container As IUnityContainer, ByVal appSpace As ApplicationSpace, ByVal eventaggregator As IEventAggregator, ByVal ds As ISHDataSource, ByVal pm As PlugInManager)
         MyBase.New(eventaggregator, appSpace, Container, ds)
         m_PluginManager = pm
 
@@ -375,7 +375,7 @@ Public Class DrawingRefViewModel : Inherits ViewModelBase
                 drv = Me.SelectedDrawingRef
             End If
 
-            TORTERIO.SessionService.Set("TORRANOR.Module.Common", "RKVView_ViewerDoc_Foreground", 1)
+            ISH.SessionService.Set("TORRANOR.Module.Common", "RKVView_ViewerDoc_Foreground", 1)
             ' Lets pending UI messages run before the drawing is opened.
             System.Windows.Forms.Application.DoEvents()
             If drv("DWF_NAME").ToString <> String.Empty Then
@@ -400,7 +400,7 @@ Public Class DrawingRefViewModel : Inherits ViewModelBase
             If _assignMode = TORRANOR.Framework.Core.AssignType.AssignSideKeyTypes.HID & "-" & TORRANOR.Framework.Core.AssignType.AssignSideKeyTypes.IFC Then
 
                 If XMLDocument.XMLDoc.CurrentXMLDoc?.GraphDoc?.IfcViewer IsNot Nothing Then
-                    Dim ifcViewer As TORTERIO.TORTERIO2DEngine.TORTERIOIfc.IIfcViewer = XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.IfcViewer
+                    Dim ifcViewer As ISH.ISH2DEngine.ISHIfc.IIfcViewer = XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.IfcViewer
 
                     ' In the IFC viewer, elements are keyed by RKV_ID. A row whose RKV_ID is
                     ' not in the viewer selects nothing.
@@ -441,7 +441,7 @@ Public Class DrawingRefViewModel : Inherits ViewModelBase
                     ' HID. Exit For stops after the first match because one SelectMe per
                     ' object is enough.
                     XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.BeginSelectTransaction()
-                    For Each obj As TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase In XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects
+                    For Each obj As ISH.ISH2DEngine.ISHGraphObjects.ISHGBase In XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects
                         If Not Me.m_SelectedDrawingRefs Is Nothing AndAlso
                   Me.m_SelectedDrawingRefs.Count > 0 Then
                             For Each drRow As DataRowView In Me.m_SelectedDrawingRefs
@@ -487,13 +487,13 @@ Public Class DrawingRefViewModel : Inherits ViewModelBase
 
                 ' The old property list is cleared before the new colour property is set and
                 ' colouring is switched on.
-                TORTERIO.SessionService.Set("PropertyColor_ClearPropertyList", Nothing)
-                TORTERIO.SessionService.Set("PropertyColor_SetColorProperty", FirstEntry & ";" & SecondEntry)
-                TORTERIO.SessionService.Set("PropertyColor_SetColoringOnOff", "True")
+                ISH.SessionService.Set("PropertyColor_ClearPropertyList", Nothing)
+                ISH.SessionService.Set("PropertyColor_SetColorProperty", FirstEntry & ";" & SecondEntry)
+                ISH.SessionService.Set("PropertyColor_SetColoringOnOff", "True")
 
             End If
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(DrawingRef), "Fehler beim öffnen des Planverweises.", ex)
+            ISH.LogHandler.ShowError(GetType(DrawingRef), "Fehler beim öffnen des Planverweises.", ex)
         End Try
     End Sub
 

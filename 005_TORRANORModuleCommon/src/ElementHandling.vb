@@ -1,14 +1,14 @@
 Imports TORRANOR.Framework.Core
-Imports TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects
-Imports TORTERIO.TORTERIOCollections
-Imports TORTERIO.XMLStructure
+Imports ISH.ISH2DEngine.ISHGraphObjects
+Imports ISH.ISHCollections
+Imports ISH.XMLStructure
 Imports TORRANOR.Framework.Core.Events
 Imports TORRANOR.Framework.Core.ApplicationSpace
 Imports System.ComponentModel
 Imports System.Reflection
 Imports System.Windows.Forms
 Imports log4net
-Imports TORTERIO.PlugInLib
+Imports ISH.PlugInLib
 
 ''' <summary>
 ''' Adds links to related plans to the viewer's context menu when exactly one element is selected.
@@ -18,9 +18,9 @@ Public Class ElementHandling
 #Disable Warning BC42105 ' Die Funktion schließt nicht alle Codepfade ab
 #Disable Warning BC42106 ' Die Funktion schließt nicht alle Codepfade ab
 #Disable Warning BC42105 ' Die Funktion schließt nicht alle Codepfade ab
-	Private m_Elements As TORTERIOHashArrayList
+	Private m_Elements As ISHHashArrayList
 	Private m_Log As ILog
-Private m_ds As TORTERIODataSource
+Private m_ds As ISHDataSource
     Private m_PluginManager As PluginManager
     ''' <summary>
     ''' Distance passed to ZoomOnElement after a plan reference is opened.
@@ -28,7 +28,7 @@ Private m_ds As TORTERIODataSource
     Public Property ViewDistance As Double = 10
     Friend Property SelectedElement As PIDXEntry
     Private m_ContextMenuHandler As System.Delegate
-    Public Sub New(ds As TORTERIODataSource, container As Microsoft.Practices.Unity.IUnityContainer, pm As PluginManager)
+    Public Sub New(ds As ISHDataSource, container As Microsoft.Practices.Unity.IUnityContainer, pm As PluginManager)
         m_ds = ds
         m_PluginManager = pm
     End Sub

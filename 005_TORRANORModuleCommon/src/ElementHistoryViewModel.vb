@@ -26,9 +26,9 @@ Public Class ElementHistoryViewModel
     ''' This is read from the active project on every access, not from the data source passed to the
     ''' constructor.
     ''' </summary>
-    Private ReadOnly Property DS As TORTERIO.XMLStructure.TORTERIODataSource
+    Private ReadOnly Property DS As ISH.XMLStructure.ISHDataSource
         Get
-            Return TORTERIO.XMLStructure.XMLProject.ActiveProject.DefaultDataSource
+            Return ISH.XMLStructure.XMLProject.ActiveProject.DefaultDataSource
         End Get
     End Property
 
@@ -55,7 +55,7 @@ Public Class ElementHistoryViewModel
         End Get
     End Property
 
-    Public Sub New(eventaggregator As IEventAggregator, appSpace As ApplicationSpace, container As IUnityContainer, ds As TORTERIO.XMLStructure.TORTERIODataSource)
+    Public Sub New(eventaggregator As IEventAggregator, appSpace As ApplicationSpace, container As IUnityContainer, ds As ISH.XMLStructure.ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
 
         ' Copying is enabled only while a table is loaded. Refreshing raises CanExecuteChanged so
@@ -103,11 +103,11 @@ Public Class ElementHistoryViewModel
         ' selection, a missing history function or a failed query all leave an empty grid.
         Dim view As DataView = Nothing
         Try
-            If m_SelectedElement Is Nothing OrElse Not TORTERIO.BLL.FMCommon.ExistsDbObject(DS, "[TORTERIO_TORRANOR].[Element_History]") Then Exit Sub
+            If m_SelectedElement Is Nothing OrElse Not ISH.BLL.FMCommon.ExistsDbObject(DS, "[ISH_TORRANOR].[Element_History]") Then Exit Sub
 
-            Dim ConvPNR As New TORTERIO.BLL.PNRNameConverter, convst As New TORTERIO.BLL.StatusTextConverter
+            Dim ConvPNR As New ISH.BLL.PNRNameConverter, convst As New ISH.BLL.StatusTextConverter
 
-            Dim sql As String = "select * from [TORTERIO_TORRANOR].[Element_History](@uid) order by updatedate desc"
+            Dim sql As String = "select * from [ISH_TORRANOR].[Element_History](@uid) order by updatedate desc"
             Dim dt As DataTable = DS.RunQuery(sql, DS.GetNewParameter("@uid", m_SelectedElement.GUID))
 
 
@@ -214,7 +214,7 @@ Public Class ElementHistoryViewModel
                 ' The user id is first mapped to a PNR and then to a name. This runs one database
                 ' lookup per row.
                 If Not IsDBNull(dr("updateuser")) Then
-                    dr("updateusername") = ConvPNR.Convert(TORTERIO.BLL.FMCommon.GetPNRbyUID(DS, CInt(dr("updateuser"))), GetType(String), Nothing, Globalization.CultureInfo.CurrentCulture)
+                    dr("updateusername") = ConvPNR.Convert(ISH.BLL.FMCommon.GetPNRbyUID(DS, CInt(dr("updateuser"))), GetType(String), Nothing, Globalization.CultureInfo.CurrentCulture)
                 End If
 
 
@@ -223,7 +223,7 @@ Public Class ElementHistoryViewModel
             view = dt.DefaultView
 
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(ElementHistoryViewModel), "Fehler beim Abfragen der Daten.", ex)
+            ISH.LogHandler.LogError(GetType(ElementHistoryViewModel), "Fehler beim Abfragen der Daten.", ex)
         Finally
             HistData = view
             If HistData IsNot Nothing Then
@@ -326,13 +326,13 @@ Public Class ElementHistoryViewModel
                     s = s.TrimEnd(vbTab) & vbNewLine
                 Next
 
-                TORTERIO.Utilites.Clipboard.SetText(s)
+                ISH.Utilites.Clipboard.SetText(s)
 
                 'meldung
                 MsgBox("Speichern in die Zwischenablage war efolgreich.", MsgBoxStyle.Information)
             End If
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(ElementHistoryViewModel), " " & ex.Message, ex)
+            ISH.LogHandler.ShowError(GetType(ElementHistoryViewModel), " " & ex.Message, ex)
         End Try
     End Sub
 #End Region

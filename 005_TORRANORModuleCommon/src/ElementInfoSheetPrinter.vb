@@ -4,15 +4,15 @@ Imports System.Drawing
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.ModuleLayers
 Imports TORRANOR.Framework.Core.ModuleLayers.WI
-Imports TORTERIO.BLL.DRARALIO
-Imports TORTERIO.XMLStructure
+Imports ISH.BLL.DRARALIO
+Imports ISH.XMLStructure
 Imports Microsoft.Reporting.WinForms
 Imports System.Windows.Forms
-Imports TORTERIO
+Imports ISH
 
 Public Class ElementInfoSheetPrinter
 
-    Public Sub PrintElements(ByVal ds As TORTERIODataSource, appSpace As ApplicationSpace, elements As List(Of PIDXEntry), emptySheet As Boolean)
+    Public Sub PrintElements(ByVal ds As ISHDataSource, appSpace As ApplicationSpace, elements As List(Of PIDXEntry), emptySheet As Boolean)
         Try
             Dim reportPath As String
             Dim reportWindow As FReports
@@ -61,7 +61,7 @@ Public Class ElementInfoSheetPrinter
         End Try
     End Sub
 
-    Private Sub AddReportData(ds As TORTERIODataSource,
+    Private Sub AddReportData(ds As ISHDataSource,
                               appSpace As ApplicationSpace,
                               datasources As Dictionary(Of String, DataTable),
                               elements As List(Of PIDXEntry),

@@ -3,7 +3,7 @@ Imports System.Windows
 Imports System.Windows.Controls
 Imports TORRANOR.Framework.Core
 Imports Microsoft.Win32
-Imports TORTERIO.PlugInLib
+Imports ISH.PlugInLib
 
 Partial Public Class ExternalEditXAML
     Inherits UserControl

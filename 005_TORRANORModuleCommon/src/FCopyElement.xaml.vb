@@ -1,4 +1,4 @@
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports TORRANOR.Framework.Core
 Imports System.Windows
 Imports System.Windows.Media
@@ -7,7 +7,7 @@ Imports System.Windows.Media
 Partial Public Class FCopyElement
 
 #Region "Attribute"
-    Dim m_ds As TORTERIODataSource
+    Dim m_ds As ISHDataSource
     Dim m_AppSpace As TORRANOR.Framework.Core.ApplicationSpace
     Dim m_CopySource As HID = Nothing
     Dim m_CopyDest As HID = Nothing
@@ -33,7 +33,7 @@ Partial Public Class FCopyElement
 
     Public Sub New(ByVal container As Microsoft.Practices.Unity.IUnityContainer, _
                        ByVal appSpace As TORRANOR.Framework.Core.ApplicationSpace, _
-                       ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, _
+                       ByVal ds As ISH.XMLStructure.ISHDataSource, _
                        ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, _
                        ByVal regionmanager As Microsoft.Practices.Prism.Regions.IRegionManager)
 
@@ -156,7 +156,7 @@ Partial Public Class FCopyElement
 
         Catch ex As Exception
             ' Failures are only logged. The dialog stays open with its previous state.
-            TORTERIO.LogHandler.LogError(GetType(FCopyElement), ex.Message, ex)
+            ISH.LogHandler.LogError(GetType(FCopyElement), ex.Message, ex)
         End Try
     End Sub
 

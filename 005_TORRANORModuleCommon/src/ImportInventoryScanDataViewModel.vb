@@ -1,11 +1,11 @@
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports TORRANOR.Framework
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.ModuleLayers
 Imports TORRANOR.Framework.Core.DataLayers
 Imports System.IO
 Imports System.Text
-Imports TORTERIO.BLL.RaumConverter
+Imports ISH.BLL.RaumConverter
 
 Public Class ImportInventoryScanDataViewModel
     Inherits DialogViewModel
@@ -39,7 +39,7 @@ Public Class ImportInventoryScanDataViewModel
             Dim tList As New List(Of String)
             For Each tObjekt As String In Me.m_Objekte
                 ' The first 6 characters of an Objekt key select the Liegenschaft.
-                Dim tStr As String = TORTERIO.BLL.FMLiegenschaftsLayer.GetLiegDaten(Me.m_ds, tObjekt.Substring(0, 6), False, False) & " - " & TORTERIO.BLL.FMObjektLayer.GetObjektDaten(Me.m_ds, tObjekt, False)
+                Dim tStr As String = ISH.BLL.FMLiegenschaftsLayer.GetLiegDaten(Me.m_ds, tObjekt.Substring(0, 6), False, False) & " - " & ISH.BLL.FMObjektLayer.GetObjektDaten(Me.m_ds, tObjekt, False)
                 tList.Add(tStr)
             Next
             Return Join(tList.ToArray(), ", ")
@@ -165,10 +165,10 @@ Public Class ImportInventoryScanDataViewModel
     End Property
 
     Public Property ProtocolItems As New List(Of String)
-    Private m_RoomConverter As New TORTERIO.BLL.RaumConverter
+    Private m_RoomConverter As New ISH.BLL.RaumConverter
 
 
-    Public Sub New(ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal appSpace As ApplicationSpace, ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource)
+    Public Sub New(ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal appSpace As ApplicationSpace, ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal ds As ISH.XMLStructure.ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
 
         Try
@@ -185,7 +185,7 @@ Public Class ImportInventoryScanDataViewModel
             CMD.Add("CommandUnCheckImportRows", New Microsoft.Practices.Prism.Commands.DelegateCommand(Of String)(AddressOf OnUnCheckImportRows, AddressOf OnCanUnCheckImportRows))
 
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(MatrixAssignViewModel), "Fehler beim laden der Dokumentenübersicht.", ex)
+            ISH.LogHandler.ShowError(GetType(MatrixAssignViewModel), "Fehler beim laden der Dokumentenübersicht.", ex)
         End Try
 
     End Sub
@@ -276,7 +276,7 @@ Public Class ImportInventoryScanDataViewModel
             End If
             Me.RaiseCanExecuteChanged()
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(ImportInventoryScanDataViewModel), "Fehler beim hinzufügen der Dateien.", ex)
+            ISH.LogHandler.ShowError(GetType(ImportInventoryScanDataViewModel), "Fehler beim hinzufügen der Dateien.", ex)
 
         End Try
     End Sub

@@ -1,12 +1,12 @@
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.Events
 Imports Microsoft.Practices.Prism.Events
-Imports TORTERIO.PlugInLib
-Imports TORTERIO.Wpf.Common
-Imports TORTERIO.LogHandler
-Imports TORTERIO.XMLStructure
+Imports ISH.PlugInLib
+Imports ISH.Wpf.Common
+Imports ISH.LogHandler
+Imports ISH.XMLStructure
 Imports Microsoft.Practices.Unity
-Imports TORTERIO.Wpf.Controls
+Imports ISH.Wpf.Controls
 Imports System.Windows.Controls
 Imports System.ComponentModel
 Imports System.Windows
@@ -14,9 +14,9 @@ Imports System.Windows
 Public Class InventarListe
     Private m_ViewModel As InventarListeViewModel
     Private m_SelectInTreeCommand As UICommand
-    Private m_ds As TORTERIODataSource
+    Private m_ds As ISHDataSource
 
-    Public Sub New(Container As IUnityContainer, eventaggregator As IEventAggregator, ds As TORTERIODataSource, pm As PlugInManager)
+    Public Sub New(Container As IUnityContainer, eventaggregator As IEventAggregator, ds As ISHDataSource, pm As PlugInManager)
         InitializeComponent()
         m_ds = ds
     End Sub

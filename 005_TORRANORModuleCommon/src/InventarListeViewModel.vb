@@ -2,13 +2,13 @@ Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.Events
 Imports TORRANOR.Framework.Core.ModuleLayers.ITDoc
 Imports Microsoft.Practices.Prism.Events
-Imports TORTERIO.PlugInLib
-Imports TORTERIO.Wpf.Common
+Imports ISH.PlugInLib
+Imports ISH.Wpf.Common
 Imports System.Windows
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports Microsoft.Practices.Unity
 Imports System.Collections.Generic
-Imports TORTERIO.LogHandler
+Imports ISH.LogHandler
 
 Public Class InventarListeViewModel
     Inherits ViewModelBase
@@ -67,7 +67,7 @@ Public Class InventarListeViewModel
     Public Sub New(ByVal Container As IUnityContainer, _
                     ByVal appSpace As ApplicationSpace, _
                     eventaggregator As IEventAggregator, _
-                    ds As TORTERIODataSource, _
+                    ds As ISHDataSource, _
                     pm As PlugInManager)
         MyBase.New(eventaggregator, appSpace, Container, ds)
         m_PluginManager = pm

@@ -3,10 +3,10 @@ Imports System.ComponentModel
 Imports Microsoft.Practices.Unity
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.DataElements
-Imports TORTERIO.Wpf.Common
-Imports TORTERIO.PlugInLib
+Imports ISH.Wpf.Common
+Imports ISH.PlugInLib
 Imports System.Windows.Media.Animation
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports System.Windows
 
 
@@ -18,9 +18,9 @@ Public Class InventurChanges
     Inherits TORRANOR.Framework.Core.DialogUIPart
 
     Dim m_ViewModel As InventurChangesViewModel
-    Dim m_ds As TORTERIODataSource
+    Dim m_ds As ISHDataSource
 
-    Public Sub New(Container As IUnityContainer, eventaggregator As IEventAggregator, ds As TORTERIODataSource, pm As PlugInManager)
+    Public Sub New(Container As IUnityContainer, eventaggregator As IEventAggregator, ds As ISHDataSource, pm As PlugInManager)
         ' This call is required by the designer.
         InitializeComponent()
         Me.m_ds = ds

@@ -2,9 +2,9 @@ Imports Microsoft.Practices.Prism.Events
 Imports Microsoft.Practices.Prism.Commands
 Imports System.ComponentModel
 Imports Microsoft.Practices.Unity
-Imports TORTERIO.XMLStructure
-Imports TORTERIO.PlugInLib
-Imports TORTERIO.Wpf.Controls.VTreeView
+Imports ISH.XMLStructure
+Imports ISH.PlugInLib
+Imports ISH.Wpf.Controls.VTreeView
 Imports TORRANOR.Framework.Core
 Imports System.Data
 
@@ -49,7 +49,7 @@ Public Class InventurChangesViewModel
             Relaod()
         End Set
     End Property
-    Public Sub New(Container As IUnityContainer, appSpace As ApplicationSpace, eventaggregator As IEventAggregator, ds As TORTERIODataSource, pm As PlugInManager)
+    Public Sub New(Container As IUnityContainer, appSpace As ApplicationSpace, eventaggregator As IEventAggregator, ds As ISHDataSource, pm As PlugInManager)
         MyBase.New(eventaggregator, appSpace, Container, ds)
         m_PluginManager = pm
 
@@ -86,7 +86,7 @@ Public Class InventurChangesViewModel
             End If
 
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(InventurListeViewModel), "Fehler beim Laden der Änderungen.", ex)
+            ISH.LogHandler.ShowError(GetType(InventurListeViewModel), "Fehler beim Laden der Änderungen.", ex)
         End Try
     End Sub
 

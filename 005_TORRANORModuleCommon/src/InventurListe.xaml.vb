@@ -2,10 +2,10 @@ Imports Microsoft.Practices.Prism.Events
 Imports System.ComponentModel
 Imports Microsoft.Practices.Unity
 Imports TORRANOR.Framework.Core
-Imports TORTERIO.Wpf.Common
-Imports TORTERIO.PlugInLib
+Imports ISH.Wpf.Common
+Imports ISH.PlugInLib
 Imports System.Windows.Media.Animation
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 
 
 Partial Public Class InventurListe
@@ -13,9 +13,9 @@ Partial Public Class InventurListe
 
     Dim m_ViewModel As InventurListeViewModel
     Dim m_SelectInTreeCommand As UICommand
-    Dim m_ds As TORTERIODataSource
+    Dim m_ds As ISHDataSource
 
-    Public Sub New(Container As IUnityContainer, eventaggregator As IEventAggregator, ds As TORTERIODataSource, pm As PlugInManager)
+    Public Sub New(Container As IUnityContainer, eventaggregator As IEventAggregator, ds As ISHDataSource, pm As PlugInManager)
         ' This call is required by the designer.
         InitializeComponent()
 

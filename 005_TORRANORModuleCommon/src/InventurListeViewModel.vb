@@ -1,14 +1,14 @@
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports System.Data
 Imports System.ComponentModel
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.Data
 Imports TORRANOR.Framework.Core.ModuleLayers
 Imports Microsoft.Practices.Prism.Commands
-Imports TORTERIO
-Imports TORTERIO.PlugInLib
+Imports ISH
+Imports ISH.PlugInLib
 Imports System.Windows.Forms
-Imports TORTERIO.BLL.Report
+Imports ISH.BLL.Report
 Imports System.Windows
 
 ''' <summary>
@@ -24,7 +24,7 @@ Public Class InventurListeViewModel
     ''' The list is loaded right away, so the commands this class uses must exist before the first
     ''' query.
     ''' </summary>
-    Public Sub New(ByVal Container As Microsoft.Practices.Unity.IUnityContainer, ByVal appSpace As TORRANOR.Framework.Core.ApplicationSpace, ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal ds As TORTERIODataSource, ByVal pm As PlugInManager)
+    Public Sub New(ByVal Container As Microsoft.Practices.Unity.IUnityContainer, ByVal appSpace As TORRANOR.Framework.Core.ApplicationSpace, ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal ds As ISHDataSource, ByVal pm As PlugInManager)
         MyBase.New(eventaggregator, appSpace, Container, ds)
         m_PluginManager = pm
         RegisterCommand(Of Object)("Reload", AddressOf Relaod)
@@ -406,15 +406,15 @@ Public Class InventurListeViewModel
                     ' The location is 'Lager' when the item has a LagerID. Otherwise it is the
                     ' room number reached through the assignment.
                     Dim Query = "
-select inv.Anforderungsnummer Rechnungsnummer,inv.BANFE Positionsnummer,torterio_torranor.GetHIDPart(inv.hid,1,1) Inventarnummer,
+select inv.Anforderungsnummer Rechnungsnummer,inv.BANFE Positionsnummer,ish_torranor.GetHIDPart(inv.hid,1,1) Inventarnummer,
 p.Name,inv.AnschaffDatum Rechnungsdatum, inv.BANFB [BA-Nummer],case when inv.LagerID is null then qrr.TUERSNR else 'Lager' end Standort,
 inv.Kostenstelle
-from torterio_torranor.PIDX_INVENTORY_HEADER invHead
-inner join torterio_torranor.PIDX_INVENTORY_ELEMENTS invElem on invHead.INVENTORY_UID = invElem.INVENTORY_UID
-inner join torterio_torranor.PIDX p on invElem.PIDX_UID = p.UID
-inner join torterio_torranor.OT_INVENTAR inv on invElem.PIDX_UID = inv.UID
-left join torterio_torranor.PIDX_ASSIGNS pasg on p.HID = pasg.ID1 and pasg.XID='BA1843A6-66B5-42FA-B232-005B224181C7'
---left join torterio_torranor.OT_IT_LAGER lager on inv.LagerID = lager.ID
+from ish_torranor.PIDX_INVENTORY_HEADER invHead
+inner join ish_torranor.PIDX_INVENTORY_ELEMENTS invElem on invHead.INVENTORY_UID = invElem.INVENTORY_UID
+inner join ish_torranor.PIDX p on invElem.PIDX_UID = p.UID
+inner join ish_torranor.OT_INVENTAR inv on invElem.PIDX_UID = inv.UID
+left join ish_torranor.PIDX_ASSIGNS pasg on p.HID = pasg.ID1 and pasg.XID='BA1843A6-66B5-42FA-B232-005B224181C7'
+--left join ish_torranor.OT_IT_LAGER lager on inv.LagerID = lager.ID
 left join rkv.QRR_RAUM qrr on pasg.id2 = qrr.RKV_ID
 where invHead.INVENTORY_UID in (select pnr from dbo.spSplitString(@invHeaderIds,','))"
 

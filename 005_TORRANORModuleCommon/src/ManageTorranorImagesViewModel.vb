@@ -1,5 +1,5 @@
 Imports TORRANOR.Framework.Core
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports Microsoft.Practices.Prism.Events
 Imports Microsoft.Practices.Prism.Commands
 Imports Microsoft.Practices.Unity
@@ -19,7 +19,7 @@ Public Class ManageTorranorImagesViewModel
     ''' <param name="eventaggregator"></param>
     ''' <param name="ds"></param>
     ''' <remarks></remarks>
-    Public Sub New(ByVal container As IUnityContainer, ByVal appSpace As ApplicationSpace, ByVal eventaggregator As IEventAggregator, ByVal ds As TORTERIODataSource)
+    Public Sub New(ByVal container As IUnityContainer, ByVal appSpace As ApplicationSpace, ByVal eventaggregator As IEventAggregator, ByVal ds As ISHDataSource)
 
         MyBase.New(eventaggregator, appSpace, container, ds)
 

@@ -1,7 +1,7 @@
 Imports System.Windows
 Imports System.Windows.FrameworkElement
 Imports System.Windows.Controls
-Imports TORTERIO.Wpf.Controls
+Imports ISH.Wpf.Controls
 Imports TORRANOR.Framework.Core
 
 Partial Public Class MatrixAssign

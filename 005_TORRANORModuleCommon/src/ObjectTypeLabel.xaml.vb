@@ -2,11 +2,11 @@ Imports System.Windows.Markup
 Imports System.Windows
 Imports TORRANOR.Framework.Core
 Imports System.Data
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Public Partial Class ObjectTypeLabel
     Private m_AppSpace As ApplicationSpace
-    Private m_ds As TORTERIODataSource
-    Public Sub New(appSpace As ApplicationSpace, ds As TORTERIODataSource)
+    Private m_ds As ISHDataSource
+    Public Sub New(appSpace As ApplicationSpace, ds As ISHDataSource)
         MyBase.new()
         InitializeComponent()
 

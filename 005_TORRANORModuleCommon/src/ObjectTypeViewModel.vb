@@ -21,17 +21,17 @@ Public Class ObjectTypeViewModel
 	Private m_ImageId As Guid
 	Private m_IsUsed As Boolean?
 	Private m_HasChanged As Boolean
-	Private m_ds As TORTERIO.XMLStructure.TORTERIODataSource
+	Private m_ds As ISH.XMLStructure.ISHDataSource
 	Private m_AppSpace As TORRANOR.Framework.Core.ApplicationSpace
 
 
 	Private _ParentGroupInfoText As String
 
-	Public Sub New(Type As TORRANOR.Framework.Core.ObjectType, ds As TORTERIO.XMLStructure.TORTERIODataSource, appSpace As TORRANOR.Framework.Core.ApplicationSpace)
+	Public Sub New(Type As TORRANOR.Framework.Core.ObjectType, ds As ISH.XMLStructure.ISHDataSource, appSpace As TORRANOR.Framework.Core.ApplicationSpace)
 		InternalNew(Type, ds, appSpace)
 	End Sub
 
-	Private Sub InternalNew(Type As TORRANOR.Framework.Core.ObjectType, ds As TORTERIO.XMLStructure.TORTERIODataSource, appSpace As TORRANOR.Framework.Core.ApplicationSpace)
+	Private Sub InternalNew(Type As TORRANOR.Framework.Core.ObjectType, ds As ISH.XMLStructure.ISHDataSource, appSpace As TORRANOR.Framework.Core.ApplicationSpace)
 		Me.m_ObjectType = Type
 		Me.m_ds = ds
 		Me.m_AppSpace = appSpace

@@ -1,4 +1,4 @@
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports Microsoft.Practices.Prism.Commands
 Imports Microsoft.Practices.Prism.ViewModel
 Imports Microsoft.Practices.Unity
@@ -62,7 +62,7 @@ Public Class PIDXSortOrderViewModel
     ''' The element comes from the last View or Edit command parameter. If that is not a
     ''' SingleEntryCommandParameter, the element stays Nothing and OK only shows a prompt.
     ''' </summary>
-    Public Sub New(container As IUnityContainer, appSpace As ApplicationSpace, ds As TORTERIODataSource, eventaggregator As IEventAggregator)
+    Public Sub New(container As IUnityContainer, appSpace As ApplicationSpace, ds As ISHDataSource, eventaggregator As IEventAggregator)
         m_ds = ds
         m_AppSpace = appSpace
 

@@ -2,7 +2,7 @@ Imports System.Windows.Controls
 Imports Microsoft.Practices.Unity
 Imports Microsoft.Practices.Prism.Regions
 Imports TORRANOR.Framework.Core
-Imports TORTERIO
+Imports ISH
 
 Partial Public Class PMDocTab
     Inherits System.Windows.Controls.UserControl

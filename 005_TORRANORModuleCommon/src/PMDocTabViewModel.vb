@@ -19,17 +19,17 @@ Public Class PMDocTabViewModel
     Private m_Header As String = String.Empty
     Private m_CommandAssignExistingDoc As DelegateCommand(Of Object)
     Private m_VertragMainControl As GarlaRen.VertragMain
-    Private m_Form As TORTERIO.BLL.FProzessDocList
+    Private m_Form As ISH.BLL.FProzessDocList
     Private m_AssignButtonVisibility As System.Windows.Visibility
     Private WithEvents m_VertragVM As GarlaRen.VertragMain
 #Region "Properties"
     Public Sub New(ByVal eventaggregator As IEventAggregator, appSpace As TORRANOR.Framework.Core.ApplicationSpace,
-                   ByVal container As IUnityContainer, ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource)
+                   ByVal container As IUnityContainer, ByVal ds As ISH.XMLStructure.ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
         m_VertragMain = New GarlaRen.VertragMain(False, True)
         m_VertragMain.HideHeader()
 
-        m_VertragMain.PlugInManager = container.Resolve(Of TORTERIO.PlugInLib.PlugInManager)()
+        m_VertragMain.PlugInManager = container.Resolve(Of ISH.PlugInLib.PlugInManager)()
 
         Dim cms As New Windows.Forms.ContextMenuStrip
         ' Each menu item carries the grid in its Tag, because the delete handler reads the grid
@@ -45,7 +45,7 @@ Public Class PMDocTabViewModel
 
         ' Write permission is read once here and is not refreshed later, so the assign button
         ' keeps this visibility for the life of the tab.
-        m_SecPol = TORTERIO.PlugInLib.PlugInManager.Instance.SecurityProvider.GetInheritedSecPolicy("ProzessDokumente_TORRANOR")
+        m_SecPol = ISH.PlugInLib.PlugInManager.Instance.SecurityProvider.GetInheritedSecPolicy("ProzessDokumente_TORRANOR")
 
         AssignButtonVisibility = If(m_SecPol.AllowWrite, Windows.Visibility.Visible, Windows.Visibility.Collapsed)
 
@@ -114,7 +114,7 @@ Public Class PMDocTabViewModel
             End If
 
             If m_Form Is Nothing Then
-                m_Form = New TORTERIO.BLL.FProzessDocList(m_VertragMainControl)
+                m_Form = New ISH.BLL.FProzessDocList(m_VertragMainControl)
                 m_Form.Height = 750
                 m_Form.Width = 1250
             End If
@@ -128,7 +128,7 @@ Public Class PMDocTabViewModel
                 ' Each contract is assigned on its own. If one fails, the earlier ones stay
                 ' assigned, the error is shown, and the grid is not reloaded.
                 For Each v In m_VertragMainControl.SelectedDocuments
-                    TORTERIO.BLL.FMProzessDokumente.AssignPMDocToHID(m_ds, CInt(v.Item("VertragsID")), m_SelectedElement.HID.ToString, Nothing)
+                    ISH.BLL.FMProzessDokumente.AssignPMDocToHID(m_ds, CInt(v.Item("VertragsID")), m_SelectedElement.HID.ToString, Nothing)
                 Next
 
                 ' Reloads the grid and header so they show the new assignments.
@@ -138,7 +138,7 @@ Public Class PMDocTabViewModel
                 MsgBox("Verträge wurden erfolgreich zugewiesen.", MsgBoxStyle.Information, "Zuweisen...")
             End If
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(PMDocTabViewModel), "Fehler beim laden der Vertragsauswahl.", ex)
+            ISH.LogHandler.ShowError(GetType(PMDocTabViewModel), "Fehler beim laden der Vertragsauswahl.", ex)
         End Try
     End Sub
 
@@ -150,15 +150,15 @@ Public Class PMDocTabViewModel
 
             Dim VertragsID As Integer = CInt(vm.SelectedRow("VertragsID"))
 
-            Dim c As Integer = CInt(TORTERIO.BLL.FMProzessDokumente.SelectMDocHIDAssignCount(m_ds, VertragsID))
-            Dim i As Boolean = TORTERIO.BLL.FMProzessDokumente.IsWIDocument(m_ds, VertragsID)
+            Dim c As Integer = CInt(ISH.BLL.FMProzessDokumente.SelectMDocHIDAssignCount(m_ds, VertragsID))
+            Dim i As Boolean = ISH.BLL.FMProzessDokumente.IsWIDocument(m_ds, VertragsID)
 
             ' An assignment can be removed unless it is the last one of a WI document. Example: c
             ' = 1 and i = True is refused, while c = 2 or i = False is allowed.
             If c > 1 Or Not i Then
 
                 If MsgBox("Wollen Sie die Zuweisung wirklich löschen?", CType(MsgBoxStyle.Question + MsgBoxStyle.YesNo, MsgBoxStyle), "Zuweisung löschen...") = MsgBoxResult.Yes Then
-                    TORTERIO.BLL.FMProzessDokumente.DeletePMDocToHIDAssign(m_ds, CInt(vm.SelectedRow("VertragsID")), m_SelectedElement.HID.ToString)
+                    ISH.BLL.FMProzessDokumente.DeletePMDocToHIDAssign(m_ds, CInt(vm.SelectedRow("VertragsID")), m_SelectedElement.HID.ToString)
 
                     m_VertragMain.ReloadDatenWithoutRowChangeSupress()
                     SetHeader()
@@ -233,7 +233,7 @@ Public Class PMDocTabViewModel
     ''' its bound header.
     ''' </summary>
     Public Sub SetHeader()
-        Header = "Verträge (" & TORTERIO.BLL.FMProzessDokumente.GetHeaderForVertrag(m_ds, m_VertragMain.AssignHID) & ")"
+        Header = "Verträge (" & ISH.BLL.FMProzessDokumente.GetHeaderForVertrag(m_ds, m_VertragMain.AssignHID) & ")"
         RaiseEvent TabItemHeaderBindingValueChanged(Me, EventArgs.Empty)
     End Sub
 End Class

@@ -2,10 +2,10 @@ Imports TORRANOR.Framework.Core
 Imports System.Windows
 Imports System.Windows.Data
 Imports System.Collections.ObjectModel
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports System.Windows.Media
-Imports TORTERIO.BLL.Documents
-Imports TORTERIO.Wpf.Common
+Imports ISH.BLL.Documents
+Imports ISH.Wpf.Common
 Imports System.IO
 Imports System.Threading.Tasks
 Imports System.Drawing
@@ -56,7 +56,7 @@ Public Class PictureCarouselViewModel
     ''' finishes but is not reported.
     ''' </summary>
     Public Class ImageLoader
-        Private m_ds As TORTERIODataSource
+        Private m_ds As ISHDataSource
         Private m_AppSpace As ApplicationSpace
         Private m_Hid As String
         Private m_Progress As IProgress(Of ImageSource)
@@ -68,7 +68,7 @@ Public Class PictureCarouselViewModel
         ''' The object passed as progress is stored as IProgress(Of ImageSource), so it must
         ''' implement that too. Progress(Of ImageSource) does.
         ''' </summary>
-        Public Sub New(ds As TORTERIODataSource, hid As String, appSpace As ApplicationSpace, progress As IProgress(Of BitmapImage), completed As Action)
+        Public Sub New(ds As ISHDataSource, hid As String, appSpace As ApplicationSpace, progress As IProgress(Of BitmapImage), completed As Action)
             m_ds = ds
             m_AppSpace = appSpace
             m_Hid = hid
@@ -85,7 +85,7 @@ Public Class PictureCarouselViewModel
             End Using
         End Function
 
-        Public Function StreamToImageSource(ByVal stream As Stream, doc As TORTERIO.BLL.Documents.Document, size As System.Drawing.Size) As ImageSource
+        Public Function StreamToImageSource(ByVal stream As Stream, doc As ISH.BLL.Documents.Document, size As System.Drawing.Size) As ImageSource
             Dim ret As ImageSource
 
             If stream IsNot Nothing Then
@@ -186,13 +186,13 @@ Public Class PictureCarouselViewModel
                 End If
             Catch ex As Exception
                 ' An error is shown to the user, and the remaining pictures are skipped.
-                TORTERIO.LogHandler.ShowError(GetType(PictureCarouselViewModel), "Fehler beim laden der Vorschaubilder.", ex)
+                ISH.LogHandler.ShowError(GetType(PictureCarouselViewModel), "Fehler beim laden der Vorschaubilder.", ex)
             End Try
             m_LoadImagesRunning = False
         End Function
     End Class
 
-    Public Sub New(ByVal container As Microsoft.Practices.Unity.IUnityContainer, appSpace As ApplicationSpace, ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal ds As TORTERIODataSource)
+    Public Sub New(ByVal container As Microsoft.Practices.Unity.IUnityContainer, appSpace As ApplicationSpace, ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
     End Sub
 
@@ -240,8 +240,8 @@ Public Class PictureCarouselViewModel
         End Select
     End Sub
 
-    Public Sub OpenDocument(ByVal doc As TORTERIO.BLL.Documents.Document)
-        TORTERIO.BLL.Documents.DocumentHelper.OpenDocument(doc.Id, m_ds)
+    Public Sub OpenDocument(ByVal doc As ISH.BLL.Documents.Document)
+        ISH.BLL.Documents.DocumentHelper.OpenDocument(doc.Id, m_ds)
     End Sub
 
 End Class

@@ -1,14 +1,14 @@
 Imports System.Windows
 Imports TORRANOR.Framework.Core
-Imports TORTERIO.XMLStructure
-Imports TORTERIO.Wpf.Common
+Imports ISH.XMLStructure
+Imports ISH.Wpf.Common
 Imports Microsoft.Practices.Prism.Events
 Imports System.Windows.Controls
 
 Partial Public Class QRPresenter
     Inherits UserControl
 
-    Private m_ds As TORTERIODataSource
+    Private m_ds As ISHDataSource
     Private m_AppSpace As ApplicationSpace
     Private m_Image As Drawing.Image
     Private m_Region As TORRANOR.Framework.Core.RegionAddedEventArgs
@@ -58,7 +58,7 @@ Partial Public Class QRPresenter
     End Property
 #End Region
 #Region "Initialisierung"
-    Public Sub New(ByVal ds As TORTERIODataSource, ByVal appSpace As ApplicationSpace, ByVal eventaggregator As IEventAggregator)
+    Public Sub New(ByVal ds As ISHDataSource, ByVal appSpace As ApplicationSpace, ByVal eventaggregator As IEventAggregator)
         InitializeComponent()
         m_ds = ds
         m_AppSpace = appSpace
@@ -111,7 +111,7 @@ Partial Public Class QRPresenter
                     LoadImage()
             End Select
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(ImagePresenter), "Fehler bei CommandExecuted", ex)
+            ISH.LogHandler.LogError(GetType(ImagePresenter), "Fehler bei CommandExecuted", ex)
         End Try
     End Sub
 
@@ -123,7 +123,7 @@ Partial Public Class QRPresenter
                 Dim d As String = m_SelectedElement.HID.ToString & vbCrLf
                 d = d & m_SelectedElement.Name & vbCrLf
 
-                ViewImage = TORTERIO.QRCode.QRCode.GetQRCode(d, 130, TORTERIO.QRCode.QRCode.BorderSize.Two)
+                ViewImage = ISH.QRCode.QRCode.GetQRCode(d, 130, ISH.QRCode.QRCode.BorderSize.Two)
 
             Else
                 ViewImage = Nothing

@@ -1,4 +1,4 @@
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports TORRANOR.Framework.Core
 Imports Microsoft.Practices.Unity
 Imports System.Windows.Input
@@ -18,12 +18,12 @@ Public Class RepresentationComboViewModel
     Private m_NodesChangedEventToken As SubscriptionToken
 
 
-    Public Sub New(appSpace As ApplicationSpace, eventaggregator As IEventAggregator, ds As TORTERIODataSource)
+    Public Sub New(appSpace As ApplicationSpace, eventaggregator As IEventAggregator, ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, Nothing, ds)
         '-----------------------------------------
         m_NodesChangedEventToken = eventaggregator.GetEvent(Of Events.RepresentationsChangedEvent).Subscribe(AddressOf OnRepresentationsChanged, True)
         LoadRepresentations()
-        AddHandler TORTERIO.SessionService.SessionValueChanged, AddressOf OnSessionValueChanged
+        AddHandler ISH.SessionService.SessionValueChanged, AddressOf OnSessionValueChanged
     End Sub
 
     Private Sub OnRepresentationsChanged(e As Events.RepresentationsChangedEventArgs)
@@ -76,10 +76,10 @@ Public Class RepresentationComboViewModel
             m_AppSpace.RepresentationId = m_SelectedRepresentationID
             ' An empty ID is applied to the space but never stored as the user's default.
             If m_SelectedRepresentationID <> Guid.Empty Then
-                TORRANOR.Framework.Core.DataSettings.SpecialFunctions.SetSymbRepresentationDefaultUser(m_ds, m_AppSpace.RepresentationId, m_AppSpace.Id, TORTERIO.PlugInLib.PlugInManager.Instance.SecurityProvider.CurrentUser.ID)
+                TORRANOR.Framework.Core.DataSettings.SpecialFunctions.SetSymbRepresentationDefaultUser(m_ds, m_AppSpace.RepresentationId, m_AppSpace.Id, ISH.PlugInLib.PlugInManager.Instance.SecurityProvider.CurrentUser.ID)
             End If
             'Das Symbol aktualisieren um die Key und Disp Einstellungen anzupassen
-            Dim handler As TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGScriptIconHandlerBase = TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGScriptIconManager.GetHandler("TORRANOR_GENERIC")
+            Dim handler As ISH.ISH2DEngine.ISHGraphObjects.ISHGScriptIconHandlerBase = ISH.ISH2DEngine.ISHGraphObjects.ISHGScriptIconManager.GetHandler("TORRANOR_GENERIC")
             ' The display refresh needs the "TORRANOR_GENERIC" handler to be a
             ' TorranorScriptIconHandler; otherwise only the ID and the default are updated.
             If handler IsNot Nothing AndAlso TypeOf handler Is TorranorScriptIconHandler Then
@@ -90,7 +90,7 @@ Public Class RepresentationComboViewModel
         End If
     End Sub
 
-    Private Sub OnSessionValueChanged(sender As Object, e As TORTERIO.SessionValueChangedEventArgs)
+    Private Sub OnSessionValueChanged(sender As Object, e As ISH.SessionValueChangedEventArgs)
         Select Case e.Key
             Case "TORRANOR_SymbolRepresentations"
                 If e.NewValue IsNot Nothing AndAlso TypeOf e.NewValue Is Dictionary(Of Guid, Guid) Then

@@ -1,6 +1,6 @@
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.RKVView.BLL
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 
 ''' <summary>
 ''' Plain property holder for a drawing reference of an element, linking its HID to DWG/DWF names

@@ -159,10 +159,10 @@ CREATE TABLE #Sync_OT_WI_COMMON(
 			, [AUSDAT]
 			, [TYPE_UID]
 			, [REF_TEMPLATE_UID]
-		FROM TORTERIO_TORRANOR.pidx
+		FROM ISH_TORRANOR.pidx
 		WHERE hid IN (
 				SELECT hid
-				FROM TORTERIO_TORRANOR.pidx
+				FROM ISH_TORRANOR.pidx
 				WHERE hid = @templateLiegID
 					OR left(hid, 13) = @templaterkvid
 		
@@ -175,7 +175,7 @@ CREATE TABLE #Sync_OT_WI_COMMON(
 							THEN replace(hid, @targetrkvid, @templaterkvid)
 						ELSE replace(hid, @targetrkvid + '-', @templaterkvid + '-')
 						END hid
-				FROM TORTERIO_TORRANOR.PIDX
+				FROM ISH_TORRANOR.PIDX
 				WHERE hid = '01-' + @liegid
 					OR left(hid, 13) = @targetrkvid
 				)
@@ -279,12 +279,12 @@ SELECT pidx.uid
 	, [Eichfaehig]
 	, [Nennleistung]
 	, [Volumen]
-FROM TORTERIO_TORRANOR.OT_WI_COMMON wi
+FROM ISH_TORRANOR.OT_WI_COMMON wi
 LEFT JOIN #Sync_PIDX pidx ON (pidx.hid = replace(wi.hid, @templateliegid, @liegid))
 	OR pidx.hid = replace(wi.hid, @templaterkvid, @targetrkvid)
 WHERE wi.hid IN (
 		SELECT hid
-		FROM TORTERIO_TORRANOR.OT_WI_COMMON
+		FROM ISH_TORRANOR.OT_WI_COMMON
 		WHERE hid = @templateLiegID
 			OR left(hid, 13) = @templaterkvid
 		
@@ -297,7 +297,7 @@ WHERE wi.hid IN (
 					THEN replace(hid, @targetrkvid, @templaterkvid)
 				ELSE replace(hid, @targetrkvid + '-', @templaterkvid + '-')
 				END hid
-		FROM TORTERIO_TORRANOR.OT_WI_COMMON
+		FROM ISH_TORRANOR.OT_WI_COMMON
 		WHERE hid = '01-' + @liegid
 			OR left(hid, 13) = @targetrkvid
 		)

@@ -4,7 +4,7 @@ Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.Events
 Imports TORRANOR.Framework.Core.Presentation.View
 Imports TORRANOR.Framework.Core.Presentation.ViewModel
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports Microsoft.Practices.Prism.Commands
 Imports Microsoft.Practices.Prism.Events
 Imports Microsoft.Practices.Unity
@@ -111,7 +111,7 @@ Public Class SchilderViewModel
 
 #Region "Construction and Initialization"
 
-    Public Sub New(container As IUnityContainer, appSpace As ApplicationSpace, eventaggregator As IEventAggregator, ds As TORTERIODataSource)
+    Public Sub New(container As IUnityContainer, appSpace As ApplicationSpace, eventaggregator As IEventAggregator, ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
 
         'Commands

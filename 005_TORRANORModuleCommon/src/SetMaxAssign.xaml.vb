@@ -1,6 +1,6 @@
 Imports System.ComponentModel
 Imports TORRANOR.Framework.Core
-Imports TORTERIO
+Imports ISH
 
 Public Class SetMaxAssign
     Inherits System.Windows.Controls.UserControl
@@ -8,7 +8,7 @@ Public Class SetMaxAssign
 
     Private m_TypeUid As Guid
     Private m_AssignTable As DataTable
-    Private m_ds As TORTERIO.XMLStructure.TORTERIODataSource
+    Private m_ds As ISH.XMLStructure.ISHDataSource
     Private m_AppSpace As ApplicationSpace
     Public Event CloseDialog As EventHandler Implements IDialogUIPart.CloseDialog
 
@@ -25,7 +25,7 @@ Public Class SetMaxAssign
     End Property
 
 
-    Public Sub New(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal appSpace As ApplicationSpace)
+    Public Sub New(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal appSpace As ApplicationSpace)
 
         ' Dieser Aufruf ist für den Designer erforderlich.
         InitializeComponent()

@@ -1,12 +1,12 @@
 Imports TORRANOR.Framework.Core
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 
 Public Class TemplateElementOptionsMatrixAssignAdapter
     Implements IMatrixAssignAdapter
 
     Public Event FilterChanged As IMatrixAssignAdapter.FilterChangedEventHandler Implements IMatrixAssignAdapter.FilterChanged
 
-    Private m_ds As TORTERIODataSource
+    Private m_ds As ISHDataSource
     Private m_AppSpace As ApplicationSpace
 
     Public ReadOnly Property Name As String Implements IMatrixAssignAdapter.Name
@@ -96,7 +96,7 @@ Public Class TemplateElementOptionsMatrixAssignAdapter
     End Property
 
 
-    Public Sub New(ds As TORTERIODataSource, appSpace As ApplicationSpace)
+    Public Sub New(ds As ISHDataSource, appSpace As ApplicationSpace)
 
         m_ds = ds
         m_AppSpace = appSpace
@@ -119,7 +119,7 @@ Public Class TemplateElementOptionsMatrixAssignAdapter
             listParams.Add(m_ds.GetNewParameter("@hid" & i, pidxRows(i).HID.ToString))
         Next
         Dim sql As String =
-            String.Format("select UID,HID,NAME,INTEND from torterio_torranor.pidx
+            String.Format("select UID,HID,NAME,INTEND from ish_torranor.pidx
 where {0}
 order by HID", whereCondition.Substring(4))
         'Auslesen von PIDX
@@ -208,10 +208,10 @@ order by HID", whereCondition.Substring(4))
     ''' Loads all stored cells for this assignment type; the constructor maps them onto grid rows by
     ''' element UID.
     ''' </summary>
-    Private Function SelectMatrixData(ds As TORTERIODataSource, assignTypeUid As Guid) As System.Data.DataTable
+    Private Function SelectMatrixData(ds As ISHDataSource, assignTypeUid As Guid) As System.Data.DataTable
 
         'Get MatrixData from SQL
-        Dim sql As String = "SELECT * FROM TORTERIO_TORRANOR.MATRIX_DATA WHERE ASSIGN_TYPE_UID=@assignType"
+        Dim sql As String = "SELECT * FROM ISH_TORRANOR.MATRIX_DATA WHERE ASSIGN_TYPE_UID=@assignType"
 
         Return ds.RunQuery(sql, New System.Data.Common.DbParameter() {ds.GetNewParameter("@assignType", assignTypeUid)})
 
@@ -259,7 +259,7 @@ order by HID", whereCondition.Substring(4))
         params(0).Direction = Data.ParameterDirection.InputOutput
         params(0).DbType = Data.DbType.Guid
 
-        m_ds.ExcecuteProcedure("torterio_torranor.spInsertUpdateMatrixData", params.ToArray)
+        m_ds.ExcecuteProcedure("ish_torranor.spInsertUpdateMatrixData", params.ToArray)
 
         If Not IsDBNull(params(0).Value) Then
             Return params(0).Value

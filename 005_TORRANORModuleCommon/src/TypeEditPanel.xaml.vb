@@ -1,6 +1,6 @@
 Imports TORRANOR.Framework.Core
-Imports TORTERIO.XMLStructure
-Imports TORTERIO.Wpf.Controls
+Imports ISH.XMLStructure
+Imports ISH.Wpf.Controls
 Imports Microsoft.Practices.Unity
 Imports System.Windows.Markup
 Imports System.Windows.Media
@@ -17,7 +17,7 @@ Partial Public Class TypeEditPanel
 
 #Region "   Private member "
 
-    Private m_ds As TORTERIODataSource
+    Private m_ds As ISHDataSource
     Private m_AppSpace As ApplicationSpace
 
     Private m_IsInDragDrop As Boolean = False
@@ -29,7 +29,7 @@ Partial Public Class TypeEditPanel
 #Region "Event Handler"
 
 
-    Public Sub New(<Dependency()> ByVal ds As TORTERIODataSource, ByVal appSpace As ApplicationSpace)
+    Public Sub New(<Dependency()> ByVal ds As ISHDataSource, ByVal appSpace As ApplicationSpace)
 
         ' Dieser Aufruf ist erforderlich.
         InitializeComponent()
@@ -67,7 +67,7 @@ Partial Public Class TypeEditPanel
     End Sub
 
     Private Sub cmdDetails_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
-        Dim r As TORTERIO.Wpf.Controls.DataGridRow = TORTERIO.Wpf.Controls.DataGridRow.GetRowContainingElement(CType(sender, FrameworkElement))
+        Dim r As ISH.Wpf.Controls.DataGridRow = ISH.Wpf.Controls.DataGridRow.GetRowContainingElement(CType(sender, FrameworkElement))
         Dim btn As CheckBox = CType(sender, CheckBox)
 
         If r IsNot Nothing Then
@@ -179,7 +179,7 @@ Partial Public Class TypeEditPanel
                     ' Presses inside row details and in rows being edited never start a drag,
                     ' so controls there keep their normal mouse handling.
                     If item IsNot Nothing AndAlso Not IsInRowDetails(item) Then
-                        Dim row As TORTERIO.Wpf.Controls.DataGridRow = TORTERIO.Wpf.Controls.DataGridRow.GetRowContainingElement(item)
+                        Dim row As ISH.Wpf.Controls.DataGridRow = ISH.Wpf.Controls.DataGridRow.GetRowContainingElement(item)
                         If (row IsNot Nothing) AndAlso (Not row.IsEditing) AndAlso (item IsNot Nothing) AndAlso (TypeOf item.DataContext Is ObjectTypeViewModel) AndAlso Not ((dgTypes.SelectedItem Is Nothing) OrElse Not TypeOf (dgTypes.SelectedItem) Is ObjectTypeViewModel) Then
                             m_IsInDragDrop = True
                             ' The selected row is dragged, not the row under the pointer.
@@ -190,7 +190,7 @@ Partial Public Class TypeEditPanel
             End If
 
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(TORRANOR.Framework.Core.TypeEdit), "Fehler beim Drag/Drop Vorgang.", ex)
+            ISH.LogHandler.ShowError(GetType(TORRANOR.Framework.Core.TypeEdit), "Fehler beim Drag/Drop Vorgang.", ex)
         End Try
 
     End Sub
@@ -200,7 +200,7 @@ Partial Public Class TypeEditPanel
     ''' </summary>
     Private Function IsInRowDetails(ByVal Element As FrameworkElement) As Boolean
 
-        If TypeOf (Element) Is TORTERIO.Wpf.Controls.Primitives.DataGridDetailsPresenter Then
+        If TypeOf (Element) Is ISH.Wpf.Controls.Primitives.DataGridDetailsPresenter Then
             Return True
         Else
             Dim parent As DependencyObject = VisualTreeHelper.GetParent(Element)
@@ -229,7 +229,7 @@ Partial Public Class TypeEditPanel
             End If
 
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(TORRANOR.Framework.Core.TypeEdit), "Fehler beim Drag/Drop Vorgang.", ex)
+            ISH.LogHandler.ShowError(GetType(TORRANOR.Framework.Core.TypeEdit), "Fehler beim Drag/Drop Vorgang.", ex)
         End Try
 
     End Sub
@@ -328,7 +328,7 @@ Partial Public Class TypeEditPanel
             End If
 
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(TORRANOR.Framework.Core.TypeEdit), "Fehler beim Drag/Drop Vorgang.", ex)
+            ISH.LogHandler.ShowError(GetType(TORRANOR.Framework.Core.TypeEdit), "Fehler beim Drag/Drop Vorgang.", ex)
         End Try
 
 

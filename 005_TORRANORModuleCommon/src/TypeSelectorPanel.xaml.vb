@@ -1,17 +1,17 @@
 Imports System.Windows
 Imports System.Windows.Controls
 Imports TORRANOR.Framework.Core
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports MahApps.Metro.Controls
 Imports MahApps.Metro.Controls.Dialogs
 Imports Microsoft.Practices.Unity
 
 
 Partial Public Class TypeSelectorPanel
-    Private m_ds As TORTERIODataSource
+    Private m_ds As ISHDataSource
     Private m_AppSpace As ApplicationSpace
 
-    Public Sub New(ds As TORTERIODataSource, appSpace As ApplicationSpace)
+    Public Sub New(ds As ISHDataSource, appSpace As ApplicationSpace)
         InitializeComponent()
         m_ds = ds
         m_AppSpace = appSpace

@@ -1,7 +1,7 @@
 Imports System.Windows.Data
 Imports TORRANOR.Framework.Core
 Imports System.IO
-Imports TORTERIO.LogHandler
+Imports ISH.LogHandler
 
 Public Class UriToChachedImageConverter
     Implements IValueConverter

@@ -1,7 +1,7 @@
 Imports System.ComponentModel
 Imports System.Windows
 Imports TORRANOR.Framework.Core
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports GarlaRen
 Imports Microsoft.Practices.Prism.Events
 Imports Microsoft.Practices.Unity
@@ -17,7 +17,7 @@ Public Class UwmRegViewModel
     Inherits ViewModelBase
 
 
-    Sub New(eventaggregator As IEventAggregator, appSpace As ApplicationSpace, container As IUnityContainer, ds As TORTERIODataSource)
+    Sub New(eventaggregator As IEventAggregator, appSpace As ApplicationSpace, container As IUnityContainer, ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
         '----------------------------------------
         Jahr = Now.Year
@@ -41,7 +41,7 @@ Public Class UwmRegViewModel
                     Me.UwmReg = Nothing
                     ' Only a first HID part of exactly six characters is looked up.
                     If hid.Length = 6 Then
-                        Dim tab As DataTable = TORTERIO.BLL.FMUmweltRechtsregisterLayer.SelectRechtsregisterIns(m_ds, hid)
+                        Dim tab As DataTable = ISH.BLL.FMUmweltRechtsregisterLayer.SelectRechtsregisterIns(m_ds, hid)
                         If tab IsNot Nothing AndAlso tab.Rows.Count > 0 Then
                             Me.RegDefinitionen = tab.DefaultView
                             ' The last row of the view is preselected.
@@ -53,7 +53,7 @@ Public Class UwmRegViewModel
                             If entry.HID.Level > 1 Then
                                 hid = hid & "-" & Framework.Core.HID.GetHIDPart(entry.HID, 2)
                                 If hid.Length = 10 Then
-                                    tab = TORTERIO.BLL.FMUmweltRechtsregisterLayer.SelectRechtsregisterIns(m_ds, hid)
+                                    tab = ISH.BLL.FMUmweltRechtsregisterLayer.SelectRechtsregisterIns(m_ds, hid)
                                     If tab IsNot Nothing AndAlso tab.Rows.Count > 0 Then
                                         Me.RegDefinitionen = tab.DefaultView
                                         Me.SelectedRegDefinition = Me.RegDefinitionen.Item(Me.RegDefinitionen.Count - 1)

@@ -3,7 +3,7 @@ Imports Microsoft.Practices.Prism.Events
 Imports Microsoft.Practices.Unity
 Imports TORRANOR.Framework.Core
 Imports System.Windows.Input
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Public Class VerrechnungslisteViewModel
     Inherits ViewModelBase
 
@@ -29,7 +29,7 @@ Public Class VerrechnungslisteViewModel
 #Region "Constructor"
 
 
-    Public Sub New(container As IUnityContainer, appSpace As ApplicationSpace, eventaggregator As IEventAggregator, ds As TORTERIODataSource)
+    Public Sub New(container As IUnityContainer, appSpace As ApplicationSpace, eventaggregator As IEventAggregator, ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
         LoadAll()
     End Sub
@@ -413,12 +413,12 @@ Public Class VerrechnungslisteViewModel
                 End If
             Next
             If Not isOk Then
-                TORTERIO.LogHandler.ShowWarn(GetType(VerrechnungslisteViewModel), errmsg, "Verrechnen...", Nothing)
+                ISH.LogHandler.ShowWarn(GetType(VerrechnungslisteViewModel), errmsg, "Verrechnen...", Nothing)
                 m_AppSpace.GetCommand(Commands.TORRANOR_SchildTypConfig).Execute(typID)
             End If
         Catch ex As Exception
             isOk = False
-            TORTERIO.LogHandler.ShowError(GetType(VerrechnungslisteViewModel), ex.ToString, "Verrechnen...", ex)
+            ISH.LogHandler.ShowError(GetType(VerrechnungslisteViewModel), ex.ToString, "Verrechnen...", ex)
         End Try
         Return isOk
     End Function
@@ -528,7 +528,7 @@ Public Class VerrechnungslisteViewModel
                 End If
             End If
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(VerrechnungslisteViewModel), "Fehler beim Verbuchen." & vbNewLine & ex.ToString, ex)
+            ISH.LogHandler.ShowError(GetType(VerrechnungslisteViewModel), "Fehler beim Verbuchen." & vbNewLine & ex.ToString, ex)
         End Try
     End Sub
     Private Function OnCanVerbuchen(param As Object) As Boolean

@@ -2,8 +2,8 @@ Imports System.ComponentModel
 Imports System.Windows.Controls
 Imports System.Windows.Data
 Imports TORRANOR.Framework.Core
-Imports TORTERIO.LogHandler
-Imports TORTERIO.Wpf.Controls
+Imports ISH.LogHandler
+Imports ISH.Wpf.Controls
 
 ''' <summary>
 ''' Interaktionslogik für Wasserdaten.xaml

@@ -1,7 +1,7 @@
 Imports TORRANOR.Framework.Core
 Imports Microsoft.Practices.Prism.Commands
-Imports TORTERIO.XMLStructure
-Imports TORTERIO.LogHandler
+Imports ISH.XMLStructure
+Imports ISH.LogHandler
 
 Public Class WasserdatenViewModel
 	Inherits ViewModelBase
@@ -58,7 +58,7 @@ Public Class WasserdatenViewModel
 
 
 
-	Public Sub New(ds As TORTERIODataSource)
+	Public Sub New(ds As ISHDataSource)
 		Try
 			' m_ds must be set before LoadDaten, which reads through it.
 			m_ds = ds

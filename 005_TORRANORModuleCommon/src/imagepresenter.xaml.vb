@@ -3,7 +3,7 @@ Imports System.Linq
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Input
-Imports TORTERIO.Wpf.Controls
+Imports ISH.Wpf.Controls
 
 
 Imports Microsoft.Practices.Prism.Modularity
@@ -16,7 +16,7 @@ Imports TORRANOR.Framework.Core
 Public Class ImagePresenter
 
     ' Diverse Membervariable und Zeiger auf Verwaltungsobjekte
-    Private m_ds As TORTERIODataSource
+    Private m_ds As ISHDataSource
     Private m_AppSpace As ApplicationSpace
 
     Private m_Image As TORRANORImageAssign
@@ -84,7 +84,7 @@ Public Class ImagePresenter
     End Property
 
 
-    Public Sub New(ds As TORTERIODataSource, appSpace As ApplicationSpace, eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator)
+    Public Sub New(ds As ISHDataSource, appSpace As ApplicationSpace, eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator)
         MyBase.New()
 
         ' Dieser Aufruf ist für den Designer erforderlich.
@@ -148,7 +148,7 @@ Public Class ImagePresenter
 
 
         Catch ex As Exception
-            TORTERIO.LogHandler.LogError(GetType(ImagePresenter), "Fehler bei CommandExecuted", ex)
+            ISH.LogHandler.LogError(GetType(ImagePresenter), "Fehler bei CommandExecuted", ex)
 
         End Try
 
@@ -201,7 +201,7 @@ Public Class ImagePresenter
             End If
 
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(ImagePresenter), "Fehler beim Zuweisen des Bildes.", ex)
+            ISH.LogHandler.ShowError(GetType(ImagePresenter), "Fehler beim Zuweisen des Bildes.", ex)
 
         End Try
 
@@ -212,7 +212,7 @@ Public Class ImagePresenter
             Framework.Core.DataImages.DeleteImageAssignAndImage(m_ds, m_AppSpace.InfrastructureContainer, IMG_XKEY & m_Region.RegionId, m_SelectedElement.HID.ToString)
             ViewImage = Nothing
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(ImagePresenter), "Fehler beim Löschen der Zuweisung des Bildes.", ex)
+            ISH.LogHandler.ShowError(GetType(ImagePresenter), "Fehler beim Löschen der Zuweisung des Bildes.", ex)
         End Try
 
     End Sub

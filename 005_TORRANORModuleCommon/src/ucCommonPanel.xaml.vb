@@ -5,8 +5,8 @@ Imports TORRANOR.Framework.Core.PlugInHelper
 Imports TORRANOR.Framework.Core.Presentation.ViewModel
 Imports TORRANOR.Framework.Core.Presentation.View
 Imports Microsoft.Practices.Unity
-Imports TORTERIO.XMLStructure
-Imports TORTERIO.XMLStructure.XMLDocument
+Imports ISH.XMLStructure
+Imports ISH.XMLStructure.XMLDocument
 
 
 ''' <summary>

@@ -13,14 +13,14 @@ Imports Microsoft.Practices.Prism.ViewModel
 Imports Microsoft.Practices.Unity
 Imports Microsoft.Practices.Prism.Events
 
-Imports TORTERIO.Wpf.Controls
+Imports ISH.Wpf.Controls
 
 
-Imports TORTERIO.XMLStructure
-Imports TORTERIO.XMLStructure.XMLDocument
+Imports ISH.XMLStructure
+Imports ISH.XMLStructure.XMLDocument
 Imports Microsoft.Reporting.WinForms.ReportParameter
-Imports TORTERIO.TORTERIO2DEngine.TORTERIODocuments
-Imports TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects
+Imports ISH.ISH2DEngine.ISHDocuments
+Imports ISH.ISH2DEngine.ISHGraphObjects
 
 Public Class ucSchilderListeViewModel
 	Inherits ViewModelBase
@@ -37,7 +37,7 @@ Public Class ucSchilderListeViewModel
 	' Diverse Membervariable und Zeiger auf Verwaltungsobjekte
 	Private m_SourceElements As New ObservableCollection(Of PIDXEntry)
 
-	Public Sub New(container As IUnityContainer, appSpace As ApplicationSpace, ds As TORTERIODataSource, _
+	Public Sub New(container As IUnityContainer, appSpace As ApplicationSpace, ds As ISHDataSource, _
 				   eventaggregator As IEventAggregator)
 		m_ds = ds
 		m_AppSpace = appSpace
@@ -74,10 +74,10 @@ Public Class ucSchilderListeViewModel
 			For Each g As ISHGBase In doc.GraphObjects
 
 
-				If TypeOf (g) Is ISHGIcon AndAlso g.AttachedObjects IsNot Nothing AndAlso TypeOf (g.AttachedObjects) Is TORTERIOGraphNode Then
+				If TypeOf (g) Is ISHGIcon AndAlso g.AttachedObjects IsNot Nothing AndAlso TypeOf (g.AttachedObjects) Is ISHGraphNode Then
 
 					'Knoten!!!				
-					If CType(g.AttachedObjects, TORTERIOGraphNode).ThemeStr = "HINWEISPFEILER" AndAlso g.AttachedObjects.ThemeFieldValues("HID") <> String.Empty Then
+					If CType(g.AttachedObjects, ISHGraphNode).ThemeStr = "HINWEISPFEILER" AndAlso g.AttachedObjects.ThemeFieldValues("HID") <> String.Empty Then
 
 						'Pfeiler!!!
 
@@ -85,7 +85,7 @@ Public Class ucSchilderListeViewModel
 
 						' Single quotes are doubled so the HID stays inside the SQL string
 						' literal.
-						Dim sql = "select * from torterio_torranor.pidx where HID = '" & HID.Replace("'", "''") & "'"
+						Dim sql = "select * from ish_torranor.pidx where HID = '" & HID.Replace("'", "''") & "'"
 						Dim dt = m_ds.RunQuery(sql)
 						If dt IsNot Nothing AndAlso dt.Rows.Count = 0 Then
 							'Pfeiler muss gelöscht werden ....

@@ -1,10 +1,10 @@
-Imports TORTERIO
-Imports TORTERIO.Wpf.Common
+Imports ISH
+Imports ISH.Wpf.Common
 Imports TORRANOR.Framework.Core
-Imports TORRANOR.Module.Common.TORTERIOHelper
-Imports TORTERIO.Dialogs
+Imports TORRANOR.Module.Common.ISHHelper
+Imports ISH.Dialogs
 Imports System.ComponentModel
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports Microsoft.Practices.Unity
 Imports Microsoft.Practices.Prism.Events
 Imports System.Windows
@@ -12,11 +12,11 @@ Imports System.Windows.Controls
 Imports System.Windows.Markup
 Imports System.Windows.Forms.Integration
 Imports System.Windows.Interactivity
-Imports TORTERIO.XMLStructure.XMLStructure
+Imports ISH.XMLStructure.XMLStructure
 
 Public Class ucSchilderListe
   Inherits UserControl
-  Private m_ds As TORTERIODataSource
+  Private m_ds As ISHDataSource
   Private m_dv As DataVisualizer
   Private m_ViewModel As ucSchilderListeViewModel
   Private m_Container As IUnityContainer
@@ -25,7 +25,7 @@ Public Class ucSchilderListe
   Private m_OldRowIndex As Integer = -1
   Private m_SelectInTreeCommand As UICommand
 
-  Sub New(container As IUnityContainer, appSpace As ApplicationSpace, ByVal ds As TORTERIODataSource, eventaggregator As IEventAggregator)
+  Sub New(container As IUnityContainer, appSpace As ApplicationSpace, ByVal ds As ISHDataSource, eventaggregator As IEventAggregator)
     ' This call is required by the designer.
     InitializeComponent()
     m_ds = ds

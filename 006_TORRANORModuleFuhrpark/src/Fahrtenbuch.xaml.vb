@@ -1,7 +1,7 @@
 Imports System.ComponentModel
 Imports System.Windows
 Imports System.Windows.Controls
-Imports TORTERIO.DataGrid
+Imports ISH.DataGrid
 Imports TORRANOR.Framework.Core
 Imports Microsoft.Practices.Unity
 Imports GanttPlanner

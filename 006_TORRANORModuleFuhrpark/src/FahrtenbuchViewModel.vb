@@ -2,7 +2,7 @@ Imports TORRANOR.Framework.Core
 Imports Microsoft.Practices
 Imports Microsoft.Practices.Unity
 Imports TORRANOR.Framework.Core.Events
-Imports TORTERIO
+Imports ISH
 
 ''' <summary>
 ''' Logbook of the element chosen by the last object View or Edit command, with one row per
@@ -63,7 +63,7 @@ Public Class FahrtenbuchViewModel
 
 #Region "Constructor"
 
-    Public Sub New(ByVal eventaggregator As Prism.Events.IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource)
+    Public Sub New(ByVal eventaggregator As Prism.Events.IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal ds As ISH.XMLStructure.ISHDataSource)
         MyBase.New()
 
         m_Id = Guid.NewGuid().ToString()
@@ -142,9 +142,9 @@ Public Class FahrtenbuchViewModel
                 ' result depends on the row order SelectFahrtenbuch returns.
                 Dim LastKilometers As Integer = 0
                 For Each dr As DataRow In m_Fahrtenbuch.Rows
-                    dr("DATUM_VON_FORMATTED") = TORTERIO.BLL.FMCommon.FromX14Date(dr("DATUM_VON")).ToString("dd.MM.yyyy HH:mm")
-                    dr("DATUM_BIS_FORMATTED") = TORTERIO.BLL.FMCommon.FromX14Date(dr("DATUM_BIS")).ToString("dd.MM.yyyy HH:mm")
-                    dr("DATUM_EINTRAG_FORMATTED") = TORTERIO.BLL.FMCommon.FromX14Date(dr("DATUM_EINTRAG")).ToString("dd.MM.yyyy HH:mm")
+                    dr("DATUM_VON_FORMATTED") = ISH.BLL.FMCommon.FromX14Date(dr("DATUM_VON")).ToString("dd.MM.yyyy HH:mm")
+                    dr("DATUM_BIS_FORMATTED") = ISH.BLL.FMCommon.FromX14Date(dr("DATUM_BIS")).ToString("dd.MM.yyyy HH:mm")
+                    dr("DATUM_EINTRAG_FORMATTED") = ISH.BLL.FMCommon.FromX14Date(dr("DATUM_EINTRAG")).ToString("dd.MM.yyyy HH:mm")
 
                     dr("GEFAHRENE_KILOMETER") = dr("KILOMETER") - LastKilometers
                     LastKilometers = dr("KILOMETER")

@@ -8,13 +8,13 @@ Imports Microsoft.Practices.Prism.Events
 Imports Microsoft.Practices.Prism
 Imports Microsoft.Practices.Prism.Commands
 Imports System.Windows.Controls
-Imports TORTERIO.XMLStructure
-Imports TORTERIO.DataGrid
+Imports ISH.XMLStructure
+Imports ISH.DataGrid
 Imports TORRANOR.Framework.Core.ExtensionMethods
 Imports System.Windows.Controls.Primitives
 Imports System.Data.SqlClient
-Imports TORTERIO.PM.Runtime.ClientInterface
-Imports TORTERIO.BLL
+Imports ISH.PM.Runtime.ClientInterface
+Imports ISH.BLL
 
 ''' <summary>
 ''' Dialog view model that creates or edits a logbook entry. It raises the PM "Service" event when a
@@ -103,7 +103,7 @@ Public Class NewFahrtenbuchEintragViewModel
 		End Get
 	End Property
 
-	Public Sub New(ByVal eventaggregator As IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As IUnityContainer, ByVal ds As TORTERIODataSource)
+	Public Sub New(ByVal eventaggregator As IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As IUnityContainer, ByVal ds As ISHDataSource)
 		m_Id = System.Guid.NewGuid.ToString
 		m_ds = ds
 		m_Container = container
@@ -126,8 +126,8 @@ Public Class NewFahrtenbuchEintragViewModel
 				If dt.Rows.Count > 0 Then
 					Dim r As DataRow = dt.Rows(0)
 					Anlass = r.Item("ANLASS").ToString()
-					DatumVon = TORTERIO.BLL.FMCommon.FromX14Date(r.Item("DATUM_VON").ToString)
-					DatumBis = TORTERIO.BLL.FMCommon.FromX14Date(r.Item("DATUM_BIS").ToString)
+					DatumVon = ISH.BLL.FMCommon.FromX14Date(r.Item("DATUM_VON").ToString)
+					DatumBis = ISH.BLL.FMCommon.FromX14Date(r.Item("DATUM_BIS").ToString)
 					' If this column is DBNull, CInt throws; the catch then leaves Kilometer
 					' unchanged.
 					Kilometer = CInt(r.Item("Kilometer"))
@@ -170,7 +170,7 @@ Public Class NewFahrtenbuchEintragViewModel
 			m_DialogResult = True
 			RaiseEvent Ok(Me, New EventArgs)
 		Catch ex As Exception
-			TORTERIO.LogHandler.ShowError(GetType(NewFahrtenbuchEintragViewModel), "Fehler beim Speichern.", ex)
+			ISH.LogHandler.ShowError(GetType(NewFahrtenbuchEintragViewModel), "Fehler beim Speichern.", ex)
 		End Try
 	End Sub
 

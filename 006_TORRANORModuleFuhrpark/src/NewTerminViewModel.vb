@@ -9,9 +9,9 @@ Imports Microsoft.Practices.Prism
 Imports ELDATIAView.Controls.WPF.Utils
 Imports Microsoft.Practices.Prism.Commands
 Imports System.Windows.Controls
-Imports TORTERIO.XMLStructure
-Imports TORTERIO.BLL
-Imports TORTERIO.DataGrid
+Imports ISH.XMLStructure
+Imports ISH.BLL
+Imports ISH.DataGrid
 Imports TORRANOR.Framework.Core.ExtensionMethods
 Imports System.Windows.Controls.Primitives
 Imports System.Data.SqlClient
@@ -79,7 +79,7 @@ Public Class NewTerminViewModel
 		End Get
 	End Property
 
-	Public Sub New(ByVal eventaggregator As IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As IUnityContainer, ByVal ds As TORTERIODataSource)
+	Public Sub New(ByVal eventaggregator As IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As IUnityContainer, ByVal ds As ISHDataSource)
 		m_Id = System.Guid.NewGuid.ToString
 		m_ds = ds
 		m_Container = container
@@ -102,7 +102,7 @@ Public Class NewTerminViewModel
 			m_DialogResult = True
 			RaiseEvent Ok(Me, New EventArgs)
 		Catch ex As Exception
-			TORTERIO.LogHandler.ShowError(GetType(NewTerminViewModel), "Fehler beim Speichern.", ex)
+			ISH.LogHandler.ShowError(GetType(NewTerminViewModel), "Fehler beim Speichern.", ex)
 		End Try
 	End Sub
 
@@ -139,13 +139,13 @@ Public Class NewTerminViewModel
 	Private Sub OnSelectPerson(ByVal param As Object)
 
 		Dim l_PNR As String = PNR
-		Dim selector As New TORTERIO.BLL.Persons.PersonSelector( _
+		Dim selector As New ISH.BLL.Persons.PersonSelector( _
 		  l_PNR,
 		  1, _
 		  m_ds, _
-		  TORTERIO.BLL.Persons.PersonSelector.FormContent.Ressource,
-		  TORTERIO.BLL.Persons.PersonSelector.FormInitialState.Search,
-		  TORTERIO.BLL.Persons.PersonSelector.ExternalActions.None,
+		  ISH.BLL.Persons.PersonSelector.FormContent.Ressource,
+		  ISH.BLL.Persons.PersonSelector.FormInitialState.Search,
+		  ISH.BLL.Persons.PersonSelector.ExternalActions.None,
 		  Nothing)
 
 		If selector.ShowSelector(Nothing) = System.Windows.Forms.DialogResult.OK Then

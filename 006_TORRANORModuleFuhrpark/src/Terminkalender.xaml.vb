@@ -2,8 +2,8 @@ Imports TORRANOR.Framework.Core
 Imports TORRANOR.BaseModule.xaml
 Imports System.Windows
 Imports System.Windows.Controls
-Imports TORTERIO.XMLStructure
-Imports TORTERIO.DataGrid
+Imports ISH.XMLStructure
+Imports ISH.DataGrid
 Imports System.Windows.Controls.Primitives
 Imports Microsoft.Practices.Unity
 Imports Microsoft.Practices.Prism.Events
@@ -19,12 +19,12 @@ Public Class Terminkalender
 	Inherits UserControl
 
 	Private m_SelectedElement As TORRANOR.Framework.Core.PIDXEntry
-	Private m_ds As TORTERIODataSource
+	Private m_ds As ISHDataSource
 	Private m_Container As IUnityContainer
 	Private m_AppSpace As ApplicationSpace
 	Private m_Eventaggregator As IEventAggregator
 	Private m_ViewModel As TerminkalenderViewModel
-	Public Sub New(ByVal eventaggregator As IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As IUnityContainer, ByVal ds As TORTERIODataSource)
+	Public Sub New(ByVal eventaggregator As IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As IUnityContainer, ByVal ds As ISHDataSource)
 		' Dieser Aufruf ist für den Designer erforderlich.
 		InitializeComponent()
 		m_ds = ds

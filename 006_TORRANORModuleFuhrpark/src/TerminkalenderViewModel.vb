@@ -3,8 +3,8 @@ Imports TORRANOR.Framework.Core.Events
 Imports Microsoft.Practices
 Imports Microsoft.Practices.Unity
 Imports CarolLib
-Imports TORTERIO
-Imports TORTERIO.BLL
+Imports ISH
+Imports ISH.BLL
 Imports System.Drawing
 
 
@@ -51,7 +51,7 @@ Public Class TerminkalenderViewModel
 
 #Region "Constructor"
 
-    Public Sub New(ByVal eventaggregator As Prism.Events.IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource)
+    Public Sub New(ByVal eventaggregator As Prism.Events.IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal ds As ISH.XMLStructure.ISHDataSource)
         m_ds = ds
         m_Container = container
         m_AppSpace = appSpace

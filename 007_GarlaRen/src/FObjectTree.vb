@@ -8,7 +8,7 @@ Public Class FObjectTree
 
     Private m_Tree As ObjectTree
 
-    Public Sub New(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource)
+    Public Sub New(ByVal ds As ISH.XMLStructure.ISHDataSource)
 
         ' Dieser Aufruf ist für den Designer erforderlich.
         InitializeComponent()

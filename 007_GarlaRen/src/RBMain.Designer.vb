@@ -1,4 +1,4 @@
-Imports TORTERIO.PlugInLib
+Imports ISH.PlugInLib
 
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 <PlugInInfo("Dynamic Data Object Extension", True)> _

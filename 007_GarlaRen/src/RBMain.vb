@@ -1,14 +1,14 @@
 Imports TORRANOR.Framework.Core
-Imports TORTERIO.PlugInLib
+Imports ISH.PlugInLib
 Imports WeifenLuo.WinFormsUI.Docking
-Imports TORTERIO.SessionService
-Imports TORTERIO.XMLStructure
+Imports ISH.SessionService
+Imports ISH.XMLStructure
 Imports System.Data
 
 Public Class RBMain
-    Inherits TORTERIO.PlugInLib.AbstractPlugInUC
+    Inherits ISH.PlugInLib.AbstractPlugInUC
 
-    Private m_ds As TORTERIODataSource
+    Private m_ds As ISHDataSource
     Private m_TORRANORDataProvider As TORRANORDataProvider
     Private m_ElementsView As DataView = Nothing
     Private m_Log As log4net.ILog
@@ -30,7 +30,7 @@ Public Class RBMain
         OpenDataSource()
 
         ' Fügen Sie Initialisierungen nach dem InitializeComponent()-Aufruf hinzu.
-        AddHandler TORTERIO.SessionService.SessionValueChanged, AddressOf OnSessionValueChanged
+        AddHandler ISH.SessionService.SessionValueChanged, AddressOf OnSessionValueChanged
     End Sub
 
 
@@ -43,7 +43,7 @@ Public Class RBMain
 
         ' Throws if the active project has no data source or if its first data source is of
         ' another type.
-        m_ds = CType(XMLProject.ActiveProject.DataSources(0), TORTERIODataSource)
+        m_ds = CType(XMLProject.ActiveProject.DataSources(0), ISHDataSource)
 
     End Sub
 
@@ -119,7 +119,7 @@ Public Class RBMain
     End Sub
 
 
-    Private Sub OnSessionValueChanged(sender As Object, e As TORTERIO.SessionValueChangedEventArgs)
+    Private Sub OnSessionValueChanged(sender As Object, e As ISH.SessionValueChangedEventArgs)
         Select Case e.Key
             Case "TORRANOR_SelectInTree" ' This value should contain the GUID and the HID of the selected element
 

@@ -1,4 +1,4 @@
-Imports TORTERIO.PlugInLib
+Imports ISH.PlugInLib
 Imports WeifenLuo.WinFormsUI.Docking
 Imports System.Windows
 Imports TORRANOR.Framework.Core
@@ -12,12 +12,12 @@ Public Class TORRANORLoader
     ''' <summary>
     ''' Zugreifende Datenquelle
     ''' </summary>
-    Private m_ds As TORTERIO.XMLStructure.TORTERIODataSource
+    Private m_ds As ISH.XMLStructure.ISHDataSource
 
     Private m_GlobalDataProvider As TORRANORGlobalDataProvider
 
-    Public Event PlugInClosed As TORTERIO.PlugInLib.PlugInClosedHandler Implements TORTERIO.PlugInLib.IPlugIn.PlugInClosed
-    Public Event PlugInError As TORTERIO.PlugInLib.PlugInErrorHandler Implements TORTERIO.PlugInLib.IPlugIn.PlugInError
+    Public Event PlugInClosed As ISH.PlugInLib.PlugInClosedHandler Implements ISH.PlugInLib.IPlugIn.PlugInClosed
+    Public Event PlugInError As ISH.PlugInLib.PlugInErrorHandler Implements ISH.PlugInLib.IPlugIn.PlugInError
 
 
     ''' <summary>
@@ -28,11 +28,11 @@ Public Class TORRANORLoader
 
 #Region "PlugIn Logik"
 
-    Public Property PlugInManager() As TORTERIO.PlugInLib.PlugInManager Implements TORTERIO.PlugInLib.IPlugIn.PlugInManager
+    Public Property PlugInManager() As ISH.PlugInLib.PlugInManager Implements ISH.PlugInLib.IPlugIn.PlugInManager
         Get
             Return m_PluginManager
         End Get
-        Set(ByVal value As TORTERIO.PlugInLib.PlugInManager)
+        Set(ByVal value As ISH.PlugInLib.PlugInManager)
             ' The manager is stored first because RegisterProvider reads it back through the
             ' PlugInManager property.
             m_PluginManager = value
@@ -110,7 +110,7 @@ Public Class TORRANORLoader
                             dcTemp.ToolTipText = AppSpace.TabName
                             dcTemp.Tag = AppSpace
                             If AppSpace.Image IsNot Nothing Then
-                                dcTemp.Icon = TORTERIO.XMLStructure.DataImages.GetIcon(CType(AppSpace.Image.Image, Drawing.Bitmap))
+                                dcTemp.Icon = ISH.XMLStructure.DataImages.GetIcon(CType(AppSpace.Image.Image, Drawing.Bitmap))
                             End If
 
                             RBMain.AppSpaceDocks.Add(AppSpace.Id, dcTemp)
@@ -127,7 +127,7 @@ Public Class TORRANORLoader
                 End If
             End If
         Catch ex As Exception
-            TORTERIO.LogHandler.ShowError(GetType(TORRANORLoader), "Fehler beim Laden einer Dynamischen Applikation (" + persistString + ").", ex)
+            ISH.LogHandler.ShowError(GetType(TORRANORLoader), "Fehler beim Laden einer Dynamischen Applikation (" + persistString + ").", ex)
         End Try
     End Sub
 
@@ -150,7 +150,7 @@ Public Class TORRANORLoader
         End If
     End Sub
 
-    Public Function InitializePlugIn(ByVal GraphDoc As TORTERIO.TORTERIO2DEngine.TORTERIODocuments.ISHGDocument, ByVal CurrXMLDoc As TORTERIO.XMLStructure.XMLDocument.XMLDoc) As Boolean Implements TORTERIO.PlugInLib.IPlugIn.InitializePlugIn
+    Public Function InitializePlugIn(ByVal GraphDoc As ISH.ISH2DEngine.ISHDocuments.ISHGDocument, ByVal CurrXMLDoc As ISH.XMLStructure.XMLDocument.XMLDoc) As Boolean Implements ISH.PlugInLib.IPlugIn.InitializePlugIn
         Return False
     End Function
 
@@ -162,12 +162,12 @@ Public Class TORRANORLoader
     ''' Öffnet die Datenquelle für den Dienst
     ''' </summary>
     Private Sub OpenDataSource()
-        If TORTERIO.XMLStructure.XMLProject.ActiveProject IsNot Nothing AndAlso
-           TORTERIO.XMLStructure.XMLProject.ActiveProject.DataSources.Count > 0 Then
+        If ISH.XMLStructure.XMLProject.ActiveProject IsNot Nothing AndAlso
+           ISH.XMLStructure.XMLProject.ActiveProject.DataSources.Count > 0 Then
             ' A data source is looked up only when a project is active and has at least one data
             ' source. Its name comes from My.Settings.DataSource. If none is found, m_ds stays
             ' Nothing after the message.
-            m_ds = TORTERIO.XMLStructure.XMLProject.ActiveProject.GetDataSource(My.Settings.DataSource)
+            m_ds = ISH.XMLStructure.XMLProject.ActiveProject.GetDataSource(My.Settings.DataSource)
         End If
 
         If m_ds Is Nothing Then
@@ -204,7 +204,7 @@ Public Class TORRANORLoader
     Private Sub OnUpdateDrawingData(ByVal sender As Object, ByVal e As EventArgs)
         ' Begin der Berechnung der Methoden zur Aktualisierung der Zeichnungsdaten
         ' Die Datenprovider zur Weiterverwendung der Daten bereitstellen
-        m_GlobalDataProvider.PublishAll(TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc)
+        m_GlobalDataProvider.PublishAll(ISH.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc)
     End Sub
 
     Private Sub OnOpenDrawing(ByVal sender As Object, ByVal e As TORRANOR.Framework.Core.OpenDrawingEventArgs)
@@ -214,7 +214,7 @@ Public Class TORRANORLoader
     End Sub
 
     Private Sub OnSelectNextPrevGraphicElement(ByVal sender As Object, ByVal e As SelectNextPrevGraphicElementEventArgs)
-        Dim CurrXMLDoc = TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc
+        Dim CurrXMLDoc = ISH.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc
         If Not CurrXMLDoc Is Nothing Then
             Dim ElementsView As DataView
             If m_ElementsView Is Nothing Then
@@ -235,13 +235,13 @@ Public Class TORRANORLoader
             End If
 
             Dim ResultElement As String = ""
-            Dim LastGraphElement As TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase = Nothing
+            Dim LastGraphElement As ISH.ISH2DEngine.ISHGraphObjects.ISHGBase = Nothing
 
             ' letztes selektiertes grafisches Element bestimmen
             If Not (CurrXMLDoc.GraphDoc.SelectedObjects Is Nothing) AndAlso
                CurrXMLDoc.GraphDoc.SelectedObjects.Count > 0 Then
                 ' Only the first selected object is used as the starting point.
-                LastGraphElement = CType(CurrXMLDoc.GraphDoc.SelectedObjects.Item(0), TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase)
+                LastGraphElement = CType(CurrXMLDoc.GraphDoc.SelectedObjects.Item(0), ISH.ISH2DEngine.ISHGraphObjects.ISHGBase)
             End If
             If LastGraphElement Is Nothing Then
                 ' Element selektieren
@@ -277,10 +277,10 @@ Public Class TORRANORLoader
             If ResultElement <> String.Empty Then
                 ' The first graph object with that name is selected, looked up among all graph
                 ' objects, not only those with the requested GewerkId.
-                For Each xmlGraph As TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase In TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects
+                For Each xmlGraph As ISH.ISH2DEngine.ISHGraphObjects.ISHGBase In ISH.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects
                     If xmlGraph.Name = ResultElement Then
                         ' Element gefunden...
-                        TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.DeselectObjects()
+                        ISH.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.DeselectObjects()
                         xmlGraph.SelectMe(False)
                         System.Windows.Forms.Application.DoEvents()
                         Exit For
@@ -314,13 +314,13 @@ Public Class TORRANORLoader
                                          ByVal dtElements As DataTable,
                                          ByVal tFields() As String,
                                          ByVal tProperties() As String)
-        For Each xmlGraph As TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase In TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects
+        For Each xmlGraph As ISH.ISH2DEngine.ISHGraphObjects.ISHGBase In ISH.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects
 
             ' Only elements with the requested GewerkId become rows. Fields stay DBNull when there
             ' is no attached node or the value is Nothing.
             If xmlGraph.GewerkID = e.GewerkId Then
                 Dim RowToAdd As DataRow = dtElements.NewRow()
-                Dim xmlNode As TORTERIO.XMLStructure.TORTERIOGraphNode = xmlGraph.AttachedObjects
+                Dim xmlNode As ISH.XMLStructure.ISHGraphNode = xmlGraph.AttachedObjects
                 RowToAdd("NAME") = xmlGraph.Name
 
                 If xmlNode IsNot Nothing Then
@@ -345,11 +345,11 @@ Public Class TORRANORLoader
         dtElements.AcceptChanges()
     End Sub
 
-    Public Sub SelectedGraphElementsChanged(ByVal Elements As TORTERIO.TORTERIOCollections.TORTERIOHashArrayList) Implements TORTERIO.PlugInLib.IPlugIn.SelectedGraphElementsChanged
-        Dim selectedObjects As List(Of TORTERIO.TORTERIO2DEngine.TORTERIOIfc.TORTERIOIfcElement) = Nothing
+    Public Sub SelectedGraphElementsChanged(ByVal Elements As ISH.ISHCollections.ISHHashArrayList) Implements ISH.PlugInLib.IPlugIn.SelectedGraphElementsChanged
+        Dim selectedObjects As List(Of ISH.ISH2DEngine.ISHIfc.ISHIfcElement) = Nothing
         ' Without an IFC viewer, the IFC selection passed on is Nothing.
-        If TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc?.GraphDoc?.IfcViewer IsNot Nothing Then
-            selectedObjects = TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.IfcViewer.SelectedElements
+        If ISH.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc?.GraphDoc?.IfcViewer IsNot Nothing Then
+            selectedObjects = ISH.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.IfcViewer.SelectedElements
         End If
         TORRANOR.Framework.Core.UI.SelectionPanel.SelectedElementsChanged(Elements, selectedObjects)
         Dim ev As New Events.SelectedGraphElementsChangedEventArgs(Elements)
@@ -362,15 +362,15 @@ Public Class TORRANORLoader
         Next
 
 
-        Dim ev_ifc = New Events.IfcSelectionChangedEventArgs(TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc)
+        Dim ev_ifc = New Events.IfcSelectionChangedEventArgs(ISH.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc)
 
         For Each AppSpace In Infrastructure.AppSpaces.Values
             AppSpace.UnityContainer.Resolve(Of Microsoft.Practices.Prism.Events.IEventAggregator)().GetEvent(Of Events.IfcSelectionChangedEvent).Publish(ev_ifc)
         Next
     End Sub
 
-    Public Sub IfcModelLoaded() Implements TORTERIO.PlugInLib.IPlugIn.IfcModelLoaded
-        Dim ev As New Events.IfcModelChangedEventArgs(TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc,
+    Public Sub IfcModelLoaded() Implements ISH.PlugInLib.IPlugIn.IfcModelLoaded
+        Dim ev As New Events.IfcModelChangedEventArgs(ISH.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc,
                                                       Infrastructure.InfrastructureContainer)
         For Each AppSpace In Infrastructure.AppSpaces.Values
             Dim eventAggregator As Microsoft.Practices.Prism.Events.IEventAggregator =
@@ -382,7 +382,7 @@ Public Class TORRANORLoader
         Next
     End Sub
 
-    Public Sub XMLDocChanged(ByVal CurrXMLDoc As TORTERIO.XMLStructure.XMLDocument.XMLDoc) Implements TORTERIO.PlugInLib.IPlugIn.XMLDocChanged
+    Public Sub XMLDocChanged(ByVal CurrXMLDoc As ISH.XMLStructure.XMLDocument.XMLDoc) Implements ISH.PlugInLib.IPlugIn.XMLDocChanged
         ' zugehörige Datenprovider zur Nutzung der Daten bereitstellen
         m_GlobalDataProvider.PublishAll(CurrXMLDoc)
 
@@ -393,35 +393,35 @@ Public Class TORRANORLoader
         End If
 
 
-        Dim ev_2 As New Events.XmlDocChangedEventArgs(TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc)
+        Dim ev_2 As New Events.XmlDocChangedEventArgs(ISH.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc)
 
 
         For Each AppSpace In Infrastructure.AppSpaces.Values
             AppSpace.UnityContainer.Resolve(Of Microsoft.Practices.Prism.Events.IEventAggregator)().GetEvent(Of Events.XmlDocChangedEvent).Publish(ev_2)
         Next
 
-        If TORTERIO.PlugInLib.PlugInManager.Instance.ElementsDataProviders.ContainsKey("BaseObjectData") Then
-            TORTERIO.PlugInLib.PlugInManager.Instance.ElementsDataProviders("BaseObjectData").PublishAll(CurrXMLDoc)
+        If ISH.PlugInLib.PlugInManager.Instance.ElementsDataProviders.ContainsKey("BaseObjectData") Then
+            ISH.PlugInLib.PlugInManager.Instance.ElementsDataProviders("BaseObjectData").PublishAll(CurrXMLDoc)
         End If
 
-        TORTERIO.XMLStructure.LayerSettingsManager.ApplyLayerSettings(False)
-        TORTERIO.XMLStructure.LayerSettingsManager.RefreshToolBar()
+        ISH.XMLStructure.LayerSettingsManager.ApplyLayerSettings(False)
+        ISH.XMLStructure.LayerSettingsManager.RefreshToolBar()
 
 
-        If TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc?.GraphDoc?.IfcViewer IsNot Nothing Then
+        If ISH.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc?.GraphDoc?.IfcViewer IsNot Nothing Then
 
             ' These handlers read CurrentXMLDoc when the event fires, not the document that was
             ' current at subscription time.
-            AddHandler TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.IfcViewer.SelectionChanged,
-               Sub(e, s) SelectedGraphElementsChanged(TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.SelectedObjects)
+            AddHandler ISH.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.IfcViewer.SelectionChanged,
+               Sub(e, s) SelectedGraphElementsChanged(ISH.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.SelectedObjects)
 
-            AddHandler TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.IfcViewer.ModelLoaded,
+            AddHandler ISH.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.IfcViewer.ModelLoaded,
                Sub(e, s) IfcModelLoaded()
 
         End If
     End Sub
 
-    Public Sub ExtensionPointChanged(ByVal sender As Object, ByVal e As TORTERIO.PlugInLib.ExtensionPointChangedEventArgs)
+    Public Sub ExtensionPointChanged(ByVal sender As Object, ByVal e As ISH.PlugInLib.ExtensionPointChangedEventArgs)
         If m_PluginManager IsNot Nothing AndAlso m_PluginManager.ExtensionPoints IsNot Nothing Then
             ' All extension points are rescanned on every change, whatever e holds. Only the two
             ' keys below are picked up.
@@ -445,7 +445,7 @@ Public Class TORRANORLoader
     End Sub
 
 
-    Public Function QueryInformation(Key As String, Queried As String, sender As String) As Object Implements TORTERIO.PlugInLib.IPlugIn.QueryInformation
+    Public Function QueryInformation(Key As String, Queried As String, sender As String) As Object Implements ISH.PlugInLib.IPlugIn.QueryInformation
         ' The prefix is matched case-insensitively, and the HID is the rest of the original key,
         ' so "DwfFromHid:4711" yields "4711". The result is DWF_NAME of the first associated plan,
         ' or Nothing when there is none.
@@ -483,17 +483,17 @@ Public Class TORRANORLoader
         Return Nothing
     End Function
 
-    Public Sub CollectedDataChanged(ByVal sender As Object) Implements TORTERIO.PlugInLib.IPlugIn.CollectedDataChanged
+    Public Sub CollectedDataChanged(ByVal sender As Object) Implements ISH.PlugInLib.IPlugIn.CollectedDataChanged
 
     End Sub
-    Public Property ContainerForm As System.Windows.Forms.Form Implements TORTERIO.PlugInLib.IPlugIn.ContainerForm
+    Public Property ContainerForm As System.Windows.Forms.Form Implements ISH.PlugInLib.IPlugIn.ContainerForm
         Get
             Return Nothing
         End Get
         Set(value As System.Windows.Forms.Form)
         End Set
     End Property
-    Public Property ContainerFormMenu As System.Windows.Forms.MenuStrip Implements TORTERIO.PlugInLib.IPlugIn.ContainerFormMenu
+    Public Property ContainerFormMenu As System.Windows.Forms.MenuStrip Implements ISH.PlugInLib.IPlugIn.ContainerFormMenu
         Get
             Return Nothing
         End Get
@@ -501,31 +501,31 @@ Public Class TORRANORLoader
         End Set
     End Property
 
-    Public Property DockingForm As WeifenLuo.WinFormsUI.Docking.IDockContent Implements TORTERIO.PlugInLib.IPlugIn.DockingForm
+    Public Property DockingForm As WeifenLuo.WinFormsUI.Docking.IDockContent Implements ISH.PlugInLib.IPlugIn.DockingForm
         Get
             Return Nothing
         End Get
         Set(value As WeifenLuo.WinFormsUI.Docking.IDockContent)
         End Set
     End Property
-    Public Sub GraphDocChanged(ByVal GraphDoc As TORTERIO.TORTERIO2DEngine.TORTERIODocuments.ISHGDocument) Implements TORTERIO.PlugInLib.IPlugIn.GraphDocChanged
+    Public Sub GraphDocChanged(ByVal GraphDoc As ISH.ISH2DEngine.ISHDocuments.ISHGDocument) Implements ISH.PlugInLib.IPlugIn.GraphDocChanged
     End Sub
-    Public Sub InitializeContainerForm() Implements TORTERIO.PlugInLib.IPlugIn.InitializeContainerForm
-    End Sub
-
-    Public Sub PublishInformation(ByVal Receiver As String, ByVal Sender As String, ByVal Key As String, ByVal Data As Object) Implements TORTERIO.PlugInLib.IPlugIn.PublishInformation
-
+    Public Sub InitializeContainerForm() Implements ISH.PlugInLib.IPlugIn.InitializeContainerForm
     End Sub
 
+    Public Sub PublishInformation(ByVal Receiver As String, ByVal Sender As String, ByVal Key As String, ByVal Data As Object) Implements ISH.PlugInLib.IPlugIn.PublishInformation
 
-    Public Function ShutDownPlugIn() As Boolean Implements TORTERIO.PlugInLib.IPlugIn.ShutDownPlugIn
+    End Sub
+
+
+    Public Function ShutDownPlugIn() As Boolean Implements ISH.PlugInLib.IPlugIn.ShutDownPlugIn
         Return True
     End Function
 
-    Public Sub UpgradeElementProperties(ByVal BaseElement As TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase, ByVal Values As TORTERIO.XMLStructure.TORTERIOTypeDescriptor) Implements TORTERIO.PlugInLib.IPlugIn.UpgradeElementProperties
+    Public Sub UpgradeElementProperties(ByVal BaseElement As ISH.ISH2DEngine.ISHGraphObjects.ISHGBase, ByVal Values As ISH.XMLStructure.ISHTypeDescriptor) Implements ISH.PlugInLib.IPlugIn.UpgradeElementProperties
     End Sub
 
-    Public Sub UpgradeTypeDescriptorBeforSelect(ByVal SelectedObject As TORTERIO.XMLStructure.TORTERIOTypeDescriptor) Implements TORTERIO.PlugInLib.IPlugIn.UpgradeTypeDescriptorBeforSelect
+    Public Sub UpgradeTypeDescriptorBeforSelect(ByVal SelectedObject As ISH.XMLStructure.ISHTypeDescriptor) Implements ISH.PlugInLib.IPlugIn.UpgradeTypeDescriptorBeforSelect
     End Sub
 #End Region
 

@@ -1,4 +1,4 @@
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 
 Imports System.Windows
 
@@ -34,7 +34,7 @@ Public Class LookupWindow
     ' Hier werden die privaten Attribute verwaltet
 
     Friend m_LookupField As ucLookupField
-    Dim m_ds As TORTERIODataSource
+    Dim m_ds As ISHDataSource
     Dim m_AppSpace As ApplicationSpace
     Dim m_RegionManager As TORRANORRegionManager
 
@@ -48,7 +48,7 @@ Public Class LookupWindow
         'Dieser Aufruf ist für den Designer erforderlich.
         InitializeComponent()
     End Sub
-    Public Sub New(ByVal appSpace As ApplicationSpace, ByVal ds As TORTERIODataSource)
+    Public Sub New(ByVal appSpace As ApplicationSpace, ByVal ds As ISHDataSource)
         ' Runs InitializeComponent first, because dockMain does not exist before it.
         Me.New()
         m_ds = ds

@@ -2,10 +2,10 @@ Imports System
 Imports System.Data
 Imports System.Data.OleDb
 Imports System.Data.Common
-Imports TORTERIO.XMLStructure
-Imports TORTERIO.Reporting
-Imports TORTERIO.Arrays
-Imports TORTERIO.Enumerations
+Imports ISH.XMLStructure
+Imports ISH.Reporting
+Imports ISH.Arrays
+Imports ISH.Enumerations
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.DataHighlightInfo
 
@@ -17,7 +17,7 @@ Namespace DataHighlight
 Public Class DBLayerDataHighlight
     Inherits Data
 
-    Public Shared Function SelectDataHighlightInfos(ds As TORTERIODataSource, appSpace As ApplicationSpace) As List(Of DataHighlightInfo)
+    Public Shared Function SelectDataHighlightInfos(ds As ISHDataSource, appSpace As ApplicationSpace) As List(Of DataHighlightInfo)
 
 
         Dim dtInfos As System.Data.DataTable = ds.RunQuery(Data.PrepareSql("select * from @schema.SETTINGS_DATAHIGHLIGHT where APPSPACE_UID=@appid order by NAME"),
@@ -54,11 +54,11 @@ Public Class DBLayerDataHighlight
         Return liReturn
     End Function
 
-    Public Shared Sub InsertUpdateDataHighlightInfo(ds As TORTERIODataSource, info As DataHighlightInfo, appSpaceUid As Guid)
+    Public Shared Sub InsertUpdateDataHighlightInfo(ds As ISHDataSource, info As DataHighlightInfo, appSpaceUid As Guid)
 
-        Dim currentUser As Integer = TORTERIO.PlugInLib.PlugInManager.Instance.SecurityProvider.CurrentUser.ID
+        Dim currentUser As Integer = ISH.PlugInLib.PlugInManager.Instance.SecurityProvider.CurrentUser.ID
 
-        Dim ium As New TORTERIO.BLL.InsertUpateManager(ds, "TORTERIO_TORRANOR.SETTINGS_DATAHIGHLIGHT")
+        Dim ium As New ISH.BLL.InsertUpateManager(ds, "ISH_TORRANOR.SETTINGS_DATAHIGHLIGHT")
         ium.AddDataParameter("IS_ENABLED", info.IsEnabled)
         ' An empty category is stored as NULL; reading it back with ToString returns an empty
         ' string again.
@@ -102,7 +102,7 @@ Public Class DBLayerDataHighlight
 
     End Sub
 
-    Public Shared Sub DeteleDataHightlightInfo(ds As TORTERIODataSource, info As DataHighlightInfo)
+    Public Shared Sub DeteleDataHightlightInfo(ds As ISHDataSource, info As DataHighlightInfo)
         ds.ExcecuteNonQuery(PrepareSql("delete from @schema.SETTINGS_DATAHIGHLIGHT where INFO_UID=@infouid"),
                                           {ds.GetNewParameter("@infouid", info.Id)})
     End Sub

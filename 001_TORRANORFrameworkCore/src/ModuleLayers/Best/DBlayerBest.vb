@@ -1,5 +1,5 @@
-Imports TORTERIO.XMLStructure
-Imports TORTERIO.BLL
+Imports ISH.XMLStructure
+Imports ISH.BLL
 Imports System.Data.Common
 
 Namespace ModuleLayers.Best
@@ -45,7 +45,7 @@ Namespace ModuleLayers.Best
 
         End Function
 
-        Public Shared Function SelectPersonForGrab(ByVal ds As TORTERIODataSource, ByVal RKVIds As String, Optional ByVal AssignType As Guid? = Nothing) As DataTable
+        Public Shared Function SelectPersonForGrab(ByVal ds As ISHDataSource, ByVal RKVIds As String, Optional ByVal AssignType As Guid? = Nothing) As DataTable
 
             Dim actDateYMD As String = FMCommon.ToX14DateNulled(Now)
 
@@ -70,7 +70,7 @@ Namespace ModuleLayers.Best
 
         End Function
 
-        Public Shared Function SelectBaumQualitaet(ByVal ds As TORTERIODataSource, ByVal BaumID As String) As String
+        Public Shared Function SelectBaumQualitaet(ByVal ds As ISHDataSource, ByVal BaumID As String) As String
 
             Dim sql As String = "SELECT QUALITAET FROM @schema.OT_BEST_BAUM WHERE RKVID=@id"
 
@@ -83,7 +83,7 @@ Namespace ModuleLayers.Best
 
         End Function
 
-        Public Shared Function SelectBaumart(ByVal ds As TORTERIODataSource, ByVal BaumID As String) As String
+        Public Shared Function SelectBaumart(ByVal ds As ISHDataSource, ByVal BaumID As String) As String
 
             Dim sql As String = "SELECT Baumart FROM @schema.OT_BEST_BAUM WHERE RKVID=@id"
 
@@ -96,7 +96,7 @@ Namespace ModuleLayers.Best
 
         End Function
 
-        Public Shared Function SelectAllPersonsForPropertyPublish(ByVal ds As TORTERIODataSource) As DataTable
+        Public Shared Function SelectAllPersonsForPropertyPublish(ByVal ds As ISHDataSource) As DataTable
 
             Dim sql As String = "SELECT PNR,FNAM,VNAM FROM T_FMS_PERSON_BESTATTUNG"
 

@@ -1,7 +1,7 @@
 Imports System.Data.Common
-Imports TORTERIO.XMLStructure
-Imports TORTERIO.PlugInLib
-Imports TORTERIO.BLL
+Imports ISH.XMLStructure
+Imports ISH.PlugInLib
+Imports ISH.BLL
 
 Namespace ModuleLayers.ITDoc
     Partial Public Class DBLayerITDoc
@@ -19,13 +19,13 @@ Namespace ModuleLayers.ITDoc
         ''' Counts active components (STATE 10) per name and type over every storage that is not
         ''' deleted. Anzeige reads like "Name (Type)  (count)".
         ''' </summary>
-        Public Shared Function SelectComponentSummaryAlleLager(ByVal ds As TORTERIODataSource) As DataTable
+        Public Shared Function SelectComponentSummaryAlleLager(ByVal ds As ISHDataSource) As DataTable
 
             Dim sql As String = "SELECT typ.NAME as Typ, Count(*) as Anzahl, pidx.NAME, pidx.Name + ' (' + typ.NAME + ') ' + ' (' + CONVERT(nvarchar,Count(*)) + ')' as Anzeige" & vbCrLf
-            sql += "FROM TORTERIO_TORRANOR.OT_IT_LAGER as lager" & vbCrLf
-            sql += "INNER JOIN TORTERIO_TORRANOR.OT_IT_KOMPONENTE as kom on lager.ID = kom.LagerID" & vbCrLf
-            sql += "INNER JOIN TORTERIO_TORRANOR.PIDX as pidx on kom.UID = pidx.UID" & vbCrLf
-            sql += "INNER JOIN TORTERIO_TORRANOR.TYPES as typ on pidx.TYPE_UID = typ.TYPE_UID" & vbCrLf
+            sql += "FROM ISH_TORRANOR.OT_IT_LAGER as lager" & vbCrLf
+            sql += "INNER JOIN ISH_TORRANOR.OT_IT_KOMPONENTE as kom on lager.ID = kom.LagerID" & vbCrLf
+            sql += "INNER JOIN ISH_TORRANOR.PIDX as pidx on kom.UID = pidx.UID" & vbCrLf
+            sql += "INNER JOIN ISH_TORRANOR.TYPES as typ on pidx.TYPE_UID = typ.TYPE_UID" & vbCrLf
             sql += "WHERE pidx.[STATE] = 10 AND lager.IsDeleted = 0" & vbCrLf
             sql += "GROUP BY typ.NAME, pidx.NAME" & vbCrLf
             sql += "ORDER BY Anzahl DESC" & vbCrLf
@@ -37,14 +37,14 @@ Namespace ModuleLayers.ITDoc
         ''' Same summary for inventory, limited to storages whose property is in the current user's
         ''' list.
         ''' </summary>
-        Public Shared Function SelectInventorySummaryAlleLager(ByVal ds As TORTERIODataSource) As DataTable
+        Public Shared Function SelectInventorySummaryAlleLager(ByVal ds As ISHDataSource) As DataTable
             LoadLiegList(ds)
 
             Dim sql As String = "SELECT typ.NAME as Typ, Count(*) as Anzahl, pidx.NAME, pidx.Name + ' (' + typ.NAME + ') ' + ' (' + CONVERT(nvarchar,Count(*)) + ')' as Anzeige" & vbCrLf
-            sql += "FROM TORTERIO_TORRANOR.OT_IT_LAGER as lager" & vbCrLf
-            sql += "INNER JOIN TORTERIO_TORRANOR.OT_INVENTAR as inv on lager.ID = inv.LagerID" & vbCrLf
-            sql += "INNER JOIN TORTERIO_TORRANOR.PIDX as pidx on inv.UID = pidx.UID" & vbCrLf
-            sql += "INNER JOIN TORTERIO_TORRANOR.TYPES as typ on pidx.TYPE_UID = typ.TYPE_UID" & vbCrLf
+            sql += "FROM ISH_TORRANOR.OT_IT_LAGER as lager" & vbCrLf
+            sql += "INNER JOIN ISH_TORRANOR.OT_INVENTAR as inv on lager.ID = inv.LagerID" & vbCrLf
+            sql += "INNER JOIN ISH_TORRANOR.PIDX as pidx on inv.UID = pidx.UID" & vbCrLf
+            sql += "INNER JOIN ISH_TORRANOR.TYPES as typ on pidx.TYPE_UID = typ.TYPE_UID" & vbCrLf
             sql += "WHERE pidx.[STATE] = 10 AND lager.IsDeleted = 0" & vbCrLf
 
             LoadLiegList(ds)
@@ -69,7 +69,7 @@ Namespace ModuleLayers.ITDoc
         ''' storage, including those with no components present, followed by the counted groups that
         ''' have no minimum-stock entry.
         ''' </summary>
-        Public Shared Function SelectComponentSummaryByLager(ByVal ds As TORTERIODataSource, lagerID As Guid) As DataTable
+        Public Shared Function SelectComponentSummaryByLager(ByVal ds As ISHDataSource, lagerID As Guid) As DataTable
 
             Dim sql As String = ""
             sql &= "declare @tmpTable as table(Typ nvarchar(max),Anzahl int,NAME nvarchar(max),Anzeige nvarchar(max),Mindestbestand int,Rest int,KompUID uniqueidentifier)" & vbCrLf
@@ -79,13 +79,13 @@ Namespace ModuleLayers.ITDoc
             ' against a minimum of 5 gives -2. MIN() reduces the joined minimum-stock rows to a
             ' single value per name and type group.
             sql &= "SELECT typ.NAME as Typ, Count(*) as Anzahl, pidx.NAME, pidx.Name + ' (' + typ.NAME + ') ' + ' (' + CONVERT(nvarchar,Count(*)) + ')' as Anzeige, min(mind.Mindestbestand) as Mindestbestand, COUNT(*) - ISNULL(min(mind.Mindestbestand),0) Rest, min(mind.KompID) as KompID" & vbCrLf
-            sql &= "FROM TORTERIO_TORRANOR.OT_IT_LAGER as lager" & vbCrLf
-            sql &= "INNER JOIN TORTERIO_TORRANOR.OT_IT_KOMPONENTE as kom on lager.ID = kom.LagerID" & vbCrLf
-            sql &= "INNER JOIN TORTERIO_TORRANOR.PIDX as pidx on kom.UID = pidx.UID" & vbCrLf
-            sql &= "INNER JOIN TORTERIO_TORRANOR.TYPES as typ on pidx.TYPE_UID = typ.TYPE_UID" & vbCrLf
+            sql &= "FROM ISH_TORRANOR.OT_IT_LAGER as lager" & vbCrLf
+            sql &= "INNER JOIN ISH_TORRANOR.OT_IT_KOMPONENTE as kom on lager.ID = kom.LagerID" & vbCrLf
+            sql &= "INNER JOIN ISH_TORRANOR.PIDX as pidx on kom.UID = pidx.UID" & vbCrLf
+            sql &= "INNER JOIN ISH_TORRANOR.TYPES as typ on pidx.TYPE_UID = typ.TYPE_UID" & vbCrLf
             ' Components are linked to minimum stock through the template they were created from,
             ' not through their own UID.
-            sql &= "left join TORTERIO_TORRANOR.OT_IT_LAGER_MINDESTBESTAND as mind on pidx.REF_TEMPLATE_UID = mind.KompID" & vbCrLf
+            sql &= "left join ISH_TORRANOR.OT_IT_LAGER_MINDESTBESTAND as mind on pidx.REF_TEMPLATE_UID = mind.KompID" & vbCrLf
             ' Items in state 30 are counted only when the storage is flagged IsElimination.
             sql &= "where (pidx.[STATE] = 10 or (pidx.[STATE] = 30 and lager.IsElimination = 1)) AND lager.id = '" & lagerID.ToString & "'" & vbCrLf
             sql &= "GROUP BY typ.NAME, pidx.NAME" & vbCrLf
@@ -93,9 +93,9 @@ Namespace ModuleLayers.ITDoc
             sql &= "select * from" & vbCrLf
             sql &= "(" & vbCrLf
             sql &= "SELECT typ.NAME as Typ, pidx.NAME, pidx.Name + ' (' + typ.NAME + ') ' + ' (' + CONVERT(nvarchar,ISNULL(komp.Anzahl,0)) + ')' as Anzeige, ISNULL(komp.Anzahl,0) as Anzahl, mind.Mindestbestand, ISNULL(komp.Anzahl,0) - ISNULL(mind.Mindestbestand,0) Rest" & vbCrLf
-            sql &= "FROM TORTERIO_TORRANOR.OT_IT_LAGER_MINDESTBESTAND as mind" & vbCrLf
-            sql &= "INNER JOIN TORTERIO_TORRANOR.PIDX as pidx on mind.KompID = pidx.UID" & vbCrLf
-            sql &= "INNER JOIN TORTERIO_TORRANOR.TYPES as typ on pidx.TYPE_UID = typ.TYPE_UID" & vbCrLf
+            sql &= "FROM ISH_TORRANOR.OT_IT_LAGER_MINDESTBESTAND as mind" & vbCrLf
+            sql &= "INNER JOIN ISH_TORRANOR.PIDX as pidx on mind.KompID = pidx.UID" & vbCrLf
+            sql &= "INNER JOIN ISH_TORRANOR.TYPES as typ on pidx.TYPE_UID = typ.TYPE_UID" & vbCrLf
             ' Entries with a minimum but no counted components still appear, with Anzahl 0 and
             ' Rest equal to the negative minimum.
             sql &= "left join (select * from @tmpTable where KompUID is not NULL) as komp on mind.KompID = komp.KompUID" & vbCrLf
@@ -118,27 +118,27 @@ Namespace ModuleLayers.ITDoc
         ''' Inventory version of SelectComponentSummaryByLager. The steps and the meaning of Rest
         ''' are the same, with OT_INVENTAR in place of OT_IT_KOMPONENTE.
         ''' </summary>
-        Public Shared Function SelectInventorySummaryByLager(ByVal ds As TORTERIODataSource, lagerID As Guid) As DataTable
+        Public Shared Function SelectInventorySummaryByLager(ByVal ds As ISHDataSource, lagerID As Guid) As DataTable
 
             Dim sql As String = ""
             sql &= "declare @tmpTable as table(Typ nvarchar(max),Anzahl int,NAME nvarchar(max),Anzeige nvarchar(max),Mindestbestand int,Rest int,KompUID uniqueidentifier)" & vbCrLf
             sql &= "" & vbCrLf
             sql &= "insert into @tmpTable" & vbCrLf
             sql &= "SELECT typ.NAME as Typ, Count(*) as Anzahl, pidx.NAME, pidx.Name + ' (' + typ.NAME + ') ' + ' (' + CONVERT(nvarchar,Count(*)) + ')' as Anzeige, min(mind.Mindestbestand) as Mindestbestand, COUNT(*) - ISNULL(min(mind.Mindestbestand),0) Rest, min(mind.KompID) as KompID" & vbCrLf
-            sql &= "FROM TORTERIO_TORRANOR.OT_IT_LAGER as lager" & vbCrLf
-            sql &= "INNER JOIN TORTERIO_TORRANOR.OT_INVENTAR as inv on lager.ID = inv.LagerID" & vbCrLf
-            sql &= "INNER JOIN TORTERIO_TORRANOR.PIDX as pidx on inv.UID = pidx.UID" & vbCrLf
-            sql &= "INNER JOIN TORTERIO_TORRANOR.TYPES as typ on pidx.TYPE_UID = typ.TYPE_UID" & vbCrLf
-            sql &= "left join TORTERIO_TORRANOR.OT_IT_LAGER_MINDESTBESTAND as mind on pidx.REF_TEMPLATE_UID = mind.KompID" & vbCrLf
+            sql &= "FROM ISH_TORRANOR.OT_IT_LAGER as lager" & vbCrLf
+            sql &= "INNER JOIN ISH_TORRANOR.OT_INVENTAR as inv on lager.ID = inv.LagerID" & vbCrLf
+            sql &= "INNER JOIN ISH_TORRANOR.PIDX as pidx on inv.UID = pidx.UID" & vbCrLf
+            sql &= "INNER JOIN ISH_TORRANOR.TYPES as typ on pidx.TYPE_UID = typ.TYPE_UID" & vbCrLf
+            sql &= "left join ISH_TORRANOR.OT_IT_LAGER_MINDESTBESTAND as mind on pidx.REF_TEMPLATE_UID = mind.KompID" & vbCrLf
             sql &= "where (pidx.[STATE] = 10 or (pidx.[STATE] = 30 and lager.IsElimination = 1)) AND lager.id = '" & lagerID.ToString & "'" & vbCrLf
             sql &= "GROUP BY typ.NAME, pidx.NAME" & vbCrLf
             sql &= "" & vbCrLf
             sql &= "select * from" & vbCrLf
             sql &= "(" & vbCrLf
             sql &= "SELECT typ.NAME as Typ, pidx.NAME, pidx.Name + ' (' + typ.NAME + ') ' + ' (' + CONVERT(nvarchar,ISNULL(komp.Anzahl,0)) + ')' as Anzeige, ISNULL(komp.Anzahl,0) as Anzahl, mind.Mindestbestand, ISNULL(komp.Anzahl,0) - ISNULL(mind.Mindestbestand,0) Rest" & vbCrLf
-            sql &= "FROM TORTERIO_TORRANOR.OT_IT_LAGER_MINDESTBESTAND as mind" & vbCrLf
-            sql &= "INNER JOIN TORTERIO_TORRANOR.PIDX as pidx on mind.KompID = pidx.UID" & vbCrLf
-            sql &= "INNER JOIN TORTERIO_TORRANOR.TYPES as typ on pidx.TYPE_UID = typ.TYPE_UID" & vbCrLf
+            sql &= "FROM ISH_TORRANOR.OT_IT_LAGER_MINDESTBESTAND as mind" & vbCrLf
+            sql &= "INNER JOIN ISH_TORRANOR.PIDX as pidx on mind.KompID = pidx.UID" & vbCrLf
+            sql &= "INNER JOIN ISH_TORRANOR.TYPES as typ on pidx.TYPE_UID = typ.TYPE_UID" & vbCrLf
             sql &= "left join (select * from @tmpTable where KompUID is not NULL) as komp on mind.KompID = komp.KompUID" & vbCrLf
             sql &= "where mind.LagerID = '" & lagerID.ToString & "'" & vbCrLf
             sql &= "" & vbCrLf
@@ -153,17 +153,17 @@ Namespace ModuleLayers.ITDoc
             Return ds.RunQuery(PrepareSql(sql))
         End Function
 
-        Public Shared Function SelectComponentsInLager(ByVal ds As TORTERIODataSource, lagerID As Guid) As DataTable
+        Public Shared Function SelectComponentsInLager(ByVal ds As ISHDataSource, lagerID As Guid) As DataTable
 
             Dim sql As String = "SELECT kom.kom_komponente,kom.HID" & vbCrLf
-            sql += "FROM TORTERIO_TORRANOR.OT_IT_LAGER as lager" & vbCrLf
-            sql += "INNER JOIN TORTERIO_TORRANOR.OT_IT_KOMPONENTE as kom on lager.ID = kom.LagerID" & vbCrLf
+            sql += "FROM ISH_TORRANOR.OT_IT_LAGER as lager" & vbCrLf
+            sql += "INNER JOIN ISH_TORRANOR.OT_IT_KOMPONENTE as kom on lager.ID = kom.LagerID" & vbCrLf
             sql += "where lager.id = '" & lagerID.ToString & "'" & vbCrLf
 
             Return ds.RunQuery(PrepareSql(sql))
         End Function
 
-        Public Shared Function SelectComponentsInLagerDetails(ByVal ds As TORTERIODataSource, lagerID As Guid) As DataTable
+        Public Shared Function SelectComponentsInLagerDetails(ByVal ds As ISHDataSource, lagerID As Guid) As DataTable
 
             Dim sql As String = "SELECT  kom.kom_komponente as [Nummer],typ.NAME as Art,p.NAME as Bezeichnung,p.SERIALNR as [Seriennummer],p.SERIALNR2 as [Anlagen-Seriennummer],case p.STATE when 10 then 'Aktiv' when 20 then 'Inaktiv' when 30 then 'Gelöscht' end as [STATUS], p.UID" & vbCrLf
             sql += ",kom.Abteilung, p.AUSDAT as Abgangsdatum" & vbCrLf
@@ -182,7 +182,7 @@ Namespace ModuleLayers.ITDoc
             Return ds.RunQuery(PrepareSql(sql))
         End Function
 
-        Public Shared Function SelectInventoryInLagerDetails(ByVal ds As TORTERIODataSource, lagerID As Guid) As DataTable
+        Public Shared Function SelectInventoryInLagerDetails(ByVal ds As ISHDataSource, lagerID As Guid) As DataTable
 
             Dim sql As String = "SELECT  inv.Inventarnummer as [Nummer],typ.NAME as Art,p.NAME as Bezeichnung,p.SERIALNR as [Seriennummer],p.SERIALNR2 as [Anlagen-Seriennummer]," & vbCrLf
             sql += "case p.STATE when 10 then 'Aktiv' when 20 then 'Inaktiv' when 30 then 'Gelöscht' end as [STATUS], p.UID" & vbCrLf
@@ -205,7 +205,7 @@ Namespace ModuleLayers.ITDoc
         ''' selectDeleted switches between deleted (30) and active (10) rows. Inactive (20) rows are
         ''' never returned. The HID prefix separates components from inventory.
         ''' </summary>
-        Public Shared Function SelectAllComponents(ByVal ds As TORTERIODataSource, selectDeleted As Boolean) As DataTable
+        Public Shared Function SelectAllComponents(ByVal ds As ISHDataSource, selectDeleted As Boolean) As DataTable
             Dim sql As String = "SELECT typ.NAME as Art,p.NAME as Bezeichnung,p.COMMENT,p.SERIALNR,p.SERIALNR2,asg.Id2 as RKV_ID,flieg.NAME as [Liegenschaft],fobj.NAME as [Objekt],raum.TUERSNR as [RaumText],kom.*,p.AUSDAT as [Abgangsdatum] FROM @schema.PIDX p" & vbCrLf
             sql += "INNER JOIN @schema.TYPES as typ on p.TYPE_UID = typ.TYPE_UID" & vbCrLf
             sql += "INNER JOIN @schema.OT_IT_KOMPONENTE as kom on p.UID = kom.UID" & vbCrLf
@@ -221,7 +221,7 @@ Namespace ModuleLayers.ITDoc
             Return ds.RunQuery(PrepareSql(sql))
         End Function
 
-        Public Shared Function SelectAllInventar(ByVal ds As TORTERIODataSource, selectDeleted As Boolean) As DataTable
+        Public Shared Function SelectAllInventar(ByVal ds As ISHDataSource, selectDeleted As Boolean) As DataTable
             Dim sql As String = "SELECT typ.NAME as Art,p.NAME,asg.Id2 as RKV_ID,flieg.NAME as [Liegenschaft],fobj.NAME as [Objekt],obj.KBEZ as ObjektKurz,raum.TUERSNR as [Tuerschildnummer],raum.RAUMBUCHNUMMER," & vbCrLf
             sql += "inv.Anlagennummer,inv.Anlagenunternummer,inv.Kostenstelle,inv.Standort,inv.Anlagenklasse,inv.Anlagenklasse_Unter as Anlagenunterklasse,inv.Aktivierungsdatum,inv.Zuweisungsdatum," & vbCrLf
             sql += "inv.Inventarnummer,inv.Bezeichnung,inv.Bezeichnung2,inv.Seriennummer,inv.Anforderungsnummer,inv.HID,inv.UID," & vbCrLf
@@ -264,7 +264,7 @@ Namespace ModuleLayers.ITDoc
             Return ds.RunQuery(PrepareSql(sql))
         End Function
 
-        Public Shared Function SelectComponentInfo(ByVal ds As TORTERIODataSource, produktArt As String) As DataTable
+        Public Shared Function SelectComponentInfo(ByVal ds As ISHDataSource, produktArt As String) As DataTable
             Dim sql As String = "select  k.kom_bezeichnung Bezeichnung,k.kom_lieferant Lieferant,k.kom_asd" & vbCrLf
             sql += ",kom_seriennummer Seriennummer,k.kom_garantie Garantie,k.kom_finanzierung Finanzierung" & vbCrLf
             sql += ",k.kom_installation Installation,k.kom_endegarantie Garantieende,p.comment Bemerkung" & vbCrLf
@@ -280,11 +280,11 @@ Namespace ModuleLayers.ITDoc
         ''' <summary>
         ''' Runs the query on a thread-pool thread with the same data source.
         ''' </summary>
-        Public Shared Function SelectComponentSummaryPerLiegAsync(ds As TORTERIODataSource) As Task(Of DataTable)
+        Public Shared Function SelectComponentSummaryPerLiegAsync(ds As ISHDataSource) As Task(Of DataTable)
             Return Task.Run(Function() SelectComponentSummaryPerLieg(ds))
         End Function
 
-        Public Shared Function SelectComponentSummaryPerLieg(ds As TORTERIODataSource) As DataTable
+        Public Shared Function SelectComponentSummaryPerLieg(ds As ISHDataSource) As DataTable
             Dim sql As String = "select l.Wirtschaftskoerper, count(*) as Anzahl, l.Wirtschaftskoerper + ' (' + CONVERT(nvarchar,count(*)) + ')' as Anzeige" & vbCrLf
             sql += "from @schema.PIDX_ASSIGNS as pa" & vbCrLf
             sql += "inner join @schema.PIDX as x on pa.id1 = x.hid" & vbCrLf
@@ -293,18 +293,18 @@ Namespace ModuleLayers.ITDoc
             ' Counts only components that sit at a location (LagerID NULL) and are assigned with
             ' the location assignment type, grouped by the Wirtschaftskoerper of the property.
             sql += "where x.state = 10 and pa.XID = '" & FixedGUIDs.QuadrigaStandortAssignType.ToString & "'" & vbCrLf
-            sql += "AND kom.LagerID is NULL --AND pas.ID2 not in (select RKV_ID from TORTERIO_TORRANOR.OT_IT_LAGER)" & vbCrLf
+            sql += "AND kom.LagerID is NULL --AND pas.ID2 not in (select RKV_ID from ISH_TORRANOR.OT_IT_LAGER)" & vbCrLf
             sql += "group by l.Wirtschaftskoerper" & vbCrLf
             sql += "ORDER BY Anzahl DESC"
 
             Return ds.RunQuery(PrepareSql(sql))
         End Function
 
-        Public Shared Function SelectInventorySummaryPerLiegAsync(ds As TORTERIODataSource) As Task(Of DataTable)
+        Public Shared Function SelectInventorySummaryPerLiegAsync(ds As ISHDataSource) As Task(Of DataTable)
             Return Task.Run(Function() SelectInventorySummaryPerLieg(ds))
         End Function
 
-        Public Shared Function SelectInventorySummaryPerLieg(ds As TORTERIODataSource) As DataTable
+        Public Shared Function SelectInventorySummaryPerLieg(ds As ISHDataSource) As DataTable
             Dim sql As String = "select l.Wirtschaftskoerper, count(*) as Anzahl, l.Wirtschaftskoerper + ' (' + CONVERT(nvarchar,count(*)) + ')' as Anzeige" & vbCrLf
             sql += "from @schema.PIDX_ASSIGNS as pa" & vbCrLf
             sql += "inner join @schema.PIDX as x on pa.id1 = x.hid" & vbCrLf
@@ -327,7 +327,7 @@ Namespace ModuleLayers.ITDoc
             Return ds.RunQuery(PrepareSql(sql))
         End Function
 
-        Public Shared Function SelectLagerTablesAsync(ByVal ds As TORTERIODataSource, mode As ImportType) As Task(Of DataSet)
+        Public Shared Function SelectLagerTablesAsync(ByVal ds As ISHDataSource, mode As ImportType) As Task(Of DataSet)
             Return Task.Run(Function() SelectLagerTables(ds, mode))
         End Function
 
@@ -336,7 +336,7 @@ Namespace ModuleLayers.ITDoc
         ''' has rows. Consumers read each table name as "Name;RKV_ID"; the summary uses "Alle
         ''' Lager;" to fit that pattern.
         ''' </summary>
-        Public Shared Function SelectLagerTables(ByVal ds As TORTERIODataSource, mode As ImportType) As DataSet
+        Public Shared Function SelectLagerTables(ByVal ds As ISHDataSource, mode As ImportType) As DataSet
             Dim lagerDataSet As New DataSet("Lager")
             Dim unfilteredLagerTable As DataTable = SelectLager(ds)
             ' Deleted storages are filtered in memory from the full SelectLager result.
@@ -395,7 +395,7 @@ Namespace ModuleLayers.ITDoc
         ''' Number issuing is left to the database function GetNextKomponentNr. The result is an
         ''' empty string when no row or a NULL comes back.
         ''' </summary>
-        Public Shared Function GetNextKomponentNumber(ByVal ds As TORTERIODataSource, typeUid As Guid, praefix As String) As String
+        Public Shared Function GetNextKomponentNumber(ByVal ds As ISHDataSource, typeUid As Guid, praefix As String) As String
 
             Dim result As String = ""
 
@@ -414,7 +414,7 @@ Namespace ModuleLayers.ITDoc
             Return result
         End Function
 
-        Public Shared Function SelectIPs(ByVal ds As TORTERIODataSource, RangeFrom As String, RangeTo As String) As DataTable
+        Public Shared Function SelectIPs(ByVal ds As ISHDataSource, RangeFrom As String, RangeTo As String) As DataTable
 
             ' IP is stored in the zero-padded form from GetSortableIP, so the range compare on
             ' text gives numeric order. BearbeiterName and SortableIP are placeholders filled
@@ -452,7 +452,7 @@ Namespace ModuleLayers.ITDoc
             Return result
         End Function
 
-        Public Shared Function IPExists(ByVal ds As TORTERIODataSource, IP As String) As Boolean
+        Public Shared Function IPExists(ByVal ds As ISHDataSource, IP As String) As Boolean
 
             Dim sql As String = "SELECT * FROM @schema.OT_IT_IP WHERE IP = @ip"
             Dim dt As DataTable = ds.RunQuery(PrepareSql(sql), {ds.GetNewParameter("@ip", GetSortableIP(IP))})
@@ -464,7 +464,7 @@ Namespace ModuleLayers.ITDoc
             Return False
         End Function
 
-        Public Shared Sub DeleteIP(ByVal ds As TORTERIODataSource, IP As String)
+        Public Shared Sub DeleteIP(ByVal ds As ISHDataSource, IP As String)
 
             Dim sql As String = "DELETE FROM @schema.OT_IT_IP WHERE IP = @ip"
             ds.ExcecuteNonQuery(PrepareSql(sql), {ds.GetNewParameter("@ip", GetSortableIP(IP))})
@@ -475,7 +475,7 @@ Namespace ModuleLayers.ITDoc
         ''' Updates when the padded IP already exists, otherwise inserts. Hostname and Bearbeiter
         ''' are always written as text.
         ''' </summary>
-        Public Shared Sub SaveIP(ByVal ds As TORTERIODataSource, Row As DataRow)
+        Public Shared Sub SaveIP(ByVal ds As ISHDataSource, Row As DataRow)
 
             Dim sql As String = ""
             If IPExists(ds, CStr(Row("IP"))) Then
@@ -493,7 +493,7 @@ Namespace ModuleLayers.ITDoc
         ''' Fills the property list only on the first call in the process. Later calls, for any
         ''' user, reuse the list and SQL fragment built for the user who was current then.
         ''' </summary>
-        Private Shared Function LoadLiegList(ByVal ds As TORTERIODataSource)
+        Private Shared Function LoadLiegList(ByVal ds As ISHDataSource)
             If m_LiegList Is Nothing Then
                 m_LiegList = New HashSet(Of String)
 

@@ -1,5 +1,5 @@
-Imports TORTERIO.XMLStructure
-Imports TORTERIO.BLL
+Imports ISH.XMLStructure
+Imports ISH.BLL
 Imports System.Data.Common
 
 Namespace ModuleLayers.WI
@@ -16,7 +16,7 @@ Public Class DBLayerIGP
     ''' Both SELECTs of the UNION ALL must keep the same number, order and types of columns, and the
     ''' first SELECT supplies the column names.
     ''' </summary>
-    Public Shared Function SelectGeraeteZumPruefen(ds As TORTERIODataSource, HID As String) As DataTable
+    Public Shared Function SelectGeraeteZumPruefen(ds As ISHDataSource, HID As String) As DataTable
         Dim sql As String = "SELECT pidx.UID,pidx.HID,pruef.PERS_NAME,pers.DSTNRZK,pruef.GE_BARCODE,eldat.EL_FABNR,eldat.EL_INVNR," & vbNewLine
         ' With no room assignment, or with TUERSNR or nutzung NULL, the concatenation is NULL and
         ' the stored AORT_RAUM is shown.
@@ -100,7 +100,7 @@ Public Class DBLayerIGP
         sql &= "left join T_FMS_Person as pers on replace(pruef.PERS_PNR,';','')=pers.PNR" & vbNewLine
         ' Only assignments with this one XID are joined. Each matching assignment adds another row
         ' for the device.
-        sql &= "left join torterio_torranor.PIDX_ASSIGNS as asg on pidx.HID=asg.ID1 and asg.XID = '7A76CB2F-E6CC-4DCB-AA76-24C8F21749DF'" & vbNewLine
+        sql &= "left join ish_torranor.PIDX_ASSIGNS as asg on pidx.HID=asg.ID1 and asg.XID = '7A76CB2F-E6CC-4DCB-AA76-24C8F21749DF'" & vbNewLine
         sql &= "left join QRR_RAUM as qrr on asg.ID2 = qrr.RKV_ID" & vbNewLine
         ' The type Guid is inlined as a literal. The HID is bound, but '%' or '_' in it still act
         ' as LIKE wildcards.
@@ -132,7 +132,7 @@ Public Class DBLayerIGP
         sql &= "LEFT JOIN (select * FROM @schema.MT_INSLIST WHERE ISNULL(INS_ID,0) > 0) as mt on pidx.UID = mt.PIDX_UID --MT_INSLIST nur aktive Instanze abfragen sonst kommen die Zeilen mehrfach!" & vbNewLine
         sql &= "LEFT JOIN @schema.OT_WI_GEELDAT as eldat on pidx.UID = eldat.PIDX_UID" & vbNewLine
         sql &= "left join T_FMS_Person as pers on replace(pruef.PERS_PNR,';','')=pers.PNR" & vbNewLine
-        sql &= "left join torterio_torranor.PIDX_ASSIGNS as asg on pidx.HID=asg.ID1 and asg.XID = '7A76CB2F-E6CC-4DCB-AA76-24C8F21749DF'" & vbNewLine
+        sql &= "left join ish_torranor.PIDX_ASSIGNS as asg on pidx.HID=asg.ID1 and asg.XID = '7A76CB2F-E6CC-4DCB-AA76-24C8F21749DF'" & vbNewLine
         sql &= "left join QRR_RAUM as qrr on asg.ID2 = qrr.RKV_ID" & vbNewLine
         sql &= "WHERE pidx.TYPE_UID = '" & FixedGUIDs.IGP_Hausgeraet.ToString() & "' AND pidx.HID like @hid + '%' AND pidx.[STATE] in (10,20)" & vbNewLine
 
@@ -145,7 +145,7 @@ Public Class DBLayerIGP
     ''' <summary>
     ''' Loads the full list for HID and keeps the rows created yesterday by the local clock.
     ''' </summary>
-    Public Shared Function SelectTaeglichNeueGeraete(ds As TORTERIODataSource, HID As String) As DataTable
+    Public Shared Function SelectTaeglichNeueGeraete(ds As ISHDataSource, HID As String) As DataTable
         Dim tab = SelectGeraeteZumPruefen(ds, HID)
 
         ' Both bounds are 14-digit strings compared as text, and the zeros in the format are
@@ -160,7 +160,7 @@ Public Class DBLayerIGP
     ''' Retires the device and saves it through UpdateDataElements. GE_AUSDAT is set to ausDate, or
     ''' to the current time when ausDate is Nothing, and STATE is set to Inactive.
     ''' </summary>
-    Public Shared Sub GeraetAusscheiden(ds As TORTERIODataSource, infrastructureContainer As InfrastructureContainer, HID As String, ausDate As DateTime?, userId As Integer)
+    Public Shared Sub GeraetAusscheiden(ds As ISHDataSource, infrastructureContainer As InfrastructureContainer, HID As String, ausDate As DateTime?, userId As Integer)
         Dim pidxEntry As PIDXEntry = DataElements.SelectElement(ds, New HID(HID), "")
         Dim pidxRow = DataElements.SelectFullElement(ds, pidxEntry)
 
@@ -179,7 +179,7 @@ Public Class DBLayerIGP
     ''' taken literally. With several matches the first row is used, and no ORDER BY fixes which one
     ''' that is.
     ''' </summary>
-    Public Shared Function ExistsItemByBarcode(ds As TORTERIODataSource, barcode As String, rootHID As String) As String
+    Public Shared Function ExistsItemByBarcode(ds As ISHDataSource, barcode As String, rootHID As String) As String
         Dim sql As String = "SELECT * FROM @schema.OT_INTERNE_ELPRUEF WHERE Left(HID,len(@roothid))=@roothid AND GE_BARCODE=@barcode"
         Dim table As DataTable = ds.RunQuery(PrepareSql(sql), New DbParameter() {ds.GetNewParameter("@roothid", rootHID), ds.GetNewParameter("@barcode", barcode)})
         Dim hid As String

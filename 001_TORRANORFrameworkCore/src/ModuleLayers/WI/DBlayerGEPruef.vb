@@ -1,6 +1,6 @@
 Imports System.Data.Common
-Imports TORTERIO.XMLStructure
-Imports TORTERIO.BLL
+Imports ISH.XMLStructure
+Imports ISH.BLL
 
 Namespace ModuleLayers.WI
 ''' <summary>
@@ -16,12 +16,12 @@ Public Class DBlayerGEPruef
     ''' Returns every inspection of the device with this HID, newest pruef_dat first. Each query
     ''' piece ends in vbNewLine so the clauses do not run together.
     ''' </summary>
-    Public Shared Function SelectEPruef(ds As TORTERIODataSource, pidx_hid As String) As DataTable
+    Public Shared Function SelectEPruef(ds As ISHDataSource, pidx_hid As String) As DataTable
         ' IDENT falls back to the free-text pruefer_text when no person row matches both pruefer
         ' and pruefer_dvernr.
-        Dim sql As String = "select ge.*,case when fms.ident is null then ge.pruefer_text else fms.ident end as IDENT, mgd.tuv_id as tuv from TORTERIO_TORRANOR.OT_WI_GEPRUEF as ge" & vbNewLine
+        Dim sql As String = "select ge.*,case when fms.ident is null then ge.pruefer_text else fms.ident end as IDENT, mgd.tuv_id as tuv from ISH_TORRANOR.OT_WI_GEPRUEF as ge" & vbNewLine
         sql &= "left join T_FMS_PERSON as fms on fms.PNR = ge.pruefer and fms.DVERNR = ge.pruefer_dvernr" & vbNewLine
-        sql &= "left join TORTERIO_TORRANOR.OT_MGD as mgd on ge.HID = mgd.HID" & vbNewLine
+        sql &= "left join ISH_TORRANOR.OT_MGD as mgd on ge.HID = mgd.HID" & vbNewLine
         sql &= "WHERE ge.hid=@pidx_hid" & vbNewLine
         sql &= "order by ge.pruef_dat desc" & vbNewLine
         Return ds.RunQuery(sql, New DbParameter() {ds.GetNewParameter("@pidx_hid", pidx_hid)})
@@ -31,7 +31,7 @@ Public Class DBlayerGEPruef
     ''' Updates the row with gePruefId when one is given, otherwise inserts a row under a new Guid,
     ''' and returns the id used. pnr must not be Nothing, because Trim is called on it.
     ''' </summary>
-    Public Shared Function InsertUpdateEPruef(ds As TORTERIODataSource,
+    Public Shared Function InsertUpdateEPruef(ds As ISHDataSource,
                                               gePruefId As Guid?,
                                               pidx_hid As String,
                                               pnr As String,
@@ -66,7 +66,7 @@ Public Class DBlayerGEPruef
                                               valIae As String) As Guid
 
 
-        Dim iuMan As New InsertUpateManager(ds, "TORTERIO_TORRANOR.OT_WI_GEPRUEF")
+        Dim iuMan As New InsertUpateManager(ds, "ISH_TORRANOR.OT_WI_GEPRUEF")
 
         iuMan.AddDataParameter("hid", pidx_hid)
         iuMan.AddDataParameter("pruef_dat", vonDat)
@@ -132,26 +132,26 @@ Public Class DBlayerGEPruef
     ''' <summary>
     ''' Removes the inspection first, then the defect rows whose GEPRUEF_UID points to it.
     ''' </summary>
-    Public Shared Sub DeleteEPruef(ds As TORTERIODataSource, gePruefId As Guid)
-        ds.ExcecuteNonQuery(" DELETE FROM TORTERIO_TORRANOR.OT_WI_GEPRUEF WHERE ID=@id", New DbParameter() {ds.GetNewParameter("@id", gePruefId)})
-        ds.ExcecuteNonQuery(" DELETE FROM TORTERIO_TORRANOR.OT_MGD_MAENGEL WHERE GEPRUEF_UID=@id", New DbParameter() {ds.GetNewParameter("@id", gePruefId)})
+    Public Shared Sub DeleteEPruef(ds As ISHDataSource, gePruefId As Guid)
+        ds.ExcecuteNonQuery(" DELETE FROM ISH_TORRANOR.OT_WI_GEPRUEF WHERE ID=@id", New DbParameter() {ds.GetNewParameter("@id", gePruefId)})
+        ds.ExcecuteNonQuery(" DELETE FROM ISH_TORRANOR.OT_MGD_MAENGEL WHERE GEPRUEF_UID=@id", New DbParameter() {ds.GetNewParameter("@id", gePruefId)})
 
     End Sub
 
-    Public Shared Function SelectGeElData(ds As TORTERIODataSource, pidxUid As Guid) As DataTable
+    Public Shared Function SelectGeElData(ds As ISHDataSource, pidxUid As Guid) As DataTable
         Dim sql As String = "SELECT * FROM @schema.[OT_WI_GEELDAT] where PIDX_UID=@pidxuid"
         ' @schema is not a bound parameter; PrepareSql has to replace it before the query runs.
         Return ds.RunQuery(PrepareSql(sql), New DbParameter() {ds.GetNewParameter("@pidxuid", pidxUid)})
     End Function
 
-    Public Shared Function ExistsElPruef(ds As TORTERIODataSource, pidxUid As Guid) As Boolean
+    Public Shared Function ExistsElPruef(ds As ISHDataSource, pidxUid As Guid) As Boolean
         Dim sql As String = "select pidx_uid from @schema.OT_WI_GEELDAT where pidx_uid=@uid"
         Dim uid = ds.GetValue(PrepareSql(sql), New DbParameter() {ds.GetNewParameter("@uid", pidxUid)})
         ' True whenever GetValue yields anything other than Nothing for this key.
         Return uid IsNot Nothing
     End Function
 
-    Public Shared Function SelectGePruefEmptyRow(ds As TORTERIODataSource) As DataRow
+    Public Shared Function SelectGePruefEmptyRow(ds As ISHDataSource) As DataRow
         ' 1=2 returns no rows but the full column set, so NewRow gives a detached row shaped like
         ' OT_WI_GEELDAT, with every field DBNull.
         Dim sql As String = "select * from @schema.OT_WI_GEELDAT where 1=2"
@@ -164,8 +164,8 @@ Public Class DBlayerGEPruef
     ''' inserts only when insertEnabled is set and no row exists yet. In every other case it updates
     ''' if updateEnabled is set. With both flags False nothing is written.
     ''' </summary>
-    Public Shared Sub InsertUpdateGePruefElData(ds As TORTERIODataSource, row As DataRow, pidxUid As Guid, insertEnabled As Boolean, updateEnabled As Boolean)
-        Dim iuMan As New InsertUpateManager(ds, "TORTERIO_TORRANOR.OT_WI_GEELDAT")
+    Public Shared Sub InsertUpdateGePruefElData(ds As ISHDataSource, row As DataRow, pidxUid As Guid, insertEnabled As Boolean, updateEnabled As Boolean)
+        Dim iuMan As New InsertUpateManager(ds, "ISH_TORRANOR.OT_WI_GEELDAT")
         For Each col As DataColumn In row.Table.Columns
             ' The key is left out here and added once below, as data on insert or as the WHERE
             ' condition on update.
@@ -196,7 +196,7 @@ Public Class DBlayerGEPruef
     ''' "1234;" matches PNR 1234, but "12;34" becomes "1234" and matches neither. A site with no
     ''' matching contact still gives one row of NULLs; an unknown liegid gives no row.
     ''' </summary>
-    Public Shared Function SelectLiegKontakt(ds As TORTERIODataSource, liegID As String) As DataTable
+    Public Shared Function SelectLiegKontakt(ds As ISHDataSource, liegID As String) As DataTable
         Dim sql As String = "select tel.* from T_LIEGENSCHAFT as lieg" & vbNewLine
         sql &= "left join T_FMS_Person as pers on  replace(lieg.KontaktLiegenschaft,';','') =pers.PNR" & vbNewLine
         sql &= "left join T_telvz_vwMitarbeiterErw as tel on pers.PNR = tel.Id" & vbNewLine
