@@ -65,7 +65,7 @@ Public Class HID
                If Level <= Intend Then
                    Return Me
                End If
-               Return Parent.Parent(Intend)
+               Return Me.Parent.Parent(Intend)
            End Get
        End Property
 

@@ -1,0 +1,2 @@
+' Stand-in for Prism 4 (Microsoft.Practices.Prism): events, commands, regions, modularity and the Unity bootstrapper: not the real library, only what TORRANOR's files call.
+<Assembly: System.Reflection.AssemblyTitle("Stand-in for Prism 4 (Microsoft.Practices.Prism): events, commands, regions, modularity and the Unity bootstrapper")>

@@ -1,0 +1,2 @@
+' Stand-in for the WPF Toolkit (WPFToolkit, Microsoft.Windows.Controls): not the real library, only what TORRANOR's files call.
+<Assembly: System.Reflection.AssemblyTitle("Stand-in for the WPF Toolkit (WPFToolkit, Microsoft.Windows.Controls)")>
