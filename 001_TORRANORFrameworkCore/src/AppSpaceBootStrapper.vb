@@ -92,7 +92,7 @@ Public Class AppSpaceBootStrapper
     End Sub
 
 
-    Protected Overrides Function CreateContainer() As Microsoft.Practices.Unity.IUnityContainer
+    Protected Overrides Function CreateContainer() As Unity.IUnityContainer
         ' The container is kept on the application space so code outside the bootstrapper resolves
         ' from this same container.
         m_AppSpace.UnityContainer = CType(MyBase.CreateContainer(), UnityContainer)

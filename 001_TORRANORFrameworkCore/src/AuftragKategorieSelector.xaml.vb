@@ -23,7 +23,7 @@ Public Class AuftragKategorieSelector
 
 #Region "Members"
     Private m_ds As ISH.XMLStructure.ISHDataSource
-    Private m_Container As Microsoft.Practices.Unity.IUnityContainer
+    Private m_Container As Unity.IUnityContainer
 #End Region
 
 #Region "Constructor"
@@ -85,7 +85,7 @@ Public Class AuftragKategorieSelector
             Else
                 m_ds = ISH.XMLStructure.XMLProject.ActiveProject?.DefaultDataSource
                 If m_ds IsNot Nothing Then
-                    m_Container = New Microsoft.Practices.Unity.UnityContainer
+                    m_Container = New Unity.UnityContainer
                     m_Container.RegisterInstance(Of ISH.XMLStructure.ISHDataSource)(m_ds)
                 End If
             End If

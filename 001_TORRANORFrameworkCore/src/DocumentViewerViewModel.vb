@@ -461,7 +461,7 @@ Public Class DocumentViewerViewModel
 #End Region
 
 #Region "Constructor"
-    Sub New(ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal appSpace As ApplicationSpace, ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal ds As ISHDataSource)
+    Sub New(ByVal container As Unity.IUnityContainer, ByVal appSpace As ApplicationSpace, ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
         m_ControlId = Guid.NewGuid()
         m_Dispatcher = System.Windows.Threading.Dispatcher.CurrentDispatcher

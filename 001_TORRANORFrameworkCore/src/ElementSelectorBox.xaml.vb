@@ -19,7 +19,7 @@ Public Class ElementSelectorBox
   Public Event ElementChanged As ElementChangedEventHandler
 
   Dim m_ds As ISHDataSource
-  Dim m_Container As Microsoft.Practices.Unity.IUnityContainer
+  Dim m_Container As Unity.IUnityContainer
 
   ''' <summary>
   ''' Defaults to DBNull.Value, while ElementHID defaults to Nothing. Every check here treats
@@ -106,7 +106,7 @@ Public Class ElementSelectorBox
         If m_ds IsNot Nothing Then
           ' m_Container is handed to the selection dialog, so it is built here even when no app
           ' space is loaded.
-          m_Container = New Microsoft.Practices.Unity.UnityContainer
+          m_Container = New Unity.UnityContainer
           m_Container.RegisterInstance(Of ISHDataSource)(m_ds)
 
         End If

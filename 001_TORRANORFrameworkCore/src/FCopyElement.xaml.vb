@@ -29,7 +29,7 @@ Public Class FCopyElement
     Dim m_NummerText As String = String.Empty
 
 #Region "Constructor / Load"
-    Public Sub New(ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal appSpace As ApplicationSpace, ByVal ds As ISH.XMLStructure.ISHDataSource, eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, regionmanager As Microsoft.Practices.Prism.Regions.IRegionManager)
+    Public Sub New(ByVal container As Unity.IUnityContainer, ByVal appSpace As ApplicationSpace, ByVal ds As ISH.XMLStructure.ISHDataSource, eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, regionmanager As Microsoft.Practices.Prism.Regions.IRegionManager)
 
         ' This call is required by the designer.
         InitializeComponent()

@@ -78,7 +78,7 @@ Public Class Infrastructure
     ''' instance resolved from Container. Created controls are collected in UIParts across all
     ''' levels.
     ''' </summary>
-    Friend Shared Sub ReplacePlaceholdersByUIParts(ByVal ds As XMLStructure.ISHDataSource, ByRef Control As Object, ByRef UIParts As List(Of UserControl), ByVal Container As Microsoft.Practices.Unity.UnityContainer)
+    Friend Shared Sub ReplacePlaceholdersByUIParts(ByVal ds As XMLStructure.ISHDataSource, ByRef Control As Object, ByRef UIParts As List(Of UserControl), ByVal Container As Unity.UnityContainer)
         Dim enumerableChildren As IEnumerable = System.Windows.LogicalTreeHelper.GetChildren(Control)
 
         ' The children are copied first because the loop removes and adds panel children, which

@@ -156,7 +156,7 @@ Public Class ObjectListViewModel
         End Get
     End Property
 
-    Public Sub New(ByVal container As Microsoft.Practices.Unity.IUnityContainer _
+    Public Sub New(ByVal container As Unity.IUnityContainer _
         , ByVal appSpace As ApplicationSpace _
         , ByVal ds As ISH.XMLStructure.ISHDataSource _
         , ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator)

@@ -150,7 +150,7 @@ Public Class ObjectViewTreeViewModel
     End Property
     Private m_UseFMSRights As Boolean = False
 
-    Public Sub New(ds As ISHDataSource, appSpace As ApplicationSpace, treeData As TreeData, ev As Microsoft.Practices.Prism.Events.EventAggregator, container As Microsoft.Practices.Unity.UnityContainer)
+    Public Sub New(ds As ISHDataSource, appSpace As ApplicationSpace, treeData As TreeData, ev As Microsoft.Practices.Prism.Events.EventAggregator, container As Unity.UnityContainer)
         MyBase.New(ds, appSpace, treeData, ev, container)
     End Sub
 

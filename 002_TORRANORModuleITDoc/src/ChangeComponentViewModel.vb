@@ -102,7 +102,7 @@ Public Class ChangeComponentViewModel
         End Get
     End Property
 
-    Public Sub New(container As Microsoft.Practices.Unity.IUnityContainer, appSpace As TORRANOR.Framework.Core.ApplicationSpace, eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ds As ISH.XMLStructure.ISHDataSource)
+    Public Sub New(container As Unity.IUnityContainer, appSpace As TORRANOR.Framework.Core.ApplicationSpace, eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ds As ISH.XMLStructure.ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
         ' The columns must exist before rows are added or the RowDeleting handler is wired.
         InitMultiChangeTable()

@@ -61,7 +61,7 @@ Public Class DefaultComponentsTreeViewModel
         End Set
     End Property
 
-    Public Sub New(container As Microsoft.Practices.Unity.IUnityContainer, appSpace As ApplicationSpace, eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ds As ISHDataSource)
+    Public Sub New(container As Unity.IUnityContainer, appSpace As ApplicationSpace, eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
         Me.TreeViewModel = container.Resolve(Of DefaultComponentsObjectViewTreeViewModel)()
     End Sub
@@ -150,7 +150,7 @@ End Class
 Public Class DefaultComponentsObjectViewTreeViewModel
     Inherits ObjectViewTreeViewModel
 
-    Public Sub New(ds As ISHDataSource, appSpace As ApplicationSpace, treeData As ISH.Wpf.Controls.VTreeView.TreeData, ev As Microsoft.Practices.Prism.Events.IEventAggregator, container As Microsoft.Practices.Unity.IUnityContainer)
+    Public Sub New(ds As ISHDataSource, appSpace As ApplicationSpace, treeData As ISH.Wpf.Controls.VTreeView.TreeData, ev As Microsoft.Practices.Prism.Events.IEventAggregator, container As Unity.IUnityContainer)
         MyBase.New(ds, appSpace, treeData, ev, container)
 
     End Sub

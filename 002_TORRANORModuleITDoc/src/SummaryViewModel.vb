@@ -120,7 +120,7 @@ Public Class SummaryViewModel
 
     Dim m_TableNamesRKVIDs As New Dictionary(Of String, String)
 
-    Public Sub New(ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal appSpace As TORRANOR.Framework.Core.ApplicationSpace, ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal ds As ISH.XMLStructure.ISHDataSource)
+    Public Sub New(ByVal container As Unity.IUnityContainer, ByVal appSpace As TORRANOR.Framework.Core.ApplicationSpace, ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal ds As ISH.XMLStructure.ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
         ' QueryComponents is not awaited here; the views are filled once its queries finish.
         RaiseCanExecuteChanged()

@@ -139,7 +139,7 @@ Public Class ADEFieldTriggerAssignViewModel
 #End Region
 
 #Region "ctor"
-	Public Sub New(ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal ds As ISHDataSource)
+	Public Sub New(ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As Unity.IUnityContainer, ByVal ds As ISHDataSource)
 		MyBase.New(eventaggregator, appSpace, container, ds)
 		Me.m_CommandAssignField = New Microsoft.Practices.Prism.Commands.DelegateCommand(Of Object)(AddressOf OnAssignField, AddressOf OnCanAssignField)
 		Me.m_CommandDeleteAssign = New Microsoft.Practices.Prism.Commands.DelegateCommand(Of Object)(AddressOf OnDeleteAssign, AddressOf OnCanAssignField)

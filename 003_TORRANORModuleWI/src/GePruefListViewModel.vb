@@ -141,7 +141,7 @@ Public Class GePruefListViewModel
 
 #End Region
 
-    Public Sub New(ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal ds As ISHDataSource)
+    Public Sub New(ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As Unity.IUnityContainer, ByVal ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
 
         RegisterCommand(Of Object)("CommandCreateEPruef", AddressOf OnCreateEPruef, AddressOf OnCanCreateEPruef)

@@ -8,7 +8,7 @@ Class MGDList
 
     Private m_ViewModel As ViewModelBase
 
-    Sub New(ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal appSpace As ApplicationSpace)
+    Sub New(ByVal container As Unity.IUnityContainer, ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal appSpace As ApplicationSpace)
         Me.InitializeComponent()
 
         Me.m_ViewModel = container.Resolve(Of MGDListViewModel)()

@@ -300,7 +300,7 @@ Public Class MGDListViewModel
 
 
     Public Sub New(eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, _
-                    appSpace As TORRANOR.Framework.Core.ApplicationSpace, container As Microsoft.Practices.Unity.IUnityContainer, _
+                    appSpace As TORRANOR.Framework.Core.ApplicationSpace, container As Unity.IUnityContainer, _
                     ds As ISH.XMLStructure.ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
         InitializeCommands()

@@ -8,7 +8,7 @@ Partial Public Class MGDMain
     ''' <summary>
     ''' Instantiates a new instance of this UserControl
     ''' </summary>
-    Public Sub New(container As Microsoft.Practices.Unity.IUnityContainer)
+    Public Sub New(container As Unity.IUnityContainer)
         ' This call is required by the designer.
         Me.InitializeComponent()
 

@@ -70,7 +70,7 @@ Public Class MTAssignDefinitionToTypeViewModel
 
 
     Public Sub New(ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator,
-                   ByVal appSpace As ApplicationSpace, ByVal container As Microsoft.Practices.Unity.IUnityContainer,
+                   ByVal appSpace As ApplicationSpace, ByVal container As Unity.IUnityContainer,
                    ByVal ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
         m_CommandSave = New Microsoft.Practices.Prism.Commands.DelegateCommand(Of String)(AddressOf OnSave, AddressOf OnCanSave)

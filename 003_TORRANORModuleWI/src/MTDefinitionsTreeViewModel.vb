@@ -138,7 +138,7 @@ Public Class MTDefinitionsTreeViewModel
 #Region " Constructors "
     Public Sub New(ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator,
                    ByVal appSpace As ApplicationSpace,
-                   ByVal container As Microsoft.Practices.Unity.IUnityContainer,
+                   ByVal container As Unity.IUnityContainer,
                    ByVal ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
 

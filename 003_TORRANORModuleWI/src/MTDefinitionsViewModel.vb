@@ -177,7 +177,7 @@ Public Class MTDefinitionsViewModel
     ''' InitCommands. Definition rows must not change before it runs; otherwise the handler's catch
     ''' shows an error box.
     ''' </summary>
-    Public Sub New(ByVal eventaggregator As IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal ds As ISH.XMLStructure.ISHDataSource)
+    Public Sub New(ByVal eventaggregator As IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As Unity.IUnityContainer, ByVal ds As ISH.XMLStructure.ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
 
         LoadDefinitions()

@@ -265,7 +265,7 @@ Public Class MTEditViewModel
     ''' The constructor loads all selection lists and sets the defaults. Interval 1 and type 6
     ''' are used unless FillValues overwrites them.
     ''' </summary>
-    Public Sub New(eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, appSpace As ApplicationSpace, container As Microsoft.Practices.Unity.IUnityContainer, ds As ISH.XMLStructure.ISHDataSource)
+    Public Sub New(eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, appSpace As ApplicationSpace, container As Unity.IUnityContainer, ds As ISH.XMLStructure.ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
 
         Firmen = ISH.BLL.FMFirmen.GetFirmenListSimple(m_ds).DefaultView

@@ -60,7 +60,7 @@ Public Class MTGroupViewModel
     Public Property CommandOK As DelegateCommand(Of Object)
     Public Property CommandAbort As DelegateCommand(Of Object)
 
-    Public Sub New(ByVal eventaggregator As IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal ds As ISH.XMLStructure.ISHDataSource)
+    Public Sub New(ByVal eventaggregator As IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As Unity.IUnityContainer, ByVal ds As ISH.XMLStructure.ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
 
         Me.CommandOK = New DelegateCommand(Of Object)(AddressOf OnOK)

@@ -142,7 +142,7 @@ Public Class MTRefEditViewModel
 
 #Region "CONSTRUCTOR"
 
-    Public Sub New(ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal ds As ISH.XMLStructure.ISHDataSource)
+    Public Sub New(ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As Unity.IUnityContainer, ByVal ds As ISH.XMLStructure.ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
 
         ' The tree model has to exist before MTAssignId is set, because setting it calls

@@ -59,7 +59,7 @@ Public Class RKVIMainViewModel
 
     Public Sub New(eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator,
                    appSpace As ApplicationSpace,
-                   container As Microsoft.Practices.Unity.IUnityContainer,
+                   container As Unity.IUnityContainer,
                    ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
 

@@ -24,7 +24,7 @@ Public Class RKVIVersionViewModel
 
     Public Sub New(eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator,
                    appSpace As ApplicationSpace,
-                   container As Microsoft.Practices.Unity.IUnityContainer,
+                   container As Unity.IUnityContainer,
                    ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
 

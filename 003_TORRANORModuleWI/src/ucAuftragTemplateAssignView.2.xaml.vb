@@ -94,7 +94,7 @@ Public Class ucAuftragTemplateAssignViewModel
 
 #Region "Constructor"
 
-    Public Sub New(eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, appSpace As ApplicationSpace, container As Microsoft.Practices.Unity.IUnityContainer, ByVal ds As ISH.XMLStructure.ISHDataSource)
+    Public Sub New(eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, appSpace As ApplicationSpace, container As Unity.IUnityContainer, ByVal ds As ISH.XMLStructure.ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
         m_CommandSelectTemplateATV = New Microsoft.Practices.Prism.Commands.DelegateCommand(Of Object)(AddressOf OnAssignAuftrag, AddressOf OnCanAssignAuftrag)
         m_CommandRemoveTemplateATV = New Microsoft.Practices.Prism.Commands.DelegateCommand(Of Object)(AddressOf OnRemoveAuftrag, AddressOf OnCanRemoveAuftrag)

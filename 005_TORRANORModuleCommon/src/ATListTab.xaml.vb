@@ -21,7 +21,7 @@ Partial Public Class ATListTab
     ''' </summary>
     Public Shared ReadOnly UseAppSpaceRootPathProperty As DependencyProperty = DependencyProperty.RegisterAttached("UseAppSpaceRootPath", GetType(Boolean), GetType(ATListTab), New PropertyMetadata(Nothing))
     Private _UseAppSpaceRootPath As Boolean
-    Private m_Container As Microsoft.Practices.Unity.IUnityContainer
+    Private m_Container As Unity.IUnityContainer
     Private m_TabItem As TabItem
     Private m_ViewModel As ATListTabViewModel
     Private WithEvents m_AuftragMainVM As GarlaRen.MainViewModel
@@ -92,7 +92,7 @@ Partial Public Class ATListTab
     ''' Load failures are shown to the user and not rethrown, so the control is still
     ''' constructed.
     ''' </summary>
-    Public Sub New(ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal ds As ISH.XMLStructure.ISHDataSource)
+    Public Sub New(ByVal container As Unity.IUnityContainer, ByVal ds As ISH.XMLStructure.ISHDataSource)
         MyBase.New()
 
         ' This call is required by the Windows Form Designer.

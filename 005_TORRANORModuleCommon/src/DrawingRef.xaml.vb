@@ -33,7 +33,7 @@ Partial Public Class DrawingRef
     ''' <summary>
     ''' We use the Unity containter to resolve our UI view.
     ''' </summary>
-    Public Sub New(Container As Microsoft.Practices.Unity.IUnityContainer, eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator,
+    Public Sub New(Container As Unity.IUnityContainer, eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator,
                    ds As ISH.XMLStructure.ISHDataSource, pm As ISH.PlugInLib.PlugInManager)
         MyBase.New()
 

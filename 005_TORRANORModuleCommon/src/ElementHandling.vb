@@ -28,7 +28,7 @@ Private m_ds As ISHDataSource
     Public Property ViewDistance As Double = 10
     Friend Property SelectedElement As PIDXEntry
     Private m_ContextMenuHandler As System.Delegate
-    Public Sub New(ds As ISHDataSource, container As Microsoft.Practices.Unity.IUnityContainer, pm As PluginManager)
+    Public Sub New(ds As ISHDataSource, container As Unity.IUnityContainer, pm As PluginManager)
         m_ds = ds
         m_PluginManager = pm
     End Sub

@@ -31,7 +31,7 @@ Partial Public Class FCopyElement
 #End Region
 
 
-    Public Sub New(ByVal container As Microsoft.Practices.Unity.IUnityContainer, _
+    Public Sub New(ByVal container As Unity.IUnityContainer, _
                        ByVal appSpace As TORRANOR.Framework.Core.ApplicationSpace, _
                        ByVal ds As ISH.XMLStructure.ISHDataSource, _
                        ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, _

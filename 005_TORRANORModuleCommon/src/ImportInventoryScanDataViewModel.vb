@@ -168,7 +168,7 @@ Public Class ImportInventoryScanDataViewModel
     Private m_RoomConverter As New ISH.BLL.RaumConverter
 
 
-    Public Sub New(ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal appSpace As ApplicationSpace, ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal ds As ISH.XMLStructure.ISHDataSource)
+    Public Sub New(ByVal container As Unity.IUnityContainer, ByVal appSpace As ApplicationSpace, ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal ds As ISH.XMLStructure.ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
 
         Try

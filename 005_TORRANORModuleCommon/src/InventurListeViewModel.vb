@@ -24,7 +24,7 @@ Public Class InventurListeViewModel
     ''' The list is loaded right away, so the commands this class uses must exist before the first
     ''' query.
     ''' </summary>
-    Public Sub New(ByVal Container As Microsoft.Practices.Unity.IUnityContainer, ByVal appSpace As TORRANOR.Framework.Core.ApplicationSpace, ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal ds As ISHDataSource, ByVal pm As PlugInManager)
+    Public Sub New(ByVal Container As Unity.IUnityContainer, ByVal appSpace As TORRANOR.Framework.Core.ApplicationSpace, ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal ds As ISHDataSource, ByVal pm As PlugInManager)
         MyBase.New(eventaggregator, appSpace, Container, ds)
         m_PluginManager = pm
         RegisterCommand(Of Object)("Reload", AddressOf Relaod)

@@ -171,7 +171,7 @@ Public Class MatrixAssignViewModel
 
 #Region "Methods"
 
-    Sub New(container As Microsoft.Practices.Unity.IUnityContainer, appSpace As ApplicationSpace, eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal ds As ISHDataSource)
+    Sub New(container As Unity.IUnityContainer, appSpace As ApplicationSpace, eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
 
         Try

@@ -13,7 +13,7 @@ Partial Public Class PMDocTab
     Private m_TabItem As TabItem
 
 
-    Public Sub New(ByVal container As Microsoft.Practices.Unity.UnityContainer)
+    Public Sub New(ByVal container As Unity.UnityContainer)
 
 
         ' Dieser Aufruf ist für den Designer erforderlich.

@@ -192,7 +192,7 @@ Public Class PictureCarouselViewModel
         End Function
     End Class
 
-    Public Sub New(ByVal container As Microsoft.Practices.Unity.IUnityContainer, appSpace As ApplicationSpace, ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal ds As ISHDataSource)
+    Public Sub New(ByVal container As Unity.IUnityContainer, appSpace As ApplicationSpace, ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
     End Sub
 

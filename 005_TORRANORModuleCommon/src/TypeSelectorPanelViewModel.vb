@@ -15,7 +15,7 @@ Public Class TypeSelectorPanelViewModel
     Private m_Types As New ObservableCollection(Of ObjectTypeViewModel)
     Private m_Edits As New List(Of KeyValuePair(Of String, String))
 
-    Public Sub New(ds As ISH.XMLStructure.ISHDataSource, container As Microsoft.Practices.Unity.IUnityContainer, appSpace As TORRANOR.Framework.Core.ApplicationSpace, eventaggregator As IEventAggregator)
+    Public Sub New(ds As ISH.XMLStructure.ISHDataSource, container As Unity.IUnityContainer, appSpace As TORRANOR.Framework.Core.ApplicationSpace, eventaggregator As IEventAggregator)
         MyBase.New(eventaggregator, appSpace, container, ds)
     End Sub
 

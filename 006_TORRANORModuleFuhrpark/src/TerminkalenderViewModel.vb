@@ -51,7 +51,7 @@ Public Class TerminkalenderViewModel
 
 #Region "Constructor"
 
-    Public Sub New(ByVal eventaggregator As Prism.Events.IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal ds As ISH.XMLStructure.ISHDataSource)
+    Public Sub New(ByVal eventaggregator As Prism.Events.IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As Unity.IUnityContainer, ByVal ds As ISH.XMLStructure.ISHDataSource)
         m_ds = ds
         m_Container = container
         m_AppSpace = appSpace

@@ -104,7 +104,7 @@ Partial Public Class TORRANORStandortSelector
     ''' <summary>
     ''' Loaded and ChangedLocation use m_AppSpace and m_ds, which only this constructor sets.
     ''' </summary>
-    Public Sub New(Container As Microsoft.Practices.Unity.IUnityContainer, eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ds As ISH.XMLStructure.ISHDataSource, appSpace As ApplicationSpace)
+    Public Sub New(Container As Unity.IUnityContainer, eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ds As ISH.XMLStructure.ISHDataSource, appSpace As ApplicationSpace)
         Me.InitializeComponent()
         m_AppSpace = appSpace
         m_ds = ds
