@@ -1,0 +1,225 @@
+' Stand-in for the host's data source (ISH.XMLStructure.ISHDataSource), which runs the project's SQL on SQL Server.
+' This one runs it on SQLite (Microsoft.Data.Sqlite): the schemas that the SQL names are attached databases,
+' and a DataTable's columns take the .NET types of the columns' declared SQL Server types.
+Imports System.Data.Common
+Imports System.Globalization
+Imports System.IO
+Imports Microsoft.Data.Sqlite
+
+Namespace ISH.XMLStructure
+
+    Public Class ISHDataSource
+
+        ''' <summary>The schema names that the project's SQL uses; each is an attached database.</summary>
+        Public Shared ReadOnly Schemas As String() = {"ISH_TORRANOR", "dbo", "rkv", "ade", "di"}
+
+        Private m_Connection As SqliteConnection
+        Private m_Transaction As SqliteTransaction
+
+        Shared Sub New()
+            SQLitePCL.Batteries.Init()
+        End Sub
+
+        ''' <param name="name">The data source's name in the project.</param>
+        ''' <param name="file">The connection setting: the database file, or ":memory:".</param>
+        Public Sub New(name As String, file As String)
+            Me.Name = name
+            Me.File = file
+        End Sub
+
+        Public ReadOnly Property Name As String
+        Public ReadOnly Property File As String
+
+        Public ReadOnly Property Connection As DbConnection
+            Get
+                OpenConnection()
+                Return m_Connection
+            End Get
+        End Property
+
+        Public ReadOnly Property HasTransaction As Boolean
+            Get
+                Return m_Transaction IsNot Nothing
+            End Get
+        End Property
+
+        Private ReadOnly Property IsInMemory As Boolean
+            Get
+                Return File = ":memory:"
+            End Get
+        End Property
+
+        ''' <summary>Opens the connection and attaches one database per schema (beside the file, or in memory).</summary>
+        Public Sub OpenConnection()
+            If m_Connection IsNot Nothing AndAlso m_Connection.State = ConnectionState.Open Then Return
+            m_Connection = New SqliteConnection(New SqliteConnectionStringBuilder With {.DataSource = File}.ToString)
+            m_Connection.Open()
+            For Each schema In Schemas
+                Using cmd = m_Connection.CreateCommand()
+                    cmd.CommandText = "ATTACH DATABASE @file AS [" & schema & "]"
+                    cmd.Parameters.AddWithValue("@file", If(IsInMemory, File, Path.Combine(Path.GetDirectoryName(Path.GetFullPath(File)), Path.GetFileNameWithoutExtension(File) & "." & schema & Path.GetExtension(File))))
+                    cmd.ExecuteNonQuery()
+                End Using
+            Next
+            ' SQL Server's functions that the project's SQL calls most (ISNULL is an operator in SQLite and can't be one).
+            m_Connection.CreateFunction("GETDATE", Function() Date.Now)
+            m_Connection.CreateFunction("LEN", Function(text As String) If(text Is Nothing, New Integer?, text.TrimEnd(" "c).Length))
+            m_Connection.CreateFunction("NEWID", Function() Guid.NewGuid.ToString)
+        End Sub
+
+        ''' <summary>Closes a file database's connection; an in-memory database lives as long as its connection, so it stays open.</summary>
+        Public Sub CloseConnection()
+            If m_Connection Is Nothing OrElse IsInMemory OrElse HasTransaction Then Return
+            m_Connection.Close()
+            m_Connection = Nothing
+        End Sub
+
+        Public Function BeginTransaction() As DbTransaction
+            m_Transaction = DirectCast(Connection, SqliteConnection).BeginTransaction()
+            Return m_Transaction
+        End Function
+
+        Public Sub CommitTransaction()
+            If m_Transaction Is Nothing Then Return
+            m_Transaction.Commit()
+            m_Transaction = Nothing
+        End Sub
+
+        Public Sub RollbackTransaction()
+            If m_Transaction Is Nothing Then Return
+            m_Transaction.Rollback()
+            m_Transaction = Nothing
+        End Sub
+
+        Public Function GetNewParameter(name As String, value As Object) As DbParameter
+            If value Is Nothing Then
+                value = DBNull.Value
+            ElseIf TypeOf value Is Guid Then
+                value = value.ToString
+            ElseIf TypeOf value Is Decimal Then
+                value = CDbl(value)
+            End If
+            Return New SqliteParameter(name, value)
+        End Function
+
+        Public Function RunQuery(sql As String, ParamArray params As DbParameter()) As DataTable
+            Return RunQueryTimeOut(sql, 30, params)
+        End Function
+
+        Public Function RunQueryTimeOut(sql As String, timeOut As Integer, ParamArray params As DbParameter()) As DataTable
+            SyncLock Me
+                Using cmd = CreateCommand(sql, timeOut, params), reader = cmd.ExecuteReader()
+                    Return Fill(reader)
+                End Using
+            End SyncLock
+        End Function
+
+        ''' <summary>The first value of the first row, or Nothing when there is no row.</summary>
+        Public Function GetValue(sql As String, ParamArray params As DbParameter()) As Object
+            Dim dt = RunQuery(sql, params)
+            Return If(dt.Rows.Count = 0 OrElse dt.Columns.Count = 0, Nothing, dt.Rows(0)(0))
+        End Function
+
+        Public Function ExcecuteNonQuery(sql As String, ParamArray params As DbParameter()) As Boolean
+            SyncLock Me
+                Using cmd = CreateCommand(sql, 30, params)
+                    cmd.ExecuteNonQuery()
+                End Using
+            End SyncLock
+            Return True
+        End Function
+
+        Public Sub ExcecuteProcedure(name As String, ParamArray params As DbParameter())
+            Throw NoProcedures(name)
+        End Sub
+
+        Public Function ExcecuteProcedureQuery(name As String, ParamArray params As DbParameter()) As DataTable
+            Throw NoProcedures(name)
+        End Function
+
+        Public Function ExcecuteProcedureQuerySet(name As String, ParamArray params As DbParameter()) As DataSet
+            Throw NoProcedures(name)
+        End Function
+
+        Private Shared Function NoProcedures(name As String) As Exception
+            Return New NotSupportedException("Stored procedure " & name & " can't run: the data source stand-in runs on SQLite, which has no stored procedures.")
+        End Function
+
+        Private Function CreateCommand(sql As String, timeOut As Integer, params As DbParameter()) As SqliteCommand
+            Dim cmd = DirectCast(Connection, SqliteConnection).CreateCommand()
+            cmd.CommandText = sql
+            cmd.CommandTimeout = timeOut
+            cmd.Transaction = m_Transaction
+            If params IsNot Nothing Then
+                For Each p In params
+                    If p IsNot Nothing Then cmd.Parameters.Add(p)
+                Next
+            End If
+            Return cmd
+        End Function
+
+        ''' <summary>
+        ''' Reads the rows, then types each column from its declared type (UNIQUEIDENTIFIER, DATETIME, BIT, INT ...),
+        ''' or, for an expression, from its values. A repeated column name gets a number, as SQL Server's adapter does.
+        ''' </summary>
+        Private Shared Function Fill(reader As SqliteDataReader) As DataTable
+            Dim rows As New List(Of Object())
+            Dim declared(reader.FieldCount - 1) As String
+            For i = 0 To reader.FieldCount - 1
+                declared(i) = reader.GetDataTypeName(i)
+            Next
+            Do While reader.Read()
+                Dim values(reader.FieldCount - 1) As Object
+                reader.GetValues(values)
+                rows.Add(values)
+            Loop
+            Dim dt As New DataTable
+            For i = 0 To reader.FieldCount - 1
+                Dim name = reader.GetName(i), n = 1
+                Do While dt.Columns.Contains(name)
+                    name = reader.GetName(i) & n
+                    n += 1
+                Loop
+                Dim column = dt.Columns.Add(name, ColumnType(declared(i), rows.Select(Function(r) r(i))))
+                For Each r In rows
+                    r(i) = ToColumnType(r(i), column.DataType)
+                Next
+            Next
+            dt.BeginLoadData()
+            For Each r In rows
+                dt.Rows.Add(r)
+            Next
+            dt.EndLoadData()
+            dt.AcceptChanges()
+            Return dt
+        End Function
+
+        Private Shared Function ColumnType(declared As String, values As IEnumerable(Of Object)) As Type
+            Dim decl = declared.ToUpperInvariant
+            If decl.Contains("UNIQUEIDENTIFIER") Then Return GetType(Guid)
+            If decl.Contains("DATE") OrElse decl.Contains("TIME") Then Return GetType(Date)
+            If decl = "BIT" Then Return GetType(Boolean)
+            If decl.Contains("BIGINT") Then Return GetType(Long)
+            If decl.Contains("INT") AndAlso decl <> "INTEGER" Then Return GetType(Integer)
+            If decl.Contains("DECIMAL") OrElse decl.Contains("NUMERIC") OrElse decl.Contains("MONEY") Then Return GetType(Decimal)
+            If decl.Contains("FLOAT") OrElse decl.Contains("DOUBLE") Then Return GetType(Double)
+            If decl.Contains("CHAR") OrElse decl.Contains("XML") Then Return GetType(String)
+            If decl.Contains("BINARY") OrElse decl = "IMAGE" Then Return GetType(Byte())
+            ' INTEGER, REAL, TEXT, BLOB or nothing: SQLite's own storage classes, so the values decide.
+            Dim types = values.Where(Function(v) Not IsDBNull(v)).Select(Function(v) v.GetType).Distinct.ToList
+            If types.Count <> 1 Then Return If(types.Count = 0 AndAlso decl = "TEXT", GetType(String), GetType(Object))
+            If types(0) Is GetType(Long) AndAlso values.All(Function(v) IsDBNull(v) OrElse (CLng(v) >= Integer.MinValue AndAlso CLng(v) <= Integer.MaxValue)) Then Return GetType(Integer)
+            Return types(0)
+        End Function
+
+        Private Shared Function ToColumnType(value As Object, type As Type) As Object
+            If IsDBNull(value) OrElse type Is GetType(Object) OrElse value.GetType Is type Then Return value
+            If type Is GetType(Guid) Then Return If(TypeOf value Is Byte(), New Guid(DirectCast(value, Byte())), New Guid(value.ToString))
+            If type Is GetType(Date) Then Return Date.Parse(value.ToString, CultureInfo.InvariantCulture)
+            If type Is GetType(Byte()) Then Return value
+            Return Convert.ChangeType(value, type, CultureInfo.InvariantCulture)
+        End Function
+
+    End Class
+
+End Namespace
