@@ -1,0 +1,71 @@
+' Stand-in for the host's INSERT / UPDATE builder (ISH.BLL.InsertUpateManager): collects column values and conditions
+' for one table and runs the parameterised statement on the data source.
+Imports System.Data.Common
+Imports ISH.XMLStructure
+
+Namespace ISH.BLL
+
+    Public Class InsertUpateManager
+
+        Public Enum Mode
+            Insert
+            Update
+        End Enum
+
+        Private ReadOnly m_ds As ISHDataSource
+        Private ReadOnly m_Table As String
+        Private ReadOnly m_Data As New List(Of KeyValuePair(Of String, Object))
+        Private ReadOnly m_Where As New List(Of KeyValuePair(Of String, Object))
+
+        Public Sub New(ds As ISHDataSource, table As String)
+            m_ds = ds
+            m_Table = table
+        End Sub
+
+        Public Sub AddDataParameter(column As String, value As Object)
+            m_Data.Add(New KeyValuePair(Of String, Object)(column, value))
+        End Sub
+
+        Public Sub AddWhereParameter(column As String, value As Object)
+            m_Where.Add(New KeyValuePair(Of String, Object)(column, value))
+        End Sub
+
+        ''' <summary>A value on insert, a condition on update.</summary>
+        Public Sub AddConditionalParameter(column As String, value As Object, mode As Mode)
+            If mode = Mode.Insert Then AddDataParameter(column, value) Else AddWhereParameter(column, value)
+        End Sub
+
+        Public Function PerformInsert() As Boolean
+            Dim params As New List(Of DbParameter)
+            Dim values = m_Data.Select(Function(d) AddParameter(params, d.Value)).ToList
+            Return m_ds.ExcecuteNonQuery("INSERT INTO " & m_Table & " (" & String.Join(",", m_Data.Select(Function(d) "[" & d.Key & "]")) & ") VALUES (" & String.Join(",", values) & ")", params.ToArray)
+        End Function
+
+        ''' <summary>Updates the data columns of the rows that match all where parameters (all rows without any).</summary>
+        Public Function PerformUpdate() As Boolean
+            Dim params As New List(Of DbParameter)
+            Dim sets = m_Data.Select(Function(d) "[" & d.Key & "]=" & AddParameter(params, d.Value)).ToList
+            Dim conditions = m_Where.Select(Function(w) "[" & w.Key & "]" & If(IsNothingOrNull(w.Value), " IS NULL", "=" & AddParameter(params, w.Value))).ToList
+            Return m_ds.ExcecuteNonQuery("UPDATE " & m_Table & " SET " & String.Join(",", sets) & If(conditions.Count > 0, " WHERE " & String.Join(" AND ", conditions), ""), params.ToArray)
+        End Function
+
+        ''' <param name="logChanges">Whether the host's change log is written as well; the stand-in keeps no change log.</param>
+        ''' <param name="userId">The user the change log names.</param>
+        Public Function PerformMode(mode As Mode, logChanges As Boolean, userId As Integer) As Boolean
+            If logChanges Then Throw New NotSupportedException("The host stand-in keeps no change log.")
+            Return If(mode = Mode.Insert, PerformInsert(), PerformUpdate())
+        End Function
+
+        Private Function AddParameter(params As List(Of DbParameter), value As Object) As String
+            Dim name = "@p" & params.Count
+            params.Add(m_ds.GetNewParameter(name, value))
+            Return name
+        End Function
+
+        Private Shared Function IsNothingOrNull(value As Object) As Boolean
+            Return value Is Nothing OrElse IsDBNull(value)
+        End Function
+
+    End Class
+
+End Namespace
