@@ -67,7 +67,7 @@ Public Class DBLayerCPS
         Dim dt As DataTable = ds.RunQuery(sSQL)
 
         If dt.Rows.Count > 0 Then
-            Return Markup.XamlReader.Parse(dt.Rows(0)("Xaml"))
+            Return System.Windows.Markup.XamlReader.Parse(dt.Rows(0)("Xaml"))
         End If
 
         Return Nothing
