@@ -63,12 +63,16 @@ Namespace CarolLib
             End Set
         End Property
 
+        ''' <summary>
+        ''' Selecting an appointment selects its row as well.
+        ''' </summary>
         Public Property SelectedAppointment As Appointment
             Get
                 Return m_SelectedAppointment
             End Get
             Set(value As Appointment)
                 m_SelectedAppointment = value
+                If value IsNot Nothing Then _SelectedAppointmentGroup = Groups().FirstOrDefault(Function(g) g.Contains(value))
                 Invalidate()
             End Set
         End Property
@@ -207,6 +211,7 @@ Namespace CarolLib
                 End If
                 g.DrawString(group.GroupTitle, Font, Brushes.Black, New RectangleF(2, top + 2, LeftWidth - 4, RowHeight - 4))
                 g.DrawLine(Pens.Gray, 0, top + RowHeight, ClientSize.Width, top + RowHeight)
+                g.SetClip(New Rectangle(LeftWidth, HeaderHeight, ClientSize.Width, ClientSize.Height))
                 For Each app In group
                     Dim r = BarBounds(row, group, app)
                     g.FillRectangle(If(app Is SelectedAppointment, Brushes.Khaki, Brushes.LightYellow), r)
@@ -215,6 +220,7 @@ Namespace CarolLib
                     End Using
                     g.DrawString(app.Title, Font, Brushes.Black, r)
                 Next
+                g.ResetClip()
             Next
             g.DrawLine(Pens.Gray, LeftWidth, 0, LeftWidth, ClientSize.Height)
         End Sub
