@@ -35,7 +35,7 @@ Public Class DataCommands
     Return ds.GetValue(PrepareSql("SELECT isnull(MAX(ID),0) + 1  FROM @schema.COMMAND"))
   End Function
 
-  Public Shared Function InsertCommand(ByVal ds As ISHDataSource, ByVal infrastructureContainer As ISH.Secure.InfrastructureContainer, ByVal Name As String, ByVal Text As String, ByVal ToolTip As String) As Integer
+  Public Shared Function InsertCommand(ByVal ds As ISHDataSource, ByVal infrastructureContainer As InfrastructureContainer, ByVal Name As String, ByVal Text As String, ByVal ToolTip As String) As Integer
     If infrastructureContainer.Commands.ContainsKey(Name) = False Then
       ' Not cached, so check the database by name before inserting.
       Dim ID As System.Nullable(Of Integer) = GetCommandId(ds, Name)

@@ -653,7 +653,7 @@ Public Class ObjectListViewModel
 
                                     ' Location columns come from the first row only. When no
                                     ' row comes back, the old location stays.
-                                    Dim dtAssign = DataElements.SelectAssignFromRoomInfoView(m_ds, entry.OriginalHID.ToString, FixedGUIDs.ValleraStandortAssignType)
+                                    Dim dtAssign = DataElements.SelectAssignFromRoomInfoView(m_ds, entry.OriginalHID.ToString, FixedGUIDs.QuadrigaStandortAssignType)
                                     If dtAssign IsNot Nothing AndAlso dtAssign.Rows.Count > 0 Then
                                         drv("ASSIGN_Liegenschaft") = dtAssign.Rows(0)("ASSIGN_Liegenschaft")
                                         drv("ASSIGN_Objekt") = dtAssign.Rows(0)("ASSIGN_Objekt")
