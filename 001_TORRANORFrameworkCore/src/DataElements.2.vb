@@ -433,14 +433,14 @@ Partial Public Class DataElements
                     If usedSortType.HasValue Then
                         Dim allRetItems As IEnumerable(Of PIDXViewEntry) = Nothing
                         Select Case usedSortType
-                            Case PIDXEntrySortTypeEnum.ById
+                            Case PIDXEntrySortTypeEnum.HID
                                 ' This is a string sort, so "1-10" sorts before "1-2".
                                 allRetItems = From tItem In returnList Order By tItem.HID.ToString
-                            Case PIDXEntrySortTypeEnum.ByName
+                            Case PIDXEntrySortTypeEnum.NAME
                                 allRetItems = From tItem In returnList Order By tItem.Name
-                            Case PIDXEntrySortTypeEnum.ByNameOfValue
+                            Case PIDXEntrySortTypeEnum.SQLEXPRESSION
                                 allRetItems = From tItem In returnList Order By tItem.SortValue
-                            Case PIDXEntrySortTypeEnum.ByCustom
+                            Case PIDXEntrySortTypeEnum.SORTVALUE
                                 Dim maxLength = Aggregate tItem In returnList Select SortValLength = tItem.SortValue.Length Into Max(SortValLength)
                                 ' Shorter sort values are right-padded with '0' to the longest
                                 ' length. For example, "7" and "12" become "70" and "12", so "12"

@@ -74,9 +74,9 @@ Partial Public Class DataElements
                                 ' Entries with equal names are ordered by HID, so the result does
                                 ' not depend on read order.
                                 resTemp = (From tItem In tList Order By tItem.Name, tItem.HID.ToString)
-                            Case PIDXEntrySortTypeEnum.SortExpression
+                            Case PIDXEntrySortTypeEnum.SQLEXPRESSION
                                 resTemp = (From tItem In tList Order By tItem.SortValue)
-                            Case PIDXEntrySortTypeEnum.SortValueLength
+                            Case PIDXEntrySortTypeEnum.SORTVALUE
                                 ' Max is reached only when the list is non-empty, so it cannot run
                                 ' on an empty sequence.
                                 Dim i As Integer = (From tItem In tList Select SortValLength = tItem.SortValue.Length).Max()

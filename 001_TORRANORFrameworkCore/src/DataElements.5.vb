@@ -51,7 +51,7 @@ Partial Public Class DataElements
                         asql = asql.Replace("[NAME]", "[NAME] AS NAMEWE, [NAME]")
                         asql = asql.Replace("[TYPEJOIN]", "")
                     End If
-                    If Parent IsNot Nothing AndAlso Parent.SortType IsNot Nothing AndAlso CType(Parent.SortType, PIDXEntrySortTypeEnum) = PIDXEntrySortTypeEnum.Expression Then
+                    If Parent IsNot Nothing AndAlso Parent.SortType IsNot Nothing AndAlso CType(Parent.SortType, PIDXEntrySortTypeEnum) = PIDXEntrySortTypeEnum.SQLEXPRESSION Then
                         asql = asql.Replace("PIDX.[SORT_VALUE]", (Parent.SortExpression.Replace("ORDER BY", "") + " AS SORT_VALUE"))
                     End If
 

@@ -50,13 +50,13 @@ Public Class PIDXTemplateEntry
                     Dim theOrderedEnumerable As IEnumerable(Of PIDXEntry) = Nothing
 
                     Select Case CType(SortType, Short)
-                        Case PIDXEntrySortTypeEnum.Char
+                        Case PIDXEntrySortTypeEnum.HID
                             theOrderedEnumerable = From tItem In tItems Select tItem Order By tItem.HID.ToString()
-                        Case PIDXEntrySortTypeEnum.Date
+                        Case PIDXEntrySortTypeEnum.NAME
                             theOrderedEnumerable = From tItem In tItems Select tItem Order By tItem.Name
-                        Case PIDXEntrySortTypeEnum.ISHComplexVariable
+                        Case PIDXEntrySortTypeEnum.SQLEXPRESSION
                             theOrderedEnumerable = From tItem In tItems Select tItem Order By tItem.SortValue
-                        Case PIDXEntrySortTypeEnum.ValueExpression
+                        Case PIDXEntrySortTypeEnum.SORTVALUE
                             Dim MaxSortValLength As Integer
                             ' Zero-pads every SortValue to the longest one, so digit strings order
                             ' by number. For example, "7" and "12" become "07" and "12". An empty
