@@ -150,7 +150,9 @@ Public Class AppSpaceBootStrapper
 
     Protected Overrides Function ConfigureRegionAdapterMappings() As RegionAdapterMappings
         Dim mappings As RegionAdapterMappings = MyBase.ConfigureRegionAdapterMappings()
-
+        ' Context menu regions keep their items in a SortableRegion, so modules can insert entries
+        ' at a position.
+        mappings.RegisterMapping(GetType(System.Windows.Controls.ContextMenu), Container.Resolve(Of ItemsControlRegionAdapterSortable)())
         Return mappings
     End Function
 

@@ -41,7 +41,7 @@ Public Class ApplicationSpace
     Private m_Image As TORRANORImageAssign
     Private m_HelpLink As String
     Private m_IsGlobal As Boolean
-    Private m_TemplateType As Type
+    Private m_TemplateTypeName As String
 
     Private m_InfrastructureContainer As InfrastructureContainer
     Private m_Commands As New Dictionary(Of String, UICommand)
@@ -52,10 +52,6 @@ Public Class ApplicationSpace
     Private m_CommandHistory As New List(Of KeyValuePair(Of String, Object))
     Private m_EntryClipboard As New ObjectModel.ObservableCollection(Of PIDXEntry)
 
-    ''' <summary>
-    ''' An empty template type name gives AppSpaceTemplate; any other name is looked up in this
-    ''' assembly, ignoring case.
-    ''' </summary>
     Public Sub New(Id As Guid, Name As String, TabName As String, Comment As String, Content As String, DocumentRootFolder As String,
                    Image As TORRANORImageAssign, HelpLink As String, IsGlobal As Boolean, TemplateType As String)
         m_Id = Id
@@ -67,11 +63,7 @@ Public Class ApplicationSpace
         m_Image = Image
         m_HelpLink = HelpLink
         m_IsGlobal = IsGlobal
-        If TemplateType = String.Empty Then
-            m_TemplateType = GetType(AppSpaceTemplate)
-        Else
-            m_TemplateType = Type.GetType(TemplateType, True, True)
-        End If
+        m_TemplateTypeName = TemplateType
     End Sub
 
 #Region "Properties"
@@ -137,11 +129,13 @@ Public Class ApplicationSpace
     End Property
 
     ''' <summary>
-    ''' The shell view type that the bootstrapper registers for IAppSpaceView.
+    ''' The shell view type that the bootstrapper registers for IAppSpaceView: AppSpaceTemplate
+    ''' for an empty type name, else the named type of this assembly, ignoring case.
     ''' </summary>
     Public ReadOnly Property TemplateType As Type
         Get
-            Return m_TemplateType
+            If m_TemplateTypeName = String.Empty Then Return GetType(AppSpaceTemplate)
+            Return Type.GetType(m_TemplateTypeName, True, True)
         End Get
     End Property
 
