@@ -212,7 +212,7 @@ Public Class ElementPositioningBoxViewModel
 
     Private Sub OnSessionValueChanged(ByVal sender As Object, ByVal e As SessionValueChangedEventArgs)
         ' Drawing Event wurde getriggert -> Element mit SI hinzufügen (Neues Symbol)
-        If (e.Key = "FOTODOK_ElementPositioning_ElementPositioned" AndAlso m_AddingNew AndAlso HandlerName <> String.Empty) Then
+        If (e.Key = "TORRANOR_ElementPositioning_ElementPositioned" AndAlso m_AddingNew AndAlso HandlerName <> String.Empty) Then
             With XMLDoc.CurrentXMLDoc.GraphDoc
                 Dim scriptIconPoint As ISHPoint = CType(e.NewValue, ISHPoint)
 

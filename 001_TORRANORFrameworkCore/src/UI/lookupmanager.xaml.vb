@@ -5,6 +5,8 @@ Imports ISH.XMLStructure
 Imports System.Data
 Imports TORRANOR.Framework.Core
 
+Namespace UI
+
 ''' <summary>
 ''' Maintains pick-list values for Path. Path must be set before the window loads, because LoadData
 ''' reads it.
@@ -70,3 +72,5 @@ Public Class LookupManager
         Me.Close()
     End Sub
 End Class
+
+End Namespace

@@ -8,6 +8,8 @@ Imports ISH.Wpf.Controls
 Imports ISH.XMLStructure
 Imports Microsoft.Practices.Unity
 
+Namespace UI
+
 ''' <summary>
 ''' Text field with a pop-up picker for one lookup list. In single-select mode the choice goes into
 ''' txtValue or its bound item. In multi-select mode the VALUE2 entries of checked rows are stored
@@ -414,3 +416,5 @@ Public Class ucLookupField
 
     End Sub
 End Class
+
+End Namespace
