@@ -21,7 +21,7 @@ Public Class AssignHistoryViewModel
         MyBase.OnCommandExecuted(e)
         ' Because of the OrElse, the history is queried again after any command while an
         ' element is selected, and after view or edit even with none.
-        If e.Command.Text = "TORRANOR_Object_Edit" OrElse e.Command.Text = "TORRANOR_Object_View" OrElse m_SelectedElement IsNot Nothing Then
+        If e.Command.Name = "TORRANOR_Object_Edit" OrElse e.Command.Name = "TORRANOR_Object_View" OrElse m_SelectedElement IsNot Nothing Then
             QueryAssignHistory()
         End If
     End Sub

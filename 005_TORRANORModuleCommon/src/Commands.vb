@@ -38,7 +38,7 @@ Public Structure Commands
     Public Shared ShowTreeMap As String = "ShowTreeMap"
     Public Shared ShowManageTorranorImages As String = "ShowManageTorranorImages"
     Public Shared PrintElementInfoSheet As String = "PrintElementInfoSheet"
-    Public Shared SyncMusterliegenschaft As String = "SyncMusterliegenschaft"
+    Public Shared SyncMusterliegenschaft As String = "TORRANOR_SyncMusterliegenschaft"
     Public Shared INV_ImportQRCodeScanData As String = "INV_ImportQRCodeScanData"
     Public Shared INV_ImportQRCodeScanData_Import As String = "INV_ImportQRCodeScanData_Import"
     ''' <summary>

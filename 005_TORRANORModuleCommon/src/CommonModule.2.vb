@@ -67,7 +67,7 @@ Partial Public Class CommonModule
                     rm.AddControlToRegionStatic(Of ATPosSummary, ATPosSummaryViewModel)(e, m_AppSpace)
 
                 Case "MatrixAssign"
-                    rm.AddControlToRegionStatic(Of Wasserdaten, MatrixAssignViewModel)(e, m_AppSpace)
+                    rm.AddControlToRegionStatic(Of MatrixAssign, MatrixAssignViewModel)(e, m_AppSpace)
 
                 Case "ElementHistory"
                     rm.AddControlToRegionStatic(Of ElementHistory, ElementHistoryViewModel)(e, m_AppSpace)

@@ -190,7 +190,7 @@ Partial Public Class CommonModule
                     Info.IsNameEnabled = True
                     Info.IsAssignedGroupsEnabled = True
 
-                ElseIf m_AppSpace.SecurityProvider.IsCommandAviable(Commands.ElementHervorhebenEigeneVerwalten) AndAlso Info.CHUid = CurrentUserID Then
+                ElseIf m_AppSpace.SecurityProvider.IsCommandAviable(Commands.ElementHervorhebenEigeneVerwalten) AndAlso Info.CRUid = CurrentUserID Then
                     ElementHighlightDataProvider.Infos(m_AppSpace.Id).Add(Info)
                     Info.IsNameEnabled = True
                     Info.IsAssignedGroupsEnabled = False
@@ -254,7 +254,7 @@ Partial Public Class CommonModule
                     info.IsNameEnabled = True
                     info.IsAssignedGroupsEnabled = True
 
-                ElseIf m_AppSpace.SecurityProvider.IsCommandAviable(Commands.ElementHervorhebenEigeneVerwalten) AndAlso info.CHUid = CurrentUserID Then
+                ElseIf m_AppSpace.SecurityProvider.IsCommandAviable(Commands.ElementHervorhebenEigeneVerwalten) AndAlso info.CRUid = CurrentUserID Then
                     info.IsNameEnabled = True
                     info.IsAssignedGroupsEnabled = False
                 End If
@@ -308,6 +308,11 @@ Partial Public Class CommonModule
         End Try
     End Sub
 
+    Private Sub m_ElementeHervorhebenListeVerwaltenDialog_Closed(ByVal sender As Object, ByVal e As EventArgs)
+        m_ElementeHervorhebenListeVerwaltenDialog = Nothing
+        m_ElementHervorhebenListeVerwaltenCommand.RaiseCanExecuteChanged()
+    End Sub
+
 #End Region
 
 #End Region
@@ -348,7 +353,7 @@ Partial Public Class CommonModule
                     myprops.Add(myprop.Name, myprop)
 
                     Dim gr As ISHGBase = CType(ISH.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.SelectedObjects(0), ISHGBase)
-                    ISH.PlugInLib.PlugInManager.Instance.PublishInformation("GarlaRen.LROOEDataCollector", m_AppSpace.Name, gr.Name, myprops)
+                    ISH.PlugInLib.PlugInManager.Instance.PublishInformation("GarlaRen.DRARALIODataCollector", m_AppSpace.Name, gr.Name, myprops)
                 End If
 
                 Dim str As String = ISH.PropertyService.Get("RKVView.RemoteOpenPlan.AnnoSchemaName")

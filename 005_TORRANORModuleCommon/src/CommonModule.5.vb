@@ -122,13 +122,46 @@ Partial Public Class CommonModule
                 ' Continuous style makes the bar show the values passed to ReportProgress.
                 prg.prgMain.Style = ProgressBarStyle.Continuous
                 prg.Show()
-                Dim s As New SyncLiegenschaftenTask(m_ds,
+                Dim s As New SyncManager(m_ds,
                                                     Sub(sender2, args2) Me.ReportProgress(prg.prgMain, args2),
                                                     Sub(sender2, args3) Me.RunWorkerCompleted(prg, args3))
                 s.Start()
             End If
         Catch ex As Exception
             LogHandler.ShowError(GetType(CommonModule), "Fehler beim Synchronisieren der Liegenschaften.", ex)
+        End Try
+    End Sub
+
+    Private Sub ReportProgress(ByVal bar As System.Windows.Forms.ProgressBar, ByVal e As System.ComponentModel.ProgressChangedEventArgs)
+        bar.Value = e.ProgressPercentage
+    End Sub
+
+    Private Sub RunWorkerCompleted(ByVal prg As ISH.FProgress, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
+        prg.Close()
+        If e.Error IsNot Nothing Then LogHandler.ShowError(GetType(CommonModule), "Fehler beim Synchronisieren der Liegenschaften.", e.Error)
+    End Sub
+
+    Private Sub UpdateReportDataSet(ByVal sender As Object, ByVal e As UpdateReportDataSetEventArgs)
+        InventarSummaryReport(sender, e)
+    End Sub
+
+    Private Sub ReportFormClosing(ByVal sender As Object, ByVal e As EventArgs)
+    End Sub
+
+    Private Sub OnPrintElementInfoSheet(ByVal param As Object)
+        Try
+            Dim printer As New ElementInfoSheetPrinter
+            printer.PrintElements(m_ds, m_AppSpace, m_Entries, param & "" = "EMPTY")
+        Catch ex As Exception
+            LogHandler.ShowError(GetType(CommonModule), "Fehler beim Drucken des Elementdatenblatts.", ex)
+        End Try
+    End Sub
+
+    Private Sub OnShowManageTorranorImages(ByVal param As Object)
+        Try
+            FDialog.CreateDialog(Of ManageTorranorImages, ManageTorranorImagesViewModel)("Bilder verwalten", m_Container, True).ShowDialog()
+        Catch ex As Exception
+            LogHandler.ShowError(GetType(CommonModule), "Fehler beim Öffnen der Bilderverwaltung.", ex)
         End Try
     End Sub
 

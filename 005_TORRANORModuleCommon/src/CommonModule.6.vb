@@ -8,7 +8,7 @@ Imports Microsoft.Practices.Prism.Regions
 Imports TORRANOR.Framework.Core
 Imports ISH.XMLStructure
 Imports ISH.PlugInLib
-Imports ISH.BLL.LROOE
+Imports ISH.BLL.DRARALIO
 Imports ISH.BLL
 Imports ISH.BLL.Baudoku
 Imports ISH.ISHGeometrics

@@ -26,7 +26,7 @@ Public Class DataHighlightListViewModel
         MyBase.New(eventaggregator, appSpace, container, ds)
         RegisterCommand("OkCommand", AddressOf OnOK)
         RegisterCommand("CancelCommand", AddressOf OnCancel)
-        Dim currentUserId As System.Guid = PlugInManager.Instance.SecurityProvider.CurrentUser.ID
+        Dim currentUserId As Integer = PlugInManager.Instance.SecurityProvider.CurrentUser.ID
         ' Only read-right groups (GroupType.R) of this application space are offered.
         RightGroups = DataSec.SelectSecGroups(m_ds, m_AppSpace.Id).Values.ToList.Select(Function(secGroup) secGroup).Where(Function(secGroup) secGroup.GroupType = GroupType.R).ToList
     End Sub

@@ -136,7 +136,7 @@ Public Class DataHighlightOptions
 #Region "Interface"
     Public Event CloseDialog(sender As Object, e As System.EventArgs) Implements IDialogUIPart.CloseDialog
 
-    Public Sub DialogClosing(sender As Object, e As System.ComponentModel.CancelEventArgs)
+    Public Sub DialogClosing(sender As Object, e As System.ComponentModel.CancelEventArgs) Implements IDialogUIPart.DialogClosing
     End Sub
 
     Public Property CloseOnOK As Boolean Implements IDialogUIPart.CloseOnOK

@@ -36,7 +36,7 @@ Public Class DataHistoryViewModel
 
         ' Because of the last condition, any executed command reloads the history while an
         ' element is selected, not only view or edit.
-        If e.Command.Text = "TORRANOR_Object_Edit" OrElse e.Command.Text = "TORRANOR_Object_View" OrElse m_SelectedElement IsNot Nothing Then
+        If e.Command.Name = "TORRANOR_Object_Edit" OrElse e.Command.Name = "TORRANOR_Object_View" OrElse m_SelectedElement IsNot Nothing Then
             QueryDataHistory()
         End If
     End Sub

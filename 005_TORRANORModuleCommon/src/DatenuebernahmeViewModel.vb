@@ -49,7 +49,7 @@ Public Class DatenuebernahmeViewModel
     Protected Overrides Sub OnCommandExecuted(e As Framework.Core.Events.CommandExecutedEventArgs)
         MyBase.OnCommandExecuted(e)
 
-        Select Case e.Command.Text
+        Select Case e.Command.Name
             ' Edit and View commands need no extra handling here.
             Case "TORRANOR_Object_Edit", "TORRANOR_Object_View"
             Case Else

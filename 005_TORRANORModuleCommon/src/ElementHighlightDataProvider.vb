@@ -39,7 +39,7 @@ Public Class ElementHighlightDataProvider
             ' The session values cover the entries of every application space, not just
             ' appSpace.
             If (writeSessionValues) Then WriteSessionValue()
-            Const PLUGINNAME As String = "GarlaRen.LROOEDataCollector"
+            Const PLUGINNAME As String = "GarlaRen.DRARALIODataCollector"
 
             '-> 1 Get all enabled entries
             Dim highlightInfos As ObservableCollection(Of DataHighlightInfo.DataHighlightInfo) = Infos(appSpace.Id)
@@ -247,7 +247,7 @@ Public Class ElementHighlightDataProvider
         Try
 
 
-            Const PLUGINNAME As String = "GarlaRen.LROOEDataCollector"
+            Const PLUGINNAME As String = "GarlaRen.DRARALIODataCollector"
 
             Dim categoryName As String = "TORRANOR_" & appSpace.Id.ToString & "_DataHighLight"
 

@@ -129,8 +129,8 @@ Public Class SchilderViewModel
         MyBase.OnCommandExecuted(e)
 
         ' Besides the two selection commands, any command reloads once an element is selected.
-        If e.Command.Text = "TORRANOR_Object_Edit" OrElse _
-            e.Command.Text = "TORRANOR_Object_View" OrElse _
+        If e.Command.Name = "TORRANOR_Object_Edit" OrElse _
+            e.Command.Name = "TORRANOR_Object_View" OrElse _
             Me.m_SelectedElement IsNot Nothing Then
             LoadSchilderTypen()
             LoadSchilder()

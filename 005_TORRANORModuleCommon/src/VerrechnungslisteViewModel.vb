@@ -169,7 +169,7 @@ Public Class VerrechnungslisteViewModel
 
     Protected Overrides Sub OnCommandExecuted(e As Framework.Core.Events.CommandExecutedEventArgs)
         MyBase.OnCommandExecuted(e)
-        Select Case e.Command.Text
+        Select Case e.Command.Name
             Case "TORRANOR_Object_Edit"
 
             Case "TORRANOR_Object_View"

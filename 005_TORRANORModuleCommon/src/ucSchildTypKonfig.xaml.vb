@@ -85,8 +85,8 @@ Partial Public Class ucSchildTypKonfig
     Public Property DialogResult As Boolean? Implements TORRANOR.Framework.Core.IDialogUIPart.DialogResult
 #End Region
 
-#Region "IViewController"
-    Public Property ViewModel As Object Implements TORRANOR.Framework.Core.IViewController.ViewModel
+#Region "IUIPart"
+    Public Property ViewModel As Object Implements TORRANOR.Framework.Core.IDialogUIPart.ViewModel
         Get
             Return m_ViewModel
         End Get
