@@ -482,7 +482,7 @@ End Class
 ''' Backs the ADE field overview window, whose grid binds to ADEFields. The setter raises no change
 ''' notification.
 ''' </summary>
-Public Class Window1
+Public Class ADEFieldOverview
 	Dim m_ADEFields As DataTable
 	Public Property ADEFields As DataTable
 		Get

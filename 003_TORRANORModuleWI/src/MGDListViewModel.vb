@@ -607,7 +607,7 @@ Public Class MGDListViewModel
             Dim entry As PIDXEntry = DataElements.SelectElement(m_ds, m_SelectedItem.Pidx_Uid, "")
 
             ' Both Deleted and Deaktiviert can be reactivated, and either becomes Assigned.
-            If (entry.State = PIDXEntryState.Deleted) OrElse (entry.State = PIDXEntryState.Deaktiviert) Then
+            If (entry.State = PIDXEntryState.Deleted) OrElse (entry.State = PIDXEntryState.Inactive) Then
                 Return True
             End If
         End If

@@ -228,8 +228,8 @@ Public Class MGDMainViewModel
             ImportTUVOptionsImportNewEnabled = False
         Else
             ImportTUVOptionsImportPruefdatenEnabled = m_AppSpace.SecurityProvider.IsCommandAviable(Commands.MGD_DataImported_CheckData, m_SelectedElement.HID.ToString)
-            ImportTUVOptionsUpdateCurrentEnabled = m_AppSpace.SecurityProvider.IsCommandAviable(Commands.MGD_DataImported_InsertNew, m_SelectedElement.HID.ToString)
-            ImportTUVOptionsImportNewEnabled = m_AppSpace.SecurityProvider.IsCommandAviable(Commands.MGD_DataImported_UpdateCurrent, m_SelectedElement.HID.ToString)
+            ImportTUVOptionsUpdateCurrentEnabled = m_AppSpace.SecurityProvider.IsCommandAviable(Commands.MGD_DataImported_UpdateCurrent, m_SelectedElement.HID.ToString)
+            ImportTUVOptionsImportNewEnabled = m_AppSpace.SecurityProvider.IsCommandAviable(Commands.MGD_DataImported_InsertNew, m_SelectedElement.HID.ToString)
 
             If Not ImportTUVOptionsImportPruefdatenEnabled Then
                 ImportTUVOptionsImportPruefdaten = True
@@ -1284,11 +1284,11 @@ Public Class MGDMainViewModel
                                         ' "Eingangsprüfung" and "Eingangspruefung" both match.
                                         Select Case pruefgrund_str.ToLower.Replace("ü", "ue")
                                             Case "Eingangspruefung".ToLower
-                                                pruefgrund_int = ModuleLayers.WI.GePruefGrund.eingangs
+                                                pruefgrund_int = ModuleLayers.WI.GePruefGrund.Eingangspruefung
                                             Case "Instandsetzung".ToLower
                                                 pruefgrund_int = ModuleLayers.WI.GePruefGrund.instandsetzung
                                             Case "Wiederkehrend".ToLower
-                                                pruefgrund_int = ModuleLayers.WI.GePruefGrund.wiederkehr
+                                                pruefgrund_int = ModuleLayers.WI.GePruefGrund.Wiederkehrend
                                             Case Else
                                                 If Not errorsPrüfdaten.ContainsKey(drPruef("ExcelRow")) Then
                                                     errorsPrüfdaten.Add(drPruef("ExcelRow"), New List(Of String))

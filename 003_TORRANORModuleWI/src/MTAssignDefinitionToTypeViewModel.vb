@@ -138,7 +138,7 @@ Public Class MTAssignDefinitionToTypeViewModel
                 If row("ASSIGN_UID") Is DBNull.Value Then
                     DBLayerWI.InsertAssign(m_ds, row("DEF_UID"), TypeUid, Nothing, m_AppSpace.SecurityProvider.UID)
                 Else
-                    DBLayerWI.UpdateAssign(m_ds, row("DEF_UID"), TypeUid, Nothing)
+                    DBLayerWI.UpdateAssign(m_ds, row("ASSIGN_UID"), TypeUid, Nothing)
                 End If
             Else
                 ' An unticked row with no ASSIGN_UID was never stored, so there is nothing to

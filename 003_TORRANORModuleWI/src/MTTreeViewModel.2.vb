@@ -33,9 +33,10 @@ Partial Public Class MTTreeViewModel
         Dim regionName As String = TORRANORRegionManager.FindRegionName(Me.View)
 
         If regionName Is Nothing Then Exit Sub
+        Dim regionId As String = TORRANORRegionHandler.GetRegionId(regionName)
 
-        Dim ristSingle As String = TORRANOR.Framework.Core.DataRegions.SelectRegionParameter(m_ds, regionName, "MTTREE_SHOW_SINGLE", m_AppSpace.Id)
-        Dim ristIncludeSubDefinitions As String = TORRANOR.Framework.Core.DataRegions.SelectRegionParameter(m_ds, regionName, "MTTREE_SHOW_SINGLE_SUB", m_AppSpace.Id)
+        Dim ristSingle As String = TORRANOR.Framework.Core.DataRegions.SelectRegionParameter(m_ds, regionId, "MTTREE_SHOW_SINGLE", m_AppSpace.Id)
+        Dim ristIncludeSubDefinitions As String = TORRANOR.Framework.Core.DataRegions.SelectRegionParameter(m_ds, regionId, "MTTREE_SHOW_SINGLE_SUB", m_AppSpace.Id)
 
         'While Data Update are suspended, FillData must be called manually.
         SuspendDataUpdates = True
@@ -50,7 +51,7 @@ Partial Public Class MTTreeViewModel
             If ristIncludeSubDefinitions = "1" Then ShowSingleMTDefinitionsRecursive = True
         End If
 
-        Dim dtRange As DataTable = TORRANOR.Framework.Core.DataRegions.SelectRegionParameters(m_ds, regionName, "MTTREE_SELECTED_RANGE", m_AppSpace.Id)
+        Dim dtRange As DataTable = TORRANOR.Framework.Core.DataRegions.SelectRegionParameters(m_ds, regionId, "MTTREE_SELECTED_RANGE", m_AppSpace.Id)
 
         If dtRange IsNot Nothing AndAlso dtRange.Rows.Count > 0 Then
 

@@ -78,7 +78,7 @@ Partial Public Class MTTreeViewModel
             ' Close requires an existing instance (INS_ID set) that is still in the Active
             ' state.
             Return Not SelectedMaintain Is Nothing AndAlso Not IsDBNull(SelectedMaintain.Item("INS_ID")) AndAlso
-                CBool(SelectedMaintain.Item("INS_STATE") = MTStates.Active)
+                CBool(SelectedMaintain.Item("INS_STATE") = MTStates.Opened)
         Catch ex As Exception
             LogError(GetType(MTDefinitionsViewModel), "Fehler In OnCanCloseAbortMT", ex)
         End Try
@@ -139,7 +139,7 @@ Partial Public Class MTTreeViewModel
             End If
             ' Abort follows the same rule as close: an existing instance in the Active state.
             Return Not SelectedMaintain Is Nothing AndAlso Not IsDBNull(SelectedMaintain.Item("INS_ID")) AndAlso
-                CBool(SelectedMaintain.Item("INS_STATE") = MTStates.Active)
+                CBool(SelectedMaintain.Item("INS_STATE") = MTStates.Opened)
         Catch ex As Exception
             LogError(GetType(MTDefinitionsViewModel), "Fehler In OnCanCloseAbortMT", ex)
         End Try

@@ -138,7 +138,7 @@ Partial Public Class MTTreeViewModel
             If TORRANOR.Framework.Core.ModuleLayers.WI.DBLayerWI.HasAssignInstances(m_ds, SelectedMaintains(0)("ASSIGN_UID"), SelectedMaintains(0)("PIDX_UID")) Then
                 Return False
             Else
-                If TORRANOR.Framework.Core.ModuleLayers.WI.DBLayerWI.IsDefinitionManual(m_ds, SelectedMaintains(0)("DEF_UID")) AndAlso AppSpace.SecurityProvider.IsCommandAviable(Commands.WI_Delete_Maintain, SelectedMaintains(0)?.HID.ToString) Then
+                If TORRANOR.Framework.Core.ModuleLayers.WI.DBLayerWI.IsDefinitionManual(m_ds, SelectedMaintains(0)("DEF_UID")) AndAlso AppSpace.SecurityProvider.IsCommandAviable(Commands.WI_Delete_Maintain, SelectedMaintains(0)("PIDX_HID").ToString) Then
                     Return True
                 End If
             End If

@@ -183,7 +183,7 @@ Partial Public Class MTTreeViewModel
 			' False.
 			If param <> String.Empty Then
 				Select Case param
-					Case "Referenzierte Wartungen"
+					Case "Referenzierte Wartungsübersicht"
 						Return True
 					Case "Wartungsübersicht gruppiert nach Personen"
 						Return True

@@ -307,7 +307,7 @@ Partial Public Class MTTreeViewModel
 
 
                     If dr("INS_DATEMT").ToString <> String.Empty Then
-                        If curMtSate = MTStates.Open OrElse curMtSate = MTStates.FollowAfterExecution Then
+                        If curMtSate = MTStates.Opened OrElse curMtSate = MTStates.FollowAfterExecution Then
                             Dim dtMTNext = ISH.BLL.FMCommon.FromX14Date(dr("INS_DATEMT"))
                             Dim intervTypeID As Integer = dr("ITYPE_ID")
                             Dim intevall As Single = dr("INTERVALL")

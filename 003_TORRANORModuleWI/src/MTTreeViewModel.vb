@@ -866,8 +866,7 @@ Partial Public Class MTTreeViewModel
         RegisterCommand("CommandCloseAllMT", AddressOf OnCloseAllMT, AddressOf OnCanCloseAllMT)
         RegisterCommand("CommandCreateMT", AddressOf OnCreateMT, AddressOf OnCanCreateMT)
         RegisterCommand("CommandEditMT", AddressOf OnEditMT, AddressOf OnCanEditMT)
-        ' Delete shares OnCanEditMT, so it is enabled exactly when editing is.
-        RegisterCommand("CommandDeleteMT", AddressOf OnDeleteMT, AddressOf OnCanEditMT)
+        RegisterCommand("CommandDeleteMT", AddressOf OnDeleteMT, AddressOf OnCanDeleteMT)
         ' Deactivate and reactivate take a String parameter, unlike the parameterless commands
         ' above.
         RegisterCommand(Of String)("CommandDeactivateMT", AddressOf OnDeactivateMT, AddressOf OnCanDeactivateMT)

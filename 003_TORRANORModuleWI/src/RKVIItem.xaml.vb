@@ -1,9 +1,6 @@
 Imports ISH.PlugInLib
 Imports ISH.XMLStructure
 
-''' <summary>
-''' VM does not set the DataContext, so the caller must bind the grid.
-''' </summary>
 Public Class RKVIItem
   Inherits System.Windows.Controls.UserControl
   Private m_ds As ISHDataSource
@@ -15,6 +12,7 @@ Public Class RKVIItem
     End Get
     Set(ByVal value As RKVIItemViewModel)
       m_ViewModel = value
+      Me.DataContext = m_ViewModel
     End Set
   End Property
 

@@ -1,9 +1,6 @@
 Imports ISH.PlugInLib
 Imports ISH.RKVView.BLL
 Imports ISH.XMLStructure
-''' <summary>
-''' VM does not set the DataContext; the caller must bind the control.
-''' </summary>
 Public Class RKVIMerkmal
   Inherits System.Windows.Controls.UserControl
   Private m_ds As ISHDataSource
@@ -15,6 +12,7 @@ Public Class RKVIMerkmal
     End Get
     Set(ByVal value As RKVIMerkmalViewModel)
       m_ViewModel = value
+      Me.DataContext = m_ViewModel
     End Set
   End Property
 

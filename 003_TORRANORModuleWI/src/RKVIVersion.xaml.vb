@@ -15,6 +15,7 @@ Public Class RKVIVersion
     End Get
     Set(ByVal value As RKVIVersionViewModel)
       m_ViewModel = value
+      Me.DataContext = m_ViewModel
     End Set
   End Property
 

@@ -237,7 +237,7 @@ Public Class WIMilestoneMatrixAssignAdapter
                 ds.GetNewParameter("@fvalue", projectID))
     End Function
 
-    Public Function Save() As Boolean
+    Public Function Save() As Boolean Implements IMatrixAssignAdapter.Save
         ' Only Modified rows are saved, and added or deleted rows are ignored. GetChanges
         ' returns Nothing when no row changed.
         Dim dtChanges As DataTable = MatrixData.GetChanges(DataRowState.Modified)

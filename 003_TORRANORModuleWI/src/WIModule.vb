@@ -476,7 +476,7 @@ Public Class WIModule
                                 e.CommandName = "WI_Request_Abort_MT") Then
                                 If (dr IsNot Nothing AndAlso Not IsDBNull(dr("INS_ID"))) Then
                                     ' Close and abort need an existing instance in the Open state.
-                                    If dr("INS_STATE") = MTStates.Open Then e.CanExecute = True
+                                    If dr("INS_STATE") = MTStates.Opened Then e.CanExecute = True
                                 End If
                             End If
                         End If
@@ -687,7 +687,7 @@ Select New With {
                             If (currentvalue >= tr) Then
                                 ' Reaching the threshold replaces any open instance: the first
                                 ' open one is aborted before the new one is inserted.
-                                Dim dt1 = DBLayerWI.SelectMaintainInstances(m_ds, e.Hid, item.assign_uid, MTStates.Open, False, False, False)
+                                Dim dt1 = DBLayerWI.SelectMaintainInstances(m_ds, e.Hid, item.assign_uid, MTStates.Opened, False, False, False)
                                 If dt1.Rows.Count > 0 Then
                                     Dim id = CInt(dt1.Rows(0).Item("INS_ID"))
                                     DBLayerWI.AbortMaintainInstance(m_ds, id)

@@ -220,7 +220,7 @@ Public Class WIQualificationsMatrixAssignAdapter
     ''' Writes every qualification cell of each edited row, not only the changed cell; values are
     ''' sent as "True" or "False".
     ''' </summary>
-    Public Function Save() As Boolean
+    Public Function Save() As Boolean Implements IMatrixAssignAdapter.Save
 
         ' Returns Nothing when no row was edited, hence the check below.
         Dim changeTable As DataTable = Me.MatrixData.GetChanges(DataRowState.Modified)

@@ -4,7 +4,7 @@ Option Infer On
 Imports System.Windows.Controls
 
 ''' <summary>
-''' Interaction logic for GePruefEldataView.xaml
+''' Interaction logic for GePruefElDataView.xaml
 ''' </summary>
 Partial Public Class GePruefElDataView
     Inherits UserControl
