@@ -120,7 +120,7 @@ Partial Public Class MTTreeViewModel
             TaskHelper(Of DataTable).Create(
                   Function(token)
 
-                      Return Me.InternalSelectMaintainList(token, IncludeOrIgnoreHistory, ViewHistoryDataOnly)
+                      Return Me.InternalSelectMaintainList(token, ShowClosed, ShowOnlyStartedDefinitions)
 
                   End Function,
                   AddressOf SetMaintainListData)
@@ -159,6 +159,28 @@ Partial Public Class MTTreeViewModel
 
         Return myresult
 
+    End Function
+
+    ''' <summary>
+    ''' Completion of the query task. A query that was cancelled meanwhile is dropped and a new one
+    ''' runs with the current settings; otherwise its table becomes MaintainList.
+    ''' </summary>
+    Private Function SetMaintainListData(task As Task(Of DataTable)) As Object
+        Try
+            Dim requestCanceled As Boolean = m_TaskQueryMaintainNodes.TokenSource.IsCancellationRequested
+            m_TaskQueryMaintainNodes = Nothing
+            If requestCanceled Then
+                QueryMaintainNodes()
+                Return Nothing
+            End If
+            MaintainList = task.Result.DefaultView
+            UpdateDataViewFilter()
+        Catch ex As Exception
+            ISH.LogHandler.ShowError(GetType(MTTreeViewModel), "Fehler beim Laden der Wartungen.", ex)
+        End Try
+        IsLoadingMaintainNodes = False
+        IsMTListEnabled = True
+        Return Nothing
     End Function
 
 

@@ -8,11 +8,11 @@ Partial Public Class MTTreeViewModel
     Inherits TORRANOR.Framework.Core.ViewModelBase
 
     ''' <summary>
-    ''' DateFrom and DateTo are widened to the full DTBeginn to DTEnde span for the export and
-    ''' restored after the Try. The Catch does not rethrow, so the restore also runs after a
-    ''' failure.
+    ''' Loads the rows and column titles of the Excel export. DateFrom and DateTo are widened to
+    ''' the full DTBeginn to DTEnde span for the export and restored after the Try. The Catch does
+    ''' not rethrow, so the restore also runs after a failure, and Nothing is returned.
     ''' </summary>
-    Private Function ExportExcel(token As CancellationToken) As Object
+    Private Function LoadData(token As CancellationToken) As Tuple(Of DataTable, Dictionary(Of String, String))
 
         ' The values are saved so the view's period can be put back once the export ends.
         Dim tmpDateFrom = DTBeginn
@@ -712,19 +712,17 @@ Partial Public Class MTTreeViewModel
 
 
             ' dictExportNames maps column names to their header titles for the sheet.
-            WriteDataToExcel(dtExport, dictExportNames)
+            LoadData = Tuple.Create(dtExport, dictExportNames)
 
         Catch ex As Exception
 
-            ' The error is kept on the view model and shown. The function returns Nothing in every
-            ' case.
+            ' The error is kept on the view model and shown.
             Me.lastError = ex
             ISH.LogHandler.ShowError(GetType(MTTreeViewModel), "Fehler beim Excelexport." & ex.Message, ex)
 
         End Try
         DateFrom = tmpDateFrom
         DateTo = tmpDateTo
-        Return Nothing
     End Function
 
 End Class

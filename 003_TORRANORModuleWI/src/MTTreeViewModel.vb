@@ -99,6 +99,7 @@ Partial Public Class MTTreeViewModel
     Private m_TaskQueryMaintainNodes As TaskHelper(Of DataTable)
     Private m_IsMTListEnabled As Boolean = True
     Private m_TaskExportToExcel As TaskHelper(Of Object)
+    Private lastError As Exception
 #End Region
 
 
