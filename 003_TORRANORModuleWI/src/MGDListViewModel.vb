@@ -991,10 +991,10 @@ Public Class MGDListViewModel
         Dim pArray(0) As String
         pArray(0) = "000000-000-000"
         Dim reportsPath As String = ISH.PlugInLib.PlugInManager.ReportsPath
-        Dim dlgReport As New BLL.LROOE.FReports(reportsPath, "TORRANOR-APP-WI_MGD", pArray, m_ds.Connection, "", "Administrator", BLL.LROOE.ReportWindowStyle.NormalSize, CType(0, BLL.LROOE.EnumReportAusgabe))
+        Dim dlgReport As New BLL.DRARALIO.FReports(reportsPath, "TORRANOR-APP-WI_MGD", pArray, m_ds.Connection, "", "Administrator", BLL.DRARALIO.ReportWindowStyle.NormalSize, CType(0, BLL.DRARALIO.EnumReportAusgabe))
 
         With dlgReport
-            .Filter = CType(5, ISH.BLL.LROOE.FReports.FilterScope)
+            .Filter = CType(5, ISH.BLL.DRARALIO.FReports.FilterScope)
             .SelectedReport = "Einweisung"
             .SelectReportEnabled = False
 
