@@ -35,8 +35,8 @@ Public Class ADEFieldTriggerAssignViewModel
 	Private m_CommandAssignExistingDoc As Microsoft.Practices.Prism.Commands.DelegateCommand(Of Object)
 	Private m_CommandSave As Microsoft.Practices.Prism.Commands.DelegateCommand(Of Object)
 
-	Private m_SecPolicy As LROOESecurityPolicy = LROOESecurityProvider.GetInheritedSecPolicy(ProvidedName & "_TORRANOR")
-	Private m_SecPolicyShowVersicherung As LROOESecurityPolicy = LROOESecurityProvider.GetInheritedSecPolicy(ProvidedNameShowVersicherung & "_TORRANOR")
+	Private m_SecPolicy As DRARALIOSecurityPolicy = DRARALIOSecurityProvider.GetInheritedSecPolicy(ProvidedName & "_TORRANOR")
+	Private m_SecPolicyShowVersicherung As DRARALIOSecurityPolicy = DRARALIOSecurityProvider.GetInheritedSecPolicy(ProvidedNameShowVersicherung & "_TORRANOR")
 
 	Private m_IsDirty As Boolean
 #End Region
@@ -482,7 +482,7 @@ End Class
 ''' Backs the ADE field overview window, whose grid binds to ADEFields. The setter raises no change
 ''' notification.
 ''' </summary>
-Public Class Window1
+Public Class ADEFieldOverview
 	Dim m_ADEFields As DataTable
 	Public Property ADEFields As DataTable
 		Get

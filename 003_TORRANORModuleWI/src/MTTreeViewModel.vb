@@ -99,6 +99,7 @@ Partial Public Class MTTreeViewModel
     Private m_TaskQueryMaintainNodes As TaskHelper(Of DataTable)
     Private m_IsMTListEnabled As Boolean = True
     Private m_TaskExportToExcel As TaskHelper(Of Object)
+    Private lastError As Exception
 #End Region
 
 
@@ -866,8 +867,7 @@ Partial Public Class MTTreeViewModel
         RegisterCommand("CommandCloseAllMT", AddressOf OnCloseAllMT, AddressOf OnCanCloseAllMT)
         RegisterCommand("CommandCreateMT", AddressOf OnCreateMT, AddressOf OnCanCreateMT)
         RegisterCommand("CommandEditMT", AddressOf OnEditMT, AddressOf OnCanEditMT)
-        ' Delete shares OnCanEditMT, so it is enabled exactly when editing is.
-        RegisterCommand("CommandDeleteMT", AddressOf OnDeleteMT, AddressOf OnCanEditMT)
+        RegisterCommand("CommandDeleteMT", AddressOf OnDeleteMT, AddressOf OnCanDeleteMT)
         ' Deactivate and reactivate take a String parameter, unlike the parameterless commands
         ' above.
         RegisterCommand(Of String)("CommandDeactivateMT", AddressOf OnDeactivateMT, AddressOf OnCanDeactivateMT)
