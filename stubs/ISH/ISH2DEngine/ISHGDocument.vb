@@ -12,8 +12,35 @@ Namespace ISH.ISH2DEngine.ISHDocuments
 
         Public Enum DrawCommands
             Abort
+            Commit
             PointId
         End Enum
+
+        ''' <summary>Called when the user commits or aborts a draw command.</summary>
+        Public Delegate Sub CommandCommitAbort(sender As Object, e As CommandCommitAbortEventArgs)
+
+        Private ReadOnly m_EventHandlers As New Dictionary(Of String, [Delegate])
+
+        Public Function ExistEventHandler(key As String) As Boolean
+            Return m_EventHandlers.ContainsKey(key)
+        End Function
+
+        Public Sub AddEventHandler(key As String, handler As [Delegate])
+            m_EventHandlers(key) = handler
+        End Sub
+
+        Public Sub RemoveEventHandler(key As String)
+            m_EventHandlers.Remove(key)
+        End Sub
+
+        ''' <summary>The user ends the running command: commit with its result (a picked point ...), or abort.</summary>
+        Public Sub EndCommand(commit As Boolean, commandObj As Object)
+            Dim e As New CommandCommitAbortEventArgs(CurrentCommand, If(commit, DrawCommands.Commit, DrawCommands.Abort), commandObj)
+            CurrentCommand = DrawCommands.Abort
+            For Each handler In m_EventHandlers.Values.OfType(Of CommandCommitAbort).ToList
+                handler(Me, e)
+            Next
+        End Sub
 
         Public Sub New(xmlDoc As XMLStructure.XMLDocument.XMLDoc)
             Me.XMLDoc = xmlDoc
@@ -109,6 +136,26 @@ Namespace ISH.ISH2DEngine.ISHDocuments
             Return TransformDist2d(distance)
         End Function
 
+    End Class
+
+End Namespace
+
+Namespace ISH.ISH2DEngine.ISHDocuments
+
+    Public Class CommandCommitAbortEventArgs
+        Inherits EventArgs
+
+        Public Sub New(commandText As ISHGDocument.DrawCommands, realCommandText As ISHGDocument.DrawCommands, commandObj As Object)
+            Me.CommandText = commandText
+            Me.RealCommandText = realCommandText
+            Me.CommandObj = commandObj
+        End Sub
+
+        ''' <summary>The command that ran.</summary>
+        Public ReadOnly Property CommandText As ISHGDocument.DrawCommands
+        ''' <summary>How it ended: Commit or Abort.</summary>
+        Public ReadOnly Property RealCommandText As ISHGDocument.DrawCommands
+        Public ReadOnly Property CommandObj As Object
     End Class
 
 End Namespace
