@@ -607,7 +607,7 @@ Public Class MGDListViewModel
             Dim entry As PIDXEntry = DataElements.SelectElement(m_ds, m_SelectedItem.Pidx_Uid, "")
 
             ' Both Deleted and Deaktiviert can be reactivated, and either becomes Assigned.
-            If (entry.State = PIDXEntryState.Deleted) OrElse (entry.State = PIDXEntryState.Deaktiviert) Then
+            If (entry.State = PIDXEntryState.Deleted) OrElse (entry.State = PIDXEntryState.Inactive) Then
                 Return True
             End If
         End If
@@ -991,10 +991,10 @@ Public Class MGDListViewModel
         Dim pArray(0) As String
         pArray(0) = "000000-000-000"
         Dim reportsPath As String = ISH.PlugInLib.PlugInManager.ReportsPath
-        Dim dlgReport As New BLL.LROOE.FReports(reportsPath, "TORRANOR-APP-WI_MGD", pArray, m_ds.Connection, "", "Administrator", BLL.LROOE.ReportWindowStyle.NormalSize, CType(0, BLL.LROOE.EnumReportAusgabe))
+        Dim dlgReport As New BLL.DRARALIO.FReports(reportsPath, "TORRANOR-APP-WI_MGD", pArray, m_ds.Connection, "", "Administrator", BLL.DRARALIO.ReportWindowStyle.NormalSize, CType(0, BLL.DRARALIO.EnumReportAusgabe))
 
         With dlgReport
-            .Filter = CType(5, ISH.BLL.LROOE.FReports.FilterScope)
+            .Filter = CType(5, ISH.BLL.DRARALIO.FReports.FilterScope)
             .SelectedReport = "Einweisung"
             .SelectReportEnabled = False
 

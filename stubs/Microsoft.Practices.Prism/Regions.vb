@@ -405,13 +405,13 @@ Namespace Global.Microsoft.Practices.Prism.Regions
 
     ''' <summary>
     ''' Which adapter turns a control into a region: the one registered for its type or for the
-    ''' nearest base type.
+    ''' nearest base type. Registering a type again replaces its adapter.
     ''' </summary>
     Public Class RegionAdapterMappings
         Private ReadOnly m_Mappings As New Dictionary(Of Type, IRegionAdapter)
 
         Public Sub RegisterMapping(controlType As Type, adapter As IRegionAdapter)
-            m_Mappings.Add(controlType, adapter)
+            m_Mappings(controlType) = adapter
         End Sub
 
         Public Function GetMapping(controlType As Type) As IRegionAdapter
