@@ -55,9 +55,17 @@ Namespace Global.Microsoft.Practices.Prism.UnityExtensions
             Return New UnityContainer()
         End Function
 
+        ''' <summary>
+        ''' Unity 5 builds a new object for a class that is not registered: the container and the
+        ''' event aggregator are registered under their classes too, so that a constructor asking for
+        ''' the class gets the same instance as one asking for the interface.
+        ''' </summary>
         Protected Overridable Sub ConfigureContainer()
             Container.RegisterInstance(Of IModuleCatalog)(m_ModuleCatalog)
-            Container.RegisterSingleton(Of IEventAggregator, EventAggregator)()
+            Container.RegisterFactory(Of UnityContainer)(Function(c) c)
+            Dim aggregator As New EventAggregator()
+            Container.RegisterInstance(Of IEventAggregator)(aggregator)
+            Container.RegisterInstance(aggregator)
             Container.RegisterSingleton(Of IRegionManager, RegionManager)()
             Container.RegisterSingleton(Of IRegionViewRegistry, RegionViewRegistry)()
             Container.RegisterSingleton(Of IRegionBehaviorFactory, RegionBehaviorFactory)()
