@@ -15,11 +15,11 @@ Namespace ISH.Wpf.Controls
         Public Property VerticalAlignment As VerticalAlignment = VerticalAlignment.Center
         Public Property HorizontalAlignment As HorizontalAlignment = HorizontalAlignment.Center
 
-        Protected Overrides Function GenerateElement(cell As DataGridCell, dataItem As Object) As FrameworkElement
+        Protected Overrides Function GenerateElement(cell As System.Windows.Controls.DataGridCell, dataItem As Object) As FrameworkElement
             Return Align(MyBase.GenerateElement(cell, dataItem))
         End Function
 
-        Protected Overrides Function GenerateEditingElement(cell As DataGridCell, dataItem As Object) As FrameworkElement
+        Protected Overrides Function GenerateEditingElement(cell As System.Windows.Controls.DataGridCell, dataItem As Object) As FrameworkElement
             Dim box = Align(MyBase.GenerateEditingElement(cell, dataItem))
             AddHandler CType(box, CheckBox).Click, Sub(s, e) CommitCellEdit(box)
             Return box
