@@ -105,10 +105,12 @@ Namespace Microsoft.CAL
         End Function
 
         ''' <summary>
-        ''' The subnets that the prefix cuts the class network into.
+        ''' The subnets that the prefix cuts the class network into; 1 for an address without a
+        ''' class.
         ''' </summary>
         Public Function getMaxSubNets() As Long
-            Return 1L << Math.Max(0, m_Prefix - Math.Max(0, getNetworkClassPrefix()))
+            If getNetworkClassPrefix() = -1 Then Return 1
+            Return 1L << Math.Max(0, m_Prefix - getNetworkClassPrefix())
         End Function
 
     End Class
