@@ -133,6 +133,7 @@ Partial Public Class ObjectTree
     End Sub
 
     Private Sub OnInternalContextMenuOpening(ByVal sender As Object, ByVal e As ContextMenuEventArgs)
+        m_ViewModel.ClickedItem = TryCast(e.OriginalSource, FrameworkElement)
     End Sub
 
 #End Region
