@@ -33,9 +33,10 @@ Partial Public Class MTTreeViewModel
         Dim regionName As String = TORRANORRegionManager.FindRegionName(Me.View)
 
         If regionName Is Nothing Then Exit Sub
+        Dim regionId As String = TORRANORRegionHandler.GetRegionId(regionName)
 
-        Dim ristSingle As String = TORRANOR.Framework.Core.DataRegions.SelectRegionParameter(m_ds, regionName, "MTTREE_SHOW_SINGLE", m_AppSpace.Id)
-        Dim ristIncludeSubDefinitions As String = TORRANOR.Framework.Core.DataRegions.SelectRegionParameter(m_ds, regionName, "MTTREE_SHOW_SINGLE_SUB", m_AppSpace.Id)
+        Dim ristSingle As String = TORRANOR.Framework.Core.DataRegions.SelectRegionParameter(m_ds, regionId, "MTTREE_SHOW_SINGLE", m_AppSpace.Id)
+        Dim ristIncludeSubDefinitions As String = TORRANOR.Framework.Core.DataRegions.SelectRegionParameter(m_ds, regionId, "MTTREE_SHOW_SINGLE_SUB", m_AppSpace.Id)
 
         'While Data Update are suspended, FillData must be called manually.
         SuspendDataUpdates = True
@@ -50,7 +51,7 @@ Partial Public Class MTTreeViewModel
             If ristIncludeSubDefinitions = "1" Then ShowSingleMTDefinitionsRecursive = True
         End If
 
-        Dim dtRange As DataTable = TORRANOR.Framework.Core.DataRegions.SelectRegionParameters(m_ds, regionName, "MTTREE_SELECTED_RANGE", m_AppSpace.Id)
+        Dim dtRange As DataTable = TORRANOR.Framework.Core.DataRegions.SelectRegionParameters(m_ds, regionId, "MTTREE_SELECTED_RANGE", m_AppSpace.Id)
 
         If dtRange IsNot Nothing AndAlso dtRange.Rows.Count > 0 Then
 
@@ -119,7 +120,7 @@ Partial Public Class MTTreeViewModel
             TaskHelper(Of DataTable).Create(
                   Function(token)
 
-                      Return Me.InternalSelectMaintainList(token, IncludeOrIgnoreHistory, ViewHistoryDataOnly)
+                      Return Me.InternalSelectMaintainList(token, ShowClosed, ShowOnlyStartedDefinitions)
 
                   End Function,
                   AddressOf SetMaintainListData)
@@ -158,6 +159,28 @@ Partial Public Class MTTreeViewModel
 
         Return myresult
 
+    End Function
+
+    ''' <summary>
+    ''' Completion of the query task. A query that was cancelled meanwhile is dropped and a new one
+    ''' runs with the current settings; otherwise its table becomes MaintainList.
+    ''' </summary>
+    Private Function SetMaintainListData(task As Task(Of DataTable)) As Object
+        Try
+            Dim requestCanceled As Boolean = m_TaskQueryMaintainNodes.TokenSource.IsCancellationRequested
+            m_TaskQueryMaintainNodes = Nothing
+            If requestCanceled Then
+                QueryMaintainNodes()
+                Return Nothing
+            End If
+            MaintainList = task.Result.DefaultView
+            UpdateDataViewFilter()
+        Catch ex As Exception
+            ISH.LogHandler.ShowError(GetType(MTTreeViewModel), "Fehler beim Laden der Wartungen.", ex)
+        End Try
+        IsLoadingMaintainNodes = False
+        IsMTListEnabled = True
+        Return Nothing
     End Function
 
 
