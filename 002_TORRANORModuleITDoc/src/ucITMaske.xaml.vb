@@ -258,7 +258,7 @@ Public Class ucITMaske
 
 
                                 'Attach StandortSelector
-                                Dim CurrentStandortSelector = CType(contStandortSelector.Content, UI.ITDocStandortSelector)
+                                Dim CurrentStandortSelector = CType(contStandortSelector.Content, UI.TORRANORStandortSelector)
 
                                 If Raum <> String.Empty AndAlso CurrentStandortSelector.InternalStandortSelector.RKVID <> Raum Then
 
