@@ -32,6 +32,22 @@ Public Class SecurityProvider
     End Property
 
 
+    ''' <summary>
+    ''' The user of the wrapped host provider.
+    ''' </summary>
+    Public ReadOnly Property CurrentUser As SecureUser Implements ISecurityProvider.CurrentUser
+        Get
+            Return m_SecProvider.CurrentUser
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Policies are the host's; the wrapped provider answers.
+    ''' </summary>
+    Public Function GetInheritedSecPolicy(name As String) As ISecurityPolicy Implements ISecurityProvider.GetInheritedSecPolicy
+        Return m_SecProvider.GetInheritedSecPolicy(name)
+    End Function
+
     Public ReadOnly Property RKVSecurityProperty As ISecurityProvider
         Get
             Return m_SecProvider
