@@ -17,6 +17,7 @@ Public Class DataEditingPanel
             If Not regionManager Is Nothing Then
                 m_ViewModel = regionManager.AppSpace.UnityContainer.Resolve(Of DataEditingPanelViewModel)()
                 m_ViewModel.ParentControl = spanMain
+                DataContext = m_ViewModel
             End If
         Catch ex As Exception
 

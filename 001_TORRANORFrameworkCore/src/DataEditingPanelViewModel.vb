@@ -40,11 +40,23 @@ Public Class DataEditingPanelViewModel
 
         ' Only edit and view rebuild the fields. Other commands leave them as they are.
         If e.Command.Name = "TORRANOR_Object_Edit" OrElse e.Command.Name = "TORRANOR_Object_View" Then
+            m_IsEditingAllowed = (e.Command.Name = "TORRANOR_Object_Edit")
+            OnPropertyChanged("IsEditingAllowed")
             LoadInputControls()
         End If
     End Sub
 
 #End Region
+
+    Private m_IsEditingAllowed As Boolean
+    ''' <summary>
+    ''' True while the element is shown for editing (TORRANOR_Object_Edit), False while only viewed.
+    ''' </summary>
+    Public ReadOnly Property IsEditingAllowed As Boolean
+        Get
+            Return m_IsEditingAllowed
+        End Get
+    End Property
 
     Private m_ParentControl As Panel
     Public Property ParentControl As Panel
@@ -65,6 +77,9 @@ Public Class DataEditingPanelViewModel
                 ' Clearing first drops the previous element's fields. One control is added per
                 ' field, in the order of Fields.Values.
                 ParentControl.Children.Clear()
+                ' The fields bind to the element's data row by their names.
+                Dim row As DataRow = DataElements.SelectFullElement(m_ds, m_AppSpace, m_SelectedElement)
+                ParentControl.DataContext = If(row Is Nothing, Nothing, row.Table.DefaultView(row.Table.Rows.IndexOf(row)))
 
                 For Each fdef As ObjectTypeFieldDefinition In oType.Fields.Values
                     Dim cntrl As New TORRANOR.Framework.Core.GenericControls.GenericControl
