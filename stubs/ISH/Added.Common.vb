@@ -1,0 +1,83 @@
+' Stand-in for the host program's order and contract views (namespace GarlaRen of the host):
+' only the members that TORRANOR's files call. The host's order and contract logic is not rebuilt.
+Imports System.ComponentModel
+Imports System.Windows.Input
+
+Namespace GarlaRen
+
+    ''' <summary>The host's order module: its data source and security policy.</summary>
+    Public Class ATVMain
+        Public Shared Property DataSource As ISH.XMLStructure.ISHDataSource
+
+        Public Shared Sub InitializeSecPolicy()
+        End Sub
+    End Class
+
+    ''' <summary>The orders of an assigned element.</summary>
+    Public Class AuftraegeViewModel
+        Implements INotifyPropertyChanged
+
+        Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
+        Public Event ListChanged As ListChangedEventHandler
+
+        Public Property AssignID As String
+        Public Property AssignIDType As String
+        Public Property ShowAllElements As Boolean
+        Public Property Filters As New List(Of String)
+        Public Property Bereiche As DataView
+        Public Property SelectedBereich As DataRowView
+        Public Property BereichEnable As Boolean
+
+        Public Sub LoadAuftraege()
+            RaiseEvent ListChanged(Me, New ListChangedEventArgs(ListChangedType.Reset, -1))
+        End Sub
+    End Class
+
+    ''' <summary>The order being edited.</summary>
+    Public Class AuftragEditViewModel
+        Public Property Auftrag2Edit As Object
+        Public Property IsDirty As Boolean
+        Public Property CommandSave As ICommand
+        Public Property CommandCancel As ICommand
+    End Class
+
+    ''' <summary>The order view's main view model; it asks its host for paths through its events.</summary>
+    Public Class MainViewModel
+        Public Event GetATVDocPath(ByRef DocPath As String)
+        Public Event GetAnlage(ByRef Anlage As String)
+        Public Event GetStandort(ByRef Standort As String)
+
+        Public Property AuftraegeContext As New AuftraegeViewModel
+        Public Property AuftragEditVM As AuftragEditViewModel
+        Public Property AuftragMain As Object
+        Public Property CurrentView As Object
+        Public Property ChangeViewVisibility As System.Windows.Visibility
+        Public Property ShowButtonText As Boolean
+    End Class
+
+    ''' <summary>The host's contract list (WinForms) for an assigned HID.</summary>
+    Public Class VertragMain
+        Inherits System.Windows.Forms.UserControl
+
+        Public Sub New(selectMode As Boolean, showAssigned As Boolean)
+        End Sub
+
+        Public Property AssignHID As String
+        Public Property HideDetails As Boolean
+        Public Property FromWI As Boolean
+        Public Property PlugInManager As ISH.PlugInLib.PlugInManager
+        Public Property DataGridContextMenu As System.Windows.Forms.ContextMenuStrip
+        Public Property SelectedRow As DataRow
+        Public Property SelectedDocuments As New List(Of DataRow)
+
+        Public Sub HideHeader()
+        End Sub
+
+        Public Sub ReloadDatenMitComboReload()
+        End Sub
+
+        Public Sub ReloadDatenWithoutRowChangeSupress()
+        End Sub
+    End Class
+
+End Namespace
