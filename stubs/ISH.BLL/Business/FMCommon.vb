@@ -58,6 +58,16 @@ Namespace ISH.BLL
             Return ds.RunQuery("SELECT name FROM " & master & " WHERE lower(name)=lower(@name)", ds.GetNewParameter("@name", parts.Last)).Rows.Count > 0
         End Function
 
+        ''' <summary>The areas (RKV_KEY) a user may see.</summary>
+        Public Shared Function GetProjectsByUserID(ds As ISHDataSource, userId As Integer) As DataTable
+            Return ds.RunQuery("SELECT RKV_KEY FROM T_FMS_USER_PROJECT WHERE USER_ID=@user", ds.GetNewParameter("@user", userId))
+        End Function
+
+        ''' <summary>The object types (ID) a person may see.</summary>
+        Public Shared Function GetOTYPByPNR(ds As ISHDataSource, pnr As String) As DataTable
+            Return ds.RunQuery("SELECT ID FROM T_FMS_PERSON_OTYP WHERE PNR=@pnr", ds.GetNewParameter("@pnr", If(pnr, "").TrimEnd(";"c)))
+        End Function
+
         ''' <summary>The person's display name (IDENT) for a personnel number.</summary>
         Public Shared Function GetIdentFromPNR(ds As ISHDataSource, pnr As String) As String
             Dim ident = ds.GetValue("SELECT RTRIM(IDENT) FROM T_FMS_PERSON WHERE PNR=@pnr", ds.GetNewParameter("@pnr", pnr))

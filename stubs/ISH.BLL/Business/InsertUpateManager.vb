@@ -14,20 +14,23 @@ Namespace ISH.BLL
 
         Private ReadOnly m_ds As ISHDataSource
         Private ReadOnly m_Table As String
-        Private ReadOnly m_Data As New List(Of KeyValuePair(Of String, Object))
-        Private ReadOnly m_Where As New List(Of KeyValuePair(Of String, Object))
 
         Public Sub New(ds As ISHDataSource, table As String)
             m_ds = ds
             m_Table = table
         End Sub
 
+        ''' <summary>The values to write, by column.</summary>
+        Public ReadOnly Property DataParameters As New Dictionary(Of String, DbParameter)(StringComparer.OrdinalIgnoreCase)
+        ''' <summary>The conditions of an update, by column.</summary>
+        Public ReadOnly Property WhereParameters As New Dictionary(Of String, DbParameter)(StringComparer.OrdinalIgnoreCase)
+
         Public Sub AddDataParameter(column As String, value As Object)
-            m_Data.Add(New KeyValuePair(Of String, Object)(column, value))
+            DataParameters(column) = m_ds.GetNewParameter(column, value)
         End Sub
 
         Public Sub AddWhereParameter(column As String, value As Object)
-            m_Where.Add(New KeyValuePair(Of String, Object)(column, value))
+            WhereParameters(column) = m_ds.GetNewParameter(column, value)
         End Sub
 
         ''' <summary>A value on insert, a condition on update.</summary>
@@ -37,21 +40,21 @@ Namespace ISH.BLL
 
         Public Function PerformInsert() As Boolean
             Dim params As New List(Of DbParameter)
-            Dim values = m_Data.Select(Function(d) AddParameter(params, d.Value)).ToList
-            Return m_ds.ExcecuteNonQuery("INSERT INTO " & m_Table & " (" & String.Join(",", m_Data.Select(Function(d) "[" & d.Key & "]")) & ") VALUES (" & String.Join(",", values) & ")", params.ToArray)
+            Dim values = DataParameters.Values.Select(Function(p) AddParameter(params, p.Value)).ToList
+            Return m_ds.ExcecuteNonQuery("INSERT INTO " & m_Table & " (" & String.Join(",", DataParameters.Keys.Select(Function(c) "[" & c & "]")) & ") VALUES (" & String.Join(",", values) & ")", params.ToArray)
         End Function
 
         ''' <summary>Updates the data columns of the rows that match all where parameters (all rows without any).</summary>
         Public Function PerformUpdate() As Boolean
             Dim params As New List(Of DbParameter)
-            Dim sets = m_Data.Select(Function(d) "[" & d.Key & "]=" & AddParameter(params, d.Value)).ToList
-            Dim conditions = m_Where.Select(Function(w) "[" & w.Key & "]" & If(IsNothingOrNull(w.Value), " IS NULL", "=" & AddParameter(params, w.Value))).ToList
+            Dim sets = DataParameters.Select(Function(d) "[" & d.Key & "]=" & AddParameter(params, d.Value.Value)).ToList
+            Dim conditions = WhereParameters.Select(Function(w) "[" & w.Key & "]" & If(IsDBNull(w.Value.Value), " IS NULL", "=" & AddParameter(params, w.Value.Value))).ToList
             Return m_ds.ExcecuteNonQuery("UPDATE " & m_Table & " SET " & String.Join(",", sets) & If(conditions.Count > 0, " WHERE " & String.Join(" AND ", conditions), ""), params.ToArray)
         End Function
 
         ''' <param name="logChanges">Whether the host's change log is written as well; the stand-in keeps no change log.</param>
         ''' <param name="userId">The user the change log names.</param>
-        Public Function PerformMode(mode As Mode, logChanges As Boolean, userId As Integer) As Boolean
+        Public Function PerformMode(mode As Mode, Optional logChanges As Boolean = False, Optional userId As Integer = 0) As Boolean
             If logChanges Then Throw New NotSupportedException("The host stand-in keeps no change log.")
             Return If(mode = Mode.Insert, PerformInsert(), PerformUpdate())
         End Function
@@ -60,10 +63,6 @@ Namespace ISH.BLL
             Dim name = "@p" & params.Count
             params.Add(m_ds.GetNewParameter(name, value))
             Return name
-        End Function
-
-        Private Shared Function IsNothingOrNull(value As Object) As Boolean
-            Return value Is Nothing OrElse IsDBNull(value)
         End Function
 
     End Class

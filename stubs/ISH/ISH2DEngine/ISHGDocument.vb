@@ -13,6 +13,7 @@ Namespace ISH.ISH2DEngine.ISHDocuments
         Public Enum DrawCommands
             Abort
             Commit
+            Delete
             PointId
         End Enum
 
@@ -61,6 +62,50 @@ Namespace ISH.ISH2DEngine.ISHDocuments
         Public Property CurrentCommand As DrawCommands = DrawCommands.Abort
 
         Public Event SelectionChanged As EventHandler
+        ''' <summary>The drawing's content changed in the given area and wants repainting.</summary>
+        Public Event Changed(area As System.Drawing.RectangleF, changedObject As Object)
+
+        ''' <summary>While set, changes are not announced.</summary>
+        Public Property DropNotifySubscribers As Boolean
+        Public Property IsPrinting As Boolean
+
+        Public Enum OverlayDrawModeEnum
+            Normal
+            Print
+        End Enum
+
+        Public Delegate Sub ExternalDrawObjects(sender As Object, e As ExternalDrawObjectsEventArgs)
+
+        Private ReadOnly m_ExternalDrawers As New Dictionary(Of String, Tuple(Of ExternalDrawObjects, Integer))
+
+        ''' <summary>Registers (or replaces) a plug-in's painter of overlay objects; painters run by ascending order.</summary>
+        Public Sub SetExternalDrawObjectsDelegate(name As String, painter As ExternalDrawObjects, order As Integer)
+            m_ExternalDrawers(name) = Tuple.Create(painter, order)
+        End Sub
+
+        ''' <summary>What the renderer calls after drawing the objects: the plug-ins paint their overlays.</summary>
+        Public Sub DrawExternalObjects(g As System.Drawing.Graphics, mode As OverlayDrawModeEnum)
+            For Each drawer In m_ExternalDrawers.Values.OrderBy(Function(d) d.Item2).ToList
+                drawer.Item1.Invoke(Me, New ExternalDrawObjectsEventArgs(g, mode))
+            Next
+        End Sub
+
+        Public Sub NotifySubscribers(area As System.Drawing.RectangleF, changedObject As Object)
+            If Not DropNotifySubscribers Then RaiseEvent Changed(area, changedObject)
+        End Sub
+
+        Public Sub NotifySelectionChangedSubscribers()
+            RaiseEvent SelectionChanged(Me, EventArgs.Empty)
+        End Sub
+
+        ''' <summary>A model point in screen pixels.</summary>
+        Public Function TransformPoint(p As ISHPoint) As System.Drawing.PointF
+            Return New System.Drawing.PointF(CSng(TransformDist2d(p.X)), CSng(TransformDist2d(p.Y)))
+        End Function
+
+        Public Function TransformPoints(points As IEnumerable(Of ISHPoint)) As System.Drawing.PointF()
+            Return points.Select(Function(p) TransformPoint(p)).ToArray
+        End Function
 
         Private m_AESuspended As Integer
         Private m_SelectTransaction As Integer
@@ -142,6 +187,18 @@ End Namespace
 
 Namespace ISH.ISH2DEngine.ISHDocuments
 
+    Public Class ExternalDrawObjectsEventArgs
+        Inherits EventArgs
+
+        Public Sub New(graphics As System.Drawing.Graphics, overlayDrawMode As ISHGDocument.OverlayDrawModeEnum)
+            Me.Graphics = graphics
+            Me.OverlayDrawMode = overlayDrawMode
+        End Sub
+
+        Public ReadOnly Property Graphics As System.Drawing.Graphics
+        Public ReadOnly Property OverlayDrawMode As ISHGDocument.OverlayDrawModeEnum
+    End Class
+
     Public Class CommandCommitAbortEventArgs
         Inherits EventArgs
 
@@ -209,6 +266,7 @@ Namespace ISH.ISH2DEngine.ISHIfc
     ''' <summary>An element of an IFC model, known by its HID.</summary>
     Public Class ISHIfcElement
         Public Property HID As String
+        Public Property GlobalId As String
         Public Property Name As String
     End Class
 

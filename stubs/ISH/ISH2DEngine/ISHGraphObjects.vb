@@ -35,6 +35,7 @@ Namespace ISH.ISH2DEngine.ISHGraphObjects
         Public Property Selected As Boolean
         Public Property IsReadonly As Boolean
         Public Property ShowGripPoints As Boolean
+        Public Property MarkupElementId As Object
         Public Property Color As System.Drawing.Color
         Public Property ColorInt As Integer
 
@@ -42,6 +43,11 @@ Namespace ISH.ISH2DEngine.ISHGraphObjects
         Public Function GetKey() As Object
             Return ID
         End Function
+
+        ''' <summary>Selects the object in its document.</summary>
+        Public Sub SelectMe()
+            Document.SelectObject(Me)
+        End Sub
 
         Public Sub SetSelection(selected As Boolean)
             If selected Then Document.SelectObject(Me) Else RemoveSelectedObject(Me, True)
@@ -89,47 +95,12 @@ Namespace ISH.ISH2DEngine.ISHGraphObjects
 
     End Class
 
-    ''' <summary>An object at one point of the drawing.</summary>
-    Public Class ISHGPointObject
-        Inherits ISHGBase
-
-        Public Sub New(document As ISHGDocument, id As String, point As ISHPoint)
-            MyBase.New(document, id)
-            Me.Point = point
-            Name = id
-        End Sub
-
-        Public Property Point As ISHPoint
-        Public ReadOnly Property X As Double
-            Get
-                Return Point.X
-            End Get
-        End Property
-        Public ReadOnly Property Y As Double
-            Get
-                Return Point.Y
-            End Get
-        End Property
-        ''' <summary>The point in screen pixels (the stand-in's screen is the model at its document's scale).</summary>
-        Public ReadOnly Property ScreenPoint As System.Drawing.PointF
-            Get
-                Return New System.Drawing.PointF(CSng(Document.TransformDist2d(Point.X)), CSng(Document.TransformDist2d(Point.Y)))
-            End Get
-        End Property
-        Public Property Rotation As Double
-        Public Property ScaleX As Double = 1
-        Public Property ScaleY As Double = 1
-        Public Property Scaled As Boolean
-        Public Property FixedScreen As Boolean
-        Public Property BasePointAlign As System.Drawing.ContentAlignment
-    End Class
-
     ''' <summary>An image placed on the drawing.</summary>
     Public Class ISHGIcon
-        Inherits ISHGPointObject
+        Inherits ISHPoint
 
         Public Sub New(document As ISHGDocument, id As String, point As ISHPoint)
-            MyBase.New(document, id, point)
+            MyBase.New(document, id, point.X, point.Y, point.Z)
         End Sub
 
         Public Overrides ReadOnly Property GraphObjectType As GraphObjectType = GraphObjectType.Icon
@@ -138,32 +109,32 @@ Namespace ISH.ISH2DEngine.ISHGraphObjects
 
     ''' <summary>A symbol that a script icon handler (found by ScriptName) draws and hit-tests.</summary>
     Public Class ISHGScriptIcon
-        Inherits ISHGPointObject
+        Inherits ISHPoint
 
         Public Sub New(document As ISHGDocument, id As String, point As ISHPoint)
-            MyBase.New(document, id, point)
+            MyBase.New(document, id, point.X, point.Y, point.Z)
         End Sub
 
         Public Overrides ReadOnly Property GraphObjectType As GraphObjectType = GraphObjectType.ScriptIcon
         Public Property ScriptName As String
 
-        Public ReadOnly Property Handler As ISHGScriptIconHandlerBase
+        Public ReadOnly Property ScriptHandler As ISHGScriptIconHandlerBase
             Get
                 Return ISHGScriptIconManager.GetHandler(ScriptName)
             End Get
         End Property
 
         Public Overrides Function GetBounds() As System.Drawing.RectangleF
-            Return If(Handler Is Nothing, MyBase.GetBounds(), Handler.GetBounds(Me))
+            Return If(ScriptHandler Is Nothing, MyBase.GetBounds(), ScriptHandler.GetBounds(Me))
         End Function
     End Class
 
     ''' <summary>A handle of a selected object that the user can drag.</summary>
     Public Class ISHGGripPoint
-        Inherits ISHGPointObject
+        Inherits ISHPoint
 
         Public Sub New(point As ISHPoint, document As ISHGDocument, index As Integer, owner As ISHGBase, isReadonly As Boolean)
-            MyBase.New(document, Guid.NewGuid.ToString, point)
+            MyBase.New(document, Guid.NewGuid.ToString, point.X, point.Y, point.Z)
             Me.Index = index
             Me.Owner = owner
             Me.IsReadonly = isReadonly
@@ -216,7 +187,8 @@ Namespace ISH.ISH2DEngine.ISHGraphObjects
         End Sub
 
         Public Overridable Sub MoveGripPointEnd(gripPoint As ISHGGripPoint, point As ISHPoint, icon As ISHGScriptIcon)
-            icon.Point = point
+            icon.X = point.X
+            icon.Y = point.Y
         End Sub
 
         Public Overridable Sub PopulateSnapPoint(point As ISHPoint, icon As ISHGScriptIcon)

@@ -91,15 +91,16 @@ Namespace ISH.XMLStructure
             m_Transaction = Nothing
         End Sub
 
+        ''' <summary>A parameter holding the caller's value; a command gets it in SQLite's form (Guid as text, Decimal as Double).</summary>
         Public Function GetNewParameter(name As String, value As Object) As DbParameter
-            If value Is Nothing Then
-                value = DBNull.Value
-            ElseIf TypeOf value Is Guid Then
-                value = value.ToString
-            ElseIf TypeOf value Is Decimal Then
-                value = CDbl(value)
-            End If
-            Return New SqliteParameter(name, value)
+            Return New SqliteParameter(name, If(value, DBNull.Value))
+        End Function
+
+        Private Shared Function ToSqlite(value As Object) As Object
+            If value Is Nothing Then Return DBNull.Value
+            If TypeOf value Is Guid Then Return value.ToString
+            If TypeOf value Is Decimal Then Return CDbl(value)
+            Return value
         End Function
 
         Public Function RunQuery(sql As String, ParamArray params As DbParameter()) As DataTable
@@ -152,7 +153,7 @@ Namespace ISH.XMLStructure
             cmd.Transaction = m_Transaction
             If params IsNot Nothing Then
                 For Each p In params
-                    If p IsNot Nothing Then cmd.Parameters.Add(p)
+                    If p IsNot Nothing Then cmd.Parameters.AddWithValue(p.ParameterName, ToSqlite(p.Value))
                 Next
             End If
             Return cmd
