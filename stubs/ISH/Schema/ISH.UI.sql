@@ -1,0 +1,2 @@
+-- Host stand-in: the table in which the host's WPF layer (ISH.BLL.FMWPFLayer) keeps each user's column layout of a list.
+CREATE TABLE dbo.T_FM_LISTENANSICHT (VIEWNAME NVARCHAR(100), LISTNAME NVARCHAR(100), USERID INT, COLUMNHEADER NVARCHAR(200), PROPERTY NVARCHAR(50), VALUE NVARCHAR(50));
