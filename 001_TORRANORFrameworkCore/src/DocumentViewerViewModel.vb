@@ -8,16 +8,16 @@ Public Class DocumentViewerViewModel
 
 #Region "Properites"
     Private m_PManager As PlugInLib.PlugInManager
-    Private m_AddDocumentCommand As Commands.DelegateCommand(Of Object)
-    Private m_DeleteDocumentCommand As Commands.DelegateCommand(Of Object)
-    Private m_EditDocumentCommand As Commands.DelegateCommand(Of Object)
-    Private m_ExtendedFileCopyCommand As Commands.DelegateCommand(Of Object)
+    Private m_AddDocumentCommand As DelegateCommand(Of Object)
+    Private m_DeleteDocumentCommand As DelegateCommand(Of Object)
+    Private m_EditDocumentCommand As DelegateCommand(Of Object)
+    Private m_ExtendedFileCopyCommand As DelegateCommand(Of Object)
 #End Region
 
 #Region "Properites"
-    Private m_SaveDocumentsCommand As Commands.DelegateCommand(Of Object)
-    Private m_CommandInsertDocumentFromClipboard As Commands.DelegateCommand(Of Object)
-    Private m_CommandCopyDocumentToClipboard As Commands.DelegateCommand(Of Object)
+    Private m_SaveDocumentsCommand As DelegateCommand(Of Object)
+    Private m_CommandInsertDocumentFromClipboard As DelegateCommand(Of Object)
+    Private m_CommandCopyDocumentToClipboard As DelegateCommand(Of Object)
     Private m_CurrentHID As String
     Private m_CurrentPIDXEntryTypeID As Guid
     Private m_FilterCatConfig As String
@@ -158,31 +158,31 @@ Public Class DocumentViewerViewModel
 #End Region
 
 #Region "Commands"
-    Public ReadOnly Property AddDocumentCommand As Commands.DelegateCommand(Of Object)
+    Public ReadOnly Property AddDocumentCommand As DelegateCommand(Of Object)
         Get
             Return m_AddDocumentCommand
         End Get
     End Property
 
-    Public ReadOnly Property DeleteDocumentCommand As Commands.DelegateCommand(Of Object)
+    Public ReadOnly Property DeleteDocumentCommand As DelegateCommand(Of Object)
         Get
             Return m_DeleteDocumentCommand
         End Get
     End Property
 
-    Public ReadOnly Property EditDocumentCommand As Commands.DelegateCommand(Of Object)
+    Public ReadOnly Property EditDocumentCommand As DelegateCommand(Of Object)
         Get
             Return m_EditDocumentCommand
         End Get
     End Property
 
-    Public ReadOnly Property ExtendedFileCopyCommand As Commands.DelegateCommand(Of Object)
+    Public ReadOnly Property ExtendedFileCopyCommand As DelegateCommand(Of Object)
         Get
             Return m_ExtendedFileCopyCommand
         End Get
     End Property
 
-    Public ReadOnly Property SaveDocumentsCommand As Commands.DelegateCommand(Of Object)
+    Public ReadOnly Property SaveDocumentsCommand As DelegateCommand(Of Object)
         Get
             Return m_SaveDocumentsCommand
         End Get
@@ -194,12 +194,12 @@ Public Class DocumentViewerViewModel
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public ReadOnly Property CommandInsertDocumentFromClipboard As Commands.DelegateCommand(Of Object)
+    Public ReadOnly Property CommandInsertDocumentFromClipboard As DelegateCommand(Of Object)
         Get
             Return m_CommandInsertDocumentFromClipboard
         End Get
     End Property
-    Public ReadOnly Property CommandCopyDocumentToClipboard As Commands.DelegateCommand(Of Object)
+    Public ReadOnly Property CommandCopyDocumentToClipboard As DelegateCommand(Of Object)
         Get
             Return m_CommandCopyDocumentToClipboard
         End Get
@@ -469,13 +469,13 @@ Public Class DocumentViewerViewModel
         ' SelectedWord calls ExtendedFileCopyCommand.RaiseCanExecuteChanged.
         Try
             'Doclist
-            m_AddDocumentCommand = New Commands.DelegateCommand(Of Object)(AddressOf OnAddDocument, AddressOf OnCanAddDocument)
-            m_DeleteDocumentCommand = New Commands.DelegateCommand(Of Object)(AddressOf OnDeleteDocument, AddressOf OnCanDeleteDocument)
-            m_EditDocumentCommand = New Commands.DelegateCommand(Of Object)(AddressOf OnEditDocument, AddressOf OnCanEditDocument)
-            m_ExtendedFileCopyCommand = New Commands.DelegateCommand(Of Object)(AddressOf OnExtendedFileCopy, AddressOf OnCanExtendedFileCopyt)
-            m_SaveDocumentsCommand = New Commands.DelegateCommand(Of Object)(AddressOf OnSaveDocuments, AddressOf OnCanSaveDocuments)
-            m_CommandInsertDocumentFromClipboard = New Commands.DelegateCommand(Of Object)(AddressOf OnInsertDocumentFromClipboard, AddressOf OnCanInsertDocumentFromClipboard)
-            m_CommandCopyDocumentToClipboard = New Commands.DelegateCommand(Of Object)(AddressOf OnCopyDocumentToClipboard, AddressOf OnCanCopyDocumentToClipboard)
+            m_AddDocumentCommand = New DelegateCommand(Of Object)(AddressOf OnAddDocument, AddressOf OnCanAddDocument)
+            m_DeleteDocumentCommand = New DelegateCommand(Of Object)(AddressOf OnDeleteDocument, AddressOf OnCanDeleteDocument)
+            m_EditDocumentCommand = New DelegateCommand(Of Object)(AddressOf OnEditDocument, AddressOf OnCanEditDocument)
+            m_ExtendedFileCopyCommand = New DelegateCommand(Of Object)(AddressOf OnExtendedFileCopy, AddressOf OnCanExtendedFileCopyt)
+            m_SaveDocumentsCommand = New DelegateCommand(Of Object)(AddressOf OnSaveDocuments, AddressOf OnCanSaveDocuments)
+            m_CommandInsertDocumentFromClipboard = New DelegateCommand(Of Object)(AddressOf OnInsertDocumentFromClipboard, AddressOf OnCanInsertDocumentFromClipboard)
+            m_CommandCopyDocumentToClipboard = New DelegateCommand(Of Object)(AddressOf OnCopyDocumentToClipboard, AddressOf OnCanCopyDocumentToClipboard)
 
             'Set Default Datas
             FillCategories()
@@ -574,8 +574,8 @@ Public Class DocumentViewerViewModel
     Private m_FilterDateTo As Date? = Now.AddDays(1)
 
 
-    Private m_CommandDateFilter As Commands.DelegateCommand(Of Object) = New Commands.DelegateCommand(Of Object)(AddressOf OnDateFilter)
-    Public ReadOnly Property CommandDateFilter As Commands.DelegateCommand(Of Object)
+    Private m_CommandDateFilter As DelegateCommand(Of Object) = New DelegateCommand(Of Object)(AddressOf OnDateFilter)
+    Public ReadOnly Property CommandDateFilter As DelegateCommand(Of Object)
         Get
             Return m_CommandDateFilter
         End Get

@@ -386,7 +386,7 @@ Public Class FCopyElement
     ''' Fills the room from the main user's occupancy only while no room is chosen. A trailing ";"
     ''' is removed first.
     ''' </summary>
-    Private Sub txtPNR_TextChanged(sender As Object, e As Controls.TextChangedEventArgs)
+    Private Sub txtPNR_TextChanged(sender As Object, e As System.Windows.Controls.TextChangedEventArgs)
         If txtPNR.Text <> String.Empty Then
             Dim RKVID = ISH.BLL.FMBelegungLayer.GetUserBelegungRaum(m_ds, txtPNR.Text.TrimEnd(";"c))
             If RKVID IsNot Nothing Then

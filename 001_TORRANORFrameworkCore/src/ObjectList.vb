@@ -70,7 +70,7 @@ Public Class ObjectList
     Private m_AllowSync As Boolean = True
     Private m_tsbSelectInTree As ToolStripMenuItem
     Private m_dragging As Boolean = False
-    Private m_DragStartPoint As Drawing.Point
+    Private m_DragStartPoint As System.Drawing.Point
     Private m_inDragDrop As Boolean = False
     Private m_SelectInTreeCommand As UICommand
     Private m_CopyForm As FCopyElement = Nothing

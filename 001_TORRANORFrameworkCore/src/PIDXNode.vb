@@ -41,11 +41,9 @@ Public Class PIDXNode
 
     Public Shadows ReadOnly Property Parent As PIDXNode
         Get
-            Return m_Parent
+            Return If(m_Parent, TryCast(MyBase.Parent, PIDXNode))
         End Get
     End Property
-
-    Public Property TreeData As TreeData
 
     Public ReadOnly Property HID As String
         Get
@@ -66,15 +64,6 @@ Public Class PIDXNode
         Set(value As String)
             m_Element.Name = value
         End Set
-    End Property
-
-    ''' <summary>
-    ''' Roots are level 0, their children level 1, and so on.
-    ''' </summary>
-    Public Shadows ReadOnly Property Level As Integer
-        Get
-            Return If(m_Parent Is Nothing, 0, m_Parent.Level + 1)
-        End Get
     End Property
 
     ''' <summary>
