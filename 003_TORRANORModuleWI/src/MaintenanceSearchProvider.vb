@@ -57,7 +57,17 @@ Public Class MaintenanceSearchProvider
                 result.ImportRow(row)
             End If
         Next
-        Return New SearchResultList(result)
+        Return New MaintenanceSearchResultList(result)
     End Function
+
+    Private Class MaintenanceSearchResultList
+        Implements ISearchResultList
+
+        Public Sub New(ByVal results As DataTable)
+            Me.Results = results
+        End Sub
+
+        Public ReadOnly Property Results As DataTable Implements ISearchResultList.Results
+    End Class
 
 End Class
