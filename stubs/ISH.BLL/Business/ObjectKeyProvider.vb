@@ -37,10 +37,20 @@ End Namespace
 
 Namespace ISH.BLL.Localization
 
-    ''' <summary>The host's texts by key (ISHResourceManager.SR); the host loads them, GetResource answers Nothing for an unknown key.</summary>
+    ''' <summary>The host's texts by key (ISHResourceManager.SR), loaded from the host table T_FM_RESOURCES; GetResource answers Nothing for an unknown key.</summary>
     Public Class ISHResourceManager
 
         Public Shared ReadOnly Property SR As New ISHResourceManager
+
+        ''' <summary>Loads the texts of a language, over those of the fallback language when one is given.</summary>
+        Public Shared Sub Initialize(ds As XMLStructure.ISHDataSource, language As String, fallbackLanguage As String)
+            SR.Resources.Clear()
+            For Each culture In {fallbackLanguage, language}.Where(Function(c) Not String.IsNullOrEmpty(c))
+                For Each row As DataRow In ds.RunQuery("SELECT RESKEY, RESVALUE FROM T_FM_RESOURCES WHERE CULTURE=@culture", ds.GetNewParameter("@culture", culture)).Rows
+                    SR.Resources(row("RESKEY").ToString) = row("RESVALUE").ToString
+                Next
+            Next
+        End Sub
 
         Public ReadOnly Property Resources As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 

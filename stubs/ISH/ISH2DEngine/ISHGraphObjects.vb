@@ -44,8 +44,9 @@ Namespace ISH.ISH2DEngine.ISHGraphObjects
             Return ID
         End Function
 
-        ''' <summary>Selects the object in its document.</summary>
-        Public Sub SelectMe()
+        ''' <summary>Selects the object in its document; without multiSelect it becomes the only selected one.</summary>
+        Public Sub SelectMe(Optional multiSelect As Boolean = False)
+            If Not multiSelect Then Document.DeselectObjects()
             Document.SelectObject(Me)
         End Sub
 
