@@ -1,7 +1,33 @@
-' Stand-in for the host program's order and contract views (namespace GarlaRen of the host):
-' only the members that TORRANOR's files call. The host's order and contract logic is not rebuilt.
+' Stand-in for the host program's progress window and its order and contract views (namespace
+' GarlaRen of the host): only the members that TORRANOR's files call. The host's order and contract
+' logic is not rebuilt.
 Imports System.ComponentModel
 Imports System.Windows.Input
+
+Namespace ISH
+
+    ''' <summary>The host's progress window: a caption and one progress bar.</summary>
+    Public Class FProgress
+        Inherits System.Windows.Forms.Form
+
+        Public prgMain As New System.Windows.Forms.ProgressBar With {.Dock = System.Windows.Forms.DockStyle.Fill}
+
+        Public Sub New()
+            Me.ClientSize = New System.Drawing.Size(320, 30)
+            Me.Controls.Add(prgMain)
+        End Sub
+
+        Public Property Caption As String
+            Get
+                Return Me.Text
+            End Get
+            Set(value As String)
+                Me.Text = value
+            End Set
+        End Property
+    End Class
+
+End Namespace
 
 Namespace GarlaRen
 
