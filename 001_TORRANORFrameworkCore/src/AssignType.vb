@@ -75,12 +75,19 @@ Public Class AssignType
     End Property
 
     ''' <summary>
+    ''' The trades (Gewerk ids, each followed by ";") whose drawing objects may be assigned; empty
+    ''' allows rooms only.
+    ''' </summary>
+    Public Property GewerkIds As String = String.Empty
+
+    ''' <summary>
     ''' Builds the type from a row of DataElements.SelectAssignTypes.
     ''' </summary>
     Public Shared Function FromRow(dr As DataRow) As AssignType
         Return New AssignType(CType(dr("ID"), Guid), dr("NAME").ToString, dr("DISPLAY_NAME").ToString,
                               dr("LEFT_KEY").ToString, dr("RIGHT_KEY").ToString,
-                              If(IsDBNull(dr("APPSPACE_UID")), Guid.Empty, CType(dr("APPSPACE_UID"), Guid)))
+                              If(IsDBNull(dr("APPSPACE_UID")), Guid.Empty, CType(dr("APPSPACE_UID"), Guid))) With {
+                                  .GewerkIds = If(dr.Table.Columns.Contains("GEWERK_IDS"), dr("GEWERK_IDS").ToString, String.Empty)}
     End Function
 
 End Class

@@ -357,7 +357,7 @@ Public Class ElementSelectorBox
           If dlgResult Then
             'Wenn ein ObjectBinding vorliegt, müssen wird den DataContext anhand der Binding Expression ermitteln
             Dim bexpUid, bexpHid As BindingExpression
-            Dim bndUid, bndHid As Data.Binding
+            Dim bndUid, bndHid As System.Windows.Data.Binding
             bexpUid = GetBindingExpression(ElementUidProperty)
             bexpHid = GetBindingExpression(ElementHIDProperty)
             bndUid = BindingOperations.GetBinding(Me, ElementUidProperty)
@@ -407,7 +407,7 @@ Public Class ElementSelectorBox
       If MsgBox("Wollen Sie die Elementzuweisung wirklich löschen?", MsgBoxStyle.YesNo Or MsgBoxStyle.Question, "Elementzuweisung löschen...") = MsgBoxResult.Yes Then
         'Wenn ein ObjectBinding vorliegt, müssen wird den DataContext anhand der Binding Expression ermitteln
         Dim bexpUid, bexpHid As BindingExpression
-        Dim bndUid, bndHid As Data.Binding
+        Dim bndUid, bndHid As System.Windows.Data.Binding
         bexpUid = GetBindingExpression(ElementUidProperty)
         bexpHid = GetBindingExpression(ElementHIDProperty)
         bndUid = BindingOperations.GetBinding(Me, ElementUidProperty)

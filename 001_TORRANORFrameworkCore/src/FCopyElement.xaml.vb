@@ -156,7 +156,7 @@ Public Class FCopyElement
             MsgBox("Elementschlüssel darf nicht das Zeichen '-' enthalten.", MsgBoxStyle.Exclamation, "Element kopieren...")
             result = False
         Else
-            Dim newHid As ISH.XMLStructure.HID = New ISH.XMLStructure.HID((If(m_CopyDest Is Nothing, "", m_CopyDest.ToString & "-")) & txtNewHid.Text)
+            Dim newHid As HID = New HID((If(m_CopyDest Is Nothing, "", m_CopyDest.ToString & "-")) & txtNewHid.Text)
             If Not DataElements.SelectElement(m_ds, newHid, "") Is Nothing Then
                 MsgBox("Elementschlüssel ist bereits vorhanden.", MsgBoxStyle.Exclamation, "Element kopieren...")
                 result = False
@@ -164,7 +164,7 @@ Public Class FCopyElement
                 MsgBox("Sie haben leider nicht das Recht diesen Elementschlüssel zu erstellen.", MsgBoxStyle.Exclamation, "Element kopieren...")
                 result = False
             Else
-                Dim cmd As ISH.XMLStructure.UICommand = m_AppSpace.GetCommand("TORRANOR_Object_New")
+                Dim cmd As UICommand = m_AppSpace.GetCommand("TORRANOR_Object_New")
                 If Not m_AppSpace.SecurityProvider.IsCommandAviable(cmd.Id, newHid.ToString) Then
                     MsgBox("Sie haben leider nicht das Recht diesen Elementschlüssel zu erstellen.", MsgBoxStyle.Exclamation, "Element kopieren...")
                     result = False

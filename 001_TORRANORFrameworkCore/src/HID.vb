@@ -70,6 +70,17 @@ Public Class HID
        End Property
 
        ''' <summary>
+       ''' The RKVI area version the key stands in: its ancestor at level 1, so
+       ''' "RKVI-V00007-A-B" gives "RKVI-V00007". A key above that level gives an empty key.
+       ''' </summary>
+       Public ReadOnly Property Version As HID
+           Get
+               If Level < 1 Then Return New HID(String.Empty)
+               Return Parent(1)
+           End Get
+       End Property
+
+       ''' <summary>
        ''' The last segment: "A-B-C" gives "C".
        ''' </summary>
        Public ReadOnly Property Part As String

@@ -88,7 +88,7 @@ Public Class MultiNewElement : Inherits DialogUIPart
             Dim Id As Guid = Guid.NewGuid()
             ' Placeholder entry with a fresh Guid and the dialog's type, so the panel has an
             ' element to edit.
-            Dim entry As New PIDXEntry(Id.ToString(), String.Empty, 1, CType(Me.DataContext, MultiNewElementViewModel).TypeUid, String.Empty, String.Empty, 0, PIDXEntryState.sttRetrieved, 0, Nothing)
+            Dim entry As New PIDXEntry(Id.ToString(), String.Empty, 1, CType(Me.DataContext, MultiNewElementViewModel).TypeUid, String.Empty, String.Empty, 0, PIDXEntryState.None, 0, Nothing)
             ' Assigned after the flags above, because setting Entry starts the panel's loading.
             OEP.Entry = entry
             dkEditing.Children.Add(OEP)

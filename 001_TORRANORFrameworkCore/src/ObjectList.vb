@@ -445,8 +445,8 @@ Public Class ObjectList
         Return False
     End Function
     Private Function EditStandort(ByVal rowsByHID As Dictionary(Of String, DataRowView)) As Boolean
-        Dim standortSelector As TORRANORStandortSelector
-        standortSelector = m_Container.Resolve(Of TORRANORStandortSelector)
+        Dim standortSelector As ITDocStandortSelector
+        standortSelector = m_Container.Resolve(Of ITDocStandortSelector)
         ' The IT app space uses its own location assign type. Every other app space uses the
         ' INV room assignment type.
         standortSelector.AssignType = If(m_AppSpace.Id = FixedGUIDs.IT_AppSpaceUid, FixedGUIDs.QuadrigaStandortAssignType, FixedGUIDs.INV_RaumzuweisungAssignUID)

@@ -462,7 +462,7 @@ Public Class ObjectTreeViewModel
                 End If
             Next
         End If
-        FoundElementCount = m_SearchResult.Count(Function(f) f IsNot DataElements.FoundElement.Search)
+        FoundElementCount = m_SearchResult.Where(Function(f) f IsNot DataElements.FoundElement.Search).Count()
         If m_SearchResult.Count = 0 Then m_SearchResult.Add(DataElements.FoundElement.Empty)
         OnPropertyChanged("FoundElementCount")
         OnPropertyChanged("SearchInfo")

@@ -415,7 +415,9 @@ Public Class SelectionPanelViewModel
                 ' The same collection instance is refilled, so bindings to SelectedHIDElements
                 ' stay attached. The visibility is computed, so its change must be raised by hand.
                 SelectedHIDElements.Clear()
-                SelectedHIDElements.AddRange(HIDEntries.ToArray)
+                For Each entry In HIDEntries
+                    SelectedHIDElements.Add(entry)
+                Next
                 OnPropertyChanged("SelectedHIDElementsListVisibility")
             Else
                 SelectedHIDElements.Clear()

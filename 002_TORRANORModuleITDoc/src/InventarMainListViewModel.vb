@@ -267,7 +267,7 @@ Public Class InventarMainListViewModel
     End Function
 
     Private Function EditStandort(ByVal rowsByHID As Dictionary(Of String, DataRowView)) As Boolean
-        Dim standortSelector As TORRANOR.Framework.Core.UI.TORRANORStandortSelector = m_Container.Resolve(Of TORRANOR.Framework.Core.UI.TORRANORStandortSelector)
+        Dim standortSelector As TORRANOR.Framework.Core.UI.ITDocStandortSelector = m_Container.Resolve(Of TORRANOR.Framework.Core.UI.ITDocStandortSelector)
         ' The IT app space uses the Quadriga location assign type, every other space uses the
         ' inventory room assign type. EditLager makes the same choice.
         standortSelector.AssignType = If(m_AppSpace.Id = TORRANOR.Framework.Core.FixedGUIDs.IT_AppSpaceUid, TORRANOR.Framework.Core.FixedGUIDs.QuadrigaStandortAssignType, TORRANOR.Framework.Core.FixedGUIDs.INV_RaumzuweisungAssignUID)

@@ -258,7 +258,7 @@ Public Class ucITMaske
 
 
                                 'Attach StandortSelector
-                                Dim CurrentStandortSelector = CType(contStandortSelector.Content, UI.TORRANORStandortSelector)
+                                Dim CurrentStandortSelector = CType(contStandortSelector.Content, UI.ITDocStandortSelector)
 
                                 If Raum <> String.Empty AndAlso CurrentStandortSelector.InternalStandortSelector.RKVID <> Raum Then
 

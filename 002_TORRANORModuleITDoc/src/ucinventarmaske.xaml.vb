@@ -157,9 +157,9 @@ Public Class ucInventarMaske
                         personNr = personNr.ToString.Replace(";", "")
                         If personNr <> String.Empty Then
                             Dim standortID As String = GetUserBelegungRaum(oepVM.DataSource, personNr)
-                            ' The content must be a TORRANORStandortSelector; otherwise the cast
+                            ' The content must be an ITDocStandortSelector; otherwise the cast
                             ' fails and the catch below shows an error.
-                            Dim standortSelector = CType(contStandortSelector.Content, TORRANORStandortSelector)
+                            Dim standortSelector = CType(contStandortSelector.Content, ITDocStandortSelector)
                             ' The user is only asked when the main user's site is known and
                             ' differs from the selected site.
                             If standortID <> String.Empty AndAlso standortSelector.InternalStandortSelector.RKVID <> standortID AndAlso MsgBox("Der Hauptanwender befindet sich an einem anderen Standort als aktuell gewählt." & vbCrLf & "Wollen Sie den Standort aktualisieren?", MsgBoxStyle.Question Or MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
