@@ -372,7 +372,7 @@ Public Class DocumentViewerViewModel
             ' Without a region the filters are empty, and callers fall back to FilterCatConfig and
             ' FilterWordConfig.
             If Me.RegionId <> String.Empty Then
-                Return ISH.XMLServer.DataRegions.SelectRegionParameter(m_ds, Me.RegionId, "DOC_CATEGORIES", m_AppSpace.Id)
+                Return DataRegions.SelectRegionParameter(m_ds, Me.RegionId, "DOC_CATEGORIES", m_AppSpace.Id)
             Else
                 Return String.Empty
             End If
@@ -382,7 +382,7 @@ Public Class DocumentViewerViewModel
     Private ReadOnly Property FilterWords As String
         Get
             If Me.RegionId <> String.Empty Then
-                Return ISH.XMLServer.DataRegions.SelectRegionParameter(m_ds, Me.RegionId, "DOC_WORDS", m_AppSpace.Id)
+                Return DataRegions.SelectRegionParameter(m_ds, Me.RegionId, "DOC_WORDS", m_AppSpace.Id)
             Else
                 Return String.Empty
             End If
@@ -394,7 +394,7 @@ Public Class DocumentViewerViewModel
             Dim category As Integer = 0
             ' DefaultCategory is 0 when no region is known or the setting is not an integer.
             If Me.RegionId <> String.Empty AndAlso
-                Integer.TryParse(ISH.XMLServer.DataRegions.SelectRegionParameter(m_ds, Me.RegionId, "DOC_DEFAULTCATEGORY", m_AppSpace.Id), category) Then
+                Integer.TryParse(DataRegions.SelectRegionParameter(m_ds, Me.RegionId, "DOC_DEFAULTCATEGORY", m_AppSpace.Id), category) Then
                 Return category
             End If
             Return category
@@ -446,7 +446,7 @@ Public Class DocumentViewerViewModel
     End Property
 
     Private Function GetSelectedDefaultCategoryType(ByVal hid As HID, typeUid As Guid) As String
-        Dim regionCategoryType As String = ISH.XMLServer.DataRegions.SelectRegionParameter(m_ds, Me.RegionId, "DOC_SELECTEDDEFAULTCATEGORYTYPE", m_AppSpace.Id, typeUid.ToString())
+        Dim regionCategoryType As String = DataRegions.SelectRegionParameter(m_ds, Me.RegionId, "DOC_SELECTEDDEFAULTCATEGORYTYPE", m_AppSpace.Id, typeUid.ToString())
         ' Walks up the parent chain, using each ancestor's own type UID, until a value is found or
         ' the root is reached.
         If regionCategoryType = String.Empty AndAlso Not hid.Parent Is Nothing Then
@@ -488,7 +488,7 @@ Public Class DocumentViewerViewModel
             FillDefaultDocumentWords()
 
             'Einstellungen laden
-            Dim sOpenInEditMode As String = ISH.XMLServer.DataSettings.SelectSetting(ds, "DOCVIEWER", "DOC_OPENINEDITMODE", appSpace.Id)
+            Dim sOpenInEditMode As String = DataSettings.SelectSetting(ds, "DOCVIEWER", "DOC_OPENINEDITMODE", appSpace.Id)
             ' Edit mode is on only for the setting value "true", compared case-insensitively. Any
             ' other value opens documents read-only.
             Me.OpenInEditMode = sOpenInEditMode.ToLower = "true"
@@ -1007,7 +1007,7 @@ Public Class DocumentViewerViewModel
         Next
     End Sub
     Private Sub FillCategories()
-        Dim cats As DataTable = XMLServer.DataDocuments.SelectCategories(m_ds)
+        Dim cats As DataTable = DataDocuments.SelectCategories(m_ds)
         Dim newRow As DataRow = cats.NewRow
         ' CategoryID -1 is the "all categories" row. It is inserted first and passed unchanged to
         ' the query, and the word list gets a matching -1 row.
@@ -1020,7 +1020,7 @@ Public Class DocumentViewerViewModel
         Me.SelectedWord = -1
     End Sub
     Private Sub FillWords(ByVal CategoryId As Integer)
-        Dim words As DataTable = XMLServer.DataDocuments.SelectWords(m_ds, CategoryId)
+        Dim words As DataTable = DataDocuments.SelectWords(m_ds, CategoryId)
 
         Dim newRow As DataRow = words.NewRow
         newRow("CategoryID") = CategoryId
@@ -1055,9 +1055,9 @@ Public Class DocumentViewerViewModel
                                    ' so only the ATV rows below fill the list.
                                    If Not Me.ShowAuftragDocumentsOnly Then
                                        If Me.FilterDates Then
-                                           documents = XMLServer.DataDocuments.SelectDocuments(m_ds, m_CurrentHID, Me.SelectedCategory, Me.SelectedWord, m_AppSpace.DocumentRootFolder, Me.ExpiredDocumentsDate, String.Empty, String.Empty, m_QueryDocumentsFromSubElements, m_FilterDateFrom, m_FilterDateTo)
+                                           documents = DataDocuments.SelectDocuments(m_ds, m_CurrentHID, Me.SelectedCategory, Me.SelectedWord, m_AppSpace.DocumentRootFolder, Me.ExpiredDocumentsDate, String.Empty, String.Empty, m_QueryDocumentsFromSubElements, m_FilterDateFrom, m_FilterDateTo)
                                        Else
-                                           documents = XMLServer.DataDocuments.SelectDocuments(m_ds, m_CurrentHID, Me.SelectedCategory, Me.SelectedWord, m_AppSpace.DocumentRootFolder, Me.ExpiredDocumentsDate, String.Empty, String.Empty, m_QueryDocumentsFromSubElements)
+                                           documents = DataDocuments.SelectDocuments(m_ds, m_CurrentHID, Me.SelectedCategory, Me.SelectedWord, m_AppSpace.DocumentRootFolder, Me.ExpiredDocumentsDate, String.Empty, String.Empty, m_QueryDocumentsFromSubElements)
                                        End If
                                    End If
                                    token.ThrowIfCancellationRequested()
@@ -1067,9 +1067,9 @@ Public Class DocumentViewerViewModel
                                        ' When sub-elements are included, "%" is appended to the
                                        ' HID so it is passed as a prefix pattern rather than an
                                        ' exact key.
-                                       ATVDocuments = XMLServer.DataDocuments.SelectATVDocuments(m_ds, If(m_QueryDocumentsFromSubElements, m_CurrentHID & "%", m_CurrentHID), m_AppSpace.DocumentRootFolder, m_FilterDateFrom, m_FilterDateTo)
+                                       ATVDocuments = DataDocuments.SelectATVDocuments(m_ds, If(m_QueryDocumentsFromSubElements, m_CurrentHID & "%", m_CurrentHID), m_AppSpace.DocumentRootFolder, m_FilterDateFrom, m_FilterDateTo)
                                    Else
-                                       ATVDocuments = XMLServer.DataDocuments.SelectATVDocuments(m_ds, If(m_QueryDocumentsFromSubElements, m_CurrentHID & "%", m_CurrentHID), m_AppSpace.DocumentRootFolder, Nothing, Nothing)
+                                       ATVDocuments = DataDocuments.SelectATVDocuments(m_ds, If(m_QueryDocumentsFromSubElements, m_CurrentHID & "%", m_CurrentHID), m_AppSpace.DocumentRootFolder, Nothing, Nothing)
                                    End If
 
                                    token.ThrowIfCancellationRequested()
@@ -1103,9 +1103,9 @@ Public Class DocumentViewerViewModel
                                    ' Nothing. ATV documents are never queried in sub-key mode.
                                    If sacSubMergeValues.Length > 2 Then
                                        If Me.FilterDates Then
-                                           documents = XMLServer.DataDocuments.SelectDocuments(m_ds, m_CurrentHID, Me.SelectedCategory, Me.SelectedWord, m_AppSpace.DocumentRootFolder, Me.ExpiredDocumentsDate, Me.Sub_Key_Type, sacSubMergeValues, False, m_FilterDateFrom, m_FilterDateTo)
+                                           documents = DataDocuments.SelectDocuments(m_ds, m_CurrentHID, Me.SelectedCategory, Me.SelectedWord, m_AppSpace.DocumentRootFolder, Me.ExpiredDocumentsDate, Me.Sub_Key_Type, sacSubMergeValues, False, m_FilterDateFrom, m_FilterDateTo)
                                        Else
-                                           documents = XMLServer.DataDocuments.SelectDocuments(m_ds, m_CurrentHID, Me.SelectedCategory, Me.SelectedWord, m_AppSpace.DocumentRootFolder, Me.ExpiredDocumentsDate, Me.Sub_Key_Type, sacSubMergeValues)
+                                           documents = DataDocuments.SelectDocuments(m_ds, m_CurrentHID, Me.SelectedCategory, Me.SelectedWord, m_AppSpace.DocumentRootFolder, Me.ExpiredDocumentsDate, Me.Sub_Key_Type, sacSubMergeValues)
                                        End If
                                    End If
                                End If
@@ -1275,7 +1275,7 @@ Public Class DocumentViewerViewModel
     Public Sub FillDefaultDocumentWords()
         Try
             'Daten holen
-            Dim dataTable As DataTable = XMLServer.DataDocuments.SelectCategoriesAndWords(m_ds)
+            Dim dataTable As DataTable = DataDocuments.SelectCategoriesAndWords(m_ds)
 
             'Filter
             Dim setFilterWords As New HashSet(Of String)
@@ -1331,7 +1331,7 @@ Public Class DocumentViewerViewModel
     ''' Called only through m_Dispatcher.Invoke from the load worker.
     ''' </summary>
     Private Sub SetSync(dr As DataRow, thumbBuffer As Byte())
-        dr("thumbnail") = XMLServer.DataImages.ImageFromBuffer(thumbBuffer)
+        dr("thumbnail") = DataImages.ImageFromBuffer(thumbBuffer)
     End Sub
 #End Region
 

@@ -486,7 +486,7 @@ Public Class ElementPositioningBoxViewModel
             m_AddedSymbol = base
             ' The element HID on the symbol links the drawn markup to the document element.
             m_AddedSymbol.HID = m_SelectedElement.HID.ToString()
-            TORRANORGlobalDataProvider.PublishAll(XMLDoc.CurrentXMLDoc)
+            Infrastructure.TORRANORGlobalDataProvider.PublishAll(XMLDoc.CurrentXMLDoc)
         Catch ex As Exception
             LogError(GetType(ElementPositioningBoxViewModel), "Error in OnSymbolAdded.", ex)
         End Try

@@ -530,8 +530,8 @@ Public Class NewElementTreeNode
         If errornousNodes.Count > 0 Then
 
           For Each dbl In errornousNodes
-            For Each node In dbl.dbl
-              node.ErrorText = "Schlüssel ist nicht eindeutig."
+            For Each doubletNode In dbl.dbl
+              doubletNode.ErrorText = "Schlüssel ist nicht eindeutig."
             Next
           Next
 
