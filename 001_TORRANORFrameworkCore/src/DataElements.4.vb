@@ -329,7 +329,7 @@ Partial Public Class DataElements
                             ' Runs backwards so that RemoveAt does not shift entries not yet
                             ' visited.
                             For xIndex = foundCol.Count - 1 To 0 Step -1
-                                Dim fld = at.Item(foundCol(xIndex))
+                                Dim fld = at.Field(foundCol(xIndex))
                                 ' Column names the type does not know are dropped. Known ones are
                                 ' replaced by their display names and deduplicated.
                                 If fld Is Nothing Then

@@ -290,7 +290,7 @@ Partial Public Class DataElements
         ds.ExcecuteNonQuery(PrepareSql(sqlstring), Param.ToArray())
     End Sub
     Public Shared Function DeleteElement(ds As ISH.XMLStructure.ISHDataSource, GUID As String, userId As Integer) As Boolean 'reset state
-        Dim Node, MainNode As PIDXEntry
+        Dim Node As PIDXEntry, MainNode As DataRow
         Node = SelectElement(ds, GUID, "")
 
         MainNode = SelectFullElement(ds, Node)

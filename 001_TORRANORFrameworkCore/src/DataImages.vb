@@ -628,7 +628,7 @@ Public Class DataImages
     ''' Only a BitmapImage whose StreamSource is still readable can be converted. Images from
     ''' ImageFromFile use UriSource and have no stream. Any other ImageSource type returns Nothing.
     ''' </summary>
-    Public Shared Function GetIcon(ImageSource As System.Windows.Media.ImageSource) As Drawing.Icon
+    Public Shared Function GetIcon(ImageSource As System.Windows.Media.ImageSource) As System.Drawing.Icon
 
         If TypeOf ImageSource Is BitmapImage Then
 

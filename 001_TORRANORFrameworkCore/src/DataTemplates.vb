@@ -22,7 +22,7 @@ Public Class DataTemplates
         Dim list As New List(Of PIDXTemplateEntry)
         Dim cmd As DbCommand = ds.Connection.CreateCommand
         cmd.CommandText = "SELECT PIDX.[UID],PIDX.[RKV_ID],PIDX.[GEWERK_ID],PIDX.[HID],PIDX.[HID_TYPEID],PIDX.[TYPE_UID],PIDX.[STATE],PIDX.[CHILDS],PIDX.[INTEND],[NAME],PIDX.[DESCRIPTION],PIDX.[COMMENT],PIDX.[SERIALNR],PIDX.[SERIALNR2],PIDX.[AMOUNT],PIDX.[SORT_TYPE],PIDX.[SORT_EXPRESSION],PIDX.[SORT_VALUE],PIDX.[REF_TEMPLATE_UID],PIDX.[PREDECESSOR],PIDX.[AUSDAT] FROM @schema.PIDX" & vbCrLf
-        cmd.CommandText &= "INNER JOIN (SELECT * FROM @schema.SEC_ASSIGN AS SEC WHERE XID=" & SEC_XID.UserProfile & ") AS SEC ON Lower(PIDX.UID)=SEC.ID1" & vbCrLf
+        cmd.CommandText &= "INNER JOIN (SELECT * FROM @schema.SEC_ASSIGN AS SEC WHERE XID=" & SecAssignEnum.TemplateUid_Appspace & ") AS SEC ON Lower(PIDX.UID)=SEC.ID1" & vbCrLf
         cmd.CommandText &= "WHERE HID like '@%' AND INTEND=0 AND SEC.ID2='" & appSpaceUid.ToString & "'"
         cmd.CommandText &= "ORDER BY PIDX.NAME"
         cmd.CommandText = PrepareSql(cmd.CommandText)

@@ -6,7 +6,7 @@ Imports System.Windows.Forms
 Public Class FExtendedFileCopy
     Inherits Form
 
-    Private m_ExtendedFileCopy As New ExtendedFileCopy()
+    Private m_ExtendedFileCopy As New ISH.ExtendedFileCopy()
     Private m_Folder As New TextBox With {.Dock = DockStyle.Fill}
 
     Public Sub New()
@@ -32,7 +32,7 @@ Public Class FExtendedFileCopy
     ''' <summary>
     ''' Holds the chosen folder as ZielOrdner once the dialog is confirmed.
     ''' </summary>
-    Public ReadOnly Property ExtendedFileCopy As ExtendedFileCopy
+    Public ReadOnly Property ExtendedFileCopy As ISH.ExtendedFileCopy
         Get
             Return m_ExtendedFileCopy
         End Get

@@ -178,12 +178,12 @@ Public Class InventarEntry
 
         Dim mgr As InsertUpateManager = New InsertUpateManager(ds, "ish_torranor.pidx_assigns")
         Dim irmode = InsertUpateManager.Mode.Insert
-        If IsSomething(assignedRoom) Then irmode = InsertUpateManager.Mode.Update
+        If FMCommon.IsSomething(assignedRoom) Then irmode = InsertUpateManager.Mode.Update
         ' xid and id1 identify the link row, and id2 holds the room.
         mgr.AddConditionalParameter("xid", HID_TO_ROOM_XID, irmode)
         mgr.AddConditionalParameter("id1", Me.HID, irmode)
         mgr.AddDataParameter("id2", rkvid)
-        mgr.PerformMode(irmode)
+        mgr.PerformMode(irmode, False, 0)
     End Sub
 
     ''' <summary>
@@ -251,7 +251,7 @@ Public Class InventarEntry
         ' and the ot_inventar row is not written.
         Me.PIDXEntry.WriteToDB(ds, mode)
 
-        mgr.PerformMode(mode)
+        mgr.PerformMode(mode, False, 0)
     End Sub
 
     Private Property PIDXEntry As PIDXEntry

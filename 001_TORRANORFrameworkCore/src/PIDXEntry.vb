@@ -69,7 +69,7 @@ Public Class PIDXEntry
        ''' HIDTypeId and Intend are stored as Short, so values outside -32768 to 32767 throw
        ''' OverflowException.
        ''' </summary>
-       Public Sub New(GUID As String, HID As String, HIDTypeId As Integer, TypeUid As Guid, Name As String, NameWE As String, ChildCount As Integer, State As PIDXEntryState, Intend As Integer, Parent As PIDXEntry)
+       Public Sub New(GUID As String, HID As String, HIDTypeId As Integer, TypeUid As Guid, Name As String, NameWE As String, Optional ChildCount As Integer = 0, Optional State As PIDXEntryState = PIDXEntryState.None, Optional Intend As Integer = 0, Optional Parent As PIDXEntry = Nothing)
            Newinternal(GUID, HID, HIDTypeId, TypeUid, Name, NameWE, ChildCount, State, Intend, Parent)
        End Sub
 

@@ -18,7 +18,7 @@ Public Class TORRANORImageAssign
     ''' <summary>
     ''' The container is used in the Image getter, so it must not be Nothing.
     ''' </summary>
-    Public Sub New(infrastructureContainer As InfrastructureContainer, id As Guid, imageId As Guid, xKey As String, xId As String, imageState As String, assignedSize As Size?)
+    Public Sub New(infrastructureContainer As InfrastructureContainer, id As Guid, imageId As Guid, xKey As String, xId As String, imageState As String, Optional assignedSize As Size? = Nothing)
         m_Id = id
         m_ImageId = imageId
         m_XKey = xKey

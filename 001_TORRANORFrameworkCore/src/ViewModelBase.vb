@@ -92,10 +92,22 @@ Public MustInherit Class ViewModelBase
     End Sub
 
 
-    Public Overridable ReadOnly Property Region As IRegion
+    ''' <summary>
+    ''' Set by the region manager when the view is added; the region's context is followed from
+    ''' then on.
+    ''' </summary>
+    Public Overridable Property Region As IRegion
         Get
             Return Me.m_Region
         End Get
+        Set(value As IRegion)
+            If m_Region IsNot Nothing Then RemoveHandler m_Region.PropertyChanged, AddressOf Region_PropertyChanged
+            m_Region = value
+            If m_Region IsNot Nothing Then
+                AddHandler m_Region.PropertyChanged, AddressOf Region_PropertyChanged
+                Region_PropertyChanged(m_Region, New PropertyChangedEventArgs("Context"))
+            End If
+        End Set
     End Property
 
 

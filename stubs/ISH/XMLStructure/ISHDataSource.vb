@@ -148,7 +148,7 @@ Namespace ISH.XMLStructure
 
         Private Function CreateCommand(sql As String, timeOut As Integer, params As DbParameter()) As SqliteCommand
             Dim cmd = DirectCast(Connection, SqliteConnection).CreateCommand()
-            cmd.CommandText = sql
+            cmd.CommandText = ToSqliteDialect(sql)
             cmd.CommandTimeout = timeOut
             cmd.Transaction = m_Transaction
             If params IsNot Nothing Then

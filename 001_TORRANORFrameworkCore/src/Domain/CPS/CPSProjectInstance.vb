@@ -138,7 +138,7 @@ Namespace Domain.CPS
 
                 Select Case Me.ElementType
 
-                    Case Domain.CPS.ElementType.MidType, Domain.CPS.ElementType.LowType
+                    Case Domain.CPS.ElementType.Element
                         ' Needs m_AppSpace, which only the constructor taking appSpace sets.
                         ' m_TypeUID must also be a key in ObjectTypes.
                         Dim elementObjectType As ObjectType = m_AppSpace.ObjectTypes(m_TypeUID)
@@ -210,7 +210,7 @@ Namespace Domain.CPS
                 If m_Children.Count > 0 Then
                     ' Only the first child's type is checked. When it is MidType, every child is
                     ' returned sorted by Name.
-                    If CType(m_Children.Item(0), ElementNode).ElementType = Domain.CPS.ElementType.MidType Then
+                    If CType(m_Children.Item(0), ElementNode).ElementType = Domain.CPS.ElementType.Element Then
                         ' The sorted result is a new list, so adding to it does not change the
                         ' node; use AddChild.
                         Return (From tChild In m_Children Order By tChild.Name).ToList

@@ -8,6 +8,7 @@ Imports System.Windows.Media
 
 Namespace ModuleLayers.CPS
 Public Class DBLayerCPS
+    Inherits Data
     Public Const ElementPrefix As String = "VERKAB-"
     Public Const ElementTypeID As Integer = 22000
     Public Const Standard_Zuweisung_Interface_Name As String = "Standardverbindung"
