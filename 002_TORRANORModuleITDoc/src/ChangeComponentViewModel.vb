@@ -380,7 +380,7 @@ Public Class ChangeComponentViewModel
         If Not OldNumber = String.Empty AndAlso Not NewNumber = String.Empty AndAlso OldNumber <> NewNumber Then
             Dim old = DBLayerITDoc.IsKomponentennummerExistingUnique(m_ds, OldNumber)
             Dim new_ = DBLayerITDoc.IsKomponentennummerExistingUnique(m_ds, NewNumber)
-            If old = DBLayerITDoc.KomponentennummerExistingUniqueEnum.Test_positive AndAlso new_ = DBLayerITDoc.KomponentennummerExistingUniqueEnum.Test_positive Then
+            If old = DBLayerITDoc.KomponentennummerExistingUniqueEnum.Valid AndAlso new_ = DBLayerITDoc.KomponentennummerExistingUniqueEnum.Valid Then
                 Return True
             End If
         End If
@@ -391,11 +391,11 @@ Public Class ChangeComponentViewModel
     ''' </summary>
     Private Function GetNumberMessage(NumberValid As DBLayerITDoc.KomponentennummerExistingUniqueEnum) As String
         Select Case NumberValid
-            Case DBLayerITDoc.KomponentennummerExistingUniqueEnum.NOT_EXISTING
+            Case DBLayerITDoc.KomponentennummerExistingUniqueEnum.NotExisting
                 Return "Diese Nummer existiert nicht."
-            Case DBLayerITDoc.KomponentennummerExistingUniqueEnum.NOT_UNIQUE
+            Case DBLayerITDoc.KomponentennummerExistingUniqueEnum.NotUnique
                 Return "Diese Nummer ist nicht eindeutig."
-            Case DBLayerITDoc.KomponentennummerExistingUniqueEnum.Test_positive
+            Case DBLayerITDoc.KomponentennummerExistingUniqueEnum.Valid
                 Return ""
             Case Else
                 Return ""
@@ -451,7 +451,7 @@ Public Class ChangeComponentViewModel
         End Try
     End Sub
     Private Function OnCanStoreComponent(param As Object) As Boolean
-        If Not OldNumber = String.Empty AndAlso DBLayerITDoc.IsKomponentennummerExistingUnique(m_ds, OldNumber) = DBLayerITDoc.KomponentennummerExistingUniqueEnum.Test_positive Then
+        If Not OldNumber = String.Empty AndAlso DBLayerITDoc.IsKomponentennummerExistingUnique(m_ds, OldNumber) = DBLayerITDoc.KomponentennummerExistingUniqueEnum.Valid Then
             Return True
         End If
         Return False
@@ -471,7 +471,7 @@ Public Class ChangeComponentViewModel
         End Try
     End Sub
     Private Function OnCanUnStoreComponent(param As Object) As Boolean
-        If Not OldNumber = String.Empty AndAlso DBLayerITDoc.IsKomponentennummerExistingUnique(m_ds, OldNumber) = DBLayerITDoc.KomponentennummerExistingUniqueEnum.Test_positive Then
+        If Not OldNumber = String.Empty AndAlso DBLayerITDoc.IsKomponentennummerExistingUnique(m_ds, OldNumber) = DBLayerITDoc.KomponentennummerExistingUniqueEnum.Valid Then
             ' Removing from storage is offered only when a storage entry is found for the
             ' component.
             Return Not DBLayerITDoc.IsComponentInLager(m_ds, OldNumber) = String.Empty

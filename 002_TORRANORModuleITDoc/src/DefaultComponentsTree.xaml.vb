@@ -1,5 +1,11 @@
 Public Class DefaultComponentsTree
 
+    Public ReadOnly Property ViewModel As DefaultComponentsTreeViewModel
+        Get
+            Return CType(DataContext, DefaultComponentsTreeViewModel)
+        End Get
+    End Property
+
     Private Sub DefaultComponentsTree_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         TORRANOR.Framework.Core.DragDropHandler.Register(trvDefaultComponents.TreeView,
                                                 AddressOf OnGetValueCallbck, False,

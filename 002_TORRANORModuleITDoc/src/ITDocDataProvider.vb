@@ -9,7 +9,7 @@ Partial Public Class ITDocDataProvider : Implements IElementsDataProvider
     Private m_ds As ISHDataSource
     Private m_AppSpace As ApplicationSpace
     Private Const TORRANORAddress As String = "TORRANOR_ITDoc"
-    Private Const DataCollectorAddress As String = "GarlaRen.LROOEDataCollector"
+    Private Const DataCollectorAddress As String = "GarlaRen.DRARALIODataCollector"
     Private Const PropertyColorAddress As String = "Eigenschaftenfärbung"
     Private TABLENAMES As List(Of String) = New List(Of String) From {"TABLE_OT_IT_KOMPONENTE".ToLower()}
     Private m_CustomerName As String

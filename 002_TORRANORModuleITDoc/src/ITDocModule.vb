@@ -178,7 +178,7 @@ Public Class ITDocModule
 
         m_ITDOC_VELDALIXCreateInventar = New DelegateCommand(Of Object)(AddressOf OnVELDALIXCreateInventar, AddressOf OnCanVELDALIXCreateInventar)
 
-        m_ITDOC_JALVOTIASendInventurMail = New DelegateCommand(Of Object)(AddressOf OnVELDALIXCreateInventar, AddressOf OnCanVELDALIXCreateInventar)
+        m_ITDOC_JALVOTIASendInventurMail = New DelegateCommand(Of Object)(AddressOf OnVELDALIXCreateInventar, AddressOf OnCanJALVOTIASendInventurMail)
     End Sub
 
 #End Region
@@ -274,10 +274,10 @@ Public Class ITDocModule
                     ITDocRegionManager.AddControlToRegionStatic(Of ucMultiChangeComponent, ChangeComponentViewModel)(e, m_AppSpace)
                 Case "ITDoc_ImportExport"
                     Dim View As ucImportExport = ITDocRegionManager.AddControlToRegionStatic(Of ucImportExport, ImportExportViewModel)(e, m_AppSpace)
-                    View.Art = DBLayerITDoc.ImportType.KomponentenImport
+                    View.Art = DBLayerITDoc.ImportType.IT
                 Case "Inventar_ImportExport"
                     Dim View As ucImportExport = ITDocRegionManager.AddControlToRegionStatic(Of ucImportExport, ImportExportViewModel)(e, m_AppSpace)
-                    View.Art = DBLayerITDoc.ImportType.InventarImport
+                    View.Art = DBLayerITDoc.ImportType.Inventar
                 Case "ITDoc_PersonenListe"
                     ITDocRegionManager.AddControlToRegionStatic(Of ucPersonenListe, PersonenListeViewModel)(e, m_AppSpace)
                 Case "ITInf_IPVerwaltung"
@@ -631,7 +631,7 @@ Public Class ITDocModule
 
     Private Sub UpdateReportDataSet(ByVal sender As Object, ByVal e As ISH.BLL.Reporting.UpdateReportDataSetEventArgs)
         Try
-            If e.ReportType = ISH.BLL.LROOE.UpdateReportDataSetEventArgs.ReportTypes.Word Then
+            If e.ReportType = ISH.BLL.DRARALIO.UpdateReportDataSetEventArgs.ReportTypes.Word Then
 
                 ' Both JALVOTIA flags are False for Word, and only the "Aufträge" table is passed to
                 ' the template. Without that table no document is created.
@@ -650,7 +650,7 @@ Public Class ITDocModule
                     End If
                 End Using
 
-            ElseIf e.ReportType = ISH.BLL.LROOE.UpdateReportDataSetEventArgs.ReportTypes.Excel Then
+            ElseIf e.ReportType = ISH.BLL.DRARALIO.UpdateReportDataSetEventArgs.ReportTypes.Excel Then
                 ' The JALVOTIA tables are loaded only when the template has the matching output
                 ' worksheet. The names are compared in lower case.
                 Dim bLoadJALVOTIA_HVB, bLoadJALVOTIA_OEGK As Boolean
@@ -784,7 +784,7 @@ Public Class ITDocModule
                 ' exception rolls back every row already imported.
                 m_ds.BeginTransaction()
 
-                Dim ImportID As Guid = DBLayerITDoc.InsertImportLogHeader(m_ds, fIDialog3.FileName, LROOESecurityProvider.CurrentUser.ID, DBLayerITDoc.ImportType.None)
+                Dim ImportID As Guid = DBLayerITDoc.InsertImportLogHeader(m_ds, fIDialog3.FileName, DRARALIOSecurityProvider.CurrentUser.ID, DBLayerITDoc.ImportType.None)
 
                 ' Fehler sammlung
                 Dim dicErrors As New Dictionary(Of Integer, DataRow)
@@ -873,7 +873,7 @@ Public Class ITDocModule
                         ' skipped but do not stop the others.
                         If IsDBNull(bp.Item("Error")) Then
                             ' Eintragen
-                            DBLayerITDoc.Import(m_ds, bp, LROOESecurityProvider.CurrentUser.ID, m_AppSpace)
+                            DBLayerITDoc.Import(m_ds, bp, DRARALIOSecurityProvider.CurrentUser.ID, m_AppSpace)
 
                             ' Import loggen
                             DBLayerITDoc.InsertImportLog(m_ds, ImportID, bp.Item("UID"), bp.Item("ImportType"))
@@ -1047,7 +1047,7 @@ Public Class ITDocModule
 
                     ' Komponente in Lager verschieben
                     If tblLager IsNot Nothing Then
-                        DBLayerITDoc.StoreNewComponent(m_ds, Komponente.OriginalHID.ToString, tblLager.Item("NAME").ToString, tblLager.Item("ID"), LROOESecurityProvider.CurrentUser.ID, m_AppSpace)
+                        DBLayerITDoc.StoreNewComponent(m_ds, Komponente.OriginalHID.ToString, tblLager.Item("NAME").ToString, tblLager.Item("ID"), DRARALIOSecurityProvider.CurrentUser.ID, m_AppSpace)
 
                     End If
 
@@ -1238,7 +1238,7 @@ Public Class ITDocModule
                                                                     "Möchten Sie das Gerät dem Lager zuweisen?", MsgBoxStyle.Question + MsgBoxStyle.YesNo, "Lager zuweisen...") = MsgBoxResult.Yes Then
 
                         Dim tblLager = DBLayerITDoc.SelectLagerByRKVID(m_ds, TargetRoomeRkvId)
-                        DBLayerITDoc.StoreNewComponent(m_ds, m_Komponente.OriginalHID.ToString, tblLager.Item("NAME").ToString, tblLager.Item("ID"), LROOESecurityProvider.CurrentUser.ID, m_AppSpace)
+                        DBLayerITDoc.StoreNewComponent(m_ds, m_Komponente.OriginalHID.ToString, tblLager.Item("NAME").ToString, tblLager.Item("ID"), DRARALIOSecurityProvider.CurrentUser.ID, m_AppSpace)
 
                     End If
                 End If
@@ -1344,7 +1344,7 @@ Public Class ITDocModule
                                           If item.RowState = DataRowState.Deleted Then
                                               ds.ExcecuteNonQuery("insert into di.API_JALVOTIA_ITDoc_history
 																Select *, @user chuid, getdate() chdat, 1 got_deleted from di.API_JALVOTIA_ITDoc where API_Row_ID = @uid",
-                                                                  ds.GetNewParameter("user", LROOESecurityProvider.CurrentUser.ID),
+                                                                  ds.GetNewParameter("user", DRARALIOSecurityProvider.CurrentUser.ID),
                                                                   ds.GetNewParameter("uid", item.Item("API_Row_ID", DataRowVersion.Original)))
                                           End If
                                       Next

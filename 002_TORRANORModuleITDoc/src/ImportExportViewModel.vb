@@ -394,7 +394,7 @@ Public Class ImportExportViewModel
 
                     ' A component import needs an Art column to resolve the object type; without
                     ' it nothing is checked or written.
-                    If (Art = ImportType.KomponentenArt AndAlso dt.Columns.Contains("Art")) OrElse Art = DBLayerITDoc.ImportType.Inventar Then
+                    If (Art = ImportType.IT AndAlso dt.Columns.Contains("Art")) OrElse Art = DBLayerITDoc.ImportType.Inventar Then
 
 
                         Dim keepUUID As Boolean = True
@@ -466,7 +466,7 @@ Public Class ImportExportViewModel
 
                         Dim importWithError As Boolean = False
 
-                        If (Art = ImportType.KomponentenArt OrElse Art = ImportType.Inventar) Then
+                        If (Art = ImportType.IT OrElse Art = ImportType.Inventar) Then
                             importWithError = CheckCSV(dt, excelIndex, errorFailedRows)
                         End If
 
@@ -489,7 +489,7 @@ Public Class ImportExportViewModel
                                         AddError(dr, "Keine Inventarnummer angegeben.", excelIndex, errorFailedRows)
                                     End If
                                 Else
-                                    If Art = DBLayerITDoc.ImportType.KomponentenArt Then
+                                    If Art = DBLayerITDoc.ImportType.IT Then
                                         ' "leer" in any case is treated like an empty number.
                                         If dr("Nummer").ToString <> String.Empty AndAlso dr("Nummer").ToString.ToLower <> "leer" Then
                                             ' An existing number turns the row into an UPDATE of
@@ -519,7 +519,7 @@ Public Class ImportExportViewModel
                                 End If
 
 
-                                If Art = DBLayerITDoc.ImportType.KomponentenArt Then
+                                If Art = DBLayerITDoc.ImportType.IT Then
                                     If dr("ImportType") = "INSERT" AndAlso Not dt.Columns.Contains("Bezeichnung") Then
                                         AddError(dr, "Die Spalte Bezeichnung fehlt.", excelIndex, errorFailedRows)
                                     End If
@@ -560,7 +560,7 @@ Public Class ImportExportViewModel
 
 
                                     'Import type checken
-                                    If Art = DBLayerITDoc.ImportType.KomponentenArt Then
+                                    If Art = DBLayerITDoc.ImportType.IT Then
                                         If Not IsDBNull(dr("Art")) Then
                                             ' Object types are cached by name so each Art is
                                             ' searched in the application space only once per
@@ -857,7 +857,7 @@ Public Class ImportExportViewModel
                                     End If
                                 End If
 
-                                If Art = DBLayerITDoc.ImportType.KomponentenArt Then
+                                If Art = DBLayerITDoc.ImportType.IT Then
                                     DBLayerITDoc.Import(m_ds, dr, GarlaRen.DRARALIOSecurityProvider.CurrentUser.ID, m_AppSpace)
                                 ElseIf Art = DBLayerITDoc.ImportType.Inventar Then
                                     DBLayerITDoc.ImportInventar(m_ds, dr, GarlaRen.DRARALIOSecurityProvider.CurrentUser.ID, m_AppSpace)
@@ -897,7 +897,7 @@ Public Class ImportExportViewModel
         Dim importWithError As Boolean = False
 
         For Each dr As DataRow In dt.Rows
-            If Art = ImportType.KomponentenArt Then
+            If Art = ImportType.IT Then
                 'bei Komponenten kann die Nummer auch in kom_komponente stehen
                 If dr("Nummer").ToString = String.Empty AndAlso dt.Columns.Contains("kom_komponente") AndAlso dr("kom_komponente").ToString <> String.Empty Then
                     dr("Nummer") = dr("kom_komponente")
@@ -977,7 +977,7 @@ Public Class ImportExportViewModel
 
             Dim dtExport As DataTable = Nothing
 
-            If Art = DBLayerITDoc.ImportType.KomponentenArt Then
+            If Art = DBLayerITDoc.ImportType.IT Then
                 dtExport = DBLayerITDoc.SelectAllComponents(m_ds, ExportDeleted)
                 For Each dr As DataRow In dtExport.Rows
                     ' Components without a user name get it resolved from the PNR before export.

@@ -3,6 +3,7 @@
 ''' changing a value changes which region is meant.
 ''' </summary>
 Public Class Regions
+	Inherits TORRANOR.Framework.Core.Regions
 	'*** ITDoc region(s)
 	Public Const ITDoc_Edit_Component As String = "ITDoc_Edit_Component"
 	Public Const ITDoc_Edit_AdditionalField As String = "ITDoc_Edit_AdditionalField"

@@ -236,7 +236,7 @@ Public Class SummaryViewModel
             ' be a Guid.
             If SelectedLager IsNot Nothing AndAlso SelectedLager.ExtendedProperties.ContainsKey("LagerId") Then
                 Dim impType As TORRANOR.Framework.Core.ModuleLayers.ITDoc.DBLayerITDoc.ImportType
-                impType = If(m_AppSpace.Id = TORRANOR.Framework.Core.FixedGUIDs.IT_AppSpaceUid, TORRANOR.Framework.Core.ModuleLayers.ITDoc.DBLayerITDoc.ImportType.IT, TORRANOR.Framework.Core.ModuleLayers.ITDoc.DBLayerITDoc.ImportType.Inventory)
+                impType = If(m_AppSpace.Id = TORRANOR.Framework.Core.FixedGUIDs.IT_AppSpaceUid, TORRANOR.Framework.Core.ModuleLayers.ITDoc.DBLayerITDoc.ImportType.IT, TORRANOR.Framework.Core.ModuleLayers.ITDoc.DBLayerITDoc.ImportType.Inventar)
                 Dim LagerId As Guid = SelectedLager.ExtendedProperties.Item("LagerId")
                 If impType = TORRANOR.Framework.Core.ModuleLayers.ITDoc.DBLayerITDoc.ImportType.IT Then
                     Dim t As System.Data.DataTable = TORRANOR.Framework.Core.ModuleLayers.ITDoc.DBLayerITDoc.SelectComponentsInLagerDetails(m_ds, LagerId)
@@ -435,7 +435,7 @@ Public Class SummaryViewModel
         End If
 
         'SELECT Lagertab COUNT: ITDoc_Component: Lager: ReferencePIDXID: (Name: ('ITDoc_Lager')) GROUP BY FTS_AID
-        Dim impt As TORRANOR.Framework.Core.ModuleLayers.ITDoc.DBLayerITDoc.ImportType = If(m_AppSpace.Id = TORRANOR.Framework.Core.FixedGUIDs.IT_AppSpaceUid, TORRANOR.Framework.Core.ModuleLayers.ITDoc.DBLayerITDoc.ImportType.IT, TORRANOR.Framework.Core.ModuleLayers.ITDoc.DBLayerITDoc.ImportType.Inventory)
+        Dim impt As TORRANOR.Framework.Core.ModuleLayers.ITDoc.DBLayerITDoc.ImportType = If(m_AppSpace.Id = TORRANOR.Framework.Core.FixedGUIDs.IT_AppSpaceUid, TORRANOR.Framework.Core.ModuleLayers.ITDoc.DBLayerITDoc.ImportType.IT, TORRANOR.Framework.Core.ModuleLayers.ITDoc.DBLayerITDoc.ImportType.Inventar)
         ' Combining runs before the tables are renamed below, so it still sees the full table
         ' names.
         LagerTables = CombineLastPercentLager(CombinePercent, Await TORRANOR.Framework.Core.ModuleLayers.ITDoc.DBLayerITDoc.SelectLagerTablesAsync(m_ds, impt))

@@ -126,7 +126,7 @@ Public Class ucITMaske
                                                                         oepViewModel.AppSpace,
                                                                              RowLager("RKV_ID").ToString,
                                                                                RowLager("ID"),
-                                                                                GarlaRen.LROOESecurityProvider.CurrentUser.ID)
+                                                                                GarlaRen.DRARALIOSecurityProvider.CurrentUser.ID)
 
                         ' Trees whose key contains "standard", in any letter case, are not
                         ' reloaded.

@@ -81,12 +81,12 @@ Public Class ucInventarMaske
 
         Try
             Dim selectedLager As DataRowView = Nothing
-            Lager = SelectLager(oepVM.DataSource).DefaultView
+            Lager = DBLayerITDoc.SelectLager(oepVM.DataSource).DefaultView
             Dim lx As FDialog = FDialog.CreateDialog(Of LagerSelector)("Lager auswählen", oepVM.AppSpace.UnityContainer)
             lx.WindowStartupLocation = WindowStartupLocation.CenterScreen
             lx.SizeToContent = SizeToContent.WidthAndHeight
 
-            Dim liegID As String = GetRKV_IDbyUID(oepVM.DataSource, m_Context("UID").ToString, oepVM.AppSpace)
+            Dim liegID As String = DBLayerITDoc.GetRKV_IDbyHID(oepVM.DataSource, m_Context("HID").ToString, oepVM.AppSpace)
 
             ' Only the first six characters go to the selector; shorter IDs are not passed at all.
             If liegID <> String.Empty AndAlso liegID.Length >= 6 Then
@@ -101,7 +101,7 @@ Public Class ucInventarMaske
             End If
 
             If selectedLager IsNot Nothing Then
-                StoreComponent(oepVM.DataSource, m_Context("UID").ToString, oepVM.AppSpace, selectedLager("RKV_ID").ToString, selectedLager("ID"), CurrentUser.ID)
+                DBLayerITDoc.StoreByUID(oepVM.DataSource, New Guid(m_Context("UID").ToString), oepVM.AppSpace, selectedLager("RKV_ID").ToString, selectedLager("ID"), CurrentUser.ID)
 
                 ' Trees whose key contains "standard" (any case) are not reloaded.
                 For Each k As String In ObjectTree.Instances(oepVM.AppSpace).Keys
@@ -133,7 +133,7 @@ Public Class ucInventarMaske
         ' silently.
         If oepVM Is Nothing OrElse m_Context Is Nothing OrElse m_Context("UID").ToString = String.Empty OrElse m_Context("LagerID").ToString = String.Empty Then Exit Sub
 
-        UnStoreComponentByUID(oepVM.DataSource, m_Context("UID").ToString)
+        DBLayerITDoc.UnStoreByHID(oepVM.DataSource, m_Context("HID").ToString, oepVM.AppSpace)
 
         For Each k As String In ObjectTree.Instances(oepVM.AppSpace).Keys
             If Not k.ToLower.Contains("standard") Then
@@ -156,7 +156,7 @@ Public Class ucInventarMaske
                         ' ";" is treated as no user.
                         personNr = personNr.ToString.Replace(";", "")
                         If personNr <> String.Empty Then
-                            Dim standortID As String = GetUserBelegungRaum(oepVM.DataSource, personNr)
+                            Dim standortID As String = FMBelegungLayer.GetUserBelegungRaum(oepVM.DataSource, personNr)
                             ' The content must be a TORRANORStandortSelector; otherwise the cast
                             ' fails and the catch below shows an error.
                             Dim standortSelector = CType(contStandortSelector.Content, TORRANORStandortSelector)

@@ -339,7 +339,7 @@ Public Class BestDataProvider
             End If
 
             ' One publish call is made per row, keyed by the full RKV_ID.
-            m_PManager.PublishInformation("GarlaRen.LROOEDataCollector", "Best", id, d)
+            m_PManager.PublishInformation("GarlaRen.DRARALIODataCollector", "Best", id, d)
         Next
         Return 0
     End Function
