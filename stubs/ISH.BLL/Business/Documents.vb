@@ -147,11 +147,26 @@ Namespace ISH.BLL.Documents
         Public Property DocumentName As String
         Public Property DocumentDescription As String
 
-        ''' <summary>The document the dialog describes.</summary>
-        Public ReadOnly Property Document As Document
+        Private m_Document As New Document
+
+        ''' <summary>The document the dialog describes: a given one is shown and changed.</summary>
+        Public Property Document As Document
             Get
-                Return New Document With {.SourceFile = DocumentFileName, .Name = DocumentName, .Bezeichnung = DocumentDescription, .Category = SelectedCategory, .Word = SelectedWord}
+                m_Document.SourceFile = DocumentFileName
+                m_Document.Name = DocumentName
+                m_Document.Bezeichnung = DocumentDescription
+                m_Document.Category = SelectedCategory
+                m_Document.Word = SelectedWord
+                Return m_Document
             End Get
+            Set(value As Document)
+                m_Document = value
+                DocumentFileName = value.DestFile
+                DocumentName = value.Name
+                DocumentDescription = value.Bezeichnung
+                SelectedCategory = value.Category
+                SelectedWord = value.Word
+            End Set
         End Property
 
     End Class

@@ -35,7 +35,7 @@ Namespace ISH.ISH2DEngine.ISHGraphObjects
         Public Property Selected As Boolean
         Public Property IsReadonly As Boolean
         Public Property ShowGripPoints As Boolean
-        Public Property MarkupElementId As Object
+        Public Property MarkupElementId As String
         Public Property Color As System.Drawing.Color
         Public Property ColorInt As Integer
 
