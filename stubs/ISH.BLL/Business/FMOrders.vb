@@ -59,21 +59,22 @@ Namespace ISH.BLL
 
     End Class
 
-    ''' <summary>A company's name for its id.</summary>
-    Public Class FirmaConverter
+    ''' <summary>A name for an id, looked up in the host's company tables.</summary>
+    Public MustInherit Class FirmaNameConverter
         Implements System.Windows.Data.IValueConverter
 
-        Private ReadOnly m_ds As ISHDataSource
+        Protected ReadOnly m_ds As ISHDataSource
 
-        Public Sub New(ds As ISHDataSource)
+        Protected Sub New(ds As ISHDataSource)
             m_ds = ds
         End Sub
 
+        ''' <summary>The name of the row with that id, or the empty string.</summary>
+        Protected MustOverride Function Lookup(id As Integer) As String
+
         Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements System.Windows.Data.IValueConverter.Convert
             Dim id As Integer
-            If Not Integer.TryParse(If(value, "").ToString, id) Then Return String.Empty
-            Dim row = FMFirmen.SelectFirma(m_ds, id)
-            Return If(row Is Nothing, String.Empty, row("FIRMA").ToString)
+            Return If(Integer.TryParse(If(value, "").ToString, id), Lookup(id), String.Empty)
         End Function
 
         Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements System.Windows.Data.IValueConverter.ConvertBack
@@ -82,25 +83,30 @@ Namespace ISH.BLL
 
     End Class
 
-    ''' <summary>A company contact's name for its id.</summary>
-    Public Class FirmaAnsprechpartnerConverter
-        Implements System.Windows.Data.IValueConverter
-
-        Private ReadOnly m_ds As ISHDataSource
+    ''' <summary>A company's name for its id.</summary>
+    Public Class FirmaConverter
+        Inherits FirmaNameConverter
 
         Public Sub New(ds As ISHDataSource)
-            m_ds = ds
+            MyBase.New(ds)
         End Sub
 
-        Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements System.Windows.Data.IValueConverter.Convert
-            Dim id As Integer
-            If Not Integer.TryParse(If(value, "").ToString, id) Then Return String.Empty
-            Dim row = FMFirmen.GetAnsprechpartnerByAnsprechpartnerID(m_ds, id)
-            Return If(row Is Nothing, String.Empty, row("ANSPRECHPERSON").ToString)
+        Protected Overrides Function Lookup(id As Integer) As String
+            Return If(FMFirmen.SelectFirma(m_ds, id)?("FIRMA").ToString, String.Empty)
         End Function
 
-        Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements System.Windows.Data.IValueConverter.ConvertBack
-            Throw New NotSupportedException
+    End Class
+
+    ''' <summary>A company contact's name for its id.</summary>
+    Public Class FirmaAnsprechpartnerConverter
+        Inherits FirmaNameConverter
+
+        Public Sub New(ds As ISHDataSource)
+            MyBase.New(ds)
+        End Sub
+
+        Protected Overrides Function Lookup(id As Integer) As String
+            Return If(FMFirmen.GetAnsprechpartnerByAnsprechpartnerID(m_ds, id)?("ANSPRECHPERSON").ToString, String.Empty)
         End Function
 
     End Class
