@@ -31,8 +31,9 @@ Namespace ISH.Wpf.Controls.VTreeView
         Private m_IsChecked As Boolean
         Private m_IsExpanded As Boolean
         Private m_IsSelected As Boolean
-        Private m_Visibility As Visibility = Visibility.Visible
-        Private m_CheckBoxVisibility As Visibility = Visibility.Collapsed
+        ' Kept as numbers, so that a node loads where WPF is missing (the tests under Mono).
+        Private m_Visibility As Integer = 0
+        Private m_CheckBoxVisibility As Integer = 2
 
         Public Overridable Property Name As String
             Get
@@ -104,7 +105,7 @@ Namespace ISH.Wpf.Controls.VTreeView
 
         Public Property CheckBoxVisibility As Visibility
             Get
-                Return m_CheckBoxVisibility
+                Return CType(m_CheckBoxVisibility, Visibility)
             End Get
             Set(value As Visibility)
                 m_CheckBoxVisibility = value
@@ -112,10 +113,17 @@ Namespace ISH.Wpf.Controls.VTreeView
             End Set
         End Property
 
+        ''' <summary>False when the node is hidden or collapsed.</summary>
+        Friend ReadOnly Property IsShown As Boolean
+            Get
+                Return m_Visibility = 0
+            End Get
+        End Property
+
         ''' <summary>A collapsed node and its subtree leave the visible rows.</summary>
         Public Property Visibility As Visibility
             Get
-                Return m_Visibility
+                Return CType(m_Visibility, Visibility)
             End Get
             Set(value As Visibility)
                 If m_Visibility = value Then Return
@@ -220,7 +228,7 @@ Namespace ISH.Wpf.Controls.VTreeView
         Private Function AddRows(node As TreeNode, level As Integer, position As Integer) As Integer
             node.TreeData = Me
             node.Level = level
-            If node.Visibility <> Visibility.Visible Then Return position
+            If Not node.IsShown Then Return position
             Insert(position, node)
             position += 1
             If node.IsExpanded AndAlso node.Children IsNot Nothing Then
