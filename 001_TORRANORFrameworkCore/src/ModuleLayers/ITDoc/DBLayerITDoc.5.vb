@@ -124,7 +124,7 @@ Partial Public Class DBLayerITDoc
 				' then exist as a column. The UID in the row is replaced by that element's GUID.
 				Dim Inventarnummer As String = dr("Nummer").ToString
 				hid = GetHIDFromInventarNummer(ds, Inventarnummer).ToString
-				dr("UID") = DataElements.SelectElement(ds, New Elements.HID(hid), "").GUID.ToString
+				dr("UID") = DataElements.SelectElement(ds, New HID(hid), "").GUID.ToString
 			End If
 
 		End If

@@ -1,7 +1,7 @@
 Imports System.Data.Common
 Imports ISH.XMLStructure
 Imports PMDataImport
-Imports TORRANOR.Framework.Core.ModuleLayers.ITDoc.FixedGUIDs
+Imports TORRANOR.Framework.Core.FixedGUIDs
 Imports TORRANOR.Framework.Core.ModuleLayers.ServiceNow
 Imports TORRANOR.Framework.Core.ModuleLayers.ITDoc.ZellRefAssign
 Imports RKVView.BLL

@@ -144,7 +144,7 @@ ORDER BY mgd.HID", whereRoot)
         sql = sql & "ORDER BY mgd.HID" & vbCrLf
 
         Return (From dr As DataRow In ds.RunQuery(PrepareSql(sql), ds.GetNewParameter("@roothid", rootHID)).Rows
-                Select dr("HID").ToString).ToList
+                Select HID = dr("HID").ToString).ToList
 
     End Function
 
