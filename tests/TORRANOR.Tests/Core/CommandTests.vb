@@ -1,0 +1,53 @@
+Imports Microsoft.Practices.Prism.Events
+Imports TORRANOR.Framework.Core
+Imports TORRANOR.Framework.Core.Events
+
+Namespace Core
+
+    ''' <summary>C2: a command's rights and vetoes, and the security scope of a HID.</summary>
+    Public Class CommandTests
+
+        <Fact>
+        Public Sub CanExecuteNeedsTheRightAndShowsAVeto()
+            Dim ds = TestData.Open()
+            Dim space = CoreData.GrantedSpace(ds)
+            Dim edit As New UICommand(CoreData.EditId, UICommand.Commands.EditCommand, "", "", space)
+            Dim delete As New UICommand(CoreData.DeleteId, UICommand.Commands.DeleteCommand, "", "", space)
+            Assert.True(edit.CanExecute(Nothing))
+            Assert.False(delete.CanExecute(Nothing))
+
+            Dim events As New EventAggregator
+            space.UnityContainer = New UnityContainer
+            space.UnityContainer.RegisterInstance(Of IEventAggregator)(events)
+            space.IsLoaded = True
+            events.GetEvent(Of CanCommandExecuteEvent).Subscribe(Sub(e)
+                                                                      e.CanExecute = False
+                                                                      e.Reasons.Add("Element ist gesperrt")
+                                                                  End Sub, True)
+
+            ' A veto keeps an allowed command enabled and says why it won't run; a denied one stays denied.
+            Assert.True(edit.CanExecute(Nothing))
+            Assert.Contains("Element ist gesperrt", edit.LastError)
+            Assert.False(delete.CanExecute(Nothing))
+            Assert.Equal(String.Empty, delete.LastError)
+        End Sub
+
+        <Fact>
+        Public Sub HidScopeGrantsTheSubtreeButNotTheExcluded()
+            Dim ds = TestData.Open()
+            CoreData.AddSecAssign(ds, SecTreeAssignment.TreeScope.Subtree, CoreData.GroupId.ToString, "A-1")
+            CoreData.AddSecAssign(ds, SecTreeAssignment.TreeScope.Exclude, CoreData.GroupId.ToString, "A-1-9")
+            Dim security = CoreData.GrantedSpace(ds).SecurityProvider
+
+            Assert.True(security.IsCommandAviable(CoreData.EditId))
+            Assert.True(security.IsCommandAviable(CoreData.EditId, "A-1-2"))
+            Assert.False(security.IsCommandAviable(CoreData.EditId, "B-1"))
+            Assert.False(security.IsCommandAviable(CoreData.EditId, "A-1-9-1"))
+            Assert.False(security.IsCommandAviable(CoreData.DeleteId, "A-1-2"))
+            Assert.True(security.IsHidAssigned("A-1"))
+            Assert.False(security.IsHidAssigned("A-10"))
+        End Sub
+
+    End Class
+
+End Namespace
