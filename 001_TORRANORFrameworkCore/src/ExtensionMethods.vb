@@ -24,4 +24,12 @@ Module ExtensionMethods
         Return result
     End Function
 
+    ''' <summary>
+    ''' The entries with a value, as "key: value" joined by ", ".
+    ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
+    Public Function ToStringWithoutEmptyValues(values As Dictionary(Of String, String)) As String
+        Return String.Join(", ", values.Where(Function(pair) Not String.IsNullOrEmpty(pair.Value)).Select(Function(pair) pair.Key & ": " & pair.Value))
+    End Function
+
 End Module

@@ -18,7 +18,7 @@ Public Class WICommonEntry
     Public Property Kostenstelle As String
     Public Property Pruefnummer As String
     Public Property Inventarnummer As String
-    Private SourceDataRow As Data.DataRow
+    Private SourceDataRow As System.Data.DataRow
     Private ds As ISHDataSource
 #Disable Warning BC42105 ' Function hat für den Rückgabewert nicht immer einen Wert
     ''' <summary>
@@ -59,13 +59,13 @@ Public Class WICommonEntry
     ''' </summary>
     Public Shared Function Load(ds As ISHDataSource, hid As HID)
         Dim sql As String = "select * from ish_torranor.ot_wi_common where hid = @hid"
-        Dim dt As Data.DataTable = ds.RunQuery(sql, {ds.GetNewParameter("hid", hid.ToString)})
+        Dim dt As System.Data.DataTable = ds.RunQuery(sql, {ds.GetNewParameter("hid", hid.ToString)})
 
         If dt.Rows.Count < 1 Then
             Throw New ArgumentException(String.Format("Zur HID '{0}' wurde kein OTWICOMMON-Eintrag gefunden.", hid))
         End If
 
-        Dim dr As Data.DataRow = dt.Rows(0)
+        Dim dr As System.Data.DataRow = dt.Rows(0)
 #Disable Warning BC42017 ' Die Konvertierung von "'Object'" in "'String'" kann zur Laufzeit fehlschlagen.
         Dim wi As New WICommonEntry With {.HID = New HID(CType(dr("hid"), String))}
 #Enable Warning BC42017 ' Die Konvertierung von "'Object'" in "'String'" kann zur Laufzeit fehlschlagen.

@@ -9,7 +9,7 @@ Namespace ModuleLayers.RKVI
     ''' </summary>
 
     Public Class DBLayerRKVI
-        Inherits TORRANOR.Framework.Core.ModuleLayers.Data
+        Inherits Data
 
         ''' <summary>
         ''' Values for the ROWCOLOR column of the comparison queries: Changed for matched pairs,
