@@ -120,7 +120,7 @@ Public Class AssignedElementInfoBox
                             If elements.Rows.Count > 0 Then
                                 Dim prm(1) As System.Data.Common.DbParameter
                                 prm(0) = m_ds.GetNewParameter("@id1", m_SelectedElement.HID.ToString)
-                                prm(1) = m_ds.GetNewParameter("@id2", elements(0)("ID2"))
+                                prm(1) = m_ds.GetNewParameter("@id2", elements.Rows(0)("ID2"))
                                 ' InfoQuery receives @id1 as the selected element's HID and @id2
                                 ' as the first assignment's ID2.
                                 Dim info As String = m_ds.GetValue(a_InfoQuery, prm)

@@ -176,7 +176,7 @@ Public Class DBLayerSchilder
         ' The running number within a year is the highest NUMMER of non-deleted invoices plus 1.
         ' With numbers 1 to 4 it gives 5, and the first invoice of a year gets 1. Numbers of
         ' cancelled invoices do not count.
-        Return ds.RunQuery(Data.PrepareSql("SELECT isnull(MAX(nummer),0) + 1 FROM @schema.OT_HW_RECHNUNGEN where JAHR = " & year & " AND ISNULL(ISDELETED,0) = 0"))(0)(0)
+        Return ds.RunQuery(Data.PrepareSql("SELECT isnull(MAX(nummer),0) + 1 FROM @schema.OT_HW_RECHNUNGEN where JAHR = " & year & " AND ISNULL(ISDELETED,0) = 0")).Rows(0)(0)
     End Function
     ''' <summary>
     ''' Signs of one type still to bill for a year. A sign needs a non-empty tenant, a billable

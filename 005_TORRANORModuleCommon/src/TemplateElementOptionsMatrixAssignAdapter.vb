@@ -256,8 +256,8 @@ order by HID", whereCondition.Substring(4))
 
         ' The procedure gets DBNull for the assignment UID and may return one through this
         ' parameter.
-        params(0).Direction = Data.ParameterDirection.InputOutput
-        params(0).DbType = Data.DbType.Guid
+        params(0).Direction = System.Data.ParameterDirection.InputOutput
+        params(0).DbType = System.Data.DbType.Guid
 
         m_ds.ExcecuteProcedure("ish_torranor.spInsertUpdateMatrixData", params.ToArray)
 
