@@ -35,8 +35,8 @@ Public Class ADEFieldTriggerAssignViewModel
 	Private m_CommandAssignExistingDoc As Microsoft.Practices.Prism.Commands.DelegateCommand(Of Object)
 	Private m_CommandSave As Microsoft.Practices.Prism.Commands.DelegateCommand(Of Object)
 
-	Private m_SecPolicy As DRARALIOSecurityPolicy = DRARALIOSecurityProvider.GetInheritedSecPolicy(ProvidedName & "_TORRANOR")
-	Private m_SecPolicyShowVersicherung As DRARALIOSecurityPolicy = DRARALIOSecurityProvider.GetInheritedSecPolicy(ProvidedNameShowVersicherung & "_TORRANOR")
+	Private m_SecPolicy As Secure.Interface.ISecurityPolicy = DRARALIOSecurityProvider.GetInheritedSecPolicy(ProvidedName & "_TORRANOR")
+	Private m_SecPolicyShowVersicherung As Secure.Interface.ISecurityPolicy = DRARALIOSecurityProvider.GetInheritedSecPolicy(ProvidedNameShowVersicherung & "_TORRANOR")
 
 	Private m_IsDirty As Boolean
 #End Region

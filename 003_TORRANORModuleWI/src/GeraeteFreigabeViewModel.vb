@@ -79,7 +79,7 @@ Public Class GeraeteFreigabeViewModel
 				Case "TORRANOR_Object_View", "TORRANOR_Object_Edit"
 					Dim GUID As String = CType(e.Param, SingleEntryCommandParameter).GUID
 					m_SelectedElement = DataElements.SelectElement(m_ds, GUID, "")
-					Dim dt As ObjectTypeDefData = m_AppSpace.ObjectTypes(m_SelectedElement.TypeId)
+					Dim dt As ObjectType = m_AppSpace.ObjectTypes(m_SelectedElement.TypeId)
 					If m_SelectedElement.TypeId = FixedGUIDs.IGP_Hausgeraet OrElse _
 			m_SelectedElement.TypeId = FixedGUIDs.IGP_Internes_Geraet Then
 						m_ElementRow = DataElements.SelectFullElement(m_ds, m_SelectedElement)

@@ -52,7 +52,7 @@ Public Class MTRefEditSelectionTreeViewModel
     ''' </summary>
     Public Sub SetCheckedNodes(ByVal filters As DataView)
         If TreeData Is Nothing Then Return
-        Dim hids = (From row As DataRowView In filters Select row("HID_FILTER").ToString).ToList
+        Dim hids = (From row As DataRowView In filters Select hid = row("HID_FILTER").ToString).ToList
         m_SettingCheckedNodes = True
         Try
             For Each node As PIDXNode In TreeData.Items

@@ -194,9 +194,9 @@ Public Class MTResponsibles
         ' Acts on the grid's selected row, not on the row the button belongs to.
         Dim rV As DataRowView = CType(dgPersons.SelectedItem, DataRowView)
 
-        Dim pnrSelector As New PersonSelector(rV("PNR").ToString, 30,
-                                              m_ds, PersonSelector.FormContent.All, PersonSelector.FormInitialState.WithPnr,
-                                              PersonSelector.ExternalActions.None, Nothing)
+        Dim pnrSelector As New Persons.PersonSelector(rV("PNR").ToString, 30,
+                                              m_ds, Persons.PersonSelector.FormContent.All, Persons.PersonSelector.FormInitialState.WithPnr,
+                                              Persons.PersonSelector.ExternalActions.None, Nothing)
 
         If pnrSelector.ShowSelector(Nothing) = System.Windows.Forms.DialogResult.OK Then
             rV("PNR") = pnrSelector.PNRs

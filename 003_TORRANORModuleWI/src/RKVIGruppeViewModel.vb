@@ -1199,11 +1199,11 @@ Public Class RKVIGruppeViewModel
     }
 
     Private Sub LoadChangedFilters()
-        For Each filter In ChangesFiltersString
+        For Each filter As DataViewFilter(Of String) In ChangesFiltersString
             LoadFilter(filter, Changes)
             filter.SelectedItem = filter.DefaultValue
         Next
-        For Each filter In ChangesFiltersEnum
+        For Each filter As DataViewFilter(Of Integer) In ChangesFiltersEnum
             ' The action filter is filled from the enum, not from the data, so all three actions
             ' are offered even if no row uses them.
             filter.FillItems([Enum].GetValues(GetType(ChangeOptionsEnum)))
@@ -1232,7 +1232,7 @@ Public Class RKVIGruppeViewModel
     }
 
     Private Sub LoadFilters()
-        For Each filter In FiltersString
+        For Each filter As DataViewFilter(Of String) In FiltersString
             LoadFilter(filter, Items)
             filter.SelectedItem = filter.DefaultValue
         Next

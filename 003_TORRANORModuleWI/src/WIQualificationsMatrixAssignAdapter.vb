@@ -246,7 +246,7 @@ Public Class WIQualificationsMatrixAssignAdapter
     ''' </summary>
     Private Function InsertUpdateMatrixData(ByVal leftKey As String, ByVal topKey As String, ByVal value As String) As Guid
 
-        Dim params As New List(Of Data.Common.DbParameter)
+        Dim params As New List(Of System.Data.Common.DbParameter)
         params.Add(m_ds.GetNewParameter("@assignuid", DBNull.Value))
         params.Add(m_ds.GetNewParameter("@assigntypeuid", Me.AssignTypeUid))
         params.Add(m_ds.GetNewParameter("@leftvalue", leftKey))
@@ -256,7 +256,7 @@ Public Class WIQualificationsMatrixAssignAdapter
 
         ' Index 0 is @assignuid because of the add order above; it is sent as null and read back
         ' after the call.
-        params(0).Direction = Data.ParameterDirection.InputOutput
+        params(0).Direction = System.Data.ParameterDirection.InputOutput
         params(0).DbType = DbType.Guid
 
         m_ds.ExcecuteProcedure("ish_torranor.spInsertUpdateMatrixData", params.ToArray)

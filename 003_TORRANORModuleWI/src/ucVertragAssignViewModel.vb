@@ -37,9 +37,9 @@ Public Class ucVertragAssignViewModel
     ''' Field initializers run after MyBase.New and before the rest of the constructor, so both
     ''' policies exist when LoadData runs.
     ''' </summary>
-    Private m_SecPolicy As DRARALIOSecurityPolicy = DRARALIOSecurityProvider.GetInheritedSecPolicy("ProzessDokumente_TORRANOR")
+    Private m_SecPolicy As Secure.Interface.ISecurityPolicy = DRARALIOSecurityProvider.GetInheritedSecPolicy("ProzessDokumente_TORRANOR")
 
-    Private m_SecPolicyShowVersicherung As DRARALIOSecurityPolicy = DRARALIOSecurityProvider.GetInheritedSecPolicy("ProzessDokumenteShowVersicherung_TORRANOR")
+    Private m_SecPolicyShowVersicherung As Secure.Interface.ISecurityPolicy = DRARALIOSecurityProvider.GetInheritedSecPolicy("ProzessDokumenteShowVersicherung_TORRANOR")
 
     Public Sub LoadData()
         LoadVertraege()
@@ -206,7 +206,7 @@ Public Class ucVertragAssignViewModel
                             removeDocsArray.Add(row)
                             Continue For
                         End If
-                        Dim secpol As DRARALIOSecurityPolicy = DRARALIOSecurityProvider.GetInheritedSecPolicyProjectDependend("ProzessDokumente_TORRANOR", row.Item("rkvid"))
+                        Dim secpol As Secure.Interface.ISecurityPolicy = DRARALIOSecurityProvider.GetInheritedSecPolicyProjectDependend("ProzessDokumente_TORRANOR", row.Item("rkvid"))
                         If Not secpol.AllowRead Then removeDocsArray.Add(row)
                     Catch ex As Exception
                     End Try
