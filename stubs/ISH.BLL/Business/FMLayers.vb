@@ -19,6 +19,53 @@ Namespace ISH.BLL
             Return If(FMCommon.IsSomething(mandant), mandant.ToString, String.Empty)
         End Function
 
+        ''' <summary>All personnel numbers.</summary>
+        Public Shared Function GetPNRs(ds As ISHDataSource) As List(Of String)
+            Return ds.RunQuery("SELECT PNR FROM T_FMS_PERSON").Rows.Cast(Of DataRow).Select(Function(r) r("PNR").ToString).ToList
+        End Function
+
+        ''' <summary>The name of a host user (T_FMS_USER), or the empty string.</summary>
+        Public Shared Function GetUserPersonNameFromID(ds As ISHDataSource, userId As Integer) As String
+            Dim name = ds.GetValue("SELECT NAME FROM T_FMS_USER WHERE ID=@id", ds.GetNewParameter("@id", userId))
+            Return If(FMCommon.IsSomething(name), name.ToString, String.Empty)
+        End Function
+
+        ''' <summary>The next number of a cemetery person: the prefix and one more than the highest number behind it.</summary>
+        Public Shared Function GetBestattungNextPNR(ds As ISHDataSource, prefix As String) As String
+            Dim numbers = ds.RunQuery("SELECT PNR FROM T_FMS_PERSON_BESTATTUNG WHERE PNR LIKE @prefix || '%'", ds.GetNewParameter("@prefix", prefix)).Rows.Cast(Of DataRow) _
+                            .Select(Function(r) r("PNR").ToString.Substring(prefix.Length)).Where(Function(n) n <> "" AndAlso n.All(AddressOf Char.IsDigit)).Select(Function(n) CLng(n))
+            Return prefix & (numbers.DefaultIfEmpty(0).Max + 1).ToString
+        End Function
+
+        ''' <summary>Stores a cemetery person (PNR, FNAM, VNAM) in the cemetery's person table.</summary>
+        Public Shared Sub SaveBestattungPerson(ds As ISHDataSource, person As DataRow)
+            SavePersonRow(ds, "T_FMS_PERSON_BESTATTUNG", person, "FNAM", "VNAM")
+        End Sub
+
+        ''' <summary>Stores a cemetery person in the host's person table too (IDENT is the composed NAME).</summary>
+        Public Shared Sub SaveBestattungFMSPerson(ds As ISHDataSource, person As DataRow)
+            SavePersonRow(ds, "T_FMS_PERSON", person, "FNAM", "VNAM", "DVERNR", "IDENT")
+        End Sub
+
+        Public Shared Sub DeletePerson(ds As ISHDataSource, pnr As String)
+            ds.ExcecuteNonQuery("DELETE FROM T_FMS_PERSON_BESTATTUNG WHERE PNR=@pnr", ds.GetNewParameter("@pnr", pnr))
+        End Sub
+
+        Public Shared Sub DeleteBestattungFMSPerson(ds As ISHDataSource, pnr As String)
+            ds.ExcecuteNonQuery("DELETE FROM T_FMS_PERSON WHERE PNR=@pnr", ds.GetNewParameter("@pnr", pnr))
+        End Sub
+
+        ''' <summary>Updates the person's row of that PNR, or inserts it; IDENT takes the row's NAME.</summary>
+        Private Shared Sub SavePersonRow(ds As ISHDataSource, table As String, person As DataRow, ParamArray columns As String())
+            Dim exists = CInt(ds.GetValue("SELECT COUNT(*) FROM " & table & " WHERE PNR=@pnr", ds.GetNewParameter("@pnr", person("PNR")))) > 0
+            Dim manager As New InsertUpateManager(ds, table)
+            For Each column In columns
+                manager.AddDataParameter(column, person(If(column = "IDENT", "NAME", column)))
+            Next
+            manager.AddConditionalParameter("PNR", person("PNR"), If(exists, InsertUpateManager.Mode.Update, InsertUpateManager.Mode.Insert))
+            manager.PerformMode(If(exists, InsertUpateManager.Mode.Update, InsertUpateManager.Mode.Insert))
+        End Sub
+
         Public Shared Function SplitPNRs(pnrs As String) As String()
             Return If(pnrs, "").Split({";"c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(p) p.Trim).ToArray
         End Function
@@ -38,6 +85,11 @@ Namespace ISH.BLL
 
         Public Shared Function GetAnsprechpartnerByAnsprechpartnerID(ds As ISHDataSource, id As Integer) As DataRow
             Return ds.RunQuery("SELECT * FROM T_FIRMENVERWALTUNG_ANSPRECHPARTNER WHERE AUTOID=@id", ds.GetNewParameter("@id", id)).Rows.Cast(Of DataRow).FirstOrDefault
+        End Function
+
+        ''' <summary>The companies (AUTOID, FIRMA) by name.</summary>
+        Public Shared Function GetFirmenListSimple(ds As ISHDataSource) As DataTable
+            Return ds.RunQuery("SELECT AUTOID, FIRMA FROM T_FIRMENVERWALTUNG ORDER BY FIRMA")
         End Function
 
         Public Shared Sub NewFirma(ds As ISHDataSource, firma As String, gewerk As String)
@@ -80,9 +132,32 @@ Namespace ISH.BLL
             Return If(withId, liegId & " ", "") & row("WIRTSCHAFTSKOERPER").ToString & If(withAddress AndAlso FMCommon.IsSomething(row("ADRESSE")), ", " & row("ADRESSE").ToString, "")
         End Function
 
+        ''' <summary>The property id of a property name, or the empty string.</summary>
+        Public Shared Function GetLiegIDByName(ds As ISHDataSource, name As String) As String
+            Dim id = ds.GetValue("SELECT LIEGID FROM T_LIEGENSCHAFT WHERE WIRTSCHAFTSKOERPER=@name", ds.GetNewParameter("@name", name))
+            Return If(FMCommon.IsSomething(id), id.ToString, String.Empty)
+        End Function
+
+        ''' <summary>All properties (LIEGID, NAME) ordered by the given column.</summary>
+        Public Shared Function GetAlleLiegenschaften(ds As ISHDataSource, orderBy As String) As DataTable
+            Return ds.RunQuery("SELECT LIEGID, WIRTSCHAFTSKOERPER AS NAME FROM T_LIEGENSCHAFT ORDER BY " & If(orderBy = "NAME", "WIRTSCHAFTSKOERPER", "LIEGID"))
+        End Function
+
+        ''' <summary>The properties (Liegid, NAME) the user may see: all, or only those of the user's areas when restricted.</summary>
+        Public Shared Function SelectLiegList(ds As ISHDataSource, restrictToUser As Boolean, security As Secure.Interface.ISecurityProvider) As DataTable
+            Return ds.RunQuery("SELECT LIEGID AS Liegid, WIRTSCHAFTSKOERPER AS NAME FROM T_LIEGENSCHAFT WHERE @restrict = 0 OR LIEGID IN (SELECT substr(RKV_KEY, 1, 6) FROM T_FMS_USER_PROJECT WHERE USER_ID=@user) ORDER BY LIEGID",
+                               ds.GetNewParameter("@restrict", restrictToUser), ds.GetNewParameter("@user", If(security?.CurrentUser?.ID, 0)))
+        End Function
+
     End Class
 
     Public Class FMObjektLayer
+
+        ''' <summary>The building id of a building name within a property, or the empty string.</summary>
+        Public Shared Function GetObjIDByName(ds As ISHDataSource, name As String, liegId As String) As String
+            Dim id = ds.GetValue("SELECT OBJID FROM T_OBJEKT WHERE BEZ=@name AND LIEGID=@lieg", ds.GetNewParameter("@name", name), ds.GetNewParameter("@lieg", liegId))
+            Return If(FMCommon.IsSomething(id), id.ToString, String.Empty)
+        End Function
 
         ''' <summary>A building's name ("LLLLLL-OOO"), with its id in front when asked for.</summary>
         Public Shared Function GetObjektDaten(ds As ISHDataSource, objektId As String, withId As Boolean) As String
@@ -97,6 +172,12 @@ Namespace ISH.BLL
         Public Shared Function GetGeschossName(ds As ISHDataSource, geschossId As String) As String
             Dim name = ds.GetValue("SELECT NAME FROM QRR_GESCHOSS WHERE RKV_ID=@id", ds.GetNewParameter("@id", geschossId))
             Return If(FMCommon.IsSomething(name), name.ToString, String.Empty)
+        End Function
+
+        ''' <summary>The area id of the room with that door number in a building ("LLLLLL-OOO"), or the empty string.</summary>
+        Public Shared Function GetRoomRkvIDByTuerSNR(ds As ISHDataSource, tuerSNR As String, objektId As String) As String
+            Dim id = ds.GetValue("SELECT RKV_ID FROM QRR_RAUM WHERE TUERSNR=@nr AND RKV_ID LIKE @obj || '-%'", ds.GetNewParameter("@nr", tuerSNR), ds.GetNewParameter("@obj", objektId))
+            Return If(FMCommon.IsSomething(id), id.ToString, String.Empty)
         End Function
 
         ''' <summary>A room's use, with its door number in brackets when asked for; the default text when there is no such room.</summary>
