@@ -1,0 +1,103 @@
+Imports ISH.XMLStructure
+Imports TORRANOR.Framework.Core
+
+Namespace Core
+
+    ''' <summary>The PIDX elements and assigns beneath the object, view and template trees.</summary>
+    Public Class ObjectTreeTests
+
+        Private Shared ReadOnly TypeUid As Guid = Guid.NewGuid()
+        Private Shared ReadOnly RoomAssign As Guid = Guid.NewGuid()
+
+        Private Shared Function Insert(ds As ISHDataSource, hid As String, name As String) As String
+            Return DataElements.InsertElement(ds, hid, TypeUid, name, String.Empty, 1)(0)
+        End Function
+
+        ''' <summary>C3: a new element stands below its parent, and the tree counts the children of each node.</summary>
+        <Fact>
+        Public Sub TreeCountsTheChildrenOfCreatedElements()
+            Dim ds = TestData.Open()
+            Dim created = DataElements.InsertElement(ds, "A", TypeUid, "Anlage", String.Empty, 1)
+            Assert.Single(created)
+            Dim child = DataElements.InsertElement(ds, "A-1", TypeUid, "Pumpe", String.Empty, 1)
+            Assert.Equal(created(0), child(1))
+            Insert(ds, "A-2", "Ventil")
+            Insert(ds, "A-1-X", "Motor")
+
+            Dim entry = DataElements.SelectElement(ds, New HID("A-1"))
+            Assert.Equal("Pumpe", entry.Name)
+            Assert.Equal(1, CInt(entry.Intend))
+            Dim counts = DataElements.SelectElementChildCounts(ds, New List(Of PIDXEntry) From {DataElements.SelectElement(ds, New HID("A"))})
+            Assert.Equal(2, counts("A"))
+            Assert.Equal(1, counts("A-1"))
+        End Sub
+
+        ''' <summary>Assigns: one of a kind, copied with the element, deleted on their own.</summary>
+        <Fact>
+        Public Sub AssignsAreUniqueFollowACopyAndAreDeleted()
+            Dim ds = TestData.Open()
+            Insert(ds, "A", "Anlage")
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.PIDX_ASSIGN_TYPES (ID, NAME, LEFT_KEY, RIGHT_KEY) VALUES (@id, 'Raum', 'HID', 'RKV')", ds.GetNewParameter("@id", RoomAssign))
+            DataElements.InsertAssign(0, ds, RoomAssign, "A", "R-1")
+            Assert.Throws(Of InvalidOperationException)(Sub() DataElements.InsertAssign(0, ds, RoomAssign, "A", "R-1"))
+
+            DataElements.CopyAssigns(ds, "A", "B")
+            Assert.True(DataElements.ExsitsAssign(ds, RoomAssign, "B", "R-1"))
+
+            DataElements.DeleteAssign(ds, RoomAssign, "A", "R-1", 0)
+            Assert.False(DataElements.ExsitsAssign(ds, RoomAssign, "A", "R-1"))
+            Assert.True(DataElements.ExsitsAssign(ds, RoomAssign, "B", "R-1"))
+        End Sub
+
+        ''' <summary>C4: a view tree reads its roots and its child counts from the view.</summary>
+        <Fact>
+        Public Sub ViewTreeReadsRootsAndChildCountsFromTheView()
+            Dim ds = TestData.Open()
+            ds.ExcecuteNonQuery("CREATE TABLE ISH_TORRANOR.V_TEST AS SELECT * FROM ISH_TORRANOR.PIDX WHERE 0")
+            Insert(ds, "A", "Anlage")
+            Insert(ds, "A-1", "Pumpe")
+            Insert(ds, "B", "Bau")
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.V_TEST SELECT * FROM ISH_TORRANOR.PIDX WHERE HID <> 'B'")
+
+            Dim roots = DataElements.SelectRootElementFromView(ds, "V_TEST")
+            Assert.Equal({"A"}, roots.Rows.Cast(Of DataRow).Select(Function(r) r("HID").ToString()).ToArray())
+            Dim counts = DataElements.SelectObjectViewChildCounts(ds, "V_TEST")
+            Assert.Equal(1, counts("A"))
+        End Sub
+
+        ''' <summary>C11: a position stands on its drawing, can be moved and removed.</summary>
+        <Fact>
+        Public Sub PositionIsStoredMovedAndRemoved()
+            Dim ds = TestData.Open()
+            Dim uid = New Guid(Insert(ds, "A", "Anlage"))
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.TYPES (TYPE_UID, NAME) VALUES (@t, 'Typ')", ds.GetNewParameter("@t", TypeUid))
+            DataElementPosition.InsertPosition(ds, uid, IO.Path.Combine("plans", "EG.dwg"), IO.Path.Combine("plans", "EG.dwg.dwf"), 1.5, 2.5, 0.3, "WCS", "R-1", Nothing)
+
+            Dim position = DataElementPosition.SelectPosition(ds, IO.Path.Combine("other", "EG.dwf"), uid, Guid.Empty)
+            Assert.Equal(1, position.Rows.Count)
+            Assert.Equal("EG.dwg", position.Rows(0)("DWG_NAME"))
+            Dim posUid = New Guid(position.Rows(0)("POS_UID").ToString())
+
+            DataElementPosition.UpdatePosition(ds, posUid, 4, 5, 0, "WCS")
+            Assert.Equal(4.0, CDbl(DataElementPosition.SelectPosition(ds, "EG.dwf", uid, Guid.Empty).Rows(0)("X")))
+            DataElementPosition.DeletePosition(ds, posUid)
+            Assert.Equal(0, DataElementPosition.SelectPosition(ds, "EG.dwf", uid, Guid.Empty).Rows.Count)
+        End Sub
+
+        ''' <summary>C13: the lookup selector offers the values of its list for the app space and the global ones.</summary>
+        <Fact>
+        Public Sub LookupOffersTheValuesOfTheAppSpaceAndTheGlobalOnes()
+            Dim ds = TestData.Open()
+            Dim appSpaceId = Guid.NewGuid()
+            Assert.Equal(1, DataLookup.GetNextLookupId(ds, "", ""))
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.LOOKUP_VALUES VALUES (1, 7, @a, 'Farbe', 'rot'), (2, 7, NULL, 'Farbe', 'blau'), (3, 7, @b, 'Farbe', 'gelb'), (4, 8, NULL, 'Form', 'rund')",
+                                ds.GetNewParameter("@a", appSpaceId), ds.GetNewParameter("@b", Guid.NewGuid()))
+
+            Dim values = DataLookup.SelectLookupValues(ds, "7", appSpaceId)
+            Assert.Equal({"blau", "rot"}, values.Rows.Cast(Of DataRow).Select(Function(r) r("VALUE").ToString()).ToArray())
+            Assert.Equal(5, DataLookup.GetNextLookupId(ds, "", ""))
+        End Sub
+
+    End Class
+
+End Namespace
