@@ -16,11 +16,15 @@ Namespace Common
             Return row
         End Function
 
+        Private Shared Function AddType(ds As ISH.XMLStructure.ISHDataSource) As Integer
+            DBLayerSchilder.InsertSchildType(ds, "Hinweis")
+            Return CInt(DBLayerSchilder.SelectSchilderTypen(ds).Rows(0)("ID"))
+        End Function
+
         <Fact>
         Public Sub SignListOfAPostSplitsCurrentAndExpiredSigns()
             Dim ds = TestData.Open()
-            DBLayerSchilder.InsertSchildType(ds, "Hinweis")
-            Dim typ = CInt(DBLayerSchilder.SelectSchilderTypen(ds).Rows(0)("ID"))
+            Dim typ = AddType(ds)
             Dim current = AddSign(ds, "HW-001", typ, Today.AddYears(-1), Nothing)
             AddSign(ds, "HW-001", typ, Today.AddYears(-3), Today.AddYears(-2))
             AddSign(ds, "HW-002", typ, Today.AddYears(-1), Nothing)
@@ -40,8 +44,7 @@ Namespace Common
         <Fact>
         Public Sub SavingASignAgainUpdatesItAndASoftDeletedSignLeavesTheList()
             Dim ds = TestData.Open()
-            DBLayerSchilder.InsertSchildType(ds, "Hinweis")
-            Dim typ = CInt(DBLayerSchilder.SelectSchilderTypen(ds).Rows(0)("ID"))
+            Dim typ = AddType(ds)
             Dim sign = AddSign(ds, "HW-001", typ, Today.AddYears(-1), Nothing)
             sign("COMMENT") = "neu"
             sign("Exclude") = True
