@@ -86,7 +86,7 @@ Public Class DataHistoryViewModel
                         histdata.Merge(histdataPIDX)
                     End If
 
-                    Dim toPersNumConverter As New ISH.BLL.PNRNameConverter
+                    Dim toPersNumConverter As New PNRNameConverter
                     If Not histdata Is Nothing Then
                         For Each row In histdata.Rows
                             ' Brackets are removed for the field lookup, e.g. "[Anwender]"

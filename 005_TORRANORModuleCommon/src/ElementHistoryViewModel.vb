@@ -105,7 +105,7 @@ Public Class ElementHistoryViewModel
         Try
             If m_SelectedElement Is Nothing OrElse Not ISH.BLL.FMCommon.ExistsDbObject(DS, "[ISH_TORRANOR].[Element_History]") Then Exit Sub
 
-            Dim ConvPNR As New ISH.BLL.PNRNameConverter, convst As New ISH.BLL.StatusTextConverter
+            Dim ConvPNR As New PNRNameConverter, convst As New ISH.BLL.StatusTextConverter
 
             Dim sql As String = "select * from [ISH_TORRANOR].[Element_History](@uid) order by updatedate desc"
             Dim dt As DataTable = DS.RunQuery(sql, DS.GetNewParameter("@uid", m_SelectedElement.GUID))

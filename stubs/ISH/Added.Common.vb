@@ -1,6 +1,6 @@
-' Stand-in for the host program's progress window and its order and contract views (namespace
-' GarlaRen of the host): only the members that TORRANOR's files call. The host's order and contract
-' logic is not rebuilt.
+' Stand-in for the host program's progress window, a document save that asks or not, a type
+' converter of lists, and its order and contract views (namespace GarlaRen of the host): only the
+' members that TORRANOR's files call. The host's order and contract logic is not rebuilt.
 Imports System.ComponentModel
 Imports System.Windows.Input
 
@@ -25,6 +25,46 @@ Namespace ISH
                 Me.Text = value
             End Set
         End Property
+    End Class
+
+End Namespace
+
+Namespace ISH.XMLStructure.XMLDocument
+
+    Partial Public Class XMLDoc
+        ''' <summary>Saves the document; the stand-in asks nothing either way.</summary>
+        Public Sub Save(askUser As Boolean)
+            Save()
+        End Sub
+    End Class
+
+End Namespace
+
+Namespace ISH.TypeConverters
+
+    ''' <summary>Shows a list of texts joined by its separator, and splits such a text into the list again.</summary>
+    Public Class ExpandableStringToArrayConverter
+        Inherits System.ComponentModel.TypeConverter
+
+        Private ReadOnly m_Separator As String
+
+        Public Sub New(Optional separator As String = ";")
+            m_Separator = separator
+        End Sub
+
+        Public Overrides Function CanConvertFrom(context As System.ComponentModel.ITypeDescriptorContext, sourceType As Type) As Boolean
+            Return sourceType Is GetType(String) OrElse MyBase.CanConvertFrom(context, sourceType)
+        End Function
+
+        Public Overrides Function ConvertFrom(context As System.ComponentModel.ITypeDescriptorContext, culture As Globalization.CultureInfo, value As Object) As Object
+            If TypeOf value Is String Then Return CStr(value).Split({m_Separator}, StringSplitOptions.RemoveEmptyEntries)
+            Return MyBase.ConvertFrom(context, culture, value)
+        End Function
+
+        Public Overrides Function ConvertTo(context As System.ComponentModel.ITypeDescriptorContext, culture As Globalization.CultureInfo, value As Object, destinationType As Type) As Object
+            If destinationType Is GetType(String) AndAlso TypeOf value Is String() Then Return String.Join(m_Separator, CType(value, String()))
+            Return MyBase.ConvertTo(context, culture, value, destinationType)
+        End Function
     End Class
 
 End Namespace
