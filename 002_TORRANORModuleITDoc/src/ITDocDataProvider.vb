@@ -83,7 +83,7 @@ Partial Public Class ITDocDataProvider : Implements IElementsDataProvider
                                 If Not dic.ContainsKey(rkv_id) Then dic.Add(rkv_id, New List(Of String))
                                 Dim lst As List(Of String) = dic(rkv_id)
                                 Dim cm_row As DataRow = DataElements.SelectFullElement(m_ds, m_AppSpace, PIDXEntry.FromRow(row, Nothing))
-                                If cm_row("STATE") = PIDXEntryState._AllStatuses_Valid Then
+                                If cm_row("STATE") = PIDXEntryState.None Then
                                     ' Trailing padding is trimmed so that sorting and display
                                     ' are not affected by it.
                                     lst.Add(cm_row("NAME_EXPR").ToString().TrimEnd())

@@ -91,13 +91,13 @@ Public Class InventarMainListViewModel
     ''' </summary>
     Sub New(container As IUnityContainer, ByVal appSpace As ApplicationSpace, eventaggregator As IEventAggregator, ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
-        RegisterCommand("CommandRefreshList", AddressOf CommandOnRefreshList)
+        RegisterCommand(Of Object)("CommandRefreshList", AddressOf CommandOnRefreshList)
 
-        RegisterCommand("CommandAssignRoom", AddressOf CommandOnAssignRoom)
-        RegisterCommand("CommandAssignLager", AddressOf CommandOnAssignLager)
-        RegisterCommand("CommandAssignBemerkung", AddressOf CommandOnAssignBemerkung)
+        RegisterCommand(Of Object)("CommandAssignRoom", AddressOf CommandOnAssignRoom)
+        RegisterCommand(Of Object)("CommandAssignLager", AddressOf CommandOnAssignLager)
+        RegisterCommand(Of Object)("CommandAssignBemerkung", AddressOf CommandOnAssignBemerkung)
 
-        RegisterCommand("CommandRefreshDataProvider", AddressOf CommandOnRefreshDataProvider)
+        RegisterCommand(Of Object)("CommandRefreshDataProvider", AddressOf CommandOnRefreshDataProvider)
         ' Passing True keeps a strong reference, so this view model stays subscribed as long as
         ' the event aggregator lives.
         m_Eventaggregator.GetEvent(Of SelectedGraphElementsChangedEvent)().Subscribe(AddressOf OnSelectedGraphElementsChanged, True)
@@ -192,7 +192,7 @@ Public Class InventarMainListViewModel
         Dim editor As FrameworkElement = Nothing
         If fieldDefinition.LookupTypeId IsNot Nothing Then
             Dim lookupField As New TORRANOR.Framework.Core.UI.ucLookupField(m_AppSpace, m_ds)
-            Dim binding As New Data.Binding(columnName)
+            Dim binding As New System.Windows.Data.Binding(columnName)
 
             lookupField.ValueBinding = binding
 

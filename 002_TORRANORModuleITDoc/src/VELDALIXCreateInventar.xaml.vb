@@ -34,14 +34,14 @@ Public Class VELDALIXCreateInventar
 
     Public Event CloseDialog As EventHandler Implements IDialogUIPart.CloseDialog
 
-    Public Sub DialogClosing(ByVal sender As Object, ByVal e As CancelEventArgs)
+    Public Sub DialogClosing(ByVal sender As Object, ByVal e As CancelEventArgs) Implements IDialogUIPart.DialogClosing
 
     End Sub
 
     ''' <summary>
     ''' Raises CloseDialog with no event arguments; the hosting dialog does the actual closing.
     ''' </summary>
-    Public Overloads Sub Close() Implements IDialogUIPart.Close
+    Public Overloads Sub Close()
         RaiseEvent CloseDialog(Me, Nothing)
     End Sub
 

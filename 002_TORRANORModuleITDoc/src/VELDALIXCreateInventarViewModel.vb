@@ -788,7 +788,7 @@ where Anforderungsnummer = @renr and BANFE = @posnr and AnschaffDatum = @redat"
 							If myRow.Table.Columns.Contains("Anlagennummer") Then myRow.Item("Anlagennummer") = prodId
 						End If
 
-						DataElements.UpdateDataElements(m_ds, m_AppSpace.InfrastructureContainer(), myRow.Table, , m_AppSpace.SecurityProvider.UID)
+						DataElements.UpdateDataElements(m_ds, m_AppSpace.InfrastructureContainer(), myRow.Table, False, m_AppSpace.SecurityProvider.UID)
 
 
 						m_NewOEP.UseNewEdit = True
