@@ -1,9 +1,5 @@
 ' Stand-in for the host's business library (ISH.BLL): the dictionary extension of WI's area-version filters (the company
-<<<<<<< HEAD
 ' converters stand in Business/FMOrders.vb).
-=======
-' converters that WI's maintenance list calls stand in Controls/Converters.vb).
->>>>>>> h-coreb
 Imports System.Globalization
 Imports System.Windows.Data
 Imports ISH.XMLStructure

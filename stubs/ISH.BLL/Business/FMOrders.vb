@@ -1,5 +1,6 @@
 ' Stand-in for the host's order, contract and report-layout layers (ISH.BLL.FMAuftragsverwaltung, FMProzessDokumente,
-' FMThemenbericht): plain SQL on the host tables ATV_*, T_PM_DOC*, T_FM_THEMENBERICHT.
+' FMThemenbericht) and its company converters: plain SQL on the host tables ATV_*, T_PM_DOC*, T_FM_THEMENBERICHT.
+Imports System.Globalization
 Imports ISH.XMLStructure
 
 Namespace ISH.BLL
@@ -55,6 +56,58 @@ Namespace ISH.BLL
                                 ds.GetNewParameter("@name", name), ds.GetNewParameter("@data", data), ds.GetNewParameter("@users", users),
                                 ds.GetNewParameter("@appname", appSpaceName), ds.GetNewParameter("@app", appSpaceId))
         End Sub
+
+    End Class
+
+    ''' <summary>A name for an id, looked up in the host's company tables.</summary>
+    Public MustInherit Class FirmaNameConverter
+        Implements System.Windows.Data.IValueConverter
+
+        Protected ReadOnly m_ds As ISHDataSource
+
+        Protected Sub New(ds As ISHDataSource)
+            m_ds = ds
+        End Sub
+
+        ''' <summary>The name of the row with that id, or the empty string.</summary>
+        Protected MustOverride Function Lookup(id As Integer) As String
+
+        Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements System.Windows.Data.IValueConverter.Convert
+            Dim id As Integer
+            Return If(Integer.TryParse(If(value, "").ToString, id), Lookup(id), String.Empty)
+        End Function
+
+        Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements System.Windows.Data.IValueConverter.ConvertBack
+            Throw New NotSupportedException
+        End Function
+
+    End Class
+
+    ''' <summary>A company's name for its id.</summary>
+    Public Class FirmaConverter
+        Inherits FirmaNameConverter
+
+        Public Sub New(ds As ISHDataSource)
+            MyBase.New(ds)
+        End Sub
+
+        Protected Overrides Function Lookup(id As Integer) As String
+            Return If(FMFirmen.SelectFirma(m_ds, id)?("FIRMA").ToString, String.Empty)
+        End Function
+
+    End Class
+
+    ''' <summary>A company contact's name for its id.</summary>
+    Public Class FirmaAnsprechpartnerConverter
+        Inherits FirmaNameConverter
+
+        Public Sub New(ds As ISHDataSource)
+            MyBase.New(ds)
+        End Sub
+
+        Protected Overrides Function Lookup(id As Integer) As String
+            Return If(FMFirmen.GetAnsprechpartnerByAnsprechpartnerID(m_ds, id)?("ANSPRECHPERSON").ToString, String.Empty)
+        End Function
 
     End Class
 
