@@ -1,14 +1,54 @@
-' Stand-in for the host's business library (ISH.BLL): the dictionary extension of WI's area-version filters (the company
-<<<<<<< HEAD
-' converters stand in Business/FMOrders.vb).
-=======
-' converters that WI's maintenance list calls stand in Controls/Converters.vb).
->>>>>>> h-coreb
+' Stand-in for the host's business library (ISH.BLL): the company converters that WI's maintenance list (DBLayerWI) and
+' its Excel export call, and the dictionary extension of WI's area-version filters.
 Imports System.Globalization
 Imports System.Windows.Data
 Imports ISH.XMLStructure
 
 Namespace ISH.BLL
+
+    ''' <summary>A company number (T_FIRMENVERWALTUNG.AUTOID) shown as the company's name.</summary>
+    Public Class FirmaConverter
+        Implements IValueConverter
+
+        Protected ReadOnly m_ds As ISHDataSource
+
+        Public Sub New(ds As ISHDataSource)
+            m_ds = ds
+        End Sub
+
+        Protected Overridable Function Lookup(id As Integer) As DataRow
+            Return FMFirmen.SelectFirma(m_ds, id)
+        End Function
+
+        Protected Overridable ReadOnly Property NameColumn As String = "FIRMA"
+
+        ''' <summary>The name, or the empty string for no or an unknown number.</summary>
+        Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
+            Dim id As Integer
+            If value Is Nothing OrElse Not Integer.TryParse(value.ToString, id) Then Return String.Empty
+            Dim row = Lookup(id)
+            Return If(row Is Nothing, String.Empty, row(NameColumn).ToString)
+        End Function
+
+        Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
+            Return Nothing
+        End Function
+    End Class
+
+    ''' <summary>A contact number (T_FIRMENVERWALTUNG_ANSPRECHPARTNER.AUTOID) shown as the contact's name.</summary>
+    Public Class FirmaAnsprechpartnerConverter
+        Inherits FirmaConverter
+
+        Public Sub New(ds As ISHDataSource)
+            MyBase.New(ds)
+        End Sub
+
+        Protected Overrides Function Lookup(id As Integer) As DataRow
+            Return FMFirmen.GetAnsprechpartnerByAnsprechpartnerID(m_ds, id)
+        End Function
+
+        Protected Overrides ReadOnly Property NameColumn As String = "ANSPRECHPERSON"
+    End Class
 
     Public Module DictionaryExtensions
 
