@@ -1,5 +1,5 @@
-' Stand-in for the host program's progress window, a document save that asks or not, a type
-' converter of lists, and its order and contract views (namespace GarlaRen of the host): only the
+' Stand-in for the host program's progress window, a document save that asks or not, the layer
+' settings of a drawing (no viewer here, so nothing to apply), a type converter of lists, and its order and contract views (namespace GarlaRen of the host): only the
 ' members that TORRANOR's files call. The host's order and contract logic is not rebuilt.
 Imports System.ComponentModel
 Imports System.Windows.Input
@@ -25,6 +25,18 @@ Namespace ISH
                 Me.Text = value
             End Set
         End Property
+    End Class
+
+End Namespace
+
+Namespace ISH.XMLStructure
+
+    Public Class LayerSettingsManager
+        Public Shared Sub ApplyLayerSettings(redraw As Boolean)
+        End Sub
+
+        Public Shared Sub RefreshToolBar()
+        End Sub
     End Class
 
 End Namespace
