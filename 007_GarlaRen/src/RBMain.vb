@@ -41,9 +41,8 @@ Public Class RBMain
 
     Private Sub OpenDataSource()
 
-        ' Throws if the active project has no data source or if its first data source is of
-        ' another type.
-        m_ds = CType(XMLProject.ActiveProject.DataSources(0), ISHDataSource)
+        ' The same data source as the loader's, named by My.Settings.DataSource.
+        m_ds = XMLProject.ActiveProject.GetDataSource(My.Settings.DataSource)
 
     End Sub
 
@@ -88,7 +87,7 @@ Public Class RBMain
 
             NewForm.Tag = AppSpace
             If AppSpace.Image IsNot Nothing Then
-                NewForm.Icon = DataImages.GetIcon(AppSpace.Image.Image.Image)
+                NewForm.Icon = TORRANOR.Framework.Core.DataImages.GetIcon(AppSpace.Image.Image.Image)
             End If
             NewForm.Show()
             NewForm.Activate()
@@ -153,7 +152,7 @@ Public Class RBMain
                             End If
                         End If
                         System.Threading.Thread.Sleep(100)
-                        Dim elm As PIDXEntry = DataElements.SelectElement(m_ds, New HID(PublicationHid), elementHid)
+                        Dim elm As PIDXEntry = DataElements.SelectElement(m_ds, New HID(elementHid))
                         If elm IsNot Nothing Then
                             Dim param As New SingleEntryCommandParameter(elm.HID.ToString(), elm.GUID, elm)
                             If m_SelectInTreeCommand Is Nothing Then

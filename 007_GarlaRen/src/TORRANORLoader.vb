@@ -110,7 +110,7 @@ Public Class TORRANORLoader
                             dcTemp.ToolTipText = AppSpace.TabName
                             dcTemp.Tag = AppSpace
                             If AppSpace.Image IsNot Nothing Then
-                                dcTemp.Icon = ISH.XMLStructure.DataImages.GetIcon(CType(AppSpace.Image.Image, Drawing.Bitmap))
+                                dcTemp.Icon = TORRANOR.Framework.Core.DataImages.GetIcon(AppSpace.Image.Image.Image)
                             End If
 
                             RBMain.AppSpaceDocks.Add(AppSpace.Id, dcTemp)
@@ -230,6 +230,7 @@ Public Class TORRANORLoader
                 ' Fields "Room;Floor" and Properties "RKVID" the sort is "Room,Floor,RKVID".
                 ElementsView = New DataView(dtElements, "", e.Fields.Replace(";", ",") &
                     If(e.Properties = String.Empty, "", "," & e.Properties.Replace(";", ",")), DataViewRowState.CurrentRows)
+                m_ElementsView = ElementsView
             Else
                 ElementsView = m_ElementsView
             End If
