@@ -19,11 +19,6 @@ Namespace ISH.BLL
             Return If(FMCommon.IsSomething(mandant), mandant.ToString, String.Empty)
         End Function
 
-        ''' <summary>All personnel numbers.</summary>
-        Public Shared Function GetPNRs(ds As ISHDataSource) As List(Of String)
-            Return ds.RunQuery("SELECT PNR FROM T_FMS_PERSON").Rows.Cast(Of DataRow).Select(Function(r) r("PNR").ToString).ToList
-        End Function
-
         ''' <summary>The name of a host user (T_FMS_USER), or the empty string.</summary>
         Public Shared Function GetUserPersonNameFromID(ds As ISHDataSource, userId As Integer) As String
             Dim name = ds.GetValue("SELECT NAME FROM T_FMS_USER WHERE ID=@id", ds.GetNewParameter("@id", userId))

@@ -113,20 +113,6 @@ Namespace ISH.BLL
             Return ds.RunQuery("SELECT a.HID, a.ASSIGN_UID, d.* FROM T_PM_DOC_HID_ASSIGN a INNER JOIN T_PM_DOC d ON d.ID=a.VERTRAGSID")
         End Function
 
-        Public Shared Function SelectMDocHIDAssignCount(ds As ISHDataSource, vertragsId As Integer) As Integer
-            Return CInt(ds.GetValue("SELECT COUNT(*) FROM T_PM_DOC_HID_ASSIGN WHERE VERTRAGSID=@id", ds.GetNewParameter("@id", vertragsId)))
-        End Function
-
-        ''' <summary>Whether the contract belongs to maintenance (its kind is WI).</summary>
-        Public Shared Function IsWIDocument(ds As ISHDataSource, vertragsId As Integer) As Boolean
-            Return CInt(ds.GetValue("SELECT COUNT(*) FROM T_PM_DOC WHERE ID=@id AND ART='WI'", ds.GetNewParameter("@id", vertragsId))) > 0
-        End Function
-
-        ''' <summary>The number of contracts assigned to an element, for a tab header.</summary>
-        Public Shared Function GetHeaderForVertrag(ds As ISHDataSource, hid As String) As String
-            Return ds.GetValue("SELECT COUNT(*) FROM T_PM_DOC_HID_ASSIGN WHERE HID=@hid", ds.GetNewParameter("@hid", hid)).ToString
-        End Function
-
         ''' <summary>The contracts (VertragsID, rkvid, number, name) assigned to an element, or all with the first row "please choose" text when no HID is given.</summary>
         Public Shared Function GetVertraege(ds As ISHDataSource, chooseText As String, a As Boolean, b As Boolean, c As Boolean, d As Boolean, e As Boolean, f As Boolean, hid As String, g As Boolean,
                                             fromDate As Date, toDate As Date, h As Boolean, minValue As Double, maxValue As Double, i As Boolean, j As Boolean, showInsurance As Boolean, assignUid As Object, filter As Object) As DataTable
