@@ -57,3 +57,29 @@ Namespace ISH.ISHGeometrics
     End Class
 
 End Namespace
+
+Namespace ISH.ISHGeometrics
+
+    ''' <summary>An axis-parallel rectangle of the drawing (y grows upward: Top lies above Bottom).</summary>
+    Public Class ISHRectangle
+
+        Public Sub New(x As Double, y As Double, width As Double, height As Double)
+            Left = x
+            Bottom = y
+            Right = x + width
+            Top = y + height
+        End Sub
+
+        Public Property Left As Double
+        Public Property Bottom As Double
+        Public Property Right As Double
+        Public Property Top As Double
+
+        ''' <summary>The corners as a polygon.</summary>
+        Public Function ToPointArray() As ISHPoint()
+            Return {New ISHPoint(Left, Bottom), New ISHPoint(Right, Bottom), New ISHPoint(Right, Top), New ISHPoint(Left, Top)}
+        End Function
+
+    End Class
+
+End Namespace
