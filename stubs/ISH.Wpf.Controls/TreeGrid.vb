@@ -154,16 +154,17 @@ Namespace ISH.Wpf.Controls.TreeGrid
         Inherits TreeNode
 
         Private ReadOnly m_Row As DataRow
+        Private ReadOnly m_IdColumn As String
         Private ReadOnly m_TextColumn As String
         Private ReadOnly m_GetIcon As GetNodeIconEventHandler
         Private ReadOnly m_NodesDict As Dictionary(Of String, HierachicalDataViewTreeNode)
 
         Public Sub New(view As DataView, idColumn As String, parentIdColumn As String, textColumn As String,
                        rootParentId As String, getIcon As GetNodeIconEventHandler)
-            Me.New(Nothing, textColumn, getIcon, New Dictionary(Of String, HierachicalDataViewTreeNode))
+            Me.New(Nothing, idColumn, textColumn, getIcon, New Dictionary(Of String, HierachicalDataViewTreeNode))
             Dim rows = view.Cast(Of DataRowView)().Select(Function(r) r.Row).ToList()
             For Each dataRow In rows
-                m_NodesDict(Convert.ToString(dataRow(idColumn))) = New HierachicalDataViewTreeNode(dataRow, textColumn, getIcon, m_NodesDict)
+                m_NodesDict(Convert.ToString(dataRow(idColumn))) = New HierachicalDataViewTreeNode(dataRow, idColumn, textColumn, getIcon, m_NodesDict)
             Next
             For Each dataRow In rows
                 Dim parentId = Convert.ToString(dataRow(parentIdColumn))
@@ -173,9 +174,10 @@ Namespace ISH.Wpf.Controls.TreeGrid
             Next
         End Sub
 
-        Private Sub New(row As DataRow, textColumn As String, getIcon As GetNodeIconEventHandler,
+        Private Sub New(row As DataRow, idColumn As String, textColumn As String, getIcon As GetNodeIconEventHandler,
                         nodesDict As Dictionary(Of String, HierachicalDataViewTreeNode))
             m_Row = row
+            m_IdColumn = idColumn
             m_TextColumn = textColumn
             m_GetIcon = getIcon
             m_NodesDict = nodesDict
@@ -184,6 +186,13 @@ Namespace ISH.Wpf.Controls.TreeGrid
         Public ReadOnly Property Row As DataRow
             Get
                 Return m_Row
+            End Get
+        End Property
+
+        ''' <summary>The row's id (the id column as text); Nothing for the top node.</summary>
+        Public ReadOnly Property Id As String
+            Get
+                Return If(m_Row Is Nothing, Nothing, Convert.ToString(m_Row(m_IdColumn)))
             End Get
         End Property
 
