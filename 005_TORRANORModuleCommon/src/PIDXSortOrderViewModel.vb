@@ -87,13 +87,13 @@ Public Class PIDXSortOrderViewModel
                 SortByNULL = True
             Else
                 Select Case m_SelectedElement.SortType
-                    Case PIDXEntrySortTypeEnum.SortByName
+                    Case PIDXEntrySortTypeEnum.NAME
                         SortByName = True
-                    Case PIDXEntrySortTypeEnum.SortByHID
+                    Case PIDXEntrySortTypeEnum.HID
                         SortByHID = True
-                    Case PIDXEntrySortTypeEnum.SortByExpression
+                    Case PIDXEntrySortTypeEnum.SQLEXPRESSION
                         SortByExpr = True
-                    Case PIDXEntrySortTypeEnum.SortBySortValue
+                    Case PIDXEntrySortTypeEnum.SORTVALUE
                         SortBySortValue = True
                 End Select
             End If
@@ -113,14 +113,14 @@ Public Class PIDXSortOrderViewModel
             Dim SortExpression As String = String.Empty
 
             If SortByName Then
-                SortType = PIDXEntrySortTypeEnum.SortByName
+                SortType = PIDXEntrySortTypeEnum.NAME
             ElseIf SortByHID Then
-                SortType = PIDXEntrySortTypeEnum.SortByHID
+                SortType = PIDXEntrySortTypeEnum.HID
             ElseIf SortByExpr Then
-                SortType = PIDXEntrySortTypeEnum.SortByExpression
+                SortType = PIDXEntrySortTypeEnum.SQLEXPRESSION
                 SortExpression = SQLSortExpression
             ElseIf SortBySortValue Then
-                SortType = PIDXEntrySortTypeEnum.SortBySortValue
+                SortType = PIDXEntrySortTypeEnum.SORTVALUE
             End If
 
             ' The database is updated before the element. If the update throws, the element

@@ -1,5 +1,6 @@
-' Stand-in for a host member that the framework core (001) calls and that the host stand-in does
-' not hold yet: the folder shortcut of the document functions.
+' Stand-ins for host members that the framework core (001) calls and that the host stand-in does
+' not hold yet: the folder shortcut of the document functions, and the two T-SQL idioms of the
+' core's security and app-space queries that the data source stand-in hands to SQLite translated.
 Namespace ISH
 
     ''' <summary>A folder reference to be filed as a document: the folder chosen and the shortcut written for it.</summary>
