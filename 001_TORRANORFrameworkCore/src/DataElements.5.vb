@@ -117,7 +117,7 @@ Partial Public Class DataElements
                     rkvWhereCond &= " ASG.Id2 in ('" & Join(rkvGroups.Item(rkvGroup).Select(Function(id) id.Replace("'", "''")).ToArray(), "','") & "') OR " & vbCrLf
                 End If
             Next
-            rkvWhereCond = rkvWhereCond.TrimEnd("OR " & vbCrLf)
+            rkvWhereCond = rkvWhereCond.TrimEnd(("OR " & vbCrLf).ToCharArray())
 
             Dim ds2 As New DataSet()
             Dim sql As String = "SELECT distinct PI.TYPE_UID,T.TABLENAME FROM @schema.PIDX AS PI" & vbCrLf
@@ -236,7 +236,7 @@ Partial Public Class DataElements
         For Each IdGroup In idGroups.Keys
             whereClausel += " ASG.ID" & resultField & " IN ('" & Join(idGroups.Item(IdGroup).Select(Function(id) id.Replace("'", "''")).ToArray(), "','") & "') OR "
         Next
-        whereClausel = whereClausel.TrimEnd("OR ") & ")"
+        whereClausel = whereClausel.TrimEnd("OR ".ToCharArray()) & ")"
 
 
         Dim selectedAssignType As AssignType = Nothing

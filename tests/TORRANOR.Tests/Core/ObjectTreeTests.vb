@@ -65,6 +65,24 @@ Namespace Core
             Assert.Equal(1, counts("A"))
         End Sub
 
+        ''' <summary>C8: the selection panel lists the elements assigned to the selected rooms that the user may see.</summary>
+        <Fact>
+        Public Sub SelectionPanelListsTheVisibleElementsOfTheRooms()
+            Dim ds = TestData.Open()
+            CoreData.AddSecAssign(ds, SecTreeAssignment.TreeScope.Subtree, CoreData.GroupId.ToString, "A")
+            Dim space = CoreData.GrantedSpace(ds)
+            space.AssignTypes(RoomAssign) = New AssignType(RoomAssign, "Raum", "Raum", "HID", "RKV", Guid.Empty)
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.PIDX_ASSIGN_TYPES (ID, NAME, LEFT_KEY, RIGHT_KEY) VALUES (@id, 'Raum', 'HID', 'RKV')", ds.GetNewParameter("@id", RoomAssign))
+            Insert(ds, "A", "Anlage")
+            Insert(ds, "B", "Bau")
+            DataElements.InsertAssign(0, ds, RoomAssign, "A", "R-1")
+            DataElements.InsertAssign(0, ds, RoomAssign, "B", "R-1")
+            DataElements.InsertAssign(0, ds, RoomAssign, "A", "R-2")
+
+            Dim listed = DataElements.SelectAssignedElements(ds, space, RoomAssign, {"R-1"}, DataElements.Side.Left, True)
+            Assert.Equal({"A"}, listed.Rows.Cast(Of DataRow).Select(Function(r) r("HID").ToString()).ToArray())
+        End Sub
+
         ''' <summary>C11: a position stands on its drawing, can be moved and removed.</summary>
         <Fact>
         Public Sub PositionIsStoredMovedAndRemoved()
