@@ -83,6 +83,31 @@ Namespace Core
             Assert.Equal({"A"}, listed.Rows.Cast(Of DataRow).Select(Function(r) r("HID").ToString()).ToArray())
         End Sub
 
+        ''' <summary>C10: the document viewer lists an element's own documents, those of its sub-elements and those it inherits.</summary>
+        <Fact>
+        Public Sub DocumentViewerListsOwnSubAndInheritedDocuments()
+            Dim ds = TestData.Open()
+            Dim root = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString)
+            Dim source = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString & ".txt")
+            IO.File.WriteAllText(source, "Plan")
+            Try
+                For Each key In {"A", "A-1", "A-1-1"}
+                    ISH.BLL.Documents.DocumentHelper.AddDocument(New ISH.BLL.Documents.Document With {.SourceFile = source, .RootFolder = root, .Name = "Doc" & key, .Key = key,
+                        .KeyType = ISH.BLL.Documents.DocumentHelper.DocumentKeyType.HID}, ds, Nothing, 0)
+                Next
+
+                Dim docs = DataDocuments.SelectDocuments(ds, "A-1", -1, -1, root, Nothing, String.Empty, String.Empty, True)
+                Dim kinds = docs.Rows.Cast(Of DataRow).ToDictionary(Function(r) r("Label").ToString, Function(r) r("Zuweisungsart").ToString)
+                Assert.Equal("Element", kinds("DocA-1"))
+                Assert.Equal("Unterelement", kinds("DocA-1-1"))
+                Assert.Equal("Vererbt", kinds("DocA"))
+                Assert.Equal(IO.Path.Combine(root, "DocA-1.txt"), docs.Rows.Cast(Of DataRow).First(Function(r) r("Label").ToString = "DocA-1")("Path"))
+            Finally
+                IO.File.Delete(source)
+                If IO.Directory.Exists(root) Then IO.Directory.Delete(root, True)
+            End Try
+        End Sub
+
         ''' <summary>C11: a position stands on its drawing, can be moved and removed.</summary>
         <Fact>
         Public Sub PositionIsStoredMovedAndRemoved()
