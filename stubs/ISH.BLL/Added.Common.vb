@@ -1,7 +1,8 @@
 ' Stand-in for the host's room converter (ISH.BLL.RaumConverter), which shows a room id (RKV_ID) as
 ' the room's number and use from rkv.QRR_RAUM of the active project's data source, and for the
 ' viewer's zoom to a floor, which this stand-in without a viewer leaves as it is, and for the counts
-' of a contract's element assignments (dbo.T_PM_DOC_HID_ASSIGN).
+' of a contract's element assignments (dbo.T_PM_DOC_HID_ASSIGN), the text of an order state
+' (dbo.ATV_Status) and the personnel number of a user (the signed-in one is all the stand-in knows).
 Namespace ISH.BLL
 
     Public Class RaumConverter
@@ -37,7 +38,28 @@ Namespace ISH.BLL
         End Function
     End Class
 
+    Public Class StatusTextConverter
+        Implements System.Windows.Data.IValueConverter
+
+        Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As Globalization.CultureInfo) As Object Implements System.Windows.Data.IValueConverter.Convert
+            Dim ds = ISH.XMLStructure.XMLProject.ActiveProject?.DefaultDataSource
+            If ds Is Nothing OrElse Not FMCommon.IsSomething(value) Then Return value
+            Dim text = ds.GetValue("SELECT StatusText FROM ATV_Status WHERE StatusNum=@num", ds.GetNewParameter("@num", value))
+            Return If(FMCommon.IsSomething(text), text, value)
+        End Function
+
+        Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As Globalization.CultureInfo) As Object Implements System.Windows.Data.IValueConverter.ConvertBack
+            Throw New NotSupportedException()
+        End Function
+    End Class
+
     Partial Public Class FMCommon
+        ''' <summary>The personnel number of a user id.</summary>
+        Public Shared Function GetPNRbyUID(ds As ISH.XMLStructure.ISHDataSource, userId As Integer) As String
+            Dim user = ISH.PlugInLib.PlugInManager.Instance?.SecurityProvider?.CurrentUser
+            Return If(user IsNot Nothing AndAlso user.ID = userId, user.PNR, String.Empty)
+        End Function
+
         ''' <summary>The host's viewer shows the floor of the element; there is no viewer here.</summary>
         Public Shared Sub ZoomToElement(rkvId As String, pluginManager As ISH.PlugInLib.PlugInManager, caller As String)
         End Sub
