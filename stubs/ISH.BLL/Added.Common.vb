@@ -2,7 +2,9 @@
 ' the room's number and use from rkv.QRR_RAUM of the active project's data source, and for the
 ' viewer's zoom to a floor, which this stand-in without a viewer leaves as it is, and for the counts
 ' of a contract's element assignments (dbo.T_PM_DOC_HID_ASSIGN), the text of an order state
-' (dbo.ATV_Status) and the personnel number of a user (the signed-in one is all the stand-in knows).
+' (dbo.ATV_Status), the personnel number of a user (the signed-in one is all the stand-in knows),
+' and the environmental register: its catalogues (dbo.T_UMW_KATALOG: reference catalogues without a
+' site, a site's registers with the catalogue they follow) and the site assignment dialog of an item.
 Namespace ISH.BLL
 
     Public Class RaumConverter
@@ -53,6 +55,31 @@ Namespace ISH.BLL
         End Function
     End Class
 
+    Public Class FMUmweltRechtsregisterLayer
+        ''' <summary>The reference catalogues.</summary>
+        Public Shared Function SelectRechtsregisterRef(ds As ISH.XMLStructure.ISHDataSource) As DataTable
+            Return ds.RunQuery("SELECT AUTOID AS AutoId, NAME FROM T_UMW_KATALOG WHERE LIEGID IS NULL ORDER BY NAME")
+        End Function
+
+        ''' <summary>The registers of a site (the HID's first part), oldest first.</summary>
+        Public Shared Function SelectRechtsregisterIns(ds As ISH.XMLStructure.ISHDataSource, liegId As String) As DataTable
+            Return ds.RunQuery("SELECT AUTOID AS AutoId, NAME, CATALOGIDREF AS CatalogIdRef, GUELTIGBIS AS gueltigbis FROM T_UMW_KATALOG WHERE LIEGID=@lieg ORDER BY GUELTIGBIS",
+                               ds.GetNewParameter("@lieg", liegId))
+        End Function
+    End Class
+
+    ''' <summary>Assigns a register item to sites; the host's dialog.</summary>
+    Public Class FLiegItemZuw
+        Inherits System.Windows.Forms.Form
+
+        Public Enum TableModes
+            DefinitionByType
+        End Enum
+
+        Public Sub New(ds As ISH.XMLStructure.ISHDataSource, item As Uwm.CatalogItemRightsRef, objectTypeId As Guid, mode As TableModes)
+        End Sub
+    End Class
+
     Partial Public Class FMCommon
         ''' <summary>The personnel number of a user id.</summary>
         Public Shared Function GetPNRbyUID(ds As ISH.XMLStructure.ISHDataSource, userId As Integer) As String
@@ -63,6 +90,15 @@ Namespace ISH.BLL
         ''' <summary>The host's viewer shows the floor of the element; there is no viewer here.</summary>
         Public Shared Sub ZoomToElement(rkvId As String, pluginManager As ISH.PlugInLib.PlugInManager, caller As String)
         End Sub
+    End Class
+
+End Namespace
+
+Namespace ISH.BLL.Uwm
+
+    ''' <summary>A register item by its database id.</summary>
+    Public Class CatalogItemRightsRef
+        Public Property DbId As Integer
     End Class
 
 End Namespace

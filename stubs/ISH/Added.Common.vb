@@ -1,5 +1,6 @@
 ' Stand-in for the host program's progress window, a document save that asks or not, the layer
-' settings of a drawing (no viewer here, so nothing to apply), a type converter of lists, and its order and contract views (namespace GarlaRen of the host): only the
+' settings of a drawing (no viewer here, so nothing to apply), a type converter of lists, its order
+' and contract views and its register rights editor (namespace GarlaRen of the host): only the
 ' members that TORRANOR's files call. The host's order and contract logic is not rebuilt.
 Imports System.ComponentModel
 Imports System.Windows.Input
@@ -131,6 +132,14 @@ Namespace GarlaRen
         Public Property CurrentView As Object
         Public Property ChangeViewVisibility As System.Windows.Visibility
         Public Property ShowButtonText As Boolean
+    End Class
+
+    ''' <summary>The host's editor of the rights of a register item; here it shows nothing.</summary>
+    Public Class ucCatalogRightsEditWPF
+        Inherits System.Windows.Controls.UserControl
+
+        Public Sub New(ds As ISH.XMLStructure.ISHDataSource, catalogId As Integer, itemId As Integer, isReadOnly As Boolean, validUntil As String, assignedItems As List(Of Integer))
+        End Sub
     End Class
 
     ''' <summary>The host's contract list (WinForms) for an assigned HID.</summary>
