@@ -32,7 +32,7 @@ Partial Public Class QRPresenter
                 Me.Width = Double.NaN
                 Me.Height = Double.NaN
             Else
-                imgView.Source = ImageUtil.FromImage(m_Image)
+                imgView.Source = Framework.Core.DataImages.ImageFromImage(m_Image)
                 If Not Me.Parent Is Nothing Then
                     If TypeOf Me.Parent Is FrameworkElement Then
                         CType(Me.Parent, FrameworkElement).Width = Me.Width
