@@ -107,7 +107,7 @@ Partial Public Class CommonModule
 						Case "Hinweisschilder"
 							regionmanager.AddControlToRegionStatic(Of ucSchilder, SchilderViewModel)(regionArgs, m_AppSpace)
 						Case "Documents"
-							regionmanager.AddControlToRegionStatic(Of DocumentViewer, DocumentViewerViewModel)(regionArgs, m_AppSpace)
+							regionmanager.AddControlToRegionStatic(Of Framework.Core.DocumentViewer, DocumentViewerViewModel)(regionArgs, m_AppSpace)
 						Case "PictureCarousel"
 							regionmanager.AddControlToRegionStatic(Of PictureCarousel, PictureCarouselViewModel)(regionArgs, m_AppSpace)
 					End Select

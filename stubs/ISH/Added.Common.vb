@@ -1,4 +1,4 @@
-' Stand-in for the host program's progress window, a document save that asks or not, the layer
+' Stand-in for the host program's settings save, progress window, a document save that asks or not, the layer
 ' settings of a drawing (no viewer here, so nothing to apply), a type converter of lists, its order
 ' and contract views and its register rights editor (namespace GarlaRen of the host): only the
 ' members that TORRANOR's files call. The host's order and contract logic is not rebuilt.
@@ -6,6 +6,12 @@ Imports System.ComponentModel
 Imports System.Windows.Input
 
 Namespace ISH
+
+    Partial Public Class PropertyService
+        ''' <summary>The host writes its settings file; the stand-in keeps the settings in memory only.</summary>
+        Public Shared Sub Save()
+        End Sub
+    End Class
 
     ''' <summary>The host's progress window: a caption and one progress bar.</summary>
     Public Class FProgress
