@@ -1,4 +1,5 @@
-' Stand-in for the host program's settings save, progress window, a document save that asks or not, the layer
+' Stand-in for the host program's settings save, progress window, a document's plot file and its
+' save that asks or not, an IFC element's position and key, the layer
 ' settings of a drawing (no viewer here, so nothing to apply), a type converter of lists, its order
 ' and contract views and its register rights editor (namespace GarlaRen of the host): only the
 ' members that TORRANOR's files call. The host's order and contract logic is not rebuilt.
@@ -51,6 +52,10 @@ End Namespace
 Namespace ISH.XMLStructure.XMLDocument
 
     Partial Public Class XMLDoc
+        ''' <summary>The plot file (DWF) the drawing was loaded from, and its layout.</summary>
+        Public Property DWFPath As String
+        Public Property LayoutName As String
+
         ''' <summary>Saves the document; the stand-in asks nothing either way.</summary>
         Public Sub Save(askUser As Boolean)
             Save()
@@ -84,6 +89,19 @@ Namespace ISH.TypeConverters
             If destinationType Is GetType(String) AndAlso TypeOf value Is String() Then Return String.Join(m_Separator, CType(value, String()))
             Return MyBase.ConvertTo(context, culture, value, destinationType)
         End Function
+    End Class
+
+End Namespace
+
+Namespace ISH.ISH2DEngine.ISHIfc
+
+    Partial Public Class ISHIfcElement
+        ''' <summary>Where the element stands in the drawing's coordinates.</summary>
+        Public Property CadPosition As ISH.ISHGeometrics.ISHPoint
+
+        Public Sub SetHid(hid As String)
+            Me.HID = hid
+        End Sub
     End Class
 
 End Namespace
