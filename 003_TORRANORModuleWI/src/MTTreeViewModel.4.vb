@@ -94,7 +94,7 @@ Partial Public Class MTTreeViewModel
             Select Case param.ToLower
                 Case "today"
                     'Prüfe, ob mind. eine Instanz existiert, die heute geplant ist
-                    For Each item As Data.DataRowView In MaintainList
+                    For Each item As DataRowView In MaintainList
                         If Not IsDBNull(item.Item("INS_ID")) Then
                             ' Both sides are eight-digit year-month-day strings, so equal text
                             ' means the same day. A value shorter than eight characters
@@ -107,7 +107,7 @@ Partial Public Class MTTreeViewModel
                     Return False
                 Case "over"
                     'Prüfe, ob mind. eine Instanz existiert, die überfällig ist
-                    For Each item As Data.DataRowView In MaintainList
+                    For Each item As DataRowView In MaintainList
                         If Not IsDBNull(item.Item("INS_ID")) Then
                             ' With fixed-width year-month-day digits, character order matches
                             ' day order, so a text "less than" means an earlier day.

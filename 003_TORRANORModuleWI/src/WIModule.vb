@@ -592,7 +592,7 @@ Public Class WIModule
                     ' Codes are rendered at size 220 without a border, then cloned to 1 bit per
                     ' pixel to keep the stored bitmap small.
                     Dim picQR As Bitmap = CType(QRCode.GetQRCode(QR, 220, QRCode.BorderSize.None), Bitmap)
-                    Dim picResult = picQR.Clone(New Rectangle(0, 0, picQR.Width, picQR.Height), Drawing.Imaging.PixelFormat.Format1bppIndexed)
+                    Dim picResult = picQR.Clone(New Rectangle(0, 0, picQR.Width, picQR.Height), Imaging.PixelFormat.Format1bppIndexed)
                     picQR.Dispose()
                     Dim myIMS As New IO.MemoryStream
 
