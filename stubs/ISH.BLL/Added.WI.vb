@@ -1,5 +1,5 @@
 ' Stand-in for the host's business library (ISH.BLL): the company converters that WI's maintenance list (DBLayerWI) and
-' its Excel export call, and the dictionary extension of WI's area-version filters.
+' its Excel export call, the property list of WI's area versions, and the dictionary extension of their filters.
 Imports System.Globalization
 Imports System.Windows.Data
 Imports ISH.XMLStructure
@@ -48,6 +48,18 @@ Namespace ISH.BLL
         End Function
 
         Protected Overrides ReadOnly Property NameColumn As String = "ANSPRECHPERSON"
+    End Class
+
+    Partial Public Class FMLiegenschaftsLayer
+
+        ''' <summary>
+        ''' The properties of the register (LIEGID, WIRTSCHAFTSKOERPER) by id; the host narrows them to the user's rights,
+        ''' which this stand-in does not keep.
+        ''' </summary>
+        Public Shared Function SelectLiegList(ds As ISHDataSource, valid As Boolean, security As Secure.Interface.ISecurityProvider) As DataTable
+            Return ds.RunQuery("SELECT LIEGID, WIRTSCHAFTSKOERPER FROM T_LIEGENSCHAFT ORDER BY LIEGID")
+        End Function
+
     End Class
 
     Public Module DictionaryExtensions
