@@ -75,3 +75,31 @@ Namespace ISH.BLL
     End Module
 
 End Namespace
+
+Namespace ISH.Localization
+
+    ''' <summary>The host's texts by key, as WI's dialogs read them through ISHResourceManager.SR.</summary>
+    Public MustInherit Class ResourceManager
+
+        Public Function GetResource(key As String) As String
+            Return Text(key)
+        End Function
+
+        Protected MustOverride Function Text(key As String) As String
+
+    End Class
+
+End Namespace
+
+Namespace ISH.BLL.Localization
+
+    Partial Public Class ISHResourceManager
+        Inherits ISH.Localization.ResourceManager
+
+        Protected Overrides Function Text(key As String) As String
+            Return GetResource(key)
+        End Function
+
+    End Class
+
+End Namespace
