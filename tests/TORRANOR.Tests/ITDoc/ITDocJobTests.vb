@@ -1,0 +1,78 @@
+Imports TORRANOR.Framework.Core.ModuleLayers.ITDoc
+
+Namespace ITDoc
+
+    ''' <summary>
+    ''' The jobs of the IT documentation through the data layer beneath its views (the views and their view models
+    ''' are WPF): swapping and storing components, stores and minimum stock, IP addresses, the import log.
+    ''' </summary>
+    Public Class ITDocJobTests
+
+        <Fact>
+        Public Sub StoreIsCreatedForItsRoomWithAUniqueName()
+            Dim ds = TestData.Open()
+            DBLayerITDoc.InsertLager(ds, "R-9", "Hauptlager")
+
+            Assert.True(DBLayerITDoc.IsLager(ds, "R-9"))
+            Assert.False(DBLayerITDoc.IsLager(ds, "R-1"))
+            Assert.False(DBLayerITDoc.IsLagerNameUnique(ds, "Hauptlager"))
+            Assert.Equal("Hauptlager", DBLayerITDoc.SelectLagerByRKVID(ds, "R-9")("Name"))
+        End Sub
+
+        <Fact>
+        Public Sub MinimumStockIsKeptPerStoreAndRemovedAtZero()
+            Dim ds = TestData.Open()
+            Dim store = Guid.NewGuid, kind = Guid.NewGuid
+
+            DBLayerITDoc.UpdateMindestbestand(ds, store, kind, 3)
+            DBLayerITDoc.UpdateMindestbestand(ds, store, kind, 5)
+            Assert.Equal(5, DBLayerITDoc.SelectMindestbestand(ds, kind, store))
+            Assert.Equal(0, DBLayerITDoc.SelectMindestbestand(ds, kind, Guid.NewGuid))
+
+            DBLayerITDoc.UpdateMindestbestand(ds, store, kind, 0)
+            Assert.Equal(0, CInt(ds.GetValue("SELECT COUNT(*) FROM ISH_TORRANOR.OT_IT_LAGER_MINDESTBESTAND")))
+        End Sub
+
+        <Fact>
+        Public Sub IPsOfARangeAreAddedInOrderAndDeleted()
+            Dim ds = TestData.Open()
+            Dim ips = DBLayerITDoc.SelectIPs(ds, "10.0.0.1", "10.0.0.254")
+            For Each ip In {"10.0.0.20", "10.0.0.3", "10.0.1.1"}
+                Dim row = ips.NewRow
+                row("IP") = ip
+                row("Hostname") = "host" & ip
+                DBLayerITDoc.SaveIP(ds, row)
+            Next
+
+            Assert.Equal({"010.000.000.003", "010.000.000.020"}, DBLayerITDoc.SelectIPs(ds, "10.0.0.1", "10.0.0.254").Rows.Cast(Of DataRow).Select(Function(r) r("SortableIP").ToString))
+
+            DBLayerITDoc.DeleteIP(ds, "10.0.0.3")
+            Assert.Equal({"host10.0.0.20"}, DBLayerITDoc.SelectIPs(ds, "10.0.0.1", "10.0.0.254").Rows.Cast(Of DataRow).Select(Function(r) r("Hostname").ToString))
+        End Sub
+
+        <Fact>
+        Public Sub ImportLogListsTheImportedElements()
+            Dim ds = TestData.Open()
+            Dim header = DBLayerITDoc.InsertImportLogHeader(ds, "komponenten.csv", Core.CoreData.UserId, DBLayerITDoc.ImportType.IT)
+            Dim element = Guid.NewGuid
+            DBLayerITDoc.InsertImportLog(ds, header, element.ToString, "INSERT")
+
+            Dim log = ds.RunQuery("SELECT l.PIDX_UID, l.IMPORT_TYPE, h.ImportTYPE FROM ISH_TORRANOR.OT_IT_IMPORTLOG l INNER JOIN ISH_TORRANOR.OT_IT_IMPORTLOG_HEADER h ON h.UID = l.HEADER_UID").Rows(0)
+            Assert.Equal(element, log("PIDX_UID"))
+            Assert.Equal({"INSERT", "1"}, {log("IMPORT_TYPE").ToString, log("ImportTYPE").ToString})
+        End Sub
+
+        <Fact>
+        Public Sub ComponentNumberIsUnknownValidOrDuplicate()
+            Dim ds = TestData.Open()
+            ITDocData.AddComponent(ds, "K1", "", "R-1")
+            Assert.Equal(DBLayerITDoc.KomponentennummerExistingUniqueEnum.NotExisting, DBLayerITDoc.IsKomponentennummerExistingUnique(ds, "K9"))
+            Assert.Equal(DBLayerITDoc.KomponentennummerExistingUniqueEnum.Valid, DBLayerITDoc.IsKomponentennummerExistingUnique(ds, "K1"))
+
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.OT_IT_KOMPONENTE (UID,HID,kom_komponente) VALUES (@uid,'Komponenten-X','K1')", ds.GetNewParameter("@uid", Guid.NewGuid))
+            Assert.Equal(DBLayerITDoc.KomponentennummerExistingUniqueEnum.NotUnique, DBLayerITDoc.IsKomponentennummerExistingUnique(ds, "K1"))
+        End Sub
+
+    End Class
+
+End Namespace
