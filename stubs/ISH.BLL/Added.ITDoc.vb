@@ -1,7 +1,7 @@
-' Stand-in for members of the host's business layers that only the IT documentation (002) calls: companies with
+' Stand-in for members of the host's business layers that the IT documentation (002) calls: companies with
 ' their contact, cost-centre ids and personnel numbers for checking an import, the column names of a report data
-' set, and the Word report helper. Look-ups run on the host tables of stubs/ISH/Schema/ISH.sql; the
-' Word renderer itself is not rebuilt.
+' set, and the Word and Excel report helpers. Look-ups run on the host tables of stubs/ISH/Schema/ISH.sql; Excel
+' reports are written as SpreadsheetML workbooks; the Word renderer itself is not rebuilt.
 Imports ISH.XMLStructure
 
 Namespace ISH.BLL
@@ -51,6 +51,44 @@ Namespace ISH.BLL
 End Namespace
 
 Namespace ISH.BLL.Report
+
+    ''' <summary>An Excel report: its name, its template (if any) and the file it is written to.</summary>
+    Public Class ExcelReportConfig
+
+        Public Sub New(reportName As String, Optional templatePath As String = Nothing)
+            Me.ReportName = reportName
+            Me.TemplatePath = templatePath
+            OutPutPath = IO.Path.Combine(IO.Path.GetTempPath, reportName & ".xml")
+        End Sub
+
+        Public ReadOnly Property ReportName As String
+        Public ReadOnly Property TemplatePath As String
+        Public Property OutPutPath As String
+
+    End Class
+
+    ''' <summary>Excel reports: a data set is written as a SpreadsheetML workbook, one worksheet a table.</summary>
+    Public Class Excel
+
+        ''' <summary>The worksheet names of an .xlsx template.</summary>
+        Public Shared Function GetWorksheetNames(path As String) As List(Of String)
+            Using package = IO.Packaging.Package.Open(path, IO.FileMode.Open, IO.FileAccess.Read)
+                Dim workbook = XDocument.Load(package.GetPart(New Uri("/xl/workbook.xml", UriKind.Relative)).GetStream)
+                Return workbook.Descendants.Where(Function(e) e.Name.LocalName = "sheet").Select(Function(e) e.Attribute("name").Value).ToList
+            End Using
+        End Function
+
+        ''' <param name="useCaptions">True: the columns' captions head the columns, else their names.</param>
+        Public Shared Sub WriteExcel(ds As ISHDataSource, data As DataSet, config As ExcelReportConfig, useCaptions As Boolean)
+            Dim ss As XNamespace = "urn:schemas-microsoft-com:office:spreadsheet"
+            Dim cell = Function(value As Object) New XElement(ss + "Cell", New XElement(ss + "Data", New XAttribute(ss + "Type", "String"), value.ToString))
+            Dim sheets = data.Tables.Cast(Of DataTable).Select(Function(t) New XElement(ss + "Worksheet", New XAttribute(ss + "Name", t.TableName),
+                New XElement(ss + "Table", New XElement(ss + "Row", t.Columns.Cast(Of DataColumn).Select(Function(c) cell(If(useCaptions, c.Caption, c.ColumnName)))),
+                                           t.Rows.Cast(Of DataRow).Select(Function(r) New XElement(ss + "Row", r.ItemArray.Select(cell))))))
+            Call New XDocument(New XProcessingInstruction("mso-application", "progid=""Excel.Sheet"""), New XElement(ss + "Workbook", sheets)).Save(config.OutPutPath)
+        End Sub
+
+    End Class
 
     Public Class Word
 
