@@ -117,6 +117,8 @@ Public Class AppSpaceBootStrapper
         Else
             childControl = New System.Windows.Controls.UserControl()
         End If
+        ' The core's styles of the layout's elements; the shell takes the child's merged dictionaries over.
+        childControl.Resources.MergedDictionaries.Add(New System.Windows.ResourceDictionary With {.Source = New Uri("/TORRANOR.Framework.Core;component/Ressources/Styles.xaml", UriKind.Relative)})
         Dim appSpace As ApplicationSpace = Infrastructure.AppSpaces(m_AppSpace.Id)
         Container.RegisterInstance(GetType(ApplicationSpace), String.Empty, appSpace)
         childControl.Name = appSpace.ComponentName
