@@ -40,7 +40,7 @@ Namespace ISH.BLL.Localization
     ''' <summary>The host's texts by key (ISHResourceManager.SR), loaded from the host table T_FM_RESOURCES; GetResource answers Nothing for an unknown key.</summary>
     Public Class ISHResourceManager
 
-        Public Shared ReadOnly Property SR As New ISH.Localization.ResourceManager
+        Public Shared ReadOnly Property SR As ISH.Localization.ResourceManager = ISH.Localization.SR.Manager
 
         ''' <summary>Loads the texts of a language, over those of the fallback language when one is given.</summary>
         Public Shared Sub Initialize(ds As XMLStructure.ISHDataSource, language As String, fallbackLanguage As String)
