@@ -1,7 +1,5 @@
-' Stand-in for the host's business library (ISH.BLL): the dictionary extension of WI's area-version filters (the company
-' converters stand in Business/FMOrders.vb).
-Imports System.Globalization
-Imports System.Windows.Data
+' Stand-in for the host's business library (ISH.BLL): the dictionary extension of WI's area-version
+' filters (the company converters stand in Business/FMOrders.vb).
 Imports ISH.XMLStructure
 
 Namespace ISH.BLL
