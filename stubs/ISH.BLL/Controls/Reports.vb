@@ -53,6 +53,12 @@ Namespace ISH.BLL.Reporting
 
         ''' <summary>Set by a handler: the data the report uses instead of Data.</summary>
         Public Property UpdatedData As DataTable
+
+        ''' <summary>The data source that the report reads.</summary>
+        Public Property Ds As ISH.XMLStructure.ISHDataSource
+
+        ''' <summary>The caller's parameter object of the report, if any.</summary>
+        Public Property Param As Object
     End Class
 
     Public Delegate Sub UpdateReportDataSetEventHandler(sender As Object, e As UpdateReportDataSetEventArgs)
@@ -81,6 +87,10 @@ Namespace ISH.BLL.Reporting
             m_ReportsRoot = reportsRoot
             m_ReportKey = reportKey
             m_Connection = connection
+            Dim project = ISH.XMLStructure.XMLProject.ActiveProject
+            If project IsNot Nothing Then
+                DataSource = If(project.DataSources.FirstOrDefault(Function(d) d.Connection Is connection), project.DefaultDataSource)
+            End If
             Me.UserName = userName
             Me.RoomKeys = roomKeys
             Me.RkvKeys = rkvKeys
@@ -95,6 +105,8 @@ Namespace ISH.BLL.Reporting
         End Sub
 
         Public ReadOnly Property UserName As String
+        ''' <summary>The project's data source whose connection the control was given.</summary>
+        Public ReadOnly Property DataSource As ISH.XMLStructure.ISHDataSource
         Public ReadOnly Property RoomKeys As String()
         Public ReadOnly Property RkvKeys As String
         Public ReadOnly Property SQLParameters As New NameValueCollection
@@ -188,6 +200,7 @@ Namespace ISH.BLL.Reporting
         End Sub
 
         Protected Overridable Sub OnUpdateReportDataSet(e As ISH.BLL.DRARALIO.UpdateReportDataSetEventArgs)
+            e.Ds = DataSource
             RaiseEvent UpdateReportDataSetEvent(Me, e)
         End Sub
 
