@@ -56,6 +56,31 @@ Namespace Common
             Assert.Empty(DBLayerSchilder.SelectSchilderActive(ds, "HW-001", True, True).Rows)
         End Sub
 
+        <Fact>
+        Public Sub SignTypeConfigurationIsSavedAndLocksOnceBilled()
+            Dim ds = TestData.Open()
+            Dim typ = AddType(ds)
+            DBLayerSchilder.InsertSchildType(ds, "Werbung")
+
+            ' The type configuration's grid writes each new row as the view model does.
+            Dim row = DBLayerSchilder.SelectSchildTypKonfig(ds, typ).NewRow
+            row("SchildTypID") = typ
+            row("JAHR") = 2024
+            row("KOSTEN") = 25
+            DBLayerSchilder.SaveSchildConfig(ds, row)
+            Assert.Equal(25.0, CDbl(DBLayerSchilder.SelectSchildTypKonfig(ds, typ, 2024).Rows(0)("KOSTEN")))
+            Assert.True(DBLayerSchilder.IsSchildTypUsed(ds, typ))
+            Assert.False(DBLayerSchilder.IsSchildTypUsed(ds, typ + 1))
+            Assert.False(DBLayerSchilder.IsSchildTypConfigUsed(ds, typ, 2024))
+
+            ' Once a sign of the type is billed for the year, its costs are fixed.
+            Dim sign = AddSign(ds, "HW-001", typ, New Date(2024, 1, 1), Nothing)
+            DBLayerSchilder.InsertRechnung(ds, "R1", 2024, "", 1, "1")
+            DBLayerSchilder.InsertVerRechnung(ds, "1", CType(sign("UID"), Guid), False, 25, 2024)
+            Assert.True(DBLayerSchilder.IsSchildTypConfigUsed(ds, typ, 2024))
+            Assert.False(DBLayerSchilder.IsSchildTypConfigUsed(ds, typ, 2025))
+        End Sub
+
     End Class
 
 End Namespace
