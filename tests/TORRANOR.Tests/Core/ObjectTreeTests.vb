@@ -65,6 +65,49 @@ Namespace Core
             Assert.Equal(1, counts("A"))
         End Sub
 
+        ''' <summary>C8: the selection panel lists the elements assigned to the selected rooms that the user may see.</summary>
+        <Fact>
+        Public Sub SelectionPanelListsTheVisibleElementsOfTheRooms()
+            Dim ds = TestData.Open()
+            CoreData.AddSecAssign(ds, SecTreeAssignment.TreeScope.Subtree, CoreData.GroupId.ToString, "A")
+            Dim space = CoreData.GrantedSpace(ds)
+            space.AssignTypes(RoomAssign) = New AssignType(RoomAssign, "Raum", "Raum", "HID", "RKV", Guid.Empty)
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.PIDX_ASSIGN_TYPES (ID, NAME, LEFT_KEY, RIGHT_KEY) VALUES (@id, 'Raum', 'HID', 'RKV')", ds.GetNewParameter("@id", RoomAssign))
+            Insert(ds, "A", "Anlage")
+            Insert(ds, "B", "Bau")
+            DataElements.InsertAssign(0, ds, RoomAssign, "A", "R-1")
+            DataElements.InsertAssign(0, ds, RoomAssign, "B", "R-1")
+            DataElements.InsertAssign(0, ds, RoomAssign, "A", "R-2")
+
+            Dim listed = DataElements.SelectAssignedElements(ds, space, RoomAssign, {"R-1"}, DataElements.Side.Left, True)
+            Assert.Equal({"A"}, listed.Rows.Cast(Of DataRow).Select(Function(r) r("HID").ToString()).ToArray())
+        End Sub
+
+        ''' <summary>C10: the document viewer lists an element's own documents, those of its sub-elements and those it inherits.</summary>
+        <Fact>
+        Public Sub DocumentViewerListsOwnSubAndInheritedDocuments()
+            Dim ds = TestData.Open()
+            Dim root = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString)
+            Dim source = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString & ".txt")
+            IO.File.WriteAllText(source, "Plan")
+            Try
+                For Each key In {"A", "A-1", "A-1-1"}
+                    ISH.BLL.Documents.DocumentHelper.AddDocument(New ISH.BLL.Documents.Document With {.SourceFile = source, .RootFolder = root, .Name = "Doc" & key, .Key = key,
+                        .KeyType = ISH.BLL.Documents.DocumentHelper.DocumentKeyType.HID}, ds, Nothing, 0)
+                Next
+
+                Dim docs = DataDocuments.SelectDocuments(ds, "A-1", -1, -1, root, Nothing, String.Empty, String.Empty, True)
+                Dim kinds = docs.Rows.Cast(Of DataRow).ToDictionary(Function(r) r("Label").ToString, Function(r) r("Zuweisungsart").ToString)
+                Assert.Equal("Element", kinds("DocA-1"))
+                Assert.Equal("Unterelement", kinds("DocA-1-1"))
+                Assert.Equal("Vererbt", kinds("DocA"))
+                Assert.Equal(IO.Path.Combine(root, "DocA-1.txt"), docs.Rows.Cast(Of DataRow).First(Function(r) r("Label").ToString = "DocA-1")("Path"))
+            Finally
+                IO.File.Delete(source)
+                If IO.Directory.Exists(root) Then IO.Directory.Delete(root, True)
+            End Try
+        End Sub
+
         ''' <summary>C11: a position stands on its drawing, can be moved and removed.</summary>
         <Fact>
         Public Sub PositionIsStoredMovedAndRemoved()
