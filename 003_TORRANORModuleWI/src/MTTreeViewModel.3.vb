@@ -66,7 +66,7 @@ Partial Public Class MTTreeViewModel : Inherits ViewModelBase
 
             ' offene MT suchen
             Dim OffeneMT As DataTable
-            OffeneMT = DBLayerWI.SelectMaintainInstances(m_ds, CStr(MaintainRow("PIDX_HID")), CType(MaintainRow("ASSIGN_UID"), Guid), MTStates.NonCreated, False, False, False)
+            OffeneMT = DBLayerWI.SelectMaintainInstances(m_ds, CStr(MaintainRow("PIDX_HID")), CType(MaintainRow("ASSIGN_UID"), Guid), MTStates.Opened, False, False, False)
 
             ' An entry that already has an open task in NonCreated state is skipped without a
             ' message, so a second task is never opened for it.

@@ -300,7 +300,7 @@ Partial Public Class MTTreeViewModel
                 For i = 0 To dtExport.Rows.Count - 1
 
                     Dim dr = dtExport.Rows(cntr)
-                    Dim curMtSate As MTStates = MTStates.[Default]
+                    Dim curMtSate As MTStates = MTStates.Undefined
                     If Not IsDBNull(dr("INS_STATE")) Then
                         curMtSate = dr("INS_STATE")
                     End If
