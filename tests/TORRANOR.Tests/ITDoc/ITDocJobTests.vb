@@ -9,6 +9,35 @@ Namespace ITDoc
     Public Class ITDocJobTests
 
         <Fact>
+        Public Sub SwappedComponentsTradePlaceAndNetworkData()
+            Dim ds = TestData.Open()
+            Dim space = ITDocData.ITSpace(ds)
+            Dim oldHid = ITDocData.AddComponent(ds, "K1", "10.0.0.1", "R-1")
+            Dim newHid = ITDocData.AddComponent(ds, "K2", "10.0.0.2", "R-2")
+
+            DBLayerITDoc.ChangeComponent(ds, "K1", "K2", space, Core.CoreData.UserId, False)
+
+            Assert.Equal({"10.0.0.2", "10.0.0.1"}, {ITDocData.Component(ds, "K1")("IPAdresse").ToString, ITDocData.Component(ds, "K2")("IPAdresse").ToString})
+            Assert.Equal({"R-2", "R-1"}, {ITDocData.Room(ds, oldHid), ITDocData.Room(ds, newHid)})
+            Assert.Equal("K2", ds.GetValue("SELECT Nummer_b FROM ISH_TORRANOR.OT_IT_CHANGEHISTORY WHERE Nummer_a='K1'"))
+        End Sub
+
+        <Fact>
+        Public Sub StoredComponentMovesIntoTheStoreRoom()
+            Dim ds = TestData.Open()
+            Dim space = ITDocData.ITSpace(ds)
+            Dim hid = ITDocData.AddComponent(ds, "K1", "10.0.0.1", "R-1")
+            DBLayerITDoc.InsertLager(ds, "R-9", "Hauptlager")
+            Dim store = DBLayerITDoc.SelectLagerByName(ds, "Hauptlager")
+
+            DBLayerITDoc.StoreComponent(ds, "K1", space, "R-9", CType(store("ID"), Guid), Core.CoreData.UserId)
+
+            Dim stored = ITDocData.Component(ds, "K1")
+            Assert.Equal({"Hauptlager", "", "R-9"}, {stored("LagerName").ToString, stored("IPAdresse").ToString, ITDocData.Room(ds, hid)})
+            Assert.Equal(store("ID").ToString, DBLayerITDoc.IsComponentInLager(ds, "K1"))
+        End Sub
+
+        <Fact>
         Public Sub StoreIsCreatedForItsRoomWithAUniqueName()
             Dim ds = TestData.Open()
             DBLayerITDoc.InsertLager(ds, "R-9", "Hauptlager")
