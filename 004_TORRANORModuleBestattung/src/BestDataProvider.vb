@@ -247,7 +247,7 @@ Public Class BestDataProvider
      Return 0
    End Function
 
-   Public Function PublishData(data As System.Collections.IList) As Integer
+   Public Function PublishData(data As System.Collections.IList) As Integer Implements XMLStructure.IElementsDataProvider.PublishData
      For Each row As DataRow In data
        ' Expects the rows built by PublishAllInternal, including the ISHGBase and RKV_ID columns.
        Dim elem As ISHGBase = row.Item("ISHGBase")
@@ -297,7 +297,7 @@ Public Class BestDataProvider
              If Not IsNumeric(RkvSplitHelp(4)) Then
                Platz = DBlayerBest.GetPlatzText(Right(RkvSplitHelp(4), 2))
              End If
-             prop = New PropertyValue(Prefix & "Platz", Platz, "Platz", Me.ProvidedName, "Platz", GetType(Integer).FullName)
+             prop = New PropertyValue(Prefix & "Platz", Platz, "Platz", Me.ProvidedName, "Platz", GetType(String).FullName)
              properties.Add(prop.Name, prop)
            End If
 

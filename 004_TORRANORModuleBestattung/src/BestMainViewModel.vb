@@ -27,7 +27,7 @@ Public Class BestMainViewModel
 	Implements INotifyPropertyChanged
 
 	'Shared members
-	Public Shared Kunde As RKVKunde = If(ISH.PropertyService.Get(Of String)("RKVView.Costumer", String.Empty).Contains("Albezo"), RKVKunde.Albezo, RKVKunde.Selratro)
+	Public Shared Kunde As RKVKunde = If(ISH.PropertyService.Get(Of String)("RKVView.Costumer", String.Empty).Contains("Albezo"), RKVKunde.Albezo, RKVKunde.Amt_Selratro)
   Private Shared m_PaintGraves As Boolean = False
 
   Public Shared Property PaintGraves As Boolean
@@ -40,7 +40,7 @@ Public Class BestMainViewModel
   End Property
 
   Public Enum RKVKunde As Integer
-    Selratro = 0
+    Amt_Selratro = 0
     Albezo = 1
   End Enum
 

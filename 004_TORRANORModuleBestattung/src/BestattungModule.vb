@@ -64,6 +64,11 @@ Public Class BestattungModule
    m_ds = ds
    m_PManager = m_Container.Resolve(Of PlugInManager)()
    m_DataProvider = New BestDataProvider(m_PManager, m_ds)
+   m_PManager.ElementsDataProviders(m_DataProvider.Name) = m_DataProvider
+   If BestSearchProvider.Instance Is Nothing Then
+     BestSearchProvider.Instance = New BestSearchProvider(m_ds)
+     m_PManager.SearchProviders.Add(BestSearchProvider.Instance.Id, BestSearchProvider.Instance)
+   End If
 
    m_ShowReportsCommand = New DelegateCommand(Of Object)(AddressOf OnShowReports)
    m_ApplyRuntimesCommand = New DelegateCommand(Of Object)(AddressOf OnApplyRuntimes)
@@ -102,7 +107,7 @@ Public Class BestattungModule
        Case "Bestattung_Main"
          AddMain(e)
 
-       Case Regions.MainToolBar
+       Case Framework.Core.Regions.MainToolBar
 
          ' When the reports command is allowed, every existing view is removed from the main
          ' toolbar before the buttons are added.
@@ -183,7 +188,7 @@ Public Class BestattungModule
 
  Private Sub OnXmlDocChanged(ByVal e As XmlDocChangedEventArgs)
 
-   m_DataProvider.PublishAll(XMLDoc.CurrentXMLDoc)
+   m_DataProvider.PublishAll(CurrentXMLDoc)
    If e.XmlDoc IsNot Nothing AndAlso e.XmlDoc.GraphDoc IsNot Nothing Then
      ' The delegate is registered again for every changed document under the key
      ' "BestattungModule".

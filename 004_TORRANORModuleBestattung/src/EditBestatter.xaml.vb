@@ -108,7 +108,6 @@ Public Class EditBestatterViewModel
     ''' </summary>
     Public Sub AddPreise(bestatter As Bestatter)
         Try
-            bestatter = New Bestatter
             bestatter.Preise = New List(Of GrabPreis)
 
             For Each GrabArt In m_GrabArten.Rows

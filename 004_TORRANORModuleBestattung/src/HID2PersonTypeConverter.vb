@@ -5,7 +5,7 @@ Public Class HID2PersonTypeConverter
   ''' Shared across all instances and loaded on first use. Assignments added later appear only
   ''' after ClearCache.
   ''' </summary>
-  Private Shared Zuweisungen As Data.DataTable
+  Private Shared Zuweisungen As DataTable
 
   Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IValueConverter.Convert
     If Zuweisungen Is Nothing Then Zuweisungen = DBLayer.SelectAllZuweisungen(BestattungModule.m_ds, Nothing)

@@ -41,14 +41,14 @@ Namespace ISH.BLL
             Return value IsNot Nothing AndAlso Not IsDBNull(value) AndAlso value.ToString <> String.Empty
         End Function
 
-        ''' <summary>The whole years, months and days from one date to another, as "J Jahre, M Monate, T Tage".</summary>
-        Public Shared Function TimeSpanToDate(fromDate As Date, toDate As Date, Optional ByRef years As Integer = 0, Optional ByRef months As Integer = 0, Optional ByRef days As Integer = 0) As String
+        ''' <summary>The time from one date to another, and its whole years, months and days.</summary>
+        Public Shared Function TimeSpanToDate(fromDate As Date, toDate As Date, Optional ByRef years As Integer = 0, Optional ByRef months As Integer = 0, Optional ByRef days As Integer = 0) As TimeSpan
             months = (toDate.Year - fromDate.Year) * 12 + toDate.Month - fromDate.Month
             If toDate.Day < fromDate.Day Then months -= 1
             days = (toDate - fromDate.AddMonths(months)).Days
             years = months \ 12
             months = months Mod 12
-            Return String.Format("{0} Jahre, {1} Monate, {2} Tage", years, months, days)
+            Return toDate - fromDate
         End Function
 
         ''' <summary>Whether a table, view or other object exists; name as [schema].[name] or name.</summary>
