@@ -52,7 +52,7 @@ Namespace ISH.XMLStructure
         ''' <summary>Opens the connection and attaches one database per schema (beside the file, or in memory).</summary>
         Public Sub OpenConnection()
             If m_Connection IsNot Nothing AndAlso m_Connection.State = ConnectionState.Open Then Return
-            m_Connection = New SqliteConnection(New SqliteConnectionStringBuilder With {.DataSource = File}.ToString)
+            m_Connection = New ISHConnection(New SqliteConnectionStringBuilder With {.DataSource = File}.ToString)
             m_Connection.Open()
             For Each schema In Schemas
                 Using cmd = m_Connection.CreateCommand()
@@ -195,7 +195,7 @@ Namespace ISH.XMLStructure
             Return dt
         End Function
 
-        Private Shared Function ColumnType(declared As String, values As IEnumerable(Of Object)) As Type
+        Friend Shared Function ColumnType(declared As String, values As IEnumerable(Of Object)) As Type
             Dim decl = declared.ToUpperInvariant
             If decl.Contains("UNIQUEIDENTIFIER") Then Return GetType(Guid)
             If decl.Contains("DATE") OrElse decl.Contains("TIME") Then Return GetType(Date)
@@ -213,7 +213,7 @@ Namespace ISH.XMLStructure
             Return types(0)
         End Function
 
-        Private Shared Function ToColumnType(value As Object, type As Type) As Object
+        Friend Shared Function ToColumnType(value As Object, type As Type) As Object
             If IsDBNull(value) OrElse type Is GetType(Object) OrElse value.GetType Is type Then Return value
             If type Is GetType(Guid) Then Return If(TypeOf value Is Byte(), New Guid(DirectCast(value, Byte())), New Guid(value.ToString))
             If type Is GetType(Date) Then Return Date.Parse(value.ToString, CultureInfo.InvariantCulture)

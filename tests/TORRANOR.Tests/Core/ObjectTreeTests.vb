@@ -49,6 +49,22 @@ Namespace Core
             Assert.True(DataElements.ExsitsAssign(ds, RoomAssign, "B", "R-1"))
         End Sub
 
+        ''' <summary>C5: the template tree lists the space's root templates, typed, and their children.</summary>
+        <Fact>
+        Public Sub TemplateTreeListsTheRootTemplatesOfTheSpaceAndTheirChildren()
+            Dim ds = TestData.Open()
+            Dim space = Guid.NewGuid
+            Dim root = DataElements.InsertElement(ds, "@1", TypeUid, "Vorlage", String.Empty, 1)(0)
+            DataElements.InsertElement(ds, "@1-1", TypeUid, "Teil", String.Empty, 1)
+            DataElements.InsertElement(ds, "@2", TypeUid, "Fremd", String.Empty, 1)
+            CoreData.AddSecAssign(ds, SecAssignEnum.TemplateUid_Appspace, root.ToLower, space.ToString)
+
+            Dim roots = DataTemplates.SelectTemplateRootElements(ds, space)
+            Assert.Equal("@1", Assert.Single(roots).HID.ToString)
+            Assert.Equal(TypeUid, roots(0).TypeId)
+            Assert.Equal("@1-1", Assert.Single(DataTemplates.SelectTemplateElements(ds, roots(0))).HID.ToString)
+        End Sub
+
         ''' <summary>C4: a view tree reads its roots and its child counts from the view.</summary>
         <Fact>
         Public Sub ViewTreeReadsRootsAndChildCountsFromTheView()

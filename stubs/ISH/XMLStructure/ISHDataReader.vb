@@ -1,0 +1,200 @@
+' Stand-in for the host's data source (ISH.XMLStructure.ISHDataSource), its part for the callers that
+' run commands on ISHDataSource.Connection themselves: their readers hand on SQLite's values typed by
+' the columns' declared SQL Server types, as SQL Server's reader does (a UNIQUEIDENTIFIER as Guid).
+Imports System.Data.Common
+Imports Microsoft.Data.Sqlite
+
+Namespace ISH.XMLStructure
+
+    ''' <summary>The data source's connection: its commands read through an <see cref="ISHDataReader"/>.</summary>
+    Public Class ISHConnection
+        Inherits SqliteConnection
+
+        Public Sub New(connectionString As String)
+            MyBase.New(connectionString)
+        End Sub
+
+        Public Overrides Function CreateCommand() As SqliteCommand
+            Return New ISHCommand With {.Connection = Me, .CommandTimeout = DefaultTimeout, .Transaction = Transaction}
+        End Function
+
+    End Class
+
+    Public Class ISHCommand
+        Inherits SqliteCommand
+
+        Protected Overrides Function ExecuteDbDataReader(behavior As CommandBehavior) As DbDataReader
+            Return New ISHDataReader(ExecuteReader(behavior))
+        End Function
+
+    End Class
+
+    ''' <summary>SQLite's reader, its values converted to the .NET type of each column's declared type.</summary>
+    Public Class ISHDataReader
+        Inherits DbDataReader
+
+        Private ReadOnly m_Reader As SqliteDataReader
+
+        Public Sub New(reader As SqliteDataReader)
+            m_Reader = reader
+        End Sub
+
+        Public Overrides Function GetValue(ordinal As Integer) As Object
+            Return ISHDataSource.ToColumnType(m_Reader.GetValue(ordinal), GetFieldType(ordinal))
+        End Function
+
+        Public Overrides Function GetFieldType(ordinal As Integer) As Type
+            Dim type = ISHDataSource.ColumnType(m_Reader.GetDataTypeName(ordinal), {})
+            Return If(type Is GetType(Object), m_Reader.GetFieldType(ordinal), type)
+        End Function
+
+        Public Overrides Function GetValues(values() As Object) As Integer
+            Dim count = Math.Min(values.Length, FieldCount)
+            For i = 0 To count - 1
+                values(i) = GetValue(i)
+            Next
+            Return count
+        End Function
+
+        Default Public Overrides ReadOnly Property Item(ordinal As Integer) As Object
+            Get
+                Return GetValue(ordinal)
+            End Get
+        End Property
+
+        Default Public Overrides ReadOnly Property Item(name As String) As Object
+            Get
+                Return GetValue(GetOrdinal(name))
+            End Get
+        End Property
+
+        Public Overrides Function GetGuid(ordinal As Integer) As Guid
+            Return CType(GetValue(ordinal), Guid)
+        End Function
+
+        Public Overrides Function GetDateTime(ordinal As Integer) As Date
+            Return CDate(GetValue(ordinal))
+        End Function
+
+        Public Overrides ReadOnly Property Depth As Integer
+            Get
+                Return m_Reader.Depth
+            End Get
+        End Property
+
+        Public Overrides ReadOnly Property FieldCount As Integer
+            Get
+                Return m_Reader.FieldCount
+            End Get
+        End Property
+
+        Public Overrides ReadOnly Property HasRows As Boolean
+            Get
+                Return m_Reader.HasRows
+            End Get
+        End Property
+
+        Public Overrides ReadOnly Property IsClosed As Boolean
+            Get
+                Return m_Reader.IsClosed
+            End Get
+        End Property
+
+        Public Overrides ReadOnly Property RecordsAffected As Integer
+            Get
+                Return m_Reader.RecordsAffected
+            End Get
+        End Property
+
+        Public Overrides Sub Close()
+            m_Reader.Close()
+        End Sub
+
+        Protected Overrides Sub Dispose(disposing As Boolean)
+            If disposing Then m_Reader.Dispose()
+            MyBase.Dispose(disposing)
+        End Sub
+
+        Public Overrides Function Read() As Boolean
+            Return m_Reader.Read()
+        End Function
+
+        Public Overrides Function NextResult() As Boolean
+            Return m_Reader.NextResult()
+        End Function
+
+        Public Overrides Function GetName(ordinal As Integer) As String
+            Return m_Reader.GetName(ordinal)
+        End Function
+
+        Public Overrides Function GetOrdinal(name As String) As Integer
+            Return m_Reader.GetOrdinal(name)
+        End Function
+
+        Public Overrides Function GetDataTypeName(ordinal As Integer) As String
+            Return m_Reader.GetDataTypeName(ordinal)
+        End Function
+
+        Public Overrides Function GetSchemaTable() As DataTable
+            Return m_Reader.GetSchemaTable()
+        End Function
+
+        Public Overrides Function IsDBNull(ordinal As Integer) As Boolean
+            Return m_Reader.IsDBNull(ordinal)
+        End Function
+
+        Public Overrides Function GetBoolean(ordinal As Integer) As Boolean
+            Return m_Reader.GetBoolean(ordinal)
+        End Function
+
+        Public Overrides Function GetByte(ordinal As Integer) As Byte
+            Return m_Reader.GetByte(ordinal)
+        End Function
+
+        Public Overrides Function GetBytes(ordinal As Integer, dataOffset As Long, buffer() As Byte, bufferOffset As Integer, length As Integer) As Long
+            Return m_Reader.GetBytes(ordinal, dataOffset, buffer, bufferOffset, length)
+        End Function
+
+        Public Overrides Function GetChar(ordinal As Integer) As Char
+            Return m_Reader.GetChar(ordinal)
+        End Function
+
+        Public Overrides Function GetChars(ordinal As Integer, dataOffset As Long, buffer() As Char, bufferOffset As Integer, length As Integer) As Long
+            Return m_Reader.GetChars(ordinal, dataOffset, buffer, bufferOffset, length)
+        End Function
+
+        Public Overrides Function GetDecimal(ordinal As Integer) As Decimal
+            Return m_Reader.GetDecimal(ordinal)
+        End Function
+
+        Public Overrides Function GetDouble(ordinal As Integer) As Double
+            Return m_Reader.GetDouble(ordinal)
+        End Function
+
+        Public Overrides Function GetFloat(ordinal As Integer) As Single
+            Return m_Reader.GetFloat(ordinal)
+        End Function
+
+        Public Overrides Function GetInt16(ordinal As Integer) As Short
+            Return m_Reader.GetInt16(ordinal)
+        End Function
+
+        Public Overrides Function GetInt32(ordinal As Integer) As Integer
+            Return m_Reader.GetInt32(ordinal)
+        End Function
+
+        Public Overrides Function GetInt64(ordinal As Integer) As Long
+            Return m_Reader.GetInt64(ordinal)
+        End Function
+
+        Public Overrides Function GetString(ordinal As Integer) As String
+            Return m_Reader.GetString(ordinal)
+        End Function
+
+        Public Overrides Function GetEnumerator() As IEnumerator
+            Return New DbEnumerator(Me, False)
+        End Function
+
+    End Class
+
+End Namespace
