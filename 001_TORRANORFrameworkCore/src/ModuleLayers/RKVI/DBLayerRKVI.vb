@@ -259,7 +259,7 @@ Namespace ModuleLayers.RKVI
                 ' TrimEnd receives the string "or" as the character set {o, r}. Trimming stops at
                 ' the closing quote of the last clause, so only the trailing "or" is removed. Two
                 ' filters give "and (left(...) like 'A%' or left(...) like 'B%')".
-                rkvFiltercmd = "and (" + rkvFiltercmd.Trim.TrimEnd("or").Trim + ")"
+                rkvFiltercmd = "and (" + rkvFiltercmd.Trim.TrimEnd("or".ToCharArray()).Trim + ")"
             End If
 
             ' Inventory rows are limited to RKV IDs that start with a property assigned to this
@@ -316,7 +316,7 @@ Namespace ModuleLayers.RKVI
                     Dim safeRkvf As String = Replace(rkvf, "'", "''")
                     rkvFiltercmd += String.Format("left(BESTAND_RKV_ID,LEN('{0}')) like '{1}%' or ", safeRkvf, safeRkvf)
                 Next
-                rkvFiltercmd = "and (" + rkvFiltercmd.Trim.TrimEnd("or").Trim + ")"
+                rkvFiltercmd = "and (" + rkvFiltercmd.Trim.TrimEnd("or".ToCharArray()).Trim + ")"
             End If
 
             ' 'BN' rows are inventory rows whose RKV_ID does not appear in the version. #tmptf
@@ -391,7 +391,7 @@ Namespace ModuleLayers.RKVI
                     Dim safeRkvf As String = Replace(rkvf, "'", "''")
                     rkvFiltercmd += String.Format("left(BESTAND_RKV_ID,LEN('{0}')) like '{1}%' or ", safeRkvf, safeRkvf)
                 Next
-                rkvFiltercmd = "and (" + rkvFiltercmd.Trim.TrimEnd("or").Trim + ")"
+                rkvFiltercmd = "and (" + rkvFiltercmd.Trim.TrimEnd("or".ToCharArray()).Trim + ")"
                 ' Applies the same prefix filter to the RKV_ID column of the version view.
                 vRkvFiltercmd = rkvFiltercmd.Replace("BESTAND_RKV_ID", "RKV_ID")
             End If
@@ -457,7 +457,7 @@ Namespace ModuleLayers.RKVI
                     Dim safeRkvf As String = Replace(rkvf, "'", "''")
                     rkvFiltercmd += String.Format("left(RKV_ID,LEN('{0}')) like '{1}%' or ", safeRkvf, safeRkvf)
                 Next
-                rkvFiltercmd = "and (" + rkvFiltercmd.Trim.TrimEnd("or").Trim + ")"
+                rkvFiltercmd = "and (" + rkvFiltercmd.Trim.TrimEnd("or".ToCharArray()).Trim + ")"
             End If
 
             ' The compared version takes the inventory role here: its rooms fill the BESTAND_
@@ -518,7 +518,7 @@ Namespace ModuleLayers.RKVI
                     Dim safeRkvf As String = Replace(rkvf, "'", "''")
                     rkvFiltercmd += String.Format("left(RKV_ID,LEN('{0}')) like '{1}%' or ", safeRkvf, safeRkvf)
                 Next
-                rkvFiltercmd = "and (" + rkvFiltercmd.Trim.TrimEnd("or").Trim + ")"
+                rkvFiltercmd = "and (" + rkvFiltercmd.Trim.TrimEnd("or".ToCharArray()).Trim + ")"
             End If
 
             ' 'BN' rows are rooms of the compared version that are missing from this version. The
@@ -597,7 +597,7 @@ Namespace ModuleLayers.RKVI
                     Dim safeRkvf As String = Replace(rkvf, "'", "''")
                     rkvFiltercmd += String.Format("left(RKV_ID,LEN('{0}')) like '{1}%' or ", safeRkvf, safeRkvf)
                 Next
-                rkvFiltercmd = "and (" + rkvFiltercmd.Trim.TrimEnd("or").Trim + ")"
+                rkvFiltercmd = "and (" + rkvFiltercmd.Trim.TrimEnd("or".ToCharArray()).Trim + ")"
             End If
 
             ' 'VN' rows are rooms of this version that are missing from the compared version.
