@@ -65,6 +65,7 @@ Namespace ISH.XMLStructure
             m_Connection.CreateFunction("GETDATE", Function() Date.Now)
             m_Connection.CreateFunction("LEN", Function(text As String) If(text Is Nothing, New Integer?, text.TrimEnd(" "c).Length))
             m_Connection.CreateFunction("NEWID", Function() Guid.NewGuid.ToString)
+            m_Connection.CreateFunction("LEFT_STRING", Function(text As String, length As Long) If(text Is Nothing, Nothing, text.Substring(0, CInt(Math.Min(Math.Max(length, 0), text.Length)))))
         End Sub
 
         ''' <summary>Closes a file database's connection; an in-memory database lives as long as its connection, so it stays open.</summary>

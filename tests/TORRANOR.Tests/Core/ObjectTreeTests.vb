@@ -65,6 +65,22 @@ Namespace Core
             Assert.Equal("@1-1", Assert.Single(DataTemplates.SelectTemplateElements(ds, roots(0))).HID.ToString)
         End Sub
 
+        ''' <summary>Deactivating an element marks it and its subtree, dated, and not its neighbour with a longer number.</summary>
+        <Fact>
+        Public Sub DeactivateMarksTheSubtreeOnly()
+            Dim ds = TestData.Open()
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.TYPES (TYPE_UID, NAME) VALUES (@t, 'Typ')", ds.GetNewParameter("@t", TypeUid))
+            Insert(ds, "A", "Anlage")
+            Dim pump = Insert(ds, "A-1", "Pumpe")
+            Insert(ds, "A-1-1", "Motor")
+            Insert(ds, "A-10", "Nachbar")
+
+            DataElements.UpdateElementState(ds, pump, PIDXEntryState.Inactive, 1)
+            Dim state = Function(hid As String) CInt(DataElements.SelectElement(ds, New HID(hid), "").State)
+            Assert.Equal({10, 20, 20, 10}, {state("A"), state("A-1"), state("A-1-1"), state("A-10")})
+            Assert.NotNull(DataElements.SelectElement(ds, New HID("A-1-1"), "").AusDat)
+        End Sub
+
         ''' <summary>C4: a view tree reads its roots and its child counts from the view.</summary>
         <Fact>
         Public Sub ViewTreeReadsRootsAndChildCountsFromTheView()
