@@ -20,7 +20,7 @@ Namespace ISH.ISH2DEngine.ISHGraphObjects
             Me.ID = id
         End Sub
 
-        Public ReadOnly Property Document As ISHGDocument
+        Public Property Document As ISHGDocument
         Public ReadOnly Property ID As String
         Public Overridable ReadOnly Property GraphObjectType As GraphObjectType = GraphObjectType.Unknown
         Public Property Name As String
@@ -62,6 +62,17 @@ Namespace ISH.ISH2DEngine.ISHGraphObjects
         Public Overridable Function GetBounds() As System.Drawing.RectangleF
             Return System.Drawing.RectangleF.Empty
         End Function
+
+        ''' <summary>Whether the point lies within the object's bounds.</summary>
+        Public Overridable Function PointInObject(point As ISHPoint) As Boolean
+            Return GetBounds().Contains(CSng(point.X), CSng(point.Y))
+        End Function
+
+        ''' <summary>Adds an object to its document's selection (clearing it first unless multiSelect).</summary>
+        Public Sub Add2SelectedObject(graphObject As ISHGBase, notify As Boolean, multiSelect As Boolean)
+            If Not multiSelect Then Document.DeselectObjects()
+            Document.SelectObject(graphObject)
+        End Sub
 
     End Class
 
@@ -106,6 +117,9 @@ Namespace ISH.ISH2DEngine.ISHGraphObjects
 
         Public Overrides ReadOnly Property GraphObjectType As GraphObjectType = GraphObjectType.Icon
         Public Property Image As System.Drawing.Image
+        Public Property Width As Double
+        Public Property Height As Double
+        Public Property Scale As Double = 1
     End Class
 
     ''' <summary>A symbol that a script icon handler (found by ScriptName) draws and hit-tests.</summary>
@@ -118,6 +132,12 @@ Namespace ISH.ISH2DEngine.ISHGraphObjects
 
         Public Overrides ReadOnly Property GraphObjectType As GraphObjectType = GraphObjectType.ScriptIcon
         Public Property ScriptName As String
+        Public Property AppSpaceUID As Guid
+
+        ''' <summary>Shows or hides the icon's grip points.</summary>
+        Public Sub SetGripPointVisible(visible As Boolean)
+            ShowGripPoints = visible
+        End Sub
 
         Public ReadOnly Property ScriptHandler As ISHGScriptIconHandlerBase
             Get

@@ -99,14 +99,15 @@ Namespace ISH.XMLStructure
     Public Class ISHGraphNode
         Public Property GElement As ISH2DEngine.ISHGraphObjects.ISHGBase
         Public Property ThemeStr As String
-        Public ReadOnly Property ThemeFieldValues As New Dictionary(Of String, Object)
+        Public ReadOnly Property ThemeFieldValues As New ISHTypeDescriptor
 
-        Public ReadOnly Property ThemeFieldValColl(fieldName As String) As Object
+        Public Property ThemeFieldValColl(fieldName As String) As Object
             Get
-                Dim value As Object = Nothing
-                ThemeFieldValues.TryGetValue(fieldName, value)
-                Return value
+                Return ThemeFieldValues(fieldName)
             End Get
+            Set(value As Object)
+                ThemeFieldValues(fieldName) = value
+            End Set
         End Property
     End Class
 
@@ -126,9 +127,20 @@ Namespace ISH.XMLStructure
         Function QueryData(doc As XMLDocument.XMLDoc) As Object
     End Interface
 
-    ''' <summary>The properties of a selected object as the host's property grid shows them.</summary>
+    ''' <summary>Named values of an object (its theme fields, its properties in the host's property grid); an unknown name gives Nothing.</summary>
     Public Class ISHTypeDescriptor
-        Public ReadOnly Property Values As New Dictionary(Of String, Object)
+        Public ReadOnly Property Values As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+
+        Default Public Property Item(name As String) As Object
+            Get
+                Dim value As Object = Nothing
+                Values.TryGetValue(name, value)
+                Return value
+            End Get
+            Set(value As Object)
+                Values(name) = value
+            End Set
+        End Property
     End Class
 
 End Namespace
