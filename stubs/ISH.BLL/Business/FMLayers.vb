@@ -25,11 +25,11 @@ Namespace ISH.BLL
             Return If(FMCommon.IsSomething(name), name.ToString, String.Empty)
         End Function
 
-        ''' <summary>The next number of a cemetery person: the prefix and one more than the highest number behind it.</summary>
+        ''' <summary>The next number of a cemetery person: the prefix and one more than the highest number behind it, in six digits.</summary>
         Public Shared Function GetBestattungNextPNR(ds As ISHDataSource, prefix As String) As String
             Dim numbers = ds.RunQuery("SELECT PNR FROM T_FMS_PERSON_BESTATTUNG WHERE PNR LIKE @prefix || '%'", ds.GetNewParameter("@prefix", prefix)).Rows.Cast(Of DataRow) _
                             .Select(Function(r) r("PNR").ToString.Substring(prefix.Length)).Where(Function(n) n <> "" AndAlso n.All(AddressOf Char.IsDigit)).Select(Function(n) CLng(n))
-            Return prefix & (numbers.DefaultIfEmpty(0).Max + 1).ToString
+            Return prefix & (numbers.DefaultIfEmpty(0).Max + 1).ToString("000000")
         End Function
 
         ''' <summary>Stores a cemetery person (PNR, FNAM, VNAM) in the cemetery's person table.</summary>

@@ -1,6 +1,7 @@
 Imports ISH.BLL
 Imports ISH.ISH2DEngine.ISHGraphObjects
 Imports ISH.PlugInLib
+Imports ISH
 Imports ISH.XMLStructure
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.ModuleLayers.Best
@@ -9,7 +10,7 @@ Imports TORRANOR.Module.Bestattung
 Namespace Bestattung
 
     ''' <summary>
-    ''' The cemetery's jobs (B1-B4) through the module's data layer, view model and module code beneath
+    ''' The cemetery's jobs (B1-B4, B6) through the module's data layer, view model and module code beneath
     ''' its WPF views, and the rules they rest on.
     ''' </summary>
     Public Class BestattungTests
@@ -45,8 +46,8 @@ Namespace Bestattung
             Dim listed = DBLayer.SelectPersons(ds).Rows.Cast(Of DataRow).Single
             Assert.Equal({hid, "Muster Max"}, {listed("HID").ToString, listed("NAME").ToString})
             Dim published = DBlayerBest.SelectAllPersonsForPropertyPublish(ds).Rows.Cast(Of DataRow).Single
-            Assert.Equal({"b1", "Muster"}, {published("PNR").ToString, published("FNAM").ToString})
-            Assert.Equal("b2", FMPerson.GetBestattungNextPNR(ds, "b"))
+            Assert.Equal({"b000001", "Muster"}, {published("PNR").ToString, published("FNAM").ToString})
+            Assert.Equal("b000002", FMPerson.GetBestattungNextPNR(ds, "b"))
         End Sub
 
         <Fact>
@@ -136,12 +137,69 @@ Namespace Bestattung
         End Sub
 
         <Fact>
+        Public Sub ProviderPublishesTheGravesPersonsAndPlaceToTheHost()
+            Dim ds = OpenWithUser()
+            Dim hid = SaveNewPerson(ds, "Muster")
+            DBLayer.InsertZuweisung(ds, AssignTypes.Kunde, hid, "300001-5-001-12-3", #1/1/2020#, #1/1/2045#)
+            Dim host As New PlugInManager(Core.CoreData.User(Core.CoreData.UserId))
+            Dim collector As New Collector
+            host.PlugIns.Add(collector)
+            Dim doc As New XMLDocument.XMLDoc("plan.xml")
+            doc.GraphDoc.AddGraphObject(New ISHGBase(doc.GraphDoc, "g") With {.RKVId = "300001-5-001-12-3", .GewerkID = ISH.GewerkIDs.Gewerk_Location})
+            Call New BestDataProvider(host, ds).PublishAll(doc)
+
+            Dim grave = collector.Published("300001-5-001-12-3")
+            Assert.Equal("Muster Max, 2020.01.01 - 2045.01.01; ", grave("BEST_Kunden").Value)
+            Assert.Equal({5, 12, 3}, {grave("BEST_Bereich").Value, grave("BEST_Spalte").Value, grave("BEST_Reihe").Value})
+        End Sub
+
+        <Fact>
         Public Sub GraveIdTakenByAnotherHandleCountsAsFree()
             Dim ds = OpenWithUser()
             DBLayer.InsertIntoT_ITEMS_AREA(ds, New ISHGBase(Nothing, "1") With {.RKVId = Grave1, .AcadHandle = "4F2"})
             Assert.True(DBLayer.IsGraveIDFree(ds, Grave1))
         End Sub
 
+    End Class
+
+    ''' <summary>A plug-in that keeps what is published to the host's data collector, by key.</summary>
+    Public Class Collector
+        Implements IPlugIn
+        Public ReadOnly Published As New Dictionary(Of String, Dictionary(Of String, PropertyValue))
+        Public Event PlugInClosed As PlugInClosedHandler Implements IPlugIn.PlugInClosed
+        Public Event PlugInError As PlugInErrorHandler Implements IPlugIn.PlugInError
+        Public Property PlugInManager As PlugInManager Implements IPlugIn.PlugInManager
+        Public Property ContainerForm As System.Windows.Forms.Form Implements IPlugIn.ContainerForm
+        Public Property ContainerFormMenu As System.Windows.Forms.MenuStrip Implements IPlugIn.ContainerFormMenu
+        Public Property DockingForm As WeifenLuo.WinFormsUI.Docking.IDockContent Implements IPlugIn.DockingForm
+        Public Sub PublishInformation(receiver As String, sender As String, key As String, data As Object) Implements IPlugIn.PublishInformation
+            If receiver = "GarlaRen.DRARALIODataCollector" Then Published(key) = data
+        End Sub
+        Public Function InitializePlugIn(graphDoc As ISH.ISH2DEngine.ISHDocuments.ISHGDocument, currXMLDoc As XMLDocument.XMLDoc) As Boolean Implements IPlugIn.InitializePlugIn
+            Return True
+        End Function
+        Public Function ShutDownPlugIn() As Boolean Implements IPlugIn.ShutDownPlugIn
+            Return True
+        End Function
+        Public Function QueryInformation(key As String, queried As String, sender As String) As Object Implements IPlugIn.QueryInformation
+            Return Nothing
+        End Function
+        Public Sub InitializeContainerForm() Implements IPlugIn.InitializeContainerForm
+        End Sub
+        Public Sub SelectedGraphElementsChanged(elements As ISH.ISHCollections.ISHHashArrayList) Implements IPlugIn.SelectedGraphElementsChanged
+        End Sub
+        Public Sub IfcModelLoaded() Implements IPlugIn.IfcModelLoaded
+        End Sub
+        Public Sub XMLDocChanged(currXMLDoc As XMLDocument.XMLDoc) Implements IPlugIn.XMLDocChanged
+        End Sub
+        Public Sub GraphDocChanged(graphDoc As ISH.ISH2DEngine.ISHDocuments.ISHGDocument) Implements IPlugIn.GraphDocChanged
+        End Sub
+        Public Sub CollectedDataChanged(sender As Object) Implements IPlugIn.CollectedDataChanged
+        End Sub
+        Public Sub UpgradeElementProperties(baseElement As ISHGBase, values As ISHTypeDescriptor) Implements IPlugIn.UpgradeElementProperties
+        End Sub
+        Public Sub UpgradeTypeDescriptorBeforSelect(selectedObject As ISHTypeDescriptor) Implements IPlugIn.UpgradeTypeDescriptorBeforSelect
+        End Sub
     End Class
 
 End Namespace
