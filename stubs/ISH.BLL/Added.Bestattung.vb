@@ -1,8 +1,24 @@
-' Stand-in for a member of the host's business layers that only the cemetery module (004) calls: a text column of a
-' WinForms grid bound to a field of its data source.
+' Stand-in for members of the host's business layers that only the cemetery module (004) calls: the details of a
+' cemetery person (OT_BEST_PERSONS), and a text column of a WinForms grid bound to a field of its data source.
 Imports System.Windows.Forms
+Imports ISH.XMLStructure
 
 Namespace ISH.BLL
+
+    Partial Public Class FMPerson
+
+        ''' <summary>Writes the person row's columns that OT_BEST_PERSONS holds: an UPDATE of its UID, or an INSERT when there is none.</summary>
+        Private Shared Sub SaveBestattungPersonDetails(ds As ISHDataSource, person As DataRow)
+            Dim columns = ds.RunQuery("SELECT name FROM [ISH_TORRANOR].pragma_table_info('OT_BEST_PERSONS')").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).Where(Function(c) person.Table.Columns.Contains(c) AndAlso c <> "ID").ToList
+            Dim params = columns.Select(Function(c) ds.GetNewParameter("@" & c, person(c))).ToArray
+            If CInt(ds.GetValue("SELECT COUNT(*) FROM ISH_TORRANOR.OT_BEST_PERSONS WHERE UID=@UID", params)) > 0 Then
+                ds.ExcecuteNonQuery("UPDATE ISH_TORRANOR.OT_BEST_PERSONS SET " & String.Join(",", columns.Select(Function(c) "[" & c & "]=@" & c)) & " WHERE UID=@UID", params)
+            Else
+                ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.OT_BEST_PERSONS ([" & String.Join("],[", columns) & "]) VALUES (@" & String.Join(",@", columns) & ")", params)
+            End If
+        End Sub
+
+    End Class
 
     Partial Public Class FMCommon
 

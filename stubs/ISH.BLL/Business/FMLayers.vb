@@ -32,8 +32,9 @@ Namespace ISH.BLL
             Return prefix & (numbers.DefaultIfEmpty(0).Max + 1).ToString("000000")
         End Function
 
-        ''' <summary>Stores a cemetery person (PNR, FNAM, VNAM) in the cemetery's person table.</summary>
+        ''' <summary>Stores a cemetery person: its details (OT_BEST_PERSONS) and PNR, FNAM, VNAM in the cemetery's person table.</summary>
         Public Shared Sub SaveBestattungPerson(ds As ISHDataSource, person As DataRow)
+            SaveBestattungPersonDetails(ds, person)
             SavePersonRow(ds, "T_FMS_PERSON_BESTATTUNG", person, "FNAM", "VNAM")
         End Sub
 

@@ -47,6 +47,7 @@ Namespace Bestattung
             Assert.Equal({hid, "Muster Max"}, {listed("HID").ToString, listed("NAME").ToString})
             Dim published = DBlayerBest.SelectAllPersonsForPropertyPublish(ds).Rows.Cast(Of DataRow).Single
             Assert.Equal({"b000001", "Muster"}, {published("PNR").ToString, published("FNAM").ToString})
+            Assert.Equal("Muster", DBLayer.SelectEditPerson(ds, "b000001")("FNAM"))
             Assert.Equal("b000002", FMPerson.GetBestattungNextPNR(ds, "b"))
         End Sub
 
