@@ -1,4 +1,4 @@
-Module ExtensionMethods
+Public Module ExtensionMethods
 
     ''' <summary>
     ''' Uses the Guid constructor, which throws FormatException on malformed text and

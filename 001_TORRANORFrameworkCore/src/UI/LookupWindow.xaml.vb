@@ -33,7 +33,7 @@ Public Class LookupWindow
 #Region "Attribute"
     ' Hier werden die privaten Attribute verwaltet
 
-    Friend m_LookupField As ucLookupField
+    Public m_LookupField As ucLookupField
     Dim m_ds As ISHDataSource
     Dim m_AppSpace As ApplicationSpace
     Dim m_RegionManager As TORRANORRegionManager

@@ -88,9 +88,11 @@ Namespace ISH.BLL
             Return ds.RunQuery("SELECT AUTOID, FIRMA FROM T_FIRMENVERWALTUNG ORDER BY FIRMA")
         End Function
 
-        Public Shared Sub NewFirma(ds As ISHDataSource, firma As String, gewerk As String)
+        ''' <summary>Registers a company; answers its new AUTOID.</summary>
+        Public Shared Function NewFirma(ds As ISHDataSource, firma As String, gewerk As String) As Integer
             ds.ExcecuteNonQuery("INSERT INTO T_FIRMENVERWALTUNG (FIRMA, GEWERK) VALUES (@firma, @gewerk)", ds.GetNewParameter("@firma", firma), ds.GetNewParameter("@gewerk", gewerk))
-        End Sub
+            Return CInt(ds.GetValue("SELECT MAX(AUTOID) FROM T_FIRMENVERWALTUNG"))
+        End Function
 
     End Class
 
