@@ -65,6 +65,22 @@ Namespace Core
             Assert.Equal("@1-1", Assert.Single(DataTemplates.SelectTemplateElements(ds, roots(0))).HID.ToString)
         End Sub
 
+        ''' <summary>An element's own sort order rules its children: by HID, where the data layer reads them by name.</summary>
+        <Fact>
+        Public Sub ChildrenFollowTheSortOrderOfTheirParent()
+            Dim ds = TestData.Open()
+            Dim space = Guid.NewGuid
+            Dim root = Insert(ds, "@1", "Vorlage")
+            Insert(ds, "@1-1", "Zylinder")
+            Insert(ds, "@1-2", "Achse")
+            CoreData.AddSecAssign(ds, SecAssignEnum.TemplateUid_Appspace, root.ToLower, space.ToString)
+            DataElements.UpdateEntrySortOrder(ds, PIDXEntrySortTypeEnum.HID, Nothing, New HID("@1"))
+
+            Dim template = DataTemplates.SelectTemplateRootElements(ds, space)(0)
+            template.LoadChildren(ds, Nothing, True)
+            Assert.Equal({"@1-1", "@1-2"}, template.Children.Values.Select(Function(c) c.HID.ToString))
+        End Sub
+
         ''' <summary>Deactivating an element marks it and its subtree, dated, and not its neighbour with a longer number.</summary>
         <Fact>
         Public Sub DeactivateMarksTheSubtreeOnly()
