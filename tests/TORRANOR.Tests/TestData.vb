@@ -8,16 +8,27 @@ Public Module TestData
     Private ReadOnly ScriptAssemblies As String() = {"ISH", "Markup.Core", "TORRANOR.Framework.Core", "TORRANOR.Module.ITDoc", "TORRANOR.Module.WI",
                                                      "TORRANOR.Module.Bestattung", "TORRANOR.Module.Common", "TORRANOR.Module.Fuhrpark", "GarlaRen"}
 
+    ''' <summary>The scripts, read once: tests run in parallel, and Mono loads assemblies unreliably from several threads at once.</summary>
+    Private ReadOnly Scripts As New Lazy(Of List(Of String))(AddressOf ReadScripts)
+
     Public Function Open(Optional dataSourceName As String = "TestData") As ISHDataSource
         Dim ds As New ISHDataSource(dataSourceName, ":memory:")
+        For Each script In Scripts.Value
+            ds.ExcecuteNonQuery(script)
+        Next
+        Return ds
+    End Function
+
+    Private Function ReadScripts() As List(Of String)
+        Dim result As New List(Of String)
         For Each asm In ScriptAssemblies.Select(Function(name) Assembly.Load(name))
             For Each resource In asm.GetManifestResourceNames.Where(Function(n) n.StartsWith("Schema.") AndAlso n.EndsWith(".sql")).OrderBy(Function(n) n)
                 Using reader As New StreamReader(asm.GetManifestResourceStream(resource))
-                    ds.ExcecuteNonQuery(reader.ReadToEnd)
+                    result.Add(reader.ReadToEnd)
                 End Using
             Next
         Next
-        Return ds
+        Return result
     End Function
 
 End Module
