@@ -51,6 +51,12 @@ Public Class FDialog
         End Get
     End Property
 
+    ''' <summary>Shows the dialog modeless, owned by the window of the handle (e.g. the host's main window).</summary>
+    Public Overloads Sub Show(owner As IntPtr)
+        Dim helper As New System.Windows.Interop.WindowInteropHelper(Me) With {.Owner = owner}
+        Show()
+    End Sub
+
     Public Shadows Function ShowDialog() As Boolean?
         m_IsModal = True
         Return MyBase.ShowDialog()

@@ -335,6 +335,11 @@ Public MustInherit Class ViewModelBase
         End If
     End Sub
 
+    ''' <summary>A command on Object parameters, for handlers given with AddressOf (their parameter type can't be inferred).</summary>
+    Protected Sub RegisterCommand(name As String, exec As System.Action(Of Object), Optional canExec As Func(Of Object, Boolean) = Nothing)
+        RegisterCommand(Of Object)(name, exec, canExec)
+    End Sub
+
     Protected Sub RegisterCommand(Of T)(name As String, exec As System.Action(Of T))
         RegisterCommand(Of T)(name, exec, Nothing)
     End Sub

@@ -982,7 +982,7 @@ Public Class GeraeteListViewModel
                                                 ' The old location assignment is removed before the
                                                 ' new room is assigned, so the device keeps a single
                                                 ' location.
-                                                DataElements.DeleteAssigns(m_ds, FixedGUIDs.IGP_PIDX_ASSIGN_TYPE_Standort, existingID, DataElements.Side.Source, m_AppSpace.SecurityProvider.UID)
+                                                DataElements.DeleteAssigns(m_ds, FixedGUIDs.IGP_PIDX_ASSIGN_TYPE_Standort, existingID, DataElements.Side.Left, m_AppSpace.SecurityProvider.UID)
                                                 DataElements.InsertAssign(m_AppSpace.SecurityProvider.UID, m_ds, FixedGUIDs.IGP_PIDX_ASSIGN_TYPE_Standort, existingID, SL_STDORT_TRSNR_ID, Nothing, Nothing)
                                             End If
 

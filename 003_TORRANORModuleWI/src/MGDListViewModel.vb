@@ -391,9 +391,9 @@ Public Class MGDListViewModel
             End If
 
             If FilterDeleted Then
-                rowfilter += "(pidx_state=" & CInt(PIDXEntryState.Assigned) & " or pidx_state=" & CInt(PIDXEntryState.Deleted) & ") "
+                rowfilter += "(pidx_state=" & CInt(PIDXEntryState.None) & " or pidx_state=" & CInt(PIDXEntryState.Deleted) & ") "
             Else
-                rowfilter += "(pidx_state=" & CInt(PIDXEntryState.Assigned) & ") "
+                rowfilter += "(pidx_state=" & CInt(PIDXEntryState.None) & ") "
             End If
 
             If Not rowfilter = String.Empty Then
@@ -414,7 +414,7 @@ Public Class MGDListViewModel
         Else
             ' This branch runs only when all three filters are off. The row filter stays on
             ' m_MGDList's default view, while the list shown is a copy of the assigned rows.
-            m_MGDList.DefaultView.RowFilter = "pidx_state=" & CInt(PIDXEntryState.Assigned)
+            m_MGDList.DefaultView.RowFilter = "pidx_state=" & CInt(PIDXEntryState.None)
             m_MGDElementList = m_MGDList.DefaultView.ToTable.DefaultView
         End If
 
@@ -595,7 +595,7 @@ Public Class MGDListViewModel
 
     Private Sub OnActivateMGD(ByVal param As Object)
         If Xceed.Wpf.Toolkit.MessageBox.Show("Wollen Sie dieses Gerät wirklich aktivieren?", "Gerät aktivieren...", MessageBoxButton.YesNo, MessageBoxImage.Question) = MessageBoxResult.Yes Then
-            DataElements.UpdateElementState(m_ds, m_SelectedItem.Pidx_Uid, PIDXEntryState.Assigned, m_AppSpace.SecurityProvider.UID)
+            DataElements.UpdateElementState(m_ds, m_SelectedItem.Pidx_Uid, PIDXEntryState.None, m_AppSpace.SecurityProvider.UID)
             FillMGDList()
 
             Xceed.Wpf.Toolkit.MessageBox.Show("Gerät erfolgreich aktiviert.", "Gerät aktivieren...", MessageBoxButton.OK, MessageBoxImage.Information)

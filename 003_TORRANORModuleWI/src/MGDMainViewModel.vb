@@ -1182,7 +1182,7 @@ Public Class MGDMainViewModel
                                     'ASSIGN Liegenschaft und Raum neu setzen ...
                                     'also delete und insert
                                     If raumSNRNew <> String.Empty Then
-                                        DataElements.DeleteAssigns(m_ds, FixedGUIDs.MGD_PIDX_ASSIGN_TYPE_Standort, itemGuid, DataElements.Side.Object, m_AppSpace.SecurityProvider.UID)
+                                        DataElements.DeleteAssigns(m_ds, FixedGUIDs.MGD_PIDX_ASSIGN_TYPE_Standort, itemGuid, DataElements.Side.Left, m_AppSpace.SecurityProvider.UID)
                                         DataElements.InsertAssign(m_AppSpace.SecurityProvider.UID, m_ds, FixedGUIDs.MGD_PIDX_ASSIGN_TYPE_Standort, itemGuid, raumSNRNew, Nothing, Nothing)
                                     End If
 

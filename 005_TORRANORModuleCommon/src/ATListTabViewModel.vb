@@ -186,7 +186,7 @@ Public Class ATListTabViewModel
         If m_SelectedElement IsNot Nothing Then
             Dim AssignTypeIDStandort As Guid = m_AppSpace.GetAssignTypeId(AssignTypeNames.Standort)
             If AssignTypeIDStandort <> Guid.Empty Then
-                Dim tUebersicht As DataTable = DataElements.SelectAssignedElements(m_ds, m_AppSpace, AssignTypeIDStandort, {m_SelectedElement.HID.ToString}, DataElements.Side.ParentChild, True)
+                Dim tUebersicht As DataTable = DataElements.SelectAssignedElements(m_ds, m_AppSpace, AssignTypeIDStandort, {m_SelectedElement.HID.ToString}, DataElements.Side.Right, True)
                 If tUebersicht IsNot Nothing AndAlso tUebersicht.Rows.Count > 0 Then
                     Return tUebersicht.Rows(0).Item("ID2").ToString
                 End If

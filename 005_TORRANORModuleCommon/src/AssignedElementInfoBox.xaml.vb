@@ -115,7 +115,7 @@ Public Class AssignedElementInfoBox
                     Ethyp = HID.GetHIDParent(CStr(Ethyp), CInt(Ethyp.Level - CDbl(a_AnchestorLevel)))
                     If Ethyp IsNot Nothing AndAlso Ethyp.Value IsNot Nothing Then
                         ' Only the first assigned row is used, through its ID2.
-                        Dim elements As DataTable = DataElements.SelectAssignedElements(m_ds, m_AppSpace, CType(tmp(0)("ID"), Guid), New String() {Ethyp.ToString}, DataElements.Side.source, False)
+                        Dim elements As DataTable = DataElements.SelectAssignedElements(m_ds, m_AppSpace, CType(tmp(0)("ID"), Guid), New String() {Ethyp.ToString}, DataElements.Side.Left, False)
                         If elements IsNot Nothing Then
                             If elements.Rows.Count > 0 Then
                                 Dim prm(1) As System.Data.Common.DbParameter

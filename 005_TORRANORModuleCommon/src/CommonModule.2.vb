@@ -263,7 +263,7 @@ Partial Public Class CommonModule
 
     Private Sub AddStandortSelector(e As RegionAddedEventArgs)
         Try
-            Dim standortSelector As TORRANOR.Framework.Core.UI.TORRANORStandortSelector = e.Region.RegionManager.AddControlToRegion(Of TORRANOR.Framework.Core.UI.TORRANORStandortSelector)(e, m_AppSpace)
+            Dim standortSelector As TORRANOR.Framework.Core.UI.TORRANORStandortSelector = CType(e.Region.RegionManager, TORRANORRegionManager).AddControlToRegion(Of TORRANOR.Framework.Core.UI.TORRANORStandortSelector)(e, m_AppSpace)
             Dim parent = LogicalTreeHelper.GetParent(standortSelector)
             If parent IsNot Nothing Then
                 ' If the parent's value is not a boxed Guid, DirectCast throws. The error is then
@@ -282,7 +282,7 @@ Partial Public Class CommonModule
 
     Private Sub AddITDocStandortSelector(e As RegionAddedEventArgs)
         Try
-            Dim standortSelector As TORRANOR.Framework.Core.UI.ITDocStandortSelector = e.Region.RegionManager.AddControlToRegion(Of TORRANOR.Framework.Core.UI.ITDocStandortSelector)(e, m_AppSpace)
+            Dim standortSelector As TORRANOR.Framework.Core.UI.ITDocStandortSelector = CType(e.Region.RegionManager, TORRANORRegionManager).AddControlToRegion(Of TORRANOR.Framework.Core.UI.ITDocStandortSelector)(e, m_AppSpace)
             Dim parent = LogicalTreeHelper.GetParent(standortSelector)
             If parent IsNot Nothing Then
                 ' The values are read through TORRANORStandortSelector's properties, so the parent must

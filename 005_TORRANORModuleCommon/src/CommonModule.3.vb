@@ -61,7 +61,7 @@ Partial Public Class CommonModule
 			If e.Command.Name.ToLower = element.Value.ToLower Then
 				If TypeOf (element.Key) Is TabItem Then
 					Dim tab = CType(element.Key, TabItem)
-					If TORRANORRegionManager.FindRegionManager(tab).AppSpace Is m_AppSpace Then
+					If CType(TORRANORRegionManager.FindRegionManager(tab), TORRANORRegionManager).AppSpace Is m_AppSpace Then
 						tab.IsSelected = True
 					End If
 				End If
@@ -152,7 +152,7 @@ Partial Public Class CommonModule
 				MenuItem.Header = cmd.Text
 
 				If TypeOf (region) Is SortableRegion Then
-					CType(region, SortableRegion).Views.InnerList.Insert(1, MenuItem)
+					CType(region, SortableRegion).ViewsList.InnerList.Insert(1, MenuItem)
 
 				Else
 					region.Add(MenuItem)
@@ -174,7 +174,7 @@ Partial Public Class CommonModule
 				MenuItem.CommandParameter = param
 
 				If TypeOf (region) Is SortableRegion Then
-					CType(region, SortableRegion).Views.InnerList.Insert(1, MenuItem)
+					CType(region, SortableRegion).ViewsList.InnerList.Insert(1, MenuItem)
 
 				Else
 					region.Add(MenuItem)
@@ -202,7 +202,7 @@ Partial Public Class CommonModule
 				MenuItem.Header = cmd.Text
 
 				If TypeOf (region) Is SortableRegion Then
-					CType(region, SortableRegion).Views.InnerList.Insert(1, MenuItem)
+					CType(region, SortableRegion).ViewsList.InnerList.Insert(1, MenuItem)
 
 				Else
 					region.Add(MenuItem)
@@ -224,7 +224,7 @@ Partial Public Class CommonModule
 			MenuItem.Header = text
 
 			If TypeOf (region) Is SortableRegion Then
-				CType(region, SortableRegion).Views.InnerList.Insert(1, MenuItem)
+				CType(region, SortableRegion).ViewsList.InnerList.Insert(1, MenuItem)
 
 			Else
 				region.Add(MenuItem)
@@ -309,7 +309,7 @@ Partial Public Class CommonModule
 			DataElements.DeactivateElement(m_ds, m_CopyForm.SourceHID.ToString(), m_CopyForm.NewHID.ToString(), m_AppSpace.SecurityProvider.UID)
 			DataElements.CopyAssigns(m_ds, m_CopyForm.SourceHID.ToString(), m_CopyForm.NewHID.ToString())
 			Dim af As PIDXEntry = DataElements.SelectElement(m_ds, m_CopyForm.SourceHID, "")
-			Dim stateArgs As New ElementStateChangedEventArgs(af, PIDXEntryState.Deactivated)
+			Dim stateArgs As New ElementStateChangedEventArgs(af, PIDXEntryState.Inactive)
 			m_EventAggregator.GetEvent(Of ElementStateChangedEvent).Publish(stateArgs)
 
 			Dim successorArgs As New SuccessorCreatedEventArgs(m_CopyForm.SourceHID.ToString(), m_CopyForm.NewHID.ToString())
@@ -336,7 +336,7 @@ Partial Public Class CommonModule
 				m_SuccessorMenuItem.Items.Clear()
 				If m_SelectedElement IsNot Nothing AndAlso m_SelectedElement.Parent IsNot Nothing Then
 					For Each Element In m_SelectedElement.parent.Children.Values
-						If Element IsNot m_SelectedElement AndAlso Element.State = PIDXEntryState.Active Then
+						If Element IsNot m_SelectedElement AndAlso Element.State = PIDXEntryState.None Then
 							Dim MenuItem As New MenuItem()
 							MenuItem.Header = Element.Name
 							MenuItem.Command = m_AssignSuccessorElementCommand
@@ -369,7 +369,7 @@ Partial Public Class CommonModule
 		' read again by GUID so the published state matches the store.
 		DataElements.DeactivateElement(m_ds, m_SelectedElement.HID.ToString(), param.HID.ToString(), m_AppSpace.SecurityProvider.UID)
 		Dim af As PIDXEntry = DataElements.SelectElement(m_ds, m_SelectedElement.GUID, "")
-		Dim stateArgs As New ElementStateChangedEventArgs(af, PIDXEntryState.Deactivated)
+		Dim stateArgs As New ElementStateChangedEventArgs(af, PIDXEntryState.Inactive)
 		m_EventAggregator.GetEvent(Of ElementStateChangedEvent).Publish(stateArgs)
 		For Each Element In ObjectTree.Instances(m_AppSpace).Values
 			Element.ViewModel.CommandReloadElements.Execute(Nothing)
@@ -385,8 +385,8 @@ Partial Public Class CommonModule
 			If MsgBox("Wollen Sie das Element wirklich deaktivieren?", vbQuestion Or vbCritical Or vbYesNo, "Element deaktivieren...") = MsgBoxResult.No Then Exit Sub
 			' This acts on the module's selected element, not on the command parameter. The
 			' published object is the one already held, not one read again.
-			DataElements.UpdateElementState(m_ds, m_SelectedElement.GUID, PIDXEntryState.Deactivated, m_AppSpace.SecurityProvider.UID)
-			Dim stateArgs As New ElementStateChangedEventArgs(m_SelectedElement, PIDXEntryState.Deactivated)
+			DataElements.UpdateElementState(m_ds, m_SelectedElement.GUID, PIDXEntryState.Inactive, m_AppSpace.SecurityProvider.UID)
+			Dim stateArgs As New ElementStateChangedEventArgs(m_SelectedElement, PIDXEntryState.Inactive)
 			m_EventAggregator.GetEvent(Of ElementStateChangedEvent).Publish(stateArgs)
             For Each Element In ObjectTree.Instances(m_AppSpace).Values
 				Element.ViewModel.CommandReloadElements.Execute(Nothing)

@@ -22,6 +22,9 @@ Imports Microsoft.Practices.Unity
 Partial Public Class CommonModule
     Implements IModule
 
+    ''' <summary>State of an element taken over from BGH and not yet accepted.</summary>
+    Private Const ELEMENT_STATE_NEW As PIDXEntryState = PIDXEntryState.BGH
+
 #Region "ShowTypeEdit"
 
     Private Sub OnShowTypeEdit(ByVal param As Object)

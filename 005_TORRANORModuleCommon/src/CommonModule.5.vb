@@ -231,7 +231,7 @@ Partial Public Class CommonModule
             Dim dlg As FDialog = FDialog.CreateDialog(Of Framework.Core.Reports)("Berichte", m_Container)
             Dim report As ucReports = DirectCast(CType(dlg.UIPart, Framework.Core.Reports).DataContext, Framework.Core.ReportsViewModel).ReportContent
             AddHandler report.UpdateReportDataSetEvent, AddressOf UpdateReportDataSet
-            AddHandler dlg.UIPart.CloseDialog, AddressOf ReportFormClosing
+            AddHandler dlg.Closed, AddressOf ReportFormClosing
 
             Dim year As Integer
             ' A key of 0 is still passed to "@jahr". For the date controls it means the range

@@ -66,15 +66,15 @@ Public Class CreationPanel
 
 
     Private Sub LoadObjectTypeRootGroups()
-        Dim groups As IEnumerable(Of Framework.Core.ObjectTypeGroupNode) = (From group In m_AppSpace.RootGroups.Values Select New Framework.Core.ObjectTypeGroupNode(group)).ToList()
+        Dim groups As IEnumerable(Of Framework.Core.ObjectTypeGroupNode) = (From group In m_AppSpace.RootGroups.Values Select New Framework.Core.ObjectTypeGroupNode(group, False, Nothing)).ToList()
         Dim sortedGroups As List(Of Framework.Core.ObjectTypeGroupNode) = groups.OrderBy(Function(groupNode) groupNode.Name).ToList()
         ' Types without a group are collected under this extra group, ordered by name.
-        Dim virtualGroup As New Framework.Core.ObjectTypeGroup(Guid.Empty, "(Allgemein)", "", "")
+        Dim virtualGroup As New Framework.Core.ObjectTypeGroup(Guid.Empty, "(Allgemein)", "", "", Nothing)
 
         For Each t As Framework.Core.ObjectType In (From type In m_AppSpace.ObjectTypes.Values Where Not type.GroupId.HasValue).OrderBy(Function(type) type.Name)
             virtualGroup.Types.Add(t.TypeId, t)
         Next
-        Dim virutalGroupNode As New Framework.Core.ObjectTypeGroupNode(virtualGroup)
+        Dim virutalGroupNode As New Framework.Core.ObjectTypeGroupNode(virtualGroup, False, Nothing)
         ' The extra group goes first, ahead of the groups sorted by name.
         sortedGroups.Insert(0, virutalGroupNode)
 

@@ -28,7 +28,7 @@ Public Class DataHighlightListViewModel
         RegisterCommand("CancelCommand", AddressOf OnCancel)
         Dim currentUserId As Integer = PlugInManager.Instance.SecurityProvider.CurrentUser.ID
         ' Only read-right groups (GroupType.R) of this application space are offered.
-        RightGroups = DataSec.SelectSecGroups(m_ds, m_AppSpace.Id).Values.ToList.Select(Function(secGroup) secGroup).Where(Function(secGroup) secGroup.GroupType = GroupType.R).ToList
+        RightGroups = DataSec.SelectSecGroups(m_ds, m_AppSpace.Id).Values.ToList.Select(Function(secGroup) secGroup).Where(Function(secGroup) secGroup.GroupType = GroupType.Combined).ToList
     End Sub
 
 

@@ -260,13 +260,13 @@ Public Class DatenuebernahmeViewModel
                     'Hinweispfeiler löschen
                     For Each elements As DataRow In EmpfangsStationen.Rows
                         'Gelöschte Hinweispfeiler aus der Grafik entfernen
-                        If elements("STATE") = PIDXEntryState.Archived OrElse elements("STATE") = PIDXEntryState.Deleted Then
+                        If elements("STATE") = PIDXEntryState.Inactive OrElse elements("STATE") = PIDXEntryState.Deleted Then
                             If HidDicionaryInGraphicGBox.ContainsKey(CStr(elements("HID"))) Then
                                 enthalten = enthalten + 1
                                 'Graphobject löschen
                                 XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects.Remove(CStr(HidDicionaryInGraphicGBox(CStr(elements("HID"))).GetKey))
                             End If
-                        ElseIf elements("STATE") = PIDXEntryState.Created Then
+                        ElseIf elements("STATE") = PIDXEntryState.None Then
                             'Neue Hinweispfeiler
                             'Prüfen, ob hid nicht in dictionary enthraten ist
                             If Not HidDicionaryInGraphicGBox.ContainsKey(CStr(elements("HID"))) AndAlso template IsNot Nothing Then

@@ -163,7 +163,7 @@ Public Class DrawingRefUpdater
                         If Not DataElements.ExsitsAssign(ds, elRoomXgetHidAsstId, hidElement.HID, rkvId) AndAlso count = 1 Then
                             'bestehende löschen
                             DataElements.DeleteAssigns(ds, elRoomXgetHidAsstId, hidElement.HID,
-                                                       DataElements.Side.BOTH_SIDES, appSpace.SecurityProvider.UID)
+                                                       DataElements.Side.Left, appSpace.SecurityProvider.UID)
                             'und neue verknüpfen
                             DataElements.InsertAssign(appSpace.SecurityProvider.UID, ds, elRoomXgetHidAsstId, hidElement.HID, rkvId, Nothing, Nothing)
                         End If
@@ -172,7 +172,7 @@ Public Class DrawingRefUpdater
                         If count = 1 Then
                             'bestehende löschen
                             DataElements.DeleteAssigns(ds, elRoomXgetHidAsstId, hidElement.HID,
-                                                       DataElements.Side.BOTH_SIDES, appSpace.SecurityProvider.UID)
+                                                       DataElements.Side.Left, appSpace.SecurityProvider.UID)
 
                         ElseIf count > 1 Then
                         End If

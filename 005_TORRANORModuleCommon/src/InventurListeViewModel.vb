@@ -371,7 +371,7 @@ Public Class InventurListeViewModel
             ' Each kept row is marked as planned and stamped with the current user as both creator
             ' and changer.
             For Each tRow As DataRow In tDt.Rows
-                If (tRow("STATE") = TORRANOR.Framework.Core.PIDXEntryState.Delete OrElse tRow("STATE") = TORRANOR.Framework.Core.PIDXEntryState.AssignDelete) Then
+                If (tRow("STATE") = TORRANOR.Framework.Core.PIDXEntryState.Deleted OrElse tRow("STATE") = TORRANOR.Framework.Core.PIDXEntryState.Inactive) Then
                     tRow.Delete()
                 ElseIf (tRow("INTEND") < 2 OrElse tRow("ORIG_HID").ToString = "") Then ' INTEND = 1 => Element ist nicht im Bestand
                     tRow.Delete()

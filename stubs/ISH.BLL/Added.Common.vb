@@ -102,3 +102,99 @@ Namespace ISH.BLL.Uwm
     End Class
 
 End Namespace
+
+' Stand-in for the host's construction-documentation report helpers (ISH.BLL.Baudoku): the report
+' parameter with its plan-image settings and a document's image turned upright and scaled. The plan
+' renderer (FMWebPlan: projects, web plan layers, areas and plan images) is the host's and is not
+' rebuilt: it finds no plans, areas or images.
+Namespace ISH.BLL.Baudoku
+
+    Public Class BaudokuReportParam
+        Public Property Settings As New BaudokuReportSettings
+    End Class
+
+    Public Class BaudokuReportSettings
+        Public Property PlanOverviewDepth As Integer
+        Public Property PlanOverviewCadWidth As Double
+        Public Property PlanOverviewCadHeight As Double
+        Public Property PlanOverviewImgWidth As Integer
+        Public Property PlanOverviewImgHeight As Integer
+        Public Property PlanSnipCadWidth As Double
+        Public Property PlanSnipCadHeight As Double
+        Public Property PlanSnipImgWidth As Integer
+        Public Property PlanSnipImgHeight As Integer
+        Public Property DrawIconMarker As Boolean
+    End Class
+
+    ''' <summary>The view of a web plan (its section and scale).</summary>
+    Public Class ViewInfo
+    End Class
+
+    ''' <summary>An area of a web plan, as its outline.</summary>
+    Public Class PlanArea
+        Public Property Points As New List(Of ISH.ISHGeometrics.ISHPoint)
+    End Class
+
+    Public Class FMWebPlan
+        Public Shared Function GetProjectWithName(ds As ISH.XMLStructure.ISHDataSource, projectId As Object, withArchived As Boolean) As DataRow
+            Return Nothing
+        End Function
+
+        Public Shared Function GetAreas(ds As ISH.XMLStructure.ISHDataSource, projectId As Object, areaType As Integer, rkvId As String) As List(Of PlanArea)
+            Return New List(Of PlanArea)
+        End Function
+
+        Public Shared Function SelectWebPlanLayerByPlanId(ds As ISH.XMLStructure.ISHDataSource, planId As Guid) As DataTable
+            Return Nothing
+        End Function
+
+        Public Shared Function GetViewInfo(ds As ISH.XMLStructure.ISHDataSource, planId As Guid) As ViewInfo
+            Return New ViewInfo
+        End Function
+
+        Public Shared Function GetPlanOverview(ds As ISH.XMLStructure.ISHDataSource, planId As Guid, layers As Object, depth As Integer, point As ISH.ISHGeometrics.ISHPoint, cadWidth As Double, cadHeight As Double,
+                                               imgWidth As Integer, imgHeight As Integer, layerId As Guid, view As ViewInfo, overview As Byte(), withOverview As Boolean) As Tuple(Of Byte(), Byte())
+            Return New Tuple(Of Byte(), Byte())(Nothing, Nothing)
+        End Function
+
+        Public Shared Function GetPlanImageFromPoint(ds As ISH.XMLStructure.ISHDataSource, planId As Guid, layers As Object, point As ISH.ISHGeometrics.ISHPoint, cadWidth As Double, cadHeight As Double,
+                                                     imgWidth As Integer, imgHeight As Integer, drawMarker As Boolean, layerId As Guid, view As ViewInfo) As Byte()
+            Return Nothing
+        End Function
+    End Class
+
+    Public Module BaudokuImages
+        ''' <summary>The document's image turned upright by its EXIF orientation and scaled to size
+        ''' (a side of 0 keeps the aspect ratio; Nothing keeps the size), as PNG.</summary>
+        Public Function GetDocumentImageCorrected(ds As ISH.XMLStructure.ISHDataSource, docId As Integer, size As System.Drawing.Size?) As Byte()
+            Using stream = Documents.DocumentHelper.OpenDocumentAsStream(docId, ds, True), image = System.Drawing.Image.FromStream(stream)
+                If image.PropertyIdList.Contains(&H112) Then
+                    Dim flips = {System.Drawing.RotateFlipType.RotateNoneFlipNone, System.Drawing.RotateFlipType.RotateNoneFlipNone, System.Drawing.RotateFlipType.RotateNoneFlipX,
+                                 System.Drawing.RotateFlipType.Rotate180FlipNone, System.Drawing.RotateFlipType.RotateNoneFlipY, System.Drawing.RotateFlipType.Rotate90FlipX,
+                                 System.Drawing.RotateFlipType.Rotate90FlipNone, System.Drawing.RotateFlipType.Rotate270FlipX, System.Drawing.RotateFlipType.Rotate270FlipNone}
+                    Dim orientation = BitConverter.ToUInt16(image.GetPropertyItem(&H112).Value, 0)
+                    If orientation < flips.Length Then image.RotateFlip(flips(orientation))
+                End If
+                Dim width = If(size.HasValue, size.Value.Width, image.Width), height = If(size.HasValue, size.Value.Height, image.Height)
+                If width = 0 Then width = CInt(image.Width * height / image.Height)
+                If height = 0 Then height = CInt(image.Height * width / image.Width)
+                Using scaled As New System.Drawing.Bitmap(image, width, height), result As New IO.MemoryStream
+                    scaled.Save(result, System.Drawing.Imaging.ImageFormat.Png)
+                    Return result.ToArray
+                End Using
+            End Using
+        End Function
+    End Module
+
+End Namespace
+
+Namespace ISH.BLL.Report
+
+    Partial Public Class ExcelReportConfig
+        Public Property BoldHeader As Boolean
+        ''' <summary>False: the worksheets start with the data, without a header row.</summary>
+        Public Property WriteHeaders As Boolean = True
+        Public Property DataStartCell As String = "A1"
+    End Class
+
+End Namespace

@@ -53,7 +53,7 @@ End Namespace
 Namespace ISH.BLL.Report
 
     ''' <summary>An Excel report: its name, its template (if any) and the file it is written to.</summary>
-    Public Class ExcelReportConfig
+    Partial Public Class ExcelReportConfig
 
         Public Sub New(reportName As String, Optional templatePath As String = Nothing)
             Me.ReportName = reportName
@@ -83,7 +83,7 @@ Namespace ISH.BLL.Report
             Dim ss As XNamespace = "urn:schemas-microsoft-com:office:spreadsheet"
             Dim cell = Function(value As Object) New XElement(ss + "Cell", New XElement(ss + "Data", New XAttribute(ss + "Type", "String"), value.ToString))
             Dim sheets = data.Tables.Cast(Of DataTable).Select(Function(t) New XElement(ss + "Worksheet", New XAttribute(ss + "Name", t.TableName),
-                New XElement(ss + "Table", New XElement(ss + "Row", t.Columns.Cast(Of DataColumn).Select(Function(c) cell(If(useCaptions, c.Caption, c.ColumnName)))),
+                New XElement(ss + "Table", If(config.WriteHeaders, New XElement(ss + "Row", t.Columns.Cast(Of DataColumn).Select(Function(c) cell(If(useCaptions, c.Caption, c.ColumnName)))), Nothing),
                                            t.Rows.Cast(Of DataRow).Select(Function(r) New XElement(ss + "Row", r.ItemArray.Select(cell))))))
             Call New XDocument(New XProcessingInstruction("mso-application", "progid=""Excel.Sheet"""), New XElement(ss + "Workbook", sheets)).Save(config.OutPutPath)
         End Sub

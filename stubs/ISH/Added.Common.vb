@@ -192,3 +192,21 @@ Namespace GarlaRen
     End Class
 
 End Namespace
+
+' Stand-in for the host's WPF helpers (ISH.Wpf.Common): an image scaled into a size.
+Namespace ISH.Wpf.Common
+
+    Public Module ImageFunctions
+        ''' <summary>The image scaled to size; keepAspectRatio fits it into size without distortion.</summary>
+        Public Function ResizeImage(image As System.Drawing.Image, size As System.Drawing.Size, keepAspectRatio As Boolean) As System.Drawing.Bitmap
+            Dim width = size.Width, height = size.Height
+            If keepAspectRatio Then
+                Dim scale = Math.Min(size.Width / image.Width, size.Height / image.Height)
+                width = Math.Max(1, CInt(image.Width * scale))
+                height = Math.Max(1, CInt(image.Height * scale))
+            End If
+            Return New System.Drawing.Bitmap(image, width, height)
+        End Function
+    End Module
+
+End Namespace
