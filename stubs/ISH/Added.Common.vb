@@ -210,3 +210,125 @@ Namespace ISH.Wpf.Common
     End Module
 
 End Namespace
+
+' Stand-in for the host's drawing engine as the script-icon handlers of 005 call it: selecting, grip
+' points and the application space of a script icon, the size of an icon, distances between two
+' screen points, and a placed block (group instance) with its scale, rotation, colours and
+' attributes. The host's renderer is not rebuilt: a block has no geometry here, so it draws
+' nothing, and its text renderer draws no text.
+Namespace ISH.ISH2DEngine.ISHGraphObjects
+
+    Partial Public Class ISHGBase
+        ''' <summary>Selects graphObject in this object's document; without multiSelect it becomes the only selected one.</summary>
+        Public Sub Add2SelectedObject(graphObject As ISHGBase, notify As Boolean, multiSelect As Boolean)
+            If Not multiSelect Then Document.DeselectObjects()
+            Document.SelectObject(graphObject)
+        End Sub
+
+        ''' <summary>True when the model point lies within the object's bounds.</summary>
+        Public Overridable Function PointInObject(point As ISH.ISHGeometrics.ISHPoint) As Boolean
+            Return GetBounds().Contains(CSng(point.X), CSng(point.Y))
+        End Function
+    End Class
+
+    Partial Public Class ISHGScriptIcon
+        ''' <summary>The application space whose handler placed the icon.</summary>
+        Public Property AppSpaceUID As Guid
+
+        Public Sub SetGripPointVisible(visible As Boolean)
+            ShowGripPoints = visible
+        End Sub
+    End Class
+
+    Partial Public Class ISHGIcon
+        Public Property Scale As Double = 1
+        Public Property Width As Double
+        Public Property Height As Double
+    End Class
+
+    Partial Public Class ISHGGroupInstance
+        Public Property ScaleX As Double = 1
+        Public Property ScaleY As Double = 1
+        Public Property Rotation As Double
+        Public Property UseAcadInstColor As Boolean
+        Public Property AcadElementColorInt As Integer
+        Public Property AcadLayer As String
+        Public Property Attributes As New List(Of ISHGAttribute)
+
+        Public Sub Draw(g As System.Drawing.Graphics)
+        End Sub
+
+        Public Sub DrawSelectionBorder(g As System.Drawing.Graphics)
+        End Sub
+
+        Public Sub DrawTextParts(renderer As NativeTextRenderer)
+        End Sub
+    End Class
+
+    ''' <summary>An attribute (a named text) of a placed block.</summary>
+    Public Class ISHGAttribute
+        Public Property Name As String
+        Public Property Value As String
+
+        Public Function Copy() As ISHGAttribute
+            Return CType(MemberwiseClone(), ISHGAttribute)
+        End Function
+    End Class
+
+    ''' <summary>The host's text renderer on a graphics surface.</summary>
+    Public Class NativeTextRenderer
+        Implements IDisposable
+
+        Public Sub New(g As System.Drawing.Graphics, isPrinting As Boolean)
+            Graphics = g
+            Me.IsPrinting = isPrinting
+        End Sub
+
+        Public ReadOnly Property Graphics As System.Drawing.Graphics
+        Public ReadOnly Property IsPrinting As Boolean
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
+    End Class
+
+End Namespace
+
+Namespace ISH.ISH2DEngine.ISHDocuments
+
+    Partial Public Class ISHGDocument
+        ''' <summary>The distance from one screen point to another as a model vector.</summary>
+        Public Function TransformDist2d(fromPoint As System.Drawing.Point, toPoint As System.Drawing.Point) As System.Drawing.PointF
+            Return New System.Drawing.PointF(CSng(TransformDist2d(toPoint.X - fromPoint.X)), CSng(TransformDist2d(toPoint.Y - fromPoint.Y)))
+        End Function
+    End Class
+
+End Namespace
+
+Namespace ISH.XMLStructure
+
+    Partial Public Class ISHTypeDescriptor
+        Public Sub New()
+        End Sub
+
+        ''' <summary>A descriptor over the given field values: what it sets, they hold.</summary>
+        Public Sub New(values As Dictionary(Of String, Object))
+            Me.Values = values
+        End Sub
+
+        Public Shared Widening Operator CType(values As Dictionary(Of String, Object)) As ISHTypeDescriptor
+            Return New ISHTypeDescriptor(values)
+        End Operator
+
+        Default Public Property Item(name As String) As Object
+            Get
+                Dim value As Object = Nothing
+                Values.TryGetValue(name, value)
+                Return value
+            End Get
+            Set(value As Object)
+                Values(name) = value
+            End Set
+        End Property
+    End Class
+
+End Namespace

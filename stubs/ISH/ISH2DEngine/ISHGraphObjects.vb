@@ -20,7 +20,7 @@ Namespace ISH.ISH2DEngine.ISHGraphObjects
             Me.ID = id
         End Sub
 
-        Public ReadOnly Property Document As ISHGDocument
+        Public Property Document As ISHGDocument
         Public ReadOnly Property ID As String
         Public Overridable ReadOnly Property GraphObjectType As GraphObjectType = GraphObjectType.Unknown
         Public Property Name As String

@@ -101,12 +101,13 @@ Namespace ISH.XMLStructure
         Public Property ThemeStr As String
         Public ReadOnly Property ThemeFieldValues As New Dictionary(Of String, Object)
 
-        Public ReadOnly Property ThemeFieldValColl(fieldName As String) As Object
+        Public Property ThemeFieldValColl(fieldName As String) As Object
             Get
-                Dim value As Object = Nothing
-                ThemeFieldValues.TryGetValue(fieldName, value)
-                Return value
+                Return If(ThemeFieldValues.ContainsKey(fieldName), ThemeFieldValues(fieldName), Nothing)
             End Get
+            Set(value As Object)
+                ThemeFieldValues(fieldName) = value
+            End Set
         End Property
     End Class
 
