@@ -1130,7 +1130,7 @@ Public Class GeraeteListViewModel
                                                                         ' A maintained instance is closed with the
                                                                         ' inspection date and the next due date; otherwise a
                                                                         ' new instance is inserted.
-                                                                        If Not IsDBNull(MtInstance.Item("INS_STATE")) AndAlso MtInstance.Item("INS_STATE") = ModuleLayers.WI.MTStates.IsMaintained Then
+                                                                        If Not IsDBNull(MtInstance.Item("INS_STATE")) AndAlso MtInstance.Item("INS_STATE") = ModuleLayers.WI.MTStates.Opened Then
                                                                             ModuleLayers.WI.DBLayerWI.CloseMaintainInstance(m_ds, MtInstance.Item("INS_ID"), True, True, Pruefdatum, nextMtDate, PlugInLib.PlugInManager.Instance.SecurityProvider.CurrentUser.ID, False)
                                                                         Else
                                                                             'neues Intervall eintragen 14 Tage vorher sollte reichen
@@ -1456,8 +1456,8 @@ Public Class GeraeteListViewModel
 
     ''' <summary>
     ''' Stores the operation decision on the selected device, then closes the device's ticket and
-    ''' creates the process event. Both accept and reject set GE_STATE to InProcess; a rejection
-    ''' also sets STATE to Deprecated and asks for a reason.
+    ''' creates the process event. Both accept and reject set GE_STATE to Closed; a rejection
+    ''' also sets STATE to Rejected and asks for a reason.
     ''' </summary>
     Private Sub GeraetPruefen(Accept As Boolean)
 
@@ -1473,9 +1473,9 @@ Public Class GeraeteListViewModel
             ' InputBox returns an empty string on Cancel, so the stored reason may be empty.
             m_targetRow.Item("GE_BETRIEB_GRUND") = InputBox("Geben Sie bitte einen Grund für die Ablehnung ein.", "Gerät ablehnen...")
         End If
-        m_targetRow.Item("GE_STATE") = PIDXEntryState.InProcess
+        m_targetRow.Item("GE_STATE") = PIDXEntryState.Closed
         If Not Accept Then
-            m_targetRow.Item("STATE") = PIDXEntryState.Deprecated
+            m_targetRow.Item("STATE") = PIDXEntryState.Rejected
 
         End If
         DataElements.UpdateDataElements(m_ds, m_AppSpace.InfrastructureContainer, m_targetRow.Table, False, m_AppSpace.SecurityProvider.UID)

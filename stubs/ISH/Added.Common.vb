@@ -179,7 +179,7 @@ Namespace GarlaRen
         Public Property PlugInManager As ISH.PlugInLib.PlugInManager
         Public Property DataGridContextMenu As System.Windows.Forms.ContextMenuStrip
         Public Property SelectedRow As DataRow
-        Public Property SelectedDocuments As New List(Of DataRow)
+        Public Property SelectedDocuments As New List(Of DataRowView)
 
         Public Sub HideHeader()
         End Sub
