@@ -22,7 +22,7 @@ Public Class FDialog
     ''' <summary>
     ''' As CreateDialog(Of TPart), and hands the part a view model resolved from the container.
     ''' </summary>
-    Public Shared Function CreateDialog(Of TPart, TViewModel)(title As String, container As IUnityContainer, resizable As Boolean) As FDialog
+    Public Shared Function CreateDialog(Of TPart, TViewModel)(title As String, container As IUnityContainer, Optional resizable As Boolean = True) As FDialog
         Dim dialog As FDialog = CreateDialog(Of TPart)(title, container, resizable)
         CType(dialog.UIPart, IViewController).ViewModel = container.Resolve(Of TViewModel)()
         Return dialog

@@ -27,6 +27,7 @@ Public Enum PIDXEntryState As Short
     ''' collide with them.
     ''' </summary>
     GeraetePruefung = 120
+    Closed = 130
     BGH = 200
 
     ''' <summary>

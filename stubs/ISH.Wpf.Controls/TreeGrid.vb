@@ -196,10 +196,13 @@ Namespace ISH.Wpf.Controls.TreeGrid
             End Get
         End Property
 
-        Default Public ReadOnly Property Item(columnName As String) As Object
+        Default Public Property Item(columnName As String) As Object
             Get
                 Return m_Row(columnName)
             End Get
+            Set(value As Object)
+                m_Row(columnName) = value
+            End Set
         End Property
 
         ''' <summary>Every row node of the tree by its id.</summary>

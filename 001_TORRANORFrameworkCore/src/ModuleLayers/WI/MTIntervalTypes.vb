@@ -98,6 +98,10 @@ Namespace ModuleLayers.WI
         ''' The value 19 falls between Jaehrig12 (16) and MonatlichAnfangEnde (20).
         ''' </summary>
         Jaehrig2halb = 19
+        High_Cleaning = 22
+        SingleMT = 23
+        ManuellDateMove = 24
+        OneTimeMaintain = 25
 
 
         ' Neutrale Intervalle:
