@@ -28,6 +28,7 @@ Public Enum PIDXEntryState As Short
     ''' </summary>
     GeraetePruefung = 120
     Closed = 130
+    Rejected = 140
     BGH = 200
 
     ''' <summary>
