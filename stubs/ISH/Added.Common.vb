@@ -318,17 +318,6 @@ Namespace ISH.XMLStructure
         Public Shared Widening Operator CType(values As Dictionary(Of String, Object)) As ISHTypeDescriptor
             Return New ISHTypeDescriptor(values)
         End Operator
-
-        Default Public Property Item(name As String) As Object
-            Get
-                Dim value As Object = Nothing
-                Values.TryGetValue(name, value)
-                Return value
-            End Get
-            Set(value As Object)
-                Values(name) = value
-            End Set
-        End Property
     End Class
 
 End Namespace

@@ -49,6 +49,54 @@ Namespace Core
             Assert.True(DataElements.ExsitsAssign(ds, RoomAssign, "B", "R-1"))
         End Sub
 
+        ''' <summary>C5: the template tree lists the space's root templates, typed, and their children.</summary>
+        <Fact>
+        Public Sub TemplateTreeListsTheRootTemplatesOfTheSpaceAndTheirChildren()
+            Dim ds = TestData.Open()
+            Dim space = Guid.NewGuid
+            Dim root = DataElements.InsertElement(ds, "@1", TypeUid, "Vorlage", String.Empty, 1)(0)
+            DataElements.InsertElement(ds, "@1-1", TypeUid, "Teil", String.Empty, 1)
+            DataElements.InsertElement(ds, "@2", TypeUid, "Fremd", String.Empty, 1)
+            CoreData.AddSecAssign(ds, SecAssignEnum.TemplateUid_Appspace, root.ToLower, space.ToString)
+
+            Dim roots = DataTemplates.SelectTemplateRootElements(ds, space)
+            Assert.Equal("@1", Assert.Single(roots).HID.ToString)
+            Assert.Equal(TypeUid, roots(0).TypeId)
+            Assert.Equal("@1-1", Assert.Single(DataTemplates.SelectTemplateElements(ds, roots(0))).HID.ToString)
+        End Sub
+
+        ''' <summary>An element's own sort order rules its children: by HID, where the data layer reads them by name.</summary>
+        <Fact>
+        Public Sub ChildrenFollowTheSortOrderOfTheirParent()
+            Dim ds = TestData.Open()
+            Dim space = Guid.NewGuid
+            Dim root = Insert(ds, "@1", "Vorlage")
+            Insert(ds, "@1-1", "Zylinder")
+            Insert(ds, "@1-2", "Achse")
+            CoreData.AddSecAssign(ds, SecAssignEnum.TemplateUid_Appspace, root.ToLower, space.ToString)
+            DataElements.UpdateEntrySortOrder(ds, PIDXEntrySortTypeEnum.HID, Nothing, New HID("@1"))
+
+            Dim template = DataTemplates.SelectTemplateRootElements(ds, space)(0)
+            template.LoadChildren(ds, Nothing, True)
+            Assert.Equal({"@1-1", "@1-2"}, template.Children.Values.Select(Function(c) c.HID.ToString))
+        End Sub
+
+        ''' <summary>Deactivating an element marks it and its subtree, dated, and not its neighbour with a longer number.</summary>
+        <Fact>
+        Public Sub DeactivateMarksTheSubtreeOnly()
+            Dim ds = TestData.Open()
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.TYPES (TYPE_UID, NAME) VALUES (@t, 'Typ')", ds.GetNewParameter("@t", TypeUid))
+            Insert(ds, "A", "Anlage")
+            Dim pump = Insert(ds, "A-1", "Pumpe")
+            Insert(ds, "A-1-1", "Motor")
+            Insert(ds, "A-10", "Nachbar")
+
+            DataElements.UpdateElementState(ds, pump, PIDXEntryState.Inactive, 1)
+            Dim state = Function(hid As String) CInt(DataElements.SelectElement(ds, New HID(hid), "").State)
+            Assert.Equal({10, 20, 20, 10}, {state("A"), state("A-1"), state("A-1-1"), state("A-10")})
+            Assert.NotNull(DataElements.SelectElement(ds, New HID("A-1-1"), "").AusDat)
+        End Sub
+
         ''' <summary>C4: a view tree reads its roots and its child counts from the view.</summary>
         <Fact>
         Public Sub ViewTreeReadsRootsAndChildCountsFromTheView()
