@@ -211,40 +211,11 @@ Namespace ISH.Wpf.Common
 
 End Namespace
 
-' Stand-in for the host's drawing engine as the script-icon handlers of 005 call it: selecting, grip
-' points and the application space of a script icon, the size of an icon, distances between two
-' screen points, and a placed block (group instance) with its scale, rotation, colours and
-' attributes. The host's renderer is not rebuilt: a block has no geometry here, so it draws
+' Stand-in for the host's drawing engine as the script-icon handlers of 005 call it: distances
+' between two screen points, and a placed block (group instance) with its scale, rotation, colours
+' and attributes. The host's renderer is not rebuilt: a block has no geometry here, so it draws
 ' nothing, and its text renderer draws no text.
 Namespace ISH.ISH2DEngine.ISHGraphObjects
-
-    Partial Public Class ISHGBase
-        ''' <summary>Selects graphObject in this object's document; without multiSelect it becomes the only selected one.</summary>
-        Public Sub Add2SelectedObject(graphObject As ISHGBase, notify As Boolean, multiSelect As Boolean)
-            If Not multiSelect Then Document.DeselectObjects()
-            Document.SelectObject(graphObject)
-        End Sub
-
-        ''' <summary>True when the model point lies within the object's bounds.</summary>
-        Public Overridable Function PointInObject(point As ISH.ISHGeometrics.ISHPoint) As Boolean
-            Return GetBounds().Contains(CSng(point.X), CSng(point.Y))
-        End Function
-    End Class
-
-    Partial Public Class ISHGScriptIcon
-        ''' <summary>The application space whose handler placed the icon.</summary>
-        Public Property AppSpaceUID As Guid
-
-        Public Sub SetGripPointVisible(visible As Boolean)
-            ShowGripPoints = visible
-        End Sub
-    End Class
-
-    Partial Public Class ISHGIcon
-        Public Property Scale As Double = 1
-        Public Property Width As Double
-        Public Property Height As Double
-    End Class
 
     Partial Public Class ISHGGroupInstance
         Public Property ScaleX As Double = 1
@@ -300,24 +271,6 @@ Namespace ISH.ISH2DEngine.ISHDocuments
         Public Function TransformDist2d(fromPoint As System.Drawing.Point, toPoint As System.Drawing.Point) As System.Drawing.PointF
             Return New System.Drawing.PointF(CSng(TransformDist2d(toPoint.X - fromPoint.X)), CSng(TransformDist2d(toPoint.Y - fromPoint.Y)))
         End Function
-    End Class
-
-End Namespace
-
-Namespace ISH.XMLStructure
-
-    Partial Public Class ISHTypeDescriptor
-        Public Sub New()
-        End Sub
-
-        ''' <summary>A descriptor over the given field values: what it sets, they hold.</summary>
-        Public Sub New(values As Dictionary(Of String, Object))
-            Me.Values = values
-        End Sub
-
-        Public Shared Widening Operator CType(values As Dictionary(Of String, Object)) As ISHTypeDescriptor
-            Return New ISHTypeDescriptor(values)
-        End Operator
     End Class
 
 End Namespace
