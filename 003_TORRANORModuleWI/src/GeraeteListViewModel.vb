@@ -1456,8 +1456,8 @@ Public Class GeraeteListViewModel
 
     ''' <summary>
     ''' Stores the operation decision on the selected device, then closes the device's ticket and
-    ''' creates the process event. Both accept and reject set GE_STATE to InProcess; a rejection
-    ''' also sets STATE to Deprecated and asks for a reason.
+    ''' creates the process event. Both accept and reject set GE_STATE to None (out of the test); a rejection
+    ''' also sets STATE to Inactive and asks for a reason.
     ''' </summary>
     Private Sub GeraetPruefen(Accept As Boolean)
 
@@ -1473,9 +1473,9 @@ Public Class GeraeteListViewModel
             ' InputBox returns an empty string on Cancel, so the stored reason may be empty.
             m_targetRow.Item("GE_BETRIEB_GRUND") = InputBox("Geben Sie bitte einen Grund für die Ablehnung ein.", "Gerät ablehnen...")
         End If
-        m_targetRow.Item("GE_STATE") = PIDXEntryState.InProcess
+        m_targetRow.Item("GE_STATE") = PIDXEntryState.None
         If Not Accept Then
-            m_targetRow.Item("STATE") = PIDXEntryState.Deprecated
+            m_targetRow.Item("STATE") = PIDXEntryState.Inactive
 
         End If
         DataElements.UpdateDataElements(m_ds, m_AppSpace.InfrastructureContainer, m_targetRow.Table, False, m_AppSpace.SecurityProvider.UID)
