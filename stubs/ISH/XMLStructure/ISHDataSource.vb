@@ -154,7 +154,10 @@ Namespace ISH.XMLStructure
             cmd.Transaction = m_Transaction
             If params IsNot Nothing Then
                 For Each p In params
-                    If p IsNot Nothing Then cmd.Parameters.AddWithValue(p.ParameterName, ToSqlite(p.Value))
+                    If p Is Nothing Then Continue For
+                    ' SQL Server matches parameter names ignoring case, SQLite by the spelling in the SQL text.
+                    Dim inSql = Text.RegularExpressions.Regex.Match(cmd.CommandText, "(?<!\w)" & Text.RegularExpressions.Regex.Escape(p.ParameterName) & "(?!\w)", Text.RegularExpressions.RegexOptions.IgnoreCase)
+                    cmd.Parameters.AddWithValue(If(inSql.Success, inSql.Value, p.ParameterName), ToSqlite(p.Value))
                 Next
             End If
             Return cmd
