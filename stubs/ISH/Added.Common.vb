@@ -211,9 +211,9 @@ Namespace ISH.Wpf.Common
 
 End Namespace
 
-' Stand-in for the host's drawing engine as the script-icon handlers of 005 call it: distances
-' between two screen points, and a placed block (group instance) with its scale, rotation, colours
-' and attributes. The host's renderer is not rebuilt: a block has no geometry here, so it draws
+' Stand-in for the host's drawing engine as the script-icon handlers of 005 call it: distances between two
+' screen points, and a placed block (group instance) with its scale, rotation, colours and
+' attributes. The host's renderer is not rebuilt: a block has no geometry here, so it draws
 ' nothing, and its text renderer draws no text.
 Namespace ISH.ISH2DEngine.ISHGraphObjects
 
@@ -271,6 +271,24 @@ Namespace ISH.ISH2DEngine.ISHDocuments
         Public Function TransformDist2d(fromPoint As System.Drawing.Point, toPoint As System.Drawing.Point) As System.Drawing.PointF
             Return New System.Drawing.PointF(CSng(TransformDist2d(toPoint.X - fromPoint.X)), CSng(TransformDist2d(toPoint.Y - fromPoint.Y)))
         End Function
+    End Class
+
+End Namespace
+
+Namespace ISH.XMLStructure
+
+    Partial Public Class ISHTypeDescriptor
+        Public Sub New()
+        End Sub
+
+        ''' <summary>A descriptor over the given field values: what it sets, they hold.</summary>
+        Public Sub New(values As Dictionary(Of String, Object))
+            Me.Values = values
+        End Sub
+
+        Public Shared Widening Operator CType(values As Dictionary(Of String, Object)) As ISHTypeDescriptor
+            Return New ISHTypeDescriptor(values)
+        End Operator
     End Class
 
 End Namespace
