@@ -1130,7 +1130,7 @@ Public Class GeraeteListViewModel
                                                                         ' A maintained instance is closed with the
                                                                         ' inspection date and the next due date; otherwise a
                                                                         ' new instance is inserted.
-                                                                        If Not IsDBNull(MtInstance.Item("INS_STATE")) AndAlso MtInstance.Item("INS_STATE") = ModuleLayers.WI.MTStates.IsMaintained Then
+                                                                        If Not IsDBNull(MtInstance.Item("INS_STATE")) AndAlso MtInstance.Item("INS_STATE") = ModuleLayers.WI.MTStates.Opened Then
                                                                             ModuleLayers.WI.DBLayerWI.CloseMaintainInstance(m_ds, MtInstance.Item("INS_ID"), True, True, Pruefdatum, nextMtDate, PlugInLib.PlugInManager.Instance.SecurityProvider.CurrentUser.ID, False)
                                                                         Else
                                                                             'neues Intervall eintragen 14 Tage vorher sollte reichen
