@@ -27,8 +27,6 @@ Public Enum PIDXEntryState As Short
     ''' collide with them.
     ''' </summary>
     GeraetePruefung = 120
-    Closed = 130
-    Rejected = 140
     BGH = 200
 
     ''' <summary>
