@@ -224,10 +224,10 @@ Public Class GeraeteFreigabeViewModel
 		End If
 		'--------------------
 
-		GeRow("GE_STATE") = PIDXEntryState.None
+		GeRow("GE_STATE") = PIDXEntryState.Closed
 		If Accept = False Then
 			'Gerät abgelehnt - Prozess abschliessen
-			GeRow("STATE") = PIDXEntryState.Inactive
+			GeRow("STATE") = PIDXEntryState.Rejected
 		End If
 		DataElements.UpdateDataElements(m_ds, m_AppSpace.InfrastructureContainer, GeRow.Table, False, m_AppSpace.SecurityProvider.UID)
 
