@@ -381,9 +381,9 @@ Partial Public Class MTTreeViewModel
 			WiLastInterval = BLL.FMCommon.FromX14Date(SelectedMaintain("INS_DATELAST").ToString)
 		End If
 
-		' The maintenance is passed with state IN_PROGRESS and the current time.
+		' The maintenance is passed with state Opened and the current time.
 		Dim Maint As New ISH.BLL.WIMaintain(SelectedMaintain("INS_ID"), SelectedMaintain("ASSIGN_UID"), False, SelectedMaintain("PIDX_HID"), -1, Now, WiLastInterval, BLL.FMCommon.FromX14Date(SelectedMaintain("INS_DATEMT").ToString), BLL.FMCommon.FromX14Date(SelectedMaintain("INS_DATEREMIND").ToString),
-						MTStates.IN_PROGRESS, SelectedMaintain("INS_REMINDPNR").ToString, SelectedMaintain("INS_REMINDMAIL").ToString, SelectedMaintain("INS_COMMENT").ToString)
+						MTStates.Opened, SelectedMaintain("INS_REMINDPNR").ToString, SelectedMaintain("INS_REMINDMAIL").ToString, SelectedMaintain("INS_COMMENT").ToString)
 
 		Dim selectedElement As PIDXEntry = DataElements.SelectElement(m_ds, New HID(CType(SelectedMaintain("PIDX_HID"), String)), "")
 
@@ -427,8 +427,8 @@ Partial Public Class MTTreeViewModel
 							Return False
 						End If
 
-						' The command is enabled only for instances in state IN_PROGRESS.
-						Return SelectedMaintain IsNot Nothing AndAlso Not IsDBNull(SelectedMaintain("INS_ID")) AndAlso CBool(SelectedMaintain("INS_STATE") = MTStates.IN_PROGRESS)
+						' The command is enabled only for instances in state Opened.
+						Return SelectedMaintain IsNot Nothing AndAlso Not IsDBNull(SelectedMaintain("INS_ID")) AndAlso CBool(SelectedMaintain("INS_STATE") = MTStates.Opened)
 					End If
 				End If
 

@@ -364,9 +364,9 @@ Partial Public Class MTTreeViewModel
                 sFilter = "(INS_DATEMT>='" & DateFrom.ToString("yyyyMMdd000000") & "' and INS_DATEMT <='" & DateTo.ToString("yyyyMMdd235959") & "')"
 
                 If ExportExcelShowClosedAll Then
-                    ' With ShowClosedAll, rows in the ClosedWithoutFollow state are kept whatever
+                    ' With ShowClosedAll, closed rows are kept whatever
                     ' their maintenance date.
-                    sFilter = "(" & sFilter & " OR (INS_STATE=" & CInt(MTStates.ClosedWithoutFollow) & "))"
+                    sFilter = "(" & sFilter & " OR (INS_STATE=" & CInt(MTStates.Closed) & "))"
                 End If
             End If
 

@@ -464,7 +464,7 @@ Public Class WIModule
                                     Dim iCircle As Integer = CInt(dr("INTERVALL"))
                                     Dim iType As MTIntervalTypes = CInt(dr("ITYPE_ID"))
                                     'Call update if no SingleMT type (0) or MT no Circletype (7)
-                                    If (iCircle = 0 OrElse iType = MTIntervalTypes.High_Cleaning OrElse iType = MTIntervalTypes.SingleMT) Then Return
+                                    If (iCircle = 0 OrElse iType = MTIntervalTypes.High_Cleaning OrElse iType = MTIntervalTypes.Bedarf) Then Return
 
                                     ' Start is offered only while the assignment has no instances
                                     ' yet, so a running cycle cannot be started twice.

@@ -99,9 +99,8 @@ Namespace ModuleLayers.WI
         ''' </summary>
         Jaehrig2halb = 19
         High_Cleaning = 22
-        SingleMT = 23
-        ManuellDateMove = 24
-        OneTimeMaintain = 25
+        ManuellDateMove = 23
+        OneTimeMaintain = 24
 
 
         ' Neutrale Intervalle:

@@ -16,9 +16,6 @@ Namespace ModuleLayers.WI
 		Exceeded = 50
 		Queued = 60
 		OptionalCompleted = 80
-		' Started and not yet closed (WI_Start_Maintain / WI_Close_Maintain).
-		IN_PROGRESS = 100
 		FollowAfterExecution = 110
-		ClosedWithoutFollow = 120
     End Enum
 End Namespace
