@@ -27,7 +27,7 @@ Public Class DefectToColorValueConverter
 
 			' An entry that is not closed is always steel blue, which overrides any defect
 			' colour.
-			If e.Row("pidx_state") <> PIDXEntryState.Closed Then color = Brushes.LightSteelBlue
+			If e.Row("pidx_state") <> PIDXEntryState.None Then color = Brushes.LightSteelBlue
 		End If
 
 		Return color

@@ -224,10 +224,10 @@ Public Class GeraeteFreigabeViewModel
 		End If
 		'--------------------
 
-		GeRow("GE_STATE") = PIDXEntryState.Closed
+		GeRow("GE_STATE") = PIDXEntryState.None
 		If Accept = False Then
 			'Gerät abgelehnt - Prozess abschliessen
-			GeRow("STATE") = PIDXEntryState.Rejected
+			GeRow("STATE") = PIDXEntryState.Inactive
 		End If
 		DataElements.UpdateDataElements(m_ds, m_AppSpace.InfrastructureContainer, GeRow.Table, False, m_AppSpace.SecurityProvider.UID)
 
