@@ -248,14 +248,16 @@ Public Class HID
                    ' tail: "R07" becomes "R08" and "R09" becomes "R10". A part with no trailing
                    ' digits stays unchanged.
                    Dim prefix = part
+                   Dim tailLength = 0
                    While prefix.Length > 0
                        prefix = prefix.Substring(1)
                        If IsNumeric(prefix) Then
-                           prefix = Right(New String("0", prefix.Length) & (CInt(prefix) + 1).ToString(), (CInt(prefix) + 1).ToString.Length)
+                           tailLength = prefix.Length
+                           prefix = Right(New String("0", prefix.Length) & (CInt(prefix) + 1).ToString(), Math.Max(tailLength, (CInt(prefix) + 1).ToString.Length))
                            Exit While
                        End If
                    End While
-                   part = part.Substring(0, part.Length - prefix.Length) & prefix
+                   part = part.Substring(0, part.Length - tailLength) & prefix
                End If
 
                tmp(tmp.Length - 1) = part

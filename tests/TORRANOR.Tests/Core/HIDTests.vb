@@ -35,6 +35,7 @@ Namespace Core
             Assert.Equal("A-010", New HID("A-009").Increment().Value)
             Assert.Equal("A-00", New HID("A-99").Increment().Value)
             Assert.Equal("A-R10", New HID("A-R09").Increment().Value)
+            Assert.Equal("A-R100", New HID("A-R99").Increment().Value)
             Assert.Equal("A-X", New HID("A-X").Increment().Value)
         End Sub
 
