@@ -1,10 +1,12 @@
+Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.ModuleLayers.ITDoc
 
 Namespace ITDoc
 
     ''' <summary>
     ''' The jobs of the IT documentation through the data layer beneath its views (the views and their view models
-    ''' are WPF): swapping and storing components, stores and minimum stock, IP addresses, the import log.
+    ''' are WPF): swapping and storing components, stores and minimum stock, IP addresses, the import log and its
+    ''' serial-number check, lookup fields, the next inventory number, pasting a component into a store room.
     ''' </summary>
     Public Class ITDocJobTests
 
@@ -100,6 +102,65 @@ Namespace ITDoc
 
             ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.OT_IT_KOMPONENTE (UID,HID,kom_komponente) VALUES (@uid,'Komponenten-X','K1')", ds.GetNewParameter("@uid", Guid.NewGuid))
             Assert.Equal(DBLayerITDoc.KomponentennummerExistingUniqueEnum.NotUnique, DBLayerITDoc.IsKomponentennummerExistingUnique(ds, "K1"))
+        End Sub
+
+        <Fact>
+        Public Sub LookupFieldValuesAreListedInOrderAndDeleted()
+            Dim ds = TestData.Open()
+            DBLayerITDoc.InsertLookupValue(ds, "Hersteller", "Zeta")
+            DBLayerITDoc.InsertLookupValue(ds, "Hersteller", "Acme")
+            DBLayerITDoc.InsertLookupValue(ds, "Modell", "X1")
+            Assert.Equal({"Acme", "Zeta"}, DBLayerITDoc.SelectLookupValues(ds, "Hersteller"))
+
+            Dim acme = DBLayerITDoc.SelectLookupValuesDataView(ds, "Hersteller")(0)
+            DBLayerITDoc.DeleteLookupValue(ds, CInt(acme("LOOKUPID")))
+            Assert.Equal({"Zeta"}, DBLayerITDoc.SelectLookupValues(ds, "Hersteller"))
+        End Sub
+
+        <Fact>
+        Public Sub ImportedSerialNumberIsRefusedWhenAnotherActiveElementHoldsIt()
+            Dim ds = TestData.Open()
+            ITDocData.AddComponent(ds, "K1", "", "R-1")
+            ds.ExcecuteNonQuery("UPDATE ISH_TORRANOR.PIDX SET SERIALNR='SN-1' WHERE HID='Komponenten-K1'")
+            Dim imported As New DataTable
+            imported.Columns.Add("HID")
+            Dim row = imported.Rows.Add()
+
+            Assert.False(DBLayerITDoc.IsSeriennummerUnique(ds, row, "SN-1"))
+            Assert.True(DBLayerITDoc.IsSeriennummerUnique(ds, row, "SN-2"))
+            row("HID") = "Komponenten-K1"
+            Assert.True(DBLayerITDoc.IsSeriennummerUnique(ds, row, "SN-1"))
+        End Sub
+
+        <Fact>
+        Public Sub NewInventoryFromATemplateTakesTheNumberAfterTheHighest()
+            Dim ds = TestData.Open()
+            Assert.Equal("1", DBLayerInventar.GetNextInventarHID(ds))
+            For Each hid In {"INV-0009", "INV-0010"}
+                ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.PIDX (UID,HID,HID_TYPEID,TYPE_UID,STATE,CHILDS,INTEND,NAME) VALUES (@uid,@hid,1,@uid,10,0,1,'Stuhl')",
+                                    ds.GetNewParameter("@uid", Guid.NewGuid), ds.GetNewParameter("@hid", hid))
+            Next
+
+            Assert.Equal("0011", DBLayerInventar.GetNextInventarHID(ds))
+        End Sub
+
+        <Fact>
+        Public Sub ComponentPastedIntoAStoreRoomIsStoredThereUnderItsNewSystem()
+            Dim ds = TestData.Open()
+            Dim space = ITDocData.ITSpace(ds)
+            Dim hid = ITDocData.AddComponent(ds, "K1", "10.0.0.1", "R-1")
+            DBLayerITDoc.InsertLager(ds, "R-9", "Hauptlager")
+
+            ' The paste's data-layer steps, as ITDocModule.OnPasteKomponente takes them into a store room.
+            Dim store = DBLayerITDoc.SelectLagerByRKVID(ds, "R-9")
+            DBLayerITDoc.StoreNewComponent(ds, hid, store("NAME").ToString, CType(store("ID"), Guid), Core.CoreData.UserId, space)
+            DataElements.DeleteAssignByHID(ds, FixedGUIDs.QuadrigaStandortAssignType, hid, space)
+            DataElements.InsertAssign(space.SecurityProvider.UID, ds, FixedGUIDs.QuadrigaStandortAssignType, hid, "R-9", Nothing, Nothing)
+            DBLayerITDoc.QuadrigaElementSetKonfiguration(ds, hid, "AP-2")
+
+            Dim pasted = ITDocData.Component(ds, "K1")
+            Assert.Equal({"Hauptlager", "AP-2", "R-9"}, {pasted("LagerName").ToString, pasted("kom_konfiguration").ToString, ITDocData.Room(ds, hid)})
+            Assert.Equal(store("ID").ToString, DBLayerITDoc.IsComponentInLagerByHID(ds, hid))
         End Sub
 
     End Class
