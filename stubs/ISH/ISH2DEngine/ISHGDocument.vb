@@ -30,10 +30,6 @@ Namespace ISH.ISH2DEngine.ISHDocuments
             m_EventHandlers(key) = handler
         End Sub
 
-        Public Sub RemoveEventHandler(key As String)
-            m_EventHandlers.Remove(key)
-        End Sub
-
         ''' <summary>The user ends the running command: commit with its result (a picked point ...), or abort.</summary>
         Public Sub EndCommand(commit As Boolean, commandObj As Object)
             Dim e As New CommandCommitAbortEventArgs(CurrentCommand, If(commit, DrawCommands.Commit, DrawCommands.Abort), commandObj)
@@ -175,10 +171,6 @@ Namespace ISH.ISH2DEngine.ISHDocuments
         ''' <summary>A model distance in screen pixels.</summary>
         Public Function TransformDist2d(distance As Double) As Double
             Return distance / Scale
-        End Function
-
-        Public Function TransformDist(distance As Double) As Double
-            Return TransformDist2d(distance)
         End Function
 
     End Class

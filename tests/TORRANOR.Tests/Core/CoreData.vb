@@ -48,30 +48,10 @@ Namespace Core
             Return space
         End Function
 
+        ''' <summary>The host's sign-in for a user: it knows the user, the rights are TORRANOR's.</summary>
         Public Function User(id As Integer) As ISecurityProvider
-            Return New HostSecurity With {.CurrentUser = New SecureUser With {.ID = id, .Name = "User" & id, .PNR = "P" & id}}
+            Return New ISH.PlugInLib.HostSecurityProvider(New SecureUser With {.ID = id, .Name = "User" & id, .PNR = "P" & id})
         End Function
-
-        ''' <summary>The host's provider, which the host hands to the plug-in: it knows the user, the rights are TORRANOR's.</summary>
-        Private Class HostSecurity
-            Implements ISecurityProvider
-            Public Property CurrentUser As SecureUser Implements ISecurityProvider.CurrentUser
-            Public Function IsCommandAviable(cmdId As Integer) As Boolean Implements ISecurityProvider.IsCommandAviable
-                Return False
-            End Function
-            Public Function IsCommandAviable(commandName As String) As Boolean Implements ISecurityProvider.IsCommandAviable
-                Return False
-            End Function
-            Public Function IsCommandAviable(cmdId As Integer, hid As String) As Boolean Implements ISecurityProvider.IsCommandAviable
-                Return False
-            End Function
-            Public Function IsCommandAviable(commandName As String, hid As String) As Boolean Implements ISecurityProvider.IsCommandAviable
-                Return False
-            End Function
-            Public Function GetInheritedSecPolicy(name As String) As ISecurityPolicy Implements ISecurityProvider.GetInheritedSecPolicy
-                Return Nothing
-            End Function
-        End Class
 
     End Module
 
