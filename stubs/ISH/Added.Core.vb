@@ -1,6 +1,5 @@
 ' Stand-ins for host members that the framework core (001) calls and that the host stand-in does
-' not hold yet: the folder shortcut of the document functions, and the T-SQL idioms of the
-' core's security and app-space queries that the data source stand-in hands to SQLite translated.
+' not hold yet: the folder shortcut of the document functions.
 Namespace ISH
 
     ''' <summary>A folder reference to be filed as a document: the folder chosen and the shortcut written for it.</summary>
@@ -27,22 +26,3 @@ Namespace ISH
 
 End Namespace
 
-
-Namespace ISH.XMLStructure
-
-    Partial Public Class ISHDataSource
-
-        ''' <summary>
-        ''' The T-SQL idioms of the core's queries that SQLite reads otherwise: convert(uniqueidentifier, x)
-        ''' compares as the lower-case text that Guids are stored as, LEFT(a, n) (a keyword in SQLite) is
-        ''' the data source's LEFT_STRING, and ISNULL(a, b) is IFNULL(a, b).
-        ''' </summary>
-        Private Shared Function ToSqliteDialect(sql As String) As String
-            sql = Text.RegularExpressions.Regex.Replace(sql, "convert\s*\(\s*uniqueidentifier\s*,", "lower(", Text.RegularExpressions.RegexOptions.IgnoreCase)
-            sql = Text.RegularExpressions.Regex.Replace(sql, "\bLEFT\s*\(", "LEFT_STRING(", Text.RegularExpressions.RegexOptions.IgnoreCase)
-            Return Text.RegularExpressions.Regex.Replace(sql, "\bISNULL\s*\(", "IFNULL(", Text.RegularExpressions.RegexOptions.IgnoreCase)
-        End Function
-
-    End Class
-
-End Namespace

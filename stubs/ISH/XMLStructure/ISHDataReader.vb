@@ -20,11 +20,38 @@ Namespace ISH.XMLStructure
 
     End Class
 
+    ''' <summary>
+    ''' A command of the data source: before it runs (reader, non-query or scalar), its T-SQL is translated into
+    ''' SQLite's, and each parameter that the SQL writes in another spelling than the caller gets its value under
+    ''' that spelling too, as SQL Server matches names ignoring case; Guid and Decimal values take SQLite's form.
+    ''' </summary>
     Public Class ISHCommand
         Inherits SqliteCommand
 
+        Private m_Translated As String
+        Private ReadOnly m_Spellings As New List(Of SqliteParameter)
+
         Protected Overrides Function ExecuteDbDataReader(behavior As CommandBehavior) As DbDataReader
             Return New ISHDataReader(ExecuteReader(behavior))
+        End Function
+
+        Public Overrides Function ExecuteReader(behavior As CommandBehavior) As SqliteDataReader
+            If CommandText <> m_Translated Then
+                m_Translated = ISHDataSource.ToSqliteDialect(CommandText)
+                CommandText = m_Translated
+            End If
+            For Each p In m_Spellings
+                Parameters.Remove(p)
+            Next
+            m_Spellings.Clear()
+            For Each p As SqliteParameter In Parameters
+                p.Value = ISHDataSource.ToSqlite(p.Value)
+            Next
+            For Each name In TSqlDialect.ParameterNames(CommandText).Where(Function(n) Not Parameters.Contains(n) AndAlso Not Parameters.Contains(n.Substring(1))).ToList
+                Dim given = Parameters.Cast(Of SqliteParameter).FirstOrDefault(Function(p) String.Equals(p.ParameterName.TrimStart("@"c, ":"c, "$"c), name.Substring(1), StringComparison.OrdinalIgnoreCase))
+                If given IsNot Nothing Then m_Spellings.Add(Parameters.AddWithValue(name, given.Value))
+            Next
+            Return MyBase.ExecuteReader(behavior)
         End Function
 
     End Class
@@ -44,7 +71,7 @@ Namespace ISH.XMLStructure
         End Function
 
         Public Overrides Function GetFieldType(ordinal As Integer) As Type
-            Dim type = ISHDataSource.ColumnType(m_Reader.GetDataTypeName(ordinal), {})
+            Dim type = ISHDataSource.ColumnType(m_Reader.GetDataTypeName(ordinal), Nothing)
             Return If(type Is GetType(Object), m_Reader.GetFieldType(ordinal), type)
         End Function
 

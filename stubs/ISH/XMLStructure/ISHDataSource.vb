@@ -66,6 +66,7 @@ Namespace ISH.XMLStructure
             m_Connection.CreateFunction("LEN", Function(text As String) If(text Is Nothing, New Integer?, text.TrimEnd(" "c).Length))
             m_Connection.CreateFunction("NEWID", Function() Guid.NewGuid.ToString)
             m_Connection.CreateFunction("LEFT_STRING", Function(text As String, length As Long) If(text Is Nothing, Nothing, text.Substring(0, CInt(Math.Min(Math.Max(length, 0), text.Length)))))
+            TSqlDialect.RegisterFunctions(m_Connection)
         End Sub
 
         ''' <summary>Closes a file database's connection; an in-memory database lives as long as its connection, so it stays open.</summary>
@@ -97,7 +98,7 @@ Namespace ISH.XMLStructure
             Return New SqliteParameter(name, If(value, DBNull.Value))
         End Function
 
-        Private Shared Function ToSqlite(value As Object) As Object
+        Friend Shared Function ToSqlite(value As Object) As Object
             If value Is Nothing Then Return DBNull.Value
             If TypeOf value Is Guid Then Return value.ToString
             If TypeOf value Is Decimal Then Return CDbl(value)
@@ -148,16 +149,14 @@ Namespace ISH.XMLStructure
         End Function
 
         Private Function CreateCommand(sql As String, timeOut As Integer, params As DbParameter()) As SqliteCommand
+            ' The command (an ISHCommand) translates the SQL and matches the parameters' names when it runs.
             Dim cmd = DirectCast(Connection, SqliteConnection).CreateCommand()
-            cmd.CommandText = ToSqliteDialect(sql)
+            cmd.CommandText = sql
             cmd.CommandTimeout = timeOut
             cmd.Transaction = m_Transaction
             If params IsNot Nothing Then
                 For Each p In params
-                    If p Is Nothing Then Continue For
-                    ' SQL Server matches parameter names ignoring case, SQLite by the spelling in the SQL text.
-                    Dim inSql = Text.RegularExpressions.Regex.Match(cmd.CommandText, "(?<!\w)" & Text.RegularExpressions.Regex.Escape(p.ParameterName) & "(?!\w)", Text.RegularExpressions.RegexOptions.IgnoreCase)
-                    cmd.Parameters.AddWithValue(If(inSql.Success, inSql.Value, p.ParameterName), ToSqlite(p.Value))
+                    If p IsNot Nothing Then cmd.Parameters.AddWithValue(p.ParameterName, p.Value)
                 Next
             End If
             Return cmd
@@ -210,9 +209,12 @@ Namespace ISH.XMLStructure
             If decl.Contains("FLOAT") OrElse decl.Contains("DOUBLE") Then Return GetType(Double)
             If decl.Contains("CHAR") OrElse decl.Contains("XML") Then Return GetType(String)
             If decl.Contains("BINARY") OrElse decl = "IMAGE" Then Return GetType(Byte())
-            ' INTEGER, REAL, TEXT, BLOB or nothing: SQLite's own storage classes, so the values decide.
+            ' INTEGER, REAL, TEXT, BLOB or nothing: SQLite's own storage classes, so the values decide; with no values
+            ' (no rows, or only NULLs) the declared class does, so that two results of one query merge.
+            If values Is Nothing Then Return GetType(Object)
             Dim types = values.Where(Function(v) Not IsDBNull(v)).Select(Function(v) v.GetType).Distinct.ToList
-            If types.Count <> 1 Then Return If(types.Count = 0 AndAlso decl = "TEXT", GetType(String), GetType(Object))
+            If types.Count = 0 Then Return If(decl = "INTEGER", GetType(Integer), If(decl = "REAL", GetType(Double), If(decl = "TEXT", GetType(String), GetType(Object))))
+            If types.Count > 1 Then Return GetType(Object)
             If types(0) Is GetType(Long) AndAlso values.All(Function(v) IsDBNull(v) OrElse (CLng(v) >= Integer.MinValue AndAlso CLng(v) <= Integer.MaxValue)) Then Return GetType(Integer)
             Return types(0)
         End Function
