@@ -31,14 +31,18 @@ Namespace ISH.XMLStructure
         Private m_Translated As String
         Private ReadOnly m_Spellings As New List(Of SqliteParameter)
 
+        ''' <summary>The SQL Server types of the result columns that SQLite declares none for (a CONVERT under an alias), by name.</summary>
+        Friend Property DeclaredTypes As New Dictionary(Of String, String)
+
         Protected Overrides Function ExecuteDbDataReader(behavior As CommandBehavior) As DbDataReader
-            Return New ISHDataReader(ExecuteReader(behavior))
+            Return New ISHDataReader(ExecuteReader(behavior), DeclaredTypes)
         End Function
 
         Public Overrides Function ExecuteReader(behavior As CommandBehavior) As SqliteDataReader
             If CommandText <> m_Translated Then
                 m_Translated = ISHDataSource.ToSqliteDialect(CommandText)
                 CommandText = m_Translated
+                DeclaredTypes = TSqlDialect.ColumnTypes(m_Translated)
             End If
             For Each p In m_Spellings
                 Parameters.Remove(p)
@@ -61,9 +65,11 @@ Namespace ISH.XMLStructure
         Inherits DbDataReader
 
         Private ReadOnly m_Reader As SqliteDataReader
+        Private ReadOnly m_DeclaredTypes As Dictionary(Of String, String)
 
-        Public Sub New(reader As SqliteDataReader)
+        Public Sub New(reader As SqliteDataReader, declaredTypes As Dictionary(Of String, String))
             m_Reader = reader
+            m_DeclaredTypes = declaredTypes
         End Sub
 
         Public Overrides Function GetValue(ordinal As Integer) As Object
@@ -71,7 +77,9 @@ Namespace ISH.XMLStructure
         End Function
 
         Public Overrides Function GetFieldType(ordinal As Integer) As Type
-            Dim type = ISHDataSource.ColumnType(m_Reader.GetDataTypeName(ordinal), Nothing)
+            Dim declared As String = Nothing
+            If Not m_DeclaredTypes.TryGetValue(m_Reader.GetName(ordinal), declared) Then declared = m_Reader.GetDataTypeName(ordinal)
+            Dim type = ISHDataSource.ColumnType(declared, Nothing)
             Return If(type Is GetType(Object), m_Reader.GetFieldType(ordinal), type)
         End Function
 

@@ -112,7 +112,7 @@ Namespace ISH.XMLStructure
         Public Function RunQueryTimeOut(sql As String, timeOut As Integer, ParamArray params As DbParameter()) As DataTable
             SyncLock Me
                 Using cmd = CreateCommand(sql, timeOut, params), reader = cmd.ExecuteReader()
-                    Return Fill(reader)
+                    Return Fill(reader, DirectCast(cmd, ISHCommand).DeclaredTypes)
                 End Using
             End SyncLock
         End Function
@@ -164,13 +164,13 @@ Namespace ISH.XMLStructure
 
         ''' <summary>
         ''' Reads the rows, then types each column from its declared type (UNIQUEIDENTIFIER, DATETIME, BIT, INT ...),
-        ''' or, for an expression, from its values. A repeated column name gets a number, as SQL Server's adapter does.
+        ''' or, for an expression, from the type that its CONVERT or CAST gives, else from its values. A repeated column name gets a number, as SQL Server's adapter does.
         ''' </summary>
-        Private Shared Function Fill(reader As SqliteDataReader) As DataTable
+        Private Shared Function Fill(reader As SqliteDataReader, declaredTypes As Dictionary(Of String, String)) As DataTable
             Dim rows As New List(Of Object())
             Dim declared(reader.FieldCount - 1) As String
             For i = 0 To reader.FieldCount - 1
-                declared(i) = reader.GetDataTypeName(i)
+                If Not declaredTypes.TryGetValue(reader.GetName(i), declared(i)) Then declared(i) = reader.GetDataTypeName(i)
             Next
             Do While reader.Read()
                 Dim values(reader.FieldCount - 1) As Object

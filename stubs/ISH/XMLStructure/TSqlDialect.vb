@@ -87,6 +87,38 @@ Namespace ISH.XMLStructure
             Return Tokenize(sql).Where(Function(t) t.Kind = TokenKind.Param AndAlso Not t.Text.StartsWith("@@")).Select(Function(t) t.Text).Distinct(StringComparer.Ordinal)
         End Function
 
+        ''' <summary>
+        ''' The SQL Server types of the translated statement's result columns that a CONVERT, TRY_CONVERT or CAST
+        ''' gives under an alias (SELECT convert(bit, 0) AS Checked), by column name: SQLite declares no type for them.
+        ''' </summary>
+        Public Shared Function ColumnTypes(sql As String) As Dictionary(Of String, String)
+            Dim result As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+            Dim tokens = Tokenize(sql)
+            Dim i = tokens.FindIndex(Function(t) t.IsWord("SELECT"))
+            Do While i >= 0 AndAlso i + 1 < tokens.Count
+                Dim start = If(tokens(i + 1).IsWord("DISTINCT", "ALL"), i + 2, i + 1), e = start
+                Do While e < tokens.Count - 1 AndAlso Not tokens(e).IsSymbol(",", ";", ")") AndAlso Not tokens(e).IsWord("FROM", "INTO", "UNION")
+                    e = If(tokens(e).IsSymbol("("), Matching(tokens, e), If(tokens(e).IsWord("CASE"), MatchingCase(tokens, e, 1), e)) + 1
+                    If e = 0 Then Return result
+                Loop
+                ' An item: function ( ... ) [AS] aliasAt.
+                Dim aliasAt = e - 1, close = If(e - 2 > start AndAlso tokens(e - 2).IsWord("AS"), e - 3, e - 2)
+                If close > start + 1 AndAlso tokens(close).IsSymbol(")") AndAlso tokens(start + 1).IsSymbol("(") AndAlso Matching(tokens, start + 1) = close AndAlso
+                        (tokens(aliasAt).Kind = TokenKind.Word OrElse tokens(aliasAt).Kind = TokenKind.Name) Then
+                    Dim name = If(tokens(aliasAt).Kind = TokenKind.Name, tokens(aliasAt).Text.Substring(1, tokens(aliasAt).Text.Length - 2), tokens(aliasAt).Text)
+                    If tokens(start).IsWord("TSQL_CONVERT", "TSQL_TRY_CONVERT") AndAlso tokens(start + 2).Kind = TokenKind.Literal Then
+                        result(name) = tokens(start + 2).Text.Trim("'"c)
+                    ElseIf tokens(start).IsWord("CAST") Then
+                        Dim asAt = tokens.FindLastIndex(close, close - start, Function(t) t.IsWord("AS"))
+                        If asAt > start + 2 AndAlso asAt + 1 < close Then result(name) = tokens(asAt + 1).Text
+                    End If
+                End If
+                If Not tokens(e).IsSymbol(",") Then Exit Do
+                i = e
+            Loop
+            Return result
+        End Function
+
 #Region "Tokens"
 
         Private Shared Function Tokenize(sql As String) As List(Of Token)
