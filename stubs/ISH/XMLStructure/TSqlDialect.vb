@@ -23,7 +23,7 @@ Namespace ISH.XMLStructure
     ''' Rewrites one T-SQL statement into SQLite's SQL: SET options are dropped (CONCAT_NULL_YIELDS_NULL OFF
     ''' holds for the rest of the text), TOP n becomes LIMIT n of its SELECT, DELETE without FROM gets it,
     ''' a number written against a keyword is parted from it, N'text' is 'text', @@IDENTITY is
-    ''' last_insert_rowid(), LEFT( RIGHT( ISNULL( CONVERT( TRY_CONVERT( and the date parts of DATEADD,
+    ''' last_insert_rowid(), IDENT_CURRENT('table') the table's highest key, LEFT( RIGHT( ISNULL( CONVERT( TRY_CONVERT( and the date parts of DATEADD,
     ''' DATEDIFF and DATEPART call the functions that <see cref="RegisterFunctions"/> puts on the connection,
     ''' and a + b is TSQL_ADD(a, b), which decides by the values as SQL Server does by the operand types.
     ''' </summary>
@@ -296,6 +296,12 @@ Namespace ISH.XMLStructure
                 t.Text = If(t.IsWord("CONVERT"), "TSQL_CONVERT", "TSQL_TRY_CONVERT")
                 tokens.RemoveRange(i + 2, typeEnd - i - 1)
                 tokens.Insert(i + 2, New Token(TokenKind.Literal, "'" & type.ToLowerInvariant & "'", ""))
+            ElseIf t.IsWord("IDENT_CURRENT") AndAlso i + 3 < tokens.Count AndAlso tokens(i + 3).IsSymbol(")") AndAlso Regex.IsMatch(tokens(i + 2).Text, "^'[\w.\[\]]+'$") Then
+                ' IDENT_CURRENT('table'): the last key that the table's identity gave, 1 (its seed) while it has none.
+                Dim query = Tokenize("(SELECT IFNULL(MAX(rowid), 1) FROM " & tokens(i + 2).Text.Trim("'"c) & ")")
+                query(0).Before = t.Before
+                tokens.RemoveRange(i, 4)
+                tokens.InsertRange(i, query.Take(query.Count - 1))
             ElseIf t.IsWord("DATEADD", "DATEDIFF", "DATEPART", "DATENAME") AndAlso i + 2 < tokens.Count AndAlso tokens(i + 2).Kind = TokenKind.Word Then
                 ' The date part is a bare word in T-SQL.
                 tokens(i + 2).Kind = TokenKind.Literal
@@ -312,6 +318,7 @@ Namespace ISH.XMLStructure
             connection.CreateFunction("TSQL_TRY_CONVERT", Function(type As String, value As Object) Convert(type, value, Nothing, True))
             connection.CreateFunction("TSQL_TRY_CONVERT", Function(type As String, value As Object, style As Object) Convert(type, value, style, True))
             connection.CreateFunction("RIGHT_STRING", Function(text As String, length As Long) If(text Is Nothing, Nothing, text.Substring(text.Length - CInt(Math.Min(Math.Max(length, 0), text.Length)))))
+            connection.CreateFunction("REVERSE", Function(text As String) If(text Is Nothing, Nothing, New String(text.Reverse.ToArray)))
             connection.CreateFunction("CHARINDEX", Function(find As String, text As String) CharIndex(find, text, 1))
             connection.CreateFunction("CHARINDEX", Function(find As String, text As String, start As Long) CharIndex(find, text, start))
             connection.CreateFunction("ISDATE", Function(value As Object) If(TypeOf value Is String AndAlso ToDate(value, Nothing).HasValue, 1, 0))
