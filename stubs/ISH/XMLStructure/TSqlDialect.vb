@@ -22,7 +22,8 @@ Namespace ISH.XMLStructure
     ''' <summary>
     ''' Rewrites one T-SQL statement into SQLite's SQL: SET options are dropped (CONCAT_NULL_YIELDS_NULL OFF
     ''' holds for the rest of the text), TOP n becomes LIMIT n of its SELECT, DELETE without FROM gets it,
-    ''' a number written against a keyword is parted from it, N'text' is 'text', @@IDENTITY is
+    ''' a number written against a keyword is parted from it, N'text' is 'text', a Guid written as text is
+    ''' lower-case as the data source stores Guids, @@IDENTITY is
     ''' last_insert_rowid(), IDENT_CURRENT('table') the table's highest key, LEFT( RIGHT( ISNULL( CONVERT( TRY_CONVERT( and the date parts of DATEADD,
     ''' DATEDIFF and DATEPART call the functions that <see cref="RegisterFunctions"/> puts on the connection,
     ''' and a + b is TSQL_ADD(a, b), which decides by the values as SQL Server does by the operand types.
@@ -272,7 +273,10 @@ Namespace ISH.XMLStructure
         Private Shared Sub RewriteAt(tokens As List(Of Token), i As Integer)
             Dim t = tokens(i)
             Dim nextIsBracket = i + 1 < tokens.Count AndAlso tokens(i + 1).IsSymbol("(")
-            If t.Kind = TokenKind.Param AndAlso String.Equals(t.Text, "@@IDENTITY", StringComparison.OrdinalIgnoreCase) Then
+            If t.Kind = TokenKind.Literal AndAlso Regex.IsMatch(t.Text, "^'[0-9a-f]{8}-([0-9a-f]{4}-){3}[0-9a-f]{12}'$", RegexOptions.IgnoreCase) Then
+                ' SQL Server compares a Guid with its text ignoring case; the data source stores Guids as lower-case text.
+                t.Text = t.Text.ToLowerInvariant
+            ElseIf t.Kind = TokenKind.Param AndAlso String.Equals(t.Text, "@@IDENTITY", StringComparison.OrdinalIgnoreCase) Then
                 t.Kind = TokenKind.Word
                 t.Text = "last_insert_rowid()"
             ElseIf t.IsWord("SCOPE_IDENTITY") AndAlso nextIsBracket Then
