@@ -164,13 +164,14 @@ Namespace ISH.XMLStructure
 
         ''' <summary>
         ''' Reads the rows, then types each column from its declared type (UNIQUEIDENTIFIER, DATETIME, BIT, INT ...),
-        ''' or, for an expression, from the type that its CONVERT or CAST gives, else from its values. A repeated column name gets a number, as SQL Server's adapter does.
+        ''' or, for an expression, from the type that its CONVERT or CAST gives, else from its values. A repeated column
+        ''' name gets a number, as SQL Server's adapter does.
         ''' </summary>
-        Private Shared Function Fill(reader As SqliteDataReader, declaredTypes As Dictionary(Of String, String)) As DataTable
+        Private Shared Function Fill(reader As SqliteDataReader, Optional declaredTypes As Dictionary(Of String, String) = Nothing) As DataTable
             Dim rows As New List(Of Object())
             Dim declared(reader.FieldCount - 1) As String
             For i = 0 To reader.FieldCount - 1
-                If Not declaredTypes.TryGetValue(reader.GetName(i), declared(i)) Then declared(i) = reader.GetDataTypeName(i)
+                If declaredTypes Is Nothing OrElse Not declaredTypes.TryGetValue(reader.GetName(i), declared(i)) Then declared(i) = reader.GetDataTypeName(i)
             Next
             Do While reader.Read()
                 Dim values(reader.FieldCount - 1) As Object
