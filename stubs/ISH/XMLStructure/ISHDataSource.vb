@@ -15,6 +15,7 @@ Namespace ISH.XMLStructure
 
         Private m_Connection As SqliteConnection
         Private m_Transaction As SqliteTransaction
+        Private m_TransactionDepth As Integer
 
         Shared Sub New()
             SQLitePCL.Batteries.Init()
@@ -75,21 +76,28 @@ Namespace ISH.XMLStructure
             m_Connection = Nothing
         End Sub
 
+        ''' <summary>Begins a transaction; while one is open, the caller joins it (one level deeper).</summary>
         Public Function BeginTransaction() As DbTransaction
-            m_Transaction = DirectCast(Connection, SqliteConnection).BeginTransaction()
+            If m_Transaction Is Nothing Then m_Transaction = DirectCast(Connection, SqliteConnection).BeginTransaction()
+            m_TransactionDepth += 1
             Return m_Transaction
         End Function
 
+        ''' <summary>Only the outermost commit commits; an inner one ends its level.</summary>
         Public Sub CommitTransaction()
             If m_Transaction Is Nothing Then Return
+            m_TransactionDepth -= 1
+            If m_TransactionDepth > 0 Then Return
             m_Transaction.Commit()
             m_Transaction = Nothing
         End Sub
 
+        ''' <summary>A rollback at any level rolls back all and ends the transaction.</summary>
         Public Sub RollbackTransaction()
             If m_Transaction Is Nothing Then Return
             m_Transaction.Rollback()
             m_Transaction = Nothing
+            m_TransactionDepth = 0
         End Sub
 
         ''' <summary>A parameter holding the caller's value; a command gets it in SQLite's form (Guid as text, Decimal as Double).</summary>
@@ -109,6 +117,7 @@ Namespace ISH.XMLStructure
         End Function
 
         Public Function RunQueryTimeOut(sql As String, timeOut As Integer, ParamArray params As DbParameter()) As DataTable
+            If IsBatch(sql) Then Return RunBatch(sql, timeOut, params)
             SyncLock Me
                 Using cmd = CreateCommand(sql, timeOut, params), reader = cmd.ExecuteReader()
                     Return Fill(reader)
@@ -123,6 +132,7 @@ Namespace ISH.XMLStructure
         End Function
 
         Public Function ExcecuteNonQuery(sql As String, ParamArray params As DbParameter()) As Boolean
+            If IsBatch(sql) Then Return RunBatch(sql, 30, params) IsNot Nothing
             SyncLock Me
                 Using cmd = CreateCommand(sql, 30, params)
                     cmd.ExecuteNonQuery()
