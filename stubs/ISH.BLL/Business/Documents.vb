@@ -180,7 +180,7 @@ Namespace ISH.BLL
         ''' <summary>
         ''' The documents of an element (Zuweisungsart "Element"; "Unterelement" rows of sub-elements when asked for), those
         ''' assigned to it ("Zuweisung", with AssignId), or with inherited the ones keyed to its parent elements; filtered by
-        ''' category, keyword, runtime end, creation dates and document ids ("1,2").
+        ''' category, keyword, runtime end, creation dates and document ids ("1,2"). IsAssign is 1 for the assigned ones.
         ''' </summary>
         Public Shared Function SelectDocuments(ds As ISHDataSource, keyType As Documents.DocumentHelper.DocumentKeyType, hid As String, categoryId As Integer, wordId As Integer,
                                                lzDate As Date?, documentIds As String, inherited As Boolean, subElements As Boolean, filter As Object, dateFrom As Date?, dateTo As Date?,
@@ -195,11 +195,11 @@ Namespace ISH.BLL
                           If(String.IsNullOrEmpty(documentIds), "", " AND ix.ID IN (" & String.Join(",", documentIds.Split(","c).Select(Function(i) CInt(i.Trim("'"c, " "c)))) & ")")
             Dim sql As String
             If inherited Then
-                sql = columns & "'Vererbt' AS Zuweisungsart, ix.KEY_VALUE AS Zuweisungstext, ix.KEY_VALUE AS HID, NULL AS AssignId" & from & "WHERE @hid LIKE ix.KEY_VALUE || '-%'" & filters
+                sql = columns & "'Vererbt' AS Zuweisungsart, ix.KEY_VALUE AS Zuweisungstext, ix.KEY_VALUE AS HID, NULL AS AssignId, 0 AS IsAssign" & from & "WHERE @hid LIKE ix.KEY_VALUE || '-%'" & filters
             Else
-                sql = columns & "CASE WHEN ix.KEY_VALUE=@hid THEN 'Element' ELSE 'Unterelement' END AS Zuweisungsart, ix.KEY_VALUE AS Zuweisungstext, ix.KEY_VALUE AS HID, NULL AS AssignId" & from &
+                sql = columns & "CASE WHEN ix.KEY_VALUE=@hid THEN 'Element' ELSE 'Unterelement' END AS Zuweisungsart, ix.KEY_VALUE AS Zuweisungstext, ix.KEY_VALUE AS HID, NULL AS AssignId, 0 AS IsAssign" & from &
                       "WHERE (ix.KEY_VALUE=@hid OR (@sub = 1 AND ix.KEY_VALUE LIKE @hid || '-%'))" & filters &
-                      " UNION ALL " & columns & "'Zuweisung' AS Zuweisungsart, a.ASSIGN_KEY_STR AS Zuweisungstext, a.ASSIGN_KEY_STR AS HID, a.ID AS AssignId" & from &
+                      " UNION ALL " & columns & "'Zuweisung' AS Zuweisungsart, a.ASSIGN_KEY_STR AS Zuweisungstext, a.ASSIGN_KEY_STR AS HID, a.ID AS AssignId, 1 AS IsAssign" & from &
                       "INNER JOIN T_DOC_ASSIGN a ON a.DOCID=ix.ID WHERE a.ASSIGN_KEY_STR=@hid" & filters
             End If
             Return ds.RunQuery(sql, ds.GetNewParameter("@hid", hid), ds.GetNewParameter("@sub", subElements), ds.GetNewParameter("@cat", categoryId), ds.GetNewParameter("@wid", wordId),

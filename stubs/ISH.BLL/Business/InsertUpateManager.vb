@@ -38,10 +38,12 @@ Namespace ISH.BLL
             If mode = Mode.Insert Then AddDataParameter(column, value) Else AddWhereParameter(column, value)
         End Sub
 
+        ''' <summary>Inserts a row of the data columns and the where columns (a key set with AddWhereParameter).</summary>
         Public Function PerformInsert() As Boolean
             Dim params As New List(Of DbParameter)
-            Dim values = DataParameters.Values.Select(Function(p) AddParameter(params, p.Value)).ToList
-            Return m_ds.ExcecuteNonQuery("INSERT INTO " & m_Table & " (" & String.Join(",", DataParameters.Keys.Select(Function(c) "[" & c & "]")) & ") VALUES (" & String.Join(",", values) & ")", params.ToArray)
+            Dim columns = DataParameters.Concat(WhereParameters.Where(Function(w) Not DataParameters.ContainsKey(w.Key))).ToList
+            Dim values = columns.Select(Function(c) AddParameter(params, c.Value.Value)).ToList
+            Return m_ds.ExcecuteNonQuery("INSERT INTO " & m_Table & " (" & String.Join(",", columns.Select(Function(c) "[" & c.Key & "]")) & ") VALUES (" & String.Join(",", values) & ")", params.ToArray)
         End Function
 
         ''' <summary>Updates the data columns of the rows that match all where parameters (all rows without any).</summary>
