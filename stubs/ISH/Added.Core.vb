@@ -38,6 +38,7 @@ Namespace ISH.XMLStructure
         ''' the data source's LEFT_STRING, and ISNULL(a, b) is IFNULL(a, b).
         ''' </summary>
         Private Shared Function ToSqliteDialect(sql As String) As String
+            sql = DatabaseObjects.RewriteCalls(sql)
             sql = Text.RegularExpressions.Regex.Replace(sql, "convert\s*\(\s*uniqueidentifier\s*,", "lower(", Text.RegularExpressions.RegexOptions.IgnoreCase)
             sql = Text.RegularExpressions.Regex.Replace(sql, "\bLEFT\s*\(", "LEFT_STRING(", Text.RegularExpressions.RegexOptions.IgnoreCase)
             Return Text.RegularExpressions.Regex.Replace(sql, "\bISNULL\s*\(", "IFNULL(", Text.RegularExpressions.RegexOptions.IgnoreCase)

@@ -8,7 +8,7 @@ Namespace ISH.BLL
     Public Class FMCommon
 
         Public Shared Function ToX14Date(value As Date) As String
-            Return value.ToString("yyyyMMddHHmmss", CultureInfo.InvariantCulture)
+            Return XMLStructure.DatabaseObjects.ToX14Date(value)
         End Function
 
         ''' <summary>The day's start: yyyyMMdd000000.</summary>
@@ -22,8 +22,7 @@ Namespace ISH.BLL
 
         ''' <summary>Reads yyyyMMdd[HH[mm[ss]]]; missing time parts are zero, an empty value gives Date.MinValue.</summary>
         Public Shared Function FromX14Date(value As String) As Date
-            If String.IsNullOrEmpty(value) Then Return Date.MinValue
-            Return Date.ParseExact(value.PadRight(14, "0"c).Substring(0, 14), "yyyyMMddHHmmss", CultureInfo.InvariantCulture)
+            Return XMLStructure.DatabaseObjects.FromX14Date(value)
         End Function
 
         Public Shared Function ToReadableDate(value As Date) As String

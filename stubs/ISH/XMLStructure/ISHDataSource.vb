@@ -66,6 +66,7 @@ Namespace ISH.XMLStructure
             m_Connection.CreateFunction("LEN", Function(text As String) If(text Is Nothing, New Integer?, text.TrimEnd(" "c).Length))
             m_Connection.CreateFunction("NEWID", Function() Guid.NewGuid.ToString)
             m_Connection.CreateFunction("LEFT_STRING", Function(text As String, length As Long) If(text Is Nothing, Nothing, text.Substring(0, CInt(Math.Min(Math.Max(length, 0), text.Length)))))
+            DatabaseObjects.Register(m_Connection)
         End Sub
 
         ''' <summary>Closes a file database's connection; an in-memory database lives as long as its connection, so it stays open.</summary>
@@ -94,7 +95,7 @@ Namespace ISH.XMLStructure
 
         ''' <summary>A parameter holding the caller's value; a command gets it in SQLite's form (Guid as text, Decimal as Double).</summary>
         Public Function GetNewParameter(name As String, value As Object) As DbParameter
-            Return New SqliteParameter(name, If(value, DBNull.Value))
+            Return New ProcedureParameter(name, If(value, DBNull.Value))
         End Function
 
         Private Shared Function ToSqlite(value As Object) As Object
@@ -132,19 +133,16 @@ Namespace ISH.XMLStructure
         End Function
 
         Public Sub ExcecuteProcedure(name As String, ParamArray params As DbParameter())
-            Throw NoProcedures(name)
+            DatabaseObjects.RunProcedure(Me, name, params)
         End Sub
 
         Public Function ExcecuteProcedureQuery(name As String, ParamArray params As DbParameter()) As DataTable
-            Throw NoProcedures(name)
+            Dim result = DatabaseObjects.RunProcedure(Me, name, params)
+            Return If(result.Tables.Count = 0, Nothing, result.Tables(0))
         End Function
 
         Public Function ExcecuteProcedureQuerySet(name As String, ParamArray params As DbParameter()) As DataSet
-            Throw NoProcedures(name)
-        End Function
-
-        Private Shared Function NoProcedures(name As String) As Exception
-            Return New NotSupportedException("Stored procedure " & name & " can't run: the data source stand-in runs on SQLite, which has no stored procedures.")
+            Return DatabaseObjects.RunProcedure(Me, name, params)
         End Function
 
         Private Function CreateCommand(sql As String, timeOut As Integer, params As DbParameter()) As SqliteCommand

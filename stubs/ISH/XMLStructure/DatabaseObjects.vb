@@ -1,0 +1,320 @@
+' Stand-in for the project database's own functions, its table function and its stored procedures
+' (schemas ISH_TORRANOR and dbo on SQL Server), written from their callers and the tables they read:
+' the scalar functions are registered on the SQLite connection, calls of them lose their schema, the
+' table function spSplitString becomes a subquery, and the procedures run here under their names.
+Imports System.Data.Common
+Imports System.Globalization
+Imports System.Text.RegularExpressions
+Imports Microsoft.Data.Sqlite
+
+Namespace ISH.XMLStructure
+
+    Friend Module DatabaseObjects
+
+        ''' <summary>The database's scalar functions that the project's SQL calls, as registered on the connection.</summary>
+        Friend ReadOnly FunctionNames As String() = {"GetFullElementName", "GetHIDParent", "GetHIDPart", "GetNextKomponentNr", "fnGetFileName", "PnrsToNames", "ResolvePNRs", "FromX14Date", "ToX14Date"}
+
+        ''' <summary>The database's stored procedures that <see cref="RunProcedure"/> runs.</summary>
+        Friend ReadOnly ProcedureNames As String() = {"spSearchInTables", "spInsertUpdateMatrixData", "spGetCategoryPerElement"}
+
+        ' A string literal (left as it is), or a call of one of the functions with its optional schema.
+        Private ReadOnly FunctionCall As New Regex("'(?:[^']|'')*'|(?:(?:\[?(?:ISH_TORRANOR|dbo)\]?|@schema)\s*\.\s*)?\[?\b(GetFullElementName(?:_(\w+))?|GetHIDParent|GetHIDPart|GetNextKomponentNr|fnGetFileName|PnrsToNames|ResolvePNRs|FromX14Date|ToX14Date)\]?\s*\(", RegexOptions.IgnoreCase)
+        Private ReadOnly SplitStringCall As New Regex("'(?:[^']|'')*'|(?:\[?dbo\]?\s*\.\s*)?\[?\bspSplitString\]?\s*\(", RegexOptions.IgnoreCase)
+
+        ''' <summary>Registers the database's scalar functions on the connection; those reading tables query it.</summary>
+        Friend Sub Register(connection As SqliteConnection)
+            connection.CreateFunction("GetFullElementName", Function(hid As Object, delimiter As Object, depth As Object) FullElementName(connection, "PIDX", hid, delimiter, depth))
+            connection.CreateFunction("GetFullElementNameInView", Function(view As Object, hid As Object, delimiter As Object, depth As Object) FullElementName(connection, CStr(view), hid, delimiter, depth))
+            connection.CreateFunction("GetHIDParent", Function(hid As Object) HIDParent(hid))
+            connection.CreateFunction("GetHIDPart", Function(hid As Object, level As Object, onlyPart As Object) HIDPart(hid, level, onlyPart))
+            connection.CreateFunction("GetNextKomponentNr", Function(typeUid As Object, prefix As Object) NextKomponentNr(connection, prefix))
+            connection.CreateFunction("fnGetFileName", Function(path As Object, delimiter As Object) FileName(path, delimiter))
+            connection.CreateFunction("PnrsToNames", Function(pnrs As Object, delimiter As Object, nameDelimiter As Object, unknown As Object) PnrsToNames(connection, pnrs, delimiter, nameDelimiter, unknown))
+            connection.CreateFunction("ResolvePNRs", Function(pnrs As Object, delimiter As Object) If(IsNull(pnrs), Nothing, String.Join(CStr(delimiter), SplitList(pnrs, delimiter).Distinct(StringComparer.OrdinalIgnoreCase))))
+            connection.CreateFunction("FromX14Date", Function(value As Object) If(IsNull(value) OrElse CStr(value) = String.Empty, Nothing, CObj(FromX14Date(CStr(value)))))
+            connection.CreateFunction("ToX14Date", Function(value As Object) If(IsNull(value), Nothing, ToX14Date(Date.Parse(value.ToString, CultureInfo.InvariantCulture))))
+        End Sub
+
+        ''' <summary>X14, the host's date text: yyyyMMddHHmmss.</summary>
+        Friend Function ToX14Date(value As Date) As String
+            Return value.ToString("yyyyMMddHHmmss", CultureInfo.InvariantCulture)
+        End Function
+
+        ''' <summary>Reads yyyyMMdd[HH[mm[ss]]]; missing time parts are zero, an empty value gives Date.MinValue.</summary>
+        Friend Function FromX14Date(value As String) As Date
+            If String.IsNullOrEmpty(value) Then Return Date.MinValue
+            Return Date.ParseExact(value.PadRight(14, "0"c).Substring(0, 14), "yyyyMMddHHmmss", CultureInfo.InvariantCulture)
+        End Function
+
+        ''' <summary>
+        ''' Calls of the database's functions lose their schema (ISH_TORRANOR., dbo., in any case or brackets),
+        ''' GetFullElementName_&lt;view&gt; reads that view, and dbo.spSplitString(list, delimiter) becomes a
+        ''' subquery with its one column PNR. String literals stay as they are.
+        ''' </summary>
+        Friend Function RewriteCalls(sql As String) As String
+            If sql Is Nothing Then Return sql
+            sql = FunctionCall.Replace(sql, Function(m)
+                                                If Not m.Groups(1).Success Then Return m.Value
+                                                If m.Groups(2).Success Then Return "GetFullElementNameInView('" & m.Groups(2).Value & "', "
+                                                Return m.Groups(1).Value & "("
+                                            End Function)
+            Dim position = 0
+            Do
+                Dim m = SplitStringCall.Match(sql, position)
+                If Not m.Success Then Exit Do
+                position = m.Index + m.Length
+                If m.Value.StartsWith("'") Then Continue Do
+                Dim arguments = CallArguments(sql, position)
+                If arguments Is Nothing Then Exit Do
+                Dim subquery = "(SELECT trim(value) AS PNR FROM json_each('[""' || replace(replace(replace(" & arguments(0) & ", '\', '\\'), '""', '\""'), " & arguments(1) & ", '"",""') || '""]') WHERE trim(value) <> '')"
+                sql = sql.Substring(0, m.Index) & subquery & sql.Substring(CInt(arguments(2)))
+                position = m.Index + subquery.Length
+            Loop
+            Return sql
+        End Function
+
+        ''' <summary>The two arguments of a call whose "(" ends before start, and the position after its ")"; Nothing when it doesn't close.</summary>
+        Private Function CallArguments(sql As String, start As Integer) As Object()
+            Dim depth = 0, inString = False, comma = -1
+            For i = start To sql.Length - 1
+                Dim c = sql(i)
+                If c = "'"c Then
+                    inString = Not inString
+                ElseIf inString Then
+                    Continue For
+                ElseIf c = "("c Then
+                    depth += 1
+                ElseIf c = ","c AndAlso depth = 0 AndAlso comma < 0 Then
+                    comma = i
+                ElseIf c = ")"c Then
+                    If depth = 0 Then Return {sql.Substring(start, comma - start).Trim, sql.Substring(comma + 1, i - comma - 1).Trim, i + 1}
+                    depth -= 1
+                End If
+            Next
+            Return Nothing
+        End Function
+
+#Region "Functions"
+
+        Private Function IsNull(value As Object) As Boolean
+            Return value Is Nothing OrElse TypeOf value Is DBNull
+        End Function
+
+        ''' <summary>The rows of a query on the connection (inside the statement that calls the function); values are @p0, @p1 ...</summary>
+        Private Function Query(connection As SqliteConnection, sql As String, ParamArray values As Object()) As List(Of Object())
+            Dim rows As New List(Of Object())
+            Using cmd = connection.CreateCommand()
+                cmd.CommandText = sql
+                For i = 0 To values.Length - 1
+                    cmd.Parameters.AddWithValue("@p" & i, If(values(i), DBNull.Value))
+                Next
+                Using reader = cmd.ExecuteReader()
+                    Do While reader.Read()
+                        Dim row(reader.FieldCount - 1) As Object
+                        reader.GetValues(row)
+                        rows.Add(row)
+                    Loop
+                End Using
+            End Using
+            Return rows
+        End Function
+
+        ''' <summary>
+        ''' The names of the element and its ancestors from level depth down (0: from the root), joined by
+        ''' the delimiter; the HID's parts (A, A-B, A-B-C) find them in the table (PIDX or a tree view).
+        ''' NULL when none of them is there.
+        ''' </summary>
+        Private Function FullElementName(connection As SqliteConnection, table As String, hid As Object, delimiter As Object, depth As Object) As String
+            If IsNull(hid) Then Return Nothing
+            Dim parts = CStr(hid).Split("-"c)
+            Dim fromLevel = Math.Min(Math.Max(If(IsNull(depth), 0, CInt(depth)), 0), parts.Length - 1)
+            Dim hids As New List(Of Object)
+            For level = fromLevel To parts.Length - 1
+                hids.Add(String.Join("-", parts, 0, level + 1))
+            Next
+            Dim names = Query(connection, "SELECT HID, NAME FROM ISH_TORRANOR.[" & table.Replace("]", "]]") & "] WHERE HID IN (" & String.Join(", ", hids.Select(Function(h, i) "@p" & i)) & ")", hids.ToArray).
+                Where(Function(r) Not IsNull(r(1))).ToDictionary(Function(r) CStr(r(0)).ToLowerInvariant, Function(r) CStr(r(1)))
+            Dim found = hids.Select(Function(h) CStr(h).ToLowerInvariant).Where(Function(h) names.ContainsKey(h)).Select(Function(h) names(h)).ToList
+            Return If(found.Count = 0, Nothing, String.Join(If(IsNull(delimiter), "", CStr(delimiter)), found))
+        End Function
+
+        ''' <summary>The HID without its last part: A-B-C gives A-B; a top-level HID gives itself.</summary>
+        Private Function HIDParent(hid As Object) As String
+            If IsNull(hid) Then Return Nothing
+            Dim value = CStr(hid)
+            Return If(value.LastIndexOf("-"c) < 0, value, value.Substring(0, value.LastIndexOf("-"c)))
+        End Function
+
+        ''' <summary>
+        ''' The part of the HID at level (onlyPart 1: A-B-C with 1 gives B), or the HID up to that level
+        ''' (onlyPart 0: A-B-C with 1 gives A-B); NULL when the HID has no such level.
+        ''' </summary>
+        Private Function HIDPart(hid As Object, level As Object, onlyPart As Object) As String
+            If IsNull(hid) OrElse IsNull(level) Then Return Nothing
+            Dim parts = CStr(hid).Split("-"c), index = CInt(level)
+            If index < 0 OrElse index >= parts.Length Then Return Nothing
+            Return If(Not IsNull(onlyPart) AndAlso CInt(onlyPart) <> 0, parts(index), String.Join("-", parts, 0, index + 1))
+        End Function
+
+        ''' <summary>
+        ''' The next component number (kom_komponente) with the prefix: the highest number after the prefix
+        ''' plus one, as wide as the widest one; the prefix and 1 when there is none. Numbers are unique over
+        ''' all components (the project checks them so), so they aren't counted per type.
+        ''' </summary>
+        Private Function NextKomponentNr(connection As SqliteConnection, prefix As Object) As String
+            Dim pre = If(IsNull(prefix), "", CStr(prefix))
+            Dim numbers = Query(connection, "SELECT kom_komponente FROM ISH_TORRANOR.OT_IT_KOMPONENTE WHERE kom_komponente IS NOT NULL").
+                Select(Function(r) CStr(r(0))).
+                Where(Function(n) n.Length > pre.Length AndAlso n.StartsWith(pre, StringComparison.OrdinalIgnoreCase) AndAlso n.Substring(pre.Length).All(AddressOf Char.IsDigit)).
+                Select(Function(n) n.Substring(pre.Length)).ToList
+            If numbers.Count = 0 Then Return pre & "1"
+            Dim highest = numbers.Max(Function(n) Decimal.Parse(n, CultureInfo.InvariantCulture))
+            Return pre & (highest + 1).ToString(CultureInfo.InvariantCulture).PadLeft(numbers.Max(Function(n) n.Length), "0"c)
+        End Function
+
+        ''' <summary>The last part of a path after the delimiter (the whole path when there is none).</summary>
+        Private Function FileName(path As Object, delimiter As Object) As String
+            If IsNull(path) Then Return Nothing
+            Dim value = CStr(path), del = If(IsNull(delimiter), "\", CStr(delimiter))
+            Dim index = If(del = String.Empty, -1, value.LastIndexOf(del, StringComparison.Ordinal))
+            Return If(index < 0, value, value.Substring(index + del.Length))
+        End Function
+
+        ''' <summary>The trimmed, non-empty entries of a delimited list.</summary>
+        Private Function SplitList(list As Object, delimiter As Object) As IEnumerable(Of String)
+            If IsNull(list) Then Return {}
+            Return CStr(list).Split({If(IsNull(delimiter), ";", CStr(delimiter))}, StringSplitOptions.None).Select(Function(p) p.Trim).Where(Function(p) p <> String.Empty)
+        End Function
+
+        ''' <summary>
+        ''' The names ("FNAM VNAM") of the persons of a PNR list in the host's person table, joined by
+        ''' nameDelimiter; a PNR that no person has stands as unknown (left out when that is empty).
+        ''' </summary>
+        Private Function PnrsToNames(connection As SqliteConnection, pnrs As Object, delimiter As Object, nameDelimiter As Object, unknown As Object) As String
+            If IsNull(pnrs) Then Return Nothing
+            Dim names As New List(Of String)
+            For Each pnr In SplitList(pnrs, delimiter)
+                Dim person = Query(connection, "SELECT FNAM, VNAM FROM dbo.T_FMS_PERSON WHERE PNR = @p0", pnr).FirstOrDefault
+                Dim name = If(person Is Nothing, If(IsNull(unknown), "", CStr(unknown)), (If(IsNull(person(0)), "", CStr(person(0))) & " " & If(IsNull(person(1)), "", CStr(person(1)))).Trim)
+                If name <> String.Empty Then names.Add(name)
+            Next
+            Return String.Join(If(IsNull(nameDelimiter), "", CStr(nameDelimiter)), names)
+        End Function
+
+#End Region
+
+#Region "Procedures"
+
+        ''' <summary>The procedure's own name: without brackets and schema (ISH_TORRANOR, dbo).</summary>
+        Private Function ProcedureName(name As String) As String
+            Dim parts = name.Split("."c)
+            Return parts(parts.Length - 1).Trim.TrimStart("["c).TrimEnd("]"c).Replace("]]", "]")
+        End Function
+
+        ''' <summary>The value of a parameter by its name (any case, with or without @); Nothing when it isn't given.</summary>
+        Private Function Parameter(params As DbParameter(), name As String) As DbParameter
+            Return If(params, {}).FirstOrDefault(Function(p) p IsNot Nothing AndAlso String.Equals(p.ParameterName.TrimStart("@"c), name, StringComparison.OrdinalIgnoreCase))
+        End Function
+
+        Private Function Value(params As DbParameter(), name As String) As Object
+            Dim p = Parameter(params, name)
+            Return If(p Is Nothing OrElse IsNull(p.Value), Nothing, p.Value)
+        End Function
+
+        ''' <summary>Runs the stored procedure under its name; its result sets, one table each.</summary>
+        Friend Function RunProcedure(ds As ISHDataSource, name As String, params As DbParameter()) As DataSet
+            Dim result As New DataSet
+            Select Case ProcedureName(name).ToLowerInvariant
+                Case "spsearchintables"
+                    SearchInTables(ds, params, result)
+                Case "spinsertupdatematrixdata"
+                    InsertUpdateMatrixData(ds, params)
+                Case "spgetcategoryperelement"
+                    result.Tables.Add(CategoryPerElement(ds))
+                Case Else
+                    Throw New NotSupportedException("Stored procedure " & name & " can't run: the data source stand-in holds no such procedure.")
+            End Select
+            Return result
+        End Function
+
+        ''' <summary>
+        ''' spSearchInTables: per table of the list (ISH_TORRANOR), the rows whose text columns match
+        ''' @SearchStr (LIKE) and @AdditionalWhereClause, with @SelectColumns and FoundColumns, the names
+        ''' of the matching columns each followed by ",". A table that the database doesn't hold is skipped.
+        ''' </summary>
+        Private Sub SearchInTables(ds As ISHDataSource, params As DbParameter(), result As DataSet)
+            Dim where = CStr(If(Value(params, "AdditionalWhereClause"), ""))
+            Dim selectColumns = CStr(If(Value(params, "SelectColumns"), "*"))
+            For Each table In CStr(If(Value(params, "TableNames"), "")).Split({","c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(t) t.Trim)
+                Dim quoted = "[" & table.Replace("]", "]]") & "]"
+                Dim columns = ds.RunQuery("PRAGMA ISH_TORRANOR.table_info(" & quoted & ")").Rows.Cast(Of DataRow).
+                    Where(Function(c) c("type").ToString.ToUpperInvariant.Contains("CHAR") OrElse c("type").ToString.ToUpperInvariant.Contains("TEXT")).
+                    Select(Function(c) c("name").ToString).ToList
+                If columns.Count = 0 Then Continue For
+                Dim found = String.Join(" || ", columns.Select(Function(c) "CASE WHEN [" & c & "] LIKE @search THEN '" & c.Replace("'", "''") & ",' ELSE '' END"))
+                Dim sql = "SELECT " & selectColumns & ", " & found & " AS FoundColumns FROM ISH_TORRANOR." & quoted &
+                          " WHERE (" & String.Join(" OR ", columns.Select(Function(c) "[" & c & "] LIKE @search")) & ")" & If(where = String.Empty, "", " AND (" & where & ")")
+                Dim dt = ds.RunQuery(sql, ds.GetNewParameter("@search", Value(params, "SearchStr")))
+                dt.TableName = table
+                result.Tables.Add(dt)
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' spInsertUpdateMatrixData: sets the value of a matrix cell (assign type, left and top value,
+        ''' filter value) in MATRIX_DATA, inserting the cell when it isn't there; @assignuid returns its UID.
+        ''' </summary>
+        Private Sub InsertUpdateMatrixData(ds As ISHDataSource, params As DbParameter())
+            Dim keys = {ds.GetNewParameter("@type", Value(params, "assigntypeuid")), ds.GetNewParameter("@left", Value(params, "leftvalue")),
+                        ds.GetNewParameter("@top", Value(params, "topvalue")), ds.GetNewParameter("@filter", Value(params, "filtervalue"))}
+            Dim existing = ds.GetValue("SELECT ASSIGN_UID FROM ISH_TORRANOR.MATRIX_DATA WHERE ASSIGN_TYPE_UID = @type AND LEFT_VALUE = @left AND TOP_VALUE = @top AND FILTER_VALUE IS @filter", keys)
+            Dim assignUid = If(existing Is Nothing OrElse IsNull(existing), Guid.NewGuid, CType(existing, Guid))
+            Dim values = keys.Concat({ds.GetNewParameter("@uid", assignUid), ds.GetNewParameter("@value", Value(params, "value")), ds.GetNewParameter("@userid", Value(params, "userid"))}).ToArray
+            If existing Is Nothing OrElse IsNull(existing) Then
+                ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.MATRIX_DATA (ASSIGN_UID, ASSIGN_TYPE_UID, LEFT_VALUE, TOP_VALUE, FILTER_VALUE, VALUE, USER_ID) VALUES (@uid, @type, @left, @top, @filter, @value, @userid)", values)
+            Else
+                ds.ExcecuteNonQuery("UPDATE ISH_TORRANOR.MATRIX_DATA SET VALUE = @value, USER_ID = @userid WHERE ASSIGN_UID = @uid", values)
+            End If
+            Dim output = Parameter(params, "assignuid")
+            If output IsNot Nothing Then output.Value = assignUid
+        End Sub
+
+        ''' <summary>
+        ''' spGetCategoryPerElement: HID, TYPE_UID and CATEGORY of each element whose type has a field with a
+        ''' category expression, that expression read on the element's row of its type's table (OT).
+        ''' </summary>
+        Private Function CategoryPerElement(ds As ISHDataSource) As DataTable
+            Dim parts As New List(Of String), types As New List(Of DbParameter)
+            For Each field As DataRow In ds.RunQuery("SELECT t.TYPE_UID, t.TABLENAME, f.CATEGORY_EXPRESSION FROM ISH_TORRANOR.TYPE_FIELDS AS f INNER JOIN ISH_TORRANOR.TYPES AS t ON f.TYPE_UID = t.TYPE_UID WHERE IFNULL(f.CATEGORY_EXPRESSION, '') <> '' AND IFNULL(t.TABLENAME, '') <> '' ORDER BY f.SORTORDER").Rows
+                parts.Add("SELECT PIDX.HID, PIDX.TYPE_UID, (" & field("CATEGORY_EXPRESSION").ToString & ") AS CATEGORY FROM ISH_TORRANOR.PIDX AS PIDX INNER JOIN ISH_TORRANOR.[" & field("TABLENAME").ToString.Replace("]", "]]") & "] AS OT ON PIDX.[UID] = OT.[UID] WHERE PIDX.TYPE_UID = @type" & types.Count)
+                types.Add(ds.GetNewParameter("@type" & types.Count, field("TYPE_UID")))
+            Next
+            Return ds.RunQuery(If(parts.Count = 0, "SELECT HID, TYPE_UID, NAME AS CATEGORY FROM ISH_TORRANOR.PIDX WHERE 0 = 1", String.Join(" UNION ALL ", parts)), types.ToArray)
+        End Function
+
+#End Region
+
+    End Module
+
+    ''' <summary>A parameter that can also be an output of a stored procedure (SQLite's own takes input only).</summary>
+    Public Class ProcedureParameter
+        Inherits SqliteParameter
+
+        Private m_Direction As ParameterDirection = ParameterDirection.Input
+
+        Public Sub New(name As String, value As Object)
+            MyBase.New(name, value)
+        End Sub
+
+        Public Overrides Property Direction As ParameterDirection
+            Get
+                Return m_Direction
+            End Get
+            Set(value As ParameterDirection)
+                m_Direction = value
+            End Set
+        End Property
+
+    End Class
+
+End Namespace
