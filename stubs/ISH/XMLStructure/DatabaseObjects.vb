@@ -15,7 +15,7 @@ Namespace ISH.XMLStructure
         Friend ReadOnly FunctionNames As String() = {"GetFullElementName", "GetHIDParent", "GetHIDPart", "GetNextKomponentNr", "fnGetFileName", "PnrsToNames", "ResolvePNRs", "FromX14Date", "ToX14Date"}
 
         ''' <summary>The database's stored procedures that <see cref="RunProcedure"/> runs.</summary>
-        Friend ReadOnly ProcedureNames As String() = {"spSearchInTables", "spInsertUpdateMatrixData", "spGetCategoryPerElement"}
+        Friend ReadOnly ProcedureNames As String() = {"spSearchInTables", "spInsertUpdateMatrixData", "spFillRkviVersion", "spImportRkviVersion", "spCopyRkviVersion", "spGetCategoryPerElement"}
 
         ' A string literal (left as it is), or a call of one of the functions with its optional schema.
         Private ReadOnly FunctionCall As New Regex("'(?:[^']|'')*'|(?:(?:\[?(?:ISH_TORRANOR|dbo)\]?|@schema)\s*\.\s*)?\[?\b(GetFullElementName(?:_(\w+))?|GetHIDParent|GetHIDPart|GetNextKomponentNr|fnGetFileName|PnrsToNames|ResolvePNRs|FromX14Date|ToX14Date)\]?\s*\(", RegexOptions.IgnoreCase)
@@ -231,6 +231,12 @@ Namespace ISH.XMLStructure
                     InsertUpdateMatrixData(ds, params)
                 Case "spgetcategoryperelement"
                     result.Tables.Add(CategoryPerElement(ds))
+                Case "spfillrkviversion"
+                    FillRkviVersion(ds, CStr(Value(params, "DestVersionHId")), CStr(Value(params, "liegID")))
+                Case "spimportrkviversion"
+                    ImportRkviVersion(ds, CStr(Value(params, "DestVersionHId")), CStr(Value(params, "SourceHid")))
+                Case "spcopyrkviversion"
+                    CopyRkviVersion(ds, CStr(Value(params, "SourceVersionHID")), CStr(Value(params, "DestVersionHId")))
                 Case Else
                     Throw New NotSupportedException("Stored procedure " & name & " can't run: the data source stand-in holds no such procedure.")
             End Select
@@ -291,6 +297,102 @@ Namespace ISH.XMLStructure
             Next
             Return ds.RunQuery(If(parts.Count = 0, "SELECT HID, TYPE_UID, NAME AS CATEGORY FROM ISH_TORRANOR.PIDX WHERE 0 = 1", String.Join(" UNION ALL ", parts)), types.ToArray)
         End Function
+
+        ' The project's RKVI types and the assign type of a version's properties (FixedGUIDs of the core).
+        Private ReadOnly RkviItemType As New Guid("2E237EE8-2AA0-4A08-8FCF-6F68ACA2FD7A")
+        Private ReadOnly RkviMerkmalType As New Guid("fc42f70c-d695-4cb3-8a41-5fc0e93923fc")
+        Private ReadOnly LiegenschaftAssignType As New Guid("9812EFCA-6F6D-416F-8B3E-CE0CEEE41F6C")
+
+        ''' <summary>
+        ''' spFillRkviVersion: the version gets a part area (under its group versionHid-TF, the RKV_ID with "_"
+        ''' for "-" as its part) for each current room of the stock (rkv.T_ITEMS_AREA, trades 49, 120 and 188)
+        ''' whose RKV_ID begins with @liegID and that it doesn't hold yet: its PIDX row, its OT_RKVI row from the
+        ''' room's drawing data, and its usage node (MM_FLNUTZ) with the stock's usage (T_FM_BELEGFLAECHE).
+        ''' </summary>
+        Private Sub FillRkviVersion(ds As ISHDataSource, versionHid As String, liegId As String)
+            Dim rooms = ds.RunQuery("SELECT * FROM rkv.T_ITEMS_AREA WHERE RKV_ID LIKE @liegid AND GEWERK_ID IN (49, 120, 188) AND END_DATE IS NULL AND RKV_ID NOT IN (SELECT RKV_ID FROM ISH_TORRANOR.PIDX WHERE HID LIKE @below AND STATE = 10 AND RKV_ID IS NOT NULL) ORDER BY RKV_ID",
+                                    ds.GetNewParameter("@liegid", liegId & "%"), ds.GetNewParameter("@below", versionHid & "-%"))
+            For Each room As DataRow In rooms.Rows
+                Dim uid = Guid.NewGuid, hid = versionHid & "-TF-" & room("RKV_ID").ToString.Replace("-", "_")
+                Dim usage = ds.GetValue("SELECT bf.BELEG_ID FROM dbo.T_FM_BELEGFLAECHE AS bf INNER JOIN dbo.T_FM_VERSION AS fmv ON bf.VERS_ID = fmv.ID AND fmv.BESTAND <> 0 WHERE bf.BER_ID = 3 AND bf.RKV_ID = @rkvid", ds.GetNewParameter("@rkvid", room("RKV_ID")))
+                InsertRkviElement(ds, uid, hid, RkviItemType, room("RKV_ID").ToString, room("RKV_ID"), Nothing, If(usage Is Nothing, 0, 1))
+                ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.OT_RKVI (UID, ITEM_ID, AREA_GEWERK_ID, CONFIG_ID, AREA_RKV_ID, DWG_NAME, HANDLE, LAYERNAME, UPDATE_DATE, UPDATE_TIME, UPDATE_USER, END_DATE, AREA_X1, AREA_X2, AREA_Y1, AREA_Y2, ATTRIBUTES, AREA, FMS_EDIT, RKV_EDIT, METADATA) " &
+                                    "SELECT @uid, ID, GEWERK_ID, CONFIG_ID, RKV_ID, DWG_NAME, HANDLE, LAYERNAME, UPDATE_DATE, UPDATE_TIME, UPDATE_USER, END_DATE, AREA_X1, AREA_X2, AREA_Y1, AREA_Y2, ATTRIBUTES, AREA, FMS_EDIT, RKV_EDIT, METADATA FROM rkv.T_ITEMS_AREA WHERE ID = @id",
+                                    ds.GetNewParameter("@uid", uid), ds.GetNewParameter("@id", room("ID")))
+                If usage IsNot Nothing Then InsertRkviElement(ds, Guid.NewGuid, hid & "-MM_FLNUTZ", RkviMerkmalType, "Flächennutzung", Nothing, usage, 0)
+            Next
+            CountChildren(ds, versionHid & "-TF")
+        End Sub
+
+        Private Sub InsertRkviElement(ds As ISHDataSource, uid As Guid, hid As String, type As Guid, name As String, rkvId As Object, serialNr2 As Object, children As Integer)
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.PIDX (UID, HID, HID_TYPEID, TYPE_UID, STATE, CHILDS, INTEND, NAME, RKV_ID, SERIALNR2, CRDAT, CHDAT) VALUES (@uid, @hid, 1, @type, 10, @childs, @intend, @name, @rkvid, @serialnr2, @now, @now)",
+                                ds.GetNewParameter("@uid", uid), ds.GetNewParameter("@hid", hid), ds.GetNewParameter("@type", type), ds.GetNewParameter("@childs", children),
+                                ds.GetNewParameter("@intend", hid.Split("-"c).Length - 1), ds.GetNewParameter("@name", name), ds.GetNewParameter("@rkvid", rkvId),
+                                ds.GetNewParameter("@serialnr2", serialNr2), ds.GetNewParameter("@now", Date.Now))
+        End Sub
+
+        ''' <summary>CHILDS of an element: the number of elements one level below it.</summary>
+        Private Sub CountChildren(ds As ISHDataSource, hid As String)
+            ds.ExcecuteNonQuery("UPDATE ISH_TORRANOR.PIDX SET CHILDS = (SELECT COUNT(*) FROM ISH_TORRANOR.PIDX AS c WHERE c.HID LIKE @below AND c.INTEND = @intend) WHERE HID = @hid",
+                                ds.GetNewParameter("@hid", hid), ds.GetNewParameter("@below", hid & "-%"), ds.GetNewParameter("@intend", hid.Split("-"c).Length))
+        End Sub
+
+        ''' <summary>
+        ''' spImportRkviVersion: the part area @SourceHid of another version, with the elements below it, their
+        ''' OT_RKVI rows and its assigns, is copied into the version @DestVersionHId at the same place below it.
+        ''' </summary>
+        Private Sub ImportRkviVersion(ds As ISHDataSource, destVersionHid As String, sourceHid As String)
+            Dim sourceVersionHid = String.Join("-", sourceHid.Split("-"c), 0, 2)
+            Dim map As New Dictionary(Of String, Guid)
+            For Each element As DataRow In ds.RunQuery("SELECT * FROM ISH_TORRANOR.PIDX WHERE (HID = @hid OR HID LIKE @below) AND STATE = 10 ORDER BY HID", ds.GetNewParameter("@hid", sourceHid), ds.GetNewParameter("@below", sourceHid & "-%")).Rows
+                Dim uid = Guid.NewGuid
+                map.Add(element("UID").ToString, uid)
+                Dim columns = element.Table.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName).ToList
+                ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.PIDX (" & String.Join(", ", columns.Select(Function(c) "[" & c & "]")) & ") SELECT " &
+                                    String.Join(", ", columns.Select(Function(c) If(c = "UID", "@uid", If(c = "HID", "@newhid", "[" & c & "]")))) & " FROM ISH_TORRANOR.PIDX WHERE UID = @source",
+                                    ds.GetNewParameter("@uid", uid), ds.GetNewParameter("@newhid", destVersionHid & element("HID").ToString.Substring(sourceVersionHid.Length)), ds.GetNewParameter("@source", element("UID")))
+                CopyRow(ds, "OT_RKVI", "UID", element("UID"), uid)
+            Next
+            CountChildren(ds, HIDParent(destVersionHid & sourceHid.Substring(sourceVersionHid.Length)).ToString)
+            CopyAssigns(ds, sourceVersionHid, destVersionHid, map)
+        End Sub
+
+        ''' <summary>
+        ''' spCopyRkviVersion: the version data that isn't an element (those the element copy takes) goes from
+        ''' @SourceVersionHID to @DestVersionHId: its properties (PIDX_ASSIGNS) and the assigns of its part
+        ''' areas, each to the part area at the same place below the new version.
+        ''' </summary>
+        Private Sub CopyRkviVersion(ds As ISHDataSource, sourceVersionHid As String, destVersionHid As String)
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.PIDX_ASSIGNS (XID, ID1, ID2, DATE_FROM, DATE_TO, STATE) SELECT XID, @dest, ID2, DATE_FROM, DATE_TO, STATE FROM ISH_TORRANOR.PIDX_ASSIGNS WHERE XID = @xid AND ID1 = @source",
+                                ds.GetNewParameter("@dest", destVersionHid), ds.GetNewParameter("@source", sourceVersionHid), ds.GetNewParameter("@xid", LiegenschaftAssignType))
+            Dim map As New Dictionary(Of String, Guid)
+            For Each pair As DataRow In ds.RunQuery("SELECT s.UID, d.UID AS DEST_UID FROM ISH_TORRANOR.PIDX AS s INNER JOIN ISH_TORRANOR.PIDX AS d ON d.HID = @dest || substr(s.HID, @length) WHERE s.HID LIKE @below",
+                                                    ds.GetNewParameter("@dest", destVersionHid), ds.GetNewParameter("@length", sourceVersionHid.Length + 1), ds.GetNewParameter("@below", sourceVersionHid & "-%")).Rows
+                map(pair("UID").ToString) = CType(pair("DEST_UID"), Guid)
+            Next
+            CopyAssigns(ds, sourceVersionHid, destVersionHid, map)
+        End Sub
+
+        ''' <summary>The assigns (OT_RKVI_ASSIGN and their values) of the source version's part areas in map, for their copies in the destination version.</summary>
+        Private Sub CopyAssigns(ds As ISHDataSource, sourceVersionHid As String, destVersionHid As String, map As Dictionary(Of String, Guid))
+            Dim destVersion = ds.GetValue("SELECT UID FROM ISH_TORRANOR.PIDX WHERE HID = @hid", ds.GetNewParameter("@hid", destVersionHid))
+            For Each assign As DataRow In ds.RunQuery("SELECT * FROM ISH_TORRANOR.OT_RKVI_ASSIGN WHERE VERSIONUID = (SELECT UID FROM ISH_TORRANOR.PIDX WHERE HID = @hid)", ds.GetNewParameter("@hid", sourceVersionHid)).Rows
+                If Not map.ContainsKey(assign("TFUID").ToString) Then Continue For
+                Dim uid = Guid.NewGuid
+                ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.OT_RKVI_ASSIGN (UID, VERSIONUID, TFUID, ASSIGNKEY, ID2) VALUES (@uid, @version, @tf, @key, @id2)",
+                                    ds.GetNewParameter("@uid", uid), ds.GetNewParameter("@version", destVersion), ds.GetNewParameter("@tf", map(assign("TFUID").ToString)),
+                                    ds.GetNewParameter("@key", assign("ASSIGNKEY")), ds.GetNewParameter("@id2", assign("ID2")))
+                ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.OT_RKVI_ASSIGN_VALUES (ASSIGN_UID, SCHLUESSEL, WERT_STRING, WERT_FLOAT, WERT_GUID, WERT_INT) SELECT @uid, SCHLUESSEL, WERT_STRING, WERT_FLOAT, WERT_GUID, WERT_INT FROM ISH_TORRANOR.OT_RKVI_ASSIGN_VALUES WHERE ASSIGN_UID = @source",
+                                    ds.GetNewParameter("@uid", uid), ds.GetNewParameter("@source", assign("UID")))
+            Next
+        End Sub
+
+        ''' <summary>Copies a table's row (by its key column) under a new key, all other columns as they are; nothing when there is no such row.</summary>
+        Private Sub CopyRow(ds As ISHDataSource, table As String, key As String, sourceKey As Object, newKey As Object)
+            Dim columns = ds.RunQuery("PRAGMA ISH_TORRANOR.table_info([" & table & "])").Rows.Cast(Of DataRow).Select(Function(c) "[" & c("name").ToString & "]").ToList
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.[" & table & "] (" & String.Join(", ", columns) & ") SELECT " & String.Join(", ", columns.Select(Function(c) If(c = "[" & key & "]", "@new", c))) & " FROM ISH_TORRANOR.[" & table & "] WHERE [" & key & "] = @source",
+                                ds.GetNewParameter("@new", newKey), ds.GetNewParameter("@source", sourceKey))
+        End Sub
 
 #End Region
 
