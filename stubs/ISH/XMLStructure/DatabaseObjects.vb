@@ -11,9 +11,6 @@ Namespace ISH.XMLStructure
 
     Friend Module DatabaseObjects
 
-        ''' <summary>The database's scalar functions that the project's SQL calls, as registered on the connection.</summary>
-        Friend ReadOnly FunctionNames As String() = {"GetFullElementName", "GetHIDParent", "GetHIDPart", "GetNextKomponentNr", "fnGetFileName", "PnrsToNames", "ResolvePNRs", "FromX14Date", "ToX14Date"}
-
         ''' <summary>The database's stored procedures that <see cref="RunProcedure"/> runs.</summary>
         Friend ReadOnly ProcedureNames As String() = {"spSearchInTables", "spInsertUpdateMatrixData", "spFillRkviVersion", "spImportRkviVersion", "spCopyRkviVersion", "spGetCategoryPerElement"}
 
