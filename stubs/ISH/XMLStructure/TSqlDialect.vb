@@ -14,7 +14,7 @@ Namespace ISH.XMLStructure
 
         ''' <summary>One statement of T-SQL in SQLite's dialect (see <see cref="TSqlDialect"/>); a text already translated stays as it is.</summary>
         Friend Shared Function ToSqliteDialect(sql As String) As String
-            Return TSqlDialect.Translate(sql)
+            Return TSqlDialect.Translate(DatabaseObjects.RewriteCalls(sql))
         End Function
 
     End Class
