@@ -31,7 +31,7 @@ Namespace ISH.XMLStructure
         Private m_Translated As String
         Private ReadOnly m_Spellings As New List(Of SqliteParameter)
 
-        ''' <summary>The SQL Server types of the result columns that SQLite declares none for (a CONVERT under an alias), by name.</summary>
+        ''' <summary>The SQL Server types of the result columns that SQLite declares none for (a CONVERT or a constant under an alias), by name.</summary>
         Friend Property DeclaredTypes As New Dictionary(Of String, String)
 
         Protected Overrides Function ExecuteDbDataReader(behavior As CommandBehavior) As DbDataReader
@@ -77,9 +77,7 @@ Namespace ISH.XMLStructure
         End Function
 
         Public Overrides Function GetFieldType(ordinal As Integer) As Type
-            Dim declared As String = Nothing
-            If Not m_DeclaredTypes.TryGetValue(m_Reader.GetName(ordinal), declared) Then declared = m_Reader.GetDataTypeName(ordinal)
-            Dim type = ISHDataSource.ColumnType(declared, Nothing)
+            Dim type = ISHDataSource.ColumnType(ISHDataSource.DeclaredType(m_Reader, ordinal, m_DeclaredTypes), Nothing)
             Return If(type Is GetType(Object), m_Reader.GetFieldType(ordinal), type)
         End Function
 

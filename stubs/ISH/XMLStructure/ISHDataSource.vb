@@ -179,7 +179,7 @@ Namespace ISH.XMLStructure
             Dim rows As New List(Of Object())
             Dim declared(reader.FieldCount - 1) As String
             For i = 0 To reader.FieldCount - 1
-                If declaredTypes Is Nothing OrElse Not declaredTypes.TryGetValue(reader.GetName(i), declared(i)) Then declared(i) = reader.GetDataTypeName(i)
+                declared(i) = DeclaredType(reader, i, declaredTypes)
             Next
             Do While reader.Read()
                 Dim values(reader.FieldCount - 1) As Object
@@ -205,6 +205,16 @@ Namespace ISH.XMLStructure
             dt.EndLoadData()
             dt.AcceptChanges()
             Return dt
+        End Function
+
+        ''' <summary>
+        ''' A result column's declared type: SQLite's, or for an expression, which SQLite gives only its storage class
+        ''' (INTEGER, REAL, TEXT, BLOB), the SQL Server type that the statement's text gives it (<see cref="TSqlDialect.ColumnTypes"/>).
+        ''' </summary>
+        Friend Shared Function DeclaredType(reader As SqliteDataReader, ordinal As Integer, declaredTypes As Dictionary(Of String, String)) As String
+            Dim declared = reader.GetDataTypeName(ordinal), fromText As String = Nothing
+            If declaredTypes IsNot Nothing AndAlso {"INTEGER", "REAL", "TEXT", "BLOB"}.Contains(declared.ToUpperInvariant) AndAlso declaredTypes.TryGetValue(reader.GetName(ordinal), fromText) Then Return fromText
+            Return declared
         End Function
 
         Friend Shared Function ColumnType(declared As String, values As IEnumerable(Of Object)) As Type

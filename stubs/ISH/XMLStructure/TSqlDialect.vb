@@ -89,8 +89,10 @@ Namespace ISH.XMLStructure
         End Function
 
         ''' <summary>
-        ''' The SQL Server types of the translated statement's result columns that a CONVERT, TRY_CONVERT or CAST
-        ''' gives under an alias (SELECT convert(bit, 0) AS Checked), by column name: SQLite declares no type for them.
+        ''' The SQL Server types of the translated statement's result columns that SQLite declares no type for, by
+        ''' column name: an item under an alias that is a CONVERT, TRY_CONVERT or CAST (SELECT convert(bit, 0) AS Checked),
+        ''' a constant ('text', 0, 1.5, NULL, which SQL Server types int) or a CASE whose first THEN gives a constant.
+        ''' So a result without rows has its columns typed as one with rows, and the two merge.
         ''' </summary>
         Public Shared Function ColumnTypes(sql As String) As Dictionary(Of String, String)
             Dim result As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
@@ -102,22 +104,35 @@ Namespace ISH.XMLStructure
                     e = If(tokens(e).IsSymbol("("), Matching(tokens, e), If(tokens(e).IsWord("CASE"), MatchingCase(tokens, e, 1), e)) + 1
                     If e = 0 Then Return result
                 Loop
-                ' An item: function ( ... ) [AS] aliasAt.
-                Dim aliasAt = e - 1, close = If(e - 2 > start AndAlso tokens(e - 2).IsWord("AS"), e - 3, e - 2)
-                If close > start + 1 AndAlso tokens(close).IsSymbol(")") AndAlso tokens(start + 1).IsSymbol("(") AndAlso Matching(tokens, start + 1) = close AndAlso
-                        (tokens(aliasAt).Kind = TokenKind.Word OrElse tokens(aliasAt).Kind = TokenKind.Name) Then
+                ' An item: expression [AS] alias, the expression ending at index last.
+                Dim aliasAt = e - 1, last = If(e - 2 > start AndAlso tokens(e - 2).IsWord("AS"), e - 3, e - 2)
+                If last >= start AndAlso (tokens(aliasAt).Kind = TokenKind.Word OrElse tokens(aliasAt).Kind = TokenKind.Name) Then
                     Dim name = If(tokens(aliasAt).Kind = TokenKind.Name, tokens(aliasAt).Text.Substring(1, tokens(aliasAt).Text.Length - 2), tokens(aliasAt).Text)
-                    If tokens(start).IsWord("TSQL_CONVERT", "TSQL_TRY_CONVERT") AndAlso tokens(start + 2).Kind = TokenKind.Literal Then
-                        result(name) = tokens(start + 2).Text.Trim("'"c)
-                    ElseIf tokens(start).IsWord("CAST") Then
-                        Dim asAt = tokens.FindLastIndex(close, close - start, Function(t) t.IsWord("AS"))
-                        If asAt > start + 2 AndAlso asAt + 1 < close Then result(name) = tokens(asAt + 1).Text
+                    Dim type As String = Nothing
+                    If last = start Then
+                        type = ConstantType(tokens(start))
+                    ElseIf tokens(start).IsWord("CASE") AndAlso MatchingCase(tokens, start, 1) = last Then
+                        Dim thenAt = tokens.FindIndex(start, Function(t) t.IsWord("THEN"))
+                        If thenAt > 0 AndAlso thenAt + 2 < last AndAlso tokens(thenAt + 2).IsWord("WHEN", "ELSE", "END") Then type = ConstantType(tokens(thenAt + 1))
+                    ElseIf last > start + 1 AndAlso tokens(last).IsSymbol(")") AndAlso tokens(start + 1).IsSymbol("(") AndAlso Matching(tokens, start + 1) = last Then
+                        If tokens(start).IsWord("TSQL_CONVERT", "TSQL_TRY_CONVERT") AndAlso tokens(start + 2).Kind = TokenKind.Literal Then type = tokens(start + 2).Text.Trim("'"c)
+                        Dim asAt = If(tokens(start).IsWord("CAST"), tokens.FindLastIndex(last, last - start, Function(t) t.IsWord("AS")), -1)
+                        If asAt > start + 2 AndAlso asAt + 1 < last Then type = tokens(asAt + 1).Text
                     End If
+                    If type IsNot Nothing Then result(name) = type
                 End If
                 If Not tokens(e).IsSymbol(",") Then Exit Do
                 i = e
             Loop
             Return result
+        End Function
+
+        ''' <summary>The SQL Server type of a constant: nvarchar, int, decimal, float, or int for NULL; Nothing for any other token.</summary>
+        Private Shared Function ConstantType(t As Token) As String
+            If t.Kind = TokenKind.Literal Then Return "nvarchar"
+            If t.Kind = TokenKind.Number Then Return If(t.Text.ToUpperInvariant.Contains("E"), "float", If(t.Text.Contains("."), "decimal", "int"))
+            If t.IsWord("NULL") Then Return "int"
+            Return Nothing
         End Function
 
 #Region "Tokens"
