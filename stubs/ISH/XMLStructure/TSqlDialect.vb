@@ -338,6 +338,11 @@ Namespace ISH.XMLStructure
             connection.CreateFunction("TSQL_TRY_CONVERT", Function(type As String, value As Object, style As Object) Convert(type, value, style, True))
             connection.CreateFunction("RIGHT_STRING", Function(text As String, length As Long) If(text Is Nothing, Nothing, text.Substring(text.Length - CInt(Math.Min(Math.Max(length, 0), text.Length)))))
             connection.CreateFunction("REVERSE", Function(text As String) If(text Is Nothing, Nothing, New String(text.Reverse.ToArray)))
+            ' SQL Server's collation ignores case, and its LOWER and UPPER know every letter, not SQLite's ASCII alone.
+            connection.CreateFunction("REPLACE", Function(text As String, find As String, replacement As String) If(text Is Nothing OrElse find Is Nothing OrElse replacement Is Nothing, Nothing,
+                If(find = "", text, Regex.Replace(text, Regex.Escape(find), replacement.Replace("$", "$$"), RegexOptions.IgnoreCase))))
+            connection.CreateFunction("LOWER", Function(text As String) text?.ToLowerInvariant)
+            connection.CreateFunction("UPPER", Function(text As String) text?.ToUpperInvariant)
             connection.CreateFunction("CHARINDEX", Function(find As String, text As String) CharIndex(find, text, 1))
             connection.CreateFunction("CHARINDEX", Function(find As String, text As String, start As Long) CharIndex(find, text, start))
             connection.CreateFunction("ISDATE", Function(value As Object) If(TypeOf value Is String AndAlso ToDate(value, Nothing).HasValue, 1, 0))
