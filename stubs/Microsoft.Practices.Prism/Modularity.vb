@@ -115,6 +115,7 @@ Namespace Global.Microsoft.Practices.Prism.Modularity
                 Catch ex As BadImageFormatException
                     Continue For
                 End Try
+                RegisterLoadedAssembly(asm)
                 For Each moduleType As Type In LoadableTypes(asm).Where(AddressOf IsModuleType)
                     Dim attribute As ModuleAttribute = moduleType.GetCustomAttributes(GetType(ModuleAttribute), False).OfType(Of ModuleAttribute)().FirstOrDefault()
                     Dim info As New ModuleInfo(If(attribute?.ModuleName, moduleType.Name), moduleType.AssemblyQualifiedName)
@@ -124,6 +125,26 @@ Namespace Global.Microsoft.Practices.Prism.Modularity
                 Next
             Next
         End Sub
+
+        Private Shared ReadOnly LoadedAssemblies As New Dictionary(Of String, Assembly)(StringComparer.OrdinalIgnoreCase)
+
+        ''' <summary>
+        ''' Assemblies loaded from the module directory are found again by name (Type.GetType, Assembly.Load), as Prism's catalog lets them.
+        ''' </summary>
+        Private Shared Sub RegisterLoadedAssembly(asm As Assembly)
+            SyncLock LoadedAssemblies
+                If LoadedAssemblies.Count = 0 Then AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf ResolveLoadedAssembly
+                LoadedAssemblies(asm.GetName().Name) = asm
+            End SyncLock
+        End Sub
+
+        Private Shared Function ResolveLoadedAssembly(sender As Object, args As ResolveEventArgs) As Assembly
+            Dim found As Assembly = Nothing
+            SyncLock LoadedAssemblies
+                LoadedAssemblies.TryGetValue(New AssemblyName(args.Name).Name, found)
+            End SyncLock
+            Return found
+        End Function
 
         ''' <summary>
         ''' The interface is compared by name, so a module built against another copy of this
