@@ -173,6 +173,12 @@ Partial Public Class MTTreeViewModel
                 QueryMaintainNodes()
                 Return Nothing
             End If
+            ' Each row is one node of the list, keyed by its position.
+            task.Result.Columns.Add("NODE_ID", GetType(String))
+            For i = 0 To task.Result.Rows.Count - 1
+                task.Result.Rows(i)("NODE_ID") = "#" & i
+            Next
+            task.Result.AcceptChanges()
             MaintainList = task.Result.DefaultView
             UpdateDataViewFilter()
         Catch ex As Exception

@@ -169,7 +169,8 @@ Partial Public Class MTTreeViewModel
         ' Before the list is loaded there is no view, and the filter is not applied.
         If Not Me.m_MaintainList Is Nothing Then
             Me.m_MaintainList.RowFilter = tFilter
-
+            ' The list shows the filtered rows as the nodes that the selection hands on.
+            RootMaintainNode = New ISH.Wpf.Controls.TreeGrid.HierachicalDataViewTreeNode(Me.m_MaintainList, "NODE_ID", "PIDX_HID", "NAME", String.Empty, Nothing)
         End If
 
 
