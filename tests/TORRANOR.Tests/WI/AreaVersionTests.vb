@@ -26,6 +26,51 @@ Namespace WI
             Assert.Equal("A2", DBLayerRKVI.GetAssign(ds, version, area, key).Rows.Cast(Of DataRow).Single()("ID2"))
         End Sub
 
+        ''' <summary>
+        ''' W7: a new version gets the HID after the highest; a part area's attributes are stored and read back;
+        ''' the copy of a version takes its property assigns and its part areas' assigns to the new version.
+        ''' </summary>
+        <Fact>
+        Public Sub NewVersionIsNumberedAndACopyTakesItsAssigns()
+            Dim ds = TestData.Open()
+            DataElements.InsertElement(ds, "RKVI", FixedGUIDs.RKVI_TypeID_Root, "Flächen", String.Empty, 1)
+            For Each version In {"RKVI-V00001", "RKVI-V00007"}
+                DataElements.InsertElement(ds, version, FixedGUIDs.RKVI_TypeID_Version, version, String.Empty, 1)
+                DataElements.InsertElement(ds, version & "-TF", FixedGUIDs.RKVI_TypeID_Gruppe, "Teilflächen", String.Empty, 1)
+                DataElements.InsertElement(ds, version & "-TF-R1", FixedGUIDs.RKVI_TypeID_Item, "Büro", String.Empty, 1)
+            Next
+            Assert.Equal("V00008", DBLayerRKVI.GetNewVersionHID(ds))
+
+            Dim room = DBLayerRKVI.GetUid(ds, "RKVI-V00001-TF-R1")
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.OT_RKVI (UID, AREA) VALUES (@uid, 24.5)", ds.GetNewParameter("@uid", room))
+            DBLayerRKVI.UpdateAttributes(ds, room.ToString, "\nNUMMER:1.07\nBODENBELAG:Parkett\n")
+            Assert.Equal("\nNUMMER:1.07\nBODENBELAG:Parkett\n", DBLayerRKVI.GetAttributes(ds, room.ToString))
+
+            DBLayerRKVI.SetLiegAssign(ds, "RKVI-V00001", "123456")
+            DBLayerRKVI.SetAssign(ds, DBLayerRKVI.GetUid(ds, "RKVI-V00001"), room, FixedGUIDs.RKVI_Zuweisung_Mietareal, "A1")
+            DBLayerRKVI.CopyVersion(ds, "RKVI-V00001", "RKVI-V00007")
+            Assert.Equal({"123456"}, DBLayerRKVI.GetLiegAssigns(ds, "RKVI-V00007").Rows.Cast(Of DataRow).Select(Function(r) r("ID2").ToString))
+            Assert.Equal("A1", DBLayerRKVI.GetAssign(ds, DBLayerRKVI.GetUid(ds, "RKVI-V00007"), DBLayerRKVI.GetUid(ds, "RKVI-V00007-TF-R1"),
+                                                     FixedGUIDs.RKVI_Zuweisung_Mietareal).Rows.Cast(Of DataRow).Single()("ID2"))
+        End Sub
+
+        ''' <summary>W7: the rooms of a version are its part areas with the values of their attributes.</summary>
+        <Fact>
+        Public Sub VersionRoomsShowTheirAttributes()
+            Dim ds = TestData.Open()
+            DataElements.InsertElement(ds, "RKVI-V00001", FixedGUIDs.RKVI_TypeID_Version, "Version 1", String.Empty, 1)
+            DataElements.InsertElement(ds, "RKVI-V00001-TF-R1", FixedGUIDs.RKVI_TypeID_Item, "Büro", String.Empty, 1)
+            DataElements.InsertElement(ds, "RKVI-V00002-TF-R1", FixedGUIDs.RKVI_TypeID_Item, "Anderswo", String.Empty, 1)
+            Dim room = DBLayerRKVI.GetUid(ds, "RKVI-V00001-TF-R1")
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.OT_RKVI (UID, AREA, ATTRIBUTES) VALUES (@uid, 24.5, '\nNUMMER:1.07\nBODENBELAG:Parkett\n')", ds.GetNewParameter("@uid", room))
+
+            Dim row = DBLayerRKVI.GetVersionRoomsHID(ds, "RKVI-V00001").Rows.Cast(Of DataRow).Single
+            Assert.Equal("1.07", row("TUERSNR"))
+            Assert.Equal("Parkett", row("BODENBELAG"))
+            Assert.True(IsDBNull(row("NUTZUNG")))
+            Assert.Equal(24.5, CDbl(row("FLAECHE")))
+        End Sub
+
     End Class
 
 End Namespace

@@ -37,6 +37,44 @@ Namespace WI
             Assert.False(DBLayerWI.IsAssignDeactivated(ds, assign, "A"))
         End Sub
 
+        ''' <summary>W2: a qualification is stored under the ID it is given and changed by that ID.</summary>
+        <Fact>
+        Public Sub QualificationIsInsertedAndChangedByItsId()
+            Dim ds = TestData.Open()
+            Dim id = DBLayerWI.InsertMaintainDefinition(ds, "1", "a", "Elektrofachkraft", DBNull.Value, "", "", "", "", "", "01")
+            Dim row = DBLayerWI.SelectAllQualifications(ds).Rows.Cast(Of DataRow).Single
+            Assert.Equal(id, row("ID"))
+            Assert.Equal("", row("DESCRIPTION"))
+
+            row("NAME") = "Elektrofachkraft (EFK)"
+            DBLayerWI.UpdateQualification(ds, row)
+            Assert.Equal("Elektrofachkraft (EFK)", DBLayerWI.SelectAllQualifications(ds).Rows.Cast(Of DataRow).Single()("NAME"))
+        End Sub
+
+        ''' <summary>
+        ''' W2: a cell of the qualification matrix, saved as its adapter saves it (spInsertUpdateMatrixData), assigns the
+        ''' qualification to the maintenance assign; saved again as False it is no longer assigned.
+        ''' </summary>
+        <Fact>
+        Public Sub QualificationMatrixCellIsSavedThroughTheProcedure()
+            Dim ds = TestData.Open()
+            Dim qualification = DBLayerWI.InsertMaintainDefinition(ds, "1", "", "Elektrofachkraft", "", "", "", "", "", "", "01")
+            Dim assign = DBLayerWI.InsertAssign(ds, Guid.NewGuid, Guid.NewGuid, Nothing, 7)
+            Dim save = Sub(value As String)
+                           Dim params = {ds.GetNewParameter("@assignuid", DBNull.Value), ds.GetNewParameter("@assigntypeuid", New Guid("1125E78E-051D-4884-879D-1EF3D05E470B")),
+                                         ds.GetNewParameter("@leftvalue", assign.ToString), ds.GetNewParameter("@topvalue", qualification.ToString),
+                                         ds.GetNewParameter("@value", value), ds.GetNewParameter("@userid", 7)}
+                           params(0).Direction = ParameterDirection.InputOutput
+                           params(0).DbType = DbType.Guid
+                           ds.ExcecuteProcedure("ish_torranor.spInsertUpdateMatrixData", params)
+                       End Sub
+
+            save("True")
+            Assert.Equal(qualification, DBLayerWI.SelectAssignedQualifications(ds, assign).Rows.Cast(Of DataRow).Single()("ID"))
+            save("False")
+            Assert.Equal(0, DBLayerWI.SelectAssignedQualifications(ds, assign).Rows.Count)
+        End Sub
+
     End Class
 
 End Namespace

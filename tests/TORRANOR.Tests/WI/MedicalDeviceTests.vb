@@ -34,6 +34,49 @@ Namespace WI
             Assert.IsType(Of DBNull)(ds.GetValue("SELECT USED_FROM FROM ISH_TORRANOR.OT_MGD_TUEV_NR_PRESERVED WHERE TUV_ID='T-100'"))
         End Sub
 
+        ''' <summary>W4: the device list holds the devices below the root with their type data and their last TÜV test, its defects on lines of their own.</summary>
+        <Fact>
+        Public Sub DeviceListShowsTheDevicesBelowTheRootWithTheirLastTest()
+            Dim ds = TestData.Open()
+            Dim deviceType = Guid.NewGuid
+            DataElements.InsertElement(ds, "MGD", deviceType, "Medizingeräte", String.Empty, 1)
+            DataElements.InsertElement(ds, "MGD-1", deviceType, "Infusionspumpe", String.Empty, 1)
+            DataElements.InsertElement(ds, "X-1", deviceType, "Anderswo", String.Empty, 1)
+            For Each device In {("MGD-1", "T-1"), ("X-1", "T-2")}
+                ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.OT_MGD (UID, HID, tuv_id, abteilung) VALUES (@uid, @hid, @tuv, 'Station 3')",
+                                    ds.GetNewParameter("@uid", New Guid(DataElements.SelectElement(ds, New HID(device.Item1)).GUID)),
+                                    ds.GetNewParameter("@hid", device.Item1), ds.GetNewParameter("@tuv", device.Item2))
+            Next
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.OT_WI_GEELDAT (PIDX_UID, EL_HERSTELLER, EL_TYPE) VALUES (@uid, 'B. Braun', 'Perfusor')",
+                                ds.GetNewParameter("@uid", New Guid(DataElements.SelectElement(ds, New HID("MGD-1")).GUID)))
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.OT_MGD_PRUEFKOPF (GUID, FKENN_ID, FKENN_138, FKENN_139, FKENN_147, FKENN_209, FKENN_3021) " &
+                                "VALUES (@guid, 'T-1', '01.03.2024', '05.03.2024', 'b', 'Gehäuse' || char(23) || 'Kabel', 'Prüfer P')", ds.GetNewParameter("@guid", Guid.NewGuid))
+
+            Dim row = DBLayerMGD.SelectMGDList(ds, "MGD").Rows.Cast(Of DataRow).Single
+            Assert.Equal("Infusionspumpe", row("NAME"))
+            Assert.Equal("B. Braun", row("hersteller"))
+            Assert.Equal("Prüfer P", row("fkenn_3021"))
+            Assert.Equal("Gehäuse" & vbLf & "Kabel", row("fkenn_209"))
+            Assert.Equal(New Date(2024, 3, 5), CDate(row("endeAm_Date")))
+        End Sub
+
+        ''' <summary>W4: the reserved TÜV numbers are listed with their element's full name; used ones only when asked, with the user who took them.</summary>
+        <Fact>
+        Public Sub ReservedTuevNumbersListHidesUsedOnesUnlessAsked()
+            Dim ds = TestData.Open()
+            ds.ExcecuteNonQuery("INSERT INTO dbo.ixuser (Id, Name) VALUES (7, 'Muster')")
+            DataElements.InsertElement(ds, "MGD", Guid.NewGuid, "Medizingeräte", String.Empty, 1)
+            DBLayerMGD.InsertReservedTuevNumber(ds, "T-100", "MGD")
+            DBLayerMGD.InsertReservedTuevNumber(ds, "T-101", "MGD")
+            DBLayerMGD.UpdateReservedTuevNumberUsed(ds, "T-100", 7)
+
+            Assert.Equal({"T-101"}, DBLayerMGD.SelectReservedTuevNumbers(ds, False).Rows.Cast(Of DataRow).Select(Function(r) r("TUV_ID").ToString))
+            Dim all = DBLayerMGD.SelectReservedTuevNumbers(ds, True, "MGD").Rows.Cast(Of DataRow).ToList
+            Assert.Equal({"T-100", "T-101"}, all.Select(Function(r) r("TUV_ID").ToString))
+            Assert.Equal("Muster", all(0)("USER_NAME"))
+            Assert.Equal("Medizingeräte", all(1)("FULL_NAME"))
+        End Sub
+
     End Class
 
 End Namespace

@@ -1,3 +1,4 @@
+Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.ModuleLayers.WI
 
 Namespace WI
@@ -30,6 +31,40 @@ Namespace WI
             tests = DBlayerGEPruef.SelectEPruef(ds, "L1-G1")
             Assert.Equal(first, tests.Rows.Cast(Of DataRow).Single()("ID"))
             Assert.Equal("Erstprüfung korrigiert", tests.Rows(0)("COMMENT"))
+        End Sub
+
+        ''' <summary>
+        ''' W6: the device list holds the private and household devices below the HID, each with its kind, number and
+        ''' status: a new private device waits for its check, an approved one whose test is due is pending.
+        ''' </summary>
+        <Fact>
+        Public Sub DevicesToTestAreListedWithTheirStatus()
+            Dim ds = TestData.Open()
+            DataElements.InsertElement(ds, "IGP", Guid.NewGuid, "Geräte", String.Empty, 1)
+            DataElements.InsertElement(ds, "IGP-1", FixedGUIDs.IGP_Internes_Geraet, "Kaffeemaschine", String.Empty, 1)
+            DataElements.InsertElement(ds, "IGP-2", FixedGUIDs.IGP_Internes_Geraet, "Radio", String.Empty, 1)
+            DataElements.InsertElement(ds, "IGP-3", FixedGUIDs.IGP_Hausgeraet, "Kühlschrank", String.Empty, 1)
+            Dim insert = Sub(hid As String, columns As String, values As String)
+                             ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.OT_INTERNE_ELPRUEF (UID, HID, " & columns & ") VALUES (@uid, @hid, " & values & ")",
+                                                 ds.GetNewParameter("@uid", New Guid(DataElements.SelectElement(ds, New HID(hid)).GUID)), ds.GetNewParameter("@hid", hid))
+                         End Sub
+            insert("IGP-1", "GE_STATE, ELART_KAFFEE", "120, 1")
+            insert("IGP-2", "GE_STATE, GE_BETRIEB_JA, ELART_RADIO", "130, 1, 1")
+            insert("IGP-3", "ELART_BENUTZER_TEXT", "'Kühlschrank'")
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.OT_MT_TYPES (ID, TypeName) VALUES (1, 'Prüfung')")
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.OT_MT_INTERVALLTYPES (ID, IntervallName) VALUES (6, 'jährlich')")
+            Dim definition = DBLayerWI.InsertMaintainDefinition(ds, Nothing, False, True, "Geräteprüfung", "", "", "", 1, "1", 0, 5, MTIntervalTypes.Jaehrlich,
+                                                                Nothing, Nothing, "", Nothing, "", Nothing, Nothing, 7)
+            Dim assign = DBLayerWI.InsertAssign(ds, definition, FixedGUIDs.IGP_Internes_Geraet, Nothing, 7)
+            DBLayerWI.InsertMaintainInstance(ds, assign, "IGP-2", New Date(2020, 5, 4), New Date(2025, 5, 4), New Date(2025, 4, 20), "", "", "", 0, "MAN", "0")
+
+            Dim rows = DBLayerIGP.SelectGeraeteZumPruefen(ds, "IGP").Rows.Cast(Of DataRow).OrderBy(Function(r) r("HID").ToString).ToList
+            Assert.Equal({"1", "2", "3"}, rows.Select(Function(r) r("Nummer").ToString))
+            Assert.Equal({"Kaffeemaschine", "Radio", "Kühlschrank"}, rows.Select(Function(r) r("elart").ToString))
+            Assert.Equal({"Privatgerät", "Privatgerät", "Hausgerät"}, rows.Select(Function(r) r("Typ_Name").ToString))
+            Assert.Equal({100, 300, 300}, rows.Select(Function(r) CInt(r("GE_FAKE_STATUS"))))
+            Assert.Equal({"Noch nicht überprüft", "Prüfung ausstehend", "Aktiv"}, rows.Select(Function(r) r("GE_FAKE_STATUS_TEXT").ToString))
+            Assert.Equal(New Date(2025, 5, 4), CDate(rows(1)("MT_DATEMT")))
         End Sub
 
     End Class
