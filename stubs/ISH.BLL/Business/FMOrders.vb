@@ -150,7 +150,6 @@ Namespace ISH.BLL
 
     ''' <summary>A name for an id, looked up in the host's company tables.</summary>
     Public MustInherit Class FirmaNameConverter
-        Implements System.Windows.Data.IValueConverter
 
         Protected ReadOnly m_ds As ISHDataSource
 
@@ -161,13 +160,9 @@ Namespace ISH.BLL
         ''' <summary>The name of the row with that id, or the empty string.</summary>
         Protected MustOverride Function Lookup(id As Integer) As String
 
-        Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements System.Windows.Data.IValueConverter.Convert
+        Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object
             Dim id As Integer
             Return If(Integer.TryParse(If(value, "").ToString, id), Lookup(id), String.Empty)
-        End Function
-
-        Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements System.Windows.Data.IValueConverter.ConvertBack
-            Throw New NotSupportedException
         End Function
 
     End Class

@@ -23,7 +23,7 @@ Namespace WI
 
         ''' <summary>
         ''' W1: the type's maintenance is listed for each element below the root; started, it is open with its due date;
-        ''' closed, it goes on one interval later; aborted, it leaves nothing open.
+        ''' closed, it goes on one interval later; aborted, it leaves nothing open and is not listed with the closed ones.
         ''' </summary>
         <Fact>
         Public Sub MaintenanceIsListedStartedClosedAndAborted()
@@ -53,8 +53,8 @@ Namespace WI
 
             DBLayerWI.AbortMaintainInstance(ds, CInt(following("INS_ID")))
             Assert.True(IsDBNull(Row(ds, type, "A-1").Single()("INS_ID")))
-            Assert.Equal({CInt(MTStates.Closed), CInt(MTStates.Canceled)},
-                         Row(ds, type, "A-1", True).Where(Function(r) Not IsDBNull(r("INS_STATE"))).Select(Function(r) CInt(r("INS_STATE"))).OrderBy(Function(s) s))
+            ' With the closed ones, the list holds the closed instance, not the aborted one.
+            Assert.Equal({CInt(MTStates.Closed)}, Row(ds, type, "A-1", True).Select(Function(r) CInt(r("INS_STATE"))))
         End Sub
 
         ''' <summary>A maintenance deactivated for one element is marked on that element only.</summary>
