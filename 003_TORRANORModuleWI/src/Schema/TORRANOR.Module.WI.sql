@@ -406,23 +406,33 @@ INNER JOIN ISH_TORRANOR.MT_DEF_LIST AS def ON asg.DEF_UID = def.DEF_UID;
 
 -- Every element with each maintenance that applies to it: assigned to the element itself (ASSIGN_TYPE 'HID')
 -- or to its type (ASSIGN_TYPE 'TYPE'), with the definition's columns, the element's extended assign values
--- (Zeit, Endzeit, Firma ...) and DEF_INACTIVE 1 where the maintenance is deactivated for the element.
+-- (Zeit, Endzeit, Firma, responsibles ...) and DEF_INACTIVE 1 where the maintenance is deactivated for the element.
+-- The order of an instance (ATV_*) lies in the host's tables, which a view of this schema can't reach: NULL here.
 CREATE VIEW ISH_TORRANOR.MT_LIST_ROOT_DETAIL AS
 SELECT p.UID AS PIDX_UID, p.HID AS PIDX_HID, p.NAME AS PIDX_NAME, p.TYPE_UID AS PIDX_TYPE_UID, p.TYPE_UID AS PIDX_TYPEID,
     CASE WHEN asg.PIDX_UID IS NULL THEN 'TYPE' ELSE 'HID' END AS ASSIGN_TYPE,
     CASE WHEN deact.ASSIGN_UID IS NULL THEN 0 ELSE 1 END AS DEF_INACTIVE,
-    zeit.VALUE AS DEF_ZEIT, endzeit.VALUE AS DEF_ENDZEIT,
-    firma.VALUE AS FirmenID, firma.VALUE AS FIRMA_NAME, anspr.VALUE AS firmaAnsprId, post.VALUE AS firmaPostId,
+    ext.DEF_ZEIT, ext.DEF_ENDZEIT, ext.FirmenID, ext.FirmenID AS FIRMA_NAME, ext.firmaAnsprId, ext.firmaPostId,
+    ext.ExterneWartungsId, ext.Verantwortungstraeger, ext.Aufgabentraeger, ext.Funktionstraeger, ext.Durchfuehrender,
+    NULL AS ATV_AUFTRAGSNUMMER, NULL AS ATV_STATUSTEXT, NULL AS ATV_STATUSBEM,
     asg.ASSIGN_UID, asg.TYPE_UID, def.*
 FROM ISH_TORRANOR.OT_MT_ASSIGN AS asg
 INNER JOIN ISH_TORRANOR.MT_DEF_LIST AS def ON asg.DEF_UID = def.DEF_UID
 INNER JOIN ISH_TORRANOR.PIDX AS p ON asg.PIDX_UID = p.UID OR (asg.PIDX_UID IS NULL AND asg.TYPE_UID = p.TYPE_UID)
 LEFT JOIN ISH_TORRANOR.OT_MT_ASSIGN_DEACT AS deact ON deact.ASSIGN_UID = asg.ASSIGN_UID AND deact.PIDX_UID = p.UID
-LEFT JOIN ISH_TORRANOR.OT_MT_ASSIGN_ELEMENTDATA AS zeit ON zeit.ASSIGN_UID = asg.ASSIGN_UID AND zeit.PIDX_UID = p.UID AND zeit.[KEY] = 'Zeit'
-LEFT JOIN ISH_TORRANOR.OT_MT_ASSIGN_ELEMENTDATA AS endzeit ON endzeit.ASSIGN_UID = asg.ASSIGN_UID AND endzeit.PIDX_UID = p.UID AND endzeit.[KEY] = 'Endzeit'
-LEFT JOIN ISH_TORRANOR.OT_MT_ASSIGN_ELEMENTDATA AS firma ON firma.ASSIGN_UID = asg.ASSIGN_UID AND firma.PIDX_UID = p.UID AND firma.[KEY] = 'Firma'
-LEFT JOIN ISH_TORRANOR.OT_MT_ASSIGN_ELEMENTDATA AS anspr ON anspr.ASSIGN_UID = asg.ASSIGN_UID AND anspr.PIDX_UID = p.UID AND anspr.[KEY] = 'FirmaAnsprId'
-LEFT JOIN ISH_TORRANOR.OT_MT_ASSIGN_ELEMENTDATA AS post ON post.ASSIGN_UID = asg.ASSIGN_UID AND post.PIDX_UID = p.UID AND post.[KEY] = 'FirmaPostId';
+LEFT JOIN (SELECT ASSIGN_UID, PIDX_UID,
+               MAX(CASE WHEN [KEY] = 'Zeit' THEN VALUE END) AS DEF_ZEIT,
+               MAX(CASE WHEN [KEY] = 'Endzeit' THEN VALUE END) AS DEF_ENDZEIT,
+               MAX(CASE WHEN [KEY] = 'Firma' THEN VALUE END) AS FirmenID,
+               MAX(CASE WHEN [KEY] = 'FirmaAnsprId' THEN VALUE END) AS firmaAnsprId,
+               MAX(CASE WHEN [KEY] = 'FirmaPostId' THEN VALUE END) AS firmaPostId,
+               MAX(CASE WHEN [KEY] = 'ExterneWartungsID' THEN VALUE END) AS ExterneWartungsId,
+               MAX(CASE WHEN [KEY] = 'ProzessVerantwortung' THEN VALUE END) AS Verantwortungstraeger,
+               MAX(CASE WHEN [KEY] = 'OperativeDurchfuehrung' THEN VALUE END) AS Aufgabentraeger,
+               MAX(CASE WHEN [KEY] = 'Funktionstraeger' THEN VALUE END) AS Funktionstraeger,
+               MAX(CASE WHEN [KEY] = 'Durchfuehrender' THEN VALUE END) AS Durchfuehrender
+           FROM ISH_TORRANOR.OT_MT_ASSIGN_ELEMENTDATA GROUP BY ASSIGN_UID, PIDX_UID) AS ext
+    ON ext.ASSIGN_UID = asg.ASSIGN_UID AND ext.PIDX_UID = p.UID;
 
 -- The maintenances of the elements with every instance of each (INS_* NULL where none was started yet);
 -- INS_DATEPLASTROCESSED is the last date a closed instance was processed.
