@@ -6,17 +6,23 @@ Namespace WI
     ''' <summary>Maintenance definitions assigned to types and elements (W1, W2) through DBLayerWI.</summary>
     Public Class MaintainAssignTests
 
-        ''' <summary>W2: a definition assigned to a type is stored for the type, and counts as assigned unless that assign is left out.</summary>
+        ''' <summary>
+        ''' W2: a definition assigned to a type is stored for the type and listed among the type's definitions, and counts
+        ''' as assigned unless that assign is left out.
+        ''' </summary>
         <Fact>
         Public Sub DefinitionAssignedToATypeCountsUnlessExcluded()
             Dim ds = TestData.Open()
-            Dim definition = Guid.NewGuid, type = Guid.NewGuid
+            Dim type = Guid.NewGuid
+            Dim definition = DBLayerWI.InsertMaintainDefinition(ds, Nothing, False, True, "Sichtprüfung", "", "", "", 1, "1", 0, 1, MTIntervalTypes.Jaehrlich,
+                                                                Nothing, Nothing, "", Nothing, "", Nothing, Nothing, 7)
             Assert.False(DBLayerWI.HasDefinitionAssigns(ds, definition))
 
             Dim assign = DBLayerWI.InsertAssign(ds, definition, type, Nothing, 7)
             Dim row = DBLayerWI.SelectMaintainAssign(ds, assign)
             Assert.Equal(type, row("TYPE_UID"))
             Assert.True(IsDBNull(row("PIDX_UID")))
+            Assert.Equal(assign, DBLayerWI.SelectTypeAssignedDefinitions(ds, type).Rows.Cast(Of DataRow).Single()("ASSIGN_UID"))
             Assert.True(DBLayerWI.HasDefinitionAssigns(ds, definition))
             Assert.False(DBLayerWI.HasDefinitionAssigns(ds, definition, assign))
         End Sub
