@@ -91,7 +91,8 @@ Namespace ISH.XMLStructure
         ''' <summary>
         ''' The SQL Server types of the translated statement's result columns that SQLite declares no type for, by
         ''' column name: an item under an alias that is a CONVERT, TRY_CONVERT or CAST (SELECT convert(bit, 0) AS Checked),
-        ''' a constant ('text', 0, 1.5, NULL, which SQL Server types int) or a CASE whose first THEN gives a constant.
+        ''' a constant ('text', 0, 1.5, NULL, which SQL Server types int), a CASE whose first THEN gives a constant,
+        ''' or a + that joins text written in the statement (a.NAME + ' (' + b.NAME + ')').
         ''' So a result without rows has its columns typed as one with rows, and the two merge.
         ''' </summary>
         Public Shared Function ColumnTypes(sql As String) As Dictionary(Of String, String)
@@ -116,6 +117,10 @@ Namespace ISH.XMLStructure
                         If thenAt > 0 AndAlso thenAt + 2 < last AndAlso tokens(thenAt + 2).IsWord("WHEN", "ELSE", "END") Then type = ConstantType(tokens(thenAt + 1))
                     ElseIf last > start + 1 AndAlso tokens(last).IsSymbol(")") AndAlso tokens(start + 1).IsSymbol("(") AndAlso Matching(tokens, start + 1) = last Then
                         If tokens(start).IsWord("TSQL_CONVERT", "TSQL_TRY_CONVERT") AndAlso tokens(start + 2).Kind = TokenKind.Literal Then type = tokens(start + 2).Text.Trim("'"c)
+                        ' a + 'text': SQL Server joins text (with a number or date beside it the statement fails).
+                        If tokens(start).IsWord("TSQL_ADD", "TSQL_ADD_NN") AndAlso Enumerable.Range(start + 2, last - start - 2).Any(Function(k) tokens(k).Kind = TokenKind.Literal AndAlso
+                                ((tokens(k - 1).IsSymbol("(") AndAlso tokens(k - 2).IsWord("TSQL_ADD", "TSQL_ADD_NN")) OrElse
+                                 (tokens(k - 1).IsSymbol(",") AndAlso tokens(k + 1).IsSymbol(")") AndAlso tokens(Matching(tokens, k + 1, -1) - 1).IsWord("TSQL_ADD", "TSQL_ADD_NN")))) Then type = "nvarchar"
                         Dim asAt = If(tokens(start).IsWord("CAST"), tokens.FindLastIndex(last, last - start, Function(t) t.IsWord("AS")), -1)
                         If asAt > start + 2 AndAlso asAt + 1 < last Then type = tokens(asAt + 1).Text
                     End If
