@@ -23,8 +23,8 @@ Namespace ISH.XMLStructure
     ''' Rewrites one T-SQL statement into SQLite's SQL: SET options are dropped (CONCAT_NULL_YIELDS_NULL OFF
     ''' holds for the rest of the text), TOP n becomes LIMIT n of its SELECT, DELETE without FROM gets it,
     ''' a number written against a keyword is parted from it, N'text' is 'text', a Guid written as text is
-    ''' lower-case as the data source stores Guids, @@IDENTITY is
-    ''' last_insert_rowid(), IDENT_CURRENT('table') the table's highest key, LEFT( RIGHT( ISNULL( CONVERT( TRY_CONVERT( and the date parts of DATEADD,
+    ''' lower-case as the data source stores Guids, @@IDENTITY is last_insert_rowid(), IDENT_CURRENT('table')
+    ''' the table's highest key; LEFT( RIGHT( ISNULL( CONVERT( TRY_CONVERT( and the date parts of DATEADD,
     ''' DATEDIFF and DATEPART call the functions that <see cref="RegisterFunctions"/> puts on the connection,
     ''' and a + b is TSQL_ADD(a, b), which decides by the values as SQL Server does by the operand types.
     ''' </summary>
@@ -326,7 +326,7 @@ Namespace ISH.XMLStructure
                 query(0).Before = t.Before
                 tokens.RemoveRange(i, 4)
                 tokens.InsertRange(i, query.Take(query.Count - 1))
-            ElseIf t.IsWord("DATEADD", "DATEDIFF", "DATEPART", "DATENAME") AndAlso i + 2 < tokens.Count AndAlso tokens(i + 2).Kind = TokenKind.Word Then
+            ElseIf t.IsWord("DATEADD", "DATEDIFF", "DATEPART") AndAlso i + 2 < tokens.Count AndAlso tokens(i + 2).Kind = TokenKind.Word Then
                 ' The date part is a bare word in T-SQL.
                 tokens(i + 2).Kind = TokenKind.Literal
                 tokens(i + 2).Text = "'" & tokens(i + 2).Text.ToLowerInvariant & "'"
