@@ -21,7 +21,8 @@ Namespace ISH.XMLStructure
 
     ''' <summary>
     ''' Rewrites one T-SQL statement into SQLite's SQL: SET options are dropped (CONCAT_NULL_YIELDS_NULL OFF
-    ''' holds for the rest of the text), TOP n becomes LIMIT n of its SELECT, DELETE without FROM gets it,
+    ''' holds for the rest of the text), UPDATE ... FROM updates the target's rows that its FROM gives, TOP n
+    ''' becomes LIMIT n of its SELECT, DELETE without FROM gets it,
     ''' a number written against a keyword is parted from it, N'text' is 'text', a Guid written as text is
     ''' lower-case as the data source stores Guids, @@IDENTITY is last_insert_rowid(), IDENT_CURRENT('table')
     ''' the table's highest key; LEFT( RIGHT( ISNULL( CONVERT( TRY_CONVERT( and the date parts of DATEADD,
@@ -71,6 +72,7 @@ Namespace ISH.XMLStructure
             If String.IsNullOrEmpty(sql) Then Return sql
             Dim tokens = Tokenize(sql)
             Dim concatNullYieldsNull = DropSetOptions(tokens)
+            tokens = UpdateFrom(tokens)
             Dim i = 0
             Do While i < tokens.Count
                 RewriteAt(tokens, i)
@@ -245,6 +247,67 @@ Namespace ISH.XMLStructure
 #End Region
 
 #Region "Statements"
+
+        ''' <summary>
+        ''' UPDATE target SET col = expr, ... FROM table [AS] alias joins [WHERE cond], the target being the table or its alias:
+        ''' SQL Server updates the target's rows that the FROM gives, each with its values of one joined row. SQLite's
+        ''' UPDATE FROM would join the target a second time, so here each value is a subquery on the same FROM and the
+        ''' rows are those whose rowid the FROM gives: UPDATE table AS __target SET col = (SELECT expr FROM ... WHERE
+        ''' alias.rowid = __target.rowid AND (cond) LIMIT 1), ... WHERE rowid IN (SELECT alias.rowid FROM ... WHERE cond).
+        ''' </summary>
+        Private Shared Function UpdateFrom(tokens As List(Of Token)) As List(Of Token)
+            If tokens.Count < 2 OrElse Not tokens(0).IsWord("UPDATE") Then Return tokens
+            Dim ends = Function(word As String, first As Integer) As Integer
+                           Dim level = 0
+                           For k = first To tokens.Count - 1
+                               If tokens(k).IsSymbol("(") Then level += 1
+                               If tokens(k).IsSymbol(")") Then level -= 1
+                               If level = 0 AndAlso (tokens(k).IsWord(word) OrElse tokens(k).IsSymbol(";")) Then Return k
+                           Next
+                           Return tokens.Count - 1
+                       End Function
+            Dim setAt = ends("SET", 1), fromAt = ends("FROM", setAt), whereAt = ends("WHERE", fromAt), last = ends(";", whereAt)
+            If Not tokens(setAt).IsWord("SET") OrElse Not tokens(fromAt).IsWord("FROM") Then Return tokens
+            Dim text = Function(first As Integer, afterLast As Integer) String.Concat(tokens.Skip(first).Take(afterLast - first).Select(Function(t) t.Before & t.Text))
+            Dim plain = Function(first As Integer, afterLast As Integer) String.Concat(tokens.Skip(first).Take(afterLast - first).Select(Function(t) t.Text.Trim("["c, "]"c))).ToLowerInvariant
+            Dim target = plain(1, setAt)
+            ' The FROM's table references: after FROM or JOIN, a name [AS] alias.
+            Dim table As String = Nothing, targetAlias As String = Nothing
+            For k = fromAt To whereAt - 1
+                If Not (k = fromAt OrElse tokens(k).IsWord("JOIN")) Then Continue For
+                Dim nameEnd = k + 1
+                Do While nameEnd + 1 < whereAt AndAlso tokens(nameEnd + 1).IsSymbol(".")
+                    nameEnd += 2
+                Loop
+                Dim aliasAt = If(nameEnd + 1 < whereAt AndAlso tokens(nameEnd + 1).IsWord("AS"), nameEnd + 2, nameEnd + 1)
+                Dim hasAlias = aliasAt < whereAt AndAlso (tokens(aliasAt).Kind = TokenKind.Name OrElse (tokens(aliasAt).Kind = TokenKind.Word AndAlso
+                    Not tokens(aliasAt).IsWord("ON", "INNER", "LEFT", "RIGHT", "FULL", "CROSS", "OUTER", "JOIN", "WHERE")))
+                Dim name = If(hasAlias, plain(aliasAt, aliasAt + 1), plain(k + 1, nameEnd + 1))
+                If name = target OrElse plain(k + 1, nameEnd + 1) = target Then
+                    table = text(k + 1, nameEnd + 1)
+                    targetAlias = If(hasAlias, tokens(aliasAt).Text, table)
+                    Exit For
+                End If
+            Next
+            If table Is Nothing Then Return tokens
+            Dim from = text(fromAt + 1, whereAt), condition = If(whereAt < last, text(whereAt + 1, last), Nothing)
+            Dim assignments As New List(Of String)
+            Dim start = setAt + 1, depth = 0
+            For k = setAt + 1 To fromAt
+                If tokens(k).IsSymbol("(") Then depth += 1
+                If tokens(k).IsSymbol(")") Then depth -= 1
+                If k = fromAt OrElse (depth = 0 AndAlso tokens(k).IsSymbol(",")) Then
+                    ' col = expr, the column perhaps written with its table (pidx.NAME).
+                    Dim equals = tokens.FindIndex(start, Function(t) t.IsSymbol("="))
+                    assignments.Add(" " & tokens(equals - 1).Text & " = (SELECT" & text(equals + 1, k) & " FROM" & from & " WHERE " & targetAlias & ".rowid = __target.rowid" &
+                                    If(condition Is Nothing, "", " AND (" & condition & ")") & " LIMIT 1)")
+                    start = k + 1
+                End If
+            Next
+            Dim sql = "UPDATE " & table.Trim & " AS __target SET" & String.Join(",", assignments) & " WHERE rowid IN (SELECT " & targetAlias & ".rowid FROM" & from &
+                      If(condition Is Nothing, "", " WHERE " & condition) & ")" & text(last, tokens.Count)
+            Return Tokenize(sql)
+        End Function
 
         ''' <summary>Drops SET option [, option] ON|OFF; False when CONCAT_NULL_YIELDS_NULL is set OFF.</summary>
         Private Shared Function DropSetOptions(tokens As List(Of Token)) As Boolean
