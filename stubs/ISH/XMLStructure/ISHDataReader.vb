@@ -29,6 +29,9 @@ Namespace ISH.XMLStructure
         Inherits SqliteCommand
 
         Private m_Translated As String
+        Private m_TypesOf As String
+        ''' <summary>The types of the values that the caller gave as Guid or Decimal, which go to SQLite as text and Double.</summary>
+        Private ReadOnly m_GivenTypes As New Dictionary(Of String, Type)
         Private ReadOnly m_Spellings As New List(Of SqliteParameter)
 
         ''' <summary>The SQL Server types of the result columns that SQLite declares none for (a CONVERT or a constant under an alias), by name.</summary>
@@ -42,20 +45,60 @@ Namespace ISH.XMLStructure
             If CommandText <> m_Translated Then
                 m_Translated = ISHDataSource.ToSqliteDialect(CommandText)
                 CommandText = m_Translated
-                DeclaredTypes = TSqlDialect.ColumnTypes(m_Translated)
             End If
             For Each p In m_Spellings
                 Parameters.Remove(p)
             Next
             m_Spellings.Clear()
             For Each p As SqliteParameter In Parameters
+                If TypeOf p.Value Is Guid OrElse TypeOf p.Value Is Decimal Then m_GivenTypes(p.ParameterName) = p.Value.GetType
                 p.Value = ISHDataSource.ToSqlite(p.Value)
             Next
             For Each name In TSqlDialect.ParameterNames(CommandText).Where(Function(n) Not Parameters.Contains(n) AndAlso Not Parameters.Contains(n.Substring(1))).ToList
                 Dim given = Parameters.Cast(Of SqliteParameter).FirstOrDefault(Function(p) String.Equals(p.ParameterName.TrimStart("@"c, ":"c, "$"c), name.Substring(1), StringComparison.OrdinalIgnoreCase))
                 If given IsNot Nothing Then m_Spellings.Add(Parameters.AddWithValue(name, given.Value))
             Next
+            If m_TypesOf IsNot m_Translated Then
+                DeclaredTypes = TSqlDialect.ColumnTypes(m_Translated, AddressOf ParameterType, AddressOf QueryColumnType)
+                m_TypesOf = m_Translated
+            End If
             Return MyBase.ExecuteReader(behavior)
+        End Function
+
+        ''' <summary>The SQL Server type of a parameter's value (an Integer is int ...), Nothing for NULL or a type without one.</summary>
+        Private Function ParameterType(name As String) As String
+            Dim given = Parameters.Cast(Of SqliteParameter).FirstOrDefault(Function(p) String.Equals(p.ParameterName.TrimStart("@"c), name.TrimStart("@"c), StringComparison.OrdinalIgnoreCase))
+            If given Is Nothing OrElse given.Value Is Nothing OrElse IsDBNull(given.Value) Then Return Nothing
+            Dim valueType As Type = Nothing
+            If Not m_GivenTypes.TryGetValue(given.ParameterName, valueType) Then valueType = given.Value.GetType
+            If valueType Is GetType(Guid) Then Return "uniqueidentifier"
+            Select Case Type.GetTypeCode(valueType)
+                Case TypeCode.Int16, TypeCode.Int32, TypeCode.Byte : Return "int"
+                Case TypeCode.Int64 : Return "bigint"
+                Case TypeCode.Double, TypeCode.Single : Return "float"
+                Case TypeCode.Decimal : Return "decimal"
+                Case TypeCode.Boolean : Return "bit"
+                Case TypeCode.DateTime : Return "datetime"
+                Case TypeCode.String : Return "nvarchar"
+                Case Else : Return Nothing
+            End Select
+        End Function
+
+        ''' <summary>The declared type of the one column that a query of this command's tables gives, Nothing where SQLite has none.</summary>
+        Private Function QueryColumnType(query As String) As String
+            Try
+                Using cmd As New SqliteCommand(query, Connection, Transaction)
+                    For Each p As SqliteParameter In Parameters
+                        cmd.Parameters.AddWithValue(p.ParameterName, p.Value)
+                    Next
+                    Using reader = cmd.ExecuteReader()
+                        Dim declared = reader.GetDataTypeName(0)
+                        Return If({"INTEGER", "REAL", "TEXT", "BLOB"}.Contains(declared.ToUpperInvariant), Nothing, declared)
+                    End Using
+                End Using
+            Catch ex As SqliteException
+                Return Nothing
+            End Try
         End Function
 
     End Class

@@ -94,11 +94,14 @@ Namespace ISH.XMLStructure
         ''' The SQL Server types of the translated statement's result columns that SQLite declares no type for, by
         ''' column name: an item under an alias that is a CONVERT, TRY_CONVERT or CAST (SELECT convert(bit, 0) AS Checked),
         ''' a constant ('text', 0, 1.5, NULL, which SQL Server types int), a CASE whose first THEN gives a constant,
-        ''' or a + that joins text written in the statement (a.NAME + ' (' + b.NAME + ')').
+        ''' a + that joins text written in the statement (a.NAME + ' (' + b.NAME + ')'), a parameter (@yer AS Jahr),
+        ''' typed by parameterType, COUNT (int), or MIN, MAX, SUM or AVG of a column, which keep the column's type,
+        ''' that columnType gives for a query of the column alone (SELECT t.col FROM ... LIMIT 0).
         ''' So a result without rows has its columns typed as one with rows, and the two merge.
         ''' </summary>
-        Public Shared Function ColumnTypes(sql As String) As Dictionary(Of String, String)
+        Public Shared Function ColumnTypes(sql As String, parameterType As Func(Of String, String), columnType As Func(Of String, String)) As Dictionary(Of String, String)
             Dim result As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+            Dim aggregated As New Dictionary(Of String, String)
             Dim tokens = Tokenize(sql)
             Dim i = tokens.FindIndex(Function(t) t.IsWord("SELECT"))
             Do While i >= 0 AndAlso i + 1 < tokens.Count
@@ -112,13 +115,19 @@ Namespace ISH.XMLStructure
                 If last >= start AndAlso (tokens(aliasAt).Kind = TokenKind.Word OrElse tokens(aliasAt).Kind = TokenKind.Name) Then
                     Dim name = If(tokens(aliasAt).Kind = TokenKind.Name, tokens(aliasAt).Text.Substring(1, tokens(aliasAt).Text.Length - 2), tokens(aliasAt).Text)
                     Dim type As String = Nothing
-                    If last = start Then
+                    If last = start AndAlso tokens(start).Kind = TokenKind.Param Then
+                        type = parameterType(tokens(start).Text)
+                    ElseIf last = start Then
                         type = ConstantType(tokens(start))
                     ElseIf tokens(start).IsWord("CASE") AndAlso MatchingCase(tokens, start, 1) = last Then
                         Dim thenAt = tokens.FindIndex(start, Function(t) t.IsWord("THEN"))
                         If thenAt > 0 AndAlso thenAt + 2 < last AndAlso tokens(thenAt + 2).IsWord("WHEN", "ELSE", "END") Then type = ConstantType(tokens(thenAt + 1))
                     ElseIf last > start + 1 AndAlso tokens(last).IsSymbol(")") AndAlso tokens(start + 1).IsSymbol("(") AndAlso Matching(tokens, start + 1) = last Then
                         If tokens(start).IsWord("TSQL_CONVERT", "TSQL_TRY_CONVERT") AndAlso tokens(start + 2).Kind = TokenKind.Literal Then type = tokens(start + 2).Text.Trim("'"c)
+                        If tokens(start).IsWord("COUNT") Then type = "int"
+                        If tokens(start).IsWord("MIN", "MAX", "SUM", "AVG") AndAlso tokens.Skip(start + 2).Take(last - start - 2).All(Function(t) t.Kind = TokenKind.Word OrElse t.Kind = TokenKind.Name OrElse t.IsSymbol(".")) Then
+                            aggregated(name) = String.Concat(tokens.Skip(start + 2).Take(last - start - 2).Where(Function(t) Not t.IsWord("DISTINCT", "ALL")).Select(Function(t) t.Text))
+                        End If
                         ' a + 'text': SQL Server joins text (with a number or date beside it the statement fails).
                         If tokens(start).IsWord("TSQL_ADD", "TSQL_ADD_NN") AndAlso Enumerable.Range(start + 2, last - start - 2).Any(Function(k) tokens(k).Kind = TokenKind.Literal AndAlso
                                 ((tokens(k - 1).IsSymbol("(") AndAlso tokens(k - 2).IsWord("TSQL_ADD", "TSQL_ADD_NN")) OrElse
@@ -127,6 +136,21 @@ Namespace ISH.XMLStructure
                         If asAt > start + 2 AndAlso asAt + 1 < last Then type = tokens(asAt + 1).Text
                     End If
                     If type IsNot Nothing Then result(name) = type
+                End If
+                If tokens(e).IsWord("FROM") AndAlso aggregated.Count > 0 Then
+                    ' The FROM clause, up to its WHERE, GROUP BY ... or the end of the SELECT.
+                    Dim fromEnd = e + 1, depth = 0
+                    Do While fromEnd < tokens.Count - 1 AndAlso Not (depth = 0 AndAlso (tokens(fromEnd).IsSymbol(";", ")") OrElse
+                            tokens(fromEnd).IsWord("WHERE", "GROUP", "HAVING", "ORDER", "UNION", "EXCEPT", "INTERSECT", "LIMIT")))
+                        If tokens(fromEnd).IsSymbol("(") Then depth += 1
+                        If tokens(fromEnd).IsSymbol(")") Then depth -= 1
+                        fromEnd += 1
+                    Loop
+                    Dim from = String.Concat(tokens.Skip(e + 1).Take(fromEnd - e - 1).Select(Function(t) t.Before & t.Text))
+                    For Each column In aggregated
+                        Dim type = columnType("SELECT " & column.Value & " FROM" & from & " LIMIT 0")
+                        If type IsNot Nothing Then result(column.Key) = type
+                    Next
                 End If
                 If Not tokens(e).IsSymbol(",") Then Exit Do
                 i = e
