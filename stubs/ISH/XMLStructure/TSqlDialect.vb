@@ -92,70 +92,89 @@ Namespace ISH.XMLStructure
 
         ''' <summary>
         ''' The SQL Server types of the translated statement's result columns that SQLite declares no type for, by
-        ''' column name: an item under an alias that is a CONVERT, TRY_CONVERT or CAST (SELECT convert(bit, 0) AS Checked),
-        ''' a constant ('text', 0, 1.5, NULL, which SQL Server types int), a CASE whose first THEN gives a constant,
-        ''' a + that joins text written in the statement (a.NAME + ' (' + b.NAME + ')'), a parameter (@yer AS Jahr),
-        ''' typed by parameterType, COUNT (int), or MIN, MAX, SUM or AVG of a column, which keep the column's type,
-        ''' that columnType gives for a query of the column alone (SELECT t.col FROM ... LIMIT 0).
+        ''' column name: an expression under an alias whose type the text shows (<see cref="ExpressionType"/>).
         ''' So a result without rows has its columns typed as one with rows, and the two merge.
         ''' </summary>
+        ''' <param name="parameterType">The type of a parameter's value.</param>
+        ''' <param name="columnType">The declared type of the one column of a query (SELECT t.col FROM ... LIMIT 0).</param>
         Public Shared Function ColumnTypes(sql As String, parameterType As Func(Of String, String), columnType As Func(Of String, String)) As Dictionary(Of String, String)
             Dim result As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-            Dim aggregated As New Dictionary(Of String, String)
             Dim tokens = Tokenize(sql)
             Dim i = tokens.FindIndex(Function(t) t.IsWord("SELECT"))
-            Do While i >= 0 AndAlso i + 1 < tokens.Count
-                Dim start = If(tokens(i + 1).IsWord("DISTINCT", "ALL"), i + 2, i + 1), e = start
+            If i < 0 OrElse i + 1 >= tokens.Count Then Return result
+            ' The select list's items (first and last token of the expression, the alias) and the FROM clause after it.
+            Dim items As New List(Of Integer())
+            Dim e = i
+            Do
+                Dim start = If(tokens(e + 1).IsWord("DISTINCT", "ALL"), e + 2, e + 1)
+                e = start
                 Do While e < tokens.Count - 1 AndAlso Not tokens(e).IsSymbol(",", ";", ")") AndAlso Not tokens(e).IsWord("FROM", "INTO", "UNION")
                     e = If(tokens(e).IsSymbol("("), Matching(tokens, e), If(tokens(e).IsWord("CASE"), MatchingCase(tokens, e, 1), e)) + 1
                     If e = 0 Then Return result
                 Loop
-                ' An item: expression [AS] alias, the expression ending at index last.
                 Dim aliasAt = e - 1, last = If(e - 2 > start AndAlso tokens(e - 2).IsWord("AS"), e - 3, e - 2)
-                If last >= start AndAlso (tokens(aliasAt).Kind = TokenKind.Word OrElse tokens(aliasAt).Kind = TokenKind.Name) Then
-                    Dim name = If(tokens(aliasAt).Kind = TokenKind.Name, tokens(aliasAt).Text.Substring(1, tokens(aliasAt).Text.Length - 2), tokens(aliasAt).Text)
-                    Dim type As String = Nothing
-                    If last = start AndAlso tokens(start).Kind = TokenKind.Param Then
-                        type = parameterType(tokens(start).Text)
-                    ElseIf last = start Then
-                        type = ConstantType(tokens(start))
-                    ElseIf tokens(start).IsWord("CASE") AndAlso MatchingCase(tokens, start, 1) = last Then
-                        Dim thenAt = tokens.FindIndex(start, Function(t) t.IsWord("THEN"))
-                        If thenAt > 0 AndAlso thenAt + 2 < last AndAlso tokens(thenAt + 2).IsWord("WHEN", "ELSE", "END") Then type = ConstantType(tokens(thenAt + 1))
-                    ElseIf last > start + 1 AndAlso tokens(last).IsSymbol(")") AndAlso tokens(start + 1).IsSymbol("(") AndAlso Matching(tokens, start + 1) = last Then
-                        If tokens(start).IsWord("TSQL_CONVERT", "TSQL_TRY_CONVERT") AndAlso tokens(start + 2).Kind = TokenKind.Literal Then type = tokens(start + 2).Text.Trim("'"c)
-                        If tokens(start).IsWord("COUNT") Then type = "int"
-                        If tokens(start).IsWord("MIN", "MAX", "SUM", "AVG") AndAlso tokens.Skip(start + 2).Take(last - start - 2).All(Function(t) t.Kind = TokenKind.Word OrElse t.Kind = TokenKind.Name OrElse t.IsSymbol(".")) Then
-                            aggregated(name) = String.Concat(tokens.Skip(start + 2).Take(last - start - 2).Where(Function(t) Not t.IsWord("DISTINCT", "ALL")).Select(Function(t) t.Text))
-                        End If
-                        ' a + 'text': SQL Server joins text (with a number or date beside it the statement fails).
-                        If tokens(start).IsWord("TSQL_ADD", "TSQL_ADD_NN") AndAlso Enumerable.Range(start + 2, last - start - 2).Any(Function(k) tokens(k).Kind = TokenKind.Literal AndAlso
-                                ((tokens(k - 1).IsSymbol("(") AndAlso tokens(k - 2).IsWord("TSQL_ADD", "TSQL_ADD_NN")) OrElse
-                                 (tokens(k - 1).IsSymbol(",") AndAlso tokens(k + 1).IsSymbol(")") AndAlso tokens(Matching(tokens, k + 1, -1) - 1).IsWord("TSQL_ADD", "TSQL_ADD_NN")))) Then type = "nvarchar"
-                        Dim asAt = If(tokens(start).IsWord("CAST"), tokens.FindLastIndex(last, last - start, Function(t) t.IsWord("AS")), -1)
-                        If asAt > start + 2 AndAlso asAt + 1 < last Then type = tokens(asAt + 1).Text
-                    End If
-                    If type IsNot Nothing Then result(name) = type
-                End If
-                If tokens(e).IsWord("FROM") AndAlso aggregated.Count > 0 Then
-                    ' The FROM clause, up to its WHERE, GROUP BY ... or the end of the SELECT.
-                    Dim fromEnd = e + 1, depth = 0
-                    Do While fromEnd < tokens.Count - 1 AndAlso Not (depth = 0 AndAlso (tokens(fromEnd).IsSymbol(";", ")") OrElse
-                            tokens(fromEnd).IsWord("WHERE", "GROUP", "HAVING", "ORDER", "UNION", "EXCEPT", "INTERSECT", "LIMIT")))
-                        If tokens(fromEnd).IsSymbol("(") Then depth += 1
-                        If tokens(fromEnd).IsSymbol(")") Then depth -= 1
-                        fromEnd += 1
-                    Loop
-                    Dim from = String.Concat(tokens.Skip(e + 1).Take(fromEnd - e - 1).Select(Function(t) t.Before & t.Text))
-                    For Each column In aggregated
-                        Dim type = columnType("SELECT " & column.Value & " FROM" & from & " LIMIT 0")
-                        If type IsNot Nothing Then result(column.Key) = type
-                    Next
-                End If
-                If Not tokens(e).IsSymbol(",") Then Exit Do
-                i = e
-            Loop
+                If last >= start AndAlso (tokens(aliasAt).Kind = TokenKind.Word OrElse tokens(aliasAt).Kind = TokenKind.Name) Then items.Add({start, last, aliasAt})
+            Loop While tokens(e).IsSymbol(",")
+            Dim from As String = Nothing
+            If tokens(e).IsWord("FROM") Then
+                Dim fromEnd = e + 1, depth = 0
+                Do While fromEnd < tokens.Count - 1 AndAlso Not (depth = 0 AndAlso (tokens(fromEnd).IsSymbol(";", ")") OrElse
+                        tokens(fromEnd).IsWord("WHERE", "GROUP", "HAVING", "ORDER", "UNION", "EXCEPT", "INTERSECT", "LIMIT")))
+                    If tokens(fromEnd).IsSymbol("(") Then depth += 1
+                    If tokens(fromEnd).IsSymbol(")") Then depth -= 1
+                    fromEnd += 1
+                Loop
+                from = String.Concat(tokens.Skip(e + 1).Take(fromEnd - e - 1).Select(Function(t) t.Before & t.Text))
+            End If
+            Dim columnOf = Function(column As String) If(from Is Nothing, Nothing, columnType("SELECT " & column & " FROM" & from & " LIMIT 0"))
+            For Each item In items.Where(Function(x) Not IsColumn(tokens, x(0), x(1)))
+                Dim type = ExpressionType(tokens, item(0), item(1), parameterType, columnOf)
+                Dim name = tokens(item(2)).Text
+                If type IsNot Nothing Then result(If(tokens(item(2)).Kind = TokenKind.Name, name.Substring(1, name.Length - 2), name)) = type
+            Next
             Return result
+        End Function
+
+        ''' <summary>
+        ''' The SQL Server type of the expression from index first to last, where the text shows it: a CONVERT, TRY_CONVERT
+        ''' or CAST (convert(bit, 0)), a constant ('text', 0, 1.5, NULL, which SQL Server types int), a parameter, a CASE
+        ''' whose first THEN gives a type, a + that joins written text (a.NAME + ' (' + b.NAME + ')'), COUNT (int),
+        ''' MIN, MAX, SUM or AVG, which keep their argument's type, and there a column's declared type; Nothing where it doesn't.
+        ''' </summary>
+        Private Shared Function ExpressionType(tokens As List(Of Token), first As Integer, last As Integer, parameterType As Func(Of String, String), columnOf As Func(Of String, String)) As String
+            If IsColumn(tokens, first, last) Then Return columnOf(String.Concat(tokens.Skip(first).Take(last - first + 1).Select(Function(t) t.Text)))
+            If first = last Then Return If(tokens(first).Kind = TokenKind.Param, parameterType(tokens(first).Text), ConstantType(tokens(first)))
+            If tokens(first).IsWord("CASE") AndAlso MatchingCase(tokens, first, 1) = last Then
+                Dim thenAt = tokens.FindIndex(first, Function(t) t.IsWord("THEN"))
+                Dim thenEnd = thenAt + 1
+                Do While thenEnd < last AndAlso Not tokens(thenEnd + 1).IsWord("WHEN", "ELSE", "END")
+                    thenEnd = If(tokens(thenEnd).IsSymbol("("), Matching(tokens, thenEnd), If(tokens(thenEnd).IsWord("CASE"), MatchingCase(tokens, thenEnd, 1), thenEnd)) + 1
+                    If thenEnd = 0 Then Return Nothing
+                Loop
+                Return If(thenAt > 0 AndAlso thenEnd < last, ExpressionType(tokens, thenAt + 1, thenEnd, parameterType, columnOf), Nothing)
+            End If
+            If last > first + 1 AndAlso tokens(last).IsSymbol(")") AndAlso tokens(first + 1).IsSymbol("(") AndAlso Matching(tokens, first + 1) = last Then
+                Dim fn = tokens(first)
+                If fn.IsWord("TSQL_CONVERT", "TSQL_TRY_CONVERT") AndAlso tokens(first + 2).Kind = TokenKind.Literal Then Return tokens(first + 2).Text.Trim("'"c)
+                If fn.IsWord("COUNT") Then Return "int"
+                If fn.IsWord("CAST") Then
+                    Dim asAt = tokens.FindLastIndex(last, last - first, Function(t) t.IsWord("AS"))
+                    Return If(asAt > first + 2 AndAlso asAt + 1 < last, tokens(asAt + 1).Text, Nothing)
+                End If
+                ' a + 'text': SQL Server joins text (with a number or date beside it the statement fails).
+                If fn.IsWord("TSQL_ADD", "TSQL_ADD_NN") AndAlso Enumerable.Range(first + 2, last - first - 2).Any(Function(k) tokens(k).Kind = TokenKind.Literal AndAlso
+                        ((tokens(k - 1).IsSymbol("(") AndAlso tokens(k - 2).IsWord("TSQL_ADD", "TSQL_ADD_NN")) OrElse
+                         (tokens(k - 1).IsSymbol(",") AndAlso tokens(k + 1).IsSymbol(")") AndAlso tokens(Matching(tokens, k + 1, -1) - 1).IsWord("TSQL_ADD", "TSQL_ADD_NN")))) Then Return "nvarchar"
+                If fn.IsWord("MIN", "MAX", "SUM", "AVG") Then
+                    Return ExpressionType(tokens, If(tokens(first + 2).IsWord("DISTINCT", "ALL"), first + 3, first + 2), last - 1, parameterType, columnOf)
+                End If
+            End If
+            Return Nothing
+        End Function
+
+        ''' <summary>Whether the tokens from first to last name a column ([t].col), whose declared type SQLite knows.</summary>
+        Private Shared Function IsColumn(tokens As List(Of Token), first As Integer, last As Integer) As Boolean
+            Return Not tokens(first).IsWord("NULL") AndAlso tokens.Skip(first).Take(last - first + 1).All(Function(t) t.Kind = TokenKind.Word OrElse t.Kind = TokenKind.Name OrElse t.IsSymbol("."))
         End Function
 
         ''' <summary>The SQL Server type of a constant: nvarchar, int, decimal, float, or int for NULL; Nothing for any other token.</summary>
