@@ -34,7 +34,7 @@ Namespace ISH.XMLStructure
         Private ReadOnly m_GivenTypes As New Dictionary(Of String, Type)
         Private ReadOnly m_Spellings As New List(Of SqliteParameter)
 
-        ''' <summary>The SQL Server types of the result columns that SQLite declares none for (a CONVERT or a constant under an alias), by name.</summary>
+        ''' <summary>The SQL Server types of the result columns that SQLite declares none for (an expression under an alias), by name.</summary>
         Friend Property DeclaredTypes As New Dictionary(Of String, String)
 
         Protected Overrides Function ExecuteDbDataReader(behavior As CommandBehavior) As DbDataReader
@@ -97,6 +97,8 @@ Namespace ISH.XMLStructure
                     End Using
                 End Using
             Catch ex As SqliteException
+                Return Nothing
+            Catch ex As InvalidOperationException
                 Return Nothing
             End Try
         End Function
