@@ -13,7 +13,7 @@ Public Class EditBestatter
     End Sub
 
     Private Sub Abbrechen_Click(sender As Object, e As RoutedEventArgs)
-
+        OnCancel(sender, e)
     End Sub
 
     Private Sub DataGrid_AddingNewItem(sender As Object, e As AddingNewItemEventArgs)
@@ -79,6 +79,7 @@ Public Class EditBestatterViewModel
         Catch ex As Exception
             LogHandler.ShowError(GetType(EditBestatterViewModel), $"Fehler beim Laden der Bestatter: {ex}", ex)
         End Try
+        OnPropertyChanged("Bestatters")
     End Sub
 
     Public Class Bestatter

@@ -44,6 +44,7 @@ Public Class FahrtenbuchViewModel
         End Get
         Set(value As DataRowView)
             m_SelectedFahrtenbuchEintrag = value
+            m_CommandEditEntry.RaiseCanExecuteChanged()
         End Set
     End Property
 
@@ -164,6 +165,7 @@ Public Class FahrtenbuchViewModel
         ' Raised after success, after the reset and after an error alike, so the bound list
         ' always re-reads the property.
         OnPropertyChanged("FahrtenbuchEintraege")
+        m_CommandNewEntry.RaiseCanExecuteChanged()
     End Sub
 
 #End Region

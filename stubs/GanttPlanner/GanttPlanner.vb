@@ -166,7 +166,12 @@ Namespace CarolLib
         Protected Overrides Sub OnMouseUp(ByVal e As MouseEventArgs)
             MyBase.OnMouseUp(e)
             If m_Dragged IsNot Nothing AndAlso m_Moved Then
-                Dim target = GroupAt(Groups(), e.Y)
+                Dim groups = Me.Groups()
+                Dim target = GroupAt(groups, e.Y)
+                If target IsNot Nothing AndAlso Not m_Resizing AndAlso Not target.Contains(m_Dragged) Then
+                    groups.First(Function(g) g.Contains(m_Dragged)).Remove(m_Dragged)
+                    target.Add(m_Dragged)
+                End If
                 If target IsNot Nothing AndAlso Not m_Resizing Then
                     _SelectedAppointmentGroup = target
                     m_Dragged.GroupId = target.GroupId
