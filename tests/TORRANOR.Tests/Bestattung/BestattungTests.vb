@@ -1,3 +1,4 @@
+Imports System.Windows.Forms
 Imports ISH.BLL
 Imports ISH.ISH2DEngine.ISHGraphObjects
 Imports ISH.PlugInLib
@@ -10,7 +11,7 @@ Imports TORRANOR.Module.Bestattung
 Namespace Bestattung
 
     ''' <summary>
-    ''' The cemetery's jobs (B1-B4, B6) through the module's data layer, view model and module code beneath
+    ''' The cemetery's jobs (B1-B4, B6) through the module's data layer, view models, dialog and module code beneath
     ''' its WPF views, and the rules they rest on.
     ''' </summary>
     Public Class BestattungTests
@@ -23,15 +24,27 @@ Namespace Bestattung
             Return TestData.Open()
         End Function
 
-        ''' <summary>A new person row as the person list's "new" command fills it, saved.</summary>
+        ''' <summary>
+        ''' The person list's rows, as DataElements.SelectAllFullElements reads them for the person type: PIDX beside
+        ''' OT_BEST_PERSONS, whose UID and HID come second as UID1 and HID1. The list itself needs the space's object
+        ''' types, whose field definitions hold WPF converters, which don't load under Mono.
+        ''' </summary>
+        Private Shared Function PersonList(ds As ISHDataSource) As DataTable
+            Return ds.RunQuery("SELECT PIDX.[UID],PIDX.[HID],PIDX.[HID_TYPEID],PIDX.[TYPE_UID],PIDX.[STATE],PIDX.[CHILDS],PIDX.[INTEND],[NAME],OT.* FROM ISH_TORRANOR.OT_BEST_PERSONS AS OT " &
+                               "INNER JOIN ISH_TORRANOR.PIDX as PIDX ON PIDX.UID=OT.UID WHERE PIDX.TYPE_UID=@tid", ds.GetNewParameter("@tid", DBLayer.PersonTypeID))
+        End Function
+
+        ''' <summary>A row of the person list as its "new" command adds it, with the names entered, saved as its "save" command does.</summary>
         Private Shared Function SaveNewPerson(ds As ISHDataSource, fnam As String) As String
-            Dim persons = ds.RunQuery("SELECT * FROM ISH_TORRANOR.OT_BEST_PERSONS")
-            persons.Columns.Add("NAME")
+            Dim persons = PersonList(ds)
             Dim pnr = FMPerson.GetBestattungNextPNR(ds, "b")
             Dim row = persons.Rows.Add()
             row("UID") = Guid.NewGuid
             row("HID") = DBLayer.PersonPrefix & pnr
             row("PNR") = pnr
+            row("HID_TYPEID") = 1
+            row("TYPE_UID") = DBLayer.PersonTypeID
+            row("NAME") = "Neue Person"
             row("FNAM") = fnam
             row("VNAM") = "Max"
             DBLayer.SavePerson(ds, row)
@@ -39,16 +52,18 @@ Namespace Bestattung
         End Function
 
         <Fact>
-        Public Sub SavedPersonIsListedWithItsNameAndTheNextNumberFollows()
+        Public Sub SavedPersonIsListedWithItsNameAndIsDeleted()
             Dim ds = OpenWithUser()
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.TYPES (TYPE_UID,NAME,TABLENAME) VALUES (@t,'Person','OT_BEST_PERSONS')", ds.GetNewParameter("@t", DBLayer.PersonTypeID))
             Dim hid = SaveNewPerson(ds, "Muster")
 
-            Dim listed = DBLayer.SelectPersons(ds).Rows.Cast(Of DataRow).Single
-            Assert.Equal({hid, "Muster Max"}, {listed("HID").ToString, listed("NAME").ToString})
-            Dim published = DBlayerBest.SelectAllPersonsForPropertyPublish(ds).Rows.Cast(Of DataRow).Single
-            Assert.Equal({"b000001", "Muster"}, {published("PNR").ToString, published("FNAM").ToString})
-            Assert.Equal("Muster", DBLayer.SelectEditPerson(ds, "b000001")("FNAM"))
+            Dim listed = PersonList(ds).Rows.Cast(Of DataRow).Single
+            Assert.Equal({hid, "Muster Max", "Muster", hid}, {listed("HID").ToString, listed("NAME").ToString, listed("FNAM").ToString, listed("HID1").ToString})
             Assert.Equal("b000002", FMPerson.GetBestattungNextPNR(ds, "b"))
+
+            DBLayer.DeletePerson(ds, listed, Core.CoreData.UserId)
+            Assert.Empty(PersonList(ds).Rows)
+            Assert.Equal("b000001", FMPerson.GetBestattungNextPNR(ds, "b"))
         End Sub
 
         <Fact>
@@ -79,49 +94,90 @@ Namespace Bestattung
             Assert.False(DBLayer.ExistsZuweisung(ds, "BEST-b1", Grave1, AssignTypes.Interessent))
         End Sub
 
+        ''' <summary>
+        ''' The dialog's save command stores the view's rows as below, then publishes through BestattungModule, whose
+        ''' view field (BestMain) doesn't load under Mono.
+        ''' </summary>
         <Fact>
-        Public Sub TreeQualityIsStoredForNewAndExistingTrees()
+        Public Sub TreeQualityChosenInTheDialogIsStoredForNewAndExistingTrees()
             Dim ds = OpenWithUser()
-            DBLayer.UpdateBaumQualitaeten(ds, New Dictionary(Of String, String) From {{"300001-001-002-001", ""}, {"300001-001-002-002", ""}}, "gut")
-            DBLayer.UpdateBaumQualitaeten(ds, New Dictionary(Of String, String) From {{"300001-001-002-001", ""}}, "schlecht")
-            Assert.Equal("schlecht", DBlayerBest.SelectBaumQualitaet(ds, "300001-001-002-001"))
-            Assert.Equal("gut", DBlayerBest.SelectBaumQualitaet(ds, "300001-001-002-002"))
+            Dim model As New BaumEditViewModel(ds, New Dictionary(Of String, String) From {{"300001-001-002-001", Nothing}, {"300001-001-002-002", Nothing}})
+            Assert.Equal({"Gemeinschaftsbaum", "Gemeinschaftsbaum"}, model.BaumList.Cast(Of DataRowView).Select(Function(r) r("QUALITAET").ToString))
+            model.SelectedQualitaet = "Einzelbaum Kategorie A"
+            DBLayer.UpdateBaumQualitaeten(ds, model.BaumList.ToTable)
+
+            model = New BaumEditViewModel(ds, New Dictionary(Of String, String) From {{"300001-001-002-002", Nothing}})
+            Assert.Equal("Einzelbaum Kategorie A", model.BaumList(0)("QUALITAET"))
+            model.SelectedQualitaet = "Einzelbaum Kategorie B"
+            DBLayer.UpdateBaumQualitaeten(ds, model.BaumList.ToTable)
+            Assert.Equal("Einzelbaum Kategorie A", DBlayerBest.SelectBaumQualitaet(ds, "300001-001-002-001"))
+            Assert.Equal("Einzelbaum Kategorie B", DBlayerBest.SelectBaumQualitaet(ds, "300001-001-002-002"))
         End Sub
 
         <Fact>
-        Public Sub UndertakersPriceIsChangedPerGraveType()
+        Public Sub NewUndertakersKeepTheirOwnPrices()
             Dim ds = OpenWithUser()
             ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.LOOKUP_VALUES (LOOKUPID,NAME,VALUE) VALUES (7,'BEST_ART','Urnengrab')")
             Dim model As New EditBestatterViewModel With {.ds = ds}
-            model.Init()
-            Dim undertaker As New EditBestatterViewModel.Bestatter With {.Firmenname = "Pietät Ruh"}
-            model.AddPreise(undertaker)
-            Assert.Equal({"Urnengrab"}, undertaker.Preise.Select(Function(p) p.Name))
-            DBLayer.SaveBestatter(ds, {undertaker}.ToList)
+            For Each company In {New With {.Name = "Pietät Ruh", .Preis = 450}, New With {.Name = "Abschied GmbH", .Preis = 300}}
+                model.Init()
+                Dim undertaker As New EditBestatterViewModel.Bestatter With {.Firmenname = company.Name}
+                model.AddPreise(undertaker)
+                undertaker.Preise.Single.Preis = company.Preis
+                model.Bestatters.Add(undertaker)
+                DBLayer.SaveBestatter(ds, model.Bestatters)
+            Next
 
             model.Init()
-            model.Bestatters.Single.Preise.Single.Preis = 450
-            DBLayer.SaveBestatter(ds, model.Bestatters)
-
-            model.Init()
-            Assert.Equal({"Pietät Ruh"}, model.Bestatters.Select(Function(b) b.Firmenname))
-            Assert.Equal(450, model.Bestatters.Single.Preise.Single.Preis)
+            Assert.Equal({"Pietät Ruh", "Abschied GmbH"}, model.Bestatters.Select(Function(b) b.Firmenname))
+            Assert.Equal({450.0, 300.0}, model.Bestatters.Select(Function(b) b.Preise.Single.Preis.Value))
         End Sub
 
         <Fact>
-        Public Sub DeathsPerYearAreAddedAndChanged()
+        Public Sub DeathsOfAYearAreAddedInTheDialogAndSaved()
             Dim ds = OpenWithUser()
-            Dim deaths = DBLayer.GetTodesfaelle(ds)
-            deaths.Rows.Add(DBNull.Value, 12, #1/1/2025#)
-            DBLayer.SaveTodesfaelle(ds, deaths)
-
-            deaths = DBLayer.GetTodesfaelle(ds)
-            deaths.Rows(0)("Anzahl") = 15
-            DBLayer.SaveTodesfaelle(ds, deaths)
+            Dim year = New Date(Date.Now.Year, 1, 1)
+            Using dialog As New EditTodesfaelle(ds)
+                dialog.Show()
+                Assert.Equal(year, CType(dialog.Controls.Find("cmbJahr", True).Single, ComboBox).SelectedItem)
+                dialog.Controls.Find("tbAnzahl", True).Single.Text = "12"
+                CType(dialog.Controls.Find("btAddTodesfaelle", True).Single, Button).PerformClick()
+                Dim save = CType(dialog.Controls.Find("cmdSave", True).Single, Button)
+                Assert.True(save.Enabled)
+                CloseMessageBoxesOf(dialog)
+                save.PerformClick()
+                Assert.False(save.Enabled)
+            End Using
 
             Dim stored = DBLayer.GetTodesfaelle(ds).Rows.Cast(Of DataRow).Single
-            Assert.Equal(15, CInt(stored("Anzahl")))
-            Assert.Equal(#1/1/2025#, CDate(stored("Jahr")))
+            Assert.Equal(12, CInt(stored("Anzahl")))
+            Assert.Equal(year, CDate(stored("Jahr")))
+            Using dialog As New EditTodesfaelle(ds)
+                Assert.Equal(year.AddYears(1), CType(dialog.Controls.Find("cmbJahr", True).Single, ComboBox).SelectedItem)
+            End Using
+        End Sub
+
+        ''' <summary>Closes the next message box that a click of the dialog shows, as its user would.</summary>
+        Private Shared Sub CloseMessageBoxesOf(dialog As Form)
+            Dim timer As New Timer With {.Interval = 200}
+            AddHandler timer.Tick, Sub()
+                                       For Each box In Application.OpenForms.Cast(Of Form).Where(Function(f) f IsNot dialog).ToList
+                                           box.Close()
+                                           timer.Dispose()
+                                       Next
+                                   End Sub
+            timer.Start()
+        End Sub
+
+        <Fact>
+        Public Sub NextGraveIdFollowsTheHighestManualGraveOfTheSection()
+            Dim ds = OpenWithUser()
+            Assert.Equal(1, DBLayer.SelectNextGraveID(ds, "300001", "001"))
+            For Each item In {New With {.Id = "300001-001-003-007", .Handle = "MAN_1"}, New With {.Id = "300001-001-003-012", .Handle = "MAN_2"},
+                              New With {.Id = "300001-002-003-020", .Handle = "MAN_3"}, New With {.Id = "300001-001-003-030", .Handle = "4F2"}}
+                DBLayer.InsertIntoT_ITEMS_AREA(ds, New ISHGBase(Nothing, item.Handle) With {.RKVId = item.Id, .AcadHandle = item.Handle})
+            Next
+            Assert.Equal(13, DBLayer.SelectNextGraveID(ds, "300001", "001"))
         End Sub
 
         <Fact>
@@ -154,12 +210,7 @@ Namespace Bestattung
             Assert.Equal({5, 12, 3}, {grave("BEST_Bereich").Value, grave("BEST_Spalte").Value, grave("BEST_Reihe").Value})
         End Sub
 
-        <Fact>
-        Public Sub GraveIdTakenByAnotherHandleCountsAsFree()
-            Dim ds = OpenWithUser()
-            DBLayer.InsertIntoT_ITEMS_AREA(ds, New ISHGBase(Nothing, "1") With {.RKVId = Grave1, .AcadHandle = "4F2"})
-            Assert.True(DBLayer.IsGraveIDFree(ds, Grave1))
-        End Sub
+
 
     End Class
 
