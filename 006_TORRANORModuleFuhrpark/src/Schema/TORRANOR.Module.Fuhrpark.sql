@@ -18,3 +18,11 @@ CREATE TABLE ISH_TORRANOR.OT_FPM_Termine (
     DATUM_VON NVARCHAR(14),
     DATUM_BIS NVARCHAR(14)
 );
+
+-- The vehicles' own table (named by their type in TYPES): the mileage of the next service test.
+CREATE TABLE ISH_TORRANOR.OT_FPM_Fahrzeuge (
+    ID INTEGER PRIMARY KEY AUTOINCREMENT,
+    UID UNIQUEIDENTIFIER,
+    HID NVARCHAR(255),
+    KM_PRUEF INT
+);
