@@ -306,8 +306,9 @@ Public Class BestMainViewModel
       Dim l_Group As IEnumerable(Of DataRow) = From row In m_PersonTable Group By id = row.Field(Of Guid)("UID") Into g = Group Select g.FirstOrDefault
 
       ' The first row per UID is kept. The view sits on a copy, so Persons.Table is not
-      ' m_PersonTable. CopyToDataTable throws on an empty sequence, which ends in the Catch below.
-      Persons = l_Group.CopyToDataTable.DefaultView()
+      ' m_PersonTable. Without persons the copy is an empty table of the same columns, so that
+      ' the first person can be added.
+      Persons = If(l_Group.Any, l_Group.CopyToDataTable, m_PersonTable.Clone).DefaultView()
       Persons.Sort = "NAME"
     Catch ex As Exception
       Persons = Nothing
@@ -400,6 +401,8 @@ Public Class BestMainViewModel
         param.Row.AcceptChanges()
         param.Row("ZUW") = m_HPTC.Convert(param.Row, GetType(String), Nothing, Globalization.CultureInfo.CurrentCulture)
         RaiseCanExecuteChanged()
+        ' Reloaded so that a new person's row gets its stored ID: saved again, it is updated, and it can be deleted.
+        ReloadPersons()
 
       Else
         MsgBox("Prüfen Sie ob die Daten richtig sind.", MsgBoxStyle.Information)
