@@ -61,9 +61,11 @@ Namespace Bestattung
             Assert.Equal({hid, "Muster Max", "Muster", hid}, {listed("HID").ToString, listed("NAME").ToString, listed("FNAM").ToString, listed("HID1").ToString})
             Assert.Equal("b000002", FMPerson.GetBestattungNextPNR(ds, "b"))
 
+            ' The element is marked deleted (STATE 30), the person leaves the host's person tables.
             DBLayer.DeletePerson(ds, listed, Core.CoreData.UserId)
-            Assert.Empty(PersonList(ds).Rows)
+            Assert.Equal(30, CInt(PersonList(ds).Rows(0)("STATE")))
             Assert.Equal("b000001", FMPerson.GetBestattungNextPNR(ds, "b"))
+            Assert.Equal(0, CInt(ds.GetValue("SELECT COUNT(*) FROM T_FMS_PERSON WHERE PNR='b000001'")))
         End Sub
 
         <Fact>

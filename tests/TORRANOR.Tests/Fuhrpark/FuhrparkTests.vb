@@ -83,16 +83,17 @@ Namespace Fuhrpark
 
         ''' <summary>
         ''' The calendar's view model reads its rows as below; it titles each booking through PNRNameConverter, a WPF
-        ''' converter, which doesn't load under Mono.
+        ''' converter, which doesn't load under Mono. The children are read for the types the space knows, whose field
+        ''' definitions don't load under Mono either, so these vehicles have no type.
         ''' </summary>
         <Fact>
         Public Sub CalendarRowsAreTheFleetsVehiclesWithTheirBookings()
             Dim ds = TestData.Open()
             Dim space = FleetSpace(ds)
             Dim fleet = AddElement(ds, "FP-1", "Fuhrpark")
-            AddElement(ds, "FP-1-1", "Kombi", 15000)
-            AddElement(ds, "FP-1-2", "Transporter", 30000)
-            AddElement(ds, "FP-10-1", "Fremd", 30000)
+            AddElement(ds, "FP-1-1", "Kombi")
+            AddElement(ds, "FP-1-2", "Transporter")
+            AddElement(ds, "FP-10-1", "Fremd")
             DBLayer.InsertTermin(ds, "FP-1-2", "4711", #1/5/2026 8:00:00 AM#, #1/5/2026 10:00:00 AM#)
 
             Dim vehicles = DataElements.SelectElements(ds, space, fleet)
