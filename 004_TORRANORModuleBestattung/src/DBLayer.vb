@@ -456,7 +456,7 @@ Public Class DBLayer
                 uptQuery.AddDataParameter("Firmenname", bestatter.Firmenname)
                 If bestatter.IsNew Then
                     uptQuery.PerformInsert()
-                    bestatter.ID = CInt(ds.GetValue("SELECT MAX(ID) FROM ISH_TORRANOR.OT_BEST_Bestatter"))
+                    bestatter.ID = CInt(ds.GetValue("SELECT @@IDENTITY"))
                     bestatter.IsNew = False
                 Else
                     uptQuery.AddWhereParameter("ID", bestatter.ID)
