@@ -50,11 +50,11 @@ Namespace ISH.BLL
             Return toDate - fromDate
         End Function
 
-        ''' <summary>Whether a table, view or other object exists; name as [schema].[name] or name.</summary>
+        ''' <summary>Whether a table, view, function or procedure exists in the database's catalogue; name as [schema].[name] or name (any schema).</summary>
         Public Shared Function ExistsDbObject(ds As ISHDataSource, name As String) As Boolean
             Dim parts = name.Replace("[", "").Replace("]", "").Split("."c)
-            Dim master = If(parts.Length > 1, "[" & parts(0) & "].sqlite_master", "sqlite_master")
-            Return ds.RunQuery("SELECT name FROM " & master & " WHERE lower(name)=lower(@name)", ds.GetNewParameter("@name", parts.Last)).Rows.Count > 0
+            Return ds.RunQuery("SELECT name FROM sys.objects WHERE name=@name AND (@schema IS NULL OR schema_name IS NULL OR schema_name=@schema)",
+                               ds.GetNewParameter("@name", parts.Last), ds.GetNewParameter("@schema", If(parts.Length > 1, parts(0), Nothing))).Rows.Count > 0
         End Function
 
         ''' <summary>The areas (RKV_KEY) a user may see.</summary>

@@ -14,8 +14,11 @@ Namespace ISH.XMLStructure
         ''' <summary>The database's stored procedures that <see cref="RunProcedure"/> runs.</summary>
         Friend ReadOnly ProcedureNames As String() = {"spSearchInTables", "spInsertUpdateMatrixData", "spFillRkviVersion", "spImportRkviVersion", "spCopyRkviVersion", "spGetCategoryPerElement"}
 
+        ''' <summary>The database's scalar functions, as registered on the connection (the first also as GetFullElementName_&lt;view&gt;).</summary>
+        Friend ReadOnly FunctionNames As String() = {"GetFullElementName", "GetHIDParent", "GetHIDPart", "GetNextKomponentNr", "fnGetFileName", "PnrsToNames", "ResolvePNRs", "FromX14Date", "ToX14Date"}
+
         ' A string literal (left as it is), or a call of one of the functions with its optional schema.
-        Private ReadOnly FunctionCall As New Regex("'(?:[^']|'')*'|(?:(?:\[?(?:ISH_TORRANOR|dbo)\]?|@schema)\s*\.\s*)?\[?\b(GetFullElementName(?:_(\w+))?|GetHIDParent|GetHIDPart|GetNextKomponentNr|fnGetFileName|PnrsToNames|ResolvePNRs|FromX14Date|ToX14Date)\]?\s*\(", RegexOptions.IgnoreCase)
+        Private ReadOnly FunctionCall As New Regex("'(?:[^']|'')*'|(?:(?:\[?(?:ISH_TORRANOR|dbo)\]?|@schema)\s*\.\s*)?\[?\b(GetFullElementName(?:_(\w+))?|" & String.Join("|", FunctionNames.Skip(1)) & ")\]?\s*\(", RegexOptions.IgnoreCase)
         Private ReadOnly SplitStringCall As New Regex("'(?:[^']|'')*'|(?:\[?dbo\]?\s*\.\s*)?\[?\bspSplitString\]?\s*\(", RegexOptions.IgnoreCase)
 
         ''' <summary>Registers the database's scalar functions on the connection; those reading tables query it.</summary>

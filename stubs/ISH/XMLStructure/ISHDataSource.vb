@@ -62,6 +62,7 @@ Namespace ISH.XMLStructure
                     cmd.ExecuteNonQuery()
                 End Using
             Next
+            CreateCatalogue()
             ' SQL Server's functions that the project's SQL calls most (ISNULL is an operator in SQLite and can't be one).
             m_Connection.CreateFunction("GETDATE", Function() Date.Now)
             m_Connection.CreateFunction("LEN", Function(text As String) If(text Is Nothing, New Integer?, text.TrimEnd(" "c).Length))

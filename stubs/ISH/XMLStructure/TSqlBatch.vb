@@ -3,6 +3,10 @@
 ' select @a = expr ..., set @x = expr, if (cond) [begin ... end] [else ...], exec, and the statements between) runs
 ' here statement by statement. Scalar variables become parameters of the statements that follow, a table variable
 ' is a temp table for the batch, and the batch's result is its first result set, as SQL Server's adapter fills it.
+' A #table (create table #t, select ... into #t) is a temp table of the connection: it lives as long as the transaction
+' that it was made in, else as long as the batch, as in the host's session.
+' Also SQL Server's catalogue views that the project's SQL asks (sys.objects, sys.procedures): temp views over each
+' attached database's own catalogue (sqlite_master) and the database's functions and procedures (DatabaseObjects).
 Imports System.Data.Common
 Imports System.Text.RegularExpressions
 
@@ -10,10 +14,35 @@ Namespace ISH.XMLStructure
 
     Partial Public Class ISHDataSource
 
-        ''' <summary>Whether the SQL is a batch: it declares a variable or begins with an if block.</summary>
+        ''' <summary>Whether the SQL is a batch (it declares a variable, begins with an if block or uses a #table) or asks the catalogue.</summary>
         Private Shared Function IsBatch(sql As String) As Boolean
-            Return Regex.IsMatch(sql, "^\s*if\b|\bdeclare\s+@", RegexOptions.IgnoreCase)
+            Return Regex.IsMatch(sql, "^\s*if\b|\bdeclare\s+@|\b(into|from|join|table)\s+#\w|\bsys\.(objects|procedures)\b", RegexOptions.IgnoreCase)
         End Function
+
+        ''' <summary>
+        ''' The catalogue views of the connection: sys_objects (name, type U / V / TR / P / FN, schema_name; a function or
+        ''' procedure stands in every schema) and sys_procedures (name, type), names compared ignoring case as SQL Server does.
+        ''' </summary>
+        Private Sub CreateCatalogue()
+            Using cmd = m_Connection.CreateCommand()
+                cmd.CommandText = "CREATE TEMP TABLE sys_modules (name NVARCHAR(128) COLLATE NOCASE, type NVARCHAR(2))"
+                cmd.ExecuteNonQuery()
+                cmd.CommandText = "INSERT INTO temp.sys_modules (name, type) VALUES (@name, @type)"
+                For Each entry In DatabaseObjects.ProcedureNames.Select(Function(n) {n, "P"}).Concat(DatabaseObjects.FunctionNames.Select(Function(n) {n, "FN"}))
+                    cmd.Parameters.Clear()
+                    cmd.Parameters.AddWithValue("@name", entry(0))
+                    cmd.Parameters.AddWithValue("@type", entry(1))
+                    cmd.ExecuteNonQuery()
+                Next
+                cmd.Parameters.Clear()
+                cmd.CommandText = "CREATE TEMP VIEW sys_procedures AS SELECT name, type FROM temp.sys_modules WHERE type = 'P'"
+                cmd.ExecuteNonQuery()
+                ' GetFullElementName_<view> reads that view of the project's schema, so it stands where the view does.
+                cmd.CommandText = "CREATE TEMP VIEW sys_objects AS " & String.Join(" UNION ALL ", {"main"}.Concat(Schemas).Select(Function(schema) "SELECT name COLLATE NOCASE AS name, CASE type WHEN 'table' THEN 'U' WHEN 'view' THEN 'V' ELSE 'TR' END AS type, '" & schema & "' COLLATE NOCASE AS schema_name FROM [" & schema & "].sqlite_master WHERE type <> 'index'")) &
+                                  " UNION ALL SELECT name, type, NULL FROM temp.sys_modules UNION ALL SELECT 'GetFullElementName_' || name, 'FN', 'ISH_TORRANOR' FROM [ISH_TORRANOR].sqlite_master WHERE type = 'view'"
+                cmd.ExecuteNonQuery()
+            End Using
+        End Sub
 
         ''' <summary>Runs a batch; its result is its first result set (an empty table when it has none).</summary>
         Private Function RunBatch(sql As String, timeOut As Integer, params As DbParameter()) As DataTable
@@ -35,6 +64,8 @@ Namespace ISH.XMLStructure
             Private ReadOnly m_Types As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
             ''' <summary>The temp table of each table variable.</summary>
             Private ReadOnly m_Tables As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+            ''' <summary>The #tables that the batch made.</summary>
+            Private ReadOnly m_TempTables As New List(Of String)
             Private m_RowCount As Integer
             Private m_Result As DataTable
 
@@ -54,8 +85,8 @@ Namespace ISH.XMLStructure
                         i = RunStatement(statements, i, True)
                     Loop
                 Finally
-                    For Each table In m_Tables.Values
-                        Query("DROP TABLE IF EXISTS temp." & table)
+                    For Each table In m_Tables.Values.Select(Function(t) "temp." & t).Concat(If(m_ds.HasTransaction, {}, m_TempTables.Select(Function(t) Text({t}))))
+                        Query("DROP TABLE IF EXISTS " & table)
                     Next
                 End Try
                 Return If(m_Result, New DataTable)
@@ -161,8 +192,11 @@ Namespace ISH.XMLStructure
                         If IsVariable(words(1)) Then Assign({words(1)}, "SELECT " & Text(After(statement, 2)))
                     Case "SELECT"
                         Dim listStart = If(words(1).Equals("TOP", StringComparison.OrdinalIgnoreCase), 3, 1)
+                        Dim into = words.FindIndex(Function(w) w.Equals("INTO", StringComparison.OrdinalIgnoreCase))
                         If IsVariable(words(listStart)) AndAlso words(listStart + 1) = "=" Then
                             SelectInto(statement, words, listStart)
+                        ElseIf into > 0 AndAlso words(into + 1).StartsWith("#") Then
+                            SelectIntoTable(statement, into)
                         ElseIf m_Result Is Nothing Then
                             m_Result = Query(Text(statement))
                         Else
@@ -176,9 +210,29 @@ Namespace ISH.XMLStructure
                                                                          End Function).ToArray
                         Dim result = m_ds.ExcecuteProcedureQuery(words(1).Replace("[", "").Replace("]", ""), args)
                         If m_Result Is Nothing Then m_Result = result
+                    Case "CREATE"
+                        If words(2).StartsWith("#") Then m_TempTables.Add(words(2))
+                        Query(Regex.Replace(Text(statement), "\(\s*max\s*\)", "", RegexOptions.IgnoreCase))
                     Case Else
                         Query(Text(statement))
                 End Select
+            End Sub
+
+            ''' <summary>select ... into #t from ...: creates #t with the declared types of the select's columns and fills it.</summary>
+            Private Sub SelectIntoTable(statement As List(Of String), into As Integer)
+                Dim words = Code(statement)
+                Dim table = words(into + 1)
+                Dim rest = statement.ToList
+                rest.RemoveRange(rest.IndexOf(words(into)), rest.IndexOf(table) - rest.IndexOf(words(into)) + 1)
+                Dim columns As New List(Of String)
+                Using cmd = m_ds.CreateCommand("SELECT * FROM (" & Text(rest) & ") LIMIT 0", m_TimeOut, Parameters), reader = cmd.ExecuteReader()
+                    For i = 0 To reader.FieldCount - 1
+                        columns.Add("[" & reader.GetName(i) & "] " & reader.GetDataTypeName(i))
+                    Next
+                End Using
+                Query("CREATE TEMP TABLE " & Text({table}) & " (" & String.Join(", ", columns) & ")")
+                m_TempTables.Add(table)
+                Query("INSERT INTO " & Text({table}) & " " & Text(rest))
             End Sub
 
             ''' <summary>select @a = expr, @b = expr [from ...]: the last row sets the variables, no row leaves them as they are.</summary>
@@ -251,16 +305,28 @@ Namespace ISH.XMLStructure
                 Return If(rows.Count = 0, DBNull.Value, rows(0)(0))
             End Function
 
-            ''' <summary>The statement's text: a variable as a parameter spelled in lower case, a table variable as its temp table, @@ROWCOUNT as a parameter.</summary>
+            ''' <summary>
+            ''' The statement's text: a variable as a parameter spelled in lower case, a table variable or #table as its temp table,
+            ''' @@ROWCOUNT as a parameter.
+            ''' </summary>
             Private Function Text(tokens As IEnumerable(Of String)) As String
-                Return String.Concat(tokens.Select(Function(t) If(m_Tables.ContainsKey(t), "temp." & m_Tables(t), If(t.Equals("@@ROWCOUNT", StringComparison.OrdinalIgnoreCase), "@batch_rowcount", If(IsVariable(t), t.ToLowerInvariant, t)))))
+                Return String.Concat(tokens.Select(Function(t)
+                                                       If m_Tables.ContainsKey(t) Then Return "temp." & m_Tables(t)
+                                                       If t.StartsWith("#") AndAlso t.Length > 1 Then Return "temp.[" & t & "]"
+                                                       If t.Equals("@@ROWCOUNT", StringComparison.OrdinalIgnoreCase) Then Return "@batch_rowcount"
+                                                       Return If(IsVariable(t), t.ToLowerInvariant, t)
+                                                   End Function))
+            End Function
+
+            ''' <summary>The caller's parameters, the variables (named in lower case) and @@ROWCOUNT.</summary>
+            Private Function Parameters() As DbParameter()
+                Return m_Values.Select(Function(v) m_ds.GetNewParameter(v.Key.ToLowerInvariant, v.Value)).Append(m_ds.GetNewParameter("@batch_rowcount", m_RowCount)).ToArray
             End Function
 
             ''' <summary>Runs one statement; @@ROWCOUNT becomes the rows it read or changed.</summary>
             Private Function Query(sql As String) As DataTable
-                Dim params = m_Values.Select(Function(v) m_ds.GetNewParameter(v.Key.ToLowerInvariant, v.Value)).ToList
-                params.Add(m_ds.GetNewParameter("@batch_rowcount", m_RowCount))
-                Using cmd = m_ds.CreateCommand(sql, m_TimeOut, params.ToArray), reader = cmd.ExecuteReader()
+                sql = Regex.Replace(sql, "\bsys\.(objects|procedures)\b", "temp.sys_$1", RegexOptions.IgnoreCase)
+                Using cmd = m_ds.CreateCommand(sql, m_TimeOut, Parameters), reader = cmd.ExecuteReader()
                     Dim result = Fill(reader)
                     m_RowCount = If(reader.FieldCount > 0, result.Rows.Count, reader.RecordsAffected)
                     Return result
