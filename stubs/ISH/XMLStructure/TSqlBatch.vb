@@ -39,7 +39,7 @@ Namespace ISH.XMLStructure
                 cmd.ExecuteNonQuery()
                 ' GetFullElementName_<view> reads that view of the project's schema, so it stands where the view does.
                 cmd.CommandText = "CREATE TEMP VIEW sys_objects AS " & String.Join(" UNION ALL ", {"main"}.Concat(Schemas).Select(Function(schema) "SELECT name COLLATE NOCASE AS name, CASE type WHEN 'table' THEN 'U' WHEN 'view' THEN 'V' ELSE 'TR' END AS type, '" & schema & "' COLLATE NOCASE AS schema_name FROM [" & schema & "].sqlite_master WHERE type <> 'index'")) &
-                                  " UNION ALL SELECT name, type, NULL FROM temp.sys_modules UNION ALL SELECT 'GetFullElementName_' || name, 'FN', 'ISH_TORRANOR' FROM [ISH_TORRANOR].sqlite_master WHERE type = 'view'"
+                                  " UNION ALL SELECT name, type, NULL FROM temp.sys_modules UNION ALL SELECT ('GetFullElementName_' || name) COLLATE NOCASE, 'FN', 'ISH_TORRANOR' COLLATE NOCASE FROM [ISH_TORRANOR].sqlite_master WHERE type = 'view'"
                 cmd.ExecuteNonQuery()
             End Using
         End Sub
