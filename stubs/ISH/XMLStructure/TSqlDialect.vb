@@ -144,14 +144,29 @@ Namespace ISH.XMLStructure
         Private Shared Function ExpressionType(tokens As List(Of Token), first As Integer, last As Integer, parameterType As Func(Of String, String), columnOf As Func(Of String, String)) As String
             If IsColumn(tokens, first, last) Then Return columnOf(String.Concat(tokens.Skip(first).Take(last - first + 1).Select(Function(t) t.Text)))
             If first = last Then Return If(tokens(first).Kind = TokenKind.Param, parameterType(tokens(first).Text), ConstantType(tokens(first)))
+            If tokens(first).IsSymbol("(") AndAlso Matching(tokens, first) = last Then Return ExpressionType(tokens, first + 1, last - 1, parameterType, columnOf)
             If tokens(first).IsWord("CASE") AndAlso MatchingCase(tokens, first, 1) = last Then
-                Dim thenAt = tokens.FindIndex(first, Function(t) t.IsWord("THEN"))
-                Dim thenEnd = thenAt + 1
-                Do While thenEnd < last AndAlso Not tokens(thenEnd + 1).IsWord("WHEN", "ELSE", "END")
-                    thenEnd = If(tokens(thenEnd).IsSymbol("("), Matching(tokens, thenEnd), If(tokens(thenEnd).IsWord("CASE"), MatchingCase(tokens, thenEnd, 1), thenEnd)) + 1
-                    If thenEnd = 0 Then Return Nothing
+                ' The branches after THEN and ELSE: the first that isn't NULL gives the type; all NULL is int.
+                Dim k = first + 1, allNull = True
+                Do While k < last
+                    If tokens(k).IsWord("THEN", "ELSE") Then
+                        Dim branchEnd = k + 1
+                        Do While branchEnd < last AndAlso Not tokens(branchEnd).IsWord("WHEN", "ELSE", "END")
+                            branchEnd = If(tokens(branchEnd).IsSymbol("("), Matching(tokens, branchEnd), If(tokens(branchEnd).IsWord("CASE"), MatchingCase(tokens, branchEnd, 1), branchEnd)) + 1
+                            If branchEnd = 0 Then Return Nothing
+                        Loop
+                        If Not (branchEnd = k + 2 AndAlso tokens(k + 1).IsWord("NULL")) Then
+                            allNull = False
+                            Dim type = ExpressionType(tokens, k + 1, branchEnd - 1, parameterType, columnOf)
+                            If type IsNot Nothing Then Return type
+                        End If
+                        k = branchEnd
+                    Else
+                        k = If(tokens(k).IsSymbol("("), Matching(tokens, k), If(tokens(k).IsWord("CASE"), MatchingCase(tokens, k, 1), k)) + 1
+                        If k = 0 Then Return Nothing
+                    End If
                 Loop
-                Return If(thenAt > 0 AndAlso thenEnd < last, ExpressionType(tokens, thenAt + 1, thenEnd, parameterType, columnOf), Nothing)
+                Return If(allNull, "int", Nothing)
             End If
             If last > first + 1 AndAlso tokens(last).IsSymbol(")") AndAlso tokens(first + 1).IsSymbol("(") AndAlso Matching(tokens, first + 1) = last Then
                 Dim fn = tokens(first)
@@ -509,6 +524,7 @@ Namespace ISH.XMLStructure
             Dim formats As String()
             Select Case If(IsNull(style), 0, CInt(style))
                 Case 101 : formats = {"MM/dd/yyyy"}
+                Case 102 : formats = {"yyyy.MM.dd"}
                 Case 103 : formats = {"dd/MM/yyyy"}
                 Case 104 : formats = {"dd.MM.yyyy", "dd.MM.yyyy HH:mm:ss", "dd.MM.yyyy HH:mm"}
                 Case 105 : formats = {"dd-MM-yyyy"}
@@ -525,6 +541,7 @@ Namespace ISH.XMLStructure
         Private Shared Function DateText(value As Date, style As Integer) As String
             Select Case style
                 Case 101 : Return value.ToString("MM/dd/yyyy", CultureInfo.InvariantCulture)
+                Case 102 : Return value.ToString("yyyy.MM.dd", CultureInfo.InvariantCulture)
                 Case 103 : Return value.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture)
                 Case 104 : Return value.ToString("dd.MM.yyyy", CultureInfo.InvariantCulture)
                 Case 105 : Return value.ToString("dd-MM-yyyy", CultureInfo.InvariantCulture)
@@ -576,8 +593,9 @@ Namespace ISH.XMLStructure
                     day = ToDate(value, style)
                     If day.HasValue Then Return If(name = "date", day.Value.Date, day.Value).ToString(DateFormat, CultureInfo.InvariantCulture)
                 Case "uniqueidentifier"
-                    Dim guid As Guid
-                    If Guid.TryParse(text, guid) Then Return guid.ToString
+                    ' The data source stores Guids as lower-case text; other text stays text (SQL Server fails only on the
+                    ' rows that it converts, where the project's subqueries on SEC_ASSIGN filter first).
+                    Return text.ToLowerInvariant
                 Case Else
                     Return value
             End Select
