@@ -365,6 +365,8 @@ Public Class ITDocModule
     Private Sub AddLookupField(ByVal e As RegionAddedEventArgs)
         If Not m_Edit_LookupFields.ContainsKey(e.RegionId) Then
             m_Edit_LookupFields.Add(e.RegionId, m_Container.Resolve(Of ucLookupField))
+            ' The region's id ("ITDoc_Edit_LookupField__kom_hersteller") names the field: its column and its lookup list.
+            If e.RegionId <> String.Empty Then m_Edit_LookupFields(e.RegionId).ValueBinding = New System.Windows.Data.Binding(e.RegionId)
         End If
 
         Dim Parent As DependencyObject = LogicalTreeHelper.GetParent(m_Edit_LookupFields(e.RegionId))
@@ -633,15 +635,15 @@ Public Class ITDocModule
         Try
             If e.ReportType = ISH.BLL.DRARALIO.UpdateReportDataSetEventArgs.ReportTypes.Word Then
 
-                ' Both JALVOTIA flags are False for Word, and only the "Aufträge" table is passed to
+                ' Both JALVOTIA flags are False for Word, and only the "Komponenten" table is passed to
                 ' the template. Without that table no document is created.
                 Using ds = TORRANOR.Framework.Core.ModuleLayers.ITDoc.DBLayerITDoc.GetItDocUniverse(m_ds, False, False)
-                    If ds IsNot Nothing AndAlso ds.Tables.Count > 0 AndAlso ds.Tables.Contains("Aufträge") Then
+                    If ds IsNot Nothing AndAlso ds.Tables.Count > 0 AndAlso ds.Tables.Contains(DBLayerITDoc.ItDocUniTableNames.Komponenten) Then
                         ' The file goes into My Documents, named with the report name and a
                         ' timestamp such as Name_yyyyMMddhhmmss.docx.
                         Dim strOutput As String = IO.Path.Combine(System.Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), e.ReportName & "_" & DateAndTime.Now.ToString("yyyyMMddhhmmss") & ".docx")
 
-                        ISH.BLL.Report.Word.NewWordFromTemplate(m_ds, e.ReportPath, strOutput, ds.Tables("Aufträge"))
+                        ISH.BLL.Report.Word.NewWordFromTemplate(m_ds, e.ReportPath, strOutput, ds.Tables(DBLayerITDoc.ItDocUniTableNames.Komponenten))
                         If IO.File.Exists(strOutput) Then
                             If MsgBox("Möchten Sie den Bericht öffnen?", MsgBoxStyle.Question + MsgBoxStyle.YesNo, "Bericht...") = MsgBoxResult.Yes Then
                                 Process.Start(strOutput)

@@ -194,9 +194,9 @@ Public Class ucLookupField
         sp.Margin = New Thickness(5)
         grd.Children.Add(sp)
 
-        ' Offered only when services are present and the user may run TORRANOR_ManageLookup.
+        ' Offered only when services are present and the user may run ITDoc_ManageLookup.
         If m_AppSpace IsNot Nothing Then
-            If m_AppSpace.CanCommandExecute(UICommand.Commands.ManageLookup, Nothing) Then
+            If m_AppSpace.CanCommandExecute("ITDoc_ManageLookup", Nothing) Then
 
                 Dim btnVerwalten = New Button()
 

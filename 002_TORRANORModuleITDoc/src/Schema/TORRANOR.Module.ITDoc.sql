@@ -108,3 +108,33 @@ CREATE TABLE di.API_JALVOTIA_ITDoc_history (
     API_log_request_id NVARCHAR(50), API_ignore_import BIT, API_ParentTemplate NVARCHAR(255),
     chuid INT, chdat DATETIME, got_deleted BIT
 );
+
+-- The IT tree's projection: the rooms that hold components (their location assignment) or a store,
+-- in a room one workplace (AP) per system of its components (kom_konfiguration "AP-1" in room R gives
+-- "R-AP1"), and in that the components, each under its original HID (ORIG_HID). Rooms and APs are
+-- virtual nodes of the view.
+CREATE VIEW ISH_TORRANOR.PIDX_IT_Verwaltung AS
+SELECT p.UID, p.RKV_ID, p.GEWERK_ID, a.ID2 || '-' || REPLACE(k.kom_konfiguration, '-', '') || '-' || REPLACE(p.HID, '-', '') AS HID,
+    1 AS HID_TYPEID, p.TYPE_UID, p.STATE, p.CHILDS, 2 AS INTEND, p.NAME, p.DESCRIPTION, p.COMMENT, p.SERIALNR, p.SERIALNR2, p.AMOUNT,
+    p.SORT_TYPE, p.SORT_EXPRESSION, p.SORT_VALUE, p.REF_TEMPLATE_UID, p.PREDECESSOR, p.CRUID, p.CRDAT, p.CHUID, p.CHDAT, p.AUSDAT,
+    p.HID AS ORIG_HID
+FROM ISH_TORRANOR.PIDX AS p
+INNER JOIN ISH_TORRANOR.OT_IT_KOMPONENTE AS k ON k.UID = p.UID
+INNER JOIN ISH_TORRANOR.PIDX_ASSIGNS AS a ON a.ID1 = p.HID AND a.XID = '00000000-0000-0000-0004-000000000050'
+WHERE p.STATE <> 30 AND k.kom_konfiguration <> ''
+UNION ALL
+SELECT DISTINCT NULL, NULL, NULL, a.ID2 || '-' || REPLACE(k.kom_konfiguration, '-', ''), 3, '90000000-0000-0000-0000-000000000000', 10, 1, 1,
+    k.kom_konfiguration, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL
+FROM ISH_TORRANOR.PIDX AS p
+INNER JOIN ISH_TORRANOR.OT_IT_KOMPONENTE AS k ON k.UID = p.UID
+INNER JOIN ISH_TORRANOR.PIDX_ASSIGNS AS a ON a.ID1 = p.HID AND a.XID = '00000000-0000-0000-0004-000000000050'
+WHERE p.STATE <> 30 AND k.kom_konfiguration <> ''
+UNION ALL
+SELECT NULL, r.ID2, NULL, r.ID2, 2, '90000000-0000-0000-0000-000000000000', 10, 1, 0,
+    r.ID2, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL
+FROM (SELECT a.ID2 FROM ISH_TORRANOR.PIDX AS p
+      INNER JOIN ISH_TORRANOR.OT_IT_KOMPONENTE AS k ON k.UID = p.UID
+      INNER JOIN ISH_TORRANOR.PIDX_ASSIGNS AS a ON a.ID1 = p.HID AND a.XID = '00000000-0000-0000-0004-000000000050'
+      WHERE p.STATE <> 30
+      UNION
+      SELECT RKV_ID FROM ISH_TORRANOR.OT_IT_LAGER WHERE IsVirtual = 0 AND IsDeleted = 0) AS r;

@@ -18,13 +18,15 @@ Namespace ModuleLayers.ITDoc
         Public Const InventurClosed As Integer = 20
 
         ''' <summary>
-        ''' The number after the highest inventory HID "INV-n", keeping its width; "1" for the
-        ''' first one.
+        ''' The number after the numerically highest inventory HID "INV-n" ("INV-10" follows
+        ''' "INV-9"), keeping its width ("0010" follows "0009"); "1" for the first one.
         ''' </summary>
         Public Shared Function GetNextInventarHID(ds As ISHDataSource) As String
-            Dim last As Object = ds.GetValue(PrepareSql("SELECT MAX(HID) FROM @schema.PIDX WHERE HID LIKE 'INV-%' AND INTEND=1"))
-            If last Is Nothing OrElse IsDBNull(last) Then Return "1"
-            Return New HID(last.ToString).Increment().Part
+            Dim numbers = ds.RunQuery(PrepareSql("SELECT HID FROM @schema.PIDX WHERE HID LIKE 'INV-%' AND INTEND=1")).Rows.Cast(Of DataRow) _
+                .Select(Function(row) New HID(row("HID").ToString).Part).Where(Function(part) IsNumeric(part)).ToList
+            If numbers.Count = 0 Then Return "1"
+            Dim last = numbers.OrderBy(Function(part) CLng(part)).Last
+            Return (CLng(last) + 1).ToString.PadLeft(last.Length, "0"c)
         End Function
 
         ''' <summary>
