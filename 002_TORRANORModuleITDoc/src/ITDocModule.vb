@@ -1225,31 +1225,19 @@ Public Class ITDocModule
                 Dim ApHID As String
                 Dim zielApHID As String
 
-                ' Die Komponente verschieben
-                Dim VorherigerLagerHID As String = DBLayerITDoc.IsComponentInLagerByHID(m_ds, m_Komponente.OriginalHID)
-
-                ' Komponente aus dem vorherigen Lager entfernen, wenn es nicht das virtuelle Lager ist
-                If VorherigerLagerHID <> String.Empty AndAlso Not DBLayerITDoc.IsLagerVirtual(m_ds, VorherigerLagerHID) Then
-                    DBLayerITDoc.UnStoreByHID(m_ds, m_Komponente.OriginalHID, m_AppSpace)
-                End If
-
-                ' Komponente in Lager verschieben
+                ' Die Komponente verschieben, ins Lager des Zielraums, wenn er eines ist und es gewollt ist
+                Dim tblLager As DataRow = Nothing
                 If DBLayerITDoc.IsLager(m_ds, TargetRoomeRkvId) Then
                     Dim defaultLager = DataSettings.SelectSetting(m_ds, "ITDOC", "ITDOC_SET_LAGER_AUTOMATIC", m_AppSpace.Id)
                     If defaultLager?.ToLower = "true" OrElse MsgBox("Der Zielraum ist ein Lager." & vbNewLine & _
                                                                     "Möchten Sie das Gerät dem Lager zuweisen?", MsgBoxStyle.Question + MsgBoxStyle.YesNo, "Lager zuweisen...") = MsgBoxResult.Yes Then
 
-                        Dim tblLager = DBLayerITDoc.SelectLagerByRKVID(m_ds, TargetRoomeRkvId)
-                        DBLayerITDoc.StoreNewComponent(m_ds, m_Komponente.OriginalHID.ToString, tblLager.Item("NAME").ToString, tblLager.Item("ID"), DRARALIOSecurityProvider.CurrentUser.ID, m_AppSpace)
+                        tblLager = DBLayerITDoc.SelectLagerByRKVID(m_ds, TargetRoomeRkvId)
 
                     End If
                 End If
 
-                ' Raum zuweisen
-                DataElements.DeleteAssignByHID(m_ds, FixedGUIDs.QuadrigaStandortAssignType, m_Komponente.OriginalHID, m_AppSpace)
-                DataElements.InsertAssign(m_AppSpace.SecurityProvider.UID, m_ds, FixedGUIDs.QuadrigaStandortAssignType, m_Komponente.OriginalHID, If(m_SelectedElement.RkvId <> String.Empty, m_SelectedElement.RkvId, m_SelectedElement.HID.ToString.Replace("_", "-")), Nothing, Nothing)
-
-                DBLayerITDoc.QuadrigaElementSetKonfiguration(m_ds, m_Komponente.OriginalHID, TargetSystemNr)
+                DBLayerITDoc.PasteComponent(m_ds, m_AppSpace, m_Komponente.OriginalHID, If(m_SelectedElement.RkvId <> String.Empty, m_SelectedElement.RkvId, m_SelectedElement.HID.ToString.Replace("_", "-")), TargetSystemNr, tblLager, DRARALIOSecurityProvider.CurrentUser.ID)
 
                 SystemeHID = GetRoomHID(m_Komponente)
 

@@ -5,8 +5,9 @@ Namespace ITDoc
 
     ''' <summary>
     ''' The jobs of the IT documentation through the data layer beneath its views (the views and their view models
-    ''' are WPF): swapping and storing components, stores and minimum stock, IP addresses, the import log and its
-    ''' serial-number check, lookup fields, the next inventory number, pasting a component into a store room.
+    ''' are WPF): swapping (single and batch), storing and unstoring components, stores and minimum stock, the
+    ''' summaries and store tables, IP addresses, the import log and its serial-number check, lookup fields, the
+    ''' inventory list and its next number, the person list, pasting a component into a store room.
     ''' </summary>
     Public Class ITDocJobTests
 
@@ -40,6 +41,50 @@ Namespace ITDoc
         End Sub
 
         <Fact>
+        Public Sub BatchSwapCommitsAllPairsOrNoneWhenOneFails()
+            Dim ds = TestData.Open()
+            Dim space = ITDocData.ITSpace(ds)
+            For Each number In {"K1", "K2", "K3", "K4"}
+                ITDocData.AddComponent(ds, number, "", "R-" & number)
+            Next
+
+            ' The pairs as ChangeComponentViewModel.OnMultiChangeComponent swaps them: in one transaction.
+            ds.BeginTransaction()
+            DBLayerITDoc.ChangeComponent(ds, "K1", "K2", space, Core.CoreData.UserId, True)
+            DBLayerITDoc.ChangeComponent(ds, "K3", "K4", space, Core.CoreData.UserId, True)
+            ds.CommitTransaction()
+            Assert.Equal({"R-K2", "R-K3"}, {ITDocData.Room(ds, "Komponenten-K1"), ITDocData.Room(ds, "Komponenten-K4")})
+
+            ds.BeginTransaction()
+            DBLayerITDoc.ChangeComponent(ds, "K1", "K2", space, Core.CoreData.UserId, True)
+            Assert.ThrowsAny(Of Exception)(Sub() DBLayerITDoc.ChangeComponent(ds, "K3", "K9", space, Core.CoreData.UserId, True))
+            ds.RollbackTransaction()
+            Assert.Equal("R-K2", ITDocData.Room(ds, "Komponenten-K1"))
+            Assert.Equal(2, CInt(ds.GetValue("SELECT COUNT(*) FROM ISH_TORRANOR.OT_IT_CHANGEHISTORY")))
+        End Sub
+
+        <Fact>
+        Public Sub UnstoredComponentLeavesTheStoreAndReportsTheMinimumStock()
+            Dim ds = TestData.Open()
+            Dim space = ITDocData.ITSpace(ds)
+            Dim device = ITDocData.AddStandardDevice(ds, "PC", ITDocData.AddType(ds, "Computer"))
+            Dim hid = ITDocData.AddComponent(ds, "K1", "", "R-1", template:=device)
+            ITDocData.AddComponent(ds, "K2", "", "R-1", template:=device)
+            DBLayerITDoc.InsertLager(ds, "R-9", "Hauptlager")
+            Dim store = CType(DBLayerITDoc.SelectLagerByName(ds, "Hauptlager")("ID"), Guid)
+            DBLayerITDoc.StoreComponent(ds, "K1", space, "R-9", store, Core.CoreData.UserId)
+            DBLayerITDoc.StoreComponent(ds, "K2", space, "R-9", store, Core.CoreData.UserId)
+            DBLayerITDoc.UpdateMindestbestand(ds, store, device, 1)
+            Assert.Equal(device, DBLayerITDoc.SelectLagerKompIDByHID(ds, hid))
+
+            DBLayerITDoc.UnStoreComponent(ds, "K1", space)
+
+            Assert.True(IsDBNull(ITDocData.Component(ds, "K1")("LagerID")))
+            Assert.Equal(1, DBLayerITDoc.SelectKomponentenBestandInLager(ds, device, store))
+            Assert.Equal(store.ToString, ds.GetValue("SELECT EventKey FROM T_PM_EVROOT WHERE Bereich='ITDoc' AND SubBereich='Mindestbestand'").ToString)
+        End Sub
+
+        <Fact>
         Public Sub StoreIsCreatedForItsRoomWithAUniqueName()
             Dim ds = TestData.Open()
             DBLayerITDoc.InsertLager(ds, "R-9", "Hauptlager")
@@ -65,6 +110,55 @@ Namespace ITDoc
         End Sub
 
         <Fact>
+        Public Sub MinimumStockListsTheStandardDevicesByNameAndType()
+            Dim ds = TestData.Open()
+            Dim store = Guid.NewGuid
+            Dim device = ITDocData.AddStandardDevice(ds, "PC", ITDocData.AddType(ds, "Computer"))
+            DBLayerITDoc.UpdateMindestbestand(ds, store, device, 3)
+
+            Dim minimum = DBLayerITDoc.SelectLagerMindestbestand(ds, store).Rows(0)
+
+            Assert.Equal({"PC (Computer)", "3"}, {minimum("NAME").ToString, minimum("Mindestbestand").ToString})
+        End Sub
+
+        <Fact>
+        Public Sub SummaryCountsTheComponentsOutsideTheStoresPerTypeAndProperty()
+            Dim ds = TestData.Open()
+            Dim space = ITDocData.ITSpace(ds)
+            Dim computer = ITDocData.AddType(ds, "Computer"), printer = ITDocData.AddType(ds, "Drucker")
+            ds.ExcecuteNonQuery("INSERT INTO T_LIEGENSCHAFT (LIEGID,WIRTSCHAFTSKOERPER) VALUES ('123456','Zentrale')")
+            ITDocData.AddComponent(ds, "K1", "", "123456-A01-001", computer)
+            ITDocData.AddComponent(ds, "K2", "", "123456-A01-002", computer)
+            ITDocData.AddComponent(ds, "K3", "", "123456-A01-002", printer)
+            ITDocData.AddComponent(ds, "K4", "", "123456-A01-003", computer)
+            DBLayerITDoc.InsertLager(ds, "R-9", "Hauptlager")
+            DBLayerITDoc.StoreComponent(ds, "K4", space, "R-9", CType(DBLayerITDoc.SelectLagerByName(ds, "Hauptlager")("ID"), Guid), Core.CoreData.UserId)
+
+            Assert.Equal({"Computer (2)", "Drucker (1)"}, DBLayerITDoc.SelectComponentSummary(ds).Rows.Cast(Of DataRow).Select(Function(r) r("Anzeige").ToString))
+            Assert.Equal({"Zentrale (3)"}, DBLayerITDoc.SelectComponentSummaryPerLieg(ds).Rows.Cast(Of DataRow).Select(Function(r) r("Anzeige").ToString))
+        End Sub
+
+        <Fact>
+        Public Sub StoreTablesCountTheStockAgainstItsMinimum()
+            Dim ds = TestData.Open()
+            Dim unused As New ISH.PlugInLib.PlugInManager(Core.CoreData.User(Core.CoreData.UserId))
+            Dim space = ITDocData.ITSpace(ds)
+            Dim device = ITDocData.AddStandardDevice(ds, "PC", ITDocData.AddType(ds, "Computer"))
+            ITDocData.AddComponent(ds, "K1", "", "R-1", template:=device)
+            DBLayerITDoc.InsertVirtualLager(ds, "Hauptlager")
+            Dim store = CType(DBLayerITDoc.SelectLagerByName(ds, "Hauptlager")("ID"), Guid)
+            DBLayerITDoc.StoreComponent(ds, "K1", space, "", store, Core.CoreData.UserId)
+            DBLayerITDoc.UpdateMindestbestand(ds, store, device, 3)
+
+            Dim tables = DBLayerITDoc.SelectLagerTables(ds, DBLayerITDoc.ImportType.IT)
+
+            Assert.Equal({"Alle Lager;", "Hauptlager;"}, tables.Tables.Cast(Of DataTable).Select(Function(t) t.TableName))
+            Dim stock = tables.Tables("Hauptlager;").Rows(0)
+            Assert.Equal({"PC (Computer)  (1)", "1", "3", "-2"}, {stock("Anzeige").ToString, stock("Anzahl").ToString, stock("Mindestbestand").ToString, stock("Rest").ToString})
+            Assert.Equal(store, tables.Tables("Hauptlager;").ExtendedProperties("LagerId"))
+        End Sub
+
+        <Fact>
         Public Sub IPsOfARangeAreAddedInOrderAndDeleted()
             Dim ds = TestData.Open()
             Dim ips = DBLayerITDoc.SelectIPs(ds, "10.0.0.1", "10.0.0.254")
@@ -82,15 +176,16 @@ Namespace ITDoc
         End Sub
 
         <Fact>
-        Public Sub ImportLogListsTheImportedElements()
+        Public Sub ImportLogListsTheImportsOfItsKindWithTheirUser()
             Dim ds = TestData.Open()
+            ds.ExcecuteNonQuery("INSERT INTO ixuser (Id,Name) VALUES (@id,'Admin')", ds.GetNewParameter("@id", Core.CoreData.UserId))
             Dim header = DBLayerITDoc.InsertImportLogHeader(ds, "komponenten.csv", Core.CoreData.UserId, DBLayerITDoc.ImportType.IT)
-            Dim element = Guid.NewGuid
-            DBLayerITDoc.InsertImportLog(ds, header, element.ToString, "INSERT")
+            DBLayerITDoc.InsertImportLogHeader(ds, "inventar.csv", Core.CoreData.UserId, DBLayerITDoc.ImportType.Inventar)
 
-            Dim log = ds.RunQuery("SELECT l.PIDX_UID, l.IMPORT_TYPE, h.ImportTYPE FROM ISH_TORRANOR.OT_IT_IMPORTLOG l INNER JOIN ISH_TORRANOR.OT_IT_IMPORTLOG_HEADER h ON h.UID = l.HEADER_UID").Rows(0)
-            Assert.Equal(element, log("PIDX_UID"))
-            Assert.Equal({"INSERT", "1"}, {log("IMPORT_TYPE").ToString, log("ImportTYPE").ToString})
+            Dim headers = DBLayerITDoc.SelectImportLogHeaders(ds, DBLayerITDoc.ImportType.IT)
+
+            Assert.Equal(1, headers.Rows.Count)
+            Assert.Equal({header.ToString, "komponenten.csv", "Admin"}, {headers.Rows(0)("UID").ToString, headers.Rows(0)("Filename").ToString, headers.Rows(0)("User").ToString})
         End Sub
 
         <Fact>
@@ -136,12 +231,58 @@ Namespace ITDoc
         Public Sub NewInventoryFromATemplateTakesTheNumberAfterTheHighest()
             Dim ds = TestData.Open()
             Assert.Equal("1", DBLayerInventar.GetNextInventarHID(ds))
-            For Each hid In {"INV-0009", "INV-0010"}
+            For Each hid In {"INV-9", "INV-10"}
                 ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.PIDX (UID,HID,HID_TYPEID,TYPE_UID,STATE,CHILDS,INTEND,NAME) VALUES (@uid,@hid,1,@uid,10,0,1,'Stuhl')",
                                     ds.GetNewParameter("@uid", Guid.NewGuid), ds.GetNewParameter("@hid", hid))
             Next
 
-            Assert.Equal("0011", DBLayerInventar.GetNextInventarHID(ds))
+            Assert.Equal("11", DBLayerInventar.GetNextInventarHID(ds))
+        End Sub
+
+        <Fact>
+        Public Sub InventoryListShowsEachActiveItemWithItsStoreRoomAndLocationNames()
+            Dim ds = TestData.Open()
+            Dim room = "123456-A01-E01-001"
+            ds.ExcecuteNonQuery("INSERT INTO T_LIEGENSCHAFT (LIEGID,WIRTSCHAFTSKOERPER) VALUES ('123456','Zentrale')")
+            ds.ExcecuteNonQuery("INSERT INTO T_OBJEKT (LIEGID,OBJID,BEZ) VALUES ('123456','A01','Haus A')")
+            ds.ExcecuteNonQuery("INSERT INTO fmsProject (RKV_KEY,NAME,ClassId) VALUES ('123456-A01-E01','Erdgeschoss',4)")
+            ds.ExcecuteNonQuery("INSERT INTO QRR_RAUM (RKV_ID,TUERSNR) VALUES (@room,'E.001')", ds.GetNewParameter("@room", room))
+            DBLayerITDoc.InsertLager(ds, "R-9", "Hauptlager")
+            For Each hid In {"INV-1", "@INV-Stuhl"}
+                Dim uid = Guid.NewGuid
+                ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.PIDX (UID,HID,HID_TYPEID,TYPE_UID,STATE,CHILDS,INTEND,NAME) VALUES (@uid,@hid,1,@uid,10,0,1,'Stuhl')",
+                                    ds.GetNewParameter("@uid", uid), ds.GetNewParameter("@hid", hid))
+                ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.OT_INVENTAR (UID,HID,Inventarnummer,LagerID) VALUES (@uid,@hid,'1',@store)",
+                                    ds.GetNewParameter("@uid", uid), ds.GetNewParameter("@hid", hid), ds.GetNewParameter("@store", DBLayerITDoc.SelectLagerByName(ds, "Hauptlager")("ID")))
+                ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.PIDX_ASSIGNS (XID,ID1,ID2) VALUES (@xid,@hid,@room)",
+                                    ds.GetNewParameter("@xid", FixedGUIDs.INV_RaumzuweisungAssignUID), ds.GetNewParameter("@hid", hid), ds.GetNewParameter("@room", room))
+            Next
+
+            Dim list = DBLayerInventar.SelectInventarMainList(ds)
+
+            Assert.Equal(1, list.Rows.Count)
+            Assert.Equal({"INV-1", "Hauptlager", "Zentrale", "Haus A", "Erdgeschoss", "E.001"},
+                         {"hid", "LagerName", "ASSIGN_Liegenschaft", "ASSIGN_Objekt", "ASSIGN_Geschoss", "ASSIGN_Raum"}.Select(Function(c) list.Rows(0)(c).ToString))
+        End Sub
+
+        <Fact>
+        Public Sub PersonListShowsTheUsersDevicesWithTheirLatestConfirmation()
+            Dim ds = TestData.Open()
+            Dim hid = ITDocData.AddComponent(ds, "K1", "", "R-1", ITDocData.AddType(ds, "Computer"))
+            ITDocData.AddComponent(ds, "K2", "", "R-1", ITDocData.AddType(ds, "Drucker"))
+            ds.ExcecuteNonQuery("UPDATE ISH_TORRANOR.OT_IT_KOMPONENTE SET Anwender_PNR='P1;' WHERE kom_komponente='K1'")
+            ds.ExcecuteNonQuery("INSERT INTO T_FMS_PERSON (PNR,IDENT) VALUES ('P1','Muster')")
+            ds.ExcecuteNonQuery("INSERT INTO QRR_RAUM (RKV_ID,TUERSNR,RAUMBUCHNUMMER,NUTZUNG) VALUES ('R-1','','B12','Lab')")
+            For Each confirmation In {({"2024-01-01", Nothing}), ({"2024-02-01", "2024-02-03"})}
+                ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.OT_IT_Geraete_Bestaetigung_Log (pidx_hid,CRDAT,Bestaetigt_am) VALUES (@hid,@crdat,@confirmed)",
+                                    ds.GetNewParameter("@hid", hid), ds.GetNewParameter("@crdat", CDate(confirmation(0))), ds.GetNewParameter("@confirmed", If(confirmation(1) Is Nothing, Nothing, CObj(CDate(confirmation(1))))))
+            Next
+
+            Dim persons = DBLayerITDoc.SelectComponentConfirmations(ds)
+
+            Assert.Equal(1, persons.Rows.Count)
+            Assert.Equal({"K1", "Muster", "Computer", "B12 - Lab", "True"},
+                         {"kom_komponente", "IDENT", "Art", "raum1", "BESTAETIGT"}.Select(Function(c) persons.Rows(0)(c).ToString))
         End Sub
 
         <Fact>
@@ -149,18 +290,18 @@ Namespace ITDoc
             Dim ds = TestData.Open()
             Dim space = ITDocData.ITSpace(ds)
             Dim hid = ITDocData.AddComponent(ds, "K1", "10.0.0.1", "R-1")
+            ITDocData.AddComponent(ds, "K2", "10.0.0.2", "R-9")
             DBLayerITDoc.InsertLager(ds, "R-9", "Hauptlager")
 
-            ' The paste's data-layer steps, as ITDocModule.OnPasteKomponente takes them into a store room.
-            Dim store = DBLayerITDoc.SelectLagerByRKVID(ds, "R-9")
-            DBLayerITDoc.StoreNewComponent(ds, hid, store("NAME").ToString, CType(store("ID"), Guid), Core.CoreData.UserId, space)
-            DataElements.DeleteAssignByHID(ds, FixedGUIDs.QuadrigaStandortAssignType, hid, space)
-            DataElements.InsertAssign(space.SecurityProvider.UID, ds, FixedGUIDs.QuadrigaStandortAssignType, hid, "R-9", Nothing, Nothing)
-            DBLayerITDoc.QuadrigaElementSetKonfiguration(ds, hid, "AP-2")
+            ' The duplicate check of ITDocModule.OnPasteKomponente: the target room's AP of the new system in the IT view.
+            Assert.NotNull(DataElements.SelectElement(ds, TORRANOR.Framework.Core.HID.Combine("R-9", "AP-1".Replace("-", "")), TORRANOR.Module.ITDoc.ITDocModule.PIDX_View_Objektbaum_Name))
+            Assert.Null(DataElements.SelectElement(ds, TORRANOR.Framework.Core.HID.Combine("R-9", "AP-2".Replace("-", "")), TORRANOR.Module.ITDoc.ITDocModule.PIDX_View_Objektbaum_Name))
+
+            DBLayerITDoc.PasteComponent(ds, space, hid, "R-9", "AP-2", DBLayerITDoc.SelectLagerByRKVID(ds, "R-9"), Core.CoreData.UserId)
 
             Dim pasted = ITDocData.Component(ds, "K1")
             Assert.Equal({"Hauptlager", "AP-2", "R-9"}, {pasted("LagerName").ToString, pasted("kom_konfiguration").ToString, ITDocData.Room(ds, hid)})
-            Assert.Equal(store("ID").ToString, DBLayerITDoc.IsComponentInLagerByHID(ds, hid))
+            Assert.Equal("R-9-AP2", DataElements.SelectElementByOriginalHID(ds, hid, TORRANOR.Module.ITDoc.ITDocModule.PIDX_View_Objektbaum_Name).HID.Parent.ToString)
         End Sub
 
     End Class

@@ -246,6 +246,30 @@ Partial Public Class DBLayerITDoc
         ds.ExcecuteNonQuery(PrepareSql(sql), New Common.DbParameter() {ds.GetNewParameter("@konfiguration", If(Konfiguration, String.Empty)), ds.GetNewParameter("@hid", If(HID, String.Empty))})
     End Sub
 
+    ''' <summary>
+    ''' The data steps of pasting a cut component into a room (ITDocModule.OnPasteKomponente): it leaves its
+    ''' previous store unless that one is virtual, goes into the target store when one is given, is assigned
+    ''' to the room in place of its old location and gets the new system.
+    ''' </summary>
+    Public Shared Sub PasteComponent(ds As XMLStructure.ISHDataSource, appSpace As ApplicationSpace, HID As String, room As String, Konfiguration As String, lager As DataRow, UserID As Integer)
+        ' Komponente aus dem vorherigen Lager entfernen, wenn es nicht das virtuelle Lager ist
+        Dim VorherigerLagerHID As String = IsComponentInLagerByHID(ds, HID)
+        If VorherigerLagerHID <> String.Empty AndAlso Not IsLagerVirtual(ds, VorherigerLagerHID) Then
+            UnStoreByHID(ds, HID, appSpace)
+        End If
+
+        ' Komponente in Lager verschieben
+        If lager IsNot Nothing Then
+            StoreNewComponent(ds, HID, lager.Item("NAME").ToString, lager.Item("ID"), UserID, appSpace)
+        End If
+
+        ' Raum zuweisen
+        DataElements.DeleteAssignByHID(ds, FixedGUIDs.QuadrigaStandortAssignType, HID, appSpace)
+        DataElements.InsertAssign(appSpace.SecurityProvider.UID, ds, FixedGUIDs.QuadrigaStandortAssignType, HID, room, Nothing, Nothing)
+
+        QuadrigaElementSetKonfiguration(ds, HID, Konfiguration)
+    End Sub
+
     Public Shared Sub QuadrigaMultiElementsSetKonfiguration(ds As XMLStructure.ISHDataSource, HIDsIN As String, Konfiguration As String)
         Dim paras As New List(Of Common.DbParameter)
         paras.Add(ds.GetNewParameter("@konfiguration", If(Konfiguration, String.Empty)))

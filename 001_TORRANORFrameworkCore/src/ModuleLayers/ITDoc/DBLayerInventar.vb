@@ -30,6 +30,83 @@ Namespace ModuleLayers.ITDoc
         End Function
 
         ''' <summary>
+        ''' The inventory's main list (InventarMainList): every active inventory element that is no template,
+        ''' with its store, room and the names of its property, building and floor.
+        ''' </summary>
+        Public Shared Function SelectInventarMainList(ds As ISHDataSource) As DataTable
+            ' Location names come from prefixes of the room's RKV id: the first 6 characters match a
+            ' property, the first 10 a building (stored as liegid + '-' + objid), and the first 14 a
+            ' floor. ROW_NUMBER keeps one name per rkv_id where sources overlap; UNION alone only
+            ' drops identical pairs. Only rows with STATE=10 and a hid not starting with '@' are
+            ' listed.
+            Dim sqlStr = "
+declare @tabLiegNames table ( rkv_id nvarchar(100) index ix1, name nvarchar(500))
+
+insert into @tabLiegNames
+select rkv_id,name from
+(
+	select *, ROW_NUMBER() over (partition by rkv_id order by rkv_id) rownum from
+	(
+		select l.liegid as RKV_ID, l.Wirtschaftskoerper as [NAME] from T_LIEGENSCHAFT l
+		union 
+		select o.liegid + '-' + o.OBJID as RKV_ID, o.BEZ as [NAME] from T_OBJEKT o
+		union
+		select RKV_KEY as RKV_ID,Name as [NAME] from fmsProject f where f.ClassId=2
+		union
+		select RKV_KEY as RKV_ID,Name as [NAME] from fmsProject f where f.ClassId=3
+		union
+		select RKV_KEY as RKV_ID,Name as [NAME] from fmsProject f where f.ClassId=4
+	) as x1
+) as x2 where x2.rownum=1
+
+
+select 
+invlag.Name as LagerName,
+--isnull(lieg.Wirtschaftskoerper,fmsProjLieg.Name) ASSIGN_Liegenschaft,
+--isnull(obj.BEZ,fmsProjObj.Name) ASSIGN_Objekt,
+--fmsProjGes.Name ASSIGN_Geschoss,
+tabLieg.name ASSIGN_Liegenschaft,
+tabobj.name ASSIGN_Objekt,
+tabGes.name ASSIGN_Geschoss,
+qrr.TUERSNR ASSIGN_Raum,
+inv.Bezeichnung,
+inv.Inventarnummer,
+inv.Anlagennummer,
+inv.Kostenstelle,
+inv.Anforderungsnummer,
+inv.Typ,
+inv.AnschaffKosten,
+inv.AnschaffDatum,
+inv.Laenge,
+inv.Breite,
+inv.Hoehe,
+inv.hid,
+inv.uid,
+pasg.id2 as ASSIGN_RKV_ID,
+inv.LagerID,
+p.TYPE_UID,
+p.COMMENT
+from ish_torranor.OT_INVENTAR inv
+inner join ish_Torranor.pidx p on inv.UID = p.UID
+left join ish_torranor.PIDX_ASSIGNS pasg on inv.HID = pasg.id1 and pasg.XID = 'BA1843A6-66B5-42FA-B232-005B224181C7'
+left join rkv.QRR_RAUM qrr on pasg.ID2 = qrr.RKV_ID
+left join ish_torranor.OT_IT_LAGER invlag on inv.LagerID = invlag.ID
+
+left join @tabLiegNames tabLieg on left(pasg.ID2,6) = tabLieg.rkv_id
+left join @tabLiegNames tabObj on left(pasg.ID2,10) = tabObj.rkv_id
+left join @tabLiegNames tabGes on left(pasg.ID2,14) = tabGes.rkv_id
+
+--left join T_LIEGENSCHAFT lieg on lieg.LIEGID = left(pasg.ID2,6)
+--left join T_OBJEKT obj on obj.LIEGID + '-' + obj.OBJID = left(pasg.ID2,10)
+--left join fmsProject fmsProjLieg on fmsProjLieg.RKV_KEY = left(pasg.ID2,6)
+--left join fmsProject fmsProjObj on fmsProjObj.RKV_KEY = left(pasg.ID2,10)
+--left join fmsProject fmsProjGes on fmsProjGes.RKV_KEY = left(pasg.ID2,14)
+where p.STATE=10 and not p.hid like '@%'"
+
+            Return ds.RunQuery(sqlStr)
+        End Function
+
+        ''' <summary>
         ''' The inventory elements assigned to a room.
         ''' </summary>
         Public Shared Function SelectInventoryList(ds As ISHDataSource, rkvId As String) As DataTable
