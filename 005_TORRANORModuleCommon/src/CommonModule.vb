@@ -108,6 +108,7 @@ Partial Public Class CommonModule
             m_Container.RegisterType(Of ElementHandling)()
             m_ElementHandler = m_Container.Resolve(Of ElementHandling)
             m_Container.RegisterInstance(Of ElementHandling)(m_ElementHandler)
+            m_ElementHandler.InitElementServices()
 
             ' Commands.RegisterCommands is called before the composite commands are looked up
             ' by name below.

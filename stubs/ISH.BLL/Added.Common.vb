@@ -136,8 +136,11 @@ Namespace ISH.BLL.Baudoku
     End Class
 
     Public Class FMWebPlan
+        ''' <summary>The renderer finds no project: a row whose name is empty.</summary>
         Public Shared Function GetProjectWithName(ds As ISH.XMLStructure.ISHDataSource, projectId As Object, withArchived As Boolean) As DataRow
-            Return Nothing
+            Dim project As New DataTable
+            project.Columns.Add("Fullname")
+            Return project.NewRow
         End Function
 
         Public Shared Function GetAreas(ds As ISH.XMLStructure.ISHDataSource, projectId As Object, areaType As Integer, rkvId As String) As List(Of PlanArea)
