@@ -102,22 +102,20 @@ CREATE TABLE ISH_TORRANOR.OT_HW_VERRECHNUNG (
     VERBUCHT DATETIME NULL
 );
 
-CREATE TABLE ISH_TORRANOR.OT_HW_VERRECHNUNGSLISTE (
-    Jahr INT NULL,
-    Bestandnehmer NVARCHAR(250) NULL,
-    Adresse NVARCHAR(500) NULL,
-    Strasse NVARCHAR(250) NULL,
-    Ort NVARCHAR(250) NULL,
-    Schildtyp NVARCHAR(250) NULL,
-    AnzahlSchilder INT NULL,
-    Tarif FLOAT NULL,
-    Summe FLOAT NULL,
-    Rechnungsnummer NVARCHAR(100) NULL,
-    RechnungsID INT NULL,
-    Erstellt DATETIME NULL,
-    VERBUCHT DATETIME NULL,
-    BestandnehmerID NVARCHAR(50) NULL
-);
+-- The billing list: one row per live invoice (one tenant and one sign type of a year), with its signs
+-- counted and their billed costs summed.
+CREATE VIEW ISH_TORRANOR.OT_HW_VERRECHNUNGSLISTE AS
+SELECT rec.JAHR AS Jahr, bes.BNName AS Bestandnehmer, bes.BNStraße || ' ' || bes.BNOrt AS Adresse, bes.BNStraße AS Strasse, bes.BNOrt AS Ort,
+    sct.NAME AS Schildtyp, COUNT(ver.SCHILDUID) AS AnzahlSchilder, stk.KOSTEN AS Tarif, SUM(ver.KOSTEN) AS Summe,
+    rec.RECHNUNGSNR AS Rechnungsnummer, rec.ID AS RechnungsID, rec.CREATED AS Erstellt, MAX(ver.VERBUCHT) AS VERBUCHT, rec.BESTANDNEHMER AS BestandnehmerID
+FROM ISH_TORRANOR.OT_HW_RECHNUNGEN AS rec
+INNER JOIN ISH_TORRANOR.OT_HW_VERRECHNUNG AS ver ON ver.RECHNUNGSID = rec.ID
+INNER JOIN ISH_TORRANOR.OT_HW_SCHILDER AS sch ON ver.SCHILDUID = sch.UID
+LEFT JOIN ISH_TORRANOR.OT_HW_SCHILDER_TYPEN AS sct ON sch.TYP = sct.ID
+LEFT JOIN ISH_TORRANOR.OT_HW_SCHILDTYP_KONFIG AS stk ON stk.SCHILDTYPID = sch.TYP AND stk.JAHR = rec.JAHR AND COALESCE(stk.ISDELETED, 0) = 0
+LEFT JOIN ISH_TORRANOR.OT_HW_BESTANDNEHMER AS bes ON rec.BESTANDNEHMER = CAST(bes.BNBNundOBNr AS NVARCHAR(20))
+WHERE COALESCE(rec.ISDELETED, 0) = 0
+GROUP BY rec.ID, rec.JAHR, rec.RECHNUNGSNR, rec.CREATED, rec.BESTANDNEHMER, bes.BNName, bes.BNStraße, bes.BNOrt, sct.NAME, stk.KOSTEN;
 
 -- Environmental register: catalogue items assigned to object types
 CREATE TABLE ISH_TORRANOR.OT_UWM_DEF_TO_OBJECTTYPE (
