@@ -270,4 +270,23 @@ select @@rowcount
 
         Return tbl
     End Function
+
+    ''' <summary>The items of the selected stocktakings (their UIDs, each followed by a comma) as the Excel export writes them.</summary>
+    Public Shared Function SelectInventurExport(ds As ISHDataSource, inventurHeaderIds As String) As DataTable
+        ' The location is 'Lager' when the item has a LagerID. Otherwise it is the
+        ' room number reached through the assignment.
+        Dim Query = "
+select inv.Anforderungsnummer Rechnungsnummer,inv.BANFE Positionsnummer,ish_torranor.GetHIDPart(inv.hid,1,1) Inventarnummer,
+p.Name,inv.AnschaffDatum Rechnungsdatum, inv.BANFB [BA-Nummer],case when inv.LagerID is null then qrr.TUERSNR else 'Lager' end Standort,
+inv.Kostenstelle
+from ish_torranor.PIDX_INVENTORY_HEADER invHead
+inner join ish_torranor.PIDX_INVENTORY_ELEMENTS invElem on invHead.INVENTORY_UID = invElem.INVENTORY_UID
+inner join ish_torranor.PIDX p on invElem.PIDX_UID = p.UID
+inner join ish_torranor.OT_INVENTAR inv on invElem.PIDX_UID = inv.UID
+left join ish_torranor.PIDX_ASSIGNS pasg on p.HID = pasg.ID1 and pasg.XID='BA1843A6-66B5-42FA-B232-005B224181C7'
+--left join ish_torranor.OT_IT_LAGER lager on inv.LagerID = lager.ID
+left join rkv.QRR_RAUM qrr on pasg.id2 = qrr.RKV_ID
+where invHead.INVENTORY_UID in (select pnr from dbo.spSplitString(@invHeaderIds,','))"
+        Return ds.RunQuery(Query, ds.GetNewParameter("@invHeaderIds", inventurHeaderIds))
+    End Function
 End Class

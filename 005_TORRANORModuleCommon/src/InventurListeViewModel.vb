@@ -403,28 +403,13 @@ Public Class InventurListeViewModel
                 ' The default file name is "Inventurexport_" followed by today's year_month_day.
                 sfd.FileName = "Inventurexport_" & DateTime.Now.ToString("yyyy_MM_dd")
                 If sfd.ShowDialog() = Forms.DialogResult.OK Then
-                    ' The location is 'Lager' when the item has a LagerID. Otherwise it is the
-                    ' room number reached through the assignment.
-                    Dim Query = "
-select inv.Anforderungsnummer Rechnungsnummer,inv.BANFE Positionsnummer,ish_torranor.GetHIDPart(inv.hid,1,1) Inventarnummer,
-p.Name,inv.AnschaffDatum Rechnungsdatum, inv.BANFB [BA-Nummer],case when inv.LagerID is null then qrr.TUERSNR else 'Lager' end Standort,
-inv.Kostenstelle
-from ish_torranor.PIDX_INVENTORY_HEADER invHead
-inner join ish_torranor.PIDX_INVENTORY_ELEMENTS invElem on invHead.INVENTORY_UID = invElem.INVENTORY_UID
-inner join ish_torranor.PIDX p on invElem.PIDX_UID = p.UID
-inner join ish_torranor.OT_INVENTAR inv on invElem.PIDX_UID = inv.UID
-left join ish_torranor.PIDX_ASSIGNS pasg on p.HID = pasg.ID1 and pasg.XID='BA1843A6-66B5-42FA-B232-005B224181C7'
---left join ish_torranor.OT_IT_LAGER lager on inv.LagerID = lager.ID
-left join rkv.QRR_RAUM qrr on pasg.id2 = qrr.RKV_ID
-where invHead.INVENTORY_UID in (select pnr from dbo.spSplitString(@invHeaderIds,','))"
-
                     ' Two selections give "uid1,uid2,", with every UID followed by a comma. The
                     ' database splits this back apart with spSplitString.
                     Dim InventurHeaderIDs As String = ""
                     For Each selectedInventur As DataRowView In SelectedInventuren
                         InventurHeaderIDs &= selectedInventur("INVENTORY_UID").ToString & ","
                     Next
-                    Dim tdt = m_ds.RunQuery(Query, m_ds.GetNewParameter("@invHeaderIds", InventurHeaderIDs))
+                    Dim tdt = DBLayer.SelectInventurExport(m_ds, InventurHeaderIDs)
                     tdt.TableName = "Elemente"
                     Dim ds As New DataSet
                     ds.Tables.Add(tdt)

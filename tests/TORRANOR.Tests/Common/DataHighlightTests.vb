@@ -1,10 +1,13 @@
+Imports ISH.ISH2DEngine.ISHGraphObjects
 Imports ISH.PlugInLib
+Imports ISH.XMLStructure.XMLDocument
 Imports TORRANOR.Framework.Core.DataHighlightInfo
+Imports TORRANOR.Module.Common
 Imports TORRANOR.Module.Common.DataHighlight
 
 Namespace Common
 
-    ''' <summary>M3: the managed list of data highlights, as its dialog saves and the module loads it.</summary>
+    ''' <summary>M3: the managed list of data highlights, as its dialog saves and the module loads it, and its publishing to the drawing.</summary>
     Public Class DataHighlightTests
 
         <Fact>
@@ -32,6 +35,33 @@ Namespace Common
 
             DBLayerDataHighlight.DeteleDataHightlightInfo(ds, loaded)
             Assert.Empty(DBLayerDataHighlight.SelectDataHighlightInfos(ds, space))
+        End Sub
+
+        ''' <summary>The rooms of the loaded floor that a highlighted element is assigned to get the element's name, to its given depth.</summary>
+        <Fact>
+        Public Sub PublishLabelsTheRoomsOfTheHighlightedElementsOnTheLoadedFloor()
+            Dim ds = TestData.Open()
+            Dim space = Core.CoreData.GrantedSpace(ds)
+            Dim host As New PlugInManager(Core.CoreData.User(Core.CoreData.UserId))
+            Dim collector As New Bestattung.Collector
+            host.PlugIns.Add(collector)
+            XMLDoc.CurrentXMLDoc = New XMLDoc("plan.xml")
+            Dim room As New ISHGBase(XMLDoc.CurrentXMLDoc.GraphDoc, "r") With {.RKVId = "100001-001-001-01"}
+            XMLDoc.CurrentXMLDoc.GraphDoc.AddGraphObject(room)
+            room.SelectMe()
+            Common.AddElement(ds, "ANL", "Anlage")
+            Common.AddElement(ds, "ANL-001", "Pumpe")
+            Common.AddElement(ds, "ANL-002", "Ventil")
+            Dim assignType = Common.AddAssign(ds, "ANL-001", "100001-001-001-01")
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.PIDX_ASSIGNS (XID,ID1,ID2) VALUES (@xid,'ANL-002','100001-001-002-01')", ds.GetNewParameter("@xid", assignType))
+
+            ElementHighlightDataProvider.Infos(space.Id).Add(New DataHighlightInfo With {.IsEnabled = True, .AssignType = assignType, .HighlightType = "ELEMENT",
+                .TextDepth = 0, .ElementHIDs = New List(Of String) From {"ANL-001", "ANL-002"}, .ElementTypes = New List(Of String)})
+            ElementHighlightDataProvider.PublishInfos(space, ds, False)
+
+            Dim label = Assert.Single(collector.Published)
+            Assert.Equal("100001-001-001-01", label.Key)
+            Assert.Equal("Anlage - Pumpe", label.Value("TORRANOR_" & space.Id.ToString & "_DataHighLight").Value)
         End Sub
 
     End Class

@@ -2,7 +2,7 @@ Imports TORRANOR.Framework.Core.ModuleLayers.ITDoc
 
 Namespace Common
 
-    ''' <summary>M6: a stock-taking as the inventory list creates and closes it, with the scans read in between.</summary>
+    ''' <summary>M6: a stock-taking as the inventory list creates and closes it, with the scans read in between, and its Excel export.</summary>
     Public Class InventurTests
 
         Private Shared Function AddItem(ds As ISH.XMLStructure.ISHDataSource, hid As String, inventarnummer As String) As Guid
@@ -52,6 +52,29 @@ Namespace Common
             Assert.Empty(DBLayerInventar.LoadInventur(ds, False).Rows)
             Dim closed = Assert.Single(DBLayerInventar.LoadInventur(ds, True).Rows.Cast(Of DataRow))
             Assert.Equal(DBLayerInventar.InventurClosed, CInt(closed("STATE")))
+        End Sub
+
+        ''' <summary>The Excel export of the selected stock-takings: an item's invoice data, and the room it is assigned to or the store it lies in.</summary>
+        <Fact>
+        Public Sub ExportListsTheItemsOfTheSelectedStockTakingsWithTheirPlace()
+            Dim ds = TestData.Open()
+            Dim inRoom = AddItem(ds, "4711-PC", "4711"), inStore = AddItem(ds, "4712-PC", "4712"), elsewhere = AddItem(ds, "4713-PC", "4713")
+            ds.ExcecuteNonQuery("UPDATE ISH_TORRANOR.OT_INVENTAR SET Anforderungsnummer='RE-1', Kostenstelle='100' WHERE UID=@uid", ds.GetNewParameter("@uid", inRoom))
+            ds.ExcecuteNonQuery("UPDATE ISH_TORRANOR.OT_INVENTAR SET LagerID=@lager WHERE UID=@uid", ds.GetNewParameter("@lager", Guid.NewGuid), ds.GetNewParameter("@uid", inStore))
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.PIDX_ASSIGNS (XID,ID1,ID2) VALUES ('BA1843A6-66B5-42FA-B232-005B224181C7','4711-PC','100001-001-001-01')")
+            ds.ExcecuteNonQuery("INSERT INTO rkv.QRR_RAUM (RKV_ID,TUERSNR) VALUES ('100001-001-001-01','1.01')")
+            Dim first = Guid.NewGuid, second = Guid.NewGuid, other = Guid.NewGuid
+            For Each entry In {New With {.Inventur = first, .Item = inRoom}, New With {.Inventur = second, .Item = inStore}, New With {.Inventur = other, .Item = elsewhere}}
+                ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.PIDX_INVENTORY_HEADER (INVENTORY_UID,NAME) VALUES (@inv,'Inventur')", ds.GetNewParameter("@inv", entry.Inventur))
+                ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.PIDX_INVENTORY_ELEMENTS (INVENTORY_ELEMENT_UID,INVENTORY_UID,PIDX_UID) VALUES (@id,@inv,@item)",
+                                    ds.GetNewParameter("@id", Guid.NewGuid), ds.GetNewParameter("@inv", entry.Inventur), ds.GetNewParameter("@item", entry.Item))
+            Next
+
+            ' The list's export joins the selected stock-takings' UIDs, each followed by a comma.
+            Dim rows = Global.TORRANOR.[Module].Common.DBLayer.SelectInventurExport(ds, first.ToString & "," & second.ToString & ",").Rows.Cast(Of DataRow).OrderBy(Function(r) r("Inventarnummer").ToString).ToList
+            Assert.Equal(2, rows.Count)
+            Assert.Equal({"4711", "4711-PC", "RE-1", "100", "1.01"}, {rows(0)("Inventarnummer"), rows(0)("Name"), rows(0)("Rechnungsnummer"), rows(0)("Kostenstelle"), rows(0)("Standort")})
+            Assert.Equal({"4712", "Lager"}, {rows(1)("Inventarnummer"), rows(1)("Standort")})
         End Sub
 
     End Class

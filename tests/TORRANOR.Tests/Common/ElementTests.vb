@@ -1,0 +1,83 @@
+Imports TORRANOR.Framework.Core
+
+Namespace Common
+
+    ''' <summary>M1 and M4: a successor from the tree menu, the element sheet's name and the plans an element is drawn on.</summary>
+    Public Class ElementTests
+
+        ''' <summary>A pump with its motor below a plant.</summary>
+        Private Shared Sub AddPump(ds As ISH.XMLStructure.ISHDataSource)
+            AddElement(ds, "ANL", "Anlage")
+            AddElement(ds, "ANL-001", "Pumpe")
+            AddElement(ds, "ANL-001-01", "Motor")
+        End Sub
+
+        <Fact>
+        Public Sub CreatingASuccessorDeactivatesTheOldSubtreeAndTakesItsAssigns()
+            Dim ds = TestData.Open()
+            AddPump(ds)
+            AddElement(ds, "ANL-002", "Ventil")
+            AddElement(ds, "ANL-003", "Pumpe neu")
+            AddAssign(ds, "ANL-001", "100001-001-001-01")
+
+            ' What the successor dialog's Closed handler does once the copy ANL-003 is made.
+            DataElements.DeactivateElement(ds, "ANL-001", "ANL-003", 7)
+            DataElements.CopyAssigns(ds, "ANL-001", "ANL-003")
+
+            For Each hid In {"ANL-001", "ANL-001-01"}
+                Assert.Equal(PIDXEntryState.Inactive, DataElements.SelectElement(ds, New HID(hid), "").State)
+            Next
+            Assert.Equal(PIDXEntryState.None, DataElements.SelectElement(ds, New HID("ANL-002"), "").State)
+            Dim successor = DataElements.SelectElement(ds, New HID("ANL-003"), "")
+            Assert.Equal(PIDXEntryState.None, successor.State)
+            Assert.Equal("ANL-001", successor.Predecessor.ToString)
+            Assert.Equal("100001-001-001-01", ds.GetValue("SELECT ID2 FROM ISH_TORRANOR.PIDX_ASSIGNS WHERE ID1='ANL-003'"))
+        End Sub
+
+        <Fact>
+        Public Sub ElementSheetNamesTheElementWithItsAncestors()
+            Dim ds = TestData.Open()
+            AddPump(ds)
+            Assert.Equal("Anlage | Pumpe | Motor", DataElements.SelectFullElementName(ds, "ANL-001-01", " | ", 0))
+        End Sub
+
+        Private Shared Sub AddDrawingRef(ds As ISH.XMLStructure.ISHDataSource, hid As String, rkvId As String, handle As String, dwg As String, dwf As String, Optional endDate As String = Nothing)
+            ds.ExcecuteNonQuery("INSERT INTO dbo.Q_ITEMS_DRAWING_REF (HID,RKV_ID,HANDLE,DWG_NAME,DWF_NAME,END_DATE) VALUES (@hid,@rkv,@handle,@dwg,@dwf,@end)",
+                                ds.GetNewParameter("@hid", hid), ds.GetNewParameter("@rkv", rkvId), ds.GetNewParameter("@handle", handle),
+                                ds.GetNewParameter("@dwg", dwg), ds.GetNewParameter("@dwf", dwf), ds.GetNewParameter("@end", If(endDate, CObj(DBNull.Value))))
+        End Sub
+
+        ''' <summary>The drawing references tab: open references of the element, and its plan-reference assigns, with the room they lie in.</summary>
+        <Fact>
+        Public Sub PlansOfAnElementAreItsOpenDrawingsAndPlanAssigns()
+            Dim ds = TestData.Open()
+            ds.ExcecuteNonQuery("INSERT INTO rkv.QRR_RAUM (RKV_ID,TUERSNR,NUTZUNG) VALUES ('100001-001-001-01','1.01','Büro')")
+            AddDrawingRef(ds, "ANL-001", "100001-001-001-01", "4F2", "C:\Plaene\EG.dwg", "C:\Plaene\EG.dwf")
+            AddDrawingRef(ds, "ANL-001", "", "4F3", "C:\Plaene\OG.dwg", "C:\Plaene\OG.dwf", "20240101120000")
+            AddDrawingRef(ds, "ANL-001", "", "4F4", "C:\Plaene\EG.dwg", "C:\Plaene\DWFHistorie\EG.dwf")
+            AddDrawingRef(ds, "ANL-002", "", "4F5", "C:\Plaene\EG.dwg", "C:\Plaene\EG.dwf")
+            Dim planType = AddAssign(ds, "ANL-001", "100001-001-001-01", isPlanReference:=True)
+            AddAssign(ds, "ANL-001", "100001-001-001-02")
+
+            Dim plans = DataElements.GetAssociatedPlans2HID(ds, "ANL-001").Rows.Cast(Of DataRow).ToList
+            Assert.Equal(2, plans.Count)
+            Assert.Equal({"C:\Plaene\EG.dwf", "Büro (1.01)", "Zeichnungsreferenz"}, {plans(0)("DWF_NAME"), plans(0)("ELEMENT_INFO"), plans(0)("REF_TYPE")})
+            Assert.Equal({"Raumzuweisung", planType.ToString.ToLower, "Büro (1.01)"}, {plans(1)("REF_TYPE"), plans(1)("REF_TYPEID"), plans(1)("ELEMENT_INFO")})
+        End Sub
+
+        ''' <summary>The viewer's menu offers the other plans of the selected symbol: not the drawing and handle it stands on.</summary>
+        <Fact>
+        Public Sub PlanLinksOfASymbolLeaveOutItsOwnDrawing()
+            Dim ds = TestData.Open()
+            AddDrawingRef(ds, "ANL-001", "", "4F2", "C:\Plaene\EG.dwg", "C:\Plaene\EG.dwf")
+            AddDrawingRef(ds, "ANL-001", "", "7A1", "C:\Plaene\OG.dwg", "C:\Plaene\OG.dwf")
+            AddDrawingRef(ds, "ANL-001", "", "", "", "C:\Plaene\Schema.dwf")
+            AddDrawingRef(ds, "ANL-001", "", "9B9", "C:\Plaene\UG.dwg", "C:\Plaene\UG.dwf", "20240101120000")
+
+            Dim links = DataElements.GetAssociatedPlans2HID(ds, "ANL-001", "4F2", "C:\Plaene\EG.dwg").Rows.Cast(Of DataRow).Select(Function(r) r("DWF_NAME").ToString)
+            Assert.Equal({"C:\Plaene\OG.dwf", "C:\Plaene\Schema.dwf"}, links.OrderBy(Function(n) n))
+        End Sub
+
+    End Class
+
+End Namespace
