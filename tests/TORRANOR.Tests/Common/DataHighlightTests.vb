@@ -50,13 +50,15 @@ Namespace Common
             XMLDoc.CurrentXMLDoc.GraphDoc.AddGraphObject(room)
             room.SelectMe()
             Common.AddElement(ds, "ANL", "Anlage")
-            Common.AddElement(ds, "ANL-001", "Pumpe")
-            Common.AddElement(ds, "ANL-002", "Ventil")
+            Dim pump = Guid.NewGuid, valve = Guid.NewGuid
+            Common.AddElement(ds, "ANL-001", "Pumpe", pump)
+            Common.AddElement(ds, "ANL-002", "Ventil", valve)
             Dim assignType = Common.AddAssign(ds, "ANL-001", "100001-001-001-01")
             ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.PIDX_ASSIGNS (XID,ID1,ID2) VALUES (@xid,'ANL-002','100001-001-002-01')", ds.GetNewParameter("@xid", assignType))
 
-            ElementHighlightDataProvider.Infos(space.Id).Add(New DataHighlightInfo With {.IsEnabled = True, .AssignType = assignType, .HighlightType = "ELEMENT",
-                .TextDepth = 0, .ElementHIDs = New List(Of String) From {"ANL-001", "ANL-002"}, .ElementTypes = New List(Of String)})
+            ' The elements chosen in the tree, as the highlight command lists them.
+            ElementHighlightDataProvider.Infos(space.Id).Add(New DataHighlightInfo With {.IsEnabled = True, .AssignType = assignType, .HighlightType = "ELEMENT", .TextDepth = 0,
+                .ElementHIDs = New List(Of String) From {"ANL-001", "ANL-002"}, .ElementTypes = New List(Of String) From {pump.ToString, valve.ToString}})
             ElementHighlightDataProvider.PublishInfos(space, ds, False)
 
             Dim label = Assert.Single(collector.Published)

@@ -58,10 +58,10 @@ Namespace Common
         <Fact>
         Public Sub ExportListsTheItemsOfTheSelectedStockTakingsWithTheirPlace()
             Dim ds = TestData.Open()
-            Dim inRoom = AddItem(ds, "4711-PC", "4711"), inStore = AddItem(ds, "4712-PC", "4712"), elsewhere = AddItem(ds, "4713-PC", "4713")
+            Dim inRoom = AddItem(ds, "INV-4711", "4711"), inStore = AddItem(ds, "INV-4712", "4712"), elsewhere = AddItem(ds, "INV-4713", "4713")
             ds.ExcecuteNonQuery("UPDATE ISH_TORRANOR.OT_INVENTAR SET Anforderungsnummer='RE-1', Kostenstelle='100' WHERE UID=@uid", ds.GetNewParameter("@uid", inRoom))
             ds.ExcecuteNonQuery("UPDATE ISH_TORRANOR.OT_INVENTAR SET LagerID=@lager WHERE UID=@uid", ds.GetNewParameter("@lager", Guid.NewGuid), ds.GetNewParameter("@uid", inStore))
-            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.PIDX_ASSIGNS (XID,ID1,ID2) VALUES ('BA1843A6-66B5-42FA-B232-005B224181C7','4711-PC','100001-001-001-01')")
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.PIDX_ASSIGNS (XID,ID1,ID2) VALUES ('BA1843A6-66B5-42FA-B232-005B224181C7','INV-4711','100001-001-001-01')")
             ds.ExcecuteNonQuery("INSERT INTO rkv.QRR_RAUM (RKV_ID,TUERSNR) VALUES ('100001-001-001-01','1.01')")
             Dim first = Guid.NewGuid, second = Guid.NewGuid, other = Guid.NewGuid
             For Each entry In {New With {.Inventur = first, .Item = inRoom}, New With {.Inventur = second, .Item = inStore}, New With {.Inventur = other, .Item = elsewhere}}
@@ -73,7 +73,7 @@ Namespace Common
             ' The list's export joins the selected stock-takings' UIDs, each followed by a comma.
             Dim rows = Global.TORRANOR.[Module].Common.DBLayer.SelectInventurExport(ds, first.ToString & "," & second.ToString & ",").Rows.Cast(Of DataRow).OrderBy(Function(r) r("Inventarnummer").ToString).ToList
             Assert.Equal(2, rows.Count)
-            Assert.Equal({"4711", "4711-PC", "RE-1", "100", "1.01"}, {rows(0)("Inventarnummer"), rows(0)("Name"), rows(0)("Rechnungsnummer"), rows(0)("Kostenstelle"), rows(0)("Standort")})
+            Assert.Equal({"4711", "INV-4711", "RE-1", "100", "1.01"}, {rows(0)("Inventarnummer"), rows(0)("Name"), rows(0)("Rechnungsnummer"), rows(0)("Kostenstelle"), rows(0)("Standort")})
             Assert.Equal({"4712", "Lager"}, {rows(1)("Inventarnummer"), rows(1)("Standort")})
         End Sub
 
