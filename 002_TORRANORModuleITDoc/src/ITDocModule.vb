@@ -365,6 +365,8 @@ Public Class ITDocModule
     Private Sub AddLookupField(ByVal e As RegionAddedEventArgs)
         If Not m_Edit_LookupFields.ContainsKey(e.RegionId) Then
             m_Edit_LookupFields.Add(e.RegionId, m_Container.Resolve(Of ucLookupField))
+            ' The region's id ("ITDoc_Edit_LookupField__kom_hersteller") names the field: its column and its lookup list.
+            If e.RegionId <> String.Empty Then m_Edit_LookupFields(e.RegionId).ValueBinding = New System.Windows.Data.Binding(e.RegionId)
         End If
 
         Dim Parent As DependencyObject = LogicalTreeHelper.GetParent(m_Edit_LookupFields(e.RegionId))
@@ -633,15 +635,15 @@ Public Class ITDocModule
         Try
             If e.ReportType = ISH.BLL.DRARALIO.UpdateReportDataSetEventArgs.ReportTypes.Word Then
 
-                ' Both JALVOTIA flags are False for Word, and only the "Aufträge" table is passed to
+                ' Both JALVOTIA flags are False for Word, and only the "Komponenten" table is passed to
                 ' the template. Without that table no document is created.
                 Using ds = TORRANOR.Framework.Core.ModuleLayers.ITDoc.DBLayerITDoc.GetItDocUniverse(m_ds, False, False)
-                    If ds IsNot Nothing AndAlso ds.Tables.Count > 0 AndAlso ds.Tables.Contains("Aufträge") Then
+                    If ds IsNot Nothing AndAlso ds.Tables.Count > 0 AndAlso ds.Tables.Contains(DBLayerITDoc.ItDocUniTableNames.Komponenten) Then
                         ' The file goes into My Documents, named with the report name and a
                         ' timestamp such as Name_yyyyMMddhhmmss.docx.
                         Dim strOutput As String = IO.Path.Combine(System.Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), e.ReportName & "_" & DateAndTime.Now.ToString("yyyyMMddhhmmss") & ".docx")
 
-                        ISH.BLL.Report.Word.NewWordFromTemplate(m_ds, e.ReportPath, strOutput, ds.Tables("Aufträge"))
+                        ISH.BLL.Report.Word.NewWordFromTemplate(m_ds, e.ReportPath, strOutput, ds.Tables(DBLayerITDoc.ItDocUniTableNames.Komponenten))
                         If IO.File.Exists(strOutput) Then
                             If MsgBox("Möchten Sie den Bericht öffnen?", MsgBoxStyle.Question + MsgBoxStyle.YesNo, "Bericht...") = MsgBoxResult.Yes Then
                                 Process.Start(strOutput)
@@ -1223,31 +1225,19 @@ Public Class ITDocModule
                 Dim ApHID As String
                 Dim zielApHID As String
 
-                ' Die Komponente verschieben
-                Dim VorherigerLagerHID As String = DBLayerITDoc.IsComponentInLagerByHID(m_ds, m_Komponente.OriginalHID)
-
-                ' Komponente aus dem vorherigen Lager entfernen, wenn es nicht das virtuelle Lager ist
-                If VorherigerLagerHID <> String.Empty AndAlso Not DBLayerITDoc.IsLagerVirtual(m_ds, VorherigerLagerHID) Then
-                    DBLayerITDoc.UnStoreByHID(m_ds, m_Komponente.OriginalHID, m_AppSpace)
-                End If
-
-                ' Komponente in Lager verschieben
+                ' Die Komponente verschieben, ins Lager des Zielraums, wenn er eines ist und es gewollt ist
+                Dim tblLager As DataRow = Nothing
                 If DBLayerITDoc.IsLager(m_ds, TargetRoomeRkvId) Then
                     Dim defaultLager = DataSettings.SelectSetting(m_ds, "ITDOC", "ITDOC_SET_LAGER_AUTOMATIC", m_AppSpace.Id)
                     If defaultLager?.ToLower = "true" OrElse MsgBox("Der Zielraum ist ein Lager." & vbNewLine & _
                                                                     "Möchten Sie das Gerät dem Lager zuweisen?", MsgBoxStyle.Question + MsgBoxStyle.YesNo, "Lager zuweisen...") = MsgBoxResult.Yes Then
 
-                        Dim tblLager = DBLayerITDoc.SelectLagerByRKVID(m_ds, TargetRoomeRkvId)
-                        DBLayerITDoc.StoreNewComponent(m_ds, m_Komponente.OriginalHID.ToString, tblLager.Item("NAME").ToString, tblLager.Item("ID"), DRARALIOSecurityProvider.CurrentUser.ID, m_AppSpace)
+                        tblLager = DBLayerITDoc.SelectLagerByRKVID(m_ds, TargetRoomeRkvId)
 
                     End If
                 End If
 
-                ' Raum zuweisen
-                DataElements.DeleteAssignByHID(m_ds, FixedGUIDs.QuadrigaStandortAssignType, m_Komponente.OriginalHID, m_AppSpace)
-                DataElements.InsertAssign(m_AppSpace.SecurityProvider.UID, m_ds, FixedGUIDs.QuadrigaStandortAssignType, m_Komponente.OriginalHID, If(m_SelectedElement.RkvId <> String.Empty, m_SelectedElement.RkvId, m_SelectedElement.HID.ToString.Replace("_", "-")), Nothing, Nothing)
-
-                DBLayerITDoc.QuadrigaElementSetKonfiguration(m_ds, m_Komponente.OriginalHID, TargetSystemNr)
+                DBLayerITDoc.PasteComponent(m_ds, m_AppSpace, m_Komponente.OriginalHID, If(m_SelectedElement.RkvId <> String.Empty, m_SelectedElement.RkvId, m_SelectedElement.HID.ToString.Replace("_", "-")), TargetSystemNr, tblLager, DRARALIOSecurityProvider.CurrentUser.ID)
 
                 SystemeHID = GetRoomHID(m_Komponente)
 
