@@ -105,7 +105,7 @@ CREATE TABLE ISH_TORRANOR.OT_HW_VERRECHNUNG (
 -- The billing list: one row per live invoice (one tenant and one sign type of a year), with its signs
 -- counted and their billed costs summed.
 CREATE VIEW ISH_TORRANOR.OT_HW_VERRECHNUNGSLISTE AS
-SELECT rec.JAHR AS Jahr, bes.BNName AS Bestandnehmer, bes.BNStraße || ' ' || bes.BNOrt AS Adresse, bes.BNStraße AS Strasse, bes.BNOrt AS Ort,
+SELECT rec.JAHR AS Jahr, bes.BNName AS Bestandnehmer, CAST(bes.BNStraße || ' ' || bes.BNOrt AS NVARCHAR(500)) AS Adresse, bes.BNStraße AS Strasse, bes.BNOrt AS Ort,
     sct.NAME AS Schildtyp, COUNT(ver.SCHILDUID) AS AnzahlSchilder, stk.KOSTEN AS Tarif, SUM(ver.KOSTEN) AS Summe,
     rec.RECHNUNGSNR AS Rechnungsnummer, rec.ID AS RechnungsID, rec.CREATED AS Erstellt, MAX(ver.VERBUCHT) AS VERBUCHT, rec.BESTANDNEHMER AS BestandnehmerID
 FROM ISH_TORRANOR.OT_HW_RECHNUNGEN AS rec

@@ -60,6 +60,12 @@ Namespace ISH.XMLStructure
             Next
             If m_TypesOf IsNot m_Translated Then
                 DeclaredTypes = TSqlDialect.ColumnTypes(m_Translated, AddressOf ParameterType, AddressOf QueryColumnType)
+                ' A view's expression columns have no declared type in SQLite: the view's own text gives it, as SQL Server's view has one.
+                For Each view In ViewsRead(m_Translated)
+                    For Each column In TSqlDialect.ColumnTypes(view, AddressOf ParameterType, AddressOf QueryColumnType).Where(Function(c) Not DeclaredTypes.ContainsKey(c.Key))
+                        DeclaredTypes.Add(column.Key, column.Value)
+                    Next
+                Next
                 m_TypesOf = m_Translated
             End If
             Return MyBase.ExecuteReader(behavior)
@@ -82,6 +88,20 @@ Namespace ISH.XMLStructure
                 Case TypeCode.String : Return "nvarchar"
                 Case Else : Return Nothing
             End Select
+        End Function
+
+        ''' <summary>The text of each view of the attached databases that the statement names.</summary>
+        Private Function ViewsRead(sql As String) As List(Of String)
+            Dim views As New List(Of String)
+            If Not Text.RegularExpressions.Regex.IsMatch(sql, "\bSELECT\b", Text.RegularExpressions.RegexOptions.IgnoreCase) Then Return views
+            For Each schema In {"main"}.Concat(ISHDataSource.Schemas)
+                Using cmd As New SqliteCommand("SELECT name, sql FROM [" & schema & "].sqlite_master WHERE type = 'view'", Connection, Transaction), reader = cmd.ExecuteReader()
+                    Do While reader.Read()
+                        If Text.RegularExpressions.Regex.IsMatch(sql, "(?<![\w@])\[?" & Text.RegularExpressions.Regex.Escape(reader.GetString(0)) & "\b", Text.RegularExpressions.RegexOptions.IgnoreCase) Then views.Add(reader.GetString(1))
+                    Loop
+                End Using
+            Next
+            Return views
         End Function
 
         ''' <summary>The declared type of the one column that a query of this command's tables gives, Nothing where SQLite has none.</summary>

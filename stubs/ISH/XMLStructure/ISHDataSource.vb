@@ -140,9 +140,35 @@ Namespace ISH.XMLStructure
                 Using cmd = CreateCommand(sql, 30, params)
                     cmd.ExecuteNonQuery()
                 End Using
+                If Text.RegularExpressions.Regex.IsMatch(sql, "\bCREATE\s+TABLE\b", Text.RegularExpressions.RegexOptions.IgnoreCase) Then StoreBitsAsSqlServer()
             End SyncLock
             Return True
         End Function
+
+        ''' <summary>
+        ''' SQL Server stores any value but 0 as 1 in a BIT column (CInt(True) = -1 too); SQLite keeps what it gets.
+        ''' Each BIT column of the tables gets triggers that store such a value as 1.
+        ''' </summary>
+        Private Sub StoreBitsAsSqlServer()
+            Dim bits As New List(Of String())
+            Using cmd As New SqliteCommand("", DirectCast(Connection, SqliteConnection), m_Transaction)
+                For Each schema In {"main"}.Concat(Schemas)
+                    cmd.CommandText = "SELECT m.name, c.name FROM [" & schema & "].sqlite_master AS m, pragma_table_info(m.name, '" & schema & "') AS c WHERE m.type = 'table' AND upper(c.type) = 'BIT'"
+                    Using reader = cmd.ExecuteReader()
+                        Do While reader.Read()
+                            bits.Add({schema, reader.GetString(0), reader.GetString(1)})
+                        Loop
+                    End Using
+                Next
+                For Each bit In bits
+                    For Each change In {"INSERT", "UPDATE OF [" & bit(2) & "]"}
+                        cmd.CommandText = "CREATE TRIGGER IF NOT EXISTS [" & bit(0) & "].[" & bit(1) & "_" & bit(2) & "_" & change.Split(" "c)(0) & "_BIT] AFTER " & change & " ON [" & bit(1) & "]" &
+                                          " WHEN NEW.[" & bit(2) & "] <> 0 AND NEW.[" & bit(2) & "] <> 1 BEGIN UPDATE [" & bit(1) & "] SET [" & bit(2) & "] = 1 WHERE rowid = NEW.rowid; END"
+                        cmd.ExecuteNonQuery()
+                    Next
+                Next
+            End Using
+        End Sub
 
         Public Sub ExcecuteProcedure(name As String, ParamArray params As DbParameter())
             DatabaseObjects.RunProcedure(Me, name, params)
@@ -214,7 +240,7 @@ Namespace ISH.XMLStructure
         ''' </summary>
         Friend Shared Function DeclaredType(reader As SqliteDataReader, ordinal As Integer, declaredTypes As Dictionary(Of String, String)) As String
             Dim declared = reader.GetDataTypeName(ordinal), fromText As String = Nothing
-            If declaredTypes IsNot Nothing AndAlso {"INTEGER", "REAL", "TEXT", "BLOB"}.Contains(declared.ToUpperInvariant) AndAlso declaredTypes.TryGetValue(reader.GetName(ordinal), fromText) Then Return fromText
+            If declaredTypes IsNot Nothing AndAlso {"", "INTEGER", "REAL", "TEXT", "BLOB"}.Contains(declared.ToUpperInvariant) AndAlso declaredTypes.TryGetValue(reader.GetName(ordinal), fromText) Then Return fromText
             Return declared
         End Function
 
