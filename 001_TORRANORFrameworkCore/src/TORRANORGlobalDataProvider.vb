@@ -21,7 +21,7 @@ Public Class TORRANORGlobalDataProvider
     ''' receivers.
     ''' </summary>
     Private Const TORRANORAddress As String = "TORRANOR"
-    Private Const DataCollectorAddress As String = "GarlaRen.LROOEDataCollector"
+    Private Const DataCollectorAddress As String = "GarlaRen.DRARALIODataCollector"
     Private Const PropertyColorAddress As String = "Eigenschaftenfärbung"
     Private Const AnnotateAddress As String = "Beschriften"
 

@@ -152,7 +152,7 @@ Public Class RBMain
                             End If
                         End If
                         System.Threading.Thread.Sleep(100)
-                        Dim elm As PIDXEntry = DataElements.SelectElement(m_ds, New HID(elementHid))
+                        Dim elm As PIDXEntry = DataElements.SelectElement(m_ds, New HID(PublicationHid), elementHid)
                         If elm IsNot Nothing Then
                             Dim param As New SingleEntryCommandParameter(elm.HID.ToString(), elm.GUID, elm)
                             If m_SelectInTreeCommand Is Nothing Then

@@ -65,10 +65,19 @@ Namespace ISH.PlugInLib
             Return Nothing
         End Function
 
-        ''' <summary>Opens a drawing as the current document and tells the plug-ins.</summary>
+        ''' <summary>Opens a drawing as the current document and tells the plug-ins; its selection changes reach them too.</summary>
         Public Sub OpenDrawing(path As String)
             XMLDoc.CurrentXMLDoc = New XMLDoc(path)
+            AddHandler XMLDoc.CurrentXMLDoc.GraphDoc.SelectionChanged, AddressOf OnSelectionChanged
             ReloadDrawing()
+        End Sub
+
+        ''' <summary>Hands the drawing's new selection to every loaded plug-in, as the host's viewer does.</summary>
+        Private Sub OnSelectionChanged(sender As Object, e As EventArgs)
+            Dim graphDoc = CType(sender, ISH2DEngine.ISHDocuments.ISHGDocument)
+            For Each p In PlugIns.ToList
+                p.SelectedGraphElementsChanged(graphDoc.SelectedObjects)
+            Next
         End Sub
 
         Public Sub OpenDrawingWaitForNew(path As String)

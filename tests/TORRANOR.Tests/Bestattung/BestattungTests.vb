@@ -163,10 +163,11 @@ Namespace Bestattung
 
     End Class
 
-    ''' <summary>A plug-in that keeps what is published to the host's data collector, by key.</summary>
+    ''' <summary>A plug-in that keeps what is published to the host's data collector, by key, and the host's last selection.</summary>
     Public Class Collector
         Implements IPlugIn
         Public ReadOnly Published As New Dictionary(Of String, Dictionary(Of String, PropertyValue))
+        Public Selected As ISH.ISHCollections.ISHHashArrayList
         Public Event PlugInClosed As PlugInClosedHandler Implements IPlugIn.PlugInClosed
         Public Event PlugInError As PlugInErrorHandler Implements IPlugIn.PlugInError
         Public Property PlugInManager As PlugInManager Implements IPlugIn.PlugInManager
@@ -188,6 +189,7 @@ Namespace Bestattung
         Public Sub InitializeContainerForm() Implements IPlugIn.InitializeContainerForm
         End Sub
         Public Sub SelectedGraphElementsChanged(elements As ISH.ISHCollections.ISHHashArrayList) Implements IPlugIn.SelectedGraphElementsChanged
+            Selected = elements
         End Sub
         Public Sub IfcModelLoaded() Implements IPlugIn.IfcModelLoaded
         End Sub
