@@ -12,6 +12,8 @@ CREATE TABLE ISH_TORRANOR.OT_MT_INTERVALLTYPES (
     ID INTEGER PRIMARY KEY,
     IntervallName NVARCHAR(255),
     Config NVARCHAR(255),
+    DATEPART NVARCHAR(10),
+    TIMESPAN INTEGER,
     SORT INTEGER
 );
 
@@ -31,6 +33,7 @@ CREATE TABLE ISH_TORRANOR.OT_MT_DEFINITIONS (
     COMMENT NVARCHAR(1000),
     NUMBER NVARCHAR(50),
     CATEGORY NVARCHAR(255),
+    CATALOG_ID INTEGER,
     GRUNDLAGE_ID INTEGER,
     INTERVALL INTEGER,
     INTERVALL_TYPE_ID INTEGER,
@@ -41,6 +44,8 @@ CREATE TABLE ISH_TORRANOR.OT_MT_DEFINITIONS (
     CHOICE_TYPE_DESC NVARCHAR(255),
     USERDEFINED_ACTION UNIQUEIDENTIFIER,
     CONTINUE_ON_EXCEEDED BIT,
+    ALLOC_TIME FLOAT,
+    ALLOC_TIME_UNIT NVARCHAR(10),
     OLD_DEF_ID INTEGER,
     OLD_ASG_ID INTEGER,
     CRUID INTEGER,
@@ -185,6 +190,7 @@ CREATE TABLE ISH_TORRANOR.OT_MGD (
 CREATE TABLE ISH_TORRANOR.OT_MGD_PRUEFKOPF (
     GUID UNIQUEIDENTIFIER PRIMARY KEY,
     FKENN_ID NVARCHAR(50),
+    FKENN_71 NVARCHAR(10),
     FKENN_138 NVARCHAR(10),
     FKENN_139 NVARCHAR(10),
     FKENN_147 NVARCHAR(10),
@@ -392,6 +398,106 @@ CREATE TABLE ISH_TORRANOR.OT_RKVI_ASSIGN_VALUES (
     WERT_INT INTEGER
 );
 
+-- Each assign of a definition with the definition's columns: to a type (TYPE_UID) or to one element (PIDX_UID).
+CREATE VIEW ISH_TORRANOR.MT_DEF_ASSIGN_LIST AS
+SELECT asg.ASSIGN_UID, asg.TYPE_UID, asg.PIDX_UID, def.*
+FROM ISH_TORRANOR.OT_MT_ASSIGN AS asg
+INNER JOIN ISH_TORRANOR.MT_DEF_LIST AS def ON asg.DEF_UID = def.DEF_UID;
+
+-- Every element with each maintenance that applies to it: assigned to the element itself (ASSIGN_TYPE 'HID')
+-- or to its type (ASSIGN_TYPE 'TYPE'), with the definition's columns, the element's extended assign values
+-- (Zeit, Endzeit, Firma, responsibles ...) and DEF_INACTIVE 1 where the maintenance is deactivated for the element.
+-- The order of an instance (ATV_*) lies in the host's tables, which a view of this schema can't reach: NULL here.
+CREATE VIEW ISH_TORRANOR.MT_LIST_ROOT_DETAIL AS
+SELECT p.UID AS PIDX_UID, p.HID AS PIDX_HID, p.NAME AS PIDX_NAME, p.TYPE_UID AS PIDX_TYPE_UID, p.TYPE_UID AS PIDX_TYPEID,
+    CASE WHEN asg.PIDX_UID IS NULL THEN 'TYPE' ELSE 'HID' END AS ASSIGN_TYPE,
+    CASE WHEN deact.ASSIGN_UID IS NULL THEN 0 ELSE 1 END AS DEF_INACTIVE,
+    ext.DEF_ZEIT, ext.DEF_ENDZEIT, ext.FirmenID, ext.FirmenID AS FIRMA_NAME, ext.firmaAnsprId, ext.firmaPostId,
+    ext.ExterneWartungsId, ext.Verantwortungstraeger, ext.Aufgabentraeger, ext.Funktionstraeger, ext.Durchfuehrender,
+    NULL AS ATV_AUFTRAGSNUMMER, NULL AS ATV_STATUSTEXT, NULL AS ATV_STATUSBEM,
+    asg.ASSIGN_UID, asg.TYPE_UID, def.*
+FROM ISH_TORRANOR.OT_MT_ASSIGN AS asg
+INNER JOIN ISH_TORRANOR.MT_DEF_LIST AS def ON asg.DEF_UID = def.DEF_UID
+INNER JOIN ISH_TORRANOR.PIDX AS p ON asg.PIDX_UID = p.UID OR (asg.PIDX_UID IS NULL AND asg.TYPE_UID = p.TYPE_UID)
+LEFT JOIN ISH_TORRANOR.OT_MT_ASSIGN_DEACT AS deact ON deact.ASSIGN_UID = asg.ASSIGN_UID AND deact.PIDX_UID = p.UID
+LEFT JOIN (SELECT ASSIGN_UID, PIDX_UID,
+               MAX(CASE WHEN [KEY] = 'Zeit' THEN VALUE END) AS DEF_ZEIT,
+               MAX(CASE WHEN [KEY] = 'Endzeit' THEN VALUE END) AS DEF_ENDZEIT,
+               MAX(CASE WHEN [KEY] = 'Firma' THEN VALUE END) AS FirmenID,
+               MAX(CASE WHEN [KEY] = 'FirmaAnsprId' THEN VALUE END) AS firmaAnsprId,
+               MAX(CASE WHEN [KEY] = 'FirmaPostId' THEN VALUE END) AS firmaPostId,
+               MAX(CASE WHEN [KEY] = 'ExterneWartungsID' THEN VALUE END) AS ExterneWartungsId,
+               MAX(CASE WHEN [KEY] = 'ProzessVerantwortung' THEN VALUE END) AS Verantwortungstraeger,
+               MAX(CASE WHEN [KEY] = 'OperativeDurchfuehrung' THEN VALUE END) AS Aufgabentraeger,
+               MAX(CASE WHEN [KEY] = 'Funktionstraeger' THEN VALUE END) AS Funktionstraeger,
+               MAX(CASE WHEN [KEY] = 'Durchfuehrender' THEN VALUE END) AS Durchfuehrender
+           FROM ISH_TORRANOR.OT_MT_ASSIGN_ELEMENTDATA GROUP BY ASSIGN_UID, PIDX_UID) AS ext
+    ON ext.ASSIGN_UID = asg.ASSIGN_UID AND ext.PIDX_UID = p.UID;
+
+-- The maintenances of the elements with every instance of each (INS_* NULL where none was started yet);
+-- INS_DATEPLASTROCESSED is the last date a closed instance was processed.
+CREATE VIEW ISH_TORRANOR.MT_INSLIST_ALLSTATES AS
+SELECT r.*,
+    i.ID AS INS_ID, i.HID AS INS_HID, i.State AS INS_STATE,
+    i.DateStart AS INS_DATESTART, IFNULL(i.DateLast, CASE WHEN i.ID IS NOT NULL THEN '' END) AS INS_DATELAST,
+    i.DateMaintenance AS INS_DATEMT, i.DateRemind AS INS_DATEREMIND, i.DateProcessed AS INS_DATEPROCESSED,
+    (SELECT MAX(h.DateProcessed) FROM ISH_TORRANOR.OT_MT_INSTANCES AS h
+     WHERE h.ASSIGN_UID = r.ASSIGN_UID AND h.HID = r.PIDX_HID AND h.State = 90) AS INS_DATEPLASTROCESSED,
+    i.RemindPNR AS INS_REMINDPNR, i.RemindMail AS INS_REMINDMAIL, i.Comment AS INS_COMMENT, i.TreeScope AS INS_TREESCOPE,
+    i.CRType AS INS_CRTYPE, i.CRTypeId AS INS_CRTYPEID,
+    i.CRUID AS INS_CRUID, i.CRDAT AS INS_CRDAT, i.CHUID AS INS_CHUID, i.CHDAT AS INS_CHDAT
+FROM ISH_TORRANOR.MT_LIST_ROOT_DETAIL AS r
+LEFT JOIN ISH_TORRANOR.OT_MT_INSTANCES AS i ON i.ASSIGN_UID = r.ASSIGN_UID AND i.HID = r.PIDX_HID;
+
+-- The maintenances of the elements with their open instance (State 10), or none.
+CREATE VIEW ISH_TORRANOR.MT_INSLIST AS
+SELECT r.*,
+    i.ID AS INS_ID, i.HID AS INS_HID, i.State AS INS_STATE,
+    i.DateStart AS INS_DATESTART, IFNULL(i.DateLast, CASE WHEN i.ID IS NOT NULL THEN '' END) AS INS_DATELAST,
+    i.DateMaintenance AS INS_DATEMT, i.DateRemind AS INS_DATEREMIND, i.DateProcessed AS INS_DATEPROCESSED,
+    (SELECT MAX(h.DateProcessed) FROM ISH_TORRANOR.OT_MT_INSTANCES AS h
+     WHERE h.ASSIGN_UID = r.ASSIGN_UID AND h.HID = r.PIDX_HID AND h.State = 90) AS INS_DATEPLASTROCESSED,
+    i.RemindPNR AS INS_REMINDPNR, i.RemindMail AS INS_REMINDMAIL, i.Comment AS INS_COMMENT, i.TreeScope AS INS_TREESCOPE,
+    i.CRType AS INS_CRTYPE, i.CRTypeId AS INS_CRTYPEID,
+    i.CRUID AS INS_CRUID, i.CRDAT AS INS_CRDAT, i.CHUID AS INS_CHUID, i.CHDAT AS INS_CHDAT
+FROM ISH_TORRANOR.MT_LIST_ROOT_DETAIL AS r
+LEFT JOIN ISH_TORRANOR.OT_MT_INSTANCES AS i ON i.ASSIGN_UID = r.ASSIGN_UID AND i.HID = r.PIDX_HID AND i.State = 10;
+
+-- The history of an element's maintenances: each of their instances.
+CREATE VIEW ISH_TORRANOR.MT_INSLIST_HISTORY AS
+SELECT * FROM ISH_TORRANOR.MT_INSLIST_ALLSTATES;
+
+-- Each element with its parent's HID and its HID through the third part (HID_L2, NULL above that level).
+CREATE VIEW ISH_TORRANOR.PIDX_PARTS AS
+SELECT UID, HID,
+    NULLIF(substr(HID, 1, length(rtrim(HID, replace(HID, '-', ''))) - 1), '') AS HID_PARENT,
+    CASE WHEN n3 > 0 THEN substr(HID, 1, n1 + n2 + n3 - 1) END AS HID_L2
+FROM (SELECT UID, HID, n1, n2, instr(substr(HID || '-', n1 + n2 + 1), '-') AS n3
+      FROM (SELECT UID, HID, n1, instr(substr(HID || '-', n1 + 1), '-') AS n2
+            FROM (SELECT UID, HID, instr(HID || '-', '-') AS n1 FROM ISH_TORRANOR.PIDX) AS a) AS b) AS c;
+
+-- The part areas (RKVI items) of each area version below it, with their area, their usage node
+-- (<HID>-MM_FLNUTZ, usage ID in SERIALNR2), the version's norm (SERIALNR2) and the values of their
+-- ATTRIBUTES ("\nNAME:value\n...").
+CREATE VIEW ISH_TORRANOR.QRR_TEILFLAECHEN_ITEMS AS
+SELECT p.UID, p.HID, p.RKV_ID, v.UID AS VERSION_UID, v.HID AS VERSION_HID, r.AREA AS FLAECHE,
+    n.UID AS FL_NUTZ_UID, n.SERIALNR2 AS FL_NUTZ_ID, v.SERIALNR2 AS FL_NUTZ_NORMID,
+    CASE WHEN instr(r.ATTRIBUTES, '\nNUMMER:') > 0 THEN substr(r.ATTRIBUTES, instr(r.ATTRIBUTES, '\nNUMMER:') + 9,
+        instr(substr(r.ATTRIBUTES, instr(r.ATTRIBUTES, '\nNUMMER:') + 9), '\n') - 1) END AS TUERSNR,
+    CASE WHEN instr(r.ATTRIBUTES, '\nNUTZUNG:') > 0 THEN substr(r.ATTRIBUTES, instr(r.ATTRIBUTES, '\nNUTZUNG:') + 10,
+        instr(substr(r.ATTRIBUTES, instr(r.ATTRIBUTES, '\nNUTZUNG:') + 10), '\n') - 1) END AS NUTZUNG,
+    CASE WHEN instr(r.ATTRIBUTES, '\nBODENBELAG:') > 0 THEN substr(r.ATTRIBUTES, instr(r.ATTRIBUTES, '\nBODENBELAG:') + 13,
+        instr(substr(r.ATTRIBUTES, instr(r.ATTRIBUTES, '\nBODENBELAG:') + 13), '\n') - 1) END AS BODENBELAG,
+    CASE WHEN instr(r.ATTRIBUTES, '\nBESCHRIFTUNG:') > 0 THEN substr(r.ATTRIBUTES, instr(r.ATTRIBUTES, '\nBESCHRIFTUNG:') + 15,
+        instr(substr(r.ATTRIBUTES, instr(r.ATTRIBUTES, '\nBESCHRIFTUNG:') + 15), '\n') - 1) END AS BESCHRIFTUNG,
+    CASE WHEN instr(r.ATTRIBUTES, '\nOBERFLAECHENBELAG:') > 0 THEN substr(r.ATTRIBUTES, instr(r.ATTRIBUTES, '\nOBERFLAECHENBELAG:') + 20,
+        instr(substr(r.ATTRIBUTES, instr(r.ATTRIBUTES, '\nOBERFLAECHENBELAG:') + 20), '\n') - 1) END AS OBERFLAECHENBELAG
+FROM ISH_TORRANOR.PIDX AS p
+INNER JOIN ISH_TORRANOR.PIDX AS v ON lower(v.TYPE_UID) = '53bad4d7-6bb9-422f-9224-eb451f4ba954' AND p.HID LIKE v.HID || '-%'
+LEFT JOIN ISH_TORRANOR.OT_RKVI AS r ON r.UID = p.UID
+LEFT JOIN ISH_TORRANOR.PIDX AS n ON n.HID = p.HID || '-MM_FLNUTZ'
+WHERE lower(p.TYPE_UID) = '2e237ee8-2aa0-4a08-8fcf-6f68aca2fd7a' AND p.STATE = 10;
+
 -- The definitions with the names of their type, basis and interval, and how often they are assigned
 -- (NULL when never).
 CREATE VIEW ISH_TORRANOR.MT_DEF_LIST AS
@@ -399,6 +505,7 @@ SELECT def.*,
     t.TypeName AS MTTYPE_TYPENAME, def.DEF_TYPE_ID AS MTTYPE_ID,
     g.NAME AS MTGRUNDLAGE_NAME, def.GRUNDLAGE_ID AS MTGRUNDLAGE_ID,
     it.IntervallName AS ITYPE_INTERVALLNAME, def.INTERVALL_TYPE_ID AS ITYPE_ID, it.Config AS ITYPE_CONFIG,
+    it.DATEPART AS ITYPE_DATEPART, it.TIMESPAN AS ITYPE_TIMESPAN,
     (SELECT NULLIF(COUNT(*), 0) FROM ISH_TORRANOR.OT_MT_ASSIGN AS a WHERE a.DEF_UID = def.DEF_UID) AS ASSIGN_COUNT
 FROM ISH_TORRANOR.OT_MT_DEFINITIONS AS def
 LEFT JOIN ISH_TORRANOR.OT_MT_TYPES AS t ON def.DEF_TYPE_ID = t.ID
