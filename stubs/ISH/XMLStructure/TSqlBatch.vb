@@ -16,7 +16,7 @@ Namespace ISH.XMLStructure
 
         ''' <summary>Whether the SQL is a batch (it declares a variable, begins with an if block or uses a #table) or asks the catalogue.</summary>
         Private Shared Function IsBatch(sql As String) As Boolean
-            Return Regex.IsMatch(sql, "^\s*if\b|\bdeclare\s+@|\b(into|from|join|table)\s+#\w|\bsys\.(objects|procedures)\b", RegexOptions.IgnoreCase)
+            Return Regex.IsMatch(sql, "^\s*if\b|\bdeclare\s+@|\b(into|from|join|table)\s+#\w|\bsys\.(objects|procedures)\b", RegexOptions.IgnoreCase) OrElse TSqlBatch.HoldsSeveralStatements(sql)
         End Function
 
         ''' <summary>
@@ -90,6 +90,17 @@ Namespace ISH.XMLStructure
                     Next
                 End Try
                 Return If(m_Result, New DataTable)
+            End Function
+
+            ''' <summary>
+            ''' True for several INSERT / UPDATE / DELETE / SELECT statements parted by white space alone, as T-SQL runs them
+            ''' (SQLite wants a ';' between them).
+            ''' </summary>
+            Public Shared Function HoldsSeveralStatements(sql As String) As Boolean
+                Dim tokenList = Tokens.Matches(sql).Cast(Of Match).Select(Function(m) If(m.Value.StartsWith("--") OrElse m.Value.StartsWith("/*"), " ", m.Value)).ToList
+                If tokenList.Contains(";") Then Return False
+                Dim statements = Split(tokenList)
+                Return statements.Count > 1 AndAlso statements.All(Function(st) {"INSERT", "UPDATE", "DELETE", "SELECT"}.Contains(FirstWord(st)))
             End Function
 
             Private Shared Function IsCode(token As String) As Boolean
