@@ -33,6 +33,7 @@ Public Class ObjectTreeViewModel
     Private ReadOnly m_SearchCommand As DelegateCommand(Of Object)
     Private ReadOnly m_SelectInTreeCommand As DelegateCommand(Of Object)
     Private m_ShowDeletedElements As Boolean
+    Private m_ContextMenu As ContextMenu
 
     Public Event SelectedNodeChanged As EventHandler(Of SelectedNodeChangedEventArgs)
 
@@ -236,13 +237,15 @@ Public Class ObjectTreeViewModel
     End Property
 
     ''' <summary>
-    ''' Every change of the multi-selection is published as ObjectTreeSelectionChangedEvent.
+    ''' Every change of the multi-selection is published as ObjectTreeSelectionChangedEvent; the
+    ''' same nodes in another list are no change.
     ''' </summary>
     Public Overridable Property SelectedNodes As IList
         Get
             Return m_SelectedNodes
         End Get
         Set(value As IList)
+            If value IsNot Nothing AndAlso m_SelectedNodes IsNot Nothing AndAlso value IsNot m_SelectedNodes AndAlso value.Cast(Of Object)().SequenceEqual(m_SelectedNodes.Cast(Of Object)()) Then Return
             m_SelectedNodes = value
             OnPropertyChanged("SelectedNodes")
             Dim entries As New List(Of PIDXEntry)
@@ -253,6 +256,18 @@ Public Class ObjectTreeViewModel
             End If
             m_Eventaggregator.GetEvent(Of ObjectTreeSelectionChangedEvent)().Publish(New MultiEntryCommandParameter(entries.ToArray()))
             RaiseCanExecuteChanged()
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The tree's selected nodes as the tree view hands them on: the same as SelectedNodes.
+    ''' </summary>
+    Public Property SelectedTreeData As IList
+        Get
+            Return SelectedNodes
+        End Get
+        Set(value As IList)
+            SelectedNodes = value
         End Set
     End Property
 
@@ -280,17 +295,22 @@ Public Class ObjectTreeViewModel
 #Region "Context menu"
 
     ''' <summary>
-    ''' Copy, delete, remove and restore the selected elements.
+    ''' Copy, delete, remove and restore the selected elements. Built once per tree as the region
+    ''' Regions.ObjectTreeContextMenu of the app space, so the modules add their entries to it.
     ''' </summary>
     Public Overridable ReadOnly Property ContextMenu As ContextMenu
         Get
-            Dim menu As New ContextMenu
-            menu.Items.Add(New MenuItem With {.Header = "Kopieren...", .Command = CMD(UICommand.Commands.ShowCopyElement)})
-            menu.Items.Add(New Separator())
-            menu.Items.Add(New MenuItem With {.Header = "Löschen", .Command = CMD(UICommand.Commands.DeleteCommand)})
-            menu.Items.Add(New MenuItem With {.Header = "Entfernen", .Command = CMD(UICommand.Commands.RemoveElementCommand)})
-            menu.Items.Add(New MenuItem With {.Header = "Wiederherstellen", .Command = CMD(UICommand.Commands.RestoreCommand)})
-            Return menu
+            If m_ContextMenu Is Nothing Then
+                m_ContextMenu = New ContextMenu
+                m_ContextMenu.Items.Add(New MenuItem With {.Header = "Kopieren...", .Command = CMD(UICommand.Commands.ShowCopyElement)})
+                m_ContextMenu.Items.Add(New Separator())
+                m_ContextMenu.Items.Add(New MenuItem With {.Header = "Löschen", .Command = CMD(UICommand.Commands.DeleteCommand)})
+                m_ContextMenu.Items.Add(New MenuItem With {.Header = "Entfernen", .Command = CMD(UICommand.Commands.RemoveElementCommand)})
+                m_ContextMenu.Items.Add(New MenuItem With {.Header = "Wiederherstellen", .Command = CMD(UICommand.Commands.RestoreCommand)})
+                Microsoft.Practices.Prism.Regions.RegionManager.SetRegionName(m_ContextMenu, Regions.ObjectTreeContextMenu)
+                Microsoft.Practices.Prism.Regions.RegionManager.SetRegionManager(m_ContextMenu, m_AppSpace.UnityContainer.Resolve(Of Microsoft.Practices.Prism.Regions.IRegionManager)())
+            End If
+            Return m_ContextMenu
         End Get
     End Property
 
@@ -366,6 +386,11 @@ Public Class ObjectTreeViewModel
     ''' </summary>
     Public Property FilterTree As Boolean
 
+    ''' <summary>
+    ''' The result list shows the fields that hold the search text; else their column stays empty.
+    ''' </summary>
+    Public Property IsVisibleInResultList As Boolean
+
     Public ReadOnly Property SearchResult As ObservableCollection(Of DataElements.FoundElement)
         Get
             Return m_SearchResult
@@ -434,10 +459,13 @@ Public Class ObjectTreeViewModel
                     field = m_AppSpace.ObjectTypes(m_SelectObjectType.Key).Fields(CInt(m_SelectObjectTypeField.Key))
                 End If
                 Dim found = DataElements.SelectElementsByFilter(m_ds, m_AppSpace, m_SelectObjectType.Key, field, SearchText, False, "PIDX", "", ShowDeletedElements)
-                If found.Count >= 1000 Then SearchInfo = "(Suche wurde eingeschränkt!)"
-                For Each element In found.OrderBy(Function(f) f.HID)
-                    If Not IsTemplateRegion OrElse element.HID.StartsWith("@") Then m_SearchResult.Add(element)
-                Next
+                If found IsNot Nothing Then
+                    If found.Count >= 1000 Then SearchInfo = "(Suche wurde eingeschränkt!)"
+                    For Each element In found.OrderBy(Function(f) f.HID)
+                        If Not IsVisibleInResultList Then element.Field = String.Empty
+                        If Not IsTemplateRegion OrElse element.HID.StartsWith("@") Then m_SearchResult.Add(element)
+                    Next
+                End If
             End If
             FilterSearchResult(False, String.Empty)
         Catch ex As Exception
