@@ -43,12 +43,27 @@ Public Class DataEditingPanelViewModel
             m_IsEditingAllowed = (e.Command.Name = "TORRANOR_Object_Edit")
             OnPropertyChanged("IsEditingAllowed")
             LoadInputControls()
+        ElseIf e.Command.Name = "TORRANOR_Save" AndAlso m_IsEditingAllowed AndAlso m_Data IsNot Nothing Then
+            SaveData()
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Writes the fields typed into the element's row to the database, as the data sheet does.
+    ''' </summary>
+    Private Sub SaveData()
+        Try
+            m_Data.EndEdit()
+            DataElements.UpdateDataElements(m_ds, m_AppSpace.InfrastructureContainer, m_Data.Row.Table, False, m_AppSpace.SecurityProvider.UID)
+        Catch ex As Exception
+            ISH.LogHandler.ShowError(GetType(DataEditingPanelViewModel), "Fehler beim Speichern der Daten!" & vbNewLine & ex.Message, ex)
+        End Try
     End Sub
 
 #End Region
 
     Private m_IsEditingAllowed As Boolean
+    Private m_Data As DataRowView
     ''' <summary>
     ''' True while the element is shown for editing (TORRANOR_Object_Edit), False while only viewed.
     ''' </summary>
@@ -79,7 +94,8 @@ Public Class DataEditingPanelViewModel
                 ParentControl.Children.Clear()
                 ' The fields bind to the element's data row by their names.
                 Dim row As DataRow = DataElements.SelectFullElement(m_ds, m_AppSpace, m_SelectedElement)
-                ParentControl.DataContext = If(row Is Nothing, Nothing, row.Table.DefaultView(row.Table.Rows.IndexOf(row)))
+                m_Data = If(row Is Nothing, Nothing, row.Table.DefaultView(row.Table.Rows.IndexOf(row)))
+                ParentControl.DataContext = m_Data
 
                 For Each fdef As ObjectTypeFieldDefinition In oType.Fields.Values
                     Dim cntrl As New TORRANOR.Framework.Core.GenericControls.GenericControl
@@ -101,6 +117,7 @@ Public Class DataEditingPanelViewModel
             Else
                 ' With no selection, the panel is emptied rather than left with stale fields.
                 ParentControl.Children.Clear()
+                m_Data = Nothing
             End If
         End If
     End Sub
