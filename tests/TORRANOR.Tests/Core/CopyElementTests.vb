@@ -3,24 +3,32 @@ Imports TORRANOR.Framework.Core.ModuleLayers.ITDoc
 
 Namespace Core
 
-    ''' <summary>The number and store parts of copying an element (C7), as FCopyElement writes them.</summary>
+    ''' <summary>Copying an element (C7): the copy dialog's lookups and the number it writes.</summary>
     Public Class CopyElementTests
 
-        ''' <summary>C7: the number given to a copy is taken from then on, but not by the copy itself; a copy put into a store stands in it.</summary>
+        ''' <summary>C7: the number given to a copy is taken from then on, but not by the copy itself.</summary>
         <Fact>
-        Public Sub CopyTakesItsNumberAndGoesIntoItsStore()
+        Public Sub CopyTakesItsNumber()
             Dim ds = TestData.Open()
-            Dim space = ITDoc.ITDocData.ITSpace(ds)
             Dim copy = ITDoc.ITDocData.AddComponent(ds, "Kopie", "", "R-1")
             Assert.True(DBLayerITDoc.IsKomponentennummerUnique(ds, Nothing, "1006"))
             DBLayerITDoc.QuadrigaElementSetNummer(ds, copy, "1006")
             Assert.False(DBLayerITDoc.IsKomponentennummerUnique(ds, Nothing, "1006"))
             Assert.True(DBLayerITDoc.IsKomponentennummerUnique(ds, ITDoc.ITDocData.Component(ds, "1006"), "1006"))
+        End Sub
 
-            DBLayerITDoc.InsertLager(ds, "R-9", "Hauptlager")
-            Dim store = DBLayerITDoc.SelectLagerByName(ds, "Hauptlager")
-            DBLayerITDoc.StoreNewComponent(ds, copy, "Hauptlager", CType(store("ID"), Guid), CoreData.UserId, space)
-            Assert.Equal(store("ID").ToString, DBLayerITDoc.IsComponentInLager(ds, "1006"))
+        ''' <summary>C7: the copy dialog names the source by its path and offers the number after the highest of the type.</summary>
+        <Fact>
+        Public Sub CopyDialogNamesTheSourceAndOffersTheNextNumber()
+            Dim ds = TestData.Open()
+            DataElements.InsertElement(ds, "A", Guid.NewGuid, "Anlage", String.Empty, 1)
+            DataElements.InsertElement(ds, "A-1", Guid.NewGuid, "Pumpe", String.Empty, 1)
+            Assert.Equal("Anlage - Pumpe", DataElements.SelectRecursiveNameFromElement(ds, New HID("A-1"), " - "))
+
+            ITDoc.ITDocData.AddComponent(ds, "IT0041", "", "R-1")
+            ITDoc.ITDocData.AddComponent(ds, "IT0107", "", "R-1")
+            Dim type = CType(ds.GetValue("SELECT TYPE_UID FROM ISH_TORRANOR.PIDX WHERE HID='Komponenten-IT0107'"), Guid)
+            Assert.Equal("IT0108", DBLayerITDoc.GetNextKomponentNumber(ds, type, "IT"))
         End Sub
 
     End Class

@@ -9,9 +9,194 @@ Namespace Core
         Private Shared ReadOnly TypeUid As Guid = Guid.NewGuid()
         Private Shared ReadOnly RoomAssign As Guid = Guid.NewGuid()
 
-        Private Shared Function Insert(ds As ISHDataSource, hid As String, name As String) As String
-            Return DataElements.InsertElement(ds, hid, TypeUid, name, String.Empty, 1)(0)
+        Private Shared Function Insert(ds As ISHDataSource, hid As String, name As String, Optional type As Guid = Nothing) As String
+            Return DataElements.InsertElement(ds, hid, If(type = Guid.Empty, TypeUid, type), name, String.Empty, 1)(0)
         End Function
+
+        ''' <summary>
+        ''' The granted space seeing the subtree of A, with the room assignment. Its object types stay unloaded: their
+        ''' field definitions hold WPF converters, which don't load under Mono.
+        ''' </summary>
+        Private Shared Function Space(ds As ISHDataSource) As ApplicationSpace
+            CoreData.AddSecAssign(ds, SecTreeAssignment.TreeScope.Subtree, CoreData.GroupId.ToString, "A")
+            Dim result = CoreData.GrantedSpace(ds)
+            AddType(ds, TypeUid, "Anlage")
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.PIDX_ASSIGN_TYPES (ID, NAME, LEFT_KEY, RIGHT_KEY) VALUES (@id, 'Raum', 'HID', 'RKV')", ds.GetNewParameter("@id", RoomAssign))
+            result.AssignTypes(RoomAssign) = New AssignType(RoomAssign, "Raum", "Raum", "HID", "RKV", Guid.Empty)
+            Return result
+        End Function
+
+        Private Shared Sub AddType(ds As ISHDataSource, type As Guid, name As String, Optional table As String = Nothing)
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.TYPES (TYPE_UID, NAME, TABLENAME) VALUES (@t, @name, @table)",
+                                ds.GetNewParameter("@t", type), ds.GetNewParameter("@name", name), ds.GetNewParameter("@table", table))
+        End Sub
+
+        Private Shared Function State(ds As ISHDataSource, hid As String) As Integer
+            Return CInt(DataElements.SelectElement(ds, New HID(hid), "").State)
+        End Function
+
+        ''' <summary>C3: expanding a node lists its own children, not its grandchildren.</summary>
+        <Fact>
+        Public Sub ExpandingANodeListsItsChildren()
+            Dim ds = TestData.Open()
+            Dim sp = Space(ds)
+            Insert(ds, "A", "Anlage")
+            Insert(ds, "A-1", "Pumpe")
+            Insert(ds, "A-2", "Ventil")
+            Insert(ds, "A-1-1", "Motor")
+
+            Dim children = DataElements.SelectElements(ds, sp, DataElements.SelectElement(ds, New HID("A"), ""))
+            Assert.Equal({"A-1", "A-2"}, children.Select(Function(c) c.HID.ToString).OrderBy(Function(h) h))
+        End Sub
+
+        ''' <summary>C3: delete marks the subtree deleted; restore brings it back, but not below a deleted parent.</summary>
+        <Fact>
+        Public Sub DeleteMarksTheSubtreeAndRestoreNeedsALiveParent()
+            Dim ds = TestData.Open()
+            AddType(ds, TypeUid, "Anlage")
+            Insert(ds, "A", "Anlage")
+            Dim pump = Insert(ds, "A-1", "Pumpe")
+            Insert(ds, "A-1-1", "Motor")
+            Insert(ds, "A-10", "Nachbar")
+
+            DataElements.DeleteElement(ds, pump, CoreData.UserId)
+            Assert.Equal({10, 30, 30, 10}, {State(ds, "A"), State(ds, "A-1"), State(ds, "A-1-1"), State(ds, "A-10")})
+            DataElements.RestoreElement(ds, pump, CoreData.UserId)
+            Assert.Equal({10, 10}, {State(ds, "A-1"), State(ds, "A-1-1")})
+
+            DataElements.DeleteElement(ds, DataElements.SelectElement(ds, New HID("A"), "").GUID, CoreData.UserId)
+            Assert.Throws(Of InvalidOperationException)(Sub() DataElements.RestoreElement(ds, pump, CoreData.UserId))
+        End Sub
+
+        ''' <summary>C3: removing an element removes its children and its assignments, not its neighbour.</summary>
+        <Fact>
+        Public Sub RemoveTakesTheChildrenAndAssignsAlong()
+            Dim ds = TestData.Open()
+            Dim sp = Space(ds)
+            Insert(ds, "A", "Anlage")
+            Dim pump = Insert(ds, "A-1", "Pumpe")
+            Insert(ds, "A-1-1", "Motor")
+            Insert(ds, "A-10", "Nachbar")
+            DataElements.InsertAssign(0, ds, RoomAssign, "A-1", "R-1")
+
+            DataElements.RemoveElement(ds, pump, sp)
+            Assert.Null(DataElements.SelectElement(ds, New HID("A-1"), ""))
+            Assert.Null(DataElements.SelectElement(ds, New HID("A-1-1"), ""))
+            Assert.NotNull(DataElements.SelectElement(ds, New HID("A-10"), ""))
+            Assert.False(DataElements.ExsitsAssign(ds, RoomAssign, "A-1", "R-1"))
+        End Sub
+
+        ''' <summary>C4: a node of a view tree lists the view's children below it.</summary>
+        <Fact>
+        Public Sub ViewNodeListsItsChildrenFromTheView()
+            Dim ds = TestData.Open()
+            Dim sp = Space(ds)
+            ds.ExcecuteNonQuery("CREATE VIEW ISH_TORRANOR.V_TEST AS SELECT *, HID AS ORIG_HID, '' AS CREATEPARENT_HID FROM ISH_TORRANOR.PIDX")
+            Insert(ds, "A", "Anlage")
+            Insert(ds, "A-1", "Pumpe")
+            Insert(ds, "A-1-1", "Motor")
+
+            Dim root = PIDXViewEntry.FromRow(Assert.Single(DataElements.SelectRootElementFromView(ds, "V_TEST").Rows.Cast(Of DataRow)), Nothing)
+            root.View_Name = "V_TEST"
+            Dim children = DataElements.SelectElementsFromView(ds, "V_TEST", root, sp)
+            Assert.Equal("A-1", Assert.Single(children).HID.ToString)
+        End Sub
+
+        ''' <summary>C5: the templates of a type, at any depth below the space's template roots.</summary>
+        <Fact>
+        Public Sub TemplatesOfATypeStandBelowTheSpacesRoots()
+            Dim ds = TestData.Open()
+            Dim appSpace = Guid.NewGuid
+            Dim other = Guid.NewGuid
+            Dim root = Insert(ds, "@1", "Vorlagen", other)
+            Insert(ds, "@1-1", "Pumpe")
+            Insert(ds, "@1-1-1", "Kleinpumpe")
+            Insert(ds, "@1-2", "Motor", other)
+            Insert(ds, "@2", "Fremd")
+            CoreData.AddSecAssign(ds, SecAssignEnum.TemplateUid_Appspace, root.ToLower, appSpace.ToString)
+
+            Dim templates = DataTemplates.SelectTemplatesForType(ds, TypeUid, appSpace)
+            Assert.Equal({"@1-1", "@1-1-1"}, templates.Select(Function(t) t.HID.ToString).OrderBy(Function(h) h))
+        End Sub
+
+        ''' <summary>C6: the data sheet reads the element's row with the columns of its type's table.</summary>
+        <Fact>
+        Public Sub DataSheetReadsTheElementWithItsTypesTable()
+            Dim ds = TestData.Open()
+            ds.ExcecuteNonQuery("CREATE TABLE ISH_TORRANOR.OT_TEST (UID UNIQUEIDENTIFIER, HID NVARCHAR(255), LEISTUNG NVARCHAR(50))")
+            Dim sp = CoreData.GrantedSpace(ds)
+            AddType(ds, TypeUid, "Anlage", "OT_TEST")
+            Dim uid = DataElements.InsertElement(ds, "A", TypeUid, "Anlage", "OT_TEST", 1)(0)
+            ds.ExcecuteNonQuery("UPDATE ISH_TORRANOR.OT_TEST SET LEISTUNG='5 kW' WHERE UID=@uid", ds.GetNewParameter("@uid", New Guid(uid)))
+
+            Dim row = DataElements.SelectFullElement(ds, sp, DataElements.SelectElement(ds, New HID("A"), ""))
+            Assert.Equal("Anlage", row("NAME"))
+            Assert.Equal("5 kW", row("LEISTUNG"))
+        End Sub
+
+        ''' <summary>C9: a change of location moves each element and its location keys; the list offers the types below its source element.</summary>
+        <Fact>
+        Public Sub ListMovesElementsAndOffersTheTypesBelow()
+            Dim ds = TestData.Open()
+            Dim sp = Space(ds)
+            Dim second = Guid.NewGuid, third = Guid.NewGuid
+            AddType(ds, second, "Pumpe")
+            AddType(ds, third, "Motor")
+            Insert(ds, "A", "Anlage")
+            Insert(ds, "A-1", "Pumpe", second)
+            Insert(ds, "A-1-1", "Motor", third)
+            Insert(ds, "B", "Bau", Guid.NewGuid)
+
+            ' A change of location of an element whose type takes one room, as UpdateElementAssign makes it.
+            DataElements.InsertAssign(0, ds, RoomAssign, "A-1", "000001-001-001-00001")
+            For Each hid In {"A", "A-1"}
+                DataElements.DeleteAssignByHID(ds, RoomAssign, hid, sp)
+                DataElements.InsertAssign(0, ds, RoomAssign, hid, "000001-002-003-00004")
+            Next
+            Dim moved = DataElements.SelectAssignFromRoomInfoView(ds, "A-1", RoomAssign)
+            Assert.Equal({"000001", "000001-002", "000001-002-003", "000001-002-003-00004"},
+                         {moved.Rows(0)("ASSIGN_Liegenschaft"), moved.Rows(0)("ASSIGN_Objekt"), moved.Rows(0)("ASSIGN_Geschoss"), moved.Rows(0)("ASSIGN_Raum")})
+            Assert.Equal(1, DataElements.SelectAssignFromRoomInfoView(ds, "A", RoomAssign).Rows.Count)
+
+            Dim types = DataElements.SelectTypeIdByParent(ds, sp, DataElements.SelectElement(ds, New HID("A"), ""))
+            Assert.Equal(3, types.Rows.Count)
+        End Sub
+
+        ''' <summary>C10: an element without inherited documents lists its own; deleting one leaves the list empty.</summary>
+        <Fact>
+        Public Sub DocumentsOfAnElementWithoutInheritedOnesAreListedAndDeleted()
+            Dim ds = TestData.Open()
+            Dim root = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString)
+            Dim source = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString & ".txt")
+            IO.File.WriteAllText(source, "Plan")
+            Try
+                ISH.BLL.Documents.DocumentHelper.AddDocument(New ISH.BLL.Documents.Document With {.SourceFile = source, .RootFolder = root, .Name = "Plan", .Key = "A",
+                    .KeyType = ISH.BLL.Documents.DocumentHelper.DocumentKeyType.HID}, ds, Nothing, 0)
+
+                Dim docs = DataDocuments.SelectDocuments(ds, "A", -1, -1, root, Nothing, String.Empty, String.Empty, True)
+                Dim row = Assert.Single(docs.Rows.Cast(Of DataRow))
+                Assert.False(CBool(row("IsAssign")))
+                ISH.BLL.Documents.DocumentHelper.RemoveDocument(ds, CInt(row("ID")), Nothing)
+                Assert.Equal(0, DataDocuments.SelectDocuments(ds, "A", -1, -1, root, Nothing, String.Empty, String.Empty, True).Rows.Count)
+            Finally
+                IO.File.Delete(source)
+                If IO.Directory.Exists(root) Then IO.Directory.Delete(root, True)
+            End Try
+        End Sub
+
+        ''' <summary>C11: a new position takes its type's symbol and handler, else those of the parent representation, else the defaults.</summary>
+        <Fact>
+        Public Sub NewPositionTakesTheSymbolOfItsTypeOrTheDefault()
+            Dim ds = TestData.Open()
+            Dim parent = Guid.NewGuid, representation = Guid.NewGuid
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.MARKUP_SYMBOL_REPRESENTATION (UID, PARENT_UID, NAME, DEFAULT_SYMBOL_NAME, DEFAULT_SCRIPTICON_HANDLER_NAME) VALUES (@p, NULL, 'Plan', 'Kreis', 'Standard'), (@r, @p, 'Detail', NULL, NULL)",
+                                ds.GetNewParameter("@p", parent), ds.GetNewParameter("@r", representation))
+            Assert.Equal({"Kreis", "Standard"}, {DataElementPosition.SelectAssignedMarkupSymbolName(ds, TypeUid, representation), DataElementPosition.SelectAssignedScriptHandler(ds, TypeUid, representation)})
+
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.TYPE_MARKUP_SYMBOLS (TYPE_UID, REPRESENTATION_UID, SYMBOL_NAME, SCRIPTICON_HANDLER_NAME) VALUES (@t, @p, 'Pumpe', 'Pumpen')",
+                                ds.GetNewParameter("@t", TypeUid), ds.GetNewParameter("@p", parent))
+            Assert.Equal({"Pumpe", "Pumpen"}, {DataElementPosition.SelectAssignedMarkupSymbolName(ds, TypeUid, representation), DataElementPosition.SelectAssignedScriptHandler(ds, TypeUid, representation)})
+        End Sub
 
         ''' <summary>C3: a new element stands below its parent, and the tree counts the children of each node.</summary>
         <Fact>
@@ -113,7 +298,7 @@ Namespace Core
             Assert.Equal(1, counts("A"))
         End Sub
 
-        ''' <summary>C8: the selection panel lists the elements assigned to the selected rooms that the user may see.</summary>
+        ''' <summary>C8: the selection panel lists each assignment of the selected rooms to an element that the user may see, until it is deleted.</summary>
         <Fact>
         Public Sub SelectionPanelListsTheVisibleElementsOfTheRooms()
             Dim ds = TestData.Open()
@@ -127,8 +312,10 @@ Namespace Core
             DataElements.InsertAssign(0, ds, RoomAssign, "B", "R-1")
             DataElements.InsertAssign(0, ds, RoomAssign, "A", "R-2")
 
-            Dim listed = DataElements.SelectAssignedElements(ds, space, RoomAssign, {"R-1"}, DataElements.Side.Left, True)
-            Assert.Equal({"A"}, listed.Rows.Cast(Of DataRow).Select(Function(r) r("HID").ToString()).ToArray())
+            Dim listed = Function() DataElements.SelectAssignedElements(ds, space, RoomAssign, {"R-1", "R-2"}, DataElements.Side.Left, False).Rows.Cast(Of DataRow).Select(Function(r) r("HID").ToString() & " " & r("ID2").ToString()).OrderBy(Function(a) a).ToArray()
+            Assert.Equal({"A R-1", "A R-2"}, listed())
+            DataElements.DeleteAssign(ds, RoomAssign, "A", "R-1", CoreData.UserId)
+            Assert.Equal({"A R-2"}, listed())
         End Sub
 
         ''' <summary>C10: the document viewer lists an element's own documents, those of its sub-elements and those it inherits.</summary>
