@@ -15,7 +15,8 @@ Namespace Core
 
         ''' <summary>
         ''' The granted space seeing the subtree of A, with the room assignment. Its object types stay unloaded: their
-        ''' field definitions hold WPF converters, which don't load under Mono.
+        ''' field definitions hold WPF converters, which don't load under Mono; so the trees' children here are virtual
+        ''' rooms, which a tree shows without a type of the space.
         ''' </summary>
         Private Shared Function Space(ds As ISHDataSource) As ApplicationSpace
             CoreData.AddSecAssign(ds, SecTreeAssignment.TreeScope.Subtree, CoreData.GroupId.ToString, "A")
@@ -41,9 +42,9 @@ Namespace Core
             Dim ds = TestData.Open()
             Dim sp = Space(ds)
             Insert(ds, "A", "Anlage")
-            Insert(ds, "A-1", "Pumpe")
-            Insert(ds, "A-2", "Ventil")
-            Insert(ds, "A-1-1", "Motor")
+            Insert(ds, "A-1", "Raum 1", FixedGUIDs.PidxView_VirtualRoom_TypeUid)
+            Insert(ds, "A-2", "Raum 2", FixedGUIDs.PidxView_VirtualRoom_TypeUid)
+            Insert(ds, "A-1-1", "Nische", FixedGUIDs.PidxView_VirtualRoom_TypeUid)
 
             Dim children = DataElements.SelectElements(ds, sp, DataElements.SelectElement(ds, New HID("A"), ""))
             Assert.Equal({"A-1", "A-2"}, children.Select(Function(c) c.HID.ToString).OrderBy(Function(h) h))
@@ -93,8 +94,8 @@ Namespace Core
             Dim sp = Space(ds)
             ds.ExcecuteNonQuery("CREATE VIEW ISH_TORRANOR.V_TEST AS SELECT *, HID AS ORIG_HID, '' AS CREATEPARENT_HID FROM ISH_TORRANOR.PIDX")
             Insert(ds, "A", "Anlage")
-            Insert(ds, "A-1", "Pumpe")
-            Insert(ds, "A-1-1", "Motor")
+            Insert(ds, "A-1", "Raum 1", FixedGUIDs.PidxView_VirtualRoom_TypeUid)
+            Insert(ds, "A-1-1", "Nische", FixedGUIDs.PidxView_VirtualRoom_TypeUid)
 
             Dim root = PIDXViewEntry.FromRow(Assert.Single(DataElements.SelectRootElementFromView(ds, "V_TEST").Rows.Cast(Of DataRow)), Nothing)
             root.View_Name = "V_TEST"
