@@ -126,8 +126,9 @@ Namespace Core
             Dim ds = TestData.Open()
             ds.ExcecuteNonQuery("CREATE TABLE ISH_TORRANOR.OT_TEST (UID UNIQUEIDENTIFIER, HID NVARCHAR(255), LEISTUNG NVARCHAR(50))")
             Dim sp = CoreData.GrantedSpace(ds)
-            AddType(ds, TypeUid, "Anlage", "OT_TEST")
-            Dim uid = DataElements.InsertElement(ds, "A", TypeUid, "Anlage", "OT_TEST", 1)(0)
+            Dim type = Guid.NewGuid
+            AddType(ds, type, "Anlage", "OT_TEST")
+            Dim uid = DataElements.InsertElement(ds, "A", type, "Anlage", "OT_TEST", 1)(0)
             ds.ExcecuteNonQuery("UPDATE ISH_TORRANOR.OT_TEST SET LEISTUNG='5 kW' WHERE UID=@uid", ds.GetNewParameter("@uid", New Guid(uid)))
 
             Dim row = DataElements.SelectFullElement(ds, sp, DataElements.SelectElement(ds, New HID("A"), ""))
