@@ -15,6 +15,7 @@ Namespace ISH.XMLStructure
 
         Private m_Connection As SqliteConnection
         Private m_Transaction As SqliteTransaction
+        Private m_TransactionDepth As Integer
 
         Shared Sub New()
             SQLitePCL.Batteries.Init()
@@ -66,6 +67,8 @@ Namespace ISH.XMLStructure
             m_Connection.CreateFunction("LEN", Function(text As String) If(text Is Nothing, New Integer?, text.TrimEnd(" "c).Length))
             m_Connection.CreateFunction("NEWID", Function() Guid.NewGuid.ToString)
             m_Connection.CreateFunction("LEFT_STRING", Function(text As String, length As Long) If(text Is Nothing, Nothing, text.Substring(0, CInt(Math.Min(Math.Max(length, 0), text.Length)))))
+            TSqlDialect.RegisterFunctions(m_Connection)
+            DatabaseObjects.Register(m_Connection)
         End Sub
 
         ''' <summary>Closes a file database's connection; an in-memory database lives as long as its connection, so it stays open.</summary>
@@ -75,29 +78,36 @@ Namespace ISH.XMLStructure
             m_Connection = Nothing
         End Sub
 
+        ''' <summary>Begins a transaction; while one is open, the caller joins it (one level deeper).</summary>
         Public Function BeginTransaction() As DbTransaction
-            m_Transaction = DirectCast(Connection, SqliteConnection).BeginTransaction()
+            If m_Transaction Is Nothing Then m_Transaction = DirectCast(Connection, SqliteConnection).BeginTransaction()
+            m_TransactionDepth += 1
             Return m_Transaction
         End Function
 
+        ''' <summary>Only the outermost commit commits; an inner one ends its level.</summary>
         Public Sub CommitTransaction()
             If m_Transaction Is Nothing Then Return
+            m_TransactionDepth -= 1
+            If m_TransactionDepth > 0 Then Return
             m_Transaction.Commit()
             m_Transaction = Nothing
         End Sub
 
+        ''' <summary>A rollback at any level rolls back all and ends the transaction.</summary>
         Public Sub RollbackTransaction()
             If m_Transaction Is Nothing Then Return
             m_Transaction.Rollback()
             m_Transaction = Nothing
+            m_TransactionDepth = 0
         End Sub
 
         ''' <summary>A parameter holding the caller's value; a command gets it in SQLite's form (Guid as text, Decimal as Double).</summary>
         Public Function GetNewParameter(name As String, value As Object) As DbParameter
-            Return New SqliteParameter(name, If(value, DBNull.Value))
+            Return New ProcedureParameter(name, If(value, DBNull.Value))
         End Function
 
-        Private Shared Function ToSqlite(value As Object) As Object
+        Friend Shared Function ToSqlite(value As Object) As Object
             If value Is Nothing Then Return DBNull.Value
             If TypeOf value Is Guid Then Return value.ToString
             If TypeOf value Is Decimal Then Return CDbl(value)
@@ -109,9 +119,10 @@ Namespace ISH.XMLStructure
         End Function
 
         Public Function RunQueryTimeOut(sql As String, timeOut As Integer, ParamArray params As DbParameter()) As DataTable
+            If IsBatch(sql) Then Return RunBatch(sql, timeOut, params)
             SyncLock Me
                 Using cmd = CreateCommand(sql, timeOut, params), reader = cmd.ExecuteReader()
-                    Return Fill(reader)
+                    Return Fill(reader, DirectCast(cmd, ISHCommand).DeclaredTypes)
                 End Using
             End SyncLock
         End Function
@@ -123,6 +134,7 @@ Namespace ISH.XMLStructure
         End Function
 
         Public Function ExcecuteNonQuery(sql As String, ParamArray params As DbParameter()) As Boolean
+            If IsBatch(sql) Then Return RunBatch(sql, 30, params) IsNot Nothing
             SyncLock Me
                 Using cmd = CreateCommand(sql, 30, params)
                     cmd.ExecuteNonQuery()
@@ -132,32 +144,27 @@ Namespace ISH.XMLStructure
         End Function
 
         Public Sub ExcecuteProcedure(name As String, ParamArray params As DbParameter())
-            Throw NoProcedures(name)
+            DatabaseObjects.RunProcedure(Me, name, params)
         End Sub
 
         Public Function ExcecuteProcedureQuery(name As String, ParamArray params As DbParameter()) As DataTable
-            Throw NoProcedures(name)
+            Dim result = DatabaseObjects.RunProcedure(Me, name, params)
+            Return If(result.Tables.Count = 0, Nothing, result.Tables(0))
         End Function
 
         Public Function ExcecuteProcedureQuerySet(name As String, ParamArray params As DbParameter()) As DataSet
-            Throw NoProcedures(name)
-        End Function
-
-        Private Shared Function NoProcedures(name As String) As Exception
-            Return New NotSupportedException("Stored procedure " & name & " can't run: the data source stand-in runs on SQLite, which has no stored procedures.")
+            Return DatabaseObjects.RunProcedure(Me, name, params)
         End Function
 
         Private Function CreateCommand(sql As String, timeOut As Integer, params As DbParameter()) As SqliteCommand
+            ' The command (an ISHCommand) translates the SQL and matches the parameters' names when it runs.
             Dim cmd = DirectCast(Connection, SqliteConnection).CreateCommand()
-            cmd.CommandText = ToSqliteDialect(sql)
+            cmd.CommandText = sql
             cmd.CommandTimeout = timeOut
             cmd.Transaction = m_Transaction
             If params IsNot Nothing Then
                 For Each p In params
-                    If p Is Nothing Then Continue For
-                    ' SQL Server matches parameter names ignoring case, SQLite by the spelling in the SQL text.
-                    Dim inSql = Text.RegularExpressions.Regex.Match(cmd.CommandText, "(?<!\w)" & Text.RegularExpressions.Regex.Escape(p.ParameterName) & "(?!\w)", Text.RegularExpressions.RegexOptions.IgnoreCase)
-                    cmd.Parameters.AddWithValue(If(inSql.Success, inSql.Value, p.ParameterName), ToSqlite(p.Value))
+                    If p IsNot Nothing Then cmd.Parameters.AddWithValue(p.ParameterName, p.Value)
                 Next
             End If
             Return cmd
@@ -165,13 +172,14 @@ Namespace ISH.XMLStructure
 
         ''' <summary>
         ''' Reads the rows, then types each column from its declared type (UNIQUEIDENTIFIER, DATETIME, BIT, INT ...),
-        ''' or, for an expression, from its values. A repeated column name gets a number, as SQL Server's adapter does.
+        ''' or, for an expression, from the type that its CONVERT or CAST gives, else from its values. A repeated column
+        ''' name gets a number, as SQL Server's adapter does.
         ''' </summary>
-        Private Shared Function Fill(reader As SqliteDataReader) As DataTable
+        Private Shared Function Fill(reader As SqliteDataReader, Optional declaredTypes As Dictionary(Of String, String) = Nothing) As DataTable
             Dim rows As New List(Of Object())
             Dim declared(reader.FieldCount - 1) As String
             For i = 0 To reader.FieldCount - 1
-                declared(i) = reader.GetDataTypeName(i)
+                If declaredTypes Is Nothing OrElse Not declaredTypes.TryGetValue(reader.GetName(i), declared(i)) Then declared(i) = reader.GetDataTypeName(i)
             Next
             Do While reader.Read()
                 Dim values(reader.FieldCount - 1) As Object
@@ -210,9 +218,12 @@ Namespace ISH.XMLStructure
             If decl.Contains("FLOAT") OrElse decl.Contains("DOUBLE") Then Return GetType(Double)
             If decl.Contains("CHAR") OrElse decl.Contains("XML") Then Return GetType(String)
             If decl.Contains("BINARY") OrElse decl = "IMAGE" Then Return GetType(Byte())
-            ' INTEGER, REAL, TEXT, BLOB or nothing: SQLite's own storage classes, so the values decide.
+            ' INTEGER, REAL, TEXT, BLOB or nothing: SQLite's own storage classes, so the values decide; with no values
+            ' (no rows, or only NULLs) the declared class does, so that two results of one query merge.
+            If values Is Nothing Then Return GetType(Object)
             Dim types = values.Where(Function(v) Not IsDBNull(v)).Select(Function(v) v.GetType).Distinct.ToList
-            If types.Count <> 1 Then Return If(types.Count = 0 AndAlso decl = "TEXT", GetType(String), GetType(Object))
+            If types.Count = 0 Then Return If(decl = "INTEGER", GetType(Integer), If(decl = "REAL", GetType(Double), If(decl = "TEXT", GetType(String), GetType(Object))))
+            If types.Count > 1 Then Return GetType(Object)
             If types(0) Is GetType(Long) AndAlso values.All(Function(v) IsDBNull(v) OrElse (CLng(v) >= Integer.MinValue AndAlso CLng(v) <= Integer.MaxValue)) Then Return GetType(Integer)
             Return types(0)
         End Function
