@@ -237,15 +237,13 @@ Public Class ObjectTreeViewModel
     End Property
 
     ''' <summary>
-    ''' Every change of the multi-selection is published as ObjectTreeSelectionChangedEvent; the
-    ''' same nodes in another list are no change.
+    ''' Every change of the multi-selection is published as ObjectTreeSelectionChangedEvent.
     ''' </summary>
     Public Overridable Property SelectedNodes As IList
         Get
             Return m_SelectedNodes
         End Get
         Set(value As IList)
-            If value IsNot Nothing AndAlso m_SelectedNodes IsNot Nothing AndAlso value IsNot m_SelectedNodes AndAlso value.Cast(Of Object)().SequenceEqual(m_SelectedNodes.Cast(Of Object)()) Then Return
             m_SelectedNodes = value
             OnPropertyChanged("SelectedNodes")
             Dim entries As New List(Of PIDXEntry)
@@ -260,13 +258,15 @@ Public Class ObjectTreeViewModel
     End Property
 
     ''' <summary>
-    ''' The tree's selected nodes as the tree view hands them on: the same as SelectedNodes.
+    ''' The tree's selected nodes as the tree view hands them on: the same as SelectedNodes. The same
+    ''' nodes in another list are no change, so the tree's own list stays SelectedNodes.
     ''' </summary>
     Public Property SelectedTreeData As IList
         Get
             Return SelectedNodes
         End Get
         Set(value As IList)
+            If value IsNot Nothing AndAlso SelectedNodes IsNot Nothing AndAlso value.Cast(Of Object)().SequenceEqual(SelectedNodes.Cast(Of Object)()) Then Return
             SelectedNodes = value
         End Set
     End Property
