@@ -36,6 +36,25 @@ Namespace Core
             Return CInt(DataElements.SelectElement(ds, New HID(hid), "").State)
         End Function
 
+        ''' <summary>C3: a new element stands below its parent, and the tree counts the children of each node.</summary>
+        <Fact>
+        Public Sub TreeCountsTheChildrenOfCreatedElements()
+            Dim ds = TestData.Open()
+            Dim created = DataElements.InsertElement(ds, "A", TypeUid, "Anlage", String.Empty, 1)
+            Assert.Single(created)
+            Dim child = DataElements.InsertElement(ds, "A-1", TypeUid, "Pumpe", String.Empty, 1)
+            Assert.Equal(created(0), child(1))
+            Insert(ds, "A-2", "Ventil")
+            Insert(ds, "A-1-X", "Motor")
+
+            Dim entry = DataElements.SelectElement(ds, New HID("A-1"))
+            Assert.Equal("Pumpe", entry.Name)
+            Assert.Equal(1, CInt(entry.Intend))
+            Dim counts = DataElements.SelectElementChildCounts(ds, New List(Of PIDXEntry) From {DataElements.SelectElement(ds, New HID("A"))})
+            Assert.Equal(2, counts("A"))
+            Assert.Equal(1, counts("A-1"))
+        End Sub
+
         ''' <summary>C3: expanding a node lists its own children, not its grandchildren.</summary>
         <Fact>
         Public Sub ExpandingANodeListsItsChildren()
@@ -69,6 +88,22 @@ Namespace Core
             Assert.Throws(Of InvalidOperationException)(Sub() DataElements.RestoreElement(ds, pump, CoreData.UserId))
         End Sub
 
+        ''' <summary>Deactivating an element marks it and its subtree, dated, and not its neighbour with a longer number.</summary>
+        <Fact>
+        Public Sub DeactivateMarksTheSubtreeOnly()
+            Dim ds = TestData.Open()
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.TYPES (TYPE_UID, NAME) VALUES (@t, 'Typ')", ds.GetNewParameter("@t", TypeUid))
+            Insert(ds, "A", "Anlage")
+            Dim pump = Insert(ds, "A-1", "Pumpe")
+            Insert(ds, "A-1-1", "Motor")
+            Insert(ds, "A-10", "Nachbar")
+
+            DataElements.UpdateElementState(ds, pump, PIDXEntryState.Inactive, 1)
+            Dim state = Function(hid As String) CInt(DataElements.SelectElement(ds, New HID(hid), "").State)
+            Assert.Equal({10, 20, 20, 10}, {state("A"), state("A-1"), state("A-1-1"), state("A-10")})
+            Assert.NotNull(DataElements.SelectElement(ds, New HID("A-1-1"), "").AusDat)
+        End Sub
+
         ''' <summary>C3: removing an element removes its children and its assignments, not its neighbour.</summary>
         <Fact>
         Public Sub RemoveTakesTheChildrenAndAssignsAlong()
@@ -87,6 +122,39 @@ Namespace Core
             Assert.False(DataElements.ExsitsAssign(ds, RoomAssign, "A-1", "R-1"))
         End Sub
 
+        ''' <summary>Assigns: one of a kind, copied with the element, deleted on their own.</summary>
+        <Fact>
+        Public Sub AssignsAreUniqueFollowACopyAndAreDeleted()
+            Dim ds = TestData.Open()
+            Insert(ds, "A", "Anlage")
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.PIDX_ASSIGN_TYPES (ID, NAME, LEFT_KEY, RIGHT_KEY) VALUES (@id, 'Raum', 'HID', 'RKV')", ds.GetNewParameter("@id", RoomAssign))
+            DataElements.InsertAssign(0, ds, RoomAssign, "A", "R-1")
+            Assert.Throws(Of InvalidOperationException)(Sub() DataElements.InsertAssign(0, ds, RoomAssign, "A", "R-1"))
+
+            DataElements.CopyAssigns(ds, "A", "B")
+            Assert.True(DataElements.ExsitsAssign(ds, RoomAssign, "B", "R-1"))
+
+            DataElements.DeleteAssign(ds, RoomAssign, "A", "R-1", 0)
+            Assert.False(DataElements.ExsitsAssign(ds, RoomAssign, "A", "R-1"))
+            Assert.True(DataElements.ExsitsAssign(ds, RoomAssign, "B", "R-1"))
+        End Sub
+
+        ''' <summary>C4: a view tree reads its roots and its child counts from the view.</summary>
+        <Fact>
+        Public Sub ViewTreeReadsRootsAndChildCountsFromTheView()
+            Dim ds = TestData.Open()
+            ds.ExcecuteNonQuery("CREATE TABLE ISH_TORRANOR.V_TEST AS SELECT * FROM ISH_TORRANOR.PIDX WHERE 0")
+            Insert(ds, "A", "Anlage")
+            Insert(ds, "A-1", "Pumpe")
+            Insert(ds, "B", "Bau")
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.V_TEST SELECT * FROM ISH_TORRANOR.PIDX WHERE HID <> 'B'")
+
+            Dim roots = DataElements.SelectRootElementFromView(ds, "V_TEST")
+            Assert.Equal({"A"}, roots.Rows.Cast(Of DataRow).Select(Function(r) r("HID").ToString()).ToArray())
+            Dim counts = DataElements.SelectObjectViewChildCounts(ds, "V_TEST")
+            Assert.Equal(1, counts("A"))
+        End Sub
+
         ''' <summary>C4: a node of a view tree lists the view's children below it.</summary>
         <Fact>
         Public Sub ViewNodeListsItsChildrenFromTheView()
@@ -101,6 +169,38 @@ Namespace Core
             root.View_Name = "V_TEST"
             Dim children = DataElements.SelectElementsFromView(ds, "V_TEST", root, sp)
             Assert.Equal("A-1", Assert.Single(children).HID.ToString)
+        End Sub
+
+        ''' <summary>C5: the template tree lists the space's root templates, typed, and their children.</summary>
+        <Fact>
+        Public Sub TemplateTreeListsTheRootTemplatesOfTheSpaceAndTheirChildren()
+            Dim ds = TestData.Open()
+            Dim space = Guid.NewGuid
+            Dim root = DataElements.InsertElement(ds, "@1", TypeUid, "Vorlage", String.Empty, 1)(0)
+            DataElements.InsertElement(ds, "@1-1", TypeUid, "Teil", String.Empty, 1)
+            DataElements.InsertElement(ds, "@2", TypeUid, "Fremd", String.Empty, 1)
+            CoreData.AddSecAssign(ds, SecAssignEnum.TemplateUid_Appspace, root.ToLower, space.ToString)
+
+            Dim roots = DataTemplates.SelectTemplateRootElements(ds, space)
+            Assert.Equal("@1", Assert.Single(roots).HID.ToString)
+            Assert.Equal(TypeUid, roots(0).TypeId)
+            Assert.Equal("@1-1", Assert.Single(DataTemplates.SelectTemplateElements(ds, roots(0))).HID.ToString)
+        End Sub
+
+        ''' <summary>An element's own sort order rules its children: by HID, where the data layer reads them by name.</summary>
+        <Fact>
+        Public Sub ChildrenFollowTheSortOrderOfTheirParent()
+            Dim ds = TestData.Open()
+            Dim space = Guid.NewGuid
+            Dim root = Insert(ds, "@1", "Vorlage")
+            Insert(ds, "@1-1", "Zylinder")
+            Insert(ds, "@1-2", "Achse")
+            CoreData.AddSecAssign(ds, SecAssignEnum.TemplateUid_Appspace, root.ToLower, space.ToString)
+            DataElements.UpdateEntrySortOrder(ds, PIDXEntrySortTypeEnum.HID, Nothing, New HID("@1"))
+
+            Dim template = DataTemplates.SelectTemplateRootElements(ds, space)(0)
+            template.LoadChildren(ds, Nothing, True)
+            Assert.Equal({"@1-1", "@1-2"}, template.Children.Values.Select(Function(c) c.HID.ToString))
         End Sub
 
         ''' <summary>C5: the templates of a type, at any depth below the space's template roots.</summary>
@@ -136,6 +236,26 @@ Namespace Core
             Assert.Equal("5 kW", row("LEISTUNG"))
         End Sub
 
+        ''' <summary>C8: the selection panel lists each assignment of the selected rooms to an element that the user may see, until it is deleted.</summary>
+        <Fact>
+        Public Sub SelectionPanelListsTheVisibleElementsOfTheRooms()
+            Dim ds = TestData.Open()
+            CoreData.AddSecAssign(ds, SecTreeAssignment.TreeScope.Subtree, CoreData.GroupId.ToString, "A")
+            Dim space = CoreData.GrantedSpace(ds)
+            space.AssignTypes(RoomAssign) = New AssignType(RoomAssign, "Raum", "Raum", "HID", "RKV", Guid.Empty)
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.PIDX_ASSIGN_TYPES (ID, NAME, LEFT_KEY, RIGHT_KEY) VALUES (@id, 'Raum', 'HID', 'RKV')", ds.GetNewParameter("@id", RoomAssign))
+            Insert(ds, "A", "Anlage")
+            Insert(ds, "B", "Bau")
+            DataElements.InsertAssign(0, ds, RoomAssign, "A", "R-1")
+            DataElements.InsertAssign(0, ds, RoomAssign, "B", "R-1")
+            DataElements.InsertAssign(0, ds, RoomAssign, "A", "R-2")
+
+            Dim listed = Function() DataElements.SelectAssignedElements(ds, space, RoomAssign, {"R-1", "R-2"}, DataElements.Side.Left, False).Rows.Cast(Of DataRow).Select(Function(r) r("HID").ToString() & " " & r("ID2").ToString()).OrderBy(Function(a) a).ToArray()
+            Assert.Equal({"A R-1", "A R-2"}, listed())
+            DataElements.DeleteAssign(ds, RoomAssign, "A", "R-1", CoreData.UserId)
+            Assert.Equal({"A R-2"}, listed())
+        End Sub
+
         ''' <summary>C9: a change of location moves each element and its location keys; the list offers the types below its source element.</summary>
         <Fact>
         Public Sub ListMovesElementsAndOffersTheTypesBelow()
@@ -164,162 +284,6 @@ Namespace Core
             Assert.Equal(3, types.Rows.Count)
         End Sub
 
-        ''' <summary>C10: an element without inherited documents lists its own; deleting one leaves the list empty.</summary>
-        <Fact>
-        Public Sub DocumentsOfAnElementWithoutInheritedOnesAreListedAndDeleted()
-            Dim ds = TestData.Open()
-            Dim root = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString)
-            Dim source = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString & ".txt")
-            IO.File.WriteAllText(source, "Plan")
-            Try
-                ISH.BLL.Documents.DocumentHelper.AddDocument(New ISH.BLL.Documents.Document With {.SourceFile = source, .RootFolder = root, .Name = "Plan", .Key = "A",
-                    .KeyType = ISH.BLL.Documents.DocumentHelper.DocumentKeyType.HID}, ds, Nothing, 0)
-
-                Dim docs = DataDocuments.SelectDocuments(ds, "A", -1, -1, root, Nothing, String.Empty, String.Empty, True)
-                Dim row = Assert.Single(docs.Rows.Cast(Of DataRow))
-                Assert.False(CBool(row("IsAssign")))
-                ISH.BLL.Documents.DocumentHelper.RemoveDocument(ds, CInt(row("ID")), Nothing)
-                Assert.Equal(0, DataDocuments.SelectDocuments(ds, "A", -1, -1, root, Nothing, String.Empty, String.Empty, True).Rows.Count)
-            Finally
-                IO.File.Delete(source)
-                If IO.Directory.Exists(root) Then IO.Directory.Delete(root, True)
-            End Try
-        End Sub
-
-        ''' <summary>C11: a new position takes its type's symbol and handler, else those of the parent representation, else the defaults.</summary>
-        <Fact>
-        Public Sub NewPositionTakesTheSymbolOfItsTypeOrTheDefault()
-            Dim ds = TestData.Open()
-            Dim parent = Guid.NewGuid, representation = Guid.NewGuid
-            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.MARKUP_SYMBOL_REPRESENTATION (UID, PARENT_UID, NAME, DEFAULT_SYMBOL_NAME, DEFAULT_SCRIPTICON_HANDLER_NAME) VALUES (@p, NULL, 'Plan', 'Kreis', 'Standard'), (@r, @p, 'Detail', NULL, NULL)",
-                                ds.GetNewParameter("@p", parent), ds.GetNewParameter("@r", representation))
-            Assert.Equal({"Kreis", "Standard"}, {DataElementPosition.SelectAssignedMarkupSymbolName(ds, TypeUid, representation), DataElementPosition.SelectAssignedScriptHandler(ds, TypeUid, representation)})
-
-            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.TYPE_MARKUP_SYMBOLS (TYPE_UID, REPRESENTATION_UID, SYMBOL_NAME, SCRIPTICON_HANDLER_NAME) VALUES (@t, @p, 'Pumpe', 'Pumpen')",
-                                ds.GetNewParameter("@t", TypeUid), ds.GetNewParameter("@p", parent))
-            Assert.Equal({"Pumpe", "Pumpen"}, {DataElementPosition.SelectAssignedMarkupSymbolName(ds, TypeUid, representation), DataElementPosition.SelectAssignedScriptHandler(ds, TypeUid, representation)})
-        End Sub
-
-        ''' <summary>C3: a new element stands below its parent, and the tree counts the children of each node.</summary>
-        <Fact>
-        Public Sub TreeCountsTheChildrenOfCreatedElements()
-            Dim ds = TestData.Open()
-            Dim created = DataElements.InsertElement(ds, "A", TypeUid, "Anlage", String.Empty, 1)
-            Assert.Single(created)
-            Dim child = DataElements.InsertElement(ds, "A-1", TypeUid, "Pumpe", String.Empty, 1)
-            Assert.Equal(created(0), child(1))
-            Insert(ds, "A-2", "Ventil")
-            Insert(ds, "A-1-X", "Motor")
-
-            Dim entry = DataElements.SelectElement(ds, New HID("A-1"))
-            Assert.Equal("Pumpe", entry.Name)
-            Assert.Equal(1, CInt(entry.Intend))
-            Dim counts = DataElements.SelectElementChildCounts(ds, New List(Of PIDXEntry) From {DataElements.SelectElement(ds, New HID("A"))})
-            Assert.Equal(2, counts("A"))
-            Assert.Equal(1, counts("A-1"))
-        End Sub
-
-        ''' <summary>Assigns: one of a kind, copied with the element, deleted on their own.</summary>
-        <Fact>
-        Public Sub AssignsAreUniqueFollowACopyAndAreDeleted()
-            Dim ds = TestData.Open()
-            Insert(ds, "A", "Anlage")
-            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.PIDX_ASSIGN_TYPES (ID, NAME, LEFT_KEY, RIGHT_KEY) VALUES (@id, 'Raum', 'HID', 'RKV')", ds.GetNewParameter("@id", RoomAssign))
-            DataElements.InsertAssign(0, ds, RoomAssign, "A", "R-1")
-            Assert.Throws(Of InvalidOperationException)(Sub() DataElements.InsertAssign(0, ds, RoomAssign, "A", "R-1"))
-
-            DataElements.CopyAssigns(ds, "A", "B")
-            Assert.True(DataElements.ExsitsAssign(ds, RoomAssign, "B", "R-1"))
-
-            DataElements.DeleteAssign(ds, RoomAssign, "A", "R-1", 0)
-            Assert.False(DataElements.ExsitsAssign(ds, RoomAssign, "A", "R-1"))
-            Assert.True(DataElements.ExsitsAssign(ds, RoomAssign, "B", "R-1"))
-        End Sub
-
-        ''' <summary>C5: the template tree lists the space's root templates, typed, and their children.</summary>
-        <Fact>
-        Public Sub TemplateTreeListsTheRootTemplatesOfTheSpaceAndTheirChildren()
-            Dim ds = TestData.Open()
-            Dim space = Guid.NewGuid
-            Dim root = DataElements.InsertElement(ds, "@1", TypeUid, "Vorlage", String.Empty, 1)(0)
-            DataElements.InsertElement(ds, "@1-1", TypeUid, "Teil", String.Empty, 1)
-            DataElements.InsertElement(ds, "@2", TypeUid, "Fremd", String.Empty, 1)
-            CoreData.AddSecAssign(ds, SecAssignEnum.TemplateUid_Appspace, root.ToLower, space.ToString)
-
-            Dim roots = DataTemplates.SelectTemplateRootElements(ds, space)
-            Assert.Equal("@1", Assert.Single(roots).HID.ToString)
-            Assert.Equal(TypeUid, roots(0).TypeId)
-            Assert.Equal("@1-1", Assert.Single(DataTemplates.SelectTemplateElements(ds, roots(0))).HID.ToString)
-        End Sub
-
-        ''' <summary>An element's own sort order rules its children: by HID, where the data layer reads them by name.</summary>
-        <Fact>
-        Public Sub ChildrenFollowTheSortOrderOfTheirParent()
-            Dim ds = TestData.Open()
-            Dim space = Guid.NewGuid
-            Dim root = Insert(ds, "@1", "Vorlage")
-            Insert(ds, "@1-1", "Zylinder")
-            Insert(ds, "@1-2", "Achse")
-            CoreData.AddSecAssign(ds, SecAssignEnum.TemplateUid_Appspace, root.ToLower, space.ToString)
-            DataElements.UpdateEntrySortOrder(ds, PIDXEntrySortTypeEnum.HID, Nothing, New HID("@1"))
-
-            Dim template = DataTemplates.SelectTemplateRootElements(ds, space)(0)
-            template.LoadChildren(ds, Nothing, True)
-            Assert.Equal({"@1-1", "@1-2"}, template.Children.Values.Select(Function(c) c.HID.ToString))
-        End Sub
-
-        ''' <summary>Deactivating an element marks it and its subtree, dated, and not its neighbour with a longer number.</summary>
-        <Fact>
-        Public Sub DeactivateMarksTheSubtreeOnly()
-            Dim ds = TestData.Open()
-            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.TYPES (TYPE_UID, NAME) VALUES (@t, 'Typ')", ds.GetNewParameter("@t", TypeUid))
-            Insert(ds, "A", "Anlage")
-            Dim pump = Insert(ds, "A-1", "Pumpe")
-            Insert(ds, "A-1-1", "Motor")
-            Insert(ds, "A-10", "Nachbar")
-
-            DataElements.UpdateElementState(ds, pump, PIDXEntryState.Inactive, 1)
-            Dim state = Function(hid As String) CInt(DataElements.SelectElement(ds, New HID(hid), "").State)
-            Assert.Equal({10, 20, 20, 10}, {state("A"), state("A-1"), state("A-1-1"), state("A-10")})
-            Assert.NotNull(DataElements.SelectElement(ds, New HID("A-1-1"), "").AusDat)
-        End Sub
-
-        ''' <summary>C4: a view tree reads its roots and its child counts from the view.</summary>
-        <Fact>
-        Public Sub ViewTreeReadsRootsAndChildCountsFromTheView()
-            Dim ds = TestData.Open()
-            ds.ExcecuteNonQuery("CREATE TABLE ISH_TORRANOR.V_TEST AS SELECT * FROM ISH_TORRANOR.PIDX WHERE 0")
-            Insert(ds, "A", "Anlage")
-            Insert(ds, "A-1", "Pumpe")
-            Insert(ds, "B", "Bau")
-            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.V_TEST SELECT * FROM ISH_TORRANOR.PIDX WHERE HID <> 'B'")
-
-            Dim roots = DataElements.SelectRootElementFromView(ds, "V_TEST")
-            Assert.Equal({"A"}, roots.Rows.Cast(Of DataRow).Select(Function(r) r("HID").ToString()).ToArray())
-            Dim counts = DataElements.SelectObjectViewChildCounts(ds, "V_TEST")
-            Assert.Equal(1, counts("A"))
-        End Sub
-
-        ''' <summary>C8: the selection panel lists each assignment of the selected rooms to an element that the user may see, until it is deleted.</summary>
-        <Fact>
-        Public Sub SelectionPanelListsTheVisibleElementsOfTheRooms()
-            Dim ds = TestData.Open()
-            CoreData.AddSecAssign(ds, SecTreeAssignment.TreeScope.Subtree, CoreData.GroupId.ToString, "A")
-            Dim space = CoreData.GrantedSpace(ds)
-            space.AssignTypes(RoomAssign) = New AssignType(RoomAssign, "Raum", "Raum", "HID", "RKV", Guid.Empty)
-            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.PIDX_ASSIGN_TYPES (ID, NAME, LEFT_KEY, RIGHT_KEY) VALUES (@id, 'Raum', 'HID', 'RKV')", ds.GetNewParameter("@id", RoomAssign))
-            Insert(ds, "A", "Anlage")
-            Insert(ds, "B", "Bau")
-            DataElements.InsertAssign(0, ds, RoomAssign, "A", "R-1")
-            DataElements.InsertAssign(0, ds, RoomAssign, "B", "R-1")
-            DataElements.InsertAssign(0, ds, RoomAssign, "A", "R-2")
-
-            Dim listed = Function() DataElements.SelectAssignedElements(ds, space, RoomAssign, {"R-1", "R-2"}, DataElements.Side.Left, False).Rows.Cast(Of DataRow).Select(Function(r) r("HID").ToString() & " " & r("ID2").ToString()).OrderBy(Function(a) a).ToArray()
-            Assert.Equal({"A R-1", "A R-2"}, listed())
-            DataElements.DeleteAssign(ds, RoomAssign, "A", "R-1", CoreData.UserId)
-            Assert.Equal({"A R-2"}, listed())
-        End Sub
-
         ''' <summary>C10: the document viewer lists an element's own documents, those of its sub-elements and those it inherits.</summary>
         <Fact>
         Public Sub DocumentViewerListsOwnSubAndInheritedDocuments()
@@ -345,6 +309,28 @@ Namespace Core
             End Try
         End Sub
 
+        ''' <summary>C10: an element without inherited documents lists its own; deleting one leaves the list empty.</summary>
+        <Fact>
+        Public Sub DocumentsOfAnElementWithoutInheritedOnesAreListedAndDeleted()
+            Dim ds = TestData.Open()
+            Dim root = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString)
+            Dim source = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString & ".txt")
+            IO.File.WriteAllText(source, "Plan")
+            Try
+                ISH.BLL.Documents.DocumentHelper.AddDocument(New ISH.BLL.Documents.Document With {.SourceFile = source, .RootFolder = root, .Name = "Plan", .Key = "A",
+                    .KeyType = ISH.BLL.Documents.DocumentHelper.DocumentKeyType.HID}, ds, Nothing, 0)
+
+                Dim docs = DataDocuments.SelectDocuments(ds, "A", -1, -1, root, Nothing, String.Empty, String.Empty, True)
+                Dim row = Assert.Single(docs.Rows.Cast(Of DataRow))
+                Assert.False(CBool(row("IsAssign")))
+                ISH.BLL.Documents.DocumentHelper.RemoveDocument(ds, CInt(row("ID")), Nothing)
+                Assert.Equal(0, DataDocuments.SelectDocuments(ds, "A", -1, -1, root, Nothing, String.Empty, String.Empty, True).Rows.Count)
+            Finally
+                IO.File.Delete(source)
+                If IO.Directory.Exists(root) Then IO.Directory.Delete(root, True)
+            End Try
+        End Sub
+
         ''' <summary>C11: a position stands on its drawing, can be moved and removed.</summary>
         <Fact>
         Public Sub PositionIsStoredMovedAndRemoved()
@@ -362,6 +348,20 @@ Namespace Core
             Assert.Equal(4.0, CDbl(DataElementPosition.SelectPosition(ds, "EG.dwf", uid, Guid.Empty).Rows(0)("X")))
             DataElementPosition.DeletePosition(ds, posUid)
             Assert.Equal(0, DataElementPosition.SelectPosition(ds, "EG.dwf", uid, Guid.Empty).Rows.Count)
+        End Sub
+
+        ''' <summary>C11: a new position takes its type's symbol and handler, else those of the parent representation, else the defaults.</summary>
+        <Fact>
+        Public Sub NewPositionTakesTheSymbolOfItsTypeOrTheDefault()
+            Dim ds = TestData.Open()
+            Dim parent = Guid.NewGuid, representation = Guid.NewGuid
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.MARKUP_SYMBOL_REPRESENTATION (UID, PARENT_UID, NAME, DEFAULT_SYMBOL_NAME, DEFAULT_SCRIPTICON_HANDLER_NAME) VALUES (@p, NULL, 'Plan', 'Kreis', 'Standard'), (@r, @p, 'Detail', NULL, NULL)",
+                                ds.GetNewParameter("@p", parent), ds.GetNewParameter("@r", representation))
+            Assert.Equal({"Kreis", "Standard"}, {DataElementPosition.SelectAssignedMarkupSymbolName(ds, TypeUid, representation), DataElementPosition.SelectAssignedScriptHandler(ds, TypeUid, representation)})
+
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.TYPE_MARKUP_SYMBOLS (TYPE_UID, REPRESENTATION_UID, SYMBOL_NAME, SCRIPTICON_HANDLER_NAME) VALUES (@t, @p, 'Pumpe', 'Pumpen')",
+                                ds.GetNewParameter("@t", TypeUid), ds.GetNewParameter("@p", parent))
+            Assert.Equal({"Pumpe", "Pumpen"}, {DataElementPosition.SelectAssignedMarkupSymbolName(ds, TypeUid, representation), DataElementPosition.SelectAssignedScriptHandler(ds, TypeUid, representation)})
         End Sub
 
         ''' <summary>C13: the lookup selector offers the values of its list for the app space and the global ones.</summary>
