@@ -186,7 +186,7 @@ CREATE TABLE ISH_TORRANOR.PIDX_ASSIGNS (
 -- Each assignment with its type and, for a location key "LLLLLL-OOO-GGG-RRRRR", the keys of its
 -- property, building, floor and room (the area register's key levels of 6, 10, 14 and all characters).
 CREATE VIEW ISH_TORRANOR.PIDX_ASSIGN_VIEW AS
-SELECT asg.ID AS ASSIGN_ID, asg.XID AS ASSIGN_TYPE_UID, t.NAME AS ASSIGN_TYPE, asg.ID1 AS ASSIGN_HID, asg.ID2 AS ASSIGN_RKV_ID,
+SELECT asg.XID AS ASSIGN_TYPE_UID, t.NAME AS ASSIGN_TYPE, asg.ID1 AS ASSIGN_HID, asg.ID2 AS ASSIGN_RKV_ID,
     substr(asg.ID2, 1, 6) AS ASSIGN_Liegenschaft, substr(asg.ID2, 1, 10) AS ASSIGN_Objekt,
     substr(asg.ID2, 1, 14) AS ASSIGN_Geschoss, asg.ID2 AS ASSIGN_Raum
 FROM ISH_TORRANOR.PIDX_ASSIGNS AS asg
