@@ -180,7 +180,8 @@ CREATE TABLE ISH_TORRANOR.PIDX_ASSIGNS (
     ID2 NVARCHAR(255) NOT NULL,
     DATE_FROM NVARCHAR(14),
     DATE_TO NVARCHAR(14),
-    STATE INT
+    STATE INT,
+    ASSIGN_COUNT INT
 );
 
 -- Each assignment with its type and, for a location key "LLLLLL-OOO-GGG-RRRRR", the keys of its
