@@ -295,8 +295,8 @@ Public Class ObjectTreeViewModel
 #Region "Context menu"
 
     ''' <summary>
-    ''' Copy, delete, remove and restore the selected elements. Built once per tree as the region
-    ''' Regions.ObjectTreeContextMenu of the app space, so the modules add their entries to it.
+    ''' Copy, delete, remove and restore the selected elements. Built once per tree; the space's object
+    ''' tree's menu is the region Regions.ObjectTreeContextMenu of the app space, so the modules add their entries to it.
     ''' </summary>
     Public Overridable ReadOnly Property ContextMenu As ContextMenu
         Get
@@ -307,8 +307,12 @@ Public Class ObjectTreeViewModel
                 m_ContextMenu.Items.Add(New MenuItem With {.Header = "Löschen", .Command = CMD(UICommand.Commands.DeleteCommand)})
                 m_ContextMenu.Items.Add(New MenuItem With {.Header = "Entfernen", .Command = CMD(UICommand.Commands.RemoveElementCommand)})
                 m_ContextMenu.Items.Add(New MenuItem With {.Header = "Wiederherstellen", .Command = CMD(UICommand.Commands.RestoreCommand)})
-                Microsoft.Practices.Prism.Regions.RegionManager.SetRegionName(m_ContextMenu, Regions.ObjectTreeContextMenu)
-                Microsoft.Practices.Prism.Regions.RegionManager.SetRegionManager(m_ContextMenu, m_AppSpace.UnityContainer.Resolve(Of Microsoft.Practices.Prism.Regions.IRegionManager)())
+                ' The space's object tree holds the region that the modules fill; the trees derived from it (templates,
+                ' views, selectors) keep their own menus, as a region's name stands once in the space.
+                If [GetType]() Is GetType(ObjectTreeViewModel) Then
+                    Microsoft.Practices.Prism.Regions.RegionManager.SetRegionName(m_ContextMenu, Regions.ObjectTreeContextMenu)
+                    Microsoft.Practices.Prism.Regions.RegionManager.SetRegionManager(m_ContextMenu, m_AppSpace.UnityContainer.Resolve(Of Microsoft.Practices.Prism.Regions.IRegionManager)())
+                End If
             End If
             Return m_ContextMenu
         End Get
