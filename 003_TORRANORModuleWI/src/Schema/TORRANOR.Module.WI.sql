@@ -135,18 +135,50 @@ CREATE TABLE ISH_TORRANOR.OT_WI_QUALIFICATION (
     SORT NVARCHAR(50)
 );
 
+-- The devices' master data; the columns stand in the order of the site synchronisation's staging table, whose rows come in by select *.
 CREATE TABLE ISH_TORRANOR.OT_WI_COMMON (
     UID UNIQUEIDENTIFIER PRIMARY KEY,
     HID NVARCHAR(255),
-    KOSTENSTELLE NVARCHAR(50),
+    HID_TYPEID INT,
+    GLTKEY NVARCHAR(300),
+    GLTBEZ NVARCHAR(300),
+    INTEND INT,
+    ANGEW_NORMEN NVARCHAR(1000),
+    Barcode NVARCHAR(300),
+    ELEM_BEZ_KURZ NVARCHAR(300),
+    Eigentuemer NVARCHAR(4000),
+    Betreiber NVARCHAR(4000),
+    Alarmierung NVARCHAR(4000),
     HERSTELLER INTEGER,
     LIEFERANT INTEGER,
+    GeraeteVerantwortlicher_PNR NVARCHAR(4000),
+    GeraeteVerantwortlicher_NAME NVARCHAR(4000),
+    Ansprechpartner_NAME NVARCHAR(4000),
+    Ansprechpartner_PNR NVARCHAR(4000),
+    Betriebsstatus NVARCHAR(4000),
+    ANSCHAFFUNGSDATUM DATETIME,
+    BAUJAHR NVARCHAR(10),
+    INBETRIEBNAME DATETIME,
+    TECHLEBENSENDE DATETIME,
     TYPENBEZEICHNUNG NVARCHAR(255),
     PRUEFNUMMER NVARCHAR(50),
-    BAUJAHR NVARCHAR(10),
-    ANSCHAFFUNGSDATUM DATETIME,
-    INBETRIEBNAME DATETIME,
-    TECHLEBENSENDE DATETIME
+    GEW_BEGINN DATETIME,
+    GEW_ENDE DATETIME,
+    Funktionstraeger_PNR NVARCHAR(200),
+    Funktionstraeger_NAME NVARCHAR(500),
+    Errichtungsgrundlage NVARCHAR(200),
+    Gueltig NVARCHAR(4000),
+    KOSTENSTELLE NVARCHAR(50),
+    Durchfuehrender_PNR NVARCHAR(200),
+    Durchfuehrender_NAME NVARCHAR(500),
+    [Type] NVARCHAR(4000),
+    Heizungsart NVARCHAR(4000),
+    Brennstoff NVARCHAR(4000),
+    Regelung NVARCHAR(4000),
+    Visualisierung NVARCHAR(4000),
+    Eichfaehig NVARCHAR(4000),
+    Nennleistung NVARCHAR(4000),
+    Volumen NVARCHAR(4000)
 );
 
 CREATE TABLE ISH_TORRANOR.OT_MGD (

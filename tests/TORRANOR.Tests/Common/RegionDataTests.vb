@@ -62,6 +62,37 @@ Namespace Common
             Assert.Equal(3, DBLayerWasserdaten.GetWasserdatenNeueAnalgen(ds, True).Rows.Count)
         End Sub
 
+        ''' <summary>The site synchronisation: the template site's site, object and device rows are copied to each site that lacks them, a second run copies nothing.</summary>
+        <Fact>
+        Public Sub SiteSynchronisationCopiesTheTemplateSiteOnceToEachSite()
+            Dim ds = TestData.Open()
+            ds.ExcecuteNonQuery("INSERT INTO dbo.T_LIEGENSCHAFT (LIEGID,WIRTSCHAFTSKOERPER) VALUES ('123456','Rathaus')")
+            AddElement(ds, "01-999999", "Musterliegenschaft", New Guid("29B8B402-AC84-4369-B203-6BD46A06FB15"))
+            AddElement(ds, "01-999999-001", "Musterobjekt", New Guid("C833182E-6602-4318-BC18-71D2EBC9B141"))
+            Dim heating = AddElement(ds, "01-999999-001-HZG", "Heizung")
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.OT_WI_COMMON (UID,HID,Heizungsart,Barcode) VALUES (@uid,'01-999999-001-HZG','Gas','B-1')", ds.GetNewParameter("@uid", heating))
+
+            For run = 1 To 2
+                Dim completed As New Threading.ManualResetEventSlim
+                Dim failure As Exception = Nothing
+                Dim sync As New SyncManager(ds, Sub(s, e) Return, Sub(s, e)
+                                                                      failure = DirectCast(e, System.ComponentModel.RunWorkerCompletedEventArgs).Error
+                                                                      completed.Set()
+                                                                  End Sub)
+                sync.Start()
+                Assert.True(completed.Wait(30000))
+                Assert.Null(failure)
+            Next
+
+            Dim copies = ds.RunQuery("SELECT HID,RKV_ID,NAME,UID FROM ISH_TORRANOR.PIDX WHERE HID LIKE '01-123456%' ORDER BY HID").Rows.Cast(Of DataRow).ToList
+            Assert.Equal({"01-123456", "01-123456-001", "01-123456-001-HZG"}, copies.Select(Function(r) r("HID").ToString))
+            Assert.Equal({"123456", "123456-001", ""}, copies.Select(Function(r) r("RKV_ID").ToString))
+            Assert.Equal({"Rathaus", "Musterobjekt", "Heizung"}, copies.Select(Function(r) r("NAME").ToString))
+            Dim device = TORRANOR.Framework.Core.WICommonEntry.Load(ds, New TORRANOR.Framework.Core.HID("01-123456-001-HZG"))
+            Assert.Equal(copies(2)("UID").ToString, device.UID.ToString)
+            Assert.Equal("B-1", device.Inventarnummer)
+        End Sub
+
     End Class
 
 End Namespace
