@@ -12,6 +12,25 @@ Namespace WI
                                                      False, "", "", "Sichtprüfung", True, True, False, False, "0,1", "2,0", "", "")
         End Function
 
+        ''' <summary>W2 responsibles: one set on a plant, changed, reaches its children, and is deleted.</summary>
+        <Fact>
+        Public Sub ResponsibleOfAPlantIsSetChangedAndCoversItsChildren()
+            Dim ds = TestData.Open()
+            Common.AddElement(ds, "ANL", "Anlage")
+            Common.AddElement(ds, "ANL-001", "Pumpe")
+            DataResponsibles.InsertResponsibleElement(ds, "ANL")
+            Dim row = Assert.Single(DataResponsibles.SelectResponsibles(ds).Rows.Cast(Of DataRow))
+            Assert.Equal("Anlage", row("ElementName"))
+
+            DataResponsibles.UpdateResponsibles(ds, CInt(row("ID")), "4711;", 20, 3)
+            Assert.Equal("4711", DataResponsibles.SelectElementResponsibles(ds, "ANL-001"))
+            Assert.Equal(1, DataResponsibles.SelectElementResponsiblesTable(ds, "ANL-001", 20).Rows.Count)
+            Assert.Equal(0, DataResponsibles.SelectElementResponsiblesTable(ds, "ANL-001", 20, True).Rows.Count)
+
+            DataResponsibles.DeleteResponsibles(ds, CInt(row("ID")))
+            Assert.Equal(0, DataResponsibles.SelectResponsibles(ds).Rows.Count)
+        End Sub
+
         ''' <summary>W5: a device test is recorded with its examiner, repeated, corrected and deleted.</summary>
         <Fact>
         Public Sub DeviceTestIsRecordedRepeatedCorrectedAndDeleted()
