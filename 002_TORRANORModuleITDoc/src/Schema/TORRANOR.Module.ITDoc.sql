@@ -32,7 +32,7 @@ CREATE TABLE ISH_TORRANOR.OT_INVENTAR (
     Abteilung NVARCHAR(255), BANFB NVARCHAR(50), BANFE NVARCHAR(50), Ticketnummer NVARCHAR(50), Anwender_PNR NVARCHAR(255),
     AnschaffDatum DATETIME, Garantie INT, G_frist_kurz NVARCHAR(50), Finanzierung NVARCHAR(255), AnschaffKosten DECIMAL(18,2),
     Endegarantie DATETIME, Lieferdatum DATETIME, Ausgabedatum DATETIME, LieferantID INT, AnsprechpID INT, HerstellerID INT,
-    Hersansprech NVARCHAR(255), Laenge FLOAT, Breite FLOAT, Hoehe FLOAT
+    Hersansprech NVARCHAR(255), Laenge FLOAT, Breite FLOAT, Hoehe FLOAT, Durchmesser FLOAT, Model NVARCHAR(255), Anwender_NAME NVARCHAR(255)
 );
 
 CREATE TABLE ISH_TORRANOR.OT_IT_LAGER (
