@@ -15,11 +15,12 @@ Namespace ISH.XMLStructure
         Friend ReadOnly ProcedureNames As String() = {"spSearchInTables", "spInsertUpdateMatrixData", "spFillRkviVersion", "spImportRkviVersion", "spCopyRkviVersion", "spGetCategoryPerElement"}
 
         ''' <summary>The database's scalar functions, as registered on the connection (the first also as GetFullElementName_&lt;view&gt;).</summary>
-        Friend ReadOnly FunctionNames As String() = {"GetFullElementName", "GetHIDParent", "GetHIDPart", "GetNextKomponentNr", "fnGetFileName", "PnrsToNames", "ResolvePNRs", "FromX14Date", "ToX14Date"}
+        Friend ReadOnly FunctionNames As String() = {"GetFullElementName", "GetHIDParent", "GetHIDPart", "GetNextKomponentNr", "fnGetFileName", "PnrsToNames", "ResolvePNRs", "FromX14Date", "ToX14Date", "CalculateNextDate"}
 
         ' A string literal (left as it is), or a call of one of the functions with its optional schema.
         Private ReadOnly FunctionCall As New Regex("'(?:[^']|'')*'|(?:(?:\[?(?:ISH_TORRANOR|dbo)\]?|@schema)\s*\.\s*)?\[?\b(GetFullElementName(?:_(\w+))?|" & String.Join("|", FunctionNames.Skip(1)) & ")\]?\s*\(", RegexOptions.IgnoreCase)
         Private ReadOnly SplitStringCall As New Regex("'(?:[^']|'')*'|(?:\[?dbo\]?\s*\.\s*)?\[?\bspSplitString\]?\s*\(", RegexOptions.IgnoreCase)
+        Private ReadOnly MTListCall As New Regex("'(?:[^']|'')*'|(?:\[?ISH_TORRANOR\]?\s*\.\s*)?\[?\bfnGet_MTList_Continued\]?\s*\(", RegexOptions.IgnoreCase)
 
         ''' <summary>Registers the database's scalar functions on the connection; those reading tables query it.</summary>
         Friend Sub Register(connection As SqliteConnection)
@@ -33,6 +34,7 @@ Namespace ISH.XMLStructure
             connection.CreateFunction("ResolvePNRs", Function(pnrs As Object, delimiter As Object) If(IsNull(pnrs), Nothing, String.Join(CStr(delimiter), SplitList(pnrs, delimiter).Distinct(StringComparer.OrdinalIgnoreCase))))
             connection.CreateFunction("FromX14Date", Function(value As Object) If(IsNull(value) OrElse CStr(value) = String.Empty, Nothing, CObj(FromX14Date(CStr(value)))))
             connection.CreateFunction("ToX14Date", Function(value As Object) If(IsNull(value), Nothing, ToX14Date(Date.Parse(value.ToString, CultureInfo.InvariantCulture))))
+            connection.CreateFunction("CalculateNextDate", Function(value As Object, interval As Object, typeId As Object, last As Object) NextDate(connection, value, interval, typeId))
         End Sub
 
         ''' <summary>X14, the host's date text: yyyyMMddHHmmss.</summary>
@@ -48,10 +50,11 @@ Namespace ISH.XMLStructure
 
         ''' <summary>
         ''' Calls of the database's functions lose their schema (ISH_TORRANOR., dbo., in any case or brackets),
-        ''' GetFullElementName_&lt;view&gt; reads that view, and dbo.spSplitString(list, delimiter) becomes a
-        ''' subquery with its one column PNR. String literals stay as they are.
+        ''' GetFullElementName_&lt;view&gt; reads that view, dbo.spSplitString(list, delimiter) becomes a
+        ''' subquery with its one column PNR, and ISH_TORRANOR.fnGet_MTList_Continued(from, to, hid) one over
+        ''' MT_INSLIST (its columns read on the connection). String literals stay as they are.
         ''' </summary>
-        Friend Function RewriteCalls(sql As String) As String
+        Friend Function RewriteCalls(sql As String, Optional connection As SqliteConnection = Nothing) As String
             If sql Is Nothing Then Return sql
             sql = FunctionCall.Replace(sql, Function(m)
                                                 If Not m.Groups(1).Success Then Return m.Value
@@ -70,12 +73,25 @@ Namespace ISH.XMLStructure
                 sql = sql.Substring(0, m.Index) & subquery & sql.Substring(CInt(arguments(2)))
                 position = m.Index + subquery.Length
             Loop
+            position = 0
+            Do While connection IsNot Nothing
+                Dim m = MTListCall.Match(sql, position)
+                If Not m.Success Then Exit Do
+                position = m.Index + m.Length
+                If m.Value.StartsWith("'") Then Continue Do
+                Dim arguments = CallArguments(sql, position)
+                If arguments Is Nothing OrElse arguments.Length < 4 Then Exit Do
+                Dim subquery = MTListContinued(connection, CStr(arguments(0)), CStr(arguments(1)), CStr(arguments(2)))
+                sql = sql.Substring(0, m.Index) & subquery & sql.Substring(CInt(arguments(3)))
+                position = m.Index + subquery.Length
+            Loop
             Return sql
         End Function
 
-        ''' <summary>The two arguments of a call whose "(" ends before start, and the position after its ")"; Nothing when it doesn't close.</summary>
+        ''' <summary>The arguments of a call whose "(" ends before start, then the position after its ")"; Nothing when it doesn't close.</summary>
         Private Function CallArguments(sql As String, start As Integer) As Object()
-            Dim depth = 0, inString = False, comma = -1
+            Dim depth = 0, inString = False, from = start
+            Dim result As New List(Of Object)
             For i = start To sql.Length - 1
                 Dim c = sql(i)
                 If c = "'"c Then
@@ -84,14 +100,34 @@ Namespace ISH.XMLStructure
                     Continue For
                 ElseIf c = "("c Then
                     depth += 1
-                ElseIf c = ","c AndAlso depth = 0 AndAlso comma < 0 Then
-                    comma = i
+                ElseIf c = ","c AndAlso depth = 0 Then
+                    result.Add(sql.Substring(from, i - from).Trim)
+                    from = i + 1
                 ElseIf c = ")"c Then
-                    If depth = 0 Then Return {sql.Substring(start, comma - start).Trim, sql.Substring(comma + 1, i - comma - 1).Trim, i + 1}
+                    If depth = 0 Then
+                        result.Add(sql.Substring(from, i - from).Trim)
+                        result.Add(i + 1)
+                        Return result.ToArray
+                    End If
                     depth -= 1
                 End If
             Next
             Return Nothing
+        End Function
+
+        ''' <summary>
+        ''' fnGet_MTList_Continued(from, to, hid): the rows of MT_INSLIST of the open instances (INS_STATE 10) whose element's
+        ''' HID is like hid, one per due date between from and to: the instance's INS_DATEMT, continued by CalculateNextDate
+        ''' with the maintenance's interval; INS_DATEMT holds that date (X14).
+        ''' </summary>
+        Private Function MTListContinued(connection As SqliteConnection, dateFrom As String, dateTo As String, hid As String) As String
+            Dim columns = Query(connection, "SELECT name FROM pragma_table_info('MT_INSLIST', 'ISH_TORRANOR')").Select(Function(r) "[" & CStr(r(0)) & "]").ToList
+            Dim items = String.Join(", ", columns.Select(Function(c) If(c.Equals("[INS_DATEMT]", StringComparison.OrdinalIgnoreCase), "d.DUE AS INS_DATEMT", "l." & c)))
+            Dim nextDue = "CalculateNextDate(DUE, INTERVALL, INTERVALL_TYPE_ID, 0)"
+            Return "(WITH RECURSIVE MT_DUE(INS_ID, DUE, INTERVALL, INTERVALL_TYPE_ID) AS (" &
+                   "SELECT INS_ID, INS_DATEMT, INTERVALL, INTERVALL_TYPE_ID FROM ISH_TORRANOR.MT_INSLIST WHERE INS_STATE = 10 AND PIDX_HID LIKE " & hid & " AND IFNULL(INS_DATEMT, '') <> ''" &
+                   " UNION ALL SELECT INS_ID, " & nextDue & ", INTERVALL, INTERVALL_TYPE_ID FROM MT_DUE WHERE DUE <= ToX14Date(" & dateTo & ") AND " & nextDue & " > DUE)" &
+                   " SELECT " & items & " FROM MT_DUE AS d INNER JOIN ISH_TORRANOR.MT_INSLIST AS l ON l.INS_ID = d.INS_ID WHERE d.DUE BETWEEN ToX14Date(" & dateFrom & ") AND ToX14Date(" & dateTo & "))"
         End Function
 
 #Region "Functions"
@@ -136,6 +172,42 @@ Namespace ISH.XMLStructure
                 Where(Function(r) Not IsNull(r(1))).ToDictionary(Function(r) CStr(r(0)).ToLowerInvariant, Function(r) CStr(r(1)))
             Dim found = hids.Select(Function(h) CStr(h).ToLowerInvariant).Where(Function(h) names.ContainsKey(h)).Select(Function(h) names(h)).ToList
             Return If(found.Count = 0, Nothing, String.Join(If(IsNull(delimiter), "", CStr(delimiter)), found))
+        End Function
+
+        ''' <summary>
+        ''' The next due date (X14) after the date (X14) of a maintenance with the interval and interval type, as the
+        ''' project's rule computes it (DBLayerWI.CalculateNextDate, without a start and end time): the type's period
+        ''' divided by the interval, or, for the types 100-103, the interval times days, weeks, months or years;
+        ''' the end of the month for the types 20 and 21; working days by the type's Config (default Mon-Fri) for 8.
+        ''' NULL for no interval, no type and type 7 (on demand). The fourth argument is 0 in every call.
+        ''' </summary>
+        Private Function NextDate(connection As SqliteConnection, value As Object, interval As Object, typeId As Object) As String
+            If IsNull(value) OrElse CStr(value) = String.Empty OrElse IsNull(interval) OrElse IsNull(typeId) Then Return Nothing
+            Dim n = CSng(interval), type = CInt(typeId)
+            If n = 0 OrElse type = 0 OrElse type = 7 Then Return Nothing
+            Dim last = FromX14Date(CStr(value)), period As TimeSpan
+            Dim months As New Dictionary(Of Integer, Integer) From {{3, 3}, {4, 1}, {13, 2}, {5, 6}, {6, 12}, {17, 4}, {19, 30}, {9, 24}, {10, 36}, {11, 60}, {12, 120}, {14, 48}, {15, 72}, {16, 144}}
+            Select Case type
+                Case 1, 2, 18 : period = TimeSpan.FromDays(If(type = 1, 1, If(type = 2, 7, 14)))
+                Case 20, 21
+                    Dim d = last.AddMonths(If(type = 20, 1, 3))
+                    Return ToX14Date(New Date(d.Year, d.Month, Date.DaysInMonth(d.Year, d.Month), d.Hour, d.Minute, d.Second))
+                Case 8
+                    Dim config = Query(connection, "SELECT Config FROM ISH_TORRANOR.OT_MT_INTERVALLTYPES WHERE ID = 8").Select(Function(r) If(IsNull(r(0)), "", CStr(r(0)))).FirstOrDefault
+                    If String.IsNullOrEmpty(config) Then config = "xxxxx--"
+                    Dim dayOfWeek = If(last.DayOfWeek = 0, 7, CInt(last.DayOfWeek)), dayCount = 1
+                    Do While config.ToLower.Substring((dayOfWeek + dayCount - 1) Mod 7, 1) <> "x" AndAlso dayCount < 7
+                        dayCount += 1
+                    Loop
+                    period = TimeSpan.FromDays(dayCount)
+                Case 100 : Return ToX14Date(last.AddDays(n))
+                Case 101 : Return ToX14Date(last.AddDays(7 * n))
+                Case 102 : Return ToX14Date(last.AddMonths(CInt(n)))
+                Case 103 : Return ToX14Date(last.AddYears(CInt(n)))
+                Case Else
+                    If months.ContainsKey(type) Then period = last.AddMonths(months(type)) - last
+            End Select
+            Return ToX14Date(last.AddDays(period.TotalDays / n))
         End Function
 
         ''' <summary>The HID without its last part: A-B-C gives A-B; a top-level HID gives itself.</summary>

@@ -40,9 +40,9 @@ Namespace ISH.XMLStructure
 
         Public Overrides Function ExecuteReader(behavior As CommandBehavior) As SqliteDataReader
             If CommandText <> m_Translated Then
-                m_Translated = ISHDataSource.ToSqliteDialect(CommandText)
+                m_Translated = ISHDataSource.ToSqliteDialect(CommandText, Connection)
                 CommandText = m_Translated
-                DeclaredTypes = TSqlDialect.ColumnTypes(m_Translated)
+                DeclaredTypes = TSqlDialect.ColumnTypes(m_Translated, Connection)
             End If
             For Each p In m_Spellings
                 Parameters.Remove(p)

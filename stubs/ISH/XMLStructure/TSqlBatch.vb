@@ -327,7 +327,7 @@ Namespace ISH.XMLStructure
             Private Function Query(sql As String) As DataTable
                 sql = Regex.Replace(sql, "\bsys\.(objects|procedures)\b", "temp.sys_$1", RegexOptions.IgnoreCase)
                 Using cmd = m_ds.CreateCommand(sql, m_TimeOut, Parameters), reader = cmd.ExecuteReader()
-                    Dim result = Fill(reader)
+                    Dim result = Fill(reader, DirectCast(cmd, ISHCommand).DeclaredTypes)
                     m_RowCount = If(reader.FieldCount > 0, result.Rows.Count, reader.RecordsAffected)
                     Return result
                 End Using

@@ -13,8 +13,8 @@ Namespace ISH.XMLStructure
     Partial Public Class ISHDataSource
 
         ''' <summary>One statement of T-SQL in SQLite's dialect (see <see cref="TSqlDialect"/>); a text already translated stays as it is.</summary>
-        Friend Shared Function ToSqliteDialect(sql As String) As String
-            Return TSqlDialect.Translate(DatabaseObjects.RewriteCalls(sql))
+        Friend Shared Function ToSqliteDialect(sql As String, Optional connection As SqliteConnection = Nothing) As String
+            Return TSqlDialect.Translate(DatabaseObjects.RewriteCalls(sql, connection), connection)
         End Function
 
     End Class
@@ -67,10 +67,11 @@ Namespace ISH.XMLStructure
 
         Private Const DateFormat As String = "yyyy-MM-dd HH:mm:ss.FFFFFFF"
 
-        Public Shared Function Translate(sql As String) As String
+        Public Shared Function Translate(sql As String, Optional connection As SqliteConnection = Nothing) As String
             If String.IsNullOrEmpty(sql) Then Return sql
             Dim tokens = Tokenize(sql)
             Dim concatNullYieldsNull = DropSetOptions(tokens)
+            If connection IsNot Nothing Then QualifyJoinNames(tokens, New Schema(connection))
             Dim i = 0
             Do While i < tokens.Count
                 RewriteAt(tokens, i)
@@ -92,9 +93,10 @@ Namespace ISH.XMLStructure
         ''' The SQL Server types of the translated statement's result columns that a CONVERT, TRY_CONVERT or CAST
         ''' gives under an alias (SELECT convert(bit, 0) AS Checked), by column name: SQLite declares no type for them.
         ''' </summary>
-        Public Shared Function ColumnTypes(sql As String) As Dictionary(Of String, String)
+        Public Shared Function ColumnTypes(sql As String, Optional connection As SqliteConnection = Nothing) As Dictionary(Of String, String)
             Dim result As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
             Dim tokens = Tokenize(sql)
+            Dim items As New List(Of Integer()), listEnd = -1
             Dim i = tokens.FindIndex(Function(t) t.IsWord("SELECT"))
             Do While i >= 0 AndAlso i + 1 < tokens.Count
                 Dim start = If(tokens(i + 1).IsWord("DISTINCT", "ALL"), i + 2, i + 1), e = start
@@ -114,9 +116,13 @@ Namespace ISH.XMLStructure
                         If asAt > start + 2 AndAlso asAt + 1 < close Then result(name) = tokens(asAt + 1).Text
                     End If
                 End If
+                If close >= start AndAlso (tokens(close).IsSymbol(")") OrElse tokens(close).IsWord("END")) AndAlso
+                        (tokens(aliasAt).Kind = TokenKind.Name OrElse (tokens(aliasAt).Kind = TokenKind.Word AndAlso Not IsClauseWord(tokens(aliasAt)))) Then items.Add({start, close, aliasAt})
+                listEnd = e
                 If Not tokens(e).IsSymbol(",") Then Exit Do
                 i = e
             Loop
+            If connection IsNot Nothing AndAlso items.Count > 0 Then AddBranchTypes(tokens, items, listEnd, result, New Schema(connection))
             Return result
         End Function
 
