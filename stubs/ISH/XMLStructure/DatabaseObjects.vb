@@ -34,6 +34,7 @@ Namespace ISH.XMLStructure
             connection.CreateFunction("ResolvePNRs", Function(pnrs As Object, delimiter As Object) If(IsNull(pnrs), Nothing, String.Join(CStr(delimiter), SplitList(pnrs, delimiter).Distinct(StringComparer.OrdinalIgnoreCase))))
             connection.CreateFunction("FromX14Date", Function(value As Object) If(IsNull(value) OrElse CStr(value) = String.Empty, Nothing, CObj(FromX14Date(CStr(value)))))
             connection.CreateFunction("ToX14Date", Function(value As Object) If(IsNull(value), Nothing, ToX14Date(Date.Parse(value.ToString, CultureInfo.InvariantCulture))))
+            connection.CreateFunction("OBJECT_ID", Function(name As Object) ObjectId(connection, name))
             connection.CreateFunction("CalculateNextDate", Function(value As Object, interval As Object, typeId As Object, last As Object) NextDate(connection, value, interval, typeId))
         End Sub
 
@@ -208,6 +209,15 @@ Namespace ISH.XMLStructure
                     If months.ContainsKey(type) Then period = last.AddMonths(months(type)) - last
             End Select
             Return ToX14Date(last.AddDays(period.TotalDays / n))
+        End Function
+
+        ''' <summary>SQL Server's OBJECT_ID(name): a number for a table, view, function or procedure that the catalogue (sys.objects) holds; NULL else.</summary>
+        Private Function ObjectId(connection As SqliteConnection, name As Object) As Object
+            If IsNull(name) Then Return Nothing
+            Dim parts = CStr(name).Split("."c)
+            Dim row = Query(connection, "SELECT n FROM (SELECT name, schema_name, ROW_NUMBER() OVER (ORDER BY schema_name, name) AS n FROM temp.sys_objects) WHERE name = @p0 AND (schema_name IS NULL OR @p1 IS NULL OR schema_name = @p1)",
+                            ProcedureName(CStr(name)), If(parts.Length > 1, ProcedureName(parts(parts.Length - 2)), Nothing)).FirstOrDefault
+            Return If(row Is Nothing, Nothing, row(0))
         End Function
 
         ''' <summary>The HID without its last part: A-B-C gives A-B; a top-level HID gives itself.</summary>

@@ -14,9 +14,15 @@ Namespace ISH.XMLStructure
 
     Partial Public Class ISHDataSource
 
-        ''' <summary>Whether the SQL is a batch (it declares a variable, begins with an if block or uses a #table) or asks the catalogue.</summary>
+        ''' <summary>
+        ''' Whether the SQL is a batch (it declares a variable, begins with an if block, uses a #table or holds several
+        ''' SELECT / INSERT / UPDATE / DELETE statements, SET options aside, not all ended by ";") or asks the catalogue.
+        ''' </summary>
         Private Shared Function IsBatch(sql As String) As Boolean
-            Return Regex.IsMatch(sql, "^\s*if\b|\bdeclare\s+@|\b(into|from|join|table)\s+#\w|\bsys\.(objects|procedures)\b", RegexOptions.IgnoreCase)
+            If Regex.IsMatch(sql, "^\s*if\b|\bdeclare\s+@|\b(into|from|join|table)\s+#\w|\bsys\.(objects|procedures)\b", RegexOptions.IgnoreCase) Then Return True
+            Dim statements = TSqlBatch.Statements(sql).Where(Function(s) TSqlBatch.FirstWord(s) IsNot Nothing AndAlso TSqlBatch.FirstWord(s) <> "SET").ToList
+            Return statements.Count > 1 AndAlso statements.All(Function(s) {"SELECT", "INSERT", "UPDATE", "DELETE"}.Contains(TSqlBatch.FirstWord(s))) AndAlso
+                statements.Take(statements.Count - 1).Any(Function(s) s.Last(Function(t) Not String.IsNullOrWhiteSpace(t)) <> ";")
         End Function
 
         ''' <summary>
@@ -77,8 +83,13 @@ Namespace ISH.XMLStructure
                 Next
             End Sub
 
+            ''' <summary>The statements of the SQL, each as its tokens (comments as a space).</summary>
+            Public Shared Function Statements(sql As String) As List(Of List(Of String))
+                Return Split(Tokens.Matches(sql).Cast(Of Match).Select(Function(m) If(m.Value.StartsWith("--") OrElse m.Value.StartsWith("/*"), " ", m.Value)).ToList)
+            End Function
+
             Public Function Run(sql As String) As DataTable
-                Dim statements = Split(Tokens.Matches(sql).Cast(Of Match).Select(Function(m) If(m.Value.StartsWith("--") OrElse m.Value.StartsWith("/*"), " ", m.Value)).ToList)
+                Dim statements = TSqlBatch.Statements(sql)
                 Try
                     Dim i = 0
                     Do While i < statements.Count
@@ -154,7 +165,7 @@ Namespace ISH.XMLStructure
                 Return statements
             End Function
 
-            Private Shared Function FirstWord(statement As List(Of String)) As String
+            Public Shared Function FirstWord(statement As List(Of String)) As String
                 Return Code(statement).Select(Function(t) t.ToUpperInvariant).FirstOrDefault
             End Function
 

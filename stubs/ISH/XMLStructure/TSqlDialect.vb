@@ -71,6 +71,7 @@ Namespace ISH.XMLStructure
             If String.IsNullOrEmpty(sql) Then Return sql
             Dim tokens = Tokenize(sql)
             Dim concatNullYieldsNull = DropSetOptions(tokens)
+            RewriteUpdateFrom(tokens)
             If connection IsNot Nothing Then QualifyJoinNames(tokens, New Schema(connection))
             Dim i = 0
             Do While i < tokens.Count

@@ -45,6 +45,8 @@ Namespace ISH.XMLStructure
         ''' <summary>A table source of a FROM clause: the name that qualifies its columns (its alias, or its name), and its columns when it is a table.</summary>
         Private Class Source
             Public Qualifier As List(Of Token)
+            ''' <summary>The table's name as written (schema.table); Nothing for a derived table or a table function.</summary>
+            Public Table As List(Of Token)
             Public Columns As Lazy(Of Dictionary(Of String, String))
 
             Public Function Holds(column As String) As Boolean
@@ -72,7 +74,7 @@ Namespace ISH.XMLStructure
         End Sub
 
         ''' <summary>The table sources of the FROM clause at fromAt, in their order; with qualify, their ON conditions are qualified on the way.</summary>
-        Private Shared Function ReadSources(tokens As List(Of Token), fromAt As Integer, schema As Schema, qualify As Boolean) As List(Of Source)
+        Private Shared Function ReadSources(tokens As List(Of Token), fromAt As Integer, schema As Schema, qualify As Boolean, Optional ByRef endAt As Integer = 0) As List(Of Source)
             Dim sources As New List(Of Source)
             Dim p = fromAt + 1
             Do While p < tokens.Count
@@ -94,6 +96,7 @@ Namespace ISH.XMLStructure
                         If p = 0 Then Exit Do
                     Else
                         Dim table = parts(parts.Count - 1), schemaName = If(parts.Count > 1, parts(parts.Count - 2), Nothing)
+                        source.Table = tokens.GetRange(first, p - first)
                         source.Columns = New Lazy(Of Dictionary(Of String, String))(Function() schema.Columns(schemaName, table))
                     End If
                 Else
@@ -122,8 +125,67 @@ Namespace ISH.XMLStructure
                 If k >= tokens.Count OrElse Not tokens(k).IsWord("JOIN") Then Exit Do
                 p = k + 1
             Loop
+            endAt = p
             Return sources
         End Function
+
+        ''' <summary>
+        ''' UPDATE target SET col = expr, ... FROM sources [WHERE ...]: SQL Server updates the rows of the source that the target
+        ''' names (by its alias or its table) as the FROM clause and WHERE join and filter them; SQLite's UPDATE ... FROM joins
+        ''' its own target to the FROM clause. So the sources go into a sub-select that gives each row's rowid and new values:
+        ''' UPDATE table AS __target SET col = __u.v0, ... FROM (SELECT alias.rowid AS __rowid, expr AS v0, ... FROM ...) AS __u
+        ''' WHERE __target.rowid = __u.__rowid.
+        ''' </summary>
+        Private Shared Sub RewriteUpdateFrom(tokens As List(Of Token))
+            Dim i = -1
+            Do While i + 1 < tokens.Count
+                i += 1
+                If Not tokens(i).IsWord("UPDATE") OrElse (i > 0 AndAlso tokens(i - 1).IsWord("ON", "FOR")) Then Continue Do
+                Dim setAt = i + 1
+                Do While setAt < tokens.Count AndAlso Not tokens(setAt).IsWord("SET") AndAlso (tokens(setAt).Kind = TokenKind.Word OrElse tokens(setAt).Kind = TokenKind.Name OrElse tokens(setAt).IsSymbol("."))
+                    setAt += 1
+                Loop
+                If setAt >= tokens.Count OrElse setAt = i + 1 OrElse Not tokens(setAt).IsWord("SET") Then Continue Do
+                ' The assignments, up to the FROM at depth 0 (none: no rewrite).
+                Dim assignments As New List(Of Integer()), start = setAt + 1, k = setAt + 1, fromAt = -1
+                Do While k < tokens.Count - 1
+                    If tokens(k).IsSymbol("(") Then k = Matching(tokens, k)
+                    If k < 0 Then Exit Do
+                    If tokens(k).IsWord("CASE") Then k = MatchingCase(tokens, k, 1)
+                    If k < 0 OrElse tokens(k).IsSymbol(";") OrElse (tokens(k).Kind = TokenKind.Word AndAlso ClauseWords.Contains(tokens(k).Text) AndAlso Not tokens(k).IsWord("LEFT", "RIGHT")) Then Exit Do
+                    If tokens(k).IsSymbol(",") OrElse tokens(k).IsWord("FROM") Then
+                        assignments.Add({start, k - 1})
+                        start = k + 1
+                    End If
+                    If tokens(k).IsWord("FROM") Then
+                        fromAt = k
+                        Exit Do
+                    End If
+                    k += 1
+                Loop
+                If fromAt < 0 Then Continue Do
+                Dim endAt = 0
+                Dim sources = ReadSources(tokens, fromAt, Nothing, False, endAt)
+                If endAt < tokens.Count AndAlso tokens(endAt).IsWord("WHERE") Then endAt = ConditionEnd(tokens, endAt + 1)
+                Dim target = Unquote(tokens(setAt - 1))
+                Dim bound = sources.FirstOrDefault(Function(source) source.Table IsNot Nothing AndAlso String.Equals(Unquote(source.Qualifier.Last), target, StringComparison.OrdinalIgnoreCase))
+                If bound Is Nothing Then bound = sources.FirstOrDefault(Function(source) source.Table IsNot Nothing AndAlso String.Equals(Unquote(source.Table.Last), target, StringComparison.OrdinalIgnoreCase))
+                If bound Is Nothing Then Continue Do
+                Dim sets As New List(Of String), values As New List(Of String)
+                For Each a In assignments
+                    Dim eq = tokens.FindIndex(a(0), a(1) - a(0) + 1, Function(t) t.IsSymbol("="))
+                    If eq < 0 Then Continue For
+                    sets.Add("[" & Unquote(tokens(eq - 1)) & "] = __u.v" & sets.Count)
+                    values.Add(Join(tokens.GetRange(eq + 1, a(1) - eq)) & " AS v" & values.Count)
+                Next
+                Dim sql = tokens(i).Before & "UPDATE " & Join(bound.Table).Trim & " AS __target SET " & String.Join(", ", sets) &
+                          " FROM (SELECT " & Join(bound.Qualifier).Trim & ".rowid AS __rowid, " & String.Join(", ", values) &
+                          " FROM" & Join(tokens.GetRange(fromAt + 1, endAt - fromAt - 1)) & ") AS __u WHERE __target.rowid = __u.__rowid"
+                Dim rewritten = Tokenize(sql)
+                tokens.RemoveRange(i, endAt - i)
+                tokens.InsertRange(i, rewritten.Take(rewritten.Count - 1))
+            Loop
+        End Sub
 
         ''' <summary>The index after the ON condition that begins at s: the next JOIN or clause, or the end of its bracket or statement.</summary>
         Private Shared Function ConditionEnd(tokens As List(Of Token), s As Integer) As Integer
