@@ -340,7 +340,37 @@ Namespace ISH.XMLStructure
             connection.CreateFunction("DATEPART", Function(part As String, value As Object) DatePart(part, value))
             connection.CreateFunction("DATEADD", Function(part As String, number As Object, value As Object) DateAdd(part, number, value))
             connection.CreateFunction("DATEDIFF", Function(part As String, first As Object, second As Object) DateDiff(part, first, second))
+            connection.CreateFunction("like", Function(pattern As String, value As String) SqlLike(pattern, value, Nothing))
+            connection.CreateFunction("like", Function(pattern As String, value As String, escape As String) SqlLike(pattern, value, escape))
         End Sub
+
+        ''' <summary>
+        ''' value LIKE pattern as SQL Server compares it: ignoring case, also of letters beyond ASCII (ä, Ä), with % _ [abc] [a-z]
+        ''' [^abc] and the ESCAPE character (SQLite's own LIKE ignores the case of ASCII letters only and has no [...]).
+        ''' </summary>
+        Private Shared Function SqlLike(pattern As String, value As String, escape As String) As Object
+            If pattern Is Nothing OrElse value Is Nothing Then Return Nothing
+            Dim rx As New StringBuilder("^")
+            Dim i = 0
+            Do While i < pattern.Length
+                Dim c = pattern(i), close = If(c = "["c, pattern.IndexOf("]"c, i + 2), -1)
+                If Not String.IsNullOrEmpty(escape) AndAlso c = escape(0) AndAlso i + 1 < pattern.Length Then
+                    i += 1
+                    rx.Append(Regex.Escape(pattern(i)))
+                ElseIf c = "%"c Then
+                    rx.Append(".*")
+                ElseIf c = "_"c Then
+                    rx.Append(".")
+                ElseIf close > 0 Then
+                    rx.Append("[" & pattern.Substring(i + 1, close - i - 1).Replace("\", "\\").Replace("[", "\[") & "]")
+                    i = close
+                Else
+                    rx.Append(Regex.Escape(c))
+                End If
+                i += 1
+            Loop
+            Return If(Regex.IsMatch(value, rx.Append("$").ToString, RegexOptions.IgnoreCase Or RegexOptions.Singleline Or RegexOptions.CultureInvariant), 1L, 0L)
+        End Function
 
         Private Shared Function IsNull(value As Object) As Boolean
             Return value Is Nothing OrElse TypeOf value Is DBNull
