@@ -1,7 +1,8 @@
 ' Stand-in for the project database's own functions, its table function and its stored procedures
 ' (schemas ISH_TORRANOR and dbo on SQL Server), written from their callers and the tables they read:
 ' the scalar functions are registered on the SQLite connection, calls of them lose their schema, the
-' table function spSplitString becomes a subquery, and the procedures run here under their names.
+' table functions spSplitString and fnGet_MTList_Continued become subqueries, and the procedures run here under
+' their names.
 Imports System.Data.Common
 Imports System.Globalization
 Imports System.Text.RegularExpressions

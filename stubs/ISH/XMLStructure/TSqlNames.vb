@@ -1,7 +1,8 @@
 ' Stand-in for SQL Server's name scope and result typing in T-SQL: the part of the data source stand-in's translation
 ' (ISH.XMLStructure.TSqlDialect) that reads the attached databases' schema. SQL Server resolves an unqualified column
 ' in JOIN ... ON against the tables joined so far (SQLite against all tables of the FROM clause), and gives a COALESCE,
-' ISNULL or CASE the type of its branch with the highest precedence (datetime, uniqueidentifier before text).
+' ISNULL or CASE the type of its branch with the highest precedence (datetime, uniqueidentifier before text), and
+' binds the target of UPDATE ... FROM to its source in the FROM clause.
 Imports Microsoft.Data.Sqlite
 
 Namespace ISH.XMLStructure
