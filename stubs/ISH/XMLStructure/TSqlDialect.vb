@@ -93,6 +93,7 @@ Namespace ISH.XMLStructure
         ''' <summary>
         ''' The SQL Server types of the translated statement's result columns that a CONVERT, TRY_CONVERT or CAST
         ''' gives under an alias (SELECT convert(bit, 0) AS Checked), by column name: SQLite declares no type for them.
+        ''' With the connection, also those of a COALESCE, ISNULL, CASE or FromX14Date (see AddBranchTypes).
         ''' </summary>
         Public Shared Function ColumnTypes(sql As String, Optional connection As SqliteConnection = Nothing) As Dictionary(Of String, String)
             Dim result As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
