@@ -82,6 +82,7 @@ Namespace ISH.XMLStructure
                 If tokens(i).IsWord("TOP") AndAlso (tokens(i - 1).IsWord("SELECT") OrElse (tokens(i - 1).IsWord("DISTINCT", "ALL") AndAlso i > 1 AndAlso tokens(i - 2).IsWord("SELECT"))) Then TopToLimit(tokens, i)
             Next
             RewritePlus(tokens, concatNullYieldsNull)
+            CollateOrderBy(tokens)
             Return Join(tokens)
         End Function
 
@@ -273,6 +274,40 @@ Namespace ISH.XMLStructure
             tokens.InsertRange(e, count)
         End Sub
 
+        ''' <summary>Each term of ORDER BY sorts text as SQL Server's collation does (COLLATE TSQL, see <see cref="RegisterFunctions"/>).</summary>
+        Private Shared Sub CollateOrderBy(tokens As List(Of Token))
+            Dim i = -1
+            Do While i + 2 < tokens.Count
+                i += 1
+                If Not (tokens(i).IsWord("ORDER") AndAlso tokens(i + 1).IsWord("BY")) Then Continue Do
+                Dim k = i + 2, depth = 0
+                Do While k < tokens.Count
+                    Dim t = tokens(k)
+                    If t.IsSymbol("(") Then depth += 1
+                    If t.IsSymbol(")") Then depth -= 1
+                    Dim ends = k = tokens.Count - 1 OrElse depth < 0 OrElse (depth = 0 AndAlso (t.IsSymbol(",", ";") OrElse t.IsWord("LIMIT", "UNION", "EXCEPT", "INTERSECT", "OFFSET", "FOR", "OPTION") OrElse
+                               (t.Kind = TokenKind.Word AndAlso {"SELECT", "INSERT", "UPDATE", "DELETE", "IF", "DECLARE", "SET", "EXEC", "END", "ELSE", "BEGIN"}.Contains(t.Text.ToUpperInvariant) AndAlso Not MatchingCaseOpen(tokens, i + 2, k))))
+                    If ends Then
+                        Dim at = If(tokens(k - 1).IsWord("ASC", "DESC"), k - 1, k)
+                        tokens.InsertRange(at, {New Token(TokenKind.Word, "COLLATE"), New Token(TokenKind.Word, "TSQL")})
+                        k += 2
+                        If Not (depth = 0 AndAlso tokens(k).IsSymbol(",")) Then Exit Do
+                    End If
+                    k += 1
+                Loop
+            Loop
+        End Sub
+
+        ''' <summary>Whether a CASE opened between from and k is still open at k (an END or ELSE at k belongs to it).</summary>
+        Private Shared Function MatchingCaseOpen(tokens As List(Of Token), from As Integer, k As Integer) As Boolean
+            Dim cases = 0
+            For j = from To k - 1
+                If tokens(j).IsWord("CASE") Then cases += 1
+                If tokens(j).IsWord("END") Then cases -= 1
+            Next
+            Return cases > 0
+        End Function
+
 #End Region
 
 #Region "Functions"
@@ -341,6 +376,8 @@ Namespace ISH.XMLStructure
             connection.CreateFunction("DATEPART", Function(part As String, value As Object) DatePart(part, value))
             connection.CreateFunction("DATEADD", Function(part As String, number As Object, value As Object) DateAdd(part, number, value))
             connection.CreateFunction("DATEDIFF", Function(part As String, first As Object, second As Object) DateDiff(part, first, second))
+            ' SQL Server's default collation: case is ignored, accents count, letters sort by the language (Ä beside A).
+            connection.CreateCollation("TSQL", Function(a As String, b As String) CultureInfo.InvariantCulture.CompareInfo.Compare(a, b, CompareOptions.IgnoreCase Or CompareOptions.IgnoreKanaType Or CompareOptions.IgnoreWidth))
             connection.CreateFunction("like", Function(pattern As String, value As String) SqlLike(pattern, value, Nothing))
             connection.CreateFunction("like", Function(pattern As String, value As String, escape As String) SqlLike(pattern, value, escape))
         End Sub
