@@ -21,10 +21,11 @@ Namespace ISH.XMLStructure
 
     ''' <summary>
     ''' Rewrites one T-SQL statement into SQLite's SQL: SET options are dropped (CONCAT_NULL_YIELDS_NULL OFF
-    ''' holds for the rest of the text), TOP n becomes LIMIT n of its SELECT, DELETE without FROM gets it,
+    ''' holds for the rest of the text), UPDATE ... FROM updates the target's rows that its FROM gives, TOP n
+    ''' becomes LIMIT n of its SELECT, DELETE without FROM gets it,
     ''' a number written against a keyword is parted from it, N'text' is 'text', a Guid written as text is
-    ''' lower-case as the data source stores Guids, @@IDENTITY is
-    ''' last_insert_rowid(), IDENT_CURRENT('table') the table's highest key, LEFT( RIGHT( ISNULL( CONVERT( TRY_CONVERT( and the date parts of DATEADD,
+    ''' lower-case as the data source stores Guids, @@IDENTITY is last_insert_rowid(), IDENT_CURRENT('table')
+    ''' the table's highest key; LEFT( RIGHT( ISNULL( CONVERT( TRY_CONVERT( and the date parts of DATEADD,
     ''' DATEDIFF and DATEPART call the functions that <see cref="RegisterFunctions"/> puts on the connection,
     ''' and a + b is TSQL_ADD(a, b), which decides by the values as SQL Server does by the operand types.
     ''' </summary>
@@ -71,7 +72,7 @@ Namespace ISH.XMLStructure
             If String.IsNullOrEmpty(sql) Then Return sql
             Dim tokens = Tokenize(sql)
             Dim concatNullYieldsNull = DropSetOptions(tokens)
-            RewriteUpdateFrom(tokens)
+            tokens = UpdateFrom(tokens)
             If connection IsNot Nothing Then QualifyJoinNames(tokens, New Schema(connection))
             Dim i = 0
             Do While i < tokens.Count
@@ -92,41 +93,132 @@ Namespace ISH.XMLStructure
         End Function
 
         ''' <summary>
-        ''' The SQL Server types of the translated statement's result columns that a CONVERT, TRY_CONVERT or CAST
-        ''' gives under an alias (SELECT convert(bit, 0) AS Checked), by column name: SQLite declares no type for them.
-        ''' With the connection, also those of a COALESCE, ISNULL, CASE or FromX14Date (see AddBranchTypes).
+        ''' The SQL Server types of the translated statement's result columns that SQLite declares no type for, by
+        ''' column name: an expression under an alias whose type the text shows (<see cref="ExpressionType"/>).
+        ''' So a result without rows has its columns typed as one with rows, and the two merge.
         ''' </summary>
-        Public Shared Function ColumnTypes(sql As String, Optional connection As SqliteConnection = Nothing) As Dictionary(Of String, String)
+        ''' <param name="parameterType">The type of a parameter's value.</param>
+        ''' <param name="columnType">The declared type of the one column of a query (SELECT t.col FROM ... LIMIT 0).</param>
+        Public Shared Function ColumnTypes(sql As String, parameterType As Func(Of String, String), columnType As Func(Of String, String)) As Dictionary(Of String, String)
             Dim result As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
             Dim tokens = Tokenize(sql)
-            Dim items As New List(Of Integer()), listEnd = -1
             Dim i = tokens.FindIndex(Function(t) t.IsWord("SELECT"))
-            Do While i >= 0 AndAlso i + 1 < tokens.Count
-                Dim start = If(tokens(i + 1).IsWord("DISTINCT", "ALL"), i + 2, i + 1), e = start
+            If i < 0 OrElse i + 1 >= tokens.Count Then Return result
+            ' The select list's items (first and last token of the expression, the alias) and the FROM clause after it.
+            Dim items As New List(Of Integer())
+            Dim e = i
+            Do
+                Dim start = If(tokens(e + 1).IsWord("DISTINCT", "ALL"), e + 2, e + 1)
+                e = start
                 Do While e < tokens.Count - 1 AndAlso Not tokens(e).IsSymbol(",", ";", ")") AndAlso Not tokens(e).IsWord("FROM", "INTO", "UNION")
                     e = If(tokens(e).IsSymbol("("), Matching(tokens, e), If(tokens(e).IsWord("CASE"), MatchingCase(tokens, e, 1), e)) + 1
                     If e = 0 Then Return result
                 Loop
-                ' An item: function ( ... ) [AS] aliasAt.
-                Dim aliasAt = e - 1, close = If(e - 2 > start AndAlso tokens(e - 2).IsWord("AS"), e - 3, e - 2)
-                If close > start + 1 AndAlso tokens(close).IsSymbol(")") AndAlso tokens(start + 1).IsSymbol("(") AndAlso Matching(tokens, start + 1) = close AndAlso
-                        (tokens(aliasAt).Kind = TokenKind.Word OrElse tokens(aliasAt).Kind = TokenKind.Name) Then
-                    Dim name = If(tokens(aliasAt).Kind = TokenKind.Name, tokens(aliasAt).Text.Substring(1, tokens(aliasAt).Text.Length - 2), tokens(aliasAt).Text)
-                    If tokens(start).IsWord("TSQL_CONVERT", "TSQL_TRY_CONVERT") AndAlso tokens(start + 2).Kind = TokenKind.Literal Then
-                        result(name) = tokens(start + 2).Text.Trim("'"c)
-                    ElseIf tokens(start).IsWord("CAST") Then
-                        Dim asAt = tokens.FindLastIndex(close, close - start, Function(t) t.IsWord("AS"))
-                        If asAt > start + 2 AndAlso asAt + 1 < close Then result(name) = tokens(asAt + 1).Text
-                    End If
-                End If
-                If close >= start AndAlso (tokens(close).IsSymbol(")") OrElse tokens(close).IsWord("END")) AndAlso
-                        (tokens(aliasAt).Kind = TokenKind.Name OrElse (tokens(aliasAt).Kind = TokenKind.Word AndAlso Not IsClauseWord(tokens(aliasAt)))) Then items.Add({start, close, aliasAt})
-                listEnd = e
-                If Not tokens(e).IsSymbol(",") Then Exit Do
-                i = e
-            Loop
-            If connection IsNot Nothing AndAlso items.Count > 0 Then AddBranchTypes(tokens, items, listEnd, result, New Schema(connection))
+                Dim aliasAt = e - 1, last = If(e - 2 > start AndAlso tokens(e - 2).IsWord("AS"), e - 3, e - 2)
+                If last >= start AndAlso (tokens(aliasAt).Kind = TokenKind.Word OrElse tokens(aliasAt).Kind = TokenKind.Name) Then items.Add({start, last, aliasAt})
+            Loop While tokens(e).IsSymbol(",")
+            Dim from As String = Nothing
+            If tokens(e).IsWord("FROM") Then
+                Dim fromEnd = e + 1, depth = 0
+                Do While fromEnd < tokens.Count - 1 AndAlso Not (depth = 0 AndAlso (tokens(fromEnd).IsSymbol(";", ")") OrElse
+                        tokens(fromEnd).IsWord("WHERE", "GROUP", "HAVING", "ORDER", "UNION", "EXCEPT", "INTERSECT", "LIMIT")))
+                    If tokens(fromEnd).IsSymbol("(") Then depth += 1
+                    If tokens(fromEnd).IsSymbol(")") Then depth -= 1
+                    fromEnd += 1
+                Loop
+                from = String.Concat(tokens.Skip(e + 1).Take(fromEnd - e - 1).Select(Function(t) t.Before & t.Text))
+            End If
+            Dim columnOf = Function(column As String) If(from Is Nothing, Nothing, columnType("SELECT " & column & " FROM" & from & " LIMIT 0"))
+            For Each item In items.Where(Function(x) Not IsColumn(tokens, x(0), x(1)))
+                Dim type = ExpressionType(tokens, item(0), item(1), parameterType, columnOf)
+                Dim name = tokens(item(2)).Text
+                If type IsNot Nothing Then result(If(tokens(item(2)).Kind = TokenKind.Name, name.Substring(1, name.Length - 2), name)) = type
+            Next
             Return result
+        End Function
+
+        ''' <summary>
+        ''' The SQL Server type of the expression from index first to last, where the text shows it: a CONVERT, TRY_CONVERT
+        ''' or CAST (convert(bit, 0)), a constant ('text', 0, 1.5, NULL, which SQL Server types int), a parameter, a CASE
+        ''' whose first THEN gives a type, a + that joins written text (a.NAME + ' (' + b.NAME + ')'), COUNT (int),
+        ''' MIN, MAX, SUM or AVG, which keep their argument's type, and there a column's declared type; Nothing where it doesn't.
+        ''' </summary>
+        Private Shared Function ExpressionType(tokens As List(Of Token), first As Integer, last As Integer, parameterType As Func(Of String, String), columnOf As Func(Of String, String)) As String
+            If IsColumn(tokens, first, last) Then Return columnOf(String.Concat(tokens.Skip(first).Take(last - first + 1).Select(Function(t) t.Text)))
+            If first = last Then Return If(tokens(first).Kind = TokenKind.Param, parameterType(tokens(first).Text), ConstantType(tokens(first)))
+            If tokens(first).IsSymbol("(") AndAlso Matching(tokens, first) = last Then Return ExpressionType(tokens, first + 1, last - 1, parameterType, columnOf)
+            If tokens(first).IsWord("CASE") AndAlso MatchingCase(tokens, first, 1) = last Then
+                ' The branches after THEN and ELSE: the first that isn't NULL gives the type; all NULL is int.
+                Dim k = first + 1, allNull = True
+                Do While k < last
+                    If tokens(k).IsWord("THEN", "ELSE") Then
+                        Dim branchEnd = k + 1
+                        Do While branchEnd < last AndAlso Not tokens(branchEnd).IsWord("WHEN", "ELSE", "END")
+                            branchEnd = If(tokens(branchEnd).IsSymbol("("), Matching(tokens, branchEnd), If(tokens(branchEnd).IsWord("CASE"), MatchingCase(tokens, branchEnd, 1), branchEnd)) + 1
+                            If branchEnd = 0 Then Return Nothing
+                        Loop
+                        If Not (branchEnd = k + 2 AndAlso tokens(k + 1).IsWord("NULL")) Then
+                            allNull = False
+                            Dim type = ExpressionType(tokens, k + 1, branchEnd - 1, parameterType, columnOf)
+                            If type IsNot Nothing Then Return type
+                        End If
+                        k = branchEnd
+                    Else
+                        k = If(tokens(k).IsSymbol("("), Matching(tokens, k), If(tokens(k).IsWord("CASE"), MatchingCase(tokens, k, 1), k)) + 1
+                        If k = 0 Then Return Nothing
+                    End If
+                Loop
+                Return If(allNull, "int", Nothing)
+            End If
+            If last > first + 1 AndAlso tokens(last).IsSymbol(")") AndAlso tokens(first + 1).IsSymbol("(") AndAlso Matching(tokens, first + 1) = last Then
+                Dim fn = tokens(first)
+                If fn.IsWord("TSQL_CONVERT", "TSQL_TRY_CONVERT") AndAlso tokens(first + 2).Kind = TokenKind.Literal Then Return tokens(first + 2).Text.Trim("'"c)
+                If fn.IsWord("COUNT") Then Return "int"
+                If fn.IsWord("FromX14Date") Then Return "datetime"
+                If fn.IsWord("COALESCE", "IFNULL") Then
+                    ' The type of highest precedence among the arguments that aren't NULL: a date before the others.
+                    Dim types As New List(Of String)
+                    Dim k = first + 2, start = first + 2
+                    Do While k <= last
+                        If k = last OrElse tokens(k).IsSymbol(",") Then
+                            If Not (k = start + 1 AndAlso tokens(start).IsWord("NULL")) Then types.Add(ExpressionType(tokens, start, k - 1, parameterType, columnOf))
+                            start = k + 1
+                        ElseIf tokens(k).IsSymbol("(") Then
+                            k = Matching(tokens, k)
+                        ElseIf tokens(k).IsWord("CASE") Then
+                            k = MatchingCase(tokens, k, 1)
+                        End If
+                        If k < 0 Then Return Nothing
+                        k += 1
+                    Loop
+                    Return If(types.FirstOrDefault(Function(t) t IsNot Nothing AndAlso (t.Contains("date") OrElse t.Contains("time"))), types.FirstOrDefault(Function(t) t IsNot Nothing))
+                End If
+                If fn.IsWord("CAST") Then
+                    Dim asAt = tokens.FindLastIndex(last, last - first, Function(t) t.IsWord("AS"))
+                    Return If(asAt > first + 2 AndAlso asAt + 1 < last, tokens(asAt + 1).Text, Nothing)
+                End If
+                ' a + 'text': SQL Server joins text (with a number or date beside it the statement fails).
+                If fn.IsWord("TSQL_ADD", "TSQL_ADD_NN") AndAlso Enumerable.Range(first + 2, last - first - 2).Any(Function(k) tokens(k).Kind = TokenKind.Literal AndAlso
+                        ((tokens(k - 1).IsSymbol("(") AndAlso tokens(k - 2).IsWord("TSQL_ADD", "TSQL_ADD_NN")) OrElse
+                         (tokens(k - 1).IsSymbol(",") AndAlso tokens(k + 1).IsSymbol(")") AndAlso tokens(Matching(tokens, k + 1, -1) - 1).IsWord("TSQL_ADD", "TSQL_ADD_NN")))) Then Return "nvarchar"
+                If fn.IsWord("MIN", "MAX", "SUM", "AVG") Then
+                    Return ExpressionType(tokens, If(tokens(first + 2).IsWord("DISTINCT", "ALL"), first + 3, first + 2), last - 1, parameterType, columnOf)
+                End If
+            End If
+            Return Nothing
+        End Function
+
+        ''' <summary>Whether the tokens from first to last name a column ([t].col), whose declared type SQLite knows.</summary>
+        Private Shared Function IsColumn(tokens As List(Of Token), first As Integer, last As Integer) As Boolean
+            Return Not tokens(first).IsWord("NULL") AndAlso tokens.Skip(first).Take(last - first + 1).All(Function(t) t.Kind = TokenKind.Word OrElse t.Kind = TokenKind.Name OrElse t.IsSymbol("."))
+        End Function
+
+        ''' <summary>The SQL Server type of a constant: nvarchar, int, decimal, float, or int for NULL; Nothing for any other token.</summary>
+        Private Shared Function ConstantType(t As Token) As String
+            If t.Kind = TokenKind.Literal Then Return "nvarchar"
+            If t.Kind = TokenKind.Number Then Return If(t.Text.ToUpperInvariant.Contains("E"), "float", If(t.Text.Contains("."), "decimal", "int"))
+            If t.IsWord("NULL") Then Return "int"
+            Return Nothing
         End Function
 
 #Region "Tokens"
@@ -234,6 +326,67 @@ Namespace ISH.XMLStructure
 #End Region
 
 #Region "Statements"
+
+        ''' <summary>
+        ''' UPDATE target SET col = expr, ... FROM table [AS] alias joins [WHERE cond], the target being the table or its alias:
+        ''' SQL Server updates the target's rows that the FROM gives, each with its values of one joined row. SQLite's
+        ''' UPDATE FROM would join the target a second time, so here each value is a subquery on the same FROM and the
+        ''' rows are those whose rowid the FROM gives: UPDATE table AS __target SET col = (SELECT expr FROM ... WHERE
+        ''' alias.rowid = __target.rowid AND (cond) LIMIT 1), ... WHERE rowid IN (SELECT alias.rowid FROM ... WHERE cond).
+        ''' </summary>
+        Private Shared Function UpdateFrom(tokens As List(Of Token)) As List(Of Token)
+            If tokens.Count < 2 OrElse Not tokens(0).IsWord("UPDATE") Then Return tokens
+            Dim ends = Function(word As String, first As Integer) As Integer
+                           Dim level = 0
+                           For k = first To tokens.Count - 1
+                               If tokens(k).IsSymbol("(") Then level += 1
+                               If tokens(k).IsSymbol(")") Then level -= 1
+                               If level = 0 AndAlso (tokens(k).IsWord(word) OrElse tokens(k).IsSymbol(";")) Then Return k
+                           Next
+                           Return tokens.Count - 1
+                       End Function
+            Dim setAt = ends("SET", 1), fromAt = ends("FROM", setAt), whereAt = ends("WHERE", fromAt), last = ends(";", whereAt)
+            If Not tokens(setAt).IsWord("SET") OrElse Not tokens(fromAt).IsWord("FROM") Then Return tokens
+            Dim text = Function(first As Integer, afterLast As Integer) String.Concat(tokens.Skip(first).Take(afterLast - first).Select(Function(t) t.Before & t.Text))
+            Dim plain = Function(first As Integer, afterLast As Integer) String.Concat(tokens.Skip(first).Take(afterLast - first).Select(Function(t) t.Text.Trim("["c, "]"c))).ToLowerInvariant
+            Dim target = plain(1, setAt)
+            ' The FROM's table references: after FROM or JOIN, a name [AS] alias.
+            Dim table As String = Nothing, targetAlias As String = Nothing
+            For k = fromAt To whereAt - 1
+                If Not (k = fromAt OrElse tokens(k).IsWord("JOIN")) Then Continue For
+                Dim nameEnd = k + 1
+                Do While nameEnd + 1 < whereAt AndAlso tokens(nameEnd + 1).IsSymbol(".")
+                    nameEnd += 2
+                Loop
+                Dim aliasAt = If(nameEnd + 1 < whereAt AndAlso tokens(nameEnd + 1).IsWord("AS"), nameEnd + 2, nameEnd + 1)
+                Dim hasAlias = aliasAt < whereAt AndAlso (tokens(aliasAt).Kind = TokenKind.Name OrElse (tokens(aliasAt).Kind = TokenKind.Word AndAlso
+                    Not tokens(aliasAt).IsWord("ON", "INNER", "LEFT", "RIGHT", "FULL", "CROSS", "OUTER", "JOIN", "WHERE")))
+                Dim name = If(hasAlias, plain(aliasAt, aliasAt + 1), plain(k + 1, nameEnd + 1))
+                If name = target OrElse plain(k + 1, nameEnd + 1) = target Then
+                    table = text(k + 1, nameEnd + 1)
+                    targetAlias = If(hasAlias, tokens(aliasAt).Text, table)
+                    Exit For
+                End If
+            Next
+            If table Is Nothing Then Return tokens
+            Dim from = text(fromAt + 1, whereAt), condition = If(whereAt < last, text(whereAt + 1, last), Nothing)
+            Dim assignments As New List(Of String)
+            Dim start = setAt + 1, depth = 0
+            For k = setAt + 1 To fromAt
+                If tokens(k).IsSymbol("(") Then depth += 1
+                If tokens(k).IsSymbol(")") Then depth -= 1
+                If k = fromAt OrElse (depth = 0 AndAlso tokens(k).IsSymbol(",")) Then
+                    ' col = expr, the column perhaps written with its table (pidx.NAME).
+                    Dim equals = tokens.FindIndex(start, Function(t) t.IsSymbol("="))
+                    assignments.Add(" " & tokens(equals - 1).Text & " = (SELECT" & text(equals + 1, k) & " FROM" & from & " WHERE " & targetAlias & ".rowid = __target.rowid" &
+                                    If(condition Is Nothing, "", " AND (" & condition & ")") & " LIMIT 1)")
+                    start = k + 1
+                End If
+            Next
+            Dim sql = "UPDATE " & table.Trim & " AS __target SET" & String.Join(",", assignments) & " WHERE rowid IN (SELECT " & targetAlias & ".rowid FROM" & from &
+                      If(condition Is Nothing, "", " WHERE " & condition) & ")" & text(last, tokens.Count)
+            Return Tokenize(sql)
+        End Function
 
         ''' <summary>Drops SET option [, option] ON|OFF; False when CONCAT_NULL_YIELDS_NULL is set OFF.</summary>
         Private Shared Function DropSetOptions(tokens As List(Of Token)) As Boolean
@@ -349,7 +502,7 @@ Namespace ISH.XMLStructure
                 query(0).Before = t.Before
                 tokens.RemoveRange(i, 4)
                 tokens.InsertRange(i, query.Take(query.Count - 1))
-            ElseIf t.IsWord("DATEADD", "DATEDIFF", "DATEPART", "DATENAME") AndAlso i + 2 < tokens.Count AndAlso tokens(i + 2).Kind = TokenKind.Word Then
+            ElseIf t.IsWord("DATEADD", "DATEDIFF", "DATEPART") AndAlso i + 2 < tokens.Count AndAlso tokens(i + 2).Kind = TokenKind.Word Then
                 ' The date part is a bare word in T-SQL.
                 tokens(i + 2).Kind = TokenKind.Literal
                 tokens(i + 2).Text = "'" & tokens(i + 2).Text.ToLowerInvariant & "'"
@@ -366,6 +519,11 @@ Namespace ISH.XMLStructure
             connection.CreateFunction("TSQL_TRY_CONVERT", Function(type As String, value As Object, style As Object) Convert(type, value, style, True))
             connection.CreateFunction("RIGHT_STRING", Function(text As String, length As Long) If(text Is Nothing, Nothing, text.Substring(text.Length - CInt(Math.Min(Math.Max(length, 0), text.Length)))))
             connection.CreateFunction("REVERSE", Function(text As String) If(text Is Nothing, Nothing, New String(text.Reverse.ToArray)))
+            ' SQL Server's collation ignores case, and its LOWER and UPPER know every letter, not SQLite's ASCII alone.
+            connection.CreateFunction("REPLACE", Function(text As String, find As String, replacement As String) If(text Is Nothing OrElse find Is Nothing OrElse replacement Is Nothing, Nothing,
+                If(find = "", text, Regex.Replace(text, Regex.Escape(find), replacement.Replace("$", "$$"), RegexOptions.IgnoreCase))))
+            connection.CreateFunction("LOWER", Function(text As String) text?.ToLowerInvariant)
+            connection.CreateFunction("UPPER", Function(text As String) text?.ToUpperInvariant)
             connection.CreateFunction("CHARINDEX", Function(find As String, text As String) CharIndex(find, text, 1))
             connection.CreateFunction("CHARINDEX", Function(find As String, text As String, start As Long) CharIndex(find, text, start))
             connection.CreateFunction("ISDATE", Function(value As Object) If(TypeOf value Is String AndAlso ToDate(value, Nothing).HasValue, 1, 0))
@@ -453,6 +611,7 @@ Namespace ISH.XMLStructure
             Dim formats As String()
             Select Case If(IsNull(style), 0, CInt(style))
                 Case 101 : formats = {"MM/dd/yyyy"}
+                Case 102 : formats = {"yyyy.MM.dd"}
                 Case 103 : formats = {"dd/MM/yyyy"}
                 Case 104 : formats = {"dd.MM.yyyy", "dd.MM.yyyy HH:mm:ss", "dd.MM.yyyy HH:mm"}
                 Case 105 : formats = {"dd-MM-yyyy"}
@@ -469,6 +628,7 @@ Namespace ISH.XMLStructure
         Private Shared Function DateText(value As Date, style As Integer) As String
             Select Case style
                 Case 101 : Return value.ToString("MM/dd/yyyy", CultureInfo.InvariantCulture)
+                Case 102 : Return value.ToString("yyyy.MM.dd", CultureInfo.InvariantCulture)
                 Case 103 : Return value.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture)
                 Case 104 : Return value.ToString("dd.MM.yyyy", CultureInfo.InvariantCulture)
                 Case 105 : Return value.ToString("dd-MM-yyyy", CultureInfo.InvariantCulture)
@@ -520,8 +680,9 @@ Namespace ISH.XMLStructure
                     day = ToDate(value, style)
                     If day.HasValue Then Return If(name = "date", day.Value.Date, day.Value).ToString(DateFormat, CultureInfo.InvariantCulture)
                 Case "uniqueidentifier"
-                    Dim guid As Guid
-                    If Guid.TryParse(text, guid) Then Return guid.ToString
+                    ' The data source stores Guids as lower-case text; other text stays text (SQL Server fails only on the
+                    ' rows that it converts, where the project's subqueries on SEC_ASSIGN filter first).
+                    Return text.ToLowerInvariant
                 Case Else
                     Return value
             End Select

@@ -1,8 +1,6 @@
-' Stand-in for SQL Server's name scope and result typing in T-SQL: the part of the data source stand-in's translation
+' Stand-in for SQL Server's name scope in T-SQL: the part of the data source stand-in's translation
 ' (ISH.XMLStructure.TSqlDialect) that reads the attached databases' schema. SQL Server resolves an unqualified column
-' in JOIN ... ON against the tables joined so far (SQLite against all tables of the FROM clause), and gives a COALESCE,
-' ISNULL or CASE the type of its branch with the highest precedence (datetime, uniqueidentifier before text), and
-' binds the target of UPDATE ... FROM to its source in the FROM clause.
+' in JOIN ... ON against the tables joined so far; SQLite against all tables of the FROM clause.
 Imports Microsoft.Data.Sqlite
 
 Namespace ISH.XMLStructure
@@ -46,8 +44,6 @@ Namespace ISH.XMLStructure
         ''' <summary>A table source of a FROM clause: the name that qualifies its columns (its alias, or its name), and its columns when it is a table.</summary>
         Private Class Source
             Public Qualifier As List(Of Token)
-            ''' <summary>The table's name as written (schema.table); Nothing for a derived table or a table function.</summary>
-            Public Table As List(Of Token)
             Public Columns As Lazy(Of Dictionary(Of String, String))
 
             Public Function Holds(column As String) As Boolean
@@ -69,13 +65,13 @@ Namespace ISH.XMLStructure
         Private Shared Sub QualifyJoinNames(tokens As List(Of Token), schema As Schema)
             Dim i = 0
             Do While i < tokens.Count
-                If tokens(i).IsWord("FROM") Then ReadSources(tokens, i, schema, True)
+                If tokens(i).IsWord("FROM") Then ReadSources(tokens, i, schema)
                 i += 1
             Loop
         End Sub
 
-        ''' <summary>The table sources of the FROM clause at fromAt, in their order; with qualify, their ON conditions are qualified on the way.</summary>
-        Private Shared Function ReadSources(tokens As List(Of Token), fromAt As Integer, schema As Schema, qualify As Boolean, Optional ByRef endAt As Integer = 0) As List(Of Source)
+        ''' <summary>The table sources of the FROM clause at fromAt, in their order; their ON conditions are qualified on the way.</summary>
+        Private Shared Function ReadSources(tokens As List(Of Token), fromAt As Integer, schema As Schema) As List(Of Source)
             Dim sources As New List(Of Source)
             Dim p = fromAt + 1
             Do While p < tokens.Count
@@ -97,7 +93,6 @@ Namespace ISH.XMLStructure
                         If p = 0 Then Exit Do
                     Else
                         Dim table = parts(parts.Count - 1), schemaName = If(parts.Count > 1, parts(parts.Count - 2), Nothing)
-                        source.Table = tokens.GetRange(first, p - first)
                         source.Columns = New Lazy(Of Dictionary(Of String, String))(Function() schema.Columns(schemaName, table))
                     End If
                 Else
@@ -113,7 +108,7 @@ Namespace ISH.XMLStructure
                 If p + 1 < tokens.Count AndAlso tokens(p).IsWord("WITH") AndAlso tokens(p + 1).IsSymbol("(") Then p = Matching(tokens, p + 1) + 1
                 If p < tokens.Count AndAlso tokens(p).IsWord("ON") Then
                     Dim e = ConditionEnd(tokens, p + 1)
-                    p = If(qualify, QualifyCondition(tokens, p + 1, e, sources), e)
+                    p = QualifyCondition(tokens, p + 1, e, sources)
                 End If
                 If p < tokens.Count AndAlso tokens(p).IsSymbol(",") Then
                     p += 1
@@ -126,67 +121,8 @@ Namespace ISH.XMLStructure
                 If k >= tokens.Count OrElse Not tokens(k).IsWord("JOIN") Then Exit Do
                 p = k + 1
             Loop
-            endAt = p
             Return sources
         End Function
-
-        ''' <summary>
-        ''' UPDATE target SET col = expr, ... FROM sources [WHERE ...]: SQL Server updates the rows of the source that the target
-        ''' names (by its alias or its table) as the FROM clause and WHERE join and filter them; SQLite's UPDATE ... FROM joins
-        ''' its own target to the FROM clause. So the sources go into a sub-select that gives each row's rowid and new values:
-        ''' UPDATE table AS __target SET col = __u.v0, ... FROM (SELECT alias.rowid AS __rowid, expr AS v0, ... FROM ...) AS __u
-        ''' WHERE __target.rowid = __u.__rowid.
-        ''' </summary>
-        Private Shared Sub RewriteUpdateFrom(tokens As List(Of Token))
-            Dim i = -1
-            Do While i + 1 < tokens.Count
-                i += 1
-                If Not tokens(i).IsWord("UPDATE") OrElse (i > 0 AndAlso tokens(i - 1).IsWord("ON", "FOR")) Then Continue Do
-                Dim setAt = i + 1
-                Do While setAt < tokens.Count AndAlso Not tokens(setAt).IsWord("SET") AndAlso (tokens(setAt).Kind = TokenKind.Word OrElse tokens(setAt).Kind = TokenKind.Name OrElse tokens(setAt).IsSymbol("."))
-                    setAt += 1
-                Loop
-                If setAt >= tokens.Count OrElse setAt = i + 1 OrElse Not tokens(setAt).IsWord("SET") Then Continue Do
-                ' The assignments, up to the FROM at depth 0 (none: no rewrite).
-                Dim assignments As New List(Of Integer()), start = setAt + 1, k = setAt + 1, fromAt = -1
-                Do While k < tokens.Count - 1
-                    If tokens(k).IsSymbol("(") Then k = Matching(tokens, k)
-                    If k < 0 Then Exit Do
-                    If tokens(k).IsWord("CASE") Then k = MatchingCase(tokens, k, 1)
-                    If k < 0 OrElse tokens(k).IsSymbol(";") OrElse (tokens(k).Kind = TokenKind.Word AndAlso ClauseWords.Contains(tokens(k).Text) AndAlso Not tokens(k).IsWord("LEFT", "RIGHT")) Then Exit Do
-                    If tokens(k).IsSymbol(",") OrElse tokens(k).IsWord("FROM") Then
-                        assignments.Add({start, k - 1})
-                        start = k + 1
-                    End If
-                    If tokens(k).IsWord("FROM") Then
-                        fromAt = k
-                        Exit Do
-                    End If
-                    k += 1
-                Loop
-                If fromAt < 0 Then Continue Do
-                Dim endAt = 0
-                Dim sources = ReadSources(tokens, fromAt, Nothing, False, endAt)
-                If endAt < tokens.Count AndAlso tokens(endAt).IsWord("WHERE") Then endAt = ConditionEnd(tokens, endAt + 1)
-                Dim target = Unquote(tokens(setAt - 1))
-                Dim bound = sources.FirstOrDefault(Function(source) source.Table IsNot Nothing AndAlso String.Equals(Unquote(source.Qualifier.Last), target, StringComparison.OrdinalIgnoreCase))
-                If bound Is Nothing Then bound = sources.FirstOrDefault(Function(source) source.Table IsNot Nothing AndAlso String.Equals(Unquote(source.Table.Last), target, StringComparison.OrdinalIgnoreCase))
-                If bound Is Nothing Then Continue Do
-                Dim sets As New List(Of String), values As New List(Of String)
-                For Each a In assignments
-                    Dim eq = tokens.FindIndex(a(0), a(1) - a(0) + 1, Function(t) t.IsSymbol("="))
-                    If eq < 0 Then Continue For
-                    sets.Add("[" & Unquote(tokens(eq - 1)) & "] = __u.v" & sets.Count)
-                    values.Add(Join(tokens.GetRange(eq + 1, a(1) - eq)) & " AS v" & values.Count)
-                Next
-                Dim sql = tokens(i).Before & "UPDATE " & Join(bound.Table).Trim & " AS __target SET " & String.Join(", ", sets) &
-                          " FROM (SELECT " & Join(bound.Qualifier).Trim & ".rowid AS __rowid, " & String.Join(", ", values) &
-                          " FROM" & Join(tokens.GetRange(fromAt + 1, endAt - fromAt - 1)) & ") AS __u WHERE __target.rowid = __u.__rowid"
-                Dim rewritten = Tokenize(sql)
-                tokens.RemoveRange(i, endAt - i)
-                tokens.InsertRange(i, rewritten.Take(rewritten.Count - 1))
-            Loop
-        End Sub
 
         ''' <summary>The index after the ON condition that begins at s: the next JOIN or clause, or the end of its bracket or statement.</summary>
         Private Shared Function ConditionEnd(tokens As List(Of Token), s As Integer) As Integer
@@ -233,71 +169,6 @@ Namespace ISH.XMLStructure
                 k += 1
             Loop
             Return e
-        End Function
-
-        ''' <summary>
-        ''' The SQL Server types of the select items (expression start, end and alias) whose value is a COALESCE, ISNULL,
-        ''' CASE or FromX14Date: datetime when a branch is a date, else uniqueidentifier when a branch is one.
-        ''' </summary>
-        Private Shared Sub AddBranchTypes(tokens As List(Of Token), items As List(Of Integer()), listEnd As Integer, result As Dictionary(Of String, String), schema As Schema)
-            Dim sources = If(listEnd >= 0 AndAlso tokens(listEnd).IsWord("FROM"), ReadSources(tokens, listEnd, schema, False), New List(Of Source))
-            For Each item In items
-                Dim name = Unquote(tokens(item(2)))
-                If result.ContainsKey(name) Then Continue For
-                Dim type = ExpressionType(tokens, item(0), item(1), sources)
-                If type IsNot Nothing Then result(name) = type
-            Next
-        End Sub
-
-        ''' <summary>The type of the expression from a to b when it is a date or a uniqueidentifier; Nothing else.</summary>
-        Private Shared Function ExpressionType(tokens As List(Of Token), a As Integer, b As Integer, sources As List(Of Source)) As String
-            If b < a Then Return Nothing
-            Dim isCall = a + 1 < b AndAlso tokens(a + 1).IsSymbol("(") AndAlso Matching(tokens, a + 1) = b
-            Dim branches As New List(Of Integer())
-            If tokens(a).IsWord("CASE") AndAlso MatchingCase(tokens, a, 1) = b Then
-                ' The values after THEN and ELSE of this CASE.
-                Dim depth = 0, start = -1
-                For k = a + 1 To b
-                    If tokens(k).IsSymbol("(") OrElse tokens(k).IsWord("CASE") Then
-                        depth += 1
-                        Continue For
-                    ElseIf tokens(k).IsSymbol(")") OrElse (tokens(k).IsWord("END") AndAlso k < b) Then
-                        depth -= 1
-                        Continue For
-                    End If
-                    If depth = 0 AndAlso tokens(k).IsWord("WHEN", "ELSE", "END") AndAlso start >= 0 Then
-                        branches.Add({start, k - 1})
-                        start = -1
-                    End If
-                    If depth = 0 AndAlso tokens(k).IsWord("THEN", "ELSE") Then start = k + 1
-                Next
-            ElseIf isCall AndAlso tokens(a).IsWord("COALESCE", "IFNULL") Then
-                Dim start = a + 2, k = a + 2
-                Do While k < b
-                    If tokens(k).IsSymbol("(") Then k = Matching(tokens, k)
-                    If tokens(k).IsWord("CASE") Then k = MatchingCase(tokens, k, 1)
-                    If tokens(k).IsSymbol(",") Then
-                        branches.Add({start, k - 1})
-                        start = k + 1
-                    End If
-                    k += 1
-                Loop
-                branches.Add({start, b - 1})
-            ElseIf isCall AndAlso tokens(a).IsWord("FromX14Date") Then
-                Return "datetime"
-            ElseIf tokens(a).IsSymbol("(") AndAlso Matching(tokens, a) = b Then
-                Return ExpressionType(tokens, a + 1, b - 1, sources)
-            ElseIf a = b OrElse (b = a + 2 AndAlso tokens(a + 1).IsSymbol(".")) Then
-                ' A column, qualified or held by one source.
-                Dim column = Unquote(tokens(b))
-                Dim holders = sources.Where(Function(source) source.Holds(column) AndAlso
-                                                (a = b OrElse String.Equals(Unquote(source.Qualifier(source.Qualifier.Count - 1)), Unquote(tokens(a)), StringComparison.OrdinalIgnoreCase))).ToList
-                If holders.Count <> 1 Then Return Nothing
-                Dim declared = holders(0).Columns.Value(column).ToLowerInvariant
-                Return If(declared.Contains("date") OrElse declared.Contains("time"), "datetime", If(declared = "uniqueidentifier", declared, Nothing))
-            End If
-            Dim types = branches.Select(Function(br) ExpressionType(tokens, br(0), br(1), sources)).ToList
-            Return If(types.Contains("datetime"), "datetime", If(types.Contains("uniqueidentifier"), "uniqueidentifier", Nothing))
         End Function
 
     End Class
