@@ -14,15 +14,9 @@ Namespace ISH.XMLStructure
 
     Partial Public Class ISHDataSource
 
-        ''' <summary>
-        ''' Whether the SQL is a batch (it declares a variable, begins with an if block, uses a #table or holds several
-        ''' SELECT / INSERT / UPDATE / DELETE statements, SET options aside, not all ended by ";") or asks the catalogue.
-        ''' </summary>
+        ''' <summary>Whether the SQL is a batch (it declares a variable, begins with an if block or uses a #table) or asks the catalogue.</summary>
         Private Shared Function IsBatch(sql As String) As Boolean
-            If Regex.IsMatch(sql, "^\s*if\b|\bdeclare\s+@|\b(into|from|join|table)\s+#\w|\bsys\.(objects|procedures)\b", RegexOptions.IgnoreCase) Then Return True
-            Dim statements = TSqlBatch.Statements(sql).Where(Function(s) TSqlBatch.FirstWord(s) IsNot Nothing AndAlso TSqlBatch.FirstWord(s) <> "SET").ToList
-            Return statements.Count > 1 AndAlso statements.All(Function(s) {"SELECT", "INSERT", "UPDATE", "DELETE"}.Contains(TSqlBatch.FirstWord(s))) AndAlso
-                statements.Take(statements.Count - 1).Any(Function(s) s.Last(Function(t) Not String.IsNullOrWhiteSpace(t)) <> ";")
+            Return Regex.IsMatch(sql, "^\s*if\b|\bdeclare\s+@|\b(into|from|join|table)\s+#\w|\bsys\.(objects|procedures)\b", RegexOptions.IgnoreCase) OrElse TSqlBatch.HoldsSeveralStatements(sql)
         End Function
 
         ''' <summary>
@@ -83,13 +77,8 @@ Namespace ISH.XMLStructure
                 Next
             End Sub
 
-            ''' <summary>The statements of the SQL, each as its tokens (comments as a space).</summary>
-            Public Shared Function Statements(sql As String) As List(Of List(Of String))
-                Return Split(Tokens.Matches(sql).Cast(Of Match).Select(Function(m) If(m.Value.StartsWith("--") OrElse m.Value.StartsWith("/*"), " ", m.Value)).ToList)
-            End Function
-
             Public Function Run(sql As String) As DataTable
-                Dim statements = TSqlBatch.Statements(sql)
+                Dim statements = Split(Tokens.Matches(sql).Cast(Of Match).Select(Function(m) If(m.Value.StartsWith("--") OrElse m.Value.StartsWith("/*"), " ", m.Value)).ToList)
                 Try
                     Dim i = 0
                     Do While i < statements.Count
@@ -101,6 +90,17 @@ Namespace ISH.XMLStructure
                     Next
                 End Try
                 Return If(m_Result, New DataTable)
+            End Function
+
+            ''' <summary>
+            ''' True for several INSERT / UPDATE / DELETE / SELECT statements parted by white space alone, as T-SQL runs them
+            ''' (SQLite wants a ';' between them).
+            ''' </summary>
+            Public Shared Function HoldsSeveralStatements(sql As String) As Boolean
+                Dim tokenList = Tokens.Matches(sql).Cast(Of Match).Select(Function(m) If(m.Value.StartsWith("--") OrElse m.Value.StartsWith("/*"), " ", m.Value)).ToList
+                If tokenList.Contains(";") Then Return False
+                Dim statements = Split(tokenList)
+                Return statements.Count > 1 AndAlso statements.All(Function(st) {"INSERT", "UPDATE", "DELETE", "SELECT"}.Contains(FirstWord(st)))
             End Function
 
             Private Shared Function IsCode(token As String) As Boolean
@@ -165,7 +165,7 @@ Namespace ISH.XMLStructure
                 Return statements
             End Function
 
-            Public Shared Function FirstWord(statement As List(Of String)) As String
+            Private Shared Function FirstWord(statement As List(Of String)) As String
                 Return Code(statement).Select(Function(t) t.ToUpperInvariant).FirstOrDefault
             End Function
 
