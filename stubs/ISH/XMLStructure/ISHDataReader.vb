@@ -43,7 +43,7 @@ Namespace ISH.XMLStructure
 
         Public Overrides Function ExecuteReader(behavior As CommandBehavior) As SqliteDataReader
             If CommandText <> m_Translated Then
-                m_Translated = ISHDataSource.ToSqliteDialect(CommandText)
+                m_Translated = ISHDataSource.ToSqliteDialect(CommandText, Connection)
                 CommandText = m_Translated
             End If
             For Each p In m_Spellings

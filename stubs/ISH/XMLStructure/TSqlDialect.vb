@@ -13,8 +13,8 @@ Namespace ISH.XMLStructure
     Partial Public Class ISHDataSource
 
         ''' <summary>One statement of T-SQL in SQLite's dialect (see <see cref="TSqlDialect"/>); a text already translated stays as it is.</summary>
-        Friend Shared Function ToSqliteDialect(sql As String) As String
-            Return TSqlDialect.Translate(DatabaseObjects.RewriteCalls(sql))
+        Friend Shared Function ToSqliteDialect(sql As String, Optional connection As SqliteConnection = Nothing) As String
+            Return TSqlDialect.Translate(DatabaseObjects.RewriteCalls(sql, connection), connection)
         End Function
 
     End Class
@@ -68,11 +68,12 @@ Namespace ISH.XMLStructure
 
         Private Const DateFormat As String = "yyyy-MM-dd HH:mm:ss.FFFFFFF"
 
-        Public Shared Function Translate(sql As String) As String
+        Public Shared Function Translate(sql As String, Optional connection As SqliteConnection = Nothing) As String
             If String.IsNullOrEmpty(sql) Then Return sql
             Dim tokens = Tokenize(sql)
             Dim concatNullYieldsNull = DropSetOptions(tokens)
             tokens = UpdateFrom(tokens)
+            If connection IsNot Nothing Then QualifyJoinNames(tokens, New Schema(connection))
             Dim i = 0
             Do While i < tokens.Count
                 RewriteAt(tokens, i)
@@ -82,6 +83,7 @@ Namespace ISH.XMLStructure
                 If tokens(i).IsWord("TOP") AndAlso (tokens(i - 1).IsWord("SELECT") OrElse (tokens(i - 1).IsWord("DISTINCT", "ALL") AndAlso i > 1 AndAlso tokens(i - 2).IsWord("SELECT"))) Then TopToLimit(tokens, i)
             Next
             RewritePlus(tokens, concatNullYieldsNull)
+            CollateOrderBy(tokens)
             Return Join(tokens)
         End Function
 
@@ -172,6 +174,25 @@ Namespace ISH.XMLStructure
                 Dim fn = tokens(first)
                 If fn.IsWord("TSQL_CONVERT", "TSQL_TRY_CONVERT") AndAlso tokens(first + 2).Kind = TokenKind.Literal Then Return tokens(first + 2).Text.Trim("'"c)
                 If fn.IsWord("COUNT") Then Return "int"
+                If fn.IsWord("FromX14Date") Then Return "datetime"
+                If fn.IsWord("COALESCE", "IFNULL") Then
+                    ' The type of highest precedence among the arguments that aren't NULL: a date before the others.
+                    Dim types As New List(Of String)
+                    Dim k = first + 2, start = first + 2
+                    Do While k <= last
+                        If k = last OrElse tokens(k).IsSymbol(",") Then
+                            If Not (k = start + 1 AndAlso tokens(start).IsWord("NULL")) Then types.Add(ExpressionType(tokens, start, k - 1, parameterType, columnOf))
+                            start = k + 1
+                        ElseIf tokens(k).IsSymbol("(") Then
+                            k = Matching(tokens, k)
+                        ElseIf tokens(k).IsWord("CASE") Then
+                            k = MatchingCase(tokens, k, 1)
+                        End If
+                        If k < 0 Then Return Nothing
+                        k += 1
+                    Loop
+                    Return If(types.FirstOrDefault(Function(t) t IsNot Nothing AndAlso (t.Contains("date") OrElse t.Contains("time"))), types.FirstOrDefault(Function(t) t IsNot Nothing))
+                End If
                 If fn.IsWord("CAST") Then
                     Dim asAt = tokens.FindLastIndex(last, last - first, Function(t) t.IsWord("AS"))
                     Return If(asAt > first + 2 AndAlso asAt + 1 < last, tokens(asAt + 1).Text, Nothing)
@@ -406,6 +427,40 @@ Namespace ISH.XMLStructure
             tokens.InsertRange(e, count)
         End Sub
 
+        ''' <summary>Each term of ORDER BY sorts text as SQL Server's collation does (COLLATE TSQL, see <see cref="RegisterFunctions"/>).</summary>
+        Private Shared Sub CollateOrderBy(tokens As List(Of Token))
+            Dim i = -1
+            Do While i + 2 < tokens.Count
+                i += 1
+                If Not (tokens(i).IsWord("ORDER") AndAlso tokens(i + 1).IsWord("BY")) Then Continue Do
+                Dim k = i + 2, depth = 0
+                Do While k < tokens.Count
+                    Dim t = tokens(k)
+                    If t.IsSymbol("(") Then depth += 1
+                    If t.IsSymbol(")") Then depth -= 1
+                    Dim ends = k = tokens.Count - 1 OrElse depth < 0 OrElse (depth = 0 AndAlso (t.IsSymbol(",", ";") OrElse t.IsWord("LIMIT", "UNION", "EXCEPT", "INTERSECT", "OFFSET", "FOR", "OPTION") OrElse
+                               (t.Kind = TokenKind.Word AndAlso {"SELECT", "INSERT", "UPDATE", "DELETE", "IF", "DECLARE", "SET", "EXEC", "END", "ELSE", "BEGIN"}.Contains(t.Text.ToUpperInvariant) AndAlso Not MatchingCaseOpen(tokens, i + 2, k))))
+                    If ends Then
+                        Dim at = If(tokens(k - 1).IsWord("ASC", "DESC"), k - 1, k)
+                        tokens.InsertRange(at, {New Token(TokenKind.Word, "COLLATE"), New Token(TokenKind.Word, "TSQL")})
+                        k += 2
+                        If Not (depth = 0 AndAlso tokens(k).IsSymbol(",")) Then Exit Do
+                    End If
+                    k += 1
+                Loop
+            Loop
+        End Sub
+
+        ''' <summary>Whether a CASE opened between from and k is still open at k (an END or ELSE at k belongs to it).</summary>
+        Private Shared Function MatchingCaseOpen(tokens As List(Of Token), from As Integer, k As Integer) As Boolean
+            Dim cases = 0
+            For j = from To k - 1
+                If tokens(j).IsWord("CASE") Then cases += 1
+                If tokens(j).IsWord("END") Then cases -= 1
+            Next
+            Return cases > 0
+        End Function
+
 #End Region
 
 #Region "Functions"
@@ -479,7 +534,39 @@ Namespace ISH.XMLStructure
             connection.CreateFunction("DATEPART", Function(part As String, value As Object) DatePart(part, value))
             connection.CreateFunction("DATEADD", Function(part As String, number As Object, value As Object) DateAdd(part, number, value))
             connection.CreateFunction("DATEDIFF", Function(part As String, first As Object, second As Object) DateDiff(part, first, second))
+            ' SQL Server's default collation: case is ignored, accents count, letters sort by the language (Ä beside A).
+            connection.CreateCollation("TSQL", Function(a As String, b As String) CultureInfo.InvariantCulture.CompareInfo.Compare(a, b, CompareOptions.IgnoreCase Or CompareOptions.IgnoreKanaType Or CompareOptions.IgnoreWidth))
+            connection.CreateFunction("like", Function(pattern As String, value As String) SqlLike(pattern, value, Nothing))
+            connection.CreateFunction("like", Function(pattern As String, value As String, escape As String) SqlLike(pattern, value, escape))
         End Sub
+
+        ''' <summary>
+        ''' value LIKE pattern as SQL Server compares it: ignoring case, also of letters beyond ASCII (ä, Ä), with % _ [abc] [a-z]
+        ''' [^abc] and the ESCAPE character (SQLite's own LIKE ignores the case of ASCII letters only and has no [...]).
+        ''' </summary>
+        Private Shared Function SqlLike(pattern As String, value As String, escape As String) As Object
+            If pattern Is Nothing OrElse value Is Nothing Then Return Nothing
+            Dim rx As New StringBuilder("^")
+            Dim i = 0
+            Do While i < pattern.Length
+                Dim c = pattern(i), close = If(c = "["c, pattern.IndexOf("]"c, i + 2), -1)
+                If Not String.IsNullOrEmpty(escape) AndAlso c = escape(0) AndAlso i + 1 < pattern.Length Then
+                    i += 1
+                    rx.Append(Regex.Escape(pattern(i)))
+                ElseIf c = "%"c Then
+                    rx.Append(".*")
+                ElseIf c = "_"c Then
+                    rx.Append(".")
+                ElseIf close > 0 Then
+                    rx.Append("[" & pattern.Substring(i + 1, close - i - 1).Replace("\", "\\").Replace("[", "\[") & "]")
+                    i = close
+                Else
+                    rx.Append(Regex.Escape(c))
+                End If
+                i += 1
+            Loop
+            Return If(Regex.IsMatch(value, rx.Append("$").ToString, RegexOptions.IgnoreCase Or RegexOptions.Singleline Or RegexOptions.CultureInvariant), 1L, 0L)
+        End Function
 
         Private Shared Function IsNull(value As Object) As Boolean
             Return value Is Nothing OrElse TypeOf value Is DBNull
