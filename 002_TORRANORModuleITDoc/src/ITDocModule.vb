@@ -178,7 +178,7 @@ Public Class ITDocModule
 
         m_ITDOC_VELDALIXCreateInventar = New DelegateCommand(Of Object)(AddressOf OnVELDALIXCreateInventar, AddressOf OnCanVELDALIXCreateInventar)
 
-        m_ITDOC_JALVOTIASendInventurMail = New DelegateCommand(Of Object)(AddressOf OnVELDALIXCreateInventar, AddressOf OnCanJALVOTIASendInventurMail)
+        m_ITDOC_JALVOTIASendInventurMail = New DelegateCommand(Of Object)(AddressOf OnVELDALIXCreateInventar, AddressOf OnCanVELDALIXCreateInventar)
     End Sub
 
 #End Region
