@@ -70,6 +70,20 @@ Namespace WI
             Assert.Equal({"A"}, DBLayerWI.SelectMaintainList(ds, type, "A", False, True, True, True, False).Rows.Cast(Of DataRow).Select(Function(r) r("PIDX_HID").ToString))
         End Sub
 
+        ''' <summary>W1: a comment on a maintenance not yet started is kept on its assignment and listed as its comment; a started one shows its instance's.</summary>
+        <Fact>
+        Public Sub CommentIsListedBeforeAndAfterTheStart()
+            Dim ds = TestData.Open()
+            Dim type = Guid.NewGuid, definition As Guid
+            Dim assign = YearlyMaintenance(ds, type, definition)
+            DBLayerWI.SetErweiterteZuweisung(ds, assign, "A-1", ExtendedAssignKeys.EXT_COMMENT, "Schlüssel beim Hauswart")
+            Assert.Equal("Schlüssel beim Hauswart", Row(ds, type, "A-1").Single()("INS_COMMENT"))
+
+            Dim started = DBLayerWI.InsertMaintainInstance(ds, assign, "A-1", Now, Now.AddYears(1), Now.AddYears(1).AddDays(-14), "", "", "", 0, "MAN", "0")
+            DBLayerWI.UpdateMaintainInstanceComment(ds, started, "Kessel entleert")
+            Assert.Equal("Kessel entleert", Row(ds, type, "A-1").Single()("INS_COMMENT"))
+        End Sub
+
         ''' <summary>
         ''' W3: WI_Request_Start_MT finds the definition's row in the element's list and is allowed while the assign has
         ''' no open instance, refused once one runs; then removing the element or its parent is vetoed.
