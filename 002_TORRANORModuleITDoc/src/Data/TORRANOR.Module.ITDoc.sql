@@ -13,3 +13,14 @@ INSERT INTO ISH_TORRANOR.TYPES (TYPE_UID, NAME, TABLENAME) VALUES
 INSERT INTO ISH_TORRANOR.SEC_ASSIGN (XID, ID1, ID2) VALUES
 (4, '506734cf-2d9b-4f49-be3d-65de3ed46521', '8140a7d5-43b5-446d-a843-365e11e707d6'),
 (4, '506734cf-2d9b-4f49-be3d-65de3ed46521', '32796d50-26bc-4308-a3c6-0fca33df33d9');
+
+-- The assign types that the module addresses by their fixed ids, each in its space: a component's location
+-- (FixedGUIDs.QuadrigaStandortAssignType) and an inventory item's room (INV_RaumzuweisungAssignUID), from the
+-- element's HID to the room's RKV_ID, under the name that the location jobs look for (AssignTypeNames.Standort).
+INSERT INTO ISH_TORRANOR.PIDX_ASSIGN_TYPES (ID, NAME, DISPLAY_NAME, LEFT_KEY, RIGHT_KEY) VALUES
+('00000000-0000-0000-0004-000000000050', 'HID2ROOM', 'Standort', 'HID', 'RKV'),
+('ba1843a6-66b5-42fa-b232-005b224181c7', 'HID2ROOM', 'Raum', 'HID', 'RKV');
+
+INSERT INTO ISH_TORRANOR.SEC_ASSIGN (XID, ID1, ID2) VALUES
+(6, '00000000-0000-0000-0004-000000000050', '8140a7d5-43b5-446d-a843-365e11e707d6'),
+(6, 'ba1843a6-66b5-42fa-b232-005b224181c7', '32796d50-26bc-4308-a3c6-0fca33df33d9');
