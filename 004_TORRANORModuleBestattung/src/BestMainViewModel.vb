@@ -380,7 +380,7 @@ Public Class BestMainViewModel
     SelectedPerson = drv
     RaiseCanExecuteChanged()
     'reset filter...
-    OnPropertyChanged("Filtertext")
+    OnPropertyChanged("FilterText")
 	End Sub
 
 	Private Function OnCanNewPerson(ByVal param As String) As Boolean
