@@ -77,6 +77,31 @@ Namespace WI
             Assert.Equal("Medizingeräte", all(1)("FULL_NAME"))
         End Sub
 
+
+        ''' <summary>W4: the results of a device's test report are shown in the test positions of its last TÜV test.</summary>
+        <Fact>
+        Public Sub TestReportResultsAreShownInTheTestPositions()
+            Dim ds = TestData.Open()
+            DataElements.InsertElement(ds, "MGD", Guid.NewGuid, "Medizingeräte", String.Empty, 1)
+            DataElements.InsertElement(ds, "MGD-1", Guid.NewGuid, "Infusionspumpe", String.Empty, 1)
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.OT_MGD (UID, HID, tuv_id) VALUES (@uid, 'MGD-1', 'T-1')",
+                                ds.GetNewParameter("@uid", New Guid(DataElements.SelectElement(ds, New HID("MGD-1")).GUID)))
+            Dim head = Guid.NewGuid
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.OT_MGD_PRUEFKOPF (GUID, FKENN_ID, FKENN_138) VALUES (@guid, 'T-1', '01.03.2024')", ds.GetNewParameter("@guid", head))
+            For Each position In {"Sichtprüfung", "Geräteableitstrom"}
+                DBLayerMGD.InsertUpdatePruefPos(ds, head, Guid.Empty, "T-1", position, "", "", "", "", "", "", "", "", "")
+            Next
+            Dim report = DBLayerMGD.SelectPruefungTable(ds).Rows.Add()
+            report("GUID") = Guid.NewGuid
+            report("PRUEFKOPF_GUID") = head
+            report("SICHTPRUEFUNG") = True
+            report("ABLEIT_GERAET") = "0,12"
+            report("ABLEIT_GERAET_PRUEF") = False
+            DBLayerMGD.InsertPruefung(ds, report)
+
+            Dim positions = New TORRANOR.Module.WI.MGDElement(ds, DBLayerMGD.SelectMGDList(ds, "MGD").DefaultView(0)).PruefPos
+            Assert.Equal({"Geräteableitstrom NEIN 0,12", "Sichtprüfung JA "}, positions.Cast(Of DataRowView).Select(Function(p) p("FKENN_11").ToString & " " & p("FKENN_434").ToString & " " & p("FKENN_435").ToString))
+        End Sub
     End Class
 
 End Namespace
