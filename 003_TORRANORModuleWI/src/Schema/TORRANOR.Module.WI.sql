@@ -462,7 +462,8 @@ INNER JOIN ISH_TORRANOR.MT_DEF_LIST AS def ON asg.DEF_UID = def.DEF_UID;
 
 -- Every element with each maintenance that applies to it: assigned to the element itself (ASSIGN_TYPE 'HID')
 -- or to its type (ASSIGN_TYPE 'TYPE'), with the definition's columns, the element's extended assign values
--- (Zeit, Endzeit, Firma, responsibles ...) and DEF_INACTIVE 1 where the maintenance is deactivated for the element.
+-- (Zeit, Endzeit, Firma, responsibles ...) and DEF_INACTIVE 1 where the maintenance is deactivated for the element;
+-- hidfullname (hidfullname2) is the element's full name, its levels joined by " - " ("||", which the Excel export splits).
 -- The order of an instance (ATV_*) lies in the host's tables, which a view of this schema can't reach: NULL here.
 CREATE VIEW ISH_TORRANOR.MT_LIST_ROOT_DETAIL AS
 SELECT p.UID AS PIDX_UID, p.HID AS PIDX_HID, p.NAME AS PIDX_NAME, p.TYPE_UID AS PIDX_TYPE_UID, p.TYPE_UID AS PIDX_TYPEID,
@@ -471,6 +472,7 @@ SELECT p.UID AS PIDX_UID, p.HID AS PIDX_HID, p.NAME AS PIDX_NAME, p.TYPE_UID AS 
     ext.DEF_ZEIT, ext.DEF_ENDZEIT, ext.FirmenID, ext.FirmenID AS FIRMA_NAME, ext.firmaAnsprId, ext.firmaPostId,
     ext.ExterneWartungsId, ext.Verantwortungstraeger, ext.Aufgabentraeger, ext.Funktionstraeger, ext.Durchfuehrender,
     NULL AS ATV_AUFTRAGSNUMMER, NULL AS ATV_STATUSTEXT, NULL AS ATV_STATUSBEM,
+    ISH_TORRANOR.GetFullElementName(p.HID, ' - ', 0) AS hidfullname, ISH_TORRANOR.GetFullElementName(p.HID, '||', 0) AS hidfullname2,
     asg.ASSIGN_UID, asg.TYPE_UID, def.*
 FROM ISH_TORRANOR.OT_MT_ASSIGN AS asg
 INNER JOIN ISH_TORRANOR.MT_DEF_LIST AS def ON asg.DEF_UID = def.DEF_UID

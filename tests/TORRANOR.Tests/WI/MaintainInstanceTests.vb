@@ -70,6 +70,15 @@ Namespace WI
             Assert.Equal({"A"}, DBLayerWI.SelectMaintainList(ds, type, "A", False, True, True, True, False).Rows.Cast(Of DataRow).Select(Function(r) r("PIDX_HID").ToString))
         End Sub
 
+        ''' <summary>W1 Excel export: each row of the list carries its element's names by level, which the export splits into its level columns.</summary>
+        <Fact>
+        Public Sub ListRowsCarryTheElementsLevelNames()
+            Dim ds = TestData.Open()
+            Dim type = Guid.NewGuid, definition As Guid
+            YearlyMaintenance(ds, type, definition)
+            Assert.Equal("Anlage||Kessel", Row(ds, type, "A-1").Single()("hidfullname2"))
+        End Sub
+
         ''' <summary>W1: a comment on a maintenance not yet started is kept on its assignment and listed as its comment; a started one shows its instance's.</summary>
         <Fact>
         Public Sub CommentIsListedBeforeAndAfterTheStart()
