@@ -23,7 +23,7 @@ Namespace ISH.BLL
         End Function
 
         Public Shared Function GetEinheiten(ds As ISHDataSource) As DataTable
-            Return ds.RunQuery("SELECT ID, NAME FROM ATV_Einheit ORDER BY NAME")
+            Return ds.RunQuery("SELECT ID, Einheit FROM ATV_Einheit ORDER BY Einheit")
         End Function
 
         Public Shared Function GetAuftragFromID(ds As ISHDataSource, id As Integer) As DataRowView
