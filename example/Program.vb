@@ -97,8 +97,9 @@ Module Program
     End Sub
 
     ''' <summary>
-    ''' The host's administration of the start user: a group holding him with every application space and every command
-    ''' of the database. Run at each start, so that the commands that the modules registered at the last start are his too.
+    ''' The host's administration of the start user: a group holding him with every application space, every command
+    ''' and every root element's subtree of the database. Run at each start, so that the commands that the modules
+    ''' registered and the root elements made at the last start are his too.
     ''' </summary>
     Private Sub GrantStartGroup(ds As ISHDataSource, userId As Integer)
         Using reader As New StreamReader(GetType(Program).Assembly.GetManifestResourceStream("StartGroup.sql"))

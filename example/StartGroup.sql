@@ -1,5 +1,5 @@
 -- The start program's user group: the signed-in user (@userId) in group @groupId, which holds every application
--- space and every command of the database. Only what is missing is added.
+-- space and every command of the database, and the subtree of every root element. Only what is missing is added.
 INSERT INTO ISH_TORRANOR.GROUPS (ID, NAME, DESCRIPTION, GROUPTYPE)
 SELECT @groupId, 'Start', 'Benutzer des Startprogramms', 1
 WHERE NOT EXISTS (SELECT 1 FROM ISH_TORRANOR.GROUPS WHERE ID = @groupId);
@@ -15,3 +15,7 @@ WHERE NOT EXISTS (SELECT 1 FROM ISH_TORRANOR.SEC_ASSIGN s WHERE s.XID = 3 AND s.
 INSERT INTO ISH_TORRANOR.SEC_ASSIGN (XID, ID1, ID2)
 SELECT 2, c.ID, @groupId FROM ISH_TORRANOR.COMMAND c
 WHERE NOT EXISTS (SELECT 1 FROM ISH_TORRANOR.SEC_ASSIGN s WHERE s.XID = 2 AND s.ID1 = c.ID AND s.ID2 = @groupId);
+
+INSERT INTO ISH_TORRANOR.SEC_ASSIGN (XID, ID1, ID2)
+SELECT 130, @groupId, p.HID FROM ISH_TORRANOR.PIDX p
+WHERE p.INTEND = 0 AND NOT EXISTS (SELECT 1 FROM ISH_TORRANOR.SEC_ASSIGN s WHERE s.XID = 130 AND s.ID1 = @groupId AND s.ID2 = p.HID);
