@@ -155,7 +155,7 @@ Public Class RBMain
                         Dim elm As PIDXEntry = DataElements.SelectElement(m_ds, New HID(PublicationHid), elementHid)
                         If elm IsNot Nothing Then
                             Dim param As New SingleEntryCommandParameter(elm.HID.ToString(), elm.GUID, elm)
-                            If m_SelectInTreeCommand Is Nothing Then
+                            If m_SelectInTreeCommand Is Nothing OrElse m_SelectInTreeCommand.AppSpace IsNot AppSpace Then
                                 m_SelectInTreeCommand = AppSpace.GetCommand("TORRANOR_SelectInObjectTree")
                             End If
                             m_SelectInTreeCommand.Execute(param)
