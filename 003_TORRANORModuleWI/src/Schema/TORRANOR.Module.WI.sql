@@ -387,7 +387,16 @@ CREATE TABLE ISH_TORRANOR.OT_WI_GEELDAT (
     EX_GRUPPE NVARCHAR(50),
     EX_KATEGORIE NVARCHAR(50),
     EX_ZUENDSCHUTZ NVARCHAR(50),
-    EX_TEMPKLASSE NVARCHAR(50)
+    EX_TEMPKLASSE NVARCHAR(50),
+    EMCID NVARCHAR(255), Inventarid NVARCHAR(255), Responsible NVARCHAR(255), SALES_DESC NVARCHAR(255),
+    HersWarrStartDate NVARCHAR(255), HersWarrEndDate NVARCHAR(255), StillGarantie NVARCHAR(255),
+    Verantwortung NVARCHAR(255), WartungsFirma NVARCHAR(255), MedizintechnikBeauftragter NVARCHAR(255),
+    EMSVerantwortung NVARCHAR(255), EMSVerantSicherheitsbeauftragter NVARCHAR(255), EMSVerantReinigung NVARCHAR(255),
+    SicherheitsBeauftragter NVARCHAR(255), Nachfolgemodell NVARCHAR(255), Nachfolgemodell_CONFIG NVARCHAR(255),
+    Preis NVARCHAR(255), Preis_CONFIG NVARCHAR(255), Kostenstelle NVARCHAR(255), Auftragstypdaten NVARCHAR(255),
+    Auftragstypdaten_Intern_Check NVARCHAR(255), Auftragstypdaten_Erneuerung NVARCHAR(255),
+    Auftragstypprotokoll NVARCHAR(255), Auftragstypprotokoll_Abnahme NVARCHAR(255), Abholsystema NVARCHAR(255),
+    Abhollieferanta NVARCHAR(255)
 );
 
 CREATE TABLE ISH_TORRANOR.OT_INTERNE_ELPRUEF (

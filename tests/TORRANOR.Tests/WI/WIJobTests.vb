@@ -52,6 +52,24 @@ Namespace WI
             Assert.Equal("Erstprüfung korrigiert", tests.Rows(0)("COMMENT"))
         End Sub
 
+        ''' <summary>W5 device data: the view's new row for a device is stored with its fields and loaded again; a second save changes it.</summary>
+        <Fact>
+        Public Sub DeviceDataIsStoredAndChanged()
+            Dim ds = TestData.Open()
+            Dim device = Guid.NewGuid
+            Dim data = DBlayerGEPruef.SelectGeElData(ds, device)
+            Dim row = data.Rows.Add()
+            row("PIDX_UID") = device
+            row("EL_HERSTELLER") = "B. Braun"
+            row("EMCID") = "EMC-17"
+            DBlayerGEPruef.InsertUpdateGePruefElData(ds, row, device, True, True)
+            row("Verantwortung") = "Station 3"
+            DBlayerGEPruef.InsertUpdateGePruefElData(ds, row, device, True, True)
+
+            Dim stored = DBlayerGEPruef.SelectGeElData(ds, device).Rows.Cast(Of DataRow).Single
+            Assert.Equal({"B. Braun", "EMC-17", "Station 3"}, {stored("EL_HERSTELLER"), stored("EMCID"), stored("Verantwortung")})
+        End Sub
+
         ''' <summary>
         ''' W6: the device list holds the private and household devices below the HID, each with its kind, number and
         ''' status: a new private device waits for its check, an approved one whose test is due is pending.
