@@ -27,11 +27,10 @@ INSERT INTO ISH_TORRANOR.SEC_ASSIGN (XID, ID1, ID2) VALUES
 (4, '2e237ee8-2aa0-4a08-8fcf-6f68aca2fd7a', '5b0a3c2e-0003-4d6e-9a51-7c1f00000003'),
 (4, 'fc42f70c-d695-4cb3-8a41-5fc0e93923fc', '5b0a3c2e-0003-4d6e-9a51-7c1f00000003');
 
--- The maintenance that the in-house device list starts and closes by its fixed id (FixedGUIDs.IGP_Internes_Geraet_Pruefung_DEFUID):
--- the device test, due five years after the last one (as the list hands it over), assigned to both in-house device types.
+-- The maintenance that the in-house device list starts and closes by its fixed ids (FixedGUIDs.IGP_Internes_Geraet_Pruefung_DEFUID
+-- and _ASGUID): the private device's test, due five years after the last one (as the list hands it over).
 INSERT INTO ISH_TORRANOR.OT_MT_DEFINITIONS (DEF_UID, IS_GROUP, IS_GLOBAL, NAME, DESCRIPTION, COMMENT, NUMBER, CATEGORY, GRUNDLAGE_ID, INTERVALL, INTERVALL_TYPE_ID) VALUES
 ('014313a9-8967-4d7f-ae76-7d34c099a7b9', 0, 1, 'Geräteprüfung', '', '', '', '', 0, 5, 6);
 
 INSERT INTO ISH_TORRANOR.OT_MT_ASSIGN (ASSIGN_UID, DEF_UID, TYPE_UID) VALUES
-('5b0a3c2e-0003-4d6e-9a51-7c1f00000101', '014313a9-8967-4d7f-ae76-7d34c099a7b9', '45078f79-668b-4c42-8c9d-2ea0ee476ef2'),
-('5b0a3c2e-0003-4d6e-9a51-7c1f00000102', '014313a9-8967-4d7f-ae76-7d34c099a7b9', 'a0a08da3-3072-41c0-bdbc-50dd0fca8275');
+('691829af-be39-48ec-891e-44eae1551751', '014313a9-8967-4d7f-ae76-7d34c099a7b9', '45078f79-668b-4c42-8c9d-2ea0ee476ef2');
