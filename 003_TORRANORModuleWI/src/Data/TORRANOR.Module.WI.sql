@@ -34,3 +34,18 @@ INSERT INTO ISH_TORRANOR.OT_MT_DEFINITIONS (DEF_UID, IS_GROUP, IS_GLOBAL, NAME, 
 
 INSERT INTO ISH_TORRANOR.OT_MT_ASSIGN (ASSIGN_UID, DEF_UID, TYPE_UID) VALUES
 ('691829af-be39-48ec-891e-44eae1551751', '014313a9-8967-4d7f-ae76-7d34c099a7b9', '45078f79-668b-4c42-8c9d-2ea0ee476ef2');
+
+-- The maintenances that the medical device imports close and continue by their fixed ids (FixedGUIDs.MGD_MTDefUID_WartungMPBV_*
+-- and MGD_MTDefAssignUID_WartungMPBV_*): every one, two and three years, each assigned to the TÜV and the electrical device type.
+INSERT INTO ISH_TORRANOR.OT_MT_DEFINITIONS (DEF_UID, IS_GROUP, IS_GLOBAL, NAME, DESCRIPTION, COMMENT, NUMBER, CATEGORY, GRUNDLAGE_ID, INTERVALL, INTERVALL_TYPE_ID) VALUES
+('88af32ff-645c-4841-98a2-80b5e52176dd', 0, 1, 'Wartung MPBV 1-jährig', '', '', '', '', 0, 1, 6),
+('0de33c22-3b84-4b65-a1f6-9e7d9f48712f', 0, 1, 'Wartung MPBV 2-jährig', '', '', '', '', 0, 2, 6),
+('25c3429f-7421-4fe1-b47f-802ef4480fd2', 0, 1, 'Wartung MPBV 3-jährig', '', '', '', '', 0, 3, 6);
+
+INSERT INTO ISH_TORRANOR.OT_MT_ASSIGN (ASSIGN_UID, DEF_UID, TYPE_UID) VALUES
+('8dd0268d-a15f-4057-ac6d-9a5285bd7b29', '88af32ff-645c-4841-98a2-80b5e52176dd', '6eccf16a-9d24-42ca-bff1-9711b118dbf2'),
+('a9cf03f5-919c-469c-b807-60f6c60bdad0', '0de33c22-3b84-4b65-a1f6-9e7d9f48712f', '6eccf16a-9d24-42ca-bff1-9711b118dbf2'),
+('c915e0d2-29f1-4f7a-a23a-3464b0b128b0', '25c3429f-7421-4fe1-b47f-802ef4480fd2', '6eccf16a-9d24-42ca-bff1-9711b118dbf2'),
+('79e395b7-f87a-4234-be32-0a0da458c72d', '88af32ff-645c-4841-98a2-80b5e52176dd', 'c93566ac-130d-48d7-87a9-8155d1f81d00'),
+('daef03b8-009a-4b16-b89f-f81bb0499432', '0de33c22-3b84-4b65-a1f6-9e7d9f48712f', 'c93566ac-130d-48d7-87a9-8155d1f81d00'),
+('0f9c352b-0b6a-4d78-bf23-d6ff34c33efa', '25c3429f-7421-4fe1-b47f-802ef4480fd2', 'c93566ac-130d-48d7-87a9-8155d1f81d00');
