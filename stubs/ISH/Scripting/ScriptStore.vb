@@ -11,11 +11,6 @@ Namespace ISH.Scripting.Irony
         ''' <summary>The loaded scripts by the API type they derive from.</summary>
         Public Shared ReadOnly Property AllScripts As New Dictionary(Of Type, List(Of ScriptAPIBase))
 
-        Public Shared Sub AddScript(apiType As Type, script As ScriptAPIBase)
-            If Not AllScripts.ContainsKey(apiType) Then AllScripts.Add(apiType, New List(Of ScriptAPIBase))
-            AllScripts(apiType).Add(script)
-        End Sub
-
     End Class
 
 End Namespace
