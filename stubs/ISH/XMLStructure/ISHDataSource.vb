@@ -63,11 +63,6 @@ Namespace ISH.XMLStructure
                 End Using
             Next
             CreateCatalogue()
-            ' SQL Server's functions that the project's SQL calls most (ISNULL is an operator in SQLite and can't be one).
-            m_Connection.CreateFunction("GETDATE", Function() Date.Now)
-            m_Connection.CreateFunction("LEN", Function(text As String) If(text Is Nothing, New Integer?, text.TrimEnd(" "c).Length))
-            m_Connection.CreateFunction("NEWID", Function() Guid.NewGuid.ToString)
-            m_Connection.CreateFunction("LEFT_STRING", Function(text As String, length As Long) If(text Is Nothing, Nothing, text.Substring(0, CInt(Math.Min(Math.Max(length, 0), text.Length)))))
             TSqlDialect.RegisterFunctions(m_Connection)
             DatabaseObjects.Register(m_Connection)
         End Sub

@@ -78,7 +78,7 @@ Namespace ISH.XMLStructure
             End Sub
 
             Public Function Run(sql As String) As DataTable
-                Dim statements = Split(Tokens.Matches(sql).Cast(Of Match).Select(Function(m) If(m.Value.StartsWith("--") OrElse m.Value.StartsWith("/*"), " ", m.Value)).ToList)
+                Dim statements = Split(Lex(sql))
                 Try
                     Dim i = 0
                     Do While i < statements.Count
@@ -97,10 +97,15 @@ Namespace ISH.XMLStructure
             ''' (SQLite wants a ';' between them).
             ''' </summary>
             Public Shared Function HoldsSeveralStatements(sql As String) As Boolean
-                Dim tokenList = Tokens.Matches(sql).Cast(Of Match).Select(Function(m) If(m.Value.StartsWith("--") OrElse m.Value.StartsWith("/*"), " ", m.Value)).ToList
+                Dim tokenList = Lex(sql)
                 If tokenList.Contains(";") Then Return False
                 Dim statements = Split(tokenList)
                 Return statements.Count > 1 AndAlso statements.All(Function(st) {"INSERT", "UPDATE", "DELETE", "SELECT"}.Contains(FirstWord(st)))
+            End Function
+
+            ''' <summary>The batch's tokens, a comment as one blank.</summary>
+            Private Shared Function Lex(sql As String) As List(Of String)
+                Return Tokens.Matches(sql).Cast(Of Match).Select(Function(m) If(m.Value.StartsWith("--") OrElse m.Value.StartsWith("/*"), " ", m.Value)).ToList
             End Function
 
             Private Shared Function IsCode(token As String) As Boolean

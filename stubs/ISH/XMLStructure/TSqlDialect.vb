@@ -488,6 +488,7 @@ Namespace ISH.XMLStructure
             ElseIf t.IsWord("RIGHT") Then
                 t.Text = "RIGHT_STRING"
             ElseIf t.IsWord("ISNULL") Then
+                ' ISNULL is an operator in SQLite and can't be a function.
                 t.Text = "IFNULL"
             ElseIf t.IsWord("CONVERT", "TRY_CONVERT") AndAlso i + 2 < tokens.Count AndAlso tokens(i + 2).Kind = TokenKind.Word Then
                 ' CONVERT(type[(n)], value[, style]) is TSQL_CONVERT('type[(n)]', value[, style]).
@@ -517,6 +518,10 @@ Namespace ISH.XMLStructure
             connection.CreateFunction("TSQL_CONVERT", Function(type As String, value As Object, style As Object) Convert(type, value, style, False))
             connection.CreateFunction("TSQL_TRY_CONVERT", Function(type As String, value As Object) Convert(type, value, Nothing, True))
             connection.CreateFunction("TSQL_TRY_CONVERT", Function(type As String, value As Object, style As Object) Convert(type, value, style, True))
+            connection.CreateFunction("GETDATE", Function() Date.Now)
+            connection.CreateFunction("LEN", Function(text As String) If(text Is Nothing, New Integer?, text.TrimEnd(" "c).Length))
+            connection.CreateFunction("NEWID", Function() Guid.NewGuid.ToString)
+            connection.CreateFunction("LEFT_STRING", Function(text As String, length As Long) If(text Is Nothing, Nothing, text.Substring(0, CInt(Math.Min(Math.Max(length, 0), text.Length)))))
             connection.CreateFunction("RIGHT_STRING", Function(text As String, length As Long) If(text Is Nothing, Nothing, text.Substring(text.Length - CInt(Math.Min(Math.Max(length, 0), text.Length)))))
             connection.CreateFunction("REVERSE", Function(text As String) If(text Is Nothing, Nothing, New String(text.Reverse.ToArray)))
             ' SQL Server's collation ignores case, and its LOWER and UPPER know every letter, not SQLite's ASCII alone.
