@@ -103,7 +103,6 @@ Namespace ISH.ISH2DEngine.ISHDocuments
             Return points.Select(Function(p) TransformPoint(p)).ToArray
         End Function
 
-        Private m_AESuspended As Integer
         Private m_SelectTransaction As Integer
 
         Public Function AddScriptIcon(id As String, point As ISHPoint, Optional handlerName As String = "") As ISHGScriptIcon
@@ -156,12 +155,11 @@ Namespace ISH.ISH2DEngine.ISHDocuments
             If m_SelectTransaction = 0 Then RaiseEvent SelectionChanged(Me, EventArgs.Empty)
         End Sub
 
+        ''' <summary>The host's renderer holds back redraws until ResumeAE; nothing is rendered here, so there is nothing to hold back.</summary>
         Public Sub SuspendAE()
-            m_AESuspended += 1
         End Sub
 
         Public Sub ResumeAE()
-            If m_AESuspended > 0 Then m_AESuspended -= 1
         End Sub
 
         Public Sub ExcecuteCmd(command As DrawCommands)

@@ -36,12 +36,9 @@ Namespace ISH.XMLStructure.XMLDocument
             If m_AESuspended > 0 Then m_AESuspended -= 1
         End Sub
 
+        ''' <summary>The host writes the drawing to its file; the stand-in keeps the document in memory only.</summary>
         Public Sub Save()
-            Saved = True
         End Sub
-
-        ''' <summary>Set by Save: the stand-in keeps the document in memory.</summary>
-        Public Property Saved As Boolean
 
     End Class
 
