@@ -62,9 +62,9 @@ Namespace ISH.XMLStructure
                     cmd.ExecuteNonQuery()
                 End Using
             Next
-            CreateCatalogue()
             TSqlDialect.RegisterFunctions(m_Connection)
             DatabaseObjects.Register(m_Connection)
+            CreateCatalogue()
         End Sub
 
         ''' <summary>Closes a file database's connection; an in-memory database lives as long as its connection, so it stays open.</summary>

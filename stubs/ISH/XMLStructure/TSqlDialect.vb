@@ -71,6 +71,7 @@ Namespace ISH.XMLStructure
         Public Shared Function Translate(sql As String, Optional connection As SqliteConnection = Nothing) As String
             If String.IsNullOrEmpty(sql) Then Return sql
             Dim tokens = Tokenize(sql)
+            CollateTextColumns(tokens)
             Dim concatNullYieldsNull = DropSetOptions(tokens)
             tokens = UpdateFrom(tokens)
             If connection IsNot Nothing Then QualifyJoinNames(tokens, New Schema(connection))
@@ -388,6 +389,39 @@ Namespace ISH.XMLStructure
             Return Tokenize(sql)
         End Function
 
+        ''' <summary>
+        ''' CREATE TABLE name (...): each text column (char, varchar, nchar, nvarchar, text, ntext, sysname) compares by SQL Server's
+        ''' collation (COLLATE TSQL, see <see cref="RegisterFunctions"/>), so that =, IN, DISTINCT, GROUP BY and keys ignore case as there.
+        ''' </summary>
+        Private Shared Sub CollateTextColumns(tokens As List(Of Token))
+            Dim i = 0
+            Do While i < tokens.Count
+                Dim create = i
+                i += 1
+                If Not tokens(create).IsWord("CREATE") Then Continue Do
+                Dim open = tokens.FindIndex(create, Function(t) t.IsSymbol("(", ";") OrElse t.IsWord("AS"))
+                If open < create + 3 OrElse Not tokens(open).IsSymbol("(") OrElse Not tokens.Skip(create + 1).Take(2).Any(Function(t) t.IsWord("TABLE")) OrElse
+                   Not tokens.Skip(create + 1).Take(open - create - 1).All(Function(t) t.Kind = TokenKind.Word OrElse t.Kind = TokenKind.Name OrElse t.IsSymbol(".")) Then Continue Do
+                Dim close = Matching(tokens, open), k = open + 1
+                Do While k > 0 AndAlso k + 1 < close
+                    ' A column definition: its name, its type, perhaps its size.
+                    If tokens(k + 1).IsWord("char", "varchar", "nchar", "nvarchar", "text", "ntext", "sysname") Then
+                        Dim typeEnd = If(tokens(k + 2).IsSymbol("("), Matching(tokens, k + 2), k + 1)
+                        If Not tokens(typeEnd + 1).IsWord("COLLATE") Then
+                            tokens.InsertRange(typeEnd + 1, {New Token(TokenKind.Word, "COLLATE"), New Token(TokenKind.Word, "TSQL")})
+                            close += 2
+                        End If
+                    End If
+                    ' On to the next definition, after the comma at the table's level.
+                    Do While k > 0 AndAlso k < close AndAlso Not tokens(k).IsSymbol(",")
+                        k = If(tokens(k).IsSymbol("("), Matching(tokens, k), k) + 1
+                    Loop
+                    k += 1
+                Loop
+                i = Math.Max(i, close)
+            Loop
+        End Sub
+
         ''' <summary>Drops SET option [, option] ON|OFF; False when CONCAT_NULL_YIELDS_NULL is set OFF.</summary>
         Private Shared Function DropSetOptions(tokens As List(Of Token)) As Boolean
             Dim concatNullYieldsNull = True
@@ -540,10 +574,16 @@ Namespace ISH.XMLStructure
             connection.CreateFunction("DATEADD", Function(part As String, number As Object, value As Object) DateAdd(part, number, value))
             connection.CreateFunction("DATEDIFF", Function(part As String, first As Object, second As Object) DateDiff(part, first, second))
             ' SQL Server's default collation: case is ignored, accents count, letters sort by the language (Ä beside A).
-            connection.CreateCollation("TSQL", Function(a As String, b As String) CultureInfo.InvariantCulture.CompareInfo.Compare(a, b, CompareOptions.IgnoreCase Or CompareOptions.IgnoreKanaType Or CompareOptions.IgnoreWidth))
+            ' Texts that the language sorts as one are equal only where they differ in case alone (SQL Server's default is accent-sensitive).
+            connection.CreateCollation("TSQL", Function(a As String, b As String) CompareText(a, b))
             connection.CreateFunction("like", Function(pattern As String, value As String) SqlLike(pattern, value, Nothing))
             connection.CreateFunction("like", Function(pattern As String, value As String, escape As String) SqlLike(pattern, value, escape))
         End Sub
+
+        Private Shared Function CompareText(a As String, b As String) As Integer
+            Dim byLanguage = CultureInfo.InvariantCulture.CompareInfo.Compare(a, b, CompareOptions.IgnoreCase Or CompareOptions.IgnoreKanaType Or CompareOptions.IgnoreWidth)
+            Return If(byLanguage <> 0, byLanguage, String.Compare(a, b, StringComparison.OrdinalIgnoreCase))
+        End Function
 
         ''' <summary>
         ''' value LIKE pattern as SQL Server compares it: ignoring case, also of letters beyond ASCII (ä, Ä), with % _ [abc] [a-z]
