@@ -31,6 +31,20 @@ Namespace Markup.Core
                                ds.GetNewParameter("dwf", dwfName), ds.GetNewParameter("state", state), ds.GetNewParameter("description", description))
         End Function
 
+        ''' <summary>
+        ''' Writes the header of a new markup over the drawing of that DWF file; its state stays
+        ''' empty until the caller sets it.
+        ''' </summary>
+        Friend Shared Sub InsertHeader(ByVal ds As ISHDataSource, ByVal uid As Guid, ByVal dwfName As String, ByVal description As String)
+            ds.ExcecuteNonQuery("INSERT INTO dbo.MARKUP_HEADER (UID, DWF_NAME, DESCRIPTION) VALUES (@uid, @dwf, @description)",
+                                ds.GetNewParameter("uid", uid), ds.GetNewParameter("dwf", dwfName), ds.GetNewParameter("description", description))
+        End Sub
+
+        Friend Shared Sub InsertLayer(ByVal ds As ISHDataSource, ByVal uid As Guid, ByVal headerUid As Guid)
+            ds.ExcecuteNonQuery("INSERT INTO dbo.MARKUP_LAYER (UID, HEADER_UID) VALUES (@uid, @header)",
+                                ds.GetNewParameter("uid", uid), ds.GetNewParameter("header", headerUid))
+        End Sub
+
         Public Shared Sub UpdateHeaderState(ByVal ds As ISHDataSource, ByVal uid As Guid, ByVal state As String, ByVal userId As Integer)
             ds.ExcecuteNonQuery("UPDATE dbo.MARKUP_HEADER SET STATE = @state, CHUID = @user WHERE UID = @uid",
                                 ds.GetNewParameter("state", state), ds.GetNewParameter("user", userId), ds.GetNewParameter("uid", uid))

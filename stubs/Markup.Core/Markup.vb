@@ -1,8 +1,10 @@
 ' Stand-in for Markup.Core: the host's markup module, which draws symbols from its palettes into
 ' a markup (a named layer of notes over a drawing). Its palettes, loaded by the host, are the
 ' lists of PalettsItems; the host's interactive drawing is not rebuilt: DrawItem places the
-' symbol at once.
+' symbol at once. A new markup's header and its symbols' layers go into the tables of
+' Schema/Markup.sql on the project's default data source.
 Imports ISH.ISH2DEngine.ISHGraphObjects
+Imports ISH.XMLStructure
 Imports ISH.XMLStructure.XMLDocument
 
 Namespace Markup.Core
@@ -24,12 +26,15 @@ Namespace Markup.Core
         Public ReadOnly Property PalettsItems As New Dictionary(Of String, List(Of PaletteItem))
 
         ''' <summary>
-        ''' Places a new instance of the symbol's block in the drawing of the open markup and
-        ''' hands it to symbolAdded.
+        ''' Places a new instance of the symbol's block in the drawing of the open markup, in a
+        ''' layer of the markup of its own (its MarkupElementId), and hands it to symbolAdded.
         ''' </summary>
         Public Sub DrawItem(ByVal item As PaletteItem, ByVal symbolAdded As Action(Of ISHGBase))
             If Not Markup.Instance.MarkupActive Then Throw New InvalidOperationException("No markup is open.")
             Dim symbol As New ISHGGroupInstance(Guid.NewGuid.ToString, item.Item.BlockName, Nothing)
+            Dim layerUid = Guid.NewGuid
+            DBLayer.InsertLayer(XMLProject.ActiveProject.DefaultDataSource, layerUid, Markup.Instance.MarkupGUID)
+            symbol.MarkupElementId = layerUid.ToString
             Markup.Instance.Document?.GraphDoc?.AddGraphObject(symbol)
             symbolAdded(symbol)
         End Sub
@@ -50,11 +55,14 @@ Namespace Markup.Core
         Friend ReadOnly Property Document As XMLDoc
 
         ''' <summary>
-        ''' Opens a new markup over a drawing.
+        ''' Opens a new markup over a drawing and writes its header to the project's default data
+        ''' source.
         ''' </summary>
         ''' <param name="owner">The window that owns the markup's tools, if any.</param>
         Public Sub CreateMarkup(ByVal doc As XMLDoc, ByVal description As String, ByVal owner As Object)
-            Open(Guid.NewGuid, doc)
+            Dim uid = Guid.NewGuid
+            DBLayer.InsertHeader(XMLProject.ActiveProject.DefaultDataSource, uid, DwfFileNameFromPath(doc.XMLPath), description)
+            Open(uid, doc)
         End Sub
 
         ''' <summary>
