@@ -53,6 +53,8 @@ Module Program
         Catch ex As Exception
             Console.WriteLine("TORRANOR's application spaces can't be read here: {0}", ex.Message)
         End Try
+        ' The host has its window now: errors and notices are shown in message boxes.
+        ISH.LogHandler.ShowMessages = True
         ShowPanel(window, mainMenu, viewerMenu)
     End Sub
 
