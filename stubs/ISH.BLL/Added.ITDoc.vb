@@ -52,17 +52,15 @@ End Namespace
 
 Namespace ISH.BLL.Report
 
-    ''' <summary>An Excel report: its name, its template (if any) and the file it is written to.</summary>
+    ''' <summary>An Excel report: its name and the file it is written to; the stand-in writes no template.</summary>
     Partial Public Class ExcelReportConfig
 
         Public Sub New(reportName As String, Optional templatePath As String = Nothing)
             Me.ReportName = reportName
-            Me.TemplatePath = templatePath
             OutPutPath = IO.Path.Combine(IO.Path.GetTempPath, reportName & ".xml")
         End Sub
 
         Public ReadOnly Property ReportName As String
-        Public ReadOnly Property TemplatePath As String
         Public Property OutPutPath As String
 
     End Class

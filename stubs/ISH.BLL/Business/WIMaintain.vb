@@ -25,7 +25,6 @@ Namespace ISH.BLL
         End Sub
 
         Public Property ID As Integer
-        Public Property UID As Object
         Public Property AssignUid As Object
         Public Property IsGrouped As Boolean
         Public Property HID As String
@@ -47,9 +46,6 @@ Namespace ISH.BLL
         Public Property Intervall As Object
         Public Property IntervallName As Object
         Public Property IntervallTyp As Object
-        Public Property Anschaffungsdatum As Object
-        Public Property Hersteller As Object
-        Public Property Lieferant As Object
 
         ''' <summary>The event's text for the host's process management.</summary>
         Public Overrides Function ToString() As String

@@ -91,9 +91,6 @@ Namespace ISH.BLL.Reporting
             If project IsNot Nothing Then
                 DataSource = If(project.DataSources.FirstOrDefault(Function(d) d.Connection Is connection), project.DefaultDataSource)
             End If
-            Me.UserName = userName
-            Me.RoomKeys = roomKeys
-            Me.RkvKeys = rkvKeys
             Controls.Add(ReportViewer)
             ReportViewer.Dock = DockStyle.Fill
             Controls.Add(cmdShowReport)
@@ -104,11 +101,8 @@ Namespace ISH.BLL.Reporting
             FilterReports(String.Empty)
         End Sub
 
-        Public ReadOnly Property UserName As String
         ''' <summary>The project's data source whose connection the control was given.</summary>
         Public ReadOnly Property DataSource As ISH.XMLStructure.ISHDataSource
-        Public ReadOnly Property RoomKeys As String()
-        Public ReadOnly Property RkvKeys As String
         Public ReadOnly Property SQLParameters As New NameValueCollection
         Public ReadOnly Property ReportParameters As New List(Of ReportParameter)
         Public ReadOnly Property DataSources As New Dictionary(Of String, DataTable)
