@@ -2,7 +2,7 @@
 ' the room's number and use from rkv.QRR_RAUM of the active project's data source, and for the
 ' viewer's zoom to a floor, which this stand-in without a viewer leaves as it is, and for the counts
 ' of a contract's element assignments (dbo.T_PM_DOC_HID_ASSIGN), the text of an order state
-' (dbo.ATV_Status), the personnel number of a user (the signed-in one is all the stand-in knows),
+' (dbo.ATV_Status), the personnel number of a host user (dbo.T_FMS_USER),
 ' and the environmental register: its catalogues (dbo.T_UMW_KATALOG: reference catalogues without a
 ' site, a site's registers with the catalogue they follow) and the site assignment dialog of an item.
 Namespace ISH.BLL
@@ -81,10 +81,10 @@ Namespace ISH.BLL
     End Class
 
     Partial Public Class FMCommon
-        ''' <summary>The personnel number of a user id.</summary>
+        ''' <summary>The personnel number of a host user (T_FMS_USER), or the empty string.</summary>
         Public Shared Function GetPNRbyUID(ds As ISH.XMLStructure.ISHDataSource, userId As Integer) As String
-            Dim user = ISH.PlugInLib.PlugInManager.Instance?.SecurityProvider?.CurrentUser
-            Return If(user IsNot Nothing AndAlso user.ID = userId, user.PNR, String.Empty)
+            Dim pnr = ds.GetValue("SELECT PNR FROM T_FMS_USER WHERE ID=@id", ds.GetNewParameter("@id", userId))
+            Return If(IsSomething(pnr), pnr.ToString, String.Empty)
         End Function
 
         ''' <summary>The host's viewer shows the floor of the element; there is no viewer here.</summary>
