@@ -9,13 +9,8 @@ Namespace ISH.BLL
 
         ''' <summary>Writes the person row's columns that OT_BEST_PERSONS holds: an UPDATE of its UID, or an INSERT when there is none.</summary>
         Private Shared Sub SaveBestattungPersonDetails(ds As ISHDataSource, person As DataRow)
-            Dim columns = ds.RunQuery("SELECT name FROM [ISH_TORRANOR].pragma_table_info('OT_BEST_PERSONS')").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).Where(Function(c) person.Table.Columns.Contains(c) AndAlso c <> "ID").ToList
-            Dim params = columns.Select(Function(c) ds.GetNewParameter("@" & c, person(c))).ToArray
-            If CInt(ds.GetValue("SELECT COUNT(*) FROM ISH_TORRANOR.OT_BEST_PERSONS WHERE UID=@UID", params)) > 0 Then
-                ds.ExcecuteNonQuery("UPDATE ISH_TORRANOR.OT_BEST_PERSONS SET " & String.Join(",", columns.Select(Function(c) "[" & c & "]=@" & c)) & " WHERE UID=@UID", params)
-            Else
-                ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.OT_BEST_PERSONS ([" & String.Join("],[", columns) & "]) VALUES (@" & String.Join(",@", columns) & ")", params)
-            End If
+            Dim columns = ds.RunQuery("SELECT name FROM [ISH_TORRANOR].pragma_table_info('OT_BEST_PERSONS')").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).Where(Function(c) person.Table.Columns.Contains(c) AndAlso c <> "ID" AndAlso c <> "UID")
+            SavePersonRow(ds, "ISH_TORRANOR.OT_BEST_PERSONS", "UID", person, columns.ToArray)
         End Sub
 
     End Class

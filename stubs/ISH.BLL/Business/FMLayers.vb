@@ -35,12 +35,12 @@ Namespace ISH.BLL
         ''' <summary>Stores a cemetery person: its details (OT_BEST_PERSONS) and PNR, FNAM, VNAM in the cemetery's person table.</summary>
         Public Shared Sub SaveBestattungPerson(ds As ISHDataSource, person As DataRow)
             SaveBestattungPersonDetails(ds, person)
-            SavePersonRow(ds, "T_FMS_PERSON_BESTATTUNG", person, "FNAM", "VNAM")
+            SavePersonRow(ds, "T_FMS_PERSON_BESTATTUNG", "PNR", person, "FNAM", "VNAM")
         End Sub
 
         ''' <summary>Stores a cemetery person in the host's person table too (IDENT is the composed NAME).</summary>
         Public Shared Sub SaveBestattungFMSPerson(ds As ISHDataSource, person As DataRow)
-            SavePersonRow(ds, "T_FMS_PERSON", person, "FNAM", "VNAM", "DVERNR", "IDENT")
+            SavePersonRow(ds, "T_FMS_PERSON", "PNR", person, "FNAM", "VNAM", "DVERNR", "IDENT")
         End Sub
 
         Public Shared Sub DeletePerson(ds As ISHDataSource, pnr As String)
@@ -51,14 +51,14 @@ Namespace ISH.BLL
             ds.ExcecuteNonQuery("DELETE FROM T_FMS_PERSON WHERE PNR=@pnr", ds.GetNewParameter("@pnr", pnr))
         End Sub
 
-        ''' <summary>Updates the person's row of that PNR, or inserts it; IDENT takes the row's NAME.</summary>
-        Private Shared Sub SavePersonRow(ds As ISHDataSource, table As String, person As DataRow, ParamArray columns As String())
-            Dim exists = CInt(ds.GetValue("SELECT COUNT(*) FROM " & table & " WHERE PNR=@pnr", ds.GetNewParameter("@pnr", person("PNR")))) > 0
+        ''' <summary>Updates the person's row of that key (PNR, UID), or inserts it; IDENT takes the row's NAME.</summary>
+        Private Shared Sub SavePersonRow(ds As ISHDataSource, table As String, key As String, person As DataRow, ParamArray columns As String())
+            Dim exists = CInt(ds.GetValue("SELECT COUNT(*) FROM " & table & " WHERE [" & key & "]=@key", ds.GetNewParameter("@key", person(key)))) > 0
             Dim manager As New InsertUpateManager(ds, table)
             For Each column In columns
                 manager.AddDataParameter(column, person(If(column = "IDENT", "NAME", column)))
             Next
-            manager.AddConditionalParameter("PNR", person("PNR"), If(exists, InsertUpateManager.Mode.Update, InsertUpateManager.Mode.Insert))
+            manager.AddConditionalParameter(key, person(key), If(exists, InsertUpateManager.Mode.Update, InsertUpateManager.Mode.Insert))
             manager.PerformMode(If(exists, InsertUpateManager.Mode.Update, InsertUpateManager.Mode.Insert))
         End Sub
 
