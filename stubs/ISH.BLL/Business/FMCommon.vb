@@ -75,13 +75,8 @@ Namespace ISH.BLL
 
     End Class
 
-    ''' <summary>The X14 conversions as extensions of Date.</summary>
+    ''' <summary>The X14 day start as an extension of Date.</summary>
     Public Module Extensions
-
-        <Runtime.CompilerServices.Extension>
-        Public Function ToX14Date(value As Date) As String
-            Return FMCommon.ToX14Date(value)
-        End Function
 
         <Runtime.CompilerServices.Extension>
         Public Function ToX14DateNulled(value As Date) As String

@@ -57,7 +57,6 @@ Namespace ISH.BLL
         ''' <param name="logChanges">Whether the host's change log is written as well; the stand-in keeps no change log.</param>
         ''' <param name="userId">The user the change log names.</param>
         Public Function PerformMode(mode As Mode, Optional logChanges As Boolean = False, Optional userId As Integer = 0) As Boolean
-            If logChanges Then Throw New NotSupportedException("The host stand-in keeps no change log.")
             Return If(mode = Mode.Insert, PerformInsert(), PerformUpdate())
         End Function
 
