@@ -133,12 +133,48 @@ Namespace ISH.BLL.Documents
     Public Class FDocAdd
         Inherits System.Windows.Forms.Form
 
+        ''' <param name="words">The keywords offered, as "categoryId,wordId" pairs separated by ";"; empty: all.</param>
         Public Sub New(ds As ISHDataSource, user As Secure.Interface.SecureUser, categories As String, words As String, documentFileName As String)
             Me.DocumentFileName = documentFileName
             Text = "Dokument"
-            Dim ok As New System.Windows.Forms.Button With {.Text = "OK", .DialogResult = System.Windows.Forms.DialogResult.OK, .Dock = System.Windows.Forms.DockStyle.Bottom}
-            Controls.Add(ok)
+            Dim filter = If(words, "").Split({";"c}, StringSplitOptions.RemoveEmptyEntries)
+            Dim pairs = ds.RunQuery("SELECT w.CATEGORYID, w.WID, c.CATEGORY, w.WORD FROM T_DOC_WORDTOCAT w INNER JOIN T_DOC_CAT c ON c.CATEGORYID=w.CATEGORYID ORDER BY c.CATEGORY, w.SORTIERUNG").Rows.Cast(Of DataRow) _
+                             .Where(Function(r) filter.Length = 0 OrElse filter.Contains(r("CATEGORYID").ToString & "," & r("WID").ToString)).ToList
+            Dim txtFile As New System.Windows.Forms.TextBox With {.Width = 300}
+            Dim cmdBrowse As New System.Windows.Forms.Button With {.Text = "..."}
+            Dim txtName As New System.Windows.Forms.TextBox With {.Width = 300}
+            Dim txtDescription As New System.Windows.Forms.TextBox With {.Width = 300}
+            Dim cmbWord As New System.Windows.Forms.ComboBox With {.Width = 300, .DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList}
+            cmbWord.Items.AddRange(pairs.Select(Function(r) r("CATEGORY").ToString & " - " & r("WORD").ToString).ToArray)
+            Dim ok As New System.Windows.Forms.Button With {.Text = "OK", .DialogResult = System.Windows.Forms.DialogResult.OK}
+            Dim panel As New System.Windows.Forms.FlowLayoutPanel With {.Dock = System.Windows.Forms.DockStyle.Fill, .FlowDirection = System.Windows.Forms.FlowDirection.TopDown}
+            For Each control In {New System.Windows.Forms.Label With {.Text = "Datei"}, txtFile, cmdBrowse, New System.Windows.Forms.Label With {.Text = "Name"}, txtName,
+                                 New System.Windows.Forms.Label With {.Text = "Bezeichnung"}, txtDescription, New System.Windows.Forms.Label With {.Text = "Kategorie - Schlagwort"}, cmbWord, ok}
+                panel.Controls.Add(control)
+            Next
+            Controls.Add(panel)
             AcceptButton = ok
+            AddHandler cmdBrowse.Click, Sub()
+                                            Using dialog As New System.Windows.Forms.OpenFileDialog
+                                                If dialog.ShowDialog = System.Windows.Forms.DialogResult.OK Then txtFile.Text = dialog.FileName
+                                            End Using
+                                        End Sub
+            AddHandler Load, Sub()
+                                 txtFile.Text = DocumentFileName
+                                 txtName.Text = DocumentName
+                                 txtDescription.Text = DocumentDescription
+                                 cmbWord.SelectedIndex = pairs.FindIndex(Function(r) CInt(r("CATEGORYID")) = SelectedCategory AndAlso CInt(r("WID")) = SelectedWord)
+                             End Sub
+            AddHandler FormClosing, Sub()
+                                        If DialogResult <> System.Windows.Forms.DialogResult.OK Then Return
+                                        DocumentFileName = txtFile.Text
+                                        DocumentName = txtName.Text
+                                        DocumentDescription = txtDescription.Text
+                                        If cmbWord.SelectedIndex >= 0 Then
+                                            SelectedCategory = CInt(pairs(cmbWord.SelectedIndex)("CATEGORYID"))
+                                            SelectedWord = CInt(pairs(cmbWord.SelectedIndex)("WID"))
+                                        End If
+                                    End Sub
         End Sub
 
         Public Property SelectedCategory As Integer
