@@ -96,30 +96,10 @@ Namespace ISH.BLL
             End Set
         End Property
 
-        ''' <summary>How many persons may be chosen.</summary>
-        Public Property PersonsCount As Integer = 1
-
-        ''' <summary>With a single person, PersonsPNR has no trailing ";".</summary>
-        Public Property PersonsRemoveSemiOnSingle As Boolean
-
-        Public ReadOnly Property PersonsPNR As String
-            Get
-                Return PNRProperty
-            End Get
-        End Property
-
-        Public ReadOnly Property PersonsName As String
-            Get
-                Return txtNames.Text
-            End Get
-        End Property
-
         Private Sub SelectPersons()
-            Dim dlg As New FPersauswahl(XMLProject.ActiveProject.DefaultDataSource, PNRProperty, PersonsCount, FPersauswahl.ExternalActions.None)
+            Dim dlg As New FPersauswahl(XMLProject.ActiveProject.DefaultDataSource, PNRProperty, 1, FPersauswahl.ExternalActions.None)
             If dlg.ShowDialog() = DialogResult.OK Then
-                Dim pnrs = dlg.PNRs
-                If PersonsRemoveSemiOnSingle AndAlso pnrs.Count(Function(c) c = ";"c) = 1 Then pnrs = pnrs.TrimEnd(";"c)
-                PNRProperty = pnrs
+                PNRProperty = dlg.PNRs
                 txtNames.Text = dlg.Names
             End If
         End Sub
