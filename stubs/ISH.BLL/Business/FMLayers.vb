@@ -62,7 +62,7 @@ Namespace ISH.BLL
             manager.PerformMode(If(exists, InsertUpateManager.Mode.Update, InsertUpateManager.Mode.Insert))
         End Sub
 
-        Public Shared Function SplitPNRs(pnrs As String) As String()
+        Private Shared Function SplitPNRs(pnrs As String) As String()
             Return If(pnrs, "").Split({";"c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(p) p.Trim).ToArray
         End Function
 

@@ -23,7 +23,7 @@ Namespace ISH.BLL
         ''' <summary>The values to write, by column.</summary>
         Public ReadOnly Property DataParameters As New Dictionary(Of String, DbParameter)(StringComparer.OrdinalIgnoreCase)
         ''' <summary>The conditions of an update, by column.</summary>
-        Public ReadOnly Property WhereParameters As New Dictionary(Of String, DbParameter)(StringComparer.OrdinalIgnoreCase)
+        Private ReadOnly Property WhereParameters As New Dictionary(Of String, DbParameter)(StringComparer.OrdinalIgnoreCase)
 
         Public Sub AddDataParameter(column As String, value As Object)
             DataParameters(column) = m_ds.GetNewParameter(column, value)
