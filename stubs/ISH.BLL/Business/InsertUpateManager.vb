@@ -23,7 +23,7 @@ Namespace ISH.BLL
         ''' <summary>The values to write, by column.</summary>
         Public ReadOnly Property DataParameters As New Dictionary(Of String, DbParameter)(StringComparer.OrdinalIgnoreCase)
         ''' <summary>The conditions of an update, by column.</summary>
-        Public ReadOnly Property WhereParameters As New Dictionary(Of String, DbParameter)(StringComparer.OrdinalIgnoreCase)
+        Private ReadOnly Property WhereParameters As New Dictionary(Of String, DbParameter)(StringComparer.OrdinalIgnoreCase)
 
         Public Sub AddDataParameter(column As String, value As Object)
             DataParameters(column) = m_ds.GetNewParameter(column, value)
@@ -57,7 +57,6 @@ Namespace ISH.BLL
         ''' <param name="logChanges">Whether the host's change log is written as well; the stand-in keeps no change log.</param>
         ''' <param name="userId">The user the change log names.</param>
         Public Function PerformMode(mode As Mode, Optional logChanges As Boolean = False, Optional userId As Integer = 0) As Boolean
-            If logChanges Then Throw New NotSupportedException("The host stand-in keeps no change log.")
             Return If(mode = Mode.Insert, PerformInsert(), PerformUpdate())
         End Function
 
