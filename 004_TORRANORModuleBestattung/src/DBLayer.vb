@@ -81,7 +81,7 @@ Public Class DBLayer
     Public Shared Function SelectNewPersonRow(ds As ISHDataSource, Person As PIDXEntry) As DataRowView
         ' TOP 0 fetches only the column layout of the joined tables. AcceptChanges marks the new
         ' row Unchanged, so later edits are the only changes tracked.
-        Dim tblPerson = ds.RunQuery(Data.PrepareSql("SELECT TOP 0 * FROM @schema.OT_BEST_PERSONS AS OT INNER JOIN @schema.PIDX as PIDX ON PIDX.UID=OT.UID"))
+        Dim tblPerson = ds.RunQuery(Data.PrepareSql("SELECT TOP 0 * FROM @schema.OT_BEST_PERSONS AS OT INNER JOIN ISH_TORRANOR.PIDX as PIDX ON PIDX.UID=OT.UID"))
         Dim rowPerson = tblPerson.NewRow
         rowPerson.Item("UID") = Person.GUID
         rowPerson.Item("HID") = Person.HID.ToString
@@ -364,9 +364,10 @@ Public Class DBLayer
         Return ds.RunQuery("SELECT * FROM [ISH_TORRANOR].[QRR_BEST_RECHNUNG_Albezo] WHERE HID = @hid", New DbParameter() {ds.GetNewParameter("@hid", HID)})
     End Function
 
-    Public Shared Function SelectReportDataBrief(ds As ISHDataSource, HID As String, IsKunde As Boolean) As DataTable
+    Public Shared Function SelectReportDataBrief(ds As ISHDataSource, HID As String, IsKunde As String) As DataTable
         Dim sql As String
-        ' The customer branch can return several rows; the other branch returns at most one.
+        ' IsKunde is converted to Boolean, so it must hold a value such as "True" or "False". The
+        ' customer branch can return several rows; the other branch returns at most one.
         Select Case IsKunde
             Case True
                 sql = "SELECT distinct ISNULL(bestattete.GESCHL, 'M') AS GESCHL," & vbNewLine &
