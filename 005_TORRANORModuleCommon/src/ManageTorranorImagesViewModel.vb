@@ -34,7 +34,7 @@ Public Class ManageTorranorImagesViewModel
             Dim result As DialogResult = fbd.ShowDialog
             ' Any result other than Cancel starts the export.
             If result <> Windows.Forms.DialogResult.Cancel Then
-                Dim Images = Framework.Core.DataImages.SelectAllImages(m_ds)
+                Dim Images = DataImages.SelectAllImages(m_ds)
                 For Each kvpImage In Images.Values
                     ' A new encoder is made per image, since a BitmapEncoder can be saved only
                     ' once.

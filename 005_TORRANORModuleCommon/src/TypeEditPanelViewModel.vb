@@ -273,7 +273,7 @@ Public Class TypeEditPanelViewModel
                 Dim lOrderedList = lAllItems.OrderBy(Function(palitem) palitem.Item.BlockName)
                 ' Each entry is an anonymous object with Item, Thumbnail, XMLDoc and the
                 ' palette item itself, ordered by block name.
-                Dim lConvList = (From palitem In lOrderedList Select palitem.Item, Thumbnail = Framework.Core.DataImages.ImageFromImage(palitem.Thumbnail), palitem.XMLDoc, palitem).ToList
+                Dim lConvList = (From palitem In lOrderedList Select palitem.Item, Thumbnail = DataImages.ImageFromImage(palitem.Thumbnail), palitem.XMLDoc, palitem).ToList
 
                 Dim lRetList As New List(Of Object)
                 ' An empty object at index 0 gives the list a "no symbol" choice.
@@ -297,7 +297,7 @@ Public Class TypeEditPanelViewModel
     Public ReadOnly Property Images As TORRANORImage()
         Get
             ' Read again from the data source on every access.
-            Dim iDict = Framework.Core.DataImages.SelectImages(m_ds)
+            Dim iDict = DataImages.SelectImages(m_ds)
             Return iDict.Select(Function(keyValue) keyValue.Value).ToArray
         End Get
     End Property
@@ -607,7 +607,7 @@ Public Class TypeEditPanelViewModel
                 If MsgBox("Wollen Sie diesen Typ wirklich löschen?", MsgBoxStyle.Question + MsgBoxStyle.YesNo, "Typ löschen...") = MsgBoxResult.Yes Then
                     ' The tree image assignment is removed before the type itself is deleted.
                     If SelectedType.ImageAssign IsNot Nothing Then
-                        Framework.Core.DataImages.DeleteImageAssign(m_ds, m_AppSpace.InfrastructureContainer, "OTYP_TREE", SelectedType.ImageAssign.ImageId, SelectedType.Id.ToString)
+                        DataImages.DeleteImageAssign(m_ds, m_AppSpace.InfrastructureContainer, "OTYP_TREE", SelectedType.ImageAssign.ImageId, SelectedType.Id.ToString)
                     End If
                     DataTypes.DeleteType(m_ds, m_AppSpace, m_SelectedType.Id, True)
                     SelectedType = Nothing
@@ -721,27 +721,27 @@ Public Class TypeEditPanelViewModel
                 If TypeOf param Is ObjectTypeViewModel Then
                     Dim lType As ObjectTypeViewModel = param
 
-                    Framework.Core.DataImages.InsertAndAssignImage(m_ds, m_AppSpace.InfrastructureContainer, iDlg.FileName, "OTYP_TREE", lType.Id.ToString)
+                    DataImages.InsertAndAssignImage(m_ds, m_AppSpace.InfrastructureContainer, iDlg.FileName, "OTYP_TREE", lType.Id.ToString)
                     lType.ImageAssign = m_AppSpace.InfrastructureContainer.ImageAssigns.Item("OTYP_TREE")(lType.Id.ToString)(0)
 
                 ElseIf TypeOf param Is ObjectTypeGroup Then
                     ' The group branch uses SelectedGroup, not param. The image is inserted
                     ' once and shared by every type.
                     Dim lGroup As ObjectTypeGroup = SelectedGroup
-                    Dim lImageId = Framework.Core.DataImages.InsertImage(m_ds, m_AppSpace.InfrastructureContainer, iDlg.FileName)
+                    Dim lImageId = DataImages.InsertImage(m_ds, m_AppSpace.InfrastructureContainer, iDlg.FileName)
 
                     ' Zuweisung von alten Bildern löschen
                     Dim lOldAssigns = New List(Of Guid)
                     For Each iType In lGroup.Types.Values
                         If iType.Image IsNot Nothing Then
-                            Dim iOldAssigns = Framework.Core.DataImages.SelectAssignedImage(m_ds, "OTYP_TREE", iType.TypeId.ToString)
+                            Dim iOldAssigns = DataImages.SelectAssignedImage(m_ds, "OTYP_TREE", iType.TypeId.ToString)
                             For Each iId In iOldAssigns.Keys
                                 lOldAssigns.Add(iId)
-                                Framework.Core.DataImages.DeleteImageAssign(m_ds, m_AppSpace.InfrastructureContainer, iType.Image.XKey, iId, iType.Image.XId)
+                                DataImages.DeleteImageAssign(m_ds, m_AppSpace.InfrastructureContainer, iType.Image.XKey, iId, iType.Image.XId)
                             Next
                         End If
 
-                        Framework.Core.DataImages.AssignImage(m_ds, m_AppSpace.InfrastructureContainer, "OTYP_TREE", lImageId, iType.TypeId.ToString)
+                        DataImages.AssignImage(m_ds, m_AppSpace.InfrastructureContainer, "OTYP_TREE", lImageId, iType.TypeId.ToString)
                         ' The first cached assignment for the type is taken as its current
                         ' image.
                         iType.Image = m_AppSpace.InfrastructureContainer.ImageAssigns.Item("OTYP_TREE")(iType.TypeId.ToString)(0)
@@ -749,8 +749,8 @@ Public Class TypeEditPanelViewModel
 
                     ' Alte Bilder welche keiner Zuweisung mehr haben löschen
                     For Each iId In lOldAssigns
-                        If Not Framework.Core.DataImages.HasImageAssignes(m_ds, iId) Then
-                            Framework.Core.DataImages.DeleteImage(m_ds, m_AppSpace.InfrastructureContainer, iId)
+                        If Not DataImages.HasImageAssignes(m_ds, iId) Then
+                            DataImages.DeleteImage(m_ds, m_AppSpace.InfrastructureContainer, iId)
                         End If
                     Next
 
@@ -768,12 +768,12 @@ Public Class TypeEditPanelViewModel
             If TypeOf param Is ObjectTypeViewModel Then
                 Dim lType As ObjectTypeViewModel = param
                 ' This removes both the assignment and the image.
-                Framework.Core.DataImages.DeleteImageAssignAndImage(m_ds, m_AppSpace.InfrastructureContainer, "OTYP_TREE", lType.Id.ToString)
+                DataImages.DeleteImageAssignAndImage(m_ds, m_AppSpace.InfrastructureContainer, "OTYP_TREE", lType.Id.ToString)
                 lType.ImageAssign = Nothing
             ElseIf TypeOf param Is ObjectTypeGroup Then
                 Dim lGroup As ObjectTypeGroup = param
                 For Each iType In lGroup.Types.Values
-                    Framework.Core.DataImages.DeleteImageAssignAndImage(m_ds, m_AppSpace.InfrastructureContainer, "OTYP_TREE", iType.TypeId.ToString)
+                    DataImages.DeleteImageAssignAndImage(m_ds, m_AppSpace.InfrastructureContainer, "OTYP_TREE", iType.TypeId.ToString)
                     iType.Image = Nothing
                 Next
             End If
@@ -846,13 +846,13 @@ Public Class TypeEditPanelViewModel
                 Dim lImage = SelectedType.ObjectType.Image
                 ' The source bitmap is stored as a new image and assigned to the copy, so the
                 ' two types do not share one image row.
-                Dim lImageId = Framework.Core.DataImages.InsertImage(m_ds, m_AppSpace.InfrastructureContainer, lImage.Image.Name, lImage.Image.Extension, CType(lImage.Image.Image, BitmapImage))
-                Framework.Core.DataImages.AssignImage(m_ds, m_AppSpace.InfrastructureContainer, "OTYP_TREE", lImageId, lNewType.TypeId.ToString)
+                Dim lImageId = DataImages.InsertImage(m_ds, m_AppSpace.InfrastructureContainer, lImage.Image.Name, lImage.Image.Extension, CType(lImage.Image.Image, BitmapImage))
+                DataImages.AssignImage(m_ds, m_AppSpace.InfrastructureContainer, "OTYP_TREE", lImageId, lNewType.TypeId.ToString)
                 ' The cached entry is removed so the Add below does not meet an existing key.
                 m_AppSpace.InfrastructureContainer.ImageAssigns.Item("OTYP_TREE").Remove(lNewType.TypeId.ToString)
 
-                Framework.Core.DataImages.DeleteImageAssign(m_ds, m_AppSpace.InfrastructureContainer, "OTYP_TREE", lImage.ImageId, lNewType.TypeId.ToString)
-                lNewType.Image = Framework.Core.DataImages.SelectImageAssign(m_ds, m_AppSpace, "OTYP_TREE", lNewType.TypeId.ToString)
+                DataImages.DeleteImageAssign(m_ds, m_AppSpace.InfrastructureContainer, "OTYP_TREE", lImage.ImageId, lNewType.TypeId.ToString)
+                lNewType.Image = DataImages.SelectImageAssign(m_ds, m_AppSpace, "OTYP_TREE", lNewType.TypeId.ToString)
                 ' The cache entry for the copy becomes a one-element list holding the
                 ' assignment read back from the data source.
                 m_AppSpace.InfrastructureContainer.ImageAssigns.Item("OTYP_TREE").Add(lNewType.TypeId.ToString, New List(Of TORRANORImageAssign)(New TORRANORImageAssign() {lNewType.Image}))
