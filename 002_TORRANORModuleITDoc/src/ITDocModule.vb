@@ -365,7 +365,7 @@ Public Class ITDocModule
     Private Sub AddLookupField(ByVal e As RegionAddedEventArgs)
         If Not m_Edit_LookupFields.ContainsKey(e.RegionId) Then
             m_Edit_LookupFields.Add(e.RegionId, m_Container.Resolve(Of ucLookupField))
-            ' The region's id ("ITDoc_Edit_LookupField__kom_hersteller") names the field: its column and its lookup list.
+            ' The region's id ("kom_hersteller" in "ITDoc_Edit_LookupField__kom_hersteller") names the field: its column and its lookup list.
             If e.RegionId <> String.Empty Then m_Edit_LookupFields(e.RegionId).ValueBinding = New System.Windows.Data.Binding(e.RegionId)
         End If
 
