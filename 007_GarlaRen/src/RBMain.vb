@@ -41,8 +41,9 @@ Public Class RBMain
 
     Private Sub OpenDataSource()
 
-        ' The same data source as the loader's, named by My.Settings.DataSource.
-        m_ds = XMLProject.ActiveProject.GetDataSource(My.Settings.DataSource)
+        ' Throws if the active project has no data source or if its first data source is of
+        ' another type.
+        m_ds = CType(XMLProject.ActiveProject.DataSources(0), ISHDataSource)
 
     End Sub
 
