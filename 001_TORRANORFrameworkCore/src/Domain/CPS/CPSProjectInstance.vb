@@ -208,7 +208,7 @@ Namespace Domain.CPS
         Public Overrides ReadOnly Property Children As System.Collections.Generic.ICollection(Of ISH.Wpf.Controls.VTreeView.TreeNode)
             Get
                 If m_Children.Count > 0 Then
-                    ' Only the first child's type is checked. When it is MidType, every child is
+                    ' Only the first child's type is checked. When it is an Element, every child is
                     ' returned sorted by Name.
                     If CType(m_Children.Item(0), ElementNode).ElementType = Domain.CPS.ElementType.Element Then
                         ' The sorted result is a new list, so adding to it does not change the
