@@ -183,7 +183,7 @@ Public Class InventarEntry
         mgr.AddConditionalParameter("xid", HID_TO_ROOM_XID, irmode)
         mgr.AddConditionalParameter("id1", Me.HID, irmode)
         mgr.AddDataParameter("id2", rkvid)
-        mgr.PerformMode(irmode, False, 0)
+        mgr.PerformMode(irmode)
     End Sub
 
     ''' <summary>
@@ -251,7 +251,7 @@ Public Class InventarEntry
         ' and the ot_inventar row is not written.
         Me.PIDXEntry.WriteToDB(ds, mode)
 
-        mgr.PerformMode(mode, False, 0)
+        mgr.PerformMode(mode)
     End Sub
 
     Private Property PIDXEntry As PIDXEntry
