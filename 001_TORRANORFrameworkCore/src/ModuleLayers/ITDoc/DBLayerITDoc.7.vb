@@ -146,7 +146,7 @@ Partial Public Class DBLayerITDoc
 						on gbl.pidx_hid = kom.HID
 				where ISNULL(kom.Anwender_PNR, '') <> ''
 					and p.HID like 'Komponenten%'
-					and p.STATE = 10", FixedGUIDs.QuadrigaStandortAssignType.ToString())
+					and p.STATE = 10", QuadrigaStandortAssignType.ToString())
 
         If pnr <> String.Empty Then
             ' This is a prefix match on the raw Anwender_PNR, so '123' also matches '1234' and
