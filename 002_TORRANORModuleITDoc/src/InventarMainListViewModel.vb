@@ -91,13 +91,13 @@ Public Class InventarMainListViewModel
     ''' </summary>
     Sub New(container As IUnityContainer, ByVal appSpace As ApplicationSpace, eventaggregator As IEventAggregator, ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
-        RegisterCommand(Of Object)("CommandRefreshList", AddressOf CommandOnRefreshList)
+        RegisterCommand("CommandRefreshList", AddressOf CommandOnRefreshList)
 
-        RegisterCommand(Of Object)("CommandAssignRoom", AddressOf CommandOnAssignRoom)
-        RegisterCommand(Of Object)("CommandAssignLager", AddressOf CommandOnAssignLager)
-        RegisterCommand(Of Object)("CommandAssignBemerkung", AddressOf CommandOnAssignBemerkung)
+        RegisterCommand("CommandAssignRoom", AddressOf CommandOnAssignRoom)
+        RegisterCommand("CommandAssignLager", AddressOf CommandOnAssignLager)
+        RegisterCommand("CommandAssignBemerkung", AddressOf CommandOnAssignBemerkung)
 
-        RegisterCommand(Of Object)("CommandRefreshDataProvider", AddressOf CommandOnRefreshDataProvider)
+        RegisterCommand("CommandRefreshDataProvider", AddressOf CommandOnRefreshDataProvider)
         ' Passing True keeps a strong reference, so this view model stays subscribed as long as
         ' the event aggregator lives.
         m_Eventaggregator.GetEvent(Of SelectedGraphElementsChangedEvent)().Subscribe(AddressOf OnSelectedGraphElementsChanged, True)
