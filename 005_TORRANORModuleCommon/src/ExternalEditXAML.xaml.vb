@@ -207,6 +207,21 @@ Partial Public Class ExternalEditXAML
     End Sub
 
 
+    ''' <summary>
+    ''' Programm zur Bearbeitung wählen
+    ''' </summary>
+    ''' <param name="sender"></param>
+    ''' <param name="e"></param>
+    ''' <remarks></remarks>
+    Private Sub cmdChooseProgramm_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles cmdChooseProgramm.Click
+        Dim dlg As New OpenFileDialog With {.Filter = "Programme (*.exe)|*.exe"}
+        If dlg.ShowDialog() = True Then
+            txtUserdefined.Text = dlg.FileName
+            optUserdefined.IsChecked = True
+        End If
+    End Sub
+
+
     Private Function CreateTemplateFolderWithItems() As String
         Dim FileList As New List(Of String)
         ' A fixed folder under AppDataPath, reused by every edit.
