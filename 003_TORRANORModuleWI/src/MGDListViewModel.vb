@@ -211,6 +211,7 @@ Public Class MGDListViewModel
         End Get
         Set(ByVal value As DataRowView)
             m_SelectedEinweisung = value
+            Me.RaiseCanExecuteChanged()
             OnPropertyChanged("SelectedEinweisung")
         End Set
     End Property
@@ -962,7 +963,7 @@ Public Class MGDListViewModel
     End Function
 
     Private Sub OnDeleteEinweisung(ByVal param As Object)
-
+        SelectedEinweisung.Delete()
     End Sub
 
     Private Function OnCanDeleteEinweisung(ByVal param As Object) As Boolean
@@ -975,7 +976,7 @@ Public Class MGDListViewModel
                 Case DataRowState.Added, DataRowState.Modified
                     DBLayerMGD.InsertUpdateEinweisung(m_ds, row)
                 Case DataRowState.Deleted
-                    DBLayerMGD.DeleteEinweisung(m_ds, row("ID"))
+                    DBLayerMGD.DeleteEinweisung(m_ds, row("ID", DataRowVersion.Original))
             End Select
         Next
 

@@ -102,6 +102,30 @@ Namespace WI
             Dim positions = New TORRANOR.Module.WI.MGDElement(ds, DBLayerMGD.SelectMGDList(ds, "MGD").DefaultView(0)).PruefPos
             Assert.Equal({"Geräteableitstrom NEIN 0,12", "Sichtprüfung JA "}, positions.Cast(Of DataRowView).Select(Function(p) p("FKENN_11").ToString & " " & p("FKENN_434").ToString & " " & p("FKENN_435").ToString))
         End Sub
+
+        ''' <summary>W4: an instruction deleted from a device's list is removed from the database when the list is saved, as MGDListViewModel deletes and saves it.</summary>
+        <Fact>
+        Public Sub DeletedInstructionIsRemovedWhenTheListIsSaved()
+            Dim ds = TestData.Open()
+            Dim device = Guid.NewGuid.ToString
+            Dim list = DBLayerMGD.SelectEinweisungen(ds, device)
+            For Each dauer In {"1 Stunde", "2 Stunden"}
+                Dim row = list.Rows.Add()
+                row("PIDX_UID") = device
+                row("UNTERWEISUNG_DAUER") = dauer
+                DBLayerMGD.InsertUpdateEinweisung(ds, row)
+            Next
+
+            ' The list is loaded anew, one row view is deleted, and saving sends the deleted row.
+            Dim view = DBLayerMGD.SelectEinweisungen(ds, device).DefaultView
+            view.Sort = "UNTERWEISUNG_DAUER"
+            view(0).Delete()
+            For Each row As DataRow In view.Table.Rows
+                If row.RowState = DataRowState.Deleted Then DBLayerMGD.DeleteEinweisung(ds, row("ID", DataRowVersion.Original))
+            Next
+
+            Assert.Equal({"2 Stunden"}, DBLayerMGD.SelectEinweisungen(ds, device).Rows.Cast(Of DataRow).Select(Function(r) r("UNTERWEISUNG_DAUER").ToString))
+        End Sub
     End Class
 
 End Namespace
