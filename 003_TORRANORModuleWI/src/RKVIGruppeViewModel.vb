@@ -89,6 +89,8 @@ Public Class RKVIGruppeViewModel
         End Get
         Set(ByVal value As IList(Of DataGridCellInfo))
             m_SelectedItemsCells = value
+            ' The commands on the selected cells are enabled by the selection.
+            RaiseCanExecuteChanged()
         End Set
     End Property
 
@@ -183,6 +185,8 @@ Public Class RKVIGruppeViewModel
         End Get
         Set(ByVal value As IList(Of DataGridCellInfo))
             m_SelectedChangesCells = value
+            ' The commands on the selected cells are enabled by the selection.
+            RaiseCanExecuteChanged()
         End Set
     End Property
 

@@ -58,11 +58,11 @@ Public Class RKVIMerkmalViewModel
             Return m_Norm
         End Get
         Set(value As Integer)
-            ' Categories are re-filtered only when the norm really changes. No PropertyChanged
-            ' is raised for Norm.
+            ' Categories are re-filtered only when the norm really changes.
             Dim hasChanged As Boolean = (Not m_Norm = value)
             m_Norm = value
             If hasChanged Then LoadNutzKat()
+            OnPropertyChanged("Norm")
         End Set
     End Property
 
