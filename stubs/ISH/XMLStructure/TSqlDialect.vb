@@ -514,6 +514,10 @@ Namespace ISH.XMLStructure
             ElseIf t.IsWord("DELETE") AndAlso i + 1 < tokens.Count AndAlso (i = 0 OrElse Not (tokens(i - 1).IsWord("ON", "FOR", "AFTER", "BEFORE", "OF") OrElse tokens(i - 1).IsSymbol(","))) AndAlso
                     Not tokens(i + 1).IsWord("FROM") AndAlso tokens(i + 1).Kind <> TokenKind.Symbol Then
                 tokens.Insert(i + 1, New Token(TokenKind.Word, "FROM"))
+            ElseIf t.Kind = TokenKind.Param AndAlso i > 0 AndAlso i + 2 < tokens.Count AndAlso (tokens(i - 1).IsWord("WHERE", "AND", "OR", "ON", "WHEN", "NOT") OrElse tokens(i - 1).IsSymbol("(")) AndAlso
+                    tokens(i + 1).IsSymbol("=", "<>", "!=", "<", ">", "<=", ">=") AndAlso (tokens(i + 2).Kind = TokenKind.Number OrElse (tokens(i + 2).IsSymbol("-") AndAlso tokens(i + 3).Kind = TokenKind.Number)) Then
+                ' SQL Server compares a text parameter with a number as a number (@kat = -1 with '-1'); SQLite puts every text after every number.
+                t.Text = "CAST(" & t.Text & " AS NUMERIC)"
             ElseIf Not nextIsBracket OrElse (i > 0 AndAlso tokens(i - 1).IsSymbol(".")) Then
                 Return
             ElseIf t.IsWord("LEFT") Then
