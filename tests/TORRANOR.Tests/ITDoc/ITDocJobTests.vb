@@ -7,9 +7,31 @@ Namespace ITDoc
     ''' The jobs of the IT documentation through the data layer beneath its views (the views and their view models
     ''' are WPF): swapping (single and batch), storing and unstoring components, stores and minimum stock, the
     ''' summaries and store tables, IP addresses, the import log and its serial-number check, lookup fields, the
-    ''' inventory list and its next number, the person list, pasting a component into a store room.
+    ''' inventory list and its next number, the person list, pasting a component into a store room, the edit masks
+    ''' of the start data.
     ''' </summary>
     Public Class ITDocJobTests
+
+        <Fact>
+        Public Sub DataSheetOfAComponentOrInventoryItemOpensTheMaskWithTheEditRegions()
+            Dim ds = TestData.Open()
+            Using reader As New IO.StreamReader(GetType(TORRANOR.Module.ITDoc.ITDocModule).Assembly.GetManifestResourceStream("Data.TORRANOR.Module.ITDoc.sql"))
+                ds.ExcecuteNonQuery(reader.ReadToEnd)
+            End Using
+            Dim regionName = XName.Get("RegionManager.RegionName", "clr-namespace:Microsoft.Practices.Prism.Regions;assembly=Microsoft.Practices.Prism")
+
+            For Each mask In {New With {.Space = FixedGUIDs.IT_AppSpaceUid, .Table = "OT_IT_KOMPONENTE", .View = "ucITMaske",
+                                        .Regions = {"ITDoc_Edit_Component", "ITDoc_Edit_Article", "ITDoc_Edit_Assignment", "ITDoc_Edit_Suppliers", "ITDoc_Edit_AdditionalField", "ITDoc_Edit_LookupField__kom_hersteller"}},
+                              New With {.Space = FixedGUIDs.INV_AppSpaceUid, .Table = "OT_INVENTAR", .View = "ucInventarMaske", .Regions = {"Inventar_Edit_Suppliers"}}}
+                ' The space's type of the table (ApplicationSpace.UpdateTypes; ObjectType holds WPF types) and the form that
+                ' ObjectEditingPanel.ViewElement loads for its elements, its edit mask.
+                Dim type = DataTypes.SelectObjectTypes(ds, mask.Space).Select("TABLENAME='" & mask.Table & "'").Single
+                Dim form = XDocument.Parse(DataTypes.GetEditXAMLFromEditID(ds, CType(type("EDIT_UID"), Guid)))
+
+                Assert.Equal(mask.Regions, form.Descendants.Select(Function(e) CStr(e.Attribute(regionName))).Where(Function(r) r IsNot Nothing))
+                Assert.Single(form.Descendants(XName.Get(mask.View, "clr-namespace:TORRANOR.Module.ITDoc;assembly=TORRANOR.Module.ITDoc")))
+            Next
+        End Sub
 
         <Fact>
         Public Sub SwappedComponentsTradePlaceAndNetworkData()
