@@ -254,6 +254,7 @@ Public Class MTStartOptionsViewModel
         End Get
         Set(ByVal value As String)
             m_Comment = value
+            OnPropertyChanged("Comment")
         End Set
     End Property
 
