@@ -53,14 +53,24 @@ Public Class DialogUIPart
     ''' Sets the result True and closes the dialog when CloseOnOK is set.
     ''' </summary>
     Protected Sub OnOK(sender As Object, e As EventArgs)
+        If RunsViewModelCommand(sender) Then Return
         m_DialogResult = True
         If m_CloseOnOK Then RaiseDialogCloseEvent(sender, e)
     End Sub
 
     Protected Sub OnCancel(sender As Object, e As EventArgs)
+        If RunsViewModelCommand(sender) Then Return
         m_DialogResult = False
         RaiseDialogCloseEvent(sender, e)
     End Sub
+
+    ''' <summary>
+    ''' A button bound to a command of a dialog view model leaves the result and the closing to
+    ''' that command, which ends in the view model's Ok or Cancel event.
+    ''' </summary>
+    Private Function RunsViewModelCommand(sender As Object) As Boolean
+        Return TypeOf DataContext Is IDialogViewModel AndAlso TypeOf sender Is ICommandSource AndAlso CType(sender, ICommandSource).Command IsNot Nothing
+    End Function
 
     Private Sub DialogUIPart_DataContextChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
         Dim oldViewModel = TryCast(e.OldValue, IDialogViewModel)

@@ -42,9 +42,31 @@ Public Class MTEditViewModel
 
     Public Property GueltigBem As String
 
+    Dim m_IsGlobal As Boolean
+
     Public Property IsGlobal As Boolean
+        Set(value As Boolean)
+            m_IsGlobal = value
+            OnPropertyChanged("IsGlobal")
+            OnPropertyChanged("ShowChoiceTypes")
+            OnPropertyChanged("ShowFirmaAndAuftraggeber")
+        End Set
+        Get
+            Return m_IsGlobal
+        End Get
+    End Property
+
+    Dim m_ContinueOnExceeded As Boolean?
 
     Public Property ContinueOnExceeded As Boolean?
+        Set(value As Boolean?)
+            m_ContinueOnExceeded = value
+            OnPropertyChanged("ContinueOnExceeded")
+        End Set
+        Get
+            Return m_ContinueOnExceeded
+        End Get
+    End Property
     Public Property ChoiceTypes As DataView
 
     Public Property ChoiceType As Object
@@ -225,6 +247,8 @@ Public Class MTEditViewModel
             m_MTAssignId = value
             ' Werte einfüllen
             FillValues()
+            ' FillValues sets plain properties, so every bound field reads them again.
+            OnPropertyChanged(String.Empty)
             OnPropertyChanged("MTAssignId")
             OnPropertyChanged("IsEditMode")
         End Set
@@ -250,9 +274,29 @@ Public Class MTEditViewModel
         End Set
     End Property
 
-    Public Property EnableIntervalChange As Boolean = True
+    Dim m_EnableIntervalChange As Boolean = True
 
-    Public Property EnableEditReferences As Boolean = True
+    Public Property EnableIntervalChange As Boolean
+        Set(value As Boolean)
+            m_EnableIntervalChange = value
+            OnPropertyChanged("EnableIntervalChange")
+        End Set
+        Get
+            Return m_EnableIntervalChange
+        End Get
+    End Property
+
+    Dim m_EnableEditReferences As Boolean = True
+
+    Public Property EnableEditReferences As Boolean
+        Set(value As Boolean)
+            m_EnableEditReferences = value
+            OnPropertyChanged("EnableEditReferences")
+        End Set
+        Get
+            Return m_EnableEditReferences
+        End Get
+    End Property
 
     Public Property IsGueltigkeitEnabled As Boolean = True
 
