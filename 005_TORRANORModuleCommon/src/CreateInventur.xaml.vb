@@ -18,6 +18,7 @@ Imports System.Windows.Controls
 ''' </summary>
 Public Class CreateInventur
     Inherits TORRANOR.Framework.Core.DialogUIPart
+    Implements IUIPart(Of CreateInventurViewModel)
 
     Dim m_ViewModel As CreateInventurViewModel
     Dim m_ds As ISHDataSource
@@ -35,6 +36,17 @@ Public Class CreateInventur
 
     Private Sub OnViewModelPropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)
     End Sub
+
+    ''' <summary>The view model, typed as the inventory list that opens this dialog reads it.</summary>
+    Private Property TypedViewModel As CreateInventurViewModel Implements IUIPart(Of CreateInventurViewModel).ViewModel
+        Get
+            Return DataContext
+        End Get
+        Set(value As CreateInventurViewModel)
+            DataContext = value
+        End Set
+    End Property
+
     ''' <summary>
     ''' The view model is taken only from the first non-null DataContext. Later DataContext changes
     ''' are ignored, so the PropertyChanged handler is attached only once.

@@ -16,6 +16,7 @@ Imports System.Windows
 ''' </summary>
 Public Class InventurChanges
     Inherits TORRANOR.Framework.Core.DialogUIPart
+    Implements IUIPart(Of InventurChangesViewModel)
 
     Dim m_ViewModel As InventurChangesViewModel
     Dim m_ds As ISHDataSource
@@ -28,6 +29,16 @@ Public Class InventurChanges
 
     Private Sub OnViewModelPropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)
     End Sub
+
+    ''' <summary>The view model, typed as the inventory list that opens this dialog reads it.</summary>
+    Private Property TypedViewModel As InventurChangesViewModel Implements IUIPart(Of InventurChangesViewModel).ViewModel
+        Get
+            Return DataContext
+        End Get
+        Set(value As InventurChangesViewModel)
+            DataContext = value
+        End Set
+    End Property
 
 
     ''' <summary>
