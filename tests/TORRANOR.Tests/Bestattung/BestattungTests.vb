@@ -68,6 +68,32 @@ Namespace Bestattung
             Assert.Equal(0, CInt(ds.GetValue("SELECT COUNT(*) FROM T_FMS_PERSON WHERE PNR='b000001'")))
         End Sub
 
+        ''' <summary>
+        ''' B1: the person list's filter beside a person with a remaining runtime. The view hands its bound columns with a header
+        ''' to FilterColumns (BestMain_Loaded), and BestMainViewModel.Filter joins "column LIKE '*text*'" with OR over them, as
+        ''' here over the columns that its QueryPersons adds (Restlaufzeit a TimeSpan); neither view nor view model (it holds
+        ''' WPF fields) loads under Mono.
+        ''' </summary>
+        <Fact>
+        Public Sub PersonFilterRunsBesideTheRemainingRuntimeColumn()
+            Dim view As XDocument
+            Using stream = GetType(BestattungTests).Assembly.GetManifestResourceStream("BestMain.xaml")
+                view = XDocument.Load(stream)
+            End Using
+            Dim filterColumns = From col In view.Descendants Where col.Name.LocalName.EndsWith("Column") AndAlso col.Attribute("Header") IsNot Nothing AndAlso col.Attribute("Binding") IsNot Nothing
+                                Select col.Attribute("Binding").Value.Replace("{Binding ", "").TrimEnd("}"c)
+            Dim persons As New DataTable
+            For Each column In {"NAME", "ZUW", "Kunde", "Interessent", "Bestatteter", "Grabnummer"}
+                persons.Columns.Add(column)
+            Next
+            persons.Columns.Add("Restlaufzeit", GetType(TimeSpan))
+            persons.Rows.Add("Muster Max", "Bestatteter", Nothing, Nothing, "Bereiche: 1; Grabnummern: 12", "12 (" & Grave1 & ")", #3/15/2035# - Now)
+            persons.Rows.Add("Beispiel Anna", "Kunde", "Bereiche: 1; Grabnummern: 13", Nothing, Nothing, "13 (" & Grave2 & ")", DBNull.Value)
+
+            persons.DefaultView.RowFilter = String.Join(" OR ", filterColumns.Select(Function(col) String.Format("{0} LIKE '*{1}*'", col, "Anna")))
+            Assert.Equal({"Beispiel Anna"}, persons.DefaultView.Cast(Of DataRowView).Select(Function(person) person("NAME").ToString))
+        End Sub
+
         <Fact>
         Public Sub GravesAreAssignedReleasedAndGetANewRuntime()
             Dim ds = OpenWithUser()
