@@ -9,20 +9,22 @@ Public Module TestData
                                                      "TORRANOR.Module.Bestattung", "TORRANOR.Module.Common", "TORRANOR.Module.Fuhrpark", "GarlaRen"}
 
     ''' <summary>The scripts, read once: tests run in parallel, and Mono loads assemblies unreliably from several threads at once.</summary>
-    Private ReadOnly Scripts As New Lazy(Of List(Of String))(AddressOf ReadScripts)
+    Private ReadOnly Scripts As New Lazy(Of List(Of String))(Function() ReadScripts("Schema."))
+    Private ReadOnly StartData As New Lazy(Of List(Of String))(Function() ReadScripts("Data."))
 
-    Public Function Open(Optional dataSourceName As String = "TestData") As ISHDataSource
+    ''' <param name="withStartData">Runs the shipped start data after the schemas too, as the start program does on a new database.</param>
+    Public Function Open(Optional dataSourceName As String = "TestData", Optional withStartData As Boolean = False) As ISHDataSource
         Dim ds As New ISHDataSource(dataSourceName, ":memory:")
-        For Each script In Scripts.Value
+        For Each script In Scripts.Value.Concat(If(withStartData, StartData.Value, New List(Of String)))
             ds.ExcecuteNonQuery(script)
         Next
         Return ds
     End Function
 
-    Private Function ReadScripts() As List(Of String)
+    Private Function ReadScripts(prefix As String) As List(Of String)
         Dim result As New List(Of String)
         For Each asm In ScriptAssemblies.Select(Function(name) Assembly.Load(name))
-            For Each resource In asm.GetManifestResourceNames.Where(Function(n) n.StartsWith("Schema.") AndAlso n.EndsWith(".sql")).OrderBy(Function(n) n)
+            For Each resource In asm.GetManifestResourceNames.Where(Function(n) n.StartsWith(prefix) AndAlso n.EndsWith(".sql")).OrderBy(Function(n) n)
                 Using reader As New StreamReader(asm.GetManifestResourceStream(resource))
                     result.Add(reader.ReadToEnd)
                 End Using

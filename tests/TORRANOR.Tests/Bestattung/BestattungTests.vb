@@ -112,6 +112,24 @@ Namespace Bestattung
             Assert.Equal({Grave2, "20350315000000"}, {assign("ID2").ToString, assign("DATE_TO").ToString})
         End Sub
 
+        ''' <summary>
+        ''' B2: the person list's assign command asks DataElements.HasAssigns for each of its three types in the cemetery's space
+        ''' of the start data, whose assign types are read here as its Initialize reads them (that needs the infrastructure
+        ''' container, whose WPF fields don't load under Mono).
+        ''' </summary>
+        <Fact>
+        Public Sub StartDataGivesTheCemeterySpaceItsThreeAssignTypes()
+            Dim ds = TestData.Open(withStartData:=True)
+            Dim space As New ApplicationSpace(New Guid("5b0a3c2e-0004-4d6e-9a51-7c1f00000004"), "Friedhof", "Friedhof", "", "", "", Nothing, "", False, "")
+            For Each row As DataRow In DataElements.SelectAssignTypes(ds, space.Id).Rows
+                space.AssignTypes(CType(row("ID"), Guid)) = AssignType.FromRow(row)
+            Next
+            DBLayer.InsertZuweisung(ds, AssignTypes.Kunde, "BEST-b1", Grave1)
+            DBLayer.InsertZuweisung(ds, AssignTypes.Bestatteter, "BEST-b1", Grave2)
+
+            Assert.Equal({1, 0, 1}, {AssignTypes.Kunde, AssignTypes.Interessent, AssignTypes.Bestatteter}.Select(Function(xid) DataElements.HasAssigns(ds, xid, "BEST-b1", space)))
+        End Sub
+
         <Fact>
         Public Sub AssignmentExistsOnlyForItsTypeWhileNotReleased()
             Dim ds = OpenWithUser()
