@@ -68,6 +68,32 @@ Namespace Bestattung
             Assert.Equal(0, CInt(ds.GetValue("SELECT COUNT(*) FROM T_FMS_PERSON WHERE PNR='b000001'")))
         End Sub
 
+        ''' <summary>
+        ''' B1: the person list's filter beside a person with a remaining runtime. The view hands its bound columns with a header
+        ''' to FilterColumns (BestMain_Loaded), and BestMainViewModel.Filter joins "column LIKE '*text*'" with OR over them, as
+        ''' here over the columns that its QueryPersons adds (Restlaufzeit a TimeSpan); neither view nor view model (it holds
+        ''' WPF fields) loads under Mono.
+        ''' </summary>
+        <Fact>
+        Public Sub PersonFilterRunsBesideTheRemainingRuntimeColumn()
+            Dim view As XDocument
+            Using stream = GetType(BestattungTests).Assembly.GetManifestResourceStream("BestMain.xaml")
+                view = XDocument.Load(stream)
+            End Using
+            Dim filterColumns = From col In view.Descendants Where col.Name.LocalName.EndsWith("Column") AndAlso col.Attribute("Header") IsNot Nothing AndAlso col.Attribute("Binding") IsNot Nothing
+                                Select col.Attribute("Binding").Value.Replace("{Binding ", "").TrimEnd("}"c)
+            Dim persons As New DataTable
+            For Each column In {"NAME", "ZUW", "Kunde", "Interessent", "Bestatteter", "Grabnummer"}
+                persons.Columns.Add(column)
+            Next
+            persons.Columns.Add("Restlaufzeit", GetType(TimeSpan))
+            persons.Rows.Add("Muster Max", "Bestatteter", Nothing, Nothing, "Bereiche: 1; Grabnummern: 12", "12 (" & Grave1 & ")", #3/15/2035# - Now)
+            persons.Rows.Add("Beispiel Anna", "Kunde", "Bereiche: 1; Grabnummern: 13", Nothing, Nothing, "13 (" & Grave2 & ")", DBNull.Value)
+
+            persons.DefaultView.RowFilter = String.Join(" OR ", filterColumns.Select(Function(col) String.Format("{0} LIKE '*{1}*'", col, "Anna")))
+            Assert.Equal({"Beispiel Anna"}, persons.DefaultView.Cast(Of DataRowView).Select(Function(person) person("NAME").ToString))
+        End Sub
+
         <Fact>
         Public Sub GravesAreAssignedReleasedAndGetANewRuntime()
             Dim ds = OpenWithUser()
@@ -84,6 +110,24 @@ Namespace Bestattung
             DBLayer.InsertZuweisung(ds, AssignTypes.Bestatteter, "BEST-b1", Grave2, #3/15/2010#, #3/15/2035#)
             Dim assign = DBLayer.SelectZuweisungen(ds, "BEST-b1").Rows.Cast(Of DataRow).Single
             Assert.Equal({Grave2, "20350315000000"}, {assign("ID2").ToString, assign("DATE_TO").ToString})
+        End Sub
+
+        ''' <summary>
+        ''' B2: the person list's assign command asks DataElements.HasAssigns for each of its three types in the cemetery's space
+        ''' of the start data, whose assign types are read here as its Initialize reads them (that needs the infrastructure
+        ''' container, whose WPF fields don't load under Mono).
+        ''' </summary>
+        <Fact>
+        Public Sub StartDataGivesTheCemeterySpaceItsThreeAssignTypes()
+            Dim ds = TestData.Open(withStartData:=True)
+            Dim space As New ApplicationSpace(New Guid("5b0a3c2e-0004-4d6e-9a51-7c1f00000004"), "Friedhof", "Friedhof", "", "", "", Nothing, "", False, "")
+            For Each row As DataRow In DataElements.SelectAssignTypes(ds, space.Id).Rows
+                space.AssignTypes(CType(row("ID"), Guid)) = AssignType.FromRow(row)
+            Next
+            DBLayer.InsertZuweisung(ds, AssignTypes.Kunde, "BEST-b1", Grave1)
+            DBLayer.InsertZuweisung(ds, AssignTypes.Bestatteter, "BEST-b1", Grave2)
+
+            Assert.Equal({1, 0, 1}, {AssignTypes.Kunde, AssignTypes.Interessent, AssignTypes.Bestatteter}.Select(Function(xid) DataElements.HasAssigns(ds, xid, "BEST-b1", space)))
         End Sub
 
         <Fact>
