@@ -14,10 +14,7 @@ Namespace ITDoc
 
         <Fact>
         Public Sub DataSheetOfAComponentOrInventoryItemOpensTheMaskWithTheEditRegions()
-            Dim ds = TestData.Open()
-            Using reader As New IO.StreamReader(GetType(TORRANOR.Module.ITDoc.ITDocModule).Assembly.GetManifestResourceStream("Data.TORRANOR.Module.ITDoc.sql"))
-                ds.ExcecuteNonQuery(reader.ReadToEnd)
-            End Using
+            Dim ds = TestData.Open(withStartData:=True)
             Dim regionName = XName.Get("RegionManager.RegionName", "clr-namespace:Microsoft.Practices.Prism.Regions;assembly=Microsoft.Practices.Prism")
 
             For Each mask In {New With {.Space = FixedGUIDs.IT_AppSpaceUid, .Table = "OT_IT_KOMPONENTE", .View = "ucITMaske",
