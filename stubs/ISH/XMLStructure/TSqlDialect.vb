@@ -112,7 +112,7 @@ Namespace ISH.XMLStructure
                 Dim start = If(tokens(e + 1).IsWord("DISTINCT", "ALL"), e + 2, e + 1)
                 e = start
                 Do While e < tokens.Count - 1 AndAlso Not tokens(e).IsSymbol(",", ";", ")") AndAlso Not tokens(e).IsWord("FROM", "INTO", "UNION")
-                    e = If(tokens(e).IsSymbol("("), Matching(tokens, e), If(tokens(e).IsWord("CASE"), MatchingCase(tokens, e, 1), e)) + 1
+                    e = If(tokens(e).IsSymbol("(") OrElse tokens(e).IsWord("CASE"), Matching(tokens, e), e) + 1
                     If e = 0 Then Return result
                 Loop
                 Dim aliasAt = e - 1, last = If(e - 2 > start AndAlso tokens(e - 2).IsWord("AS"), e - 3, e - 2)
@@ -148,14 +148,14 @@ Namespace ISH.XMLStructure
             If IsColumn(tokens, first, last) Then Return columnOf(String.Concat(tokens.Skip(first).Take(last - first + 1).Select(Function(t) t.Text)))
             If first = last Then Return If(tokens(first).Kind = TokenKind.Param, parameterType(tokens(first).Text), ConstantType(tokens(first)))
             If tokens(first).IsSymbol("(") AndAlso Matching(tokens, first) = last Then Return ExpressionType(tokens, first + 1, last - 1, parameterType, columnOf)
-            If tokens(first).IsWord("CASE") AndAlso MatchingCase(tokens, first, 1) = last Then
+            If tokens(first).IsWord("CASE") AndAlso Matching(tokens, first) = last Then
                 ' The branches after THEN and ELSE: the first that isn't NULL gives the type; all NULL is int.
                 Dim k = first + 1, allNull = True
                 Do While k < last
                     If tokens(k).IsWord("THEN", "ELSE") Then
                         Dim branchEnd = k + 1
                         Do While branchEnd < last AndAlso Not tokens(branchEnd).IsWord("WHEN", "ELSE", "END")
-                            branchEnd = If(tokens(branchEnd).IsSymbol("("), Matching(tokens, branchEnd), If(tokens(branchEnd).IsWord("CASE"), MatchingCase(tokens, branchEnd, 1), branchEnd)) + 1
+                            branchEnd = If(tokens(branchEnd).IsSymbol("(") OrElse tokens(branchEnd).IsWord("CASE"), Matching(tokens, branchEnd), branchEnd) + 1
                             If branchEnd = 0 Then Return Nothing
                         Loop
                         If Not (branchEnd = k + 2 AndAlso tokens(k + 1).IsWord("NULL")) Then
@@ -165,7 +165,7 @@ Namespace ISH.XMLStructure
                         End If
                         k = branchEnd
                     Else
-                        k = If(tokens(k).IsSymbol("("), Matching(tokens, k), If(tokens(k).IsWord("CASE"), MatchingCase(tokens, k, 1), k)) + 1
+                        k = If(tokens(k).IsSymbol("(") OrElse tokens(k).IsWord("CASE"), Matching(tokens, k), k) + 1
                         If k = 0 Then Return Nothing
                     End If
                 Loop
@@ -184,10 +184,8 @@ Namespace ISH.XMLStructure
                         If k = last OrElse tokens(k).IsSymbol(",") Then
                             If Not (k = start + 1 AndAlso tokens(start).IsWord("NULL")) Then types.Add(ExpressionType(tokens, start, k - 1, parameterType, columnOf))
                             start = k + 1
-                        ElseIf tokens(k).IsSymbol("(") Then
+                        ElseIf tokens(k).IsSymbol("(") OrElse tokens(k).IsWord("CASE") Then
                             k = Matching(tokens, k)
-                        ElseIf tokens(k).IsWord("CASE") Then
-                            k = MatchingCase(tokens, k, 1)
                         End If
                         If k < 0 Then Return Nothing
                         k += 1
@@ -300,24 +298,13 @@ Namespace ISH.XMLStructure
             Return sb.ToString
         End Function
 
-        ''' <summary>The index of the bracket that closes (step 1) or opens (step -1) the one at index i.</summary>
+        ''' <summary>The index of the bracket that closes (step 1) or opens (step -1) the one at index i; of the END or CASE where that is a CASE or END.</summary>
         Private Shared Function Matching(tokens As List(Of Token), i As Integer, Optional stepBy As Integer = 1) As Integer
+            Dim isCase = tokens(i).IsWord("CASE", "END")
             Dim depth = 0
             Do While i >= 0 AndAlso i < tokens.Count
-                If tokens(i).IsSymbol("(") Then depth += stepBy
-                If tokens(i).IsSymbol(")") Then depth -= stepBy
-                If depth = 0 Then Return i
-                i += stepBy
-            Loop
-            Return -1
-        End Function
-
-        ''' <summary>The index of the END that closes (step 1) or the CASE that opens (step -1) the one at index i.</summary>
-        Private Shared Function MatchingCase(tokens As List(Of Token), i As Integer, stepBy As Integer) As Integer
-            Dim depth = 0
-            Do While i >= 0 AndAlso i < tokens.Count
-                If tokens(i).IsWord("CASE") Then depth += stepBy
-                If tokens(i).IsWord("END") Then depth -= stepBy
+                If If(isCase, tokens(i).IsWord("CASE"), tokens(i).IsSymbol("(")) Then depth += stepBy
+                If If(isCase, tokens(i).IsWord("END"), tokens(i).IsSymbol(")")) Then depth -= stepBy
                 If depth = 0 Then Return i
                 i += stepBy
             Loop
@@ -856,7 +843,7 @@ Namespace ISH.XMLStructure
                 j = Matching(tokens, j, -1)
                 If j > 0 AndAlso (tokens(j - 1).Kind = TokenKind.Name OrElse (tokens(j - 1).Kind = TokenKind.Word AndAlso Not Keywords.Contains(tokens(j - 1).Text))) Then j -= 1
             ElseIf t.IsWord("END") Then
-                Return MatchingCase(tokens, j, -1)
+                Return Matching(tokens, j, -1)
             ElseIf Not EndsOperand(t) Then
                 Return -1
             End If
@@ -877,7 +864,7 @@ Namespace ISH.XMLStructure
                 If t.IsSymbol("(") Then
                     j = Matching(tokens, j)
                 ElseIf t.IsWord("CASE") Then
-                    j = MatchingCase(tokens, j, 1)
+                    j = Matching(tokens, j)
                 ElseIf t.Kind = TokenKind.Word OrElse t.Kind = TokenKind.Name Then
                     If t.Kind = TokenKind.Word AndAlso Keywords.Contains(t.Text) Then Return -1
                     Do While j + 2 < tokens.Count AndAlso tokens(j + 1).IsSymbol(".") AndAlso (tokens(j + 2).Kind = TokenKind.Word OrElse tokens(j + 2).Kind = TokenKind.Name)
