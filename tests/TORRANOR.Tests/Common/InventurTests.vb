@@ -2,7 +2,7 @@ Imports TORRANOR.Framework.Core.ModuleLayers.ITDoc
 
 Namespace Common
 
-    ''' <summary>M6: a stock-taking as the inventory list creates and closes it, with the scans read in between, and its Excel export.</summary>
+    ''' <summary>M6: a stock-taking as the inventory list creates and closes it, with the scans read in between and an element's changes shown, and its Excel export.</summary>
     Public Class InventurTests
 
         Private Shared Function AddItem(ds As ISH.XMLStructure.ISHDataSource, hid As String, inventarnummer As String) As Guid
@@ -49,6 +49,10 @@ Namespace Common
             Dim rows = DBLayerInventar.LoadInventurElements(ds, inventur("INVENTORY_UID")).Rows.Cast(Of DataRow).ToDictionary(Function(r) r("HID").ToString)
             Assert.False(IsDBNull(rows("INV-1")("SCAN_DATE")))
             Assert.True(IsDBNull(rows("INV-2")("SCAN_DATE")))
+            ' The list's "changes" button hands the selected element's PIDX_UID to the changes dialog: the scans of its inventory number, newest first.
+            Dim changes = DBLayerInventar.LoadInventurElementChanges(ds, Assert.IsType(Of Guid)(rows("INV-1")("PIDX_UID"))).Rows
+            Assert.Equal(2, changes.Count)
+            Assert.True(CDate(changes(0)("SCAN_DATE")) > CDate(changes(1)("SCAN_DATE")))
             Assert.Empty(DBLayerInventar.LoadInventur(ds, False).Rows)
             Dim closed = Assert.Single(DBLayerInventar.LoadInventur(ds, True).Rows.Cast(Of DataRow))
             Assert.Equal(DBLayerInventar.InventurClosed, CInt(closed("STATE")))
