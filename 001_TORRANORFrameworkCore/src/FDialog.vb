@@ -20,11 +20,14 @@ Public Class FDialog
     End Function
 
     ''' <summary>
-    ''' As CreateDialog(Of TPart), and hands the part a view model resolved from the container.
+    ''' As CreateDialog(Of TPart), and hands the part a view model resolved from the container; a
+    ''' ViewModelBase gets the part as its View.
     ''' </summary>
     Public Shared Function CreateDialog(Of TPart, TViewModel)(title As String, container As IUnityContainer, Optional resizable As Boolean = True) As FDialog
         Dim dialog As FDialog = CreateDialog(Of TPart)(title, container, resizable)
-        CType(dialog.UIPart, IViewController).ViewModel = container.Resolve(Of TViewModel)()
+        Dim viewModel As Object = container.Resolve(Of TViewModel)()
+        CType(dialog.UIPart, IViewController).ViewModel = viewModel
+        If TypeOf viewModel Is ViewModelBase Then CType(viewModel, ViewModelBase).View = dialog.UIPart
         Return dialog
     End Function
 

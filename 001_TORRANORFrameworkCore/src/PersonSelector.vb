@@ -9,7 +9,6 @@ Imports ISH
 Public Class PersonSelector
     Inherits UserControl
 
-    Private m_PNR As String = String.Empty
     Private m_NameBox As New TextBox With {.IsReadOnly = True}
 
     Public Sub New()
@@ -33,17 +32,23 @@ Public Class PersonSelector
     Public Property PersonsRemoveSemiOnSingle As Boolean
 
     ''' <summary>
-    ''' The chosen personnel numbers, separated by semicolons.
+    ''' The chosen personnel numbers, separated by semicolons; binds two-way by default.
     ''' </summary>
+    Public Shared ReadOnly PersonsPNRProperty As DependencyProperty = DependencyProperty.Register("PersonsPNR", GetType(String), GetType(PersonSelector),
+        New FrameworkPropertyMetadata(String.Empty, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, AddressOf OnPersonsPNRChanged))
+
     Public Property PersonsPNR As String
         Get
-            Return m_PNR
+            Return If(CStr(GetValue(PersonsPNRProperty)), String.Empty)
         End Get
         Set(value As String)
-            m_PNR = If(value, String.Empty)
-            m_NameBox.Text = PersonsName
+            SetValue(PersonsPNRProperty, value)
         End Set
     End Property
+
+    Private Shared Sub OnPersonsPNRChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
+        CType(d, PersonSelector).m_NameBox.Text = CType(d, PersonSelector).PersonsName
+    End Sub
 
     ''' <summary>
     ''' The names of the chosen persons, separated by semicolons; an unknown number stands as it is.
@@ -51,7 +56,7 @@ Public Class PersonSelector
     Public ReadOnly Property PersonsName As String
         Get
             Dim names As New List(Of String)
-            For Each pnr In m_PNR.Split(";"c)
+            For Each pnr In PersonsPNR.Split(";"c)
                 If pnr <> String.Empty Then
                     Dim name = BLL.FMCommon.GetIdentFromPNR(XMLStructure.XMLProject.ActiveProject.GetDataSource("DRARALIO_SQLServer"), pnr)
                     names.Add(If(name <> String.Empty, name, pnr))
@@ -62,7 +67,7 @@ Public Class PersonSelector
     End Property
 
     Private Sub OnSelect(sender As Object, e As RoutedEventArgs)
-        Dim selector As New ISH.BLL.Persons.PersonSelector(m_PNR, PersonsCount, XMLStructure.XMLProject.ActiveProject.GetDataSource("DRARALIO_SQLServer"),
+        Dim selector As New ISH.BLL.Persons.PersonSelector(PersonsPNR, PersonsCount, XMLStructure.XMLProject.ActiveProject.GetDataSource("DRARALIO_SQLServer"),
                                                            ISH.BLL.Persons.PersonSelector.FormContent.Ressource, ISH.BLL.Persons.PersonSelector.FormInitialState.Search,
                                                            ISH.BLL.Persons.PersonSelector.ExternalActions.None, Nothing)
         If selector.ShowSelector(Nothing) = System.Windows.Forms.DialogResult.OK Then
