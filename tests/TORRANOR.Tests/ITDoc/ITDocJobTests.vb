@@ -8,7 +8,7 @@ Namespace ITDoc
     ''' are WPF): swapping (single and batch), storing and unstoring components, stores and minimum stock, the
     ''' summaries and store tables, IP addresses, the import log and its serial-number check, lookup fields, the
     ''' inventory list and its next number, the person list, pasting a component into a store room, the edit masks
-    ''' of the start data.
+    ''' of the start data and their types' fields.
     ''' </summary>
     Public Class ITDocJobTests
 
@@ -27,6 +27,26 @@ Namespace ITDoc
 
                 Assert.Equal(mask.Regions, form.Descendants.Select(Function(e) CStr(e.Attribute(regionName))).Where(Function(r) r IsNot Nothing))
                 Assert.Single(form.Descendants(XName.Get(mask.View, "clr-namespace:TORRANOR.Module.ITDoc;assembly=TORRANOR.Module.ITDoc")))
+            Next
+        End Sub
+
+        <Fact>
+        Public Sub DataSheetOfAComponentOrInventoryItemSavesTheColumnsThatItsEditViewsBind()
+            Dim ds = TestData.Open(withStartData:=True)
+
+            For Each mask In {New With {.Space = FixedGUIDs.IT_AppSpaceUid, .Table = "OT_IT_KOMPONENTE",
+                                        .Bound = {"kom_komponente", "kom_hersteller", "Model", "kom_konfiguration", "Inventarnummer", "CPU", "RAM", "Festplatte", "Zoll", "DruckerTyp",
+                                                  "Anwender_PNR", "Abteilung", "kom_kostenstelle", "LagerName", "kom_lieferant", "kom_ansprechp", "kom_asd", "kom_garantie",
+                                                  "kom_endegarantie", "kom_finanzierung", "IPAdresse", "MAC", "Netzwerkname", "Telefonnummer", "Switch", "Switchport"}},
+                              New With {.Space = FixedGUIDs.INV_AppSpaceUid, .Table = "OT_INVENTAR",
+                                        .Bound = {"AnschaffDatum", "Lieferdatum", "Garantie", "G_frist_kurz", "Endegarantie", "Ausgabedatum", "AnschaffKosten"}}}
+                ' UpdateDataElements writes a column only for a field of the element's type, as ObjectType loads them
+                ' (ObjectTypeFieldDefinition.FromRow casts these columns, so none may be NULL).
+                Dim type = DataTypes.SelectObjectTypes(ds, mask.Space).Select("TABLENAME='" & mask.Table & "'").Single
+                Dim fields = DataTypes.SelectObjectTypeFields(ds, CType(type("TYPE_UID"), Guid), mask.Table)
+
+                Assert.Equal(mask.Bound.OrderBy(Function(n) n), fields.Select(Function(f) CStr(f("NAME"))).OrderBy(Function(n) n))
+                Assert.All(fields, Sub(f) Assert.DoesNotContain(DBNull.Value, {"ID", "TYPE", "CATEGORY", "IS_PROPERTY", "IS_VIRTUAL", "IS_VISIBLE", "IS_SORT", "SORTORDER", "SORTBYVALUE"}.Select(Function(c) f(c))))
             Next
         End Sub
 
