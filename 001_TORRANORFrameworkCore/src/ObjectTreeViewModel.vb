@@ -425,13 +425,14 @@ Public Class ObjectTreeViewModel
     End Property
 
     ''' <summary>
-    ''' The fields of the selected type by display name, led by all fields.
+    ''' The fields of the selected type by display name, led by all fields; a table field's Guid id is no
+    ''' number, which the field search (SelectElementsByFilter) takes, so it is left out.
     ''' </summary>
     Public ReadOnly Property Fields As List(Of KeyValuePair(Of String, Integer))
         Get
             Dim list As New List(Of KeyValuePair(Of String, Integer)) From {New KeyValuePair(Of String, Integer)("Alle Felder", -1000)}
             If m_AppSpace.ObjectTypes.ContainsKey(m_SelectObjectType.Key) Then
-                list.AddRange(m_AppSpace.ObjectTypes(m_SelectObjectType.Key).Fields.Values.Select(Function(f) New KeyValuePair(Of String, Integer)(f.DisplayName, CInt(f.Id))))
+                list.AddRange(m_AppSpace.ObjectTypes(m_SelectObjectType.Key).Fields.Values.Where(Function(f) IsNumeric(f.Id)).Select(Function(f) New KeyValuePair(Of String, Integer)(f.DisplayName, CInt(f.Id))))
             End If
             Return list
         End Get

@@ -28,7 +28,7 @@ INSERT INTO ISH_TORRANOR.SEC_ASSIGN (XID, ID1, ID2) VALUES
 (4, 'ecabf95d-2b4d-496c-a1af-c4bae86eb453', '8140a7d5-43b5-446d-a843-365e11e707d6');
 
 -- The fields of the two tables (TYPE_TABLE_FIELDS, read by DataTypes.SelectObjectTypeFields): a column that the edit masks'
--- views bind (ucComponent, ucArticle, ucAssignment, ucSuppliers, ucAdditionalField, ucInvSuppliers), which the data sheet's
+-- views bind (ucITMaske, ucInventarMaske, ucComponent, ucArticle, ucAssignment, ucSuppliers, ucAdditionalField, ucInvSuppliers), which the data sheet's
 -- save (DataElements.UpdateDataElements) writes only when the element's type has a field of that name.
 INSERT INTO ISH_TORRANOR.TYPE_TABLE_FIELDS (ID, TABLE_NAME, NAME, TYPE, CATEGORY, IS_PROPERTY, IS_VIRTUAL, IS_VISIBLE, SORTBYVALUE, SORTORDER) VALUES
 (NEWID(), 'OT_IT_KOMPONENTE', 'kom_komponente', 'System.String', 'IT-Komponente', 0, 0, 1, 0, 0),
@@ -57,6 +57,7 @@ INSERT INTO ISH_TORRANOR.TYPE_TABLE_FIELDS (ID, TABLE_NAME, NAME, TYPE, CATEGORY
 (NEWID(), 'OT_IT_KOMPONENTE', 'Telefonnummer', 'System.String', 'IT-Komponente', 0, 0, 1, 0, 0),
 (NEWID(), 'OT_IT_KOMPONENTE', 'Switch', 'System.String', 'IT-Komponente', 0, 0, 1, 0, 0),
 (NEWID(), 'OT_IT_KOMPONENTE', 'Switchport', 'System.String', 'IT-Komponente', 0, 0, 1, 0, 0),
+(NEWID(), 'OT_INVENTAR', 'Anwender_PNR', 'System.String', 'Inventar', 0, 0, 1, 0, 0),
 (NEWID(), 'OT_INVENTAR', 'AnschaffDatum', 'System.DateTime', 'Inventar', 0, 0, 1, 0, 0),
 (NEWID(), 'OT_INVENTAR', 'Lieferdatum', 'System.DateTime', 'Inventar', 0, 0, 1, 0, 0),
 (NEWID(), 'OT_INVENTAR', 'Garantie', 'System.Int32', 'Inventar', 0, 0, 1, 0, 0),

@@ -39,7 +39,7 @@ Namespace ITDoc
                                                   "Anwender_PNR", "Abteilung", "kom_kostenstelle", "LagerName", "kom_lieferant", "kom_ansprechp", "kom_asd", "kom_garantie",
                                                   "kom_endegarantie", "kom_finanzierung", "IPAdresse", "MAC", "Netzwerkname", "Telefonnummer", "Switch", "Switchport"}},
                               New With {.Space = FixedGUIDs.INV_AppSpaceUid, .Table = "OT_INVENTAR",
-                                        .Bound = {"AnschaffDatum", "Lieferdatum", "Garantie", "G_frist_kurz", "Endegarantie", "Ausgabedatum", "AnschaffKosten"}}}
+                                        .Bound = {"Anwender_PNR", "AnschaffDatum", "Lieferdatum", "Garantie", "G_frist_kurz", "Endegarantie", "Ausgabedatum", "AnschaffKosten"}}}
                 ' UpdateDataElements writes a column only for a field of the element's type, as ObjectType loads them
                 ' (ObjectTypeFieldDefinition.FromRow casts these columns, so none may be NULL).
                 Dim type = DataTypes.SelectObjectTypes(ds, mask.Space).Select("TABLENAME='" & mask.Table & "'").Single
