@@ -13,13 +13,17 @@ Namespace ITDoc
     Public Class ITDocJobTests
 
         <Fact>
-        Public Sub DataSheetOfAComponentOrInventoryItemOpensTheMaskWithTheEditRegions()
+        Public Sub DataSheetOfAComponentOrInventoryItemOpensTheMaskWithTheEditRegionsAndSavesTheColumnsTheyBind()
             Dim ds = TestData.Open(withStartData:=True)
             Dim regionName = XName.Get("RegionManager.RegionName", "clr-namespace:Microsoft.Practices.Prism.Regions;assembly=Microsoft.Practices.Prism")
 
             For Each mask In {New With {.Space = FixedGUIDs.IT_AppSpaceUid, .Table = "OT_IT_KOMPONENTE", .View = "ucITMaske",
-                                        .Regions = {"ITDoc_Edit_Component", "ITDoc_Edit_Article", "ITDoc_Edit_Assignment", "ITDoc_Edit_Suppliers", "ITDoc_Edit_AdditionalField", "ITDoc_Edit_LookupField__kom_hersteller"}},
-                              New With {.Space = FixedGUIDs.INV_AppSpaceUid, .Table = "OT_INVENTAR", .View = "ucInventarMaske", .Regions = {"Inventar_Edit_Suppliers"}}}
+                                        .Regions = {"ITDoc_Edit_Component", "ITDoc_Edit_Article", "ITDoc_Edit_Assignment", "ITDoc_Edit_Suppliers", "ITDoc_Edit_AdditionalField", "ITDoc_Edit_LookupField__kom_hersteller"},
+                                        .Bound = {"kom_komponente", "kom_hersteller", "Model", "kom_konfiguration", "Inventarnummer", "CPU", "RAM", "Festplatte", "Zoll", "DruckerTyp",
+                                                  "Anwender_PNR", "Abteilung", "kom_kostenstelle", "LagerName", "kom_lieferant", "kom_ansprechp", "kom_asd", "kom_garantie",
+                                                  "kom_endegarantie", "kom_finanzierung", "IPAdresse", "MAC", "Netzwerkname", "Telefonnummer", "Switch", "Switchport"}},
+                              New With {.Space = FixedGUIDs.INV_AppSpaceUid, .Table = "OT_INVENTAR", .View = "ucInventarMaske", .Regions = {"Inventar_Edit_Suppliers"},
+                                        .Bound = {"Anwender_PNR", "AnschaffDatum", "Lieferdatum", "Garantie", "G_frist_kurz", "Endegarantie", "Ausgabedatum", "AnschaffKosten"}}}
                 ' The space's type of the table (ApplicationSpace.UpdateTypes; ObjectType holds WPF types) and the form that
                 ' ObjectEditingPanel.ViewElement loads for its elements, its edit mask.
                 Dim type = DataTypes.SelectObjectTypes(ds, mask.Space).Select("TABLENAME='" & mask.Table & "'").Single
@@ -27,24 +31,9 @@ Namespace ITDoc
 
                 Assert.Equal(mask.Regions, form.Descendants.Select(Function(e) CStr(e.Attribute(regionName))).Where(Function(r) r IsNot Nothing))
                 Assert.Single(form.Descendants(XName.Get(mask.View, "clr-namespace:TORRANOR.Module.ITDoc;assembly=TORRANOR.Module.ITDoc")))
-            Next
-        End Sub
-
-        <Fact>
-        Public Sub DataSheetOfAComponentOrInventoryItemSavesTheColumnsThatItsEditViewsBind()
-            Dim ds = TestData.Open(withStartData:=True)
-
-            For Each mask In {New With {.Space = FixedGUIDs.IT_AppSpaceUid, .Table = "OT_IT_KOMPONENTE",
-                                        .Bound = {"kom_komponente", "kom_hersteller", "Model", "kom_konfiguration", "Inventarnummer", "CPU", "RAM", "Festplatte", "Zoll", "DruckerTyp",
-                                                  "Anwender_PNR", "Abteilung", "kom_kostenstelle", "LagerName", "kom_lieferant", "kom_ansprechp", "kom_asd", "kom_garantie",
-                                                  "kom_endegarantie", "kom_finanzierung", "IPAdresse", "MAC", "Netzwerkname", "Telefonnummer", "Switch", "Switchport"}},
-                              New With {.Space = FixedGUIDs.INV_AppSpaceUid, .Table = "OT_INVENTAR",
-                                        .Bound = {"Anwender_PNR", "AnschaffDatum", "Lieferdatum", "Garantie", "G_frist_kurz", "Endegarantie", "Ausgabedatum", "AnschaffKosten"}}}
                 ' UpdateDataElements writes a column only for a field of the element's type, as ObjectType loads them
                 ' (ObjectTypeFieldDefinition.FromRow casts these columns, so none may be NULL).
-                Dim type = DataTypes.SelectObjectTypes(ds, mask.Space).Select("TABLENAME='" & mask.Table & "'").Single
                 Dim fields = DataTypes.SelectObjectTypeFields(ds, CType(type("TYPE_UID"), Guid), mask.Table)
-
                 Assert.Equal(mask.Bound.OrderBy(Function(n) n), fields.Select(Function(f) CStr(f("NAME"))).OrderBy(Function(n) n))
                 Assert.All(fields, Sub(f) Assert.DoesNotContain(DBNull.Value, {"ID", "TYPE", "CATEGORY", "IS_PROPERTY", "IS_VIRTUAL", "IS_VISIBLE", "IS_SORT", "SORTORDER", "SORTBYVALUE"}.Select(Function(c) f(c))))
             Next
