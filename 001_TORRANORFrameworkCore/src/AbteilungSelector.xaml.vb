@@ -84,9 +84,15 @@ Public Class AbteilungSelector
 
                 propertyDescriptor = DependencyPropertyDescriptor.FromProperty(AbteilungSelector.AbteilungIdProperty, GetType(AbteilungSelector))
                 ' Both handlers need m_ds, so they are attached only after it has been resolved.
-                If (propertyDescriptor IsNot Nothing) Then propertyDescriptor.AddValueChanged(Me, AddressOf OnAbteilungIdChanged)
+                If (propertyDescriptor IsNot Nothing) Then
+                    propertyDescriptor.RemoveValueChanged(Me, AddressOf OnAbteilungIdChanged)
+                    propertyDescriptor.AddValueChanged(Me, AddressOf OnAbteilungIdChanged)
+                End If
                 propertyDescriptor = DependencyPropertyDescriptor.FromProperty(AbteilungSelector.HIDProperty, GetType(AbteilungSelector))
-                If (propertyDescriptor IsNot Nothing) Then propertyDescriptor.AddValueChanged(Me, AddressOf OnHIDChanged)
+                If (propertyDescriptor IsNot Nothing) Then
+                    propertyDescriptor.RemoveValueChanged(Me, AddressOf OnHIDChanged)
+                    propertyDescriptor.AddValueChanged(Me, AddressOf OnHIDChanged)
+                End If
 
                 ' HID runs first so the list exists before AbteilungId is applied to it.
                 Me.OnHIDChanged(Me, System.EventArgs.Empty)
@@ -98,6 +104,14 @@ Public Class AbteilungSelector
         Catch ex As Exception
             LogHandler.LogError(GetType(AbteilungSelector), "AbteilungSelector_Loaded", ex)
         End Try
+    End Sub
+
+    Private Sub AbteilungSelector_Unloaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Unloaded
+        Dim propertyDescriptor As System.ComponentModel.DependencyPropertyDescriptor
+        propertyDescriptor = DependencyPropertyDescriptor.FromProperty(AbteilungSelector.AbteilungIdProperty, GetType(AbteilungSelector))
+        If (propertyDescriptor IsNot Nothing) Then propertyDescriptor.RemoveValueChanged(Me, AddressOf OnAbteilungIdChanged)
+        propertyDescriptor = DependencyPropertyDescriptor.FromProperty(AbteilungSelector.HIDProperty, GetType(AbteilungSelector))
+        If (propertyDescriptor IsNot Nothing) Then propertyDescriptor.RemoveValueChanged(Me, AddressOf OnHIDChanged)
     End Sub
 
     Public Sub OnAbteilungIdChanged(ByVal sender As Object, ByVal e As System.EventArgs)
