@@ -121,9 +121,9 @@ Public Class AppSpaceTemplate
     ''' <remarks></remarks>
     Public Shared Function FindRootNodeOrSelf(Of T As DependencyObject)([obj] As DependencyObject) As T
         While obj IsNot Nothing
-            ' Each parent is converted to T on the way up, so every ancestor on the path must
-            ' be a T. The topmost element, the one without a parent, is returned.
-            Dim parent As T = GetParent(obj)
+            ' The parents are walked up without conversion. Only the topmost element, the one
+            ' without a parent, is converted to T and returned.
+            Dim parent As DependencyObject = GetParent(obj)
 
             If parent Is Nothing Then
                 Return DirectCast([obj], T)
