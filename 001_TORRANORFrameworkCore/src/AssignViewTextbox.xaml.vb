@@ -46,6 +46,7 @@ Partial Public Class AssignViewTextbox
             If Not DesignerProperties.GetIsInDesignMode(Me) Then
                 Dim d As DependencyPropertyDescriptor = System.ComponentModel.DependencyPropertyDescriptor.FromProperty(AssignViewTextbox.HIDProperty, GetType(AssignViewTextbox))
                 If (d IsNot Nothing) Then
+                    d.RemoveValueChanged(Me, New EventHandler(AddressOf OnHIDChanged))
                     d.AddValueChanged(Me, New EventHandler(AddressOf OnHIDChanged))
                 End If
                 FindRegionManager()
@@ -55,6 +56,12 @@ Partial Public Class AssignViewTextbox
         Catch ex As Exception
 
         End Try
+    End Sub
+    Private Sub AssignViewTextbox_Unloaded(sender As Object, e As RoutedEventArgs) Handles MyBase.Unloaded
+        Dim d As DependencyPropertyDescriptor = System.ComponentModel.DependencyPropertyDescriptor.FromProperty(AssignViewTextbox.HIDProperty, GetType(AssignViewTextbox))
+        If (d IsNot Nothing) Then
+            d.RemoveValueChanged(Me, New EventHandler(AddressOf OnHIDChanged))
+        End If
     End Sub
     Private Sub FindRegionManager()
         Dim rm As Microsoft.Practices.Prism.Regions.IRegionManager = TORRANORRegionManager.FindRegionManager(Me)
@@ -73,7 +80,7 @@ Partial Public Class AssignViewTextbox
             If Me.HID <> String.Empty AndAlso Me.AssignType <> String.Empty AndAlso m_RegionManager IsNot Nothing Then
                 Dim ds As ISHDataSource = m_RegionManager.AppSpace.UnityContainer.Resolve(Of ISHDataSource)()
                 Dim dtTypes As DataTable = DataElements.SelectAssignTypes(ds, Nothing)
-                Dim drTypes As DataRow() = dtTypes.Select("ID=" & Me.AssignType)
+                Dim drTypes As DataRow() = dtTypes.Select("ID='" & Me.AssignType.Replace("'", "''") & "'")
                 If drTypes IsNot Nothing AndAlso drTypes.Count > 0 Then
                     ' Right when the type's RIGHT_KEY is RKV. The side selects both the lookup and
                     ' the column holding the shown ID: Left reads ID1, Right reads ID2.
