@@ -93,6 +93,7 @@ Public Class AuftragKategorieSelector
             If m_ds IsNot Nothing Then
                 Dim depProp As System.ComponentModel.DependencyPropertyDescriptor = System.ComponentModel.DependencyPropertyDescriptor.FromProperty(Me.BereichIDProperty, GetType(AuftragKategorieSelector))
                 If depProp IsNot Nothing Then
+                    depProp.RemoveValueChanged(Me, New EventHandler(AddressOf OnBereichIDChanged))
                     depProp.AddValueChanged(Me, New EventHandler(AddressOf OnBereichIDChanged))
                 End If
 
@@ -100,11 +101,13 @@ Public Class AuftragKategorieSelector
                 If depProp IsNot Nothing Then
                     ' All three IDs share one handler, so a change to any of them rebuilds the
                     ' whole text.
+                    depProp.RemoveValueChanged(Me, New EventHandler(AddressOf OnBereichIDChanged))
                     depProp.AddValueChanged(Me, New EventHandler(AddressOf OnBereichIDChanged))
                 End If
 
                 depProp = System.ComponentModel.DependencyPropertyDescriptor.FromProperty(Me.UnterKategorieIDProperty, GetType(AuftragKategorieSelector))
                 If depProp IsNot Nothing Then
+                    depProp.RemoveValueChanged(Me, New EventHandler(AddressOf OnBereichIDChanged))
                     depProp.AddValueChanged(Me, New EventHandler(AddressOf OnBereichIDChanged))
                 End If
 
@@ -114,6 +117,20 @@ Public Class AuftragKategorieSelector
             End If
         Catch ex As Exception
             LogHandler.LogError(GetType(AuftragKategorieSelector), "AuftragKategorieSelector_Loaded", ex)
+        End Try
+    End Sub
+
+    Private Sub AuftragKategorieSelector_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+        Try
+            ' Loaded attaches the handlers again when the control returns.
+            For Each prop As System.Windows.DependencyProperty In {BereichIDProperty, OberKategorieIDProperty, UnterKategorieIDProperty}
+                Dim depProp As System.ComponentModel.DependencyPropertyDescriptor = System.ComponentModel.DependencyPropertyDescriptor.FromProperty(prop, GetType(AuftragKategorieSelector))
+                If depProp IsNot Nothing Then
+                    depProp.RemoveValueChanged(Me, New EventHandler(AddressOf OnBereichIDChanged))
+                End If
+            Next
+        Catch ex As Exception
+            LogHandler.LogError(GetType(AuftragKategorieSelector), "AuftragKategorieSelector_Unloaded", ex)
         End Try
     End Sub
 #End Region
