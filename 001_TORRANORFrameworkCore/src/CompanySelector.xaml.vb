@@ -130,16 +130,30 @@ Partial Public Class CompanySelector
             If m_ds IsNot Nothing Then
                 'Wenn ander Wert geändert werden soll den Handler setzen
                 Dim PValue As DependencyPropertyDescriptor = DependencyPropertyDescriptor.FromProperty(CompanyIdProperty, GetType(CompanySelector))
+                If PValue IsNot Nothing Then PValue.RemoveValueChanged(Me, AddressOf OnCompanyIdChanged)
                 If PValue IsNot Nothing Then PValue.AddValueChanged(Me, AddressOf OnCompanyIdChanged)
                 PValue = DependencyPropertyDescriptor.FromProperty(ResposibleIdProperty, GetType(CompanySelector))
+                If PValue IsNot Nothing Then PValue.RemoveValueChanged(Me, AddressOf OnCompanyIdChanged)
                 If PValue IsNot Nothing Then PValue.AddValueChanged(Me, AddressOf OnCompanyIdChanged)
                 PValue = DependencyPropertyDescriptor.FromProperty(PostMailIdProperty, GetType(CompanySelector))
+                If PValue IsNot Nothing Then PValue.RemoveValueChanged(Me, AddressOf OnCompanyIdChanged)
                 If PValue IsNot Nothing Then PValue.AddValueChanged(Me, AddressOf OnCompanyIdChanged)
                 'Direkt auch eine ersten Wert setzen
                 OnCompanyIdChanged(Me, EventArgs.Empty)
             End If
         Catch ex As Exception
             LogHandler.LogError(GetType(CompanySelector), "CompanySelector_Loaded", ex)
+        End Try
+    End Sub
+
+    Private Sub CompanySelector_Unloaded(sender As Object, e As RoutedEventArgs) Handles MyBase.Unloaded
+        Try
+            For Each Prop As DependencyProperty In {CompanyIdProperty, ResposibleIdProperty, PostMailIdProperty}
+                Dim PValue As DependencyPropertyDescriptor = DependencyPropertyDescriptor.FromProperty(Prop, GetType(CompanySelector))
+                If PValue IsNot Nothing Then PValue.RemoveValueChanged(Me, AddressOf OnCompanyIdChanged)
+            Next
+        Catch ex As Exception
+            LogHandler.LogError(GetType(CompanySelector), "CompanySelector_Unloaded", ex)
         End Try
     End Sub
 
