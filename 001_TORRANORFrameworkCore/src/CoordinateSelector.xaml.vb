@@ -145,7 +145,7 @@ Partial Public Class CoordinateSelector
                 ' A second click while picking offers to cancel. Only Yes aborts the draw command
                 ' and resets the button.
                 If MsgBox("Wollen Sie die Koordinatenabfrage abbrechen?", MsgBoxStyle.YesNo, "Koordinatenabfrage...") = MsgBoxResult.Yes Then
-                    XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.ExcecuteCmd(ISHGDocument.DrawCommands.Abort)
+                    If XMLDocument.XMLDoc.CurrentXMLDoc IsNot Nothing AndAlso XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc IsNot Nothing Then XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.ExcecuteCmd(ISHGDocument.DrawCommands.Abort)
                     cmdSelectCoords.Background = CType(cmdSelectCoords.Tag, Brush)
                     cmdSelectCoords.Tag = Nothing
                 End If
