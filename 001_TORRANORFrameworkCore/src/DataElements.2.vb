@@ -43,6 +43,7 @@ Partial Public Class DataElements
         Dim tmpTypeIdTable = SelectTypeIdByParent(ds, appSpace, parents)
 
         For Each row As DataRow In tmpTypeIdTable.Rows
+            If row.IsNull(0) Then Continue For
 
             Dim tmpTable As DataTable = SelectElementsByParent(ds, appSpace, DirectCast(row(0), Guid), joinAssignTypes, includeFullElementName, parents)
 
@@ -95,6 +96,7 @@ Partial Public Class DataElements
         For Each parent As PIDXEntry In parents
 
             Dim fullSelectTableList = GenerateFullSelectSqls2(ds, appSpace, parent, -1, typeId, joinAssignTypes, includeFullElementName)
+            If fullSelectTableList Is Nothing Then Continue For
 
             For Each key As Guid In fullSelectTableList.Keys
 
@@ -399,21 +401,22 @@ Partial Public Class DataElements
                     ' columns are appended right after it.
                     fullSql = fullSql.Replace("PIDX.[AUSDAT]", "PIDX.[AUSDAT],PIDX.[ORIG_HID]" & If(isLinked, ",PIDX.[CREATEPARENT_HID]", "") & If(assignExists, ",PIDX.[ASSIGN_UID]", ""))
 
-                    Dim cmd = ds.Connection.CreateCommand
-                    ' @hid is the parent HID with "-" appended, and @hidlen is that string's
-                    ' length. Both refer to the direct-children level @intend.
-                    cmd.Parameters.Add(ds.GetNewParameter("@hid", Parent.HID.ToString & "-"))
-                    cmd.Parameters.Add(ds.GetNewParameter("@hidlen", (Parent.HID.ToString & "-").Length))
-                    cmd.Parameters.Add(ds.GetNewParameter("@intend", Parent.Intend + 1))
-                    cmd.CommandText = fullSql
+                    Using cmd = ds.Connection.CreateCommand
+                        ' @hid is the parent HID with "-" appended, and @hidlen is that string's
+                        ' length. Both refer to the direct-children level @intend.
+                        cmd.Parameters.Add(ds.GetNewParameter("@hid", Parent.HID.ToString & "-"))
+                        cmd.Parameters.Add(ds.GetNewParameter("@hidlen", (Parent.HID.ToString & "-").Length))
+                        cmd.Parameters.Add(ds.GetNewParameter("@intend", Parent.Intend + 1))
+                        cmd.CommandText = fullSql
 
-                    Using reader = cmd.ExecuteReader
+                        Using reader = cmd.ExecuteReader
 
-                        While reader.Read
-                            Dim piEntry As PIDXViewEntry = DirectCast(PIDXViewEntry.FromReader(reader, Parent), PIDXViewEntry)
-                            piEntry.View_Name = View_Name
-                            returnList.Add(piEntry)
-                        End While
+                            While reader.Read
+                                Dim piEntry As PIDXViewEntry = DirectCast(PIDXViewEntry.FromReader(reader, Parent), PIDXViewEntry)
+                                piEntry.View_Name = View_Name
+                                returnList.Add(piEntry)
+                            End While
+                        End Using
                     End Using
                 Next
 
