@@ -29,25 +29,26 @@ Partial Public Class DataElements
                 For Each str As String In Sql
                     ' Each generated statement runs on its own command, and each command gets the
                     ' same three parameters.
-                    Dim cmd As DbCommand = ds.Connection.CreateCommand()
-                    ' Rows belong under Parent when their HID starts with the parent HID plus a
-                    ' dash. For example, HID "A1" gives @hid "A1-" and @hidlen 3.
-                    cmd.Parameters.Add(ds.GetNewParameter("@hid", (Parent.HID.ToString & "-")))
-                    cmd.Parameters.Add(ds.GetNewParameter("@hidlen", (Parent.HID.ToString & "-").Length))
-                    cmd.Parameters.Add(ds.GetNewParameter("@intend", (Parent.Intend + 1)))
-                    cmd.CommandText = str
+                    Using cmd As DbCommand = ds.Connection.CreateCommand()
+                        ' Rows belong under Parent when their HID starts with the parent HID plus a
+                        ' dash. For example, HID "A1" gives @hid "A1-" and @hidlen 3.
+                        cmd.Parameters.Add(ds.GetNewParameter("@hid", (Parent.HID.ToString & "-")))
+                        cmd.Parameters.Add(ds.GetNewParameter("@hidlen", (Parent.HID.ToString & "-").Length))
+                        cmd.Parameters.Add(ds.GetNewParameter("@intend", (Parent.Intend + 1)))
+                        cmd.CommandText = str
 
-                    Using r As DbDataReader = cmd.ExecuteReader()
+                        Using r As DbDataReader = cmd.ExecuteReader()
 
-                        Do While r.Read()
-                            Dim tEntry As PIDXEntry = PIDXEntry.FromReader(r, Parent)
+                            Do While r.Read()
+                                Dim tEntry As PIDXEntry = PIDXEntry.FromReader(r, Parent)
 
-                            ' Entries the user has no rights to are dropped here, before sorting,
-                            ' so they never reach the caller.
-                            If appSpace.SecurityProvider.IsHidAssigned(tEntry.HID) Then
-                                tList.Add(tEntry)
-                            End If
-                        Loop
+                                ' Entries the user has no rights to are dropped here, before sorting,
+                                ' so they never reach the caller.
+                                If appSpace.SecurityProvider.IsHidAssigned(tEntry.HID) Then
+                                    tList.Add(tEntry)
+                                End If
+                            Loop
+                        End Using
                     End Using
                 Next
 
