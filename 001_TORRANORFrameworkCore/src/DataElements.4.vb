@@ -167,6 +167,7 @@ Partial Public Class DataElements
 
         ' The UNION ALL separator is vbCrLf, "UNION ALL", vbCrLf, which is 13 characters. Cutting
         ' 11 removes "UNION ALL" and its trailing line break and keeps the line break before it.
+        If Not values.Any() Then Return ret
         sqlSearch = sqlSearch.Substring(0, sqlSearch.Length - 11)
         Dim tDT As DataTable = ds.RunQuery(sqlSearch)
 
