@@ -256,8 +256,8 @@ Partial Public Class DataElements
             Return New ValidateAssignResult With {.Msg = "Objekttyp für Element nicht vorhanden!"}
         End If
 
-        If rkvId = String.Empty AndAlso oldRkvId <> String.Empty Then
-            DeleteAssign(ds, assignType, hid, oldRkvId, appSpace.SecurityProvider.UID)
+        If rkvId = String.Empty Then
+            If oldRkvId <> String.Empty Then DeleteAssign(ds, assignType, hid, oldRkvId, appSpace.SecurityProvider.UID)
             Return New ValidateAssignResult With {.Msg = "Zuweisung entfernt.", .Positiv = True}
         End If
 
@@ -391,8 +391,8 @@ Partial Public Class DataElements
 
             End If
         ElseIf assignTypeRow.Item("LEFT_KEY") = "HID" OrElse assignTypeRow.Item("RIGHT_KEY") = "HID" Then
-            ' ID2 is always read as the element, whichever side holds the HID key.
-            Dim el = SelectElement(ds, New HID(CType(row.Item("ID2"), String)), "")
+            ' ID2 is read as the element when the right side holds the HID key, otherwise ID1.
+            Dim el = SelectElement(ds, New HID(CType(If(CStr(assignTypeRow.Item("RIGHT_KEY")) = "HID", row.Item("ID2"), row.Item("ID1")), String)), "")
             If Not el Is Nothing Then
                 Dim name As String = SelectFullElementName(ds, el.HID.ToString, " - ", 0)
                 If Not el Is Nothing Then
@@ -424,7 +424,7 @@ Partial Public Class DataElements
         Dim sql As String = "SELECT PREDECESSOR FROM @schema.PIDX WHERE HID=@hid"
         Dim ret As Object = ds.GetValue(PrepareSql(sql), ds.GetNewParameter("@hid", HID))
         ' An empty string means no predecessor, as HasElementPredecessor reads it.
-        Return ret.ToString
+        Return Convert.ToString(ret)
     End Function
 
     Public Shared Function SelectElementSuccessor(ds As ISH.XMLStructure.ISHDataSource, HID As String) As String
