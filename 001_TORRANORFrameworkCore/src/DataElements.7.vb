@@ -23,6 +23,7 @@ Partial Public Class DataElements
         Dim Param As List(Of DbParameter)
         If (Not dtChanges Is Nothing) Then
             For Each dr As DataRow In dtChanges.Rows
+                If dr.RowState = DataRowState.Deleted Then Continue For
                 ' Without a TYPE_UID column the type comes from the stored element, falling
                 ' back to the row itself. If both fail, TypeId stays Guid.Empty and that id is
                 ' still looked up.
@@ -258,10 +259,10 @@ Partial Public Class DataElements
 
         Dim currentUserId As Integer = userId
         Dim sqlstring As String
-        ' LIKE with the bare HID plus '%' matches the element itself and every HID that starts
-        ' with it. Connection points are skipped. AUSDAT is overwritten here for every matched
+        ' Matches the element itself and every HID that starts with its HID plus a hyphen.
+        ' Connection points are skipped. AUSDAT is overwritten here for every matched
         ' row.
-        sqlstring = "UPDATE @schema.PIDX SET STATE=20, CHDAT=GETDATE(), CHUID=@chuid, AUSDAT=GETDATE() WHERE HID like @hid + '%' AND STATE <> @state"
+        sqlstring = "UPDATE @schema.PIDX SET STATE=20, CHDAT=GETDATE(), CHUID=@chuid, AUSDAT=GETDATE() WHERE (HID = @hid OR HID like @hid + '-%') AND STATE <> @state"
         Dim Param As New List(Of DbParameter)
         Param.Add(ds.GetNewParameter("@chuid", currentUserId))
         Param.Add(ds.GetNewParameter("@hid", HID))
@@ -282,7 +283,7 @@ Partial Public Class DataElements
         ' Copies every assignment of the old HID to the new HID, keeping xid, id2 and the date
         ' range. The old rows stay.
         Dim sqlstring As String = "INSERT INTO @schema.PIDX_ASSIGNS (xid,id1,id2,date_from,DATE_TO)" & vbCrLf
-        sqlstring &= "select xid,@newhid,id2,date_from,DATE_TO from ish_torranor.PIDX_ASSIGNS where id1=@hid"
+        sqlstring &= "select xid,@newhid,id2,date_from,DATE_TO from @schema.PIDX_ASSIGNS where id1=@hid"
         Dim Param As New List(Of DbParameter)
         Param = New List(Of DbParameter)
         Param.Add(ds.GetNewParameter("@hid", OldHID))
@@ -353,6 +354,7 @@ Partial Public Class DataElements
         ' be found by UID.
         sqlstring = "DELETE FROM @schema.PIDX WHERE UID=@uid"
         ds.ExcecuteNonQuery(PrepareSql(sqlstring), New DbParameter() {ds.GetNewParameter("@uid", Node.GUID)})
+        Return True
     End Function
     Public Shared Function RestoreElement(ds As ISH.XMLStructure.ISHDataSource, GUID As String, userId As Integer) As Boolean
         Dim Node As PIDXEntry = SelectElement(ds, GUID, "")
