@@ -155,7 +155,7 @@ Partial Public Class DataElements
         Dim sql = "INSERT INTO @schema.PIDX (PIDX.[UID],PIDX.[RKV_ID],PIDX.[GEWERK_ID],PIDX.[HID],PIDX.[HID_TYPEID],PIDX.[TYPE_UID],PIDX.[STATE],PIDX.[CHILDS],PIDX.[INTEND],[NAME],PIDX.[DESCRIPTION],PIDX.[COMMENT],PIDX.[SERIALNR],PIDX.[SERIALNR2],PIDX.[AMOUNT],PIDX.[SORT_TYPE],PIDX.[SORT_EXPRESSION],PIDX.[SORT_VALUE],PIDX.[REF_TEMPLATE_UID],CHUID,CHDAT,CRUID,CRDAT,PREDECESSOR)" & vbCrLf
         ' Only a source row with STATE 10 is copied. For any other state no PIDX row is inserted,
         ' while the type row, documents and assignments below are still copied.
-        sql &= "SELECT distinct @newuid,RKV_ID,GEWERK_ID,@newhid,HID_TYPEID,TYPE_UID,STATE,CHILDS,@intend,@newname,DESCRIPTION,@comment,SERIALNR,SERIALNR2,AMOUNT," & vbCrLf
+        sql &= "SELECT distinct @newuid,RKV_ID,GEWERK_ID,@newhid,HID_TYPEID,TYPE_UID,STATE," & If(copySubElements, "CHILDS", "0") & ",@intend,@newname,DESCRIPTION,@comment,SERIALNR,SERIALNR2,AMOUNT," & vbCrLf
         ' When the source is a template, the copy refers back to the source entry's GUID.
         ' Otherwise the NULL parameter lets ISNULL keep the source row's REF_TEMPLATE_UID.
         sql &= "SORT_TYPE,SORT_EXPRESSION,SORT_VALUE,ISNULL(@reftempluid,REF_TEMPLATE_UID)," & vbCrLf
@@ -426,7 +426,7 @@ Partial Public Class DataElements
 
         ElseIf Recursive AndAlso [HID].Parent IsNot Nothing Then
 
-            Return SelectRKVIDByHID(ds, [HID].Parent)
+            Return SelectRKVIDByHID(ds, [HID].Parent, Recursive, View)
 
         Else
 
