@@ -247,7 +247,7 @@ Partial Public Class DataElements
                         Sql = Sql & "INNER JOIN @schema.PIDX as PIDX ON PIDX.UID=OT.UID" & vbCrLf
                         Sql = Sql & "WHERE OT.UID in (select PNR from dbo.spSplitString(@uids,';'))"
                     Else
-                        Sql = Sql & "SELECT [NAME_EXPR_REPL] AS [NAME_EXPR],PIDX.* FROM @schema.PIDX AS PIDX WHERE UID=@uid"
+                        Sql = Sql & "SELECT [NAME_EXPR_REPL] AS [NAME_EXPR],PIDX.* FROM @schema.PIDX AS PIDX WHERE PIDX.UID in (select PNR from dbo.spSplitString(@uids,';'))"
                     End If
                     Sql = Sql.Replace("PIDX.*", "PIDX.[UID],PIDX.[RKV_ID],PIDX.[GEWERK_ID],PIDX.[HID],PIDX.[HID_TYPEID],PIDX.[TYPE_UID],PIDX.[STATE],PIDX.[CHILDS],PIDX.[INTEND],[NAME],PIDX.[DESCRIPTION],PIDX.[COMMENT],PIDX.[SERIALNR],PIDX.[SERIALNR2],PIDX.[AMOUNT],PIDX.[SORT_TYPE],PIDX.[SORT_EXPRESSION],PIDX.[SORT_VALUE],PIDX.[REF_TEMPLATE_UID],PIDX.[PREDECESSOR],PIDX.[AUSDAT],PIDX.[CRDAT]")
                     If NameExpr <> String.Empty Then
