@@ -185,17 +185,20 @@ Public Class DataImages
     ''' <param name="extension">Dateiendung des images</param>
     ''' <param name="image">Bitmapimage des images</param>
     Public Shared Sub UpdateImage(ds As ISHDataSource, container As InfrastructureContainer, id As Guid, name As String, extension As String, image As Byte())
-        Dim sql = "UPDATE @schema.IMAGES SET IMAGEDATA = @img, NAME=@name, EXT=@ext WHERE ID = '" + id.ToString() + "'"
+        Dim sql = "UPDATE @schema.IMAGES SET IMAGEDATA = @img, NAME=@name, EXT=@ext, WIDTH=@width, HEIGHT=@height WHERE ID = '" + id.ToString() + "'"
+        Dim bitmapImage = ImageFromBuffer(image)
 
         Dim upParams As New List(Of DbParameter)
         upParams.Add(ds.GetNewParameter("@img", image))
         upParams.Add(ds.GetNewParameter("@name", name))
         upParams.Add(ds.GetNewParameter("@ext", extension))
+        upParams.Add(ds.GetNewParameter("@width", bitmapImage.PixelWidth))
+        upParams.Add(ds.GetNewParameter("@height", bitmapImage.PixelHeight))
 
         ds.ExcecuteNonQuery(PrepareSql(sql), upParams.ToArray())
 
-        ' The cache entry for id is expected to exist already; only its Image is replaced.
-        container.Images(id).Image = ImageFromBuffer(image)
+        ' The row is read back so the cache entry for id mirrors what was stored.
+        container.Images(id) = SelectImage(ds, id)
     End Sub
 
 
@@ -305,7 +308,7 @@ Public Class DataImages
         Dim selParams As New List(Of DbParameter)
         selParams.Add(ds.GetNewParameter("@xkey", xkey))
         selParams.Add(ds.GetNewParameter("@imageid", imageId))
-        selParams.Add(ds.GetNewParameter("@xid ", xid))
+        selParams.Add(ds.GetNewParameter("@xid", xid))
 
         Dim data = ds.RunQuery(PrepareSql(sql), selParams.ToArray())
 
@@ -452,7 +455,7 @@ Public Class DataImages
         Dim delParams As New List(Of DbParameter)
         delParams.Add(ds.GetNewParameter("@xkey", xkey))
         delParams.Add(ds.GetNewParameter("@imageid", imageId))
-        delParams.Add(ds.GetNewParameter("@xid ", xid))
+        delParams.Add(ds.GetNewParameter("@xid", xid))
 
         ds.ExcecuteNonQuery(PrepareSql("DELETE FROM @schema.IMAGES_ASSIGN WHERE xkey=@xkey and imageid=@imageid and xid=@xid"), delParams.ToArray())
 
@@ -634,12 +637,13 @@ Public Class DataImages
 
             ' The two True arguments turn on embedded color management and validation of the image
             ' data.
-            Dim BM As System.Drawing.Bitmap = System.Drawing.Image.FromStream(CType(ImageSource, BitmapImage).StreamSource, True, True)
-            ' GetHicon creates an unmanaged icon handle. Icon.FromHandle does not take ownership
-            ' of it, so the handle remains the caller's to release.
-            Dim icon = BM.GetHicon
+            Using BM As System.Drawing.Bitmap = System.Drawing.Image.FromStream(CType(ImageSource, BitmapImage).StreamSource, True, True)
+                ' GetHicon creates an unmanaged icon handle. Icon.FromHandle does not take ownership
+                ' of it, so the handle remains the caller's to release.
+                Dim icon = BM.GetHicon
 
-            Return System.Drawing.Icon.FromHandle(icon)
+                Return System.Drawing.Icon.FromHandle(icon)
+            End Using
 
         End If
 
