@@ -161,10 +161,12 @@ Public Class DataRegions
         Dim list As New List(Of DbParameter)
         If ExistsRegionParameter(ds, regionId, name, appSpaceId) Then
 
-            strSql = "UPDATE @schema.SETTINGS SET VALUE=@value WHERE [KEY]=@key AND NAME=@name"
+            strSql = "UPDATE @schema.SETTINGS SET VALUE=@value WHERE [KEY]=@key AND NAME=@name AND (APPSPACE_UID=@appspace OR " &
+                        "(APPSPACE_UID IS NULL AND NOT EXISTS (SELECT 1 FROM @schema.SETTINGS WHERE [KEY]=@key AND NAME=@name AND APPSPACE_UID=@appspace)))"
 
             list.Add(ds.GetNewParameter("@key", "REGION_" & regionId))
             list.Add(ds.GetNewParameter("@name", name))
+            list.Add(ds.GetNewParameter("@appspace", appSpaceId.ToString))
             list.Add(ds.GetNewParameter("@value", value))
         Else
             strSql = "INSERT INTO @schema.SETTINGS ([KEY],NAME,APPSPACE_UID,[VALUE]) " &
