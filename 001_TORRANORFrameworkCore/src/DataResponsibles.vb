@@ -98,7 +98,7 @@ Public Class DataResponsibles
             For Each hid As String In pnrsByHid.Keys
                 If row(hidPropertyName).ToString.StartsWith(hid) Then
                     For Each pnr As String In pnrList
-                        If pnrsByHid(hid).Contains(pnr + ";") Then
+                        If (";" + pnrsByHid(hid) + ";").Contains(";" + pnr + ";") Then
                             found = True
                             Exit For
                         End If
