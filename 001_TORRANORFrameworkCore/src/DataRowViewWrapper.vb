@@ -41,6 +41,7 @@ Public Class DataRowViewWrapper
 		Set(ByVal value As DataRowView)
 			m_Row = value
 			m_PropertyCollection = Nothing
+			m_TemplateRow = Nothing
 			OnPropertyChanged(IsReadOnlyWhenFilledSERIALNR2)
 		End Set
 	End Property
