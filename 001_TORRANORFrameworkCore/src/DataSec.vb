@@ -20,9 +20,9 @@ Public Class DataSec
         Dim dic As New Dictionary(Of Integer, SecGroup)
         For Each row As DataRow In table.Rows
             Dim secgroup As New SecGroup(CInt(row("ID")), row("NAME").ToString, row("DESCRIPTION").ToString, CType(CInt(row("GROUPTYPE")), GroupType))
-            ' Dictionary.Add throws if the joins yield the same group twice, for example when a
-            ' group is linked to the space by two XID=3 rows.
-            dic.Add(secgroup.Id, secgroup)
+            ' A group yielded twice by the joins, for example when a group is linked to the
+            ' space by two XID=3 rows, is kept once.
+            dic(secgroup.Id) = secgroup
         Next
         Return dic
     End Function
@@ -37,7 +37,7 @@ Public Class DataSec
         Dim dic As New Dictionary(Of Integer, SecGroup)
         For Each row As DataRow In table.Rows
             Dim secgroup As New SecGroup(CInt(row("ID")), row("NAME").ToString, row("DESCRIPTION").ToString, CType(CInt(row("GROUPTYPE")), GroupType))
-            dic.Add(secgroup.Id, secgroup)
+            dic(secgroup.Id) = secgroup
         Next
         Return dic
     End Function
