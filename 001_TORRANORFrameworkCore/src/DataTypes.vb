@@ -589,6 +589,8 @@ Public Class DataTypes
           ' Appspaces without their own procedure share the dictionary stored under Guid.Empty by
           ' reference. Clearing it here clears it for all of them.
           result = GetCategoriesPerElementDict(appSpace.Id) : result.Clear()
+        Else
+          result = GetCategoriesPerElementDict(appSpace.Id)
         End If
 
         For Each row As DataRow In dt.Rows
