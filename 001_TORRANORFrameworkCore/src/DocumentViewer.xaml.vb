@@ -153,6 +153,9 @@ Public Class DocumentViewer
     End Sub
 
     Private Sub DocumentViewer_DataContextChanged(sender As Object, e As Windows.DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
+        If (TypeOf e.OldValue Is DocumentViewerViewModel) Then
+            RemoveHandler DirectCast(e.OldValue, DocumentViewerViewModel).PropertyChanged, AddressOf ViewModelPropertyChanged
+        End If
         If (TypeOf Me.DataContext Is DocumentViewerViewModel) Then
             AddHandler DirectCast(Me.DataContext, DocumentViewerViewModel).PropertyChanged, AddressOf ViewModelPropertyChanged
             OnTabTextChanged("OnDataContextChanged")
