@@ -1241,7 +1241,7 @@ Public Class DocumentViewerViewModel
                                ' Chain next document refresh
                                FillDocumentsTask()
                            End If
-                           IsDocumentsLoading = False
+                           IsDocumentsLoading = m_TaskLoadDocuments IsNot Nothing
                        Catch ex As Exception
                            LogHandler.ShowError(GetType(DocumentViewerViewModel), "Fehler beim Laden der Dokumente.", ex)
                        End Try
