@@ -226,7 +226,7 @@ Public Class DragDropHandler
         ' keeps OnMouseDown from arming a drag for it.
         If Not m_hasDragDropped Then
             m_MouseDownFromUp = True
-            m_DragElement.RaiseEvent(New System.Windows.Input.MouseButtonEventArgs(e.MouseDevice, e.Timestamp, e.LeftButton) With {.RoutedEvent = UIElement.MouseDownEvent, .Source = m_DragElement})
+            m_DragElement.RaiseEvent(New System.Windows.Input.MouseButtonEventArgs(e.MouseDevice, e.Timestamp, e.ChangedButton) With {.RoutedEvent = UIElement.MouseDownEvent, .Source = m_DragElement})
             m_MouseDownFromUp = False
         End If
         ' Reset on every release, so only the MouseUp right after a drag skips the re-raise.
@@ -356,13 +356,15 @@ Public Class DragDropHandler
             value = m_DragElement.GetValue(m_DragElementSource)
             ' A collection with exactly one item is unwrapped to that item. Empty or larger
             ' collections are returned as they are. The count needs a full enumeration.
-            If TypeOf value Is IEnumerable Then
+            If TypeOf value Is IEnumerable AndAlso Not TypeOf value Is String Then
                 Dim count As Integer = 0
+                Dim firstItem As Object = Nothing
                 For Each lVal In CType(value, IEnumerable)
+                    If count = 0 Then firstItem = lVal
                     count = count + 1
                 Next
                 If (count = 1) Then
-                    value = CType(value, IEnumerable)(0)
+                    value = firstItem
                 Else
                     Return value
                 End If
