@@ -381,9 +381,9 @@ Public Class ElementPositioningBoxViewModel
 
             If (HandlerName <> String.Empty) Then
                 With XMLDoc.CurrentXMLDoc.GraphDoc
-                    ' Outside of adding, this branch is the delete path: it asks for confirmation
-                    ' and removes the stored position.
-                    If m_AddingNew Then
+                    ' Outside of adding or editing, this branch is the delete path: it asks for
+                    ' confirmation and removes the stored position.
+                    If m_AddingNew OrElse m_Editing Then
                         .ExcecuteCmd(ISHGDocument.DrawCommands.Abort)
                         SessionService.Set("ElementPositioningBox", "TORRANOR_ElementPositioning_IsPositioning", False)
                     Else
@@ -544,6 +544,7 @@ Public Class ElementPositioningBoxViewModel
             ' Editing moves only X and Y; the stored Z_REL is kept, whereas a new position takes
             ' its Z from the clicked point.
             DataElementPosition.UpdatePosition(m_ds, m_CurrentPosRow("POS_UID"), point.X, point.Y, m_CurrentPosRow("Z_REL"), "GG", desc, GewerkId)
+            QueryCurrentElementPosition()
         End If
 
         ' Refresh scripticons
