@@ -238,7 +238,7 @@ Public Class ElementSelectorBox
         If rkvid.Length >= 10 Then
           dtEntries = DataElements.SelectElementsByRKV_ID(m_ds, rkvid.Substring(0, 10))
         End If
-        If dtEntries?.Rows?.Count = 0 Then
+        If dtEntries Is Nothing OrElse dtEntries.Rows.Count = 0 Then
           If rkvid.Length >= 6 Then
             dtEntries = DataElements.SelectElementsByRKV_ID(m_ds, rkvid.Substring(0, 6))
           End If
@@ -271,7 +271,7 @@ Public Class ElementSelectorBox
   ''' </summary>
   Private Sub cmdGoToElement_Click(sender As Object, e As RoutedEventArgs) Handles cmdGoToElement.Click
 
-    If ElementHID IsNot Nothing Then
+    If ElementHID IsNot Nothing AndAlso Not IsDBNull(ElementHID) Then
 
       ' Anwendungsspace ermitteln
       Dim space_uid = Infrastructure.AppSpaces.FirstOrDefault(
