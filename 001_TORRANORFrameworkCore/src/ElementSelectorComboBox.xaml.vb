@@ -163,7 +163,7 @@ Public Class ElementSelectorComboBox
 
             Dim m_ds As ISHDataSource = XMLProject.ActiveProject.DefaultDataSource
 
-            If Not m_ds Is Nothing AndAlso Not StoredProcedureName Is Nothing AndAlso Not StoredProcedureName Is String.Empty Then
+            If Not m_ds Is Nothing AndAlso Not StoredProcedureName Is Nothing AndAlso Not String.Empty.Equals(StoredProcedureName) Then
                 m_Data = m_ds.ExcecuteProcedureQuery(CStr(StoredProcedureName))
 
                 Me.cmbElement.ItemsSource = m_Data.DefaultView
