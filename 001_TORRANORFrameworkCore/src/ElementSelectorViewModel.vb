@@ -150,6 +150,7 @@ Public Class ElementSelectorViewModel
 
             If param <> String.Empty AndAlso param.ToString().ToLower = "cancel" Then
                 RaiseCancelEvent(Me, EventArgs.Empty)
+                Exit Sub
             End If
 
             ' Close flag and result are set before RaiseOKEvent so its handlers already see them.
