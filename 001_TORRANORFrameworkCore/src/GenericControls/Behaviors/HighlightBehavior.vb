@@ -89,6 +89,8 @@ Public Class HighlightBehavior
     End If
 
     If ctrl IsNot Nothing Then
+      ctrl.RemoveHandler(UIElement.GotFocusEvent, New RoutedEventHandler(AddressOf OnGotFocus))
+      ctrl.RemoveHandler(UIElement.LostFocusEvent, New RoutedEventHandler(AddressOf OnLostFocus))
       ctrl.AddHandler(UIElement.GotFocusEvent, New RoutedEventHandler(AddressOf OnGotFocus))
       ctrl.AddHandler(UIElement.LostFocusEvent, New RoutedEventHandler(AddressOf OnLostFocus))
     End If
@@ -127,7 +129,7 @@ Public Class HighlightBehavior
   ''' <param name = "e">The <see cref = "RoutedEventArgs" /> instance containing the event data.</param>
   Private Shared Sub OnLostFocus(sender As Object, e As RoutedEventArgs)
     SetBackground(TryCast(sender, Control), TryCast(TryCast(sender, Control).Tag, Brush))
-    SetBackground(TryCast(sender, Control), Brushes.White)
+    If TryCast(TryCast(sender, Control).Tag, Brush) Is Nothing Then SetBackground(TryCast(sender, Control), Brushes.White)
   End Sub
 
   ''' <summary> Sets the background of the Control. </summary>
