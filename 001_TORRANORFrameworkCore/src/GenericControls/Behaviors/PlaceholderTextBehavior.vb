@@ -18,17 +18,19 @@ Public Class PlaceholderTextBehavior
 
   Private Shared Sub OnPlaceHolderTextPropertyChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
     Dim element As FrameworkElement = TryCast(d, FrameworkElement)
-    If element IsNot Nothing AndAlso e.NewValue IsNot Nothing Then
+    If element IsNot Nothing Then
       If e.NewValue IsNot Nothing Then
         ' An adorner layer can be found only once the element is in a loaded visual tree, so
         ' attaching waits for Loaded.
         If element.IsLoaded Then
           AttachPlaceholderText(d, New RoutedEventArgs())
         Else
+          element.RemoveHandler(FrameworkElement.LoadedEvent, New RoutedEventHandler(AddressOf AttachPlaceholderText))
           element.AddHandler(FrameworkElement.LoadedEvent, New RoutedEventHandler(AddressOf AttachPlaceholderText))
         End If
       Else
         element.RemoveHandler(FrameworkElement.LoadedEvent, New RoutedEventHandler(AddressOf AttachPlaceholderText))
+        RemovePlaceholderAdorners(element)
       End If
     End If
   End Sub
@@ -40,7 +42,20 @@ Public Class PlaceholderTextBehavior
       ' Without an adorner layer above the element, no hint is shown and no error is raised.
       If adornerLayer IsNot Nothing Then
         ' The text is read when the adorner is created.
+        RemovePlaceholderAdorners(element)
         adornerLayer.Add(New PlaceholderAdorner(element, TryCast(element.GetValue(PlaceholderTextProperty), String)))
+      End If
+    End If
+  End Sub
+
+  Private Shared Sub RemovePlaceholderAdorners(element As FrameworkElement)
+    Dim layer As AdornerLayer = AdornerLayer.GetAdornerLayer(element)
+    If layer IsNot Nothing Then
+      Dim adorners As Adorner() = layer.GetAdorners(element)
+      If adorners IsNot Nothing Then
+        For Each existing As Adorner In adorners
+          If TypeOf existing Is PlaceholderAdorner Then layer.Remove(existing)
+        Next
       End If
     End If
   End Sub
