@@ -125,12 +125,14 @@ Public Class Infrastructure
                         UIPart.Width = Double.NaN
                         UIPart.Height = Double.NaN
 
-                        ' In a Panel the presenter is replaced, and the control is appended at the
-                        ' end of Children rather than at the presenter's index.
+                        ' In a Panel the presenter is replaced at its index in Children, and the
+                        ' control takes over the presenter's attached layout settings.
                         If objectViewPresenter IsNot Nothing AndAlso (TypeOf objectViewPresenter.Parent Is Panel) Then
                             Dim parent As Panel = DirectCast(objectViewPresenter.Parent, Panel)
+                            CopyAttachedValues(objectViewPresenter, UIPart)
+                            Dim index As Integer = parent.Children.IndexOf(objectViewPresenter)
                             parent.Children.Remove(objectViewPresenter)
-                            parent.Children.Add(UIPart)
+                            parent.Children.Insert(index, UIPart)
                         Else
                             objectViewPresenter.Content = UIPart
                         End If
@@ -145,6 +147,22 @@ Public Class Infrastructure
                 ReplacePlaceholdersByUIParts(ds, child, UIParts, Container)
             End If
         Next
+    End Sub
+
+    Private Shared Sub CopyAttachedValues(ByVal source As DependencyObject, ByVal target As DependencyObject)
+        Dim entries As LocalValueEnumerator = source.GetLocalValueEnumerator()
+        While entries.MoveNext()
+            Dim entry As LocalValueEntry = entries.Current
+            If entry.Property.ReadOnly Then Continue While
+            Dim descriptor As System.ComponentModel.DependencyPropertyDescriptor = System.ComponentModel.DependencyPropertyDescriptor.FromProperty(entry.Property, source.GetType())
+            If descriptor Is Nothing OrElse Not descriptor.IsAttached Then Continue While
+            Dim binding As BindingBase = BindingOperations.GetBindingBase(source, entry.Property)
+            If binding IsNot Nothing Then
+                BindingOperations.SetBinding(target, entry.Property, binding)
+            Else
+                target.SetValue(entry.Property, entry.Value)
+            End If
+        End While
     End Sub
 
     ''' <summary>
