@@ -276,6 +276,7 @@ Public Class InfrastructureContainer
         Dim appspaces As DataTable = DataAppSpaces.SelectAppSpaces(ds, PM.SecurityProvider.CurrentUser.ID)
 
         m_AppSpaceControls.Clear()
+        m_AppSpaceBootStrappes.Clear()
         m_AppSpaces.Clear()
         For Each appspace In appspaces.Rows
             Dim name As String
