@@ -61,9 +61,29 @@ Public Class InventarEntry
         Dim herstellerId = CType(If(IsDBNull(dr("HerstellerId")), Nothing, dr("HerstellerId")), Integer?)
         Dim lieferantId = CType(If(IsDBNull(dr("LieferantId")), Nothing, dr("LieferantId")), Integer?)
 
-        ' Load fills only some of the properties. The rest keep their defaults, and WriteToDB
-        ' writes those defaults back.
-        Return New InventarEntry(uid, entryHid, typeUID, reftemplate, name) With {.Bezeichnung = comment, .Description = description,
+        Dim bezeichnung = If(IsDBNull(dr("Bezeichnung")), Nothing, dr("Bezeichnung"))
+        Dim inventarnummer = If(IsDBNull(dr("Inventarnummer")), Nothing, dr("Inventarnummer"))
+        Dim kostenstelle = If(IsDBNull(dr("Kostenstelle")), Nothing, dr("Kostenstelle"))
+        Dim anforderungsnummer = If(IsDBNull(dr("Anforderungsnummer")), Nothing, dr("Anforderungsnummer"))
+        Dim nummer = If(IsDBNull(dr("Nummer")), Nothing, dr("Nummer"))
+        Dim anschaffKosten = If(IsDBNull(dr("AnschaffKosten")), Nothing, dr("AnschaffKosten"))
+        Dim anschaffDatum = If(IsDBNull(dr("AnschaffDatum")), Nothing, dr("AnschaffDatum"))
+        Dim lagerId = If(IsDBNull(dr("LagerID")), Nothing, dr("LagerID"))
+        Dim lagerName = If(IsDBNull(dr("LagerName")), Nothing, dr("LagerName"))
+        Dim banfb = If(IsDBNull(dr("BANFB")), Nothing, dr("BANFB"))
+        Dim banfe = If(IsDBNull(dr("BANFE")), Nothing, dr("BANFE"))
+        Dim abteilung = If(IsDBNull(dr("Abteilung")), Nothing, dr("Abteilung"))
+        Dim ticketnummer = If(IsDBNull(dr("Ticketnummer")), Nothing, dr("Ticketnummer"))
+        Dim mac = If(IsDBNull(dr("MAC")), Nothing, dr("MAC"))
+
+        ' Load fills every property that WriteToDB writes, so a save after a load keeps the
+        ' stored values.
+        Return New InventarEntry(uid, entryHid, typeUID, reftemplate, name) With {.Comment = comment, .Description = description,
+                                                                             .Bezeichnung = bezeichnung, .Inventarnummer = inventarnummer, .Kostenstelle = kostenstelle,
+                                                                             .Anforderungsnummer = anforderungsnummer, .Nummer = nummer,
+                                                                             .AnschaffKosten = anschaffKosten, .AnschaffDatum = anschaffDatum,
+                                                                             .LagerID = lagerId, .LagerName = lagerName, .BANFB = banfb, .BANFE = banfe,
+                                                                             .Abteilung = abteilung, .Ticketnummer = ticketnummer, .MAC = mac,
                                                                              .Laenge = laenge, .Breite = breite, .Hoehe = hoehe, .Durchmesser = durchmesser,
                                                                              .Model = model, .Typ = typ, .Anlagennummer = anlagennummer,
                                                                              .Anlagenklasse = anlagenklasse, .Anlagenklasse_Unter = anlagenklassefine,
