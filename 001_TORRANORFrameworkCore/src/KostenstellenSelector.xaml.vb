@@ -80,7 +80,17 @@ Public Class KostenstellenSelector
 #Region "Private Methods"
     Private Sub KostenstellenSelector_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         Try
-            If m_IsLoaded Then Exit Sub
+            If m_IsLoaded Then
+                ' Re-entering the visual tree: the value-changed handler released at Unloaded is
+                ' attached again and the combo is brought up to date.
+                Dim reProp As System.ComponentModel.DependencyPropertyDescriptor = System.ComponentModel.DependencyPropertyDescriptor.FromProperty(KstIdProperty, GetType(KostenstellenSelector))
+                If reProp IsNot Nothing Then
+                    reProp.RemoveValueChanged(Me, New EventHandler(AddressOf OnKstIdChanged))
+                    reProp.AddValueChanged(Me, New EventHandler(AddressOf OnKstIdChanged))
+                End If
+                Me.OnKstIdChanged(Me, EventArgs.Empty)
+                Exit Sub
+            End If
             m_IsLoaded = True
 
             Dim reg As TORRANORRegionManager = TORRANORRegionManager.FindRegionManager(Me)
@@ -125,6 +135,19 @@ Public Class KostenstellenSelector
         Catch ex As Exception
             LogHandler.LogError(GetType(KostenstellenSelector),
                                 "KostenstellenSelector_Loaded",
+                                ex)
+        End Try
+    End Sub
+
+    Private Sub KostenstellenSelector_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+        Try
+            Dim depProp As System.ComponentModel.DependencyPropertyDescriptor = System.ComponentModel.DependencyPropertyDescriptor.FromProperty(KstIdProperty, GetType(KostenstellenSelector))
+            If depProp IsNot Nothing Then
+                depProp.RemoveValueChanged(Me, New EventHandler(AddressOf OnKstIdChanged))
+            End If
+        Catch ex As Exception
+            LogHandler.LogError(GetType(KostenstellenSelector),
+                                "KostenstellenSelector_Unloaded",
                                 ex)
         End Try
     End Sub
