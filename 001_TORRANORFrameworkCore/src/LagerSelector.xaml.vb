@@ -63,10 +63,10 @@ Public Class LagerSelector
 
     Public Sub SetLiegID(LiegID As String)
         For Each row As DataRowView In cmbLager.ItemsSource
-            ' Like with a trailing "*" is a prefix match, so "12" selects the first row whose
-            ' RKV_ID starts with "12", such as "123". Wildcard characters in LiegID ("?", "#",
-            ' "[") act as patterns too. If nothing matches, the current selection stays.
-            If row("RKV_ID").ToString Like LiegID & "*" Then
+            ' A prefix match: callers pass a six-character site code, so "12" selects the first
+            ' row whose RKV_ID starts with "12", such as "123". If nothing matches, the current
+            ' selection stays.
+            If row("RKV_ID").ToString.StartsWith(LiegID, StringComparison.Ordinal) Then
                 cmbLager.SelectedItem = row
                 Exit For
             End If
