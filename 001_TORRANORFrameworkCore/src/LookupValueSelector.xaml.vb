@@ -215,6 +215,7 @@ Public Class LookupValueSelector
         End If
 
         cmbEditMulti.ItemsSource = m_Context.Items
+        cmbEditMulti.Items.Refresh()
     End Sub
 
     Private Sub OnHIDChanged(sender As Object, e As EventArgs)
@@ -266,6 +267,7 @@ Public Class LookupValueSelector
     ''' </summary>
     Private Sub cmbEditMulti_KeyDown(sender As Object, e As KeyEventArgs) Handles cmbEditMulti.PreviewKeyDown
         If cmbEditMulti.IsReadOnly AndAlso (e.Key = Key.Back Or e.Key = Key.Delete) Then
+            If m_Context IsNot Nothing Then m_Context.Value = ""
             cmbEditMulti.Text = ""
         End If
     End Sub
@@ -305,9 +307,9 @@ Public Class LookupValueSelector
             If Not m_SupressChange AndAlso IsLearning Then QueryExistingValues()
 
             If Not m_SupressChange AndAlso m_Context IsNot Nothing Then
-                m_Context.Value = Value.ToString
+                m_Context.Value = Convert.ToString(Value)
                 m_SupressChange = True
-                cmbEditMulti.Text = Value.ToString
+                cmbEditMulti.Text = Convert.ToString(Value)
                 m_SupressChange = False
             End If
         Catch ex As Exception
