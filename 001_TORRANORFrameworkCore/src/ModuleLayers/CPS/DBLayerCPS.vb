@@ -513,7 +513,7 @@ Public Class DBLayerCPS
         Return ds.RunQuery(PrepareSql(sSql))
     End Function
     Public Shared Function SelectAssignedCPs(ds As ISHDataSource) As DataTable
-        Dim sSql As String = "select distinct cpdef.DefaultInstanceName, Convert(int,REPLACE(pidx.name,cpdef.DefaultInstanceName,'')) as number from @schema.OD_CPMEDIUM_INSTANCES_ASSIGN as ass" & vbNewLine
+        Dim sSql As String = "select distinct cpdef.DefaultInstanceName, Convert(int,REPLACE(REPLACE(REPLACE(pidx.name,cpdef.DefaultInstanceName,''),'A',''),'B','')) as number from @schema.OD_CPMEDIUM_INSTANCES_ASSIGN as ass" & vbNewLine
         sSql &= "LEFT JOIN @schema.OD_CONNECTIONPOINT_INSTANCES as cpins on cpins.CP_UID=ass.CP_UID" & vbNewLine
         sSql &= "left join @schema.OD_CONNECTIONPOINT_DEFINITIONS as cpdef on cpdef.UID=cpins.DefID" & vbNewLine
         sSql &= "left join @schema.PIDX as pidx on pidx.UID=cpins.uid and pidx.HID=cpins.hid" & vbNewLine
@@ -782,7 +782,7 @@ Public Class DBLayerCPS
         Try
             ds.ExcecuteNonQuery(PrepareSql("UPDATE @schema.OD_INTERFACECP_ASSIGN SET Anzahl=@anz, Last=@last WHERE INTERFACE_UID='" & Assign("INTERFACE_UID").ToString & "' AND CP_UID='" & Assign("CP_UID").ToString & "'"), {ds.GetNewParameter("@anz", Assign("Anzahl")), ds.GetNewParameter("@last", Assign("Last"))})
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
     Public Shared Sub UpdateTypeAssign(ds As ISHDataSource, Assign As DataRowView)
@@ -814,7 +814,7 @@ Public Class DBLayerCPS
 
     Public Shared Function SelectConnectionPoints(ds As ISHDataSource) As DataTable
         Dim sSql As String = "SELECT def.*,types.EDIT_UID FROM @schema.OD_CONNECTIONPOINT_DEFINITIONS as def" & vbNewLine
-        sSql &= "LEFT JOIN @schema.TYPES as types on types.TYPE_UID=def.TYPE_UID"
+        sSql &= "LEFT JOIN @schema.TYPES as types on types.TYPE_UID=def.TYPEID"
         Return ds.RunQuery(PrepareSql(sSql))
     End Function
     Public Shared Sub UpdateConnectionPoint(ds As ISHDataSource, CP As DataRowView, appSpace As ApplicationSpace)
@@ -1007,7 +1007,7 @@ Public Class DBLayerCPS
     End Sub
 
     Public Shared Sub AddConnection(ds As ISHDataSource, ViewID As Guid, Parent As DependencyTreeNode, Child As DependencyTreeNode)
-        Dim sSql As String = "INSERT INTO @schema.OD_DEPENDENCY_TREE (VIEW_UID,ElementID,ParentID,NodeType,ElementName) VALUES(@vid,@id,@parent,@type,@name)"
+        Dim sSql As String = "INSERT INTO @schema.OD_DEPENDENCY_TREE (VIEW_ID,ElementID,ParentID,NodeType,ElementName) VALUES(@vid,@id,@parent,@type,@name)"
         Dim params As New List(Of DbParameter)
         params.Add(ds.GetNewParameter("@vid", ViewID))
         params.Add(ds.GetNewParameter("@id", Child.ID))
@@ -1021,7 +1021,7 @@ Public Class DBLayerCPS
         ds.ExcecuteNonQuery(PrepareSql(sSql), params.ToArray)
     End Sub
     Public Shared Sub DeleteConnection(ds As ISHDataSource, ViewID As Guid, Parent As DependencyTreeNode, Child As DependencyTreeNode)
-        Dim sSql As String = "DELETE FROM @schema.OD_DEPENDENCY_TREE WHERE VIEW_ID=@vid and ElementID=@id and ParentID=@parent and NodeType=@type"
+        Dim sSql As String = "DELETE FROM @schema.OD_DEPENDENCY_TREE WHERE VIEW_ID=@vid and ElementID=@id and (ParentID=@parent or (ParentID is null and @parent is null)) and NodeType=@type"
         Dim params As New List(Of DbParameter)
         params.Add(ds.GetNewParameter("@vid", ViewID))
         params.Add(ds.GetNewParameter("@id", Child.ID))
