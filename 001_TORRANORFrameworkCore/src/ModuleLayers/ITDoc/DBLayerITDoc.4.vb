@@ -49,8 +49,9 @@ Namespace ModuleLayers.ITDoc
                 Else
                     ' Non-virtual storage locations take their site code from the first six
                     ' characters of RKV_ID, e.g. "ABCDEF-01" gives "ABCDEF". An RKV_ID shorter
-                    ' than six characters, or a null one, makes Substring throw.
-                    lieg = row.Item("RKV_ID").ToString.Substring(0, 6)
+                    ' than six characters is used whole, and a null one gives an empty site code.
+                    Dim rkv As String = row.Item("RKV_ID").ToString
+                    lieg = If(rkv.Length >= 6, rkv.Substring(0, 6), rkv)
                 End If
                 ' A row with an empty site code is never filtered out, so every user sees it.
                 If lieg <> String.Empty Then
