@@ -66,10 +66,14 @@ Partial Public Class DBLayerITDoc
 
 
 			sql &= "UPDATE @schema.[OT_INVENTAR]" + vbCrLf
-			' Inventarnummer is written on every update, even without a source column, in which
-			' case it is set to NULL. It also opens the SET list, so each optional assignment
+			' Inventarnummer is written only when a source column exists; otherwise it keeps its
+			' stored value. It also opens the SET list, so each optional assignment
 			' below starts with a comma.
-			sql &= "SET [Inventarnummer] = @Inventarnummer" & vbCrLf
+			If dr.Table.Columns.Contains("Inventarnummer") Then
+				sql &= "SET [Inventarnummer] = @Inventarnummer" & vbCrLf
+			Else
+				sql &= "SET [Inventarnummer] = [Inventarnummer]" & vbCrLf
+			End If
 			If dr.Table.Columns.Contains("Anlagennummer") Then sql += "   ,[Anlagennummer] = @Anlagennummer" & vbCrLf
 			If dr.Table.Columns.Contains("Anlagenunternummer") Then sql += "   ,[Anlagenunternummer] = @Anlagenunternummer" & vbCrLf
 			If dr.Table.Columns.Contains("Kostenstelle") Then sql += "   ,[Kostenstelle] = @Kostenstelle" & vbCrLf
