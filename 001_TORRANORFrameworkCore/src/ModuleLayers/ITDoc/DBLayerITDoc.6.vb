@@ -474,7 +474,7 @@ Namespace ModuleLayers.ITDoc
                             ' This test also looks at the date entries, but the loop below only
                             ' matches numbers at even positions.
                             If (NewLevelNumbers.Contains(strNumber)) Then
-                                For lIndex As Integer = 0 To NewLevelNumbers.Length - 1 Step 2
+                                For lIndex As Integer = 0 To NewLevelNumbers.Length - 2 Step 2
                                     If (NewLevelNumbers(lIndex) = strNumber) Then
                                         Dim lDate As Nullable(Of Date) = Nothing
                                         Dim tmpNewDate As Date
@@ -594,7 +594,7 @@ Namespace ModuleLayers.ITDoc
                 SQLCommand &= "where kom.UID = @uid" & vbCrLf & vbCrLf
 
                 'erst Pidx up
-                SQLCommand &= "UPDATE pidx set pidx.REF_TEMPLATE_UID = pidxst.UID, pidx.comment = pidxst.comment" & vbCrLf
+                SQLCommand &= "UPDATE pidx set pidx.REF_TEMPLATE_UID = pidxst.UID, pidx.comment = ISNULL(pidx.comment, pidxst.comment)" & vbCrLf
                 SQLCommand &= "from @schema.PIDX as pidx" & vbCrLf
                 SQLCommand &= "inner join @schema.PIDX as pidxst on pidx.NAME = pidxst.NAME and pidxst.HID like '%Standardgeraete%'" & vbCrLf
                 SQLCommand &= "where pidx.UID = @uid" & vbCrLf & vbCrLf
@@ -603,7 +603,7 @@ Namespace ModuleLayers.ITDoc
                 SQLCommand &= "UPDATE pidx set pidx.REF_TEMPLATE_UID = pidxst.UID" & vbCrLf
                 SQLCommand &= "from @schema.PIDX as pidx" & vbCrLf
                 SQLCommand &= "inner join @schema.PIDX as pidxst on pidx.TYPE_UID = pidxst.TYPE_UID and pidxst.HID like '%Standardgeraete%'" & vbCrLf
-                SQLCommand &= "where pidx.UID = @uid and pidx.REF_TEMPLATE_UID is not NULL" & vbCrLf & vbCrLf
+                SQLCommand &= "where pidx.UID = @uid and pidx.REF_TEMPLATE_UID is NULL" & vbCrLf & vbCrLf
 
                 ' All three statements run as one batch bound to the new UID; on the update path
                 ' this block is never reached.
