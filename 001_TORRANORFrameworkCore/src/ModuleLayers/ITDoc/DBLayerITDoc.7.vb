@@ -52,7 +52,7 @@ Partial Public Class DBLayerITDoc
         Dim sql As String = "SELECT h.UID, h.Filename,h.CRDAT,i.Name as [User]" & vbNewLine
         sql &= "FROM @schema.OT_IT_IMPORTLOG_HEADER as h" & vbNewLine
         sql &= "INNER JOIN ixuser as i on h.CRUID = i.Id" & vbNewLine
-        sql &= "WHERE h.ImportTYPE = " & art
+        sql &= "WHERE h.ImportTYPE = " & art & vbNewLine
         sql &= "ORDER BY h.CRDAT desc"
         Return ds.RunQuery(PrepareSql(sql))
     End Function
