@@ -276,6 +276,7 @@ Partial Public Class DBLayerITDoc
 
         Dim names As New List(Of String)
         Dim hids = SplitInList(HIDsIN)
+        If hids.Count = 0 Then Return
         ' Each HID gets its own parameter, @hid0, @hid1 and so on, so values are never placed in
         ' the SQL text.
         For i As Integer = 0 To hids.Count - 1
@@ -544,7 +545,7 @@ Partial Public Class DBLayerITDoc
     Public Shared Function SelectAllComponentNumbers(ds As XMLStructure.ISHDataSource) As DataTable
         ' Rows with a null or empty number are left out. The display text is the number followed
         ' by the name in brackets, for example "4711 (Drucker)".
-        Return ds.RunQuery("select kom.kom_komponente, kom.kom_komponente + ' (' + pidx.NAME + ')' as Display from ish_torranor.OT_IT_KOMPONENTE as kom inner join ISH_TORRANOR.PIDX as pidx on kom.UID = pidx.UID where isnull(kom.kom_komponente,'') <> '' order by kom.kom_komponente")
+        Return ds.RunQuery(PrepareSql("select kom.kom_komponente, kom.kom_komponente + ' (' + pidx.NAME + ')' as Display from @schema.OT_IT_KOMPONENTE as kom inner join @schema.PIDX as pidx on kom.UID = pidx.UID where isnull(kom.kom_komponente,'') <> '' order by kom.kom_komponente"))
     End Function
 
     ''' <summary>
