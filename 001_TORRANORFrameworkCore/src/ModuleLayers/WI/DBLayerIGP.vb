@@ -89,13 +89,13 @@ Public Class DBLayerIGP
         sql &= "Convert(nvarchar(20), pidx.crdat, 112) + replace(CONVERT(nvarchar(20),pidx.crdat,108),':','') as CRDATSORT," & vbNewLine
         ' Empty strings are treated like NULL, so FromX14Date is only called when a date is
         ' present.
-        sql &= "case when ISNULL(mt.INS_DATEPLASTROCESSED,'') <> '' or ISNULL(mt.INS_DATELAST,'') <> '' then dbo.FromX14Date(ISNULL(mt.INS_DATEPLASTROCESSED,mt.INS_DATELAST)) else NULL end as PRUEFDAT," & vbNewLine
+        sql &= "case when ISNULL(mt.INS_DATEPLASTROCESSED,'') <> '' or ISNULL(mt.INS_DATELAST,'') <> '' then dbo.FromX14Date(ISNULL(NULLIF(mt.INS_DATEPLASTROCESSED,''),mt.INS_DATELAST)) else NULL end as PRUEFDAT," & vbNewLine
         sql &= "case when ISNULL(mt.INS_DATELAST,'') <> '' then dbo.FromX14Date(mt.INS_DATELAST) else NULL end as MT_DATELAST," & vbNewLine
         sql &= "case when ISNULL(mt.INS_DATEMT,'') <> '' then dbo.FromX14Date(mt.INS_DATEMT) else NULL end as MT_DATEMT," & vbNewLine
         sql &= "case when ISNULL(pruef.GE_AUSDAT,'') <> '' then dbo.FromX14Date(pruef.GE_AUSDAT) else NULL end as AUSDAT_R" & vbNewLine
         sql &= "FROM @schema.PIDX as pidx" & vbNewLine
         sql &= "INNER JOIN @schema.[OT_INTERNE_ELPRUEF] as pruef on pidx.UID = pruef.UID" & vbNewLine
-        sql &= "LEFT JOIN @schema.MT_INSLIST as mt on pidx.UID = mt.PIDX_UID" & vbNewLine
+        sql &= "LEFT JOIN (select * FROM @schema.MT_INSLIST WHERE ISNULL(INS_ID,0) > 0) as mt on pidx.UID = mt.PIDX_UID" & vbNewLine
         sql &= "LEFT JOIN @schema.OT_WI_GEELDAT as eldat on pidx.UID = eldat.PIDX_UID" & vbNewLine
         sql &= "left join T_FMS_Person as pers on replace(pruef.PERS_PNR,';','')=pers.PNR" & vbNewLine
         ' Only assignments with this one XID are joined. Each matching assignment adds another row
@@ -121,7 +121,7 @@ Public Class DBLayerIGP
         ' CRDATSORT is crdat as 14 digits: yyyymmdd from style 112, then hhmmss from style 108
         ' with the colons removed. String order therefore matches time order.
         sql &= "Convert(nvarchar(20), pidx.crdat, 112) + replace(CONVERT(nvarchar(20),pidx.crdat,108),':','') as CRDATSORT," & vbNewLine
-        sql &= "case when ISNULL(mt.INS_DATEPLASTROCESSED,'') <> '' or ISNULL(mt.INS_DATELAST,'') <> '' then dbo.FromX14Date(ISNULL(mt.INS_DATEPLASTROCESSED,mt.INS_DATELAST)) else NULL end as PRUEFDAT," & vbNewLine
+        sql &= "case when ISNULL(mt.INS_DATEPLASTROCESSED,'') <> '' or ISNULL(mt.INS_DATELAST,'') <> '' then dbo.FromX14Date(ISNULL(NULLIF(mt.INS_DATEPLASTROCESSED,''),mt.INS_DATELAST)) else NULL end as PRUEFDAT," & vbNewLine
         sql &= "case when ISNULL(mt.INS_DATELAST,'') <> '' then dbo.FromX14Date(mt.INS_DATELAST) else NULL end as MT_DATELAST," & vbNewLine
         sql &= "case when ISNULL(mt.INS_DATEMT,'') <> '' then dbo.FromX14Date(mt.INS_DATEMT) else NULL end as MT_DATEMT," & vbNewLine
         sql &= "case when ISNULL(pruef.GE_AUSDAT,'') <> '' then dbo.FromX14Date(pruef.GE_AUSDAT) else NULL end as AUSDAT_R" & vbNewLine
