@@ -34,9 +34,9 @@ Public Class DBLayerMGD
                     subtreeHidsString &= "pRef.HID like '" & dr("HID").ToString & "%' or "
                 End If
             Next
-            ' This cuts off the trailing " or " (4 characters). It needs at least one subtree row
-            ' other than the root. With none, the string is empty and Substring(0, -4) throws
-            ' ArgumentOutOfRangeException.
+            ' This cuts off the trailing " or " (4 characters). With no subtree row other than the
+            ' root, a clause that matches nothing is used instead.
+            If subtreeHidsString = "" Then subtreeHidsString = "1=0 or "
             subtreeHidsString = subtreeHidsString.Substring(0, subtreeHidsString.Length - 4)
             ' whereRoot begins with " or " and fills {0} of the main query. It adds referenced
             ' elements in the RKV subtree whose template has the ReferenceAsMGDElement matrix
@@ -113,13 +113,13 @@ left join T_FIRMENVERWALTUNG fiLiefer on wi.Lieferant = fiLiefer.AutoId
 left join ISH_TORRANOR.PIDX_ASSIGNS as asg on p.HID=asg.ID1 and asg.XID in ('B7C825A2-19CC-4140-98AD-F9706326CD2E', '916F1703-4AFD-43BE-BDFE-568BC22603D4') --# MGD Assign, TGA Assign
 left join QRR_RAUM as qrr on asg.ID2 = qrr.RKV_ID
 LEFT JOIN (
-		select convert(nvarchar(100),max( convert(datetime,fkenn_139,104)),104) as letztePruef, k.FKENN_ID 
+		select convert(nvarchar(100),max( convert(datetime,iif(fkenn_139 = '29.02.2009','28.02.2009',fkenn_139),104)),104) as letztePruef, k.FKENN_ID 
 		from ish_torranor.OT_MGD_PRUEFKOPF as k
 		group by k.FKENN_ID
 ) as lp on mgd.tuv_id = lp.fkenn_id
 WHERE p.STATE=10 and 
 (
-	(p.TYPE_UID = '6ECCF16A-9D24-42CA-BFF1-9711B118DBF2' and Left(mgd.HID,len(@roothid))=@roothid)
+	(p.TYPE_UID = '6ECCF16A-9D24-42CA-BFF1-9711B118DBF2' and (mgd.HID = @roothid or Left(mgd.HID,len(@roothid)+1)=@roothid + '-'))
 
 	{0}		
 	
@@ -260,9 +260,8 @@ ORDER BY mgd.HID", whereRoot)
         sqlstammdaten = sqlstammdaten & "select pr.*,p.*,ot.externe_id,ot.tuv_id,case when isnull(ot.tuv_id,'') = '' then ot.externe_id else ot.tuv_id end as externe_id_combined  from ish_torranor.OT_WI_GEPRUEF as pr" & vbCrLf
         sqlstammdaten = sqlstammdaten & "inner join ish_torranor.PIDX as p on pr.HID = p.HID" & vbCrLf
         sqlstammdaten = sqlstammdaten & "inner join ish_torranor.OT_MGD as ot on p.UID = ot.UID" & vbCrLf
-        ' Unlike Stammdaten, this filter also includes the root and HIDs that merely start with
-        ' the root text.
-        sqlstammdaten = sqlstammdaten & "WHERE Left(p.HID,len(@roothid))=@roothid AND p.STATE=10" & vbCrLf
+        ' Unlike Stammdaten, this filter also includes the root itself.
+        sqlstammdaten = sqlstammdaten & "WHERE (p.HID = @roothid OR Left(p.HID,len(@roothid)+1)=@roothid + '-') AND p.STATE=10" & vbCrLf
         sqlstammdaten = sqlstammdaten & "order by p.HID" & vbCrLf
         dt = ds.RunQuery(PrepareSql(sqlstammdaten), ds.GetNewParameter("@roothid", rootHID))
         dt.TableName = "Pruefdaten"
@@ -287,8 +286,8 @@ ORDER BY mgd.HID", whereRoot)
                     subtreeHidsString &= "pidx.HID like '" & dr("HID").ToString & "%' or "
                 End If
             Next
-            ' Same precondition as above: the subtree must contain at least one HID besides the
-            ' root, or Substring throws.
+            ' Same as above: with no HID besides the root, a clause that matches nothing is used.
+            If subtreeHidsString = "" Then subtreeHidsString = "1=0 or "
             subtreeHidsString = subtreeHidsString.Substring(0, subtreeHidsString.Length - 4)
             ' LetztePruefung and NaechstePruefung are NULL only to keep the column positions
             ' aligned with Stammdaten. Manufacturer and supplier come from T_FIRMENVERWALTUNG, not
@@ -576,9 +575,11 @@ order by pidx.name desc", "05584EB4-5CAD-48B1-B357-C6109DAE8355", FixedGUIDs.Mat
             mgdInsUp.AddDataParameter("uid", pidxUid)
             mgdInsUp.AddDataParameter("hid", hid)
             mgdInsUp.PerformInsert()
+            Return True
         Else
             mgdInsUp.AddWhereParameter("uid", pidxUid)
             mgdInsUp.PerformUpdate()
+            Return False
         End If
     End Function
 
@@ -949,10 +950,9 @@ order by pidx.name,mgd.tuv_id--,right(k.fkenn_138,4) desc", "05584EB4-5CAD-48B1-
 
 
     Public Shared Function SelectReservedTuevNumberByHID(ds As ISHDataSource, hid As String) As DataTable
-        ' The LIKE is reversed: a reservation applies when its HID is a prefix of the given HID. A
-        ' reservation on "10-2" therefore matches "10-2-7", and also "10-20", because no separator
-        ' is required.
-        Dim sql As String = "SELECT * FROM ISH_TORRANOR.OT_MGD_TUEV_NR_PRESERVED WHERE @hid like HID + '%'"
+        ' The LIKE is reversed: a reservation applies to its own HID and the HIDs below it. A
+        ' reservation on "10-2" therefore matches "10-2-7", but not "10-20".
+        Dim sql As String = "SELECT * FROM ISH_TORRANOR.OT_MGD_TUEV_NR_PRESERVED WHERE (@hid = HID OR @hid like HID + '-%')"
         Return ds.RunQuery(sql, ds.GetNewParameter("@hid", hid))
     End Function
 
@@ -961,7 +961,7 @@ order by pidx.name,mgd.tuv_id--,right(k.fkenn_138,4) desc", "05584EB4-5CAD-48B1-
         ' This returns the smallest number that is unused and not deactivated, with NULL in
         ' DEACTIVATED counting as active. Selecting a number does not mark it: it stays free until
         ' UpdateReservedTuevNumberUsed sets USED_FROM.
-        Dim sql As String = "SELECT MIN(TUV_ID) FROM ISH_TORRANOR.OT_MGD_TUEV_NR_PRESERVED WHERE @hid like HID + '%' AND USED_FROM IS NULL AND ISNULL(DEACTIVATED,0) <> 1"
+        Dim sql As String = "SELECT MIN(TUV_ID) FROM ISH_TORRANOR.OT_MGD_TUEV_NR_PRESERVED WHERE (@hid = HID OR @hid like HID + '-%') AND USED_FROM IS NULL AND ISNULL(DEACTIVATED,0) <> 1"
         Return ds.GetValue(sql, ds.GetNewParameter("@hid", hid))
     End Function
 
@@ -1020,8 +1020,8 @@ order by pidx.name,mgd.tuv_id--,right(k.fkenn_138,4) desc", "05584EB4-5CAD-48B1-
 
     ''' <summary>
     ''' Returns one row per HID that has at least one non-deactivated reservation. FreeNumbers
-    ''' counts every unused number of that HID, deactivated ones included, and is 0 when all are
-    ''' used.
+    ''' counts every unused number of that HID, deactivated ones excluded, and is 0 when all are
+    ''' used or deactivated.
     ''' </summary>
     Public Shared Function SelectFreeReservedTuevNumbers(ds As ISHDataSource) As DataTable
         Dim sql As String = ""
@@ -1032,7 +1032,7 @@ order by pidx.name,mgd.tuv_id--,right(k.fkenn_138,4) desc", "05584EB4-5CAD-48B1-
         sql &= "(" & vbCrLf
         sql &= "	select HID,count(tuv_id) as FreeNumbers" & vbCrLf
         sql &= "	from [ISH_TORRANOR].[OT_MGD_TUEV_NR_PRESERVED]" & vbCrLf
-        sql &= "	where USED_FROM Is null" & vbCrLf
+        sql &= "	where USED_FROM Is null and isnull(deactivated,0) <> 1" & vbCrLf
         sql &= "	group by HID" & vbCrLf
         sql &= ") as xx on tuv.HID = xx.HID" & vbCrLf
         sql &= "where isnull(tuv.deactivated,0) <> 1" & vbCrLf
