@@ -1041,7 +1041,7 @@ group by ins.ASSIGN_UID, p.UID"
     Private Shared Sub SelectMaintainList_FormatRow(ByVal ds As ISHDataSource, ByVal dr As DataRow)
         If dr("INS_STATE").ToString <> String.Empty Then
             dr("INS_DATESTARTFORMATTED") = FMCommon.FromX14Date(dr("INS_DATESTART")).ToString("yyyy.MM.dd")
-            dr("INS_DATELASTFORMATTED") = If(dr("INS_DATELAST") = String.Empty, "", FMCommon.FromX14Date(dr("INS_DATELAST")).ToString("yyyy.MM.dd"))
+            dr("INS_DATELASTFORMATTED") = If(dr("INS_DATELAST").ToString = String.Empty, "", FMCommon.FromX14Date(dr("INS_DATELAST")).ToString("yyyy.MM.dd"))
             dr("INS_DATEMTFORMATTED") = FMCommon.FromX14Date(dr("INS_DATEMT")).ToString("yyyy.MM.dd")
             dr("INS_DATEREMINDFORMATTED") = FMCommon.FromX14Date(dr("INS_DATEREMIND")).ToString("yyyy.MM.dd")
             If dr("INS_DATEPROCESSED").ToString <> String.Empty Then
@@ -1131,10 +1131,10 @@ group by ins.ASSIGN_UID, p.UID"
             End If
         End If
         If returnValue = MTStates.Opened Then
-            If dr("INS_DATEREMINDFORMATTED") <= Now Then
+            If FMCommon.FromX14Date(dr("INS_DATEREMIND")) <= Now Then
                 returnValue = MTStates.Queued
             End If
-            If dr("INS_DATEMTFORMATTED") <= Now Then
+            If FMCommon.FromX14Date(dr("INS_DATEMT")) <= Now Then
                 returnValue = MTStates.Exceeded
             End If
         End If
@@ -1263,7 +1263,8 @@ group by ins.ASSIGN_UID, p.UID"
         ds.ExcecuteNonQuery(PrepareSql(sql), params.ToArray)
 
         'das muss man so machen, weil die FM-Version von @@IDENTITY nicht zuverlässig funktioniert..
-        Dim newId As Integer = ds.GetValue(PrepareSql("SELECT MAX(ID) FROM @schema.OT_MT_INSTANCES"))
+        Dim newId As Integer = ds.GetValue(PrepareSql("SELECT MAX(ID) FROM @schema.OT_MT_INSTANCES WHERE ASSIGN_UID=@assignid AND HID=@hid"),
+                                           ds.GetNewParameter("@assignid", assignUid), ds.GetNewParameter("@hid", HID))
 
         Dim wiMT As New ISH.BLL.WIMaintain(newId, assignUid, False, HID, -1, Date.Now, DateLast, DateMT,
                                            DateRemind, MTStates.Opened, RemindPNRs, RemindMail, Comment)
@@ -1308,7 +1309,7 @@ group by ins.ASSIGN_UID, p.UID"
         Dim params As New List(Of DbParameter)
         params.Add(ds.GetNewParameter("@id", mtInstanceId))
         params.Add(ds.GetNewParameter("@daterm", remindDt.ToString("yyyyMMddHHmmss")))
-        params.Add(ds.GetNewParameter("@chuid", UID))
+        params.Add(ds.GetNewParameter("@chuid", If(userId = 0, UID, userId)))
         ds.ExcecuteNonQuery(PrepareSql(sql), params.ToArray)
 
         Dim oldEvent As DataRow = DBLayerWI.SelectMaintainInstance(ds, mtInstanceId)
@@ -1326,14 +1327,14 @@ group by ins.ASSIGN_UID, p.UID"
     ' CloseMaintainInstance
     ' -------------------------------------------------------------------------------------------------
     Public Shared Function CloseMaintainInstance(ByVal ds As ISHDataSource, ByVal instanceId As Integer, ByVal continueMaintain As Boolean, ByVal dateProcessed As Date?) As Integer
-        CloseMaintainInstance(ds, instanceId, continueMaintain, False, dateProcessed, Nothing, 0)
+        Return CloseMaintainInstance(ds, instanceId, continueMaintain, False, dateProcessed, Nothing, 0)
     End Function
 
     '-------------------------------------------------------------------------------------
     'CloseMaintainInstance
     '-------------------------------------------------------------------------------------
     Public Shared Function CloseMaintainInstance(ByVal ds As ISHDataSource, ByVal instanceId As Integer, ByVal continueMaintain As Boolean, ByVal ignoreReferences As Boolean, ByVal dateProcessed As Date?, ByVal dateNextMT As Date?, ByVal UserID As Integer) As Integer
-        CloseMaintainInstance(ds, instanceId, continueMaintain, ignoreReferences, dateProcessed, dateNextMT, UserID, False)
+        Return CloseMaintainInstance(ds, instanceId, continueMaintain, ignoreReferences, dateProcessed, dateNextMT, UserID, False)
     End Function
 
     ' -------------------------------------------------------------------------------------------------
@@ -1392,7 +1393,9 @@ group by ins.ASSIGN_UID, p.UID"
                         Dim data2 As Date = ISH.BLL.FMCommon.FromX14Date(ins("INS_DATEREMIND"))
                         Dim diffDate As TimeSpan = data1 - data2
 
-                        Dim newMTDate As Date = If(dateNextMT.HasValue, dateNextMT.Value, DBLayerWI.CalculateNextDate(ds, ins("INTERVALL"), ins("ITYPE_ID"), data1, ins("DEF_ZEIT").ToString, ins("DEF_ENDZEIT").ToString))
+                        Dim nextMTDate As Date? = If(dateNextMT.HasValue, dateNextMT, DBLayerWI.CalculateNextDate(ds, ins("INTERVALL"), ins("ITYPE_ID"), data1, ins("DEF_ZEIT").ToString, ins("DEF_ENDZEIT").ToString))
+                        If Not nextMTDate.HasValue Then Return returnValue
+                        Dim newMTDate As Date = nextMTDate.Value
                         Dim newDateRemind As Date = newMTDate - diffDate
                         If ins("ITYPE_ID") = MTIntervalTypes.MonatlichAnfangEnde OrElse
                                 ins("ITYPE_ID") = MTIntervalTypes.QuartalAnfangEnde Then
@@ -1473,7 +1476,7 @@ group by ins.ASSIGN_UID, p.UID"
     ' -------------------------------------------------------------------------------------------------
     Public Shared Sub DeleteMaintainInstances(ByVal ds As ISHDataSource, ByVal hid As String, ByVal assignUid As Guid)
         ' Zuerst zugehörige Referenzen aufräumen
-        Dim sql As String = " delete from @schema.OT_MT_INSTANCES where CRTypeId = @mtassignid and CRType = 'REF'"
+        Dim sql As String = " delete from @schema.OT_MT_INSTANCES where CRTypeId = @mtassignid and CRType = 'REF' and left(HID, len(@hid) + 1) = @hid + '-'"
         ds.ExcecuteNonQuery(PrepareSql(sql), ds.GetNewParameter("@hid", hid), ds.GetNewParameter("@mtassignid", assignUid))
 
         sql = "DELETE FROM @schema.OT_MT_INSTANCES WHERE HID=@hid AND ASSIGN_UID=@mtassignid"
@@ -2179,7 +2182,13 @@ group by ins.ASSIGN_UID, p.UID"
             Case MTIntervalTypes.Taeglich : tsp = New TimeSpan(1, 0, 0, 0)
             Case MTIntervalTypes.Woechentlich : tsp = New TimeSpan(7, 0, 0, 0)
             Case MTIntervalTypes.Quartal : tsp = DateMT - DateMT.AddMonths(-3)
+            Case MTIntervalTypes.QuartalAnfangEnde
+                Dim tdate As Date = DateMT.AddMonths(-3)
+                Return New Date(tdate.Year, tdate.Month, System.DateTime.DaysInMonth(tdate.Year, tdate.Month), tdate.Hour, tdate.Minute, tdate.Second)
             Case MTIntervalTypes.Monatlich : tsp = DateMT - DateMT.AddMonths(-1)
+            Case MTIntervalTypes.MonatlichAnfangEnde
+                Dim tdate As Date = DateMT.AddMonths(-1)
+                Return New Date(tdate.Year, tdate.Month, System.DateTime.DaysInMonth(tdate.Year, tdate.Month), tdate.Hour, tdate.Minute, tdate.Second)
             Case MTIntervalTypes.ZweiMonatlich : tsp = DateMT - DateMT.AddMonths(-2)
             Case MTIntervalTypes.Halbjaehrlich : tsp = DateMT - DateMT.AddMonths(-6)
             Case MTIntervalTypes.Jaehrlich : tsp = DateMT - DateMT.AddMonths(-12)
@@ -2193,7 +2202,7 @@ group by ins.ASSIGN_UID, p.UID"
                 If dayOfWeek = 0 Then dayOfWeek = 7
 
                 Dim dayCount As Integer = 1
-                While config.ToLower.Substring(7 - (dayOfWeek + dayCount - 1) Mod 7, 1) <> "x" And dayCount < 7
+                While config.ToLower.Substring((dayOfWeek - dayCount + 6) Mod 7, 1) <> "x" And dayCount < 7
                     dayCount += 1
                 End While
                 If Zeit <> String.Empty Then
@@ -2219,6 +2228,8 @@ group by ins.ASSIGN_UID, p.UID"
             Case MTIntervalTypes.Jaehrig6 : tsp = DateMT - DateMT.AddYears(-6)
             Case MTIntervalTypes.Jaehrig12 : tsp = DateMT - DateMT.AddYears(-12)
             Case MTIntervalTypes.VierMonatlich : tsp = DateMT - DateMT.AddMonths(-4)
+            Case MTIntervalTypes.ZweiWoechentlich : tsp = DateMT - DateMT.AddDays(-14)
+            Case MTIntervalTypes.Jaehrig2halb : tsp = DateMT - DateMT.AddMonths(-30)
             Case MTIntervalTypes.Tage
                 appendDays = True
                 tsp = DateMT - DateMT.AddDays(-1 * Interval)
