@@ -75,7 +75,7 @@ Public Class DBlayerGEPruef
         ' can match T_FMS_PERSON.PNR in SelectEPruef.
         iuMan.AddDataParameter("pruefer", pnr.Trim().Trim(";"c))
         iuMan.AddDataParameter("pruefer_dvernr", If(pnr = String.Empty, DBNull.Value, "1"))
-        iuMan.AddDataParameter(GeEPruefFields.PRUEFER_TEXT, pnr)
+        iuMan.AddDataParameter(GeEPruefFields.PRUEFER_TEXT, prueferText)
         iuMan.AddDataParameter("PRUEF_GRUND", pruefGrund)
         iuMan.AddDataParameter("PRUEF_ART", preufArt)
         iuMan.AddDataParameter("CHECK_GEHAEUSE", gehaeuse)
