@@ -102,7 +102,7 @@ Public Class MultiNewElement : Inherits DialogUIPart
             Dim lab As New Label
             lab.Content = "keine Bearbeitungsmaske verfügbar."
             lab.VerticalAlignment = Windows.VerticalAlignment.Center
-            lab.VerticalAlignment = Windows.VerticalAlignment.Center
+            lab.HorizontalAlignment = Windows.HorizontalAlignment.Center
             dkEditing.Children.Add(lab)
 
         End If
