@@ -75,7 +75,7 @@ Public Class MultiNewElementViewModel :
       If IsNewTemplateElement Then
         ' Template keys always start with "@". Typed parts may not contain "@" (see
         ' ValidateHID), so the prefix comes only from here. For example, "X" becomes "@X".
-        If Not result.StartsWith("@") Then result = "@" & result
+        If result Is Nothing OrElse Not result.StartsWith("@") Then result = "@" & result
       End If
       Return result
     End Get
@@ -156,6 +156,7 @@ Public Class MultiNewElementViewModel :
     Set(ByVal value As String)
       m_Amount = value
       OnPropertyChanged("Amount")
+      m_SaveCommand.RaiseCanExecuteChanged()
     End Set
   End Property
   Public ReadOnly Property ObjectTypeFields() As Dictionary(Of String, ObjectTypeFieldDefinition)
@@ -252,10 +253,10 @@ Public Class MultiNewElementViewModel :
     End Get
   End Property
   Private Function ValidateHID() As String
-    Dim amountValue As Double
+    Dim amountValue As Integer
     ' Amount is checked first, so a non-numeric, zero or negative amount blocks saving even when
     ' the key is fine.
-    If Not Double.TryParse(m_Amount, amountValue) OrElse amountValue <= 0 Then
+    If Not Int32.TryParse(m_Amount, amountValue) OrElse amountValue <= 0 Then
       Return SetError("Anzahl muß grösser 0 sein.")
     End If
     ' A read-only part is fixed by the caller, so only existence is checked. With MultiCreate an
