@@ -224,6 +224,7 @@ Public Class NewElementViewModel
         Set(value As String)
             m_Amount = value
             OnPropertyChanged("Amount")
+            m_SaveCommand.RaiseCanExecuteChanged()
         End Set
     End Property
 
@@ -325,7 +326,7 @@ Public Class NewElementViewModel
                     End If
                 ' Amount has two rules: this one requires an integer, and ValidateHID requires
                 ' a value above 0. "0" or "-3" pass here but block saving. A fractional value
-                ' can enable saving yet is still flagged here.
+                ' is flagged here and also blocks saving.
                 Case "Amount"
                     'Check ob Anzahl eine Interger ist
                     Dim amount As Integer = 1
@@ -349,11 +350,11 @@ Public Class NewElementViewModel
         ' "A1-PUMP". If() keeps ToUpper from running on a Nothing input.
         HID = (If(m_RootHID = String.Empty, String.Empty, m_RootHID & "-") + If(m_HID, "").ToUpper())
 
-        Dim amountValue As Double
+        Dim amountValue As Integer
         ' The amount is checked first, so an invalid amount hides every key and permission
         ' message.
-        If Double.TryParse(m_Amount, amountValue) = False OrElse amountValue <= 0 Then
-            Return "Anzahl muß grösser 0 sein."
+        If Integer.TryParse(m_Amount, amountValue) = False OrElse amountValue <= 0 Then
+            Return SetError("Anzahl muß grösser 0 sein.")
         End If
 
         If NewHID = String.Empty Then
@@ -363,13 +364,13 @@ Public Class NewElementViewModel
             End If
             ' "-" joins the root and the own part, so it may not appear in the typed part.
             If m_HID.Contains("-") = True Then
-                Return "Schlüssel enthält ein ungültiges Zeichen."
+                Return SetError("Schlüssel enthält ein ungültiges Zeichen.")
             End If
             ' The lookup uses the composed, upper-cased key. With MultiCreate an existing key
             ' is accepted.
             If DataElements.SelectElement(m_ds, New HID(HID), "") IsNot Nothing Then
                 If Me.MultiCreate = False Then
-                    Return "Bitte geben Sie einen anderen Schlüssel ein, dieser existiert bereits."
+                    Return SetError("Bitte geben Sie einen anderen Schlüssel ein, dieser existiert bereits.")
                 End If
             End If
         Else
@@ -378,7 +379,7 @@ Public Class NewElementViewModel
 
             If DataElements.SelectElement(m_ds, New HID(NewHID), "") IsNot Nothing Then
                 If Me.MultiCreate = False Then
-                    Return "Element kann nicht angelegt werden, Schlüssel existiert bereits."
+                    Return SetError("Element kann nicht angelegt werden, Schlüssel existiert bereits.")
                 End If
             End If
         End If
