@@ -927,7 +927,7 @@ Public Class ObjectList
                         Dim endPart As String = strData.Substring(TreeSyncStart, strData.Length - TreeSyncStart)
                         If endPart.Trim.Contains("True") Then
                             chkSync.IsChecked = True
-                        Else
+                        ElseIf endPart.Trim <> String.Empty Then
                             chkSync.IsChecked = False
                         End If
                         strData = strData.Substring(0, TreeSyncStart)
@@ -951,6 +951,7 @@ Public Class ObjectList
             ' Each new list starts unselected. ORIG_HID and VIEWNAME are unchecked again after
             ' any stored layout, so they stay hidden.
             m_dv.MainGrid.ClearSelection()
+            m_OldRowIndex = -1
             Dim hidNodes As TreeNode() = m_dv.CategoryTree.Nodes.Find("ORIG_HID", True)
             If hidNodes.Length > 0 Then
                 hidNodes(0).Checked = False
@@ -1047,27 +1048,25 @@ Public Class ObjectList
         ' Double-clicks on headers (index -1) or with no selection are ignored.
         If e.RowIndex > -1 AndAlso e.ColumnIndex > -1 AndAlso m_dv.MainGrid.SelectedCells.Count > 0 Then
             If m_dv.MainGrid.SelectedCells(0).OwningRow.DataBoundItem IsNot Nothing AndAlso TypeOf (m_dv.MainGrid.SelectedCells(0).OwningRow.DataBoundItem) Is DataRowView Then
-                ' Double-click only acts when the row differs from m_OldRowIndex. When sync
-                ' already selected this row, nothing runs.
-                If m_OldRowIndex <> m_dv.MainGrid.SelectedCells(0).RowIndex Then
-                    m_OldRowIndex = m_dv.MainGrid.SelectedCells(0).RowIndex
-                    Dim drv As DataRowView = m_dv.MainGrid.SelectedCells(0).OwningRow.DataBoundItem
-                    Dim entry As PIDXEntry
-                    If drv.Row.Table.Columns.Contains("VIEWNAME") Then
-                        entry = DataElements.SelectElement(m_ds, New HID(drv("HID")), drv("VIEWNAME"))
-                    Else
-                        entry = DataElements.SelectElement(m_ds, New HID(drv("HID")), "")
-                    End If
-                    Dim selEntry As SingleEntryCommandParameter = New SingleEntryCommandParameter(entry.HID.ToString, entry.GUID, entry)
-                    If m_SelectInTreeCommand Is Nothing Then
-                        m_SelectInTreeCommand = m_AppSpace.GetCommand("TORRANOR_SelectInObjectTree")
-                    End If
-                    ' Tree selection comes first, so the double-click command shows the master
-                    ' data of this element.
-                    m_SelectInTreeCommand.Execute(selEntry)
-                    'Stammdaten anzeigen
-                    m_ViewModel.AppSpace.GetCommand("TORRANOR_ObjectTreeDoubleClick").Execute(Nothing)
+                ' Double-click always selects the row in the tree and records it in
+                ' m_OldRowIndex.
+                m_OldRowIndex = m_dv.MainGrid.SelectedCells(0).RowIndex
+                Dim drv As DataRowView = m_dv.MainGrid.SelectedCells(0).OwningRow.DataBoundItem
+                Dim entry As PIDXEntry
+                If drv.Row.Table.Columns.Contains("VIEWNAME") Then
+                    entry = DataElements.SelectElement(m_ds, New HID(drv("HID")), drv("VIEWNAME"))
+                Else
+                    entry = DataElements.SelectElement(m_ds, New HID(drv("HID")), "")
                 End If
+                Dim selEntry As SingleEntryCommandParameter = New SingleEntryCommandParameter(entry.HID.ToString, entry.GUID, entry)
+                If m_SelectInTreeCommand Is Nothing Then
+                    m_SelectInTreeCommand = m_AppSpace.GetCommand("TORRANOR_SelectInObjectTree")
+                End If
+                ' Tree selection comes first, so the double-click command shows the master
+                ' data of this element.
+                m_SelectInTreeCommand.Execute(selEntry)
+                'Stammdaten anzeigen
+                m_ViewModel.AppSpace.GetCommand("TORRANOR_ObjectTreeDoubleClick").Execute(Nothing)
             End If
         End If
     End Sub
