@@ -21,20 +21,45 @@ Public Class ObjectListGrid
             SetValue(GridColumnsProperty, value)
         End Set
     End Property
+    Private _columnsSource As ObservableCollection(Of DataGridColumn)
+    Private _gridColumnsHooked As Boolean
     Public Sub New()
         ' The descriptor reports when GridColumns is replaced by another collection. Changes
         ' inside a collection are hooked separately in OnGridColumnsPropertyChanged.
         Dim d As DependencyPropertyDescriptor = System.ComponentModel.DependencyPropertyDescriptor.FromProperty(ObjectListGrid.GridColumnsProperty, GetType(ObjectListGrid))
         If (d IsNot Nothing) Then
             d.AddValueChanged(Me, New EventHandler(AddressOf OnGridColumnsPropertyChanged))
+            _gridColumnsHooked = True
         End If
+        AddHandler Me.Loaded, AddressOf OnGridLoaded
+        AddHandler Me.Unloaded, AddressOf OnGridUnloaded
         CreateContextMenu()
+    End Sub
+    Private Sub OnGridLoaded(sender As Object, e As RoutedEventArgs)
+        If _gridColumnsHooked Then Return
+        Dim d As DependencyPropertyDescriptor = System.ComponentModel.DependencyPropertyDescriptor.FromProperty(ObjectListGrid.GridColumnsProperty, GetType(ObjectListGrid))
+        If (d IsNot Nothing) Then
+            d.AddValueChanged(Me, New EventHandler(AddressOf OnGridColumnsPropertyChanged))
+            _gridColumnsHooked = True
+            OnGridColumnsPropertyChanged(Me, EventArgs.Empty)
+        End If
+    End Sub
+    Private Sub OnGridUnloaded(sender As Object, e As RoutedEventArgs)
+        If Not _gridColumnsHooked Then Return
+        Dim d As DependencyPropertyDescriptor = System.ComponentModel.DependencyPropertyDescriptor.FromProperty(ObjectListGrid.GridColumnsProperty, GetType(ObjectListGrid))
+        If (d IsNot Nothing) Then
+            d.RemoveValueChanged(Me, New EventHandler(AddressOf OnGridColumnsPropertyChanged))
+            _gridColumnsHooked = False
+        End If
     End Sub
     Public Sub OnGridColumnsPropertyChanged(sender As Object, e As System.EventArgs)
         Try
-            ' Removing first means the same collection never carries this handler twice. If
-            ' GridColumns is Nothing, the catch leaves the current columns as they are.
-            RemoveHandler GridColumns.CollectionChanged, AddressOf OnGridColumnsCollectionChanged
+            ' Removing from the previous collection first means no collection keeps this handler
+            ' or carries it twice. If GridColumns is Nothing, the catch leaves the current columns as they are.
+            If _columnsSource IsNot Nothing Then
+                RemoveHandler _columnsSource.CollectionChanged, AddressOf OnGridColumnsCollectionChanged
+            End If
+            _columnsSource = GridColumns
             AddHandler GridColumns.CollectionChanged, AddressOf OnGridColumnsCollectionChanged
             OnGridColumnsCollectionChanged(Me, Nothing)
         Catch ex As Exception
