@@ -45,7 +45,7 @@ Public Class ObjectListViewModel
     Public Property SourceItems As ObservableCollection(Of PIDXEntry)
         Set(value As ObservableCollection(Of PIDXEntry))
             m_SourceElements = value
-            OnPropertyChanged("SourceElements")
+            OnPropertyChanged("SourceItems")
         End Set
         Get
             Return m_SourceElements
@@ -742,13 +742,13 @@ Public Class ObjectListViewModel
                                                          m_SourceElements.ToArray)
             End If
 
-            If ShowMTData Then
+            If ShowMTData AndAlso dt IsNot Nothing Then
                 ' This works on the raw table. The inserted copies then pass through the same
                 ' type, rename and split steps as the original rows.
                 QueryElements_MTData(dt)
             End If
 
-            If ShowPosIsExisting Then
+            If ShowPosIsExisting AndAlso dt IsNot Nothing Then
                 ' This must run before UpdateTableStructure, because it matches rows by UID
                 ' and that step removes the column.
                 QueryElements_PosIsExisting(dt)
@@ -772,17 +772,16 @@ Public Class ObjectListViewModel
 
                 SplitFullElementNames(dt)
 
-                ' This filter is set on dt.DefaultView. It reaches the result only when qdt
-                ' stays dt and the copy below goes through qdt.DefaultView. A DataView built
-                ' from dt starts without it.
+                ' This filter is set on dt.DefaultView. A DataView built from dt starts
+                ' without it, so the assign type view below repeats it.
                 dt.DefaultView.RowFilter = "STATE=10"
                 'Zuweisungstypfilterung
                 Dim qdt As DataTable = dt
 
                 If dt.Columns.Contains("ASSIGN_TYPE") Then
-                    ' An empty assignfilter keeps all current rows. Two checked direct rows
-                    ' give "(ASSIGN_TYPE_UID ='a') OR (ASSIGN_TYPE_UID ='b')".
-                    qdt = New DataView(dt, assignfilter, "", DataViewRowState.CurrentRows).ToTable
+                    ' An empty assignfilter keeps all current rows that pass the state filter.
+                    ' Two checked direct rows give "(ASSIGN_TYPE_UID ='a') OR (ASSIGN_TYPE_UID ='b')".
+                    qdt = New DataView(dt, If(assignfilter = "", dt.DefaultView.RowFilter, dt.DefaultView.RowFilter & " AND (" & assignfilter & ")"), "", DataViewRowState.CurrentRows).ToTable
                 End If
 
                 ' ToTable copies the filtered rows into a separate table, so changes to
