@@ -387,8 +387,8 @@ Public Class ObjectType
         ' checks below ignore case.
         If m_NewHid = String.Empty Then Throw New InvalidOperationException("Neue HID kann nicht erstellt werden, da keine Funktion hinterlegt wurde.")
         If m_NewHid.ToUpper.StartsWith("SQL:") OrElse m_NewHid.ToUpper.StartsWith("SQL_NOINC:") Then
-            ' SQL_NOINC: and SQL: are removed wherever they appear, matching case exactly.
-            Dim sql As String = m_NewHid.Replace("SQL_NOINC:", "").Replace("SQL:", "")
+            ' SQL_NOINC: and SQL: are removed wherever they appear, ignoring case.
+            Dim sql As String = Microsoft.VisualBasic.Strings.Replace(Microsoft.VisualBasic.Strings.Replace(m_NewHid, "SQL_NOINC:", "", Compare:=CompareMethod.Text), "SQL:", "", Compare:=CompareMethod.Text)
             Dim lParams As New List(Of DbParameter)
             ' The parent is passed with a trailing hyphen, or empty for a root: parent "100-200"
             ' gives "100-200-". @intend is 0 for a root, otherwise the parent level plus one.
