@@ -109,6 +109,8 @@ Public Class ObjectTypeTree
 
     Private Sub LoadObjectTypeRootGroups()
 
+        m_CheckedNodes.Clear()
+
         ' Root groups are sorted by name. The catch-all group is inserted afterwards at index
         ' 0, so it always comes first whatever its name.
         Dim rootGroupNodes = (From group In m_AppSpace.RootGroups.Values Select New ObjectTypeGroupNode(group, ShowCheckBoxes, m_NodeIsCheckedChangedCallback)) _
