@@ -395,7 +395,6 @@ Public Class PIDXEntry
        ''' </summary>
        Protected Overridable Sub FromReaderInternal(dr As System.Data.Common.DbDataReader, Parent As PIDXEntry)
            If Not OrdinalsInitialzed Then
-               OrdinalsInitialzed = True
                PIDXFields.CHILDS_Ord = dr.GetOrdinal(PIDXFields.CHILDS)
                PIDXFields.HID_Ord = dr.GetOrdinal(PIDXFields.HID)
                PIDXFields.HID_Type_Ord = dr.GetOrdinal(PIDXFields.HID_TYPEID)
@@ -405,6 +404,7 @@ Public Class PIDXEntry
                PIDXFields.TYPEID_Ord = dr.GetOrdinal(PIDXFields.TYPEID)
                PIDXFields.UID_Ord = dr.GetOrdinal(PIDXFields.UID)
                PIDXFields.STATE_Ord = dr.GetOrdinal(PIDXFields.STATE)
+               OrdinalsInitialzed = True
 		End If
 
 
