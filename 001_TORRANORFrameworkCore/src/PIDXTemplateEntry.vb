@@ -42,7 +42,7 @@ Public Class PIDXTemplateEntry
             If Me.m_ChildCount > 0 OrElse force Then
                 ' When force is set, loading runs even if the count says there are no children.
                 ' Existing children are dropped first, so every key is added again from empty.
-                If force Then
+                If force OrElse Me.Children.Count > 0 Then
                     Me.Children.Clear()
                 End If
                 Dim tItems = DataTemplates.SelectTemplateElements(ds, Me)
