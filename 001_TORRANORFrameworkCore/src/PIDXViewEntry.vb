@@ -16,11 +16,12 @@ Public Class PIDXViewEntry
     Property CreateParent_HID As String
     Public Property UseFMSRights As Boolean = False
     ''' <summary>
-    ''' These sets are Shared, so they are filled once per process for whichever user is current at
-    ''' the first filtered load. Every later entry, and every later user, reuses them.
+    ''' These sets are Shared, so they are filled at the first filtered load for the current user.
+    ''' Every later entry reuses them until a different user is current, which refills them.
     ''' </summary>
     Private Shared RKV_IDList As New HashSet(Of String)
     Private Shared OTYPList As New HashSet(Of Integer)
+    Private Shared RightsUserID As String = Nothing
 
     Property AssignUID As String
 
@@ -42,8 +43,15 @@ Public Class PIDXViewEntry
         Try
             If Me.m_ChildCount > 0 OrElse force Then
                 Dim tItems = DataElements.SelectElementsFromView(ds, Me.View_Name, Me, appSpace)
+                Me.Children.Clear()
                 If UseFMSRights Then
                     If UseFMSRights Then
+                        Dim currentUserID As String = PlugInManager.Instance.SecurityProvider.CurrentUser.ID.ToString
+                        If currentUserID <> RightsUserID Then
+                            RKV_IDList.Clear()
+                            OTYPList.Clear()
+                            RightsUserID = currentUserID
+                        End If
                         ' A query that returns no rows leaves the set empty, so the query runs
                         ' again on the next load.
                         If RKV_IDList.Count = 0 Then
