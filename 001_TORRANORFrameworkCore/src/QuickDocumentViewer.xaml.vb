@@ -60,6 +60,7 @@ Public Class QuickDocumentViewer
 
                 Dim HidChange As ComponentModel.DependencyPropertyDescriptor = ComponentModel.DependencyPropertyDescriptor.FromProperty(QuickDocumentViewer.HidProperty, GetType(QuickDocumentViewer))
                 If Not HidChange Is Nothing Then
+                    HidChange.RemoveValueChanged(Me, AddressOf OnHidChanged)
                     HidChange.AddValueChanged(Me, AddressOf OnHidChanged)
                 End If
 
@@ -76,6 +77,13 @@ Public Class QuickDocumentViewer
 
     End Sub
 
+    Private Sub QuickDocumentViewer_Unloaded(sender As Object, e As System.Windows.RoutedEventArgs) Handles Me.Unloaded
+        Dim HidChange As ComponentModel.DependencyPropertyDescriptor = ComponentModel.DependencyPropertyDescriptor.FromProperty(QuickDocumentViewer.HidProperty, GetType(QuickDocumentViewer))
+        If Not HidChange Is Nothing Then
+            HidChange.RemoveValueChanged(Me, AddressOf OnHidChanged)
+        End If
+    End Sub
+
     Public Sub OnHidChanged(sender As Object, e As EventArgs)
         Try
             If Not IsDBNull(Hid) AndAlso Hid <> String.Empty Then
@@ -86,7 +94,7 @@ Public Class QuickDocumentViewer
 
                     Dim dt As DataTable = DataDocuments.SelectDocuments(m_ds, Hid, -1, -1, rootPath, Nothing, String.Empty, String.Empty)
 
-                    If DocumentTagFilter <> String.Empty Then
+                    If Not IsDBNull(DocumentTagFilter) AndAlso DocumentTagFilter IsNot Nothing AndAlso DocumentTagFilter.ToString <> String.Empty Then
 
                         Dim filter() As String = DocumentTagFilter.ToString.ToLower.Split(";".ToCharArray, StringSplitOptions.RemoveEmptyEntries)
 
@@ -100,7 +108,7 @@ Public Class QuickDocumentViewer
 
                                 For Each f As String In filter
 
-                                    If row("schlagwoerter").ToString.ToLower.Contains(f & ";") Then
+                                    If Array.Exists(row("schlagwoerter").ToString.ToLower.Split(";".ToCharArray), Function(k) k.Trim() = f.Trim()) Then
                                         treffer = True
 
                                         row("OpenDocumentCommand") = ButtonCommand
@@ -124,6 +132,8 @@ Public Class QuickDocumentViewer
 
                         lstQuickDocuments.ItemsSource = dt.DefaultView
 
+                    Else
+                        lstQuickDocuments.ItemsSource = Nothing
                     End If
 
                 End If
