@@ -353,7 +353,7 @@ Public Class ReportsViewModel
                 Else
                     Dim prop As System.Reflection.PropertyInfo = _entry.GetType.GetProperty("INVENTORY_UID")
                     If prop IsNot Nothing Then
-                        _UID = prop.GetValue(_entry, Nothing).ToString
+                        _UID = Convert.ToString(prop.GetValue(_entry, Nothing))
                     End If
                 End If
                 If Not String.IsNullOrEmpty(_UID) Then
