@@ -91,6 +91,14 @@ Partial Public Class ResponsiblesSelector
         End Try
     End Sub
 
+    Private Sub ResponsiblesSelector_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+        Dim dpd As DependencyPropertyDescriptor = DependencyPropertyDescriptor.FromProperty(HIDProperty,
+                                                                                            GetType(ResponsiblesSelector))
+        If dpd IsNot Nothing Then
+            dpd.RemoveValueChanged(Me, AddressOf OnHIDChanged)
+        End If
+    End Sub
+
     ''' <summary>
     ''' The previous selection is cleared first, so an empty HID or a failed lookup leaves nothing
     ''' stale for the select button to update.
