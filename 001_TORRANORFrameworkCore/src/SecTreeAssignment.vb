@@ -49,7 +49,7 @@ Public Class SecTreeAssignment
                 End If
             Case TreeScope.Parent
                 If (m_Hid.Level - 1 = Hid.Level) Then
-                    Return Left(Hid.ToString, Len(m_Hid.ToString)) = m_Hid.ToString
+                    Return Left(m_Hid.ToString, Len(Hid.ToString) + 1) = Hid.ToString + "-"
                 End If
         End Select
     End Function
