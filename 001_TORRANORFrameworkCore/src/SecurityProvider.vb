@@ -362,10 +362,10 @@ Public Class SecurityProvider
             For Each hid1 As String In semi_Assignments.Keys
                 For Each hid2 As String In semi_Assignments.Keys
                     If hid1 <> hid2 OrElse semi_Assignments(hid1).Id <> semi_Assignments(hid2).Id Then
-                        ' A subtree whose HID starts with another subtree's HID is covered by that
+                        ' A subtree whose HID lies under another subtree's HID is covered by that
                         ' one's LIKE clause and is dropped. Example: "1-2-5" under "1-2". Same-key
                         ' pairs are the same item and are skipped by the condition above.
-                        If hid1.StartsWith(hid2) Then
+                        If hid1.StartsWith(hid2 & "-") Then
                             Dim tmpAss As SecTreeAssignment = semi_Assignments(hid1)
 
                             If Not assignmentsIdsToDel.Contains(tmpAss.Id) Then
@@ -384,7 +384,7 @@ Public Class SecurityProvider
                     For Each assHid As String In semi_Assignments.Keys
                         ' Element and Children assignments under any kept subtree HID add nothing
                         ' to the filter and are dropped.
-                        If tmpStrHid.StartsWith(assHid) Then
+                        If tmpStrHid = assHid OrElse tmpStrHid.StartsWith(assHid & "-") Then
                             If assignmentsIdsToDel.Contains(item.Id) Then
                                 Exit For
                             Else
@@ -420,7 +420,7 @@ Public Class SecurityProvider
             For Each hid1 As String In semi_Assignments.Keys
                 For Each hid2 As String In semi_Assignments.Keys
                     If semi_Assignments(hid1).Id <> semi_Assignments(hid2).Id Then
-                        If hid2.StartsWith(hid1) Then
+                        If hid2.StartsWith(hid1 & "-") Then
                             If Not assignmentsIdsToDel.Contains(semi_Assignments(hid2).Id) Then
                                 assignmentsIdsToDel.Add(semi_Assignments(hid2).Id)
                             End If
@@ -469,7 +469,7 @@ Public Class SecurityProvider
             For Each hid1 As String In semi_Excludes.Keys
                 For Each hid2 As String In semi_Excludes.Keys
                     If hid1 <> hid2 OrElse semi_Excludes(hid1).Id <> semi_Excludes(hid2).Id Then
-                        If hid1.StartsWith(hid2) Then
+                        If hid1.StartsWith(hid2 & "-") Then
                             Dim tmpAss As SecTreeAssignment = semi_Excludes(hid1)
 
                             If Not removeIdsToDel.Contains(tmpAss.Id) Then
