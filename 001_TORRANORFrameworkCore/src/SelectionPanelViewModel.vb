@@ -321,8 +321,9 @@ Public Class SelectionPanelViewModel
         Try
             Dim listDS As DataTable = Nothing
 
+            m_SelectedRooms = New List(Of String)
             If elements IsNot Nothing AndAlso elements.Count > 0 Then
-                ' m_SelectedRooms is only reassigned when drawing objects are selected.
+                ' m_SelectedRooms is filled only when drawing objects are selected, else it stays empty.
                 ' OnCanAssign, OnAssign and the delete parameter read it.
                 m_SelectedRooms = GetAssignableElementsFromCurrentSelection()
                 If m_SelectedRooms.Count > 0 Then
@@ -390,9 +391,9 @@ Public Class SelectionPanelViewModel
                 ' assignments are attached to that entry.
                 For Each groupRow In (From dr As DataRowView In sortedView
                                       Select TypeName = dr("TypeName"), HID = dr("HID"), Id1 = dr("ID1"), Id2 = dr("ID2"), Row = dr
-                                      Group By Id1, Row Into Group)
+                                      Group By Id1 Into Group)
 
-                    pidxSource.Add(PIDXEntry.FromRow(groupRow.Row.Row, Nothing))
+                    pidxSource.Add(PIDXEntry.FromRow(groupRow.Group.First().Row.Row, Nothing))
 
                     If groupRow.Group IsNot Nothing AndAlso groupRow.Group.Count > 0 Then
                         For Each ass In groupRow.Group
@@ -499,13 +500,13 @@ Public Class SelectionPanelViewModel
                     If SelectedAssignType.GewerkIds = String.Empty Then
                         ' nur "RAUM" zulassen, da keine Gewerke erlaubt
                         Const allowed = "49;" & "46;" & "47;" & "188;"
-                        If allowed.Contains(selectedElement.GewerkID.ToString & ";") Then
+                        If (";" & allowed).Contains(";" & selectedElement.GewerkID.ToString & ";") Then
                             result.Add(If(selectedElement.RKVId, ""))
                         End If
                     Else
                         ' GewerkIds must end every id with ";". For example, with "49;188;" an
                         ' object with GewerkID 188 is found through "188;".
-                        If (";" & SelectedAssignType.GewerkIds).Contains(selectedElement.GewerkID.ToString & ";") Then
+                        If (";" & SelectedAssignType.GewerkIds).Contains(";" & selectedElement.GewerkID.ToString & ";") Then
                             result.Add(If(selectedElement.RKVId, ""))
 
                         End If
