@@ -34,8 +34,10 @@ Public Class SharedDirectoryModuleCatalog
                 ' Copies carry name, type and dependencies only, so load state is not shared
                 ' between catalogs. Other settings such as InitializationMode and Ref take their
                 ' defaults.
-                Dim m As ModuleInfo = New ModuleInfo(regionModule.ModuleName, regionModule.ModuleType, regionModule.DependsOn.ToArray)
-                m_SharedModules.Add(m)
+                If Not m_SharedModules.Exists(Function(x) x.ModuleName = regionModule.ModuleName) Then
+                    Dim m As ModuleInfo = New ModuleInfo(regionModule.ModuleName, regionModule.ModuleType, regionModule.DependsOn.ToArray)
+                    m_SharedModules.Add(m)
+                End If
             Next
 
             ' This catalog keeps the original ModuleInfo objects; only the shared list holds
