@@ -17,6 +17,12 @@ Public Class SortableRegion
     ''' </summary>
     Public Overrides Function Add(ByVal view As Object, ByVal viewName As String, ByVal createRegionManagerScope As Boolean) As IRegionManager
         Dim manager As IRegionManager = If((createRegionManagerScope), RegionManager.CreateRegionManager, RegionManager)
+        If createRegionManagerScope Then
+            Dim dependencyObject As DependencyObject = TryCast(view, DependencyObject)
+            If dependencyObject IsNot Nothing Then
+                Microsoft.Practices.Prism.Regions.RegionManager.SetRegionManager(dependencyObject, manager)
+            End If
+        End If
         m_Views.InnerList.Add(view)
 
         Return manager
