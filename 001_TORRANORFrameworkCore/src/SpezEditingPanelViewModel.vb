@@ -126,7 +126,9 @@ Public Class SpezEditingPanelViewModel
             End If
 
         Catch ex As Exception
-
+            m_TypeId = Nothing
+            ISH.LogHandler.ShowError(GetType(SpezEditingPanelViewModel),
+                        "Fehler beim laden der Subbearbeitungsmaske." & vbCrLf & ex.Message, ex)
         End Try
     End Sub
 #End Region
