@@ -153,6 +153,11 @@ Public Class TORRANORRegionManager
                 RemoveChild(CType(contr, Control).Parent, TryCast(contr, UIElement))
             End If
         Next contr
+        For Each contr As Object In m_RegionControlsMultiTemplate.Values
+            If TypeOf contr Is Control AndAlso Not CType(contr, Control).Parent Is Nothing Then
+                RemoveChild(CType(contr, Control).Parent, TryCast(contr, UIElement))
+            End If
+        Next contr
     End Sub
 
     ''' <summary>
