@@ -31,8 +31,8 @@ Partial Public Class TemplateObjectTree
                 expNewElements.Visibility = Windows.Visibility.Collapsed
             End If
 
-            ' The view model is created only once, so repeated Loaded events do not add the edit
-            ' panel to dockpanEditPanel a second time.
+            ' The view model is created only when none is set, so repeated Loaded events do not add
+            ' the edit panel to dockpanEditPanel a second time.
             If trvTemplates.ViewModel Is Nothing Then
                 Dim ViewModel As TemplateObjectTreeViewModel = rgnmngr.AppSpace.UnityContainer.Resolve(Of TemplateObjectTreeViewModel)()
                 trvTemplates.ViewModel = ViewModel
@@ -55,7 +55,11 @@ Partial Public Class TemplateObjectTree
 
     Private Sub TemplateObjectTree_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
         If DataContext IsNot Nothing AndAlso TypeOf (Me.DataContext) Is TemplateObjectTreeViewModel Then
-            DirectCast(Me.DataContext, TemplateObjectTreeViewModel).Dispose()
+            Dim vm As TemplateObjectTreeViewModel = DirectCast(Me.DataContext, TemplateObjectTreeViewModel)
+            dockpanEditPanel.Children.Remove(vm.OEP)
+            trvTemplates.ViewModel = Nothing
+            DataContext = Nothing
+            vm.Dispose()
         End If
     End Sub
 
