@@ -135,6 +135,7 @@ Public Class TemplateObjectTreeViewModel
     Private m_NewElementsRootNode As NewElementTreeNode
     Private m_DropTarget As PIDXEntry = Nothing
     Private m_LastDroppedTree As VTreeView = Nothing
+    Private m_EditedNode As PIDXNode = Nothing
 
     Private m_CommandNewElementsCreate As New DelegateCommand(Of Object)(AddressOf OnNewElementsCreate)
     Private m_CommandNewElementsCancel As New DelegateCommand(Of Object)(AddressOf OnNewElementsCancel)
@@ -337,7 +338,7 @@ Public Class TemplateObjectTreeViewModel
             ' Stops climbing at the ancestor. When the ancestor is Nothing, every parent up to the
             ' root is added.
             If Not node.Parent.Equals(ancestor) AndAlso Not node.Equals(ancestor) Then
-                Me.SelectedNodes.Add(node.Parent)
+                If Not Me.SelectedNodes.Contains(node.Parent) Then Me.SelectedNodes.Add(node.Parent)
                 SelectParents(ancestor, node.Parent)
             End If
 
@@ -465,7 +466,11 @@ Public Class TemplateObjectTreeViewModel
                 ' Unsaved changes are offered for saving before the panel switches entries.
                 If OEPVM IsNot Nothing AndAlso OEPVM.IsDirty Then
                     If (MsgBox("Wollen Sie die Änderungen speichern?", MsgBoxStyle.Question Or MsgBoxStyle.YesNo, "Speichern...") = MsgBoxResult.Yes) Then
-                        m_OEP.SaveCommand.Execute(Nothing)
+                        If m_EditedNode IsNot Nothing Then
+                            m_OEP.OnSave(New SingleEntryCommandParameter(m_EditedNode.HID, m_EditedNode.UID, m_EditedNode.PIDXElement))
+                        Else
+                            m_OEP.SaveCommand.Execute(Nothing)
+                        End If
                     End If
                 End If
                 Dim objType = m_AppSpace.ObjectTypes(m_SelectedNode.PIDXElement.TypeId)
@@ -481,6 +486,7 @@ Public Class TemplateObjectTreeViewModel
                     m_OEP.PanelCacheByEdit.Clear()
                     m_OEP.PanelCacheByType.Clear()
                     m_OEP.Entry = m_SelectedNode.PIDXElement
+                    m_EditedNode = m_SelectedNode
                     m_OEP.SaveCommand.RaiseCanExecuteChanged()
                     m_OEP.CancelCommand.RaiseCanExecuteChanged()
                     ' Users without the edit right see the panel disabled.
@@ -872,7 +878,7 @@ Public Class TemplateObjectTreeViewModel
             DeSelectSubNodes(mySelectedNode, param = "SELECT")
 
         Catch ex As Exception
-
+            ISH.LogHandler.LogError(GetType(TemplateObjectTreeViewModel), "Fehler beim Auswählen der untergeordneten Elemente.", ex)
         End Try
     End Sub
 
@@ -973,7 +979,7 @@ Public Class TemplateObjectTreeViewModel
     Private Sub OnDeleteSymbRep(param As Object)
         Try
             If Me.SelectedSymbRep IsNot Nothing Then
-                Dim uid As Guid = Me.SelectedSymbRep("UID")
+                Dim uid As Guid = If(IsDBNull(Me.SelectedSymbRep("UID")), Guid.Empty, CType(Me.SelectedSymbRep("UID"), Guid))
                 ' The representation with FixedGUIDs.SymbolRepresentation cannot be deleted. For
                 ' others, the database row goes first, then the row is deleted from the view.
                 If uid <> FixedGUIDs.SymbolRepresentation Then
