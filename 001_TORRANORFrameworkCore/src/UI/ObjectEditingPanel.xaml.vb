@@ -349,8 +349,10 @@ Namespace UI
             'Wenn ich Rechte zum lesen UND NICHT zum bearbeiten habe
             If CanView Xor CanEdit Then
                 Return True
+            ElseIf CanView AndAlso CanEdit Then
+                Return False
             Else
-                ' This branch runs when both rights or neither right is held. A CanExecute query
+                ' This branch runs when neither right is held. A CanExecute query
                 ' alone then detaches the current panel and shows the message.
                 Me.panHost.Children.Remove(m_CurrentPanel) : Me.m_CurrentPanel = Nothing
                 Me.ShowEditInfo("Sie haben leider keine Rechte zum anzeigen.")
@@ -839,9 +841,12 @@ Namespace UI
         ''' <param name="msg">Info-Meldung</param>
         ''' <remarks></remarks>
         Public Sub ClearView(ByVal msg As String)
-            ' Only the host child is removed. m_CurrentPanel and both caches keep the control.
+            ' The host child is removed and m_CurrentPanel is released. Both caches keep the control.
             If Me.m_CurrentPanel IsNot Nothing Then
                 Me.panHost.Children.Remove(Me.m_CurrentPanel)
+                Me.m_CurrentPanel.DataContext = Nothing
+                Me.m_CurrentPanel = Nothing
+                m_CurrentPanelEnableState = False
             End If
 
             ShowEditInfo(msg)
@@ -879,7 +884,9 @@ Namespace UI
                         'Es bleibt nur noch einzig das XAML-Schema und damit das Item übrig
                         'welches neu erstellt wird, weshalb die vorherigen Instanzen entfernt werden
                         CleanRegions(XAML)
-                        Me.panHost.Children.Remove(Me.m_CurrentPanel) : Me.m_CurrentPanel.DataContext = Nothing : Me.m_CurrentPanel = Nothing
+                        If Me.m_CurrentPanel IsNot Nothing Then
+                            Me.panHost.Children.Remove(Me.m_CurrentPanel) : Me.m_CurrentPanel.DataContext = Nothing : Me.m_CurrentPanel = Nothing
+                        End If
                         CachedControl = CreateControl(XAML)
                     Else
                         'Schema wiederverwenden und gleich einbinden
@@ -1081,7 +1088,7 @@ Namespace UI
                 Dim strCommand As String = m_BoundObjects(Element)
                 Try
                     ' Only tags starting with "SQL:" run. Substring(4) removes that prefix. A
-                    ' failure is ignored for that element, and the remaining elements still run.
+                    ' failure is logged for that element, and the remaining elements still run.
                     If strCommand Like "SQL:*" Then
                         Dim strSQL As String = strCommand.Substring(4)
                         Dim Params As DbParameter() = Me.GenerateParams(Row)
@@ -1092,6 +1099,7 @@ Namespace UI
                         Element.DataContext = Table
                     End If
                 Catch ex As Exception
+                    ISH.LogHandler.LogError(GetType(ObjectEditingPanel), "Fehler beim Ausführen der Elementabfrage.", ex)
                 End Try
             Next
         End Sub
