@@ -85,6 +85,9 @@ Partial Public Class ObjectTree
             If TypeOf m_ViewModel Is ObjectViewTreeViewModel Then
                 viewName = DirectCast(m_ViewModel, ObjectViewTreeViewModel).ViewName
             End If
+            If m_ViewModel Is Nothing Then
+                Return
+            End If
             ' From here on a view model is required, because its AppSpace selects the registry
             ' bucket.
             If Not Instances.ContainsKey(ViewModel.AppSpace) Then
@@ -108,12 +111,16 @@ Partial Public Class ObjectTree
                 DragDropHandler.Register(trvObjectsVirtual, AddressOf m_ViewModel.DragDropHandlerGetValueFunc, True, DragDropEffects.Copy, GetType(TORRANORDropEventData))
             End If
 
+            RemoveHandler trvObjectsVirtual.ContextMenuOpening, AddressOf OnInternalContextMenuOpening
             AddHandler trvObjectsVirtual.ContextMenuOpening, AddressOf OnInternalContextMenuOpening
         End If
 
     End Sub
 
     Private Sub ObjectTree_DataContextChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
+        If TypeOf e.OldValue Is ObjectTreeViewModel Then
+            RemoveHandler DirectCast(e.OldValue, ObjectTreeViewModel).SelectedNodeChanged, AddressOf OnSelectedNodeChanged
+        End If
         If Me.DataContext IsNot Nothing AndAlso TypeOf Me.DataContext Is ObjectTreeViewModel Then
             If m_ViewModel Is Nothing Then
                 ' A DataContext view model is adopted only when none was set, so an explicit
@@ -122,6 +129,7 @@ Partial Public Class ObjectTree
             End If
             AddHandler DirectCast(Me.DataContext, ObjectTreeViewModel).SelectedNodeChanged, AddressOf OnSelectedNodeChanged
             trvObjectsVirtual.ContextMenu = m_ViewModel.ContextMenu
+            RemoveHandler trvObjectsVirtual.ContextMenuOpening, AddressOf cmnuTree_Loaded
             If trvObjectsVirtual.ContextMenu IsNot Nothing Then
                 AddHandler trvObjectsVirtual.ContextMenuOpening, AddressOf cmnuTree_Loaded
             End If
@@ -353,7 +361,7 @@ Partial Public Class ObjectTree
     End Sub
 
     ''' <summary>
-    ''' Returns a copy of the selection as an array, which is empty when nothing is selected.
+    ''' Returns the entry of the first selected result, which is Nothing when nothing is selected.
     ''' </summary>
     Private Function OnGetSearchValueCallback(d As Object) As Object
         Dim lst As New List(Of DataElements.FoundElement)
@@ -362,7 +370,7 @@ Partial Public Class ObjectTree
                 lst.Add(itm)
             Next
         End If
-        Return lst.ToArray
+        Return If(lst.Count > 0, lst(0).Entry, Nothing)
     End Function
 
     Private Function OnGetValueCallbck(d As Object) As Object
