@@ -50,6 +50,9 @@ Public Class SelectionPanel
     Private Sub SelectionPanel_Loaded(sender As Object, e As Windows.RoutedEventArgs) Handles MyBase.Loaded
         ' The view model exists only after Loaded, so the list, drop and menu handlers depend on
         ' Loaded having run.
+        If m_SelectionPanelViewModel IsNot Nothing Then
+            m_Panels.Remove(m_SelectionPanelViewModel)
+        End If
         m_SelectionPanelViewModel = m_AppSpace.UnityContainer.Resolve(Of SelectionPanelViewModel)()
         ' Assigned before DataContext is set, so the first binding pass of lstClipboard already
         ' sees the clipboard.
