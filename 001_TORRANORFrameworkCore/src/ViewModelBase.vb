@@ -65,6 +65,10 @@ Public MustInherit Class ViewModelBase
             Return Me.m_View
         End Get
         Set(ByVal value As DependencyObject)
+            If m_View IsNot Nothing Then
+                DependencyPropertyDescriptor.FromProperty(AttachedProperties.RegionContextProperty, m_View.GetType()).RemoveValueChanged(m_View, AddressOf OnRegionContextValueChangedInternal)
+                If TypeOf m_View Is System.Windows.Controls.Control Then RemoveHandler CType(m_View, System.Windows.Controls.Control).Loaded, AddressOf View_Loaded
+            End If
             m_View = value
 
             If m_View IsNot Nothing Then
@@ -76,7 +80,7 @@ Public MustInherit Class ViewModelBase
                 Else
 
                     AddHandler CType(m_View, System.Windows.Controls.Control).Loaded,
-                        Sub(s, e) RegisterValueChangedRegionContext()
+                        AddressOf View_Loaded
 
                 End If
             End If
@@ -84,7 +88,12 @@ Public MustInherit Class ViewModelBase
         End Set
     End Property
 
+    Private Sub View_Loaded(sender As Object, e As RoutedEventArgs)
+        RegisterValueChangedRegionContext()
+    End Sub
+
     Private Sub RegisterValueChangedRegionContext()
+        DependencyPropertyDescriptor.FromProperty(AttachedProperties.RegionContextProperty, m_View.GetType()).RemoveValueChanged(m_View, AddressOf OnRegionContextValueChangedInternal)
         DependencyPropertyDescriptor.FromProperty(AttachedProperties.RegionContextProperty, m_View.GetType()).AddValueChanged(m_View, AddressOf OnRegionContextValueChangedInternal)
         ' Raised once right away so listeners see the current region context without waiting for
         ' it to change.
@@ -401,8 +410,8 @@ Public MustInherit Class ViewModelBase
         Public ReadOnly Property SelectedElements As PIDXEntry()
         Public ReadOnly Property IsViewEntry As Boolean
             Get
+                If Me.IsMultiselect Then Return TypeOf SelectedElements(0) Is PIDXViewEntry
                 If SelectedElement IsNot Nothing AndAlso TypeOf SelectedElement Is PIDXViewEntry Then Return True
-                If Me.IsMultiselect AndAlso TypeOf SelectedElements(0) Is PIDXViewEntry Then Return True
                 Return False
             End Get
         End Property
