@@ -83,6 +83,7 @@ Public Class WICommonEntry
 
 
             .SourceDataRow = dr
+            .ds = ds
         End With
         Return wi
     End Function
@@ -95,6 +96,7 @@ Public Class WICommonEntry
         If Not ISH.BLL.FMCommon.IsSomething(Me.ds.GetValue("select autoid from t_firmenverwaltung where firma = @firma", {ds.GetNewParameter("firma", hersteller)})) Then
             ISH.BLL.FMFirmen.NewFirma(Me.ds, hersteller, "Hersteller")
         End If
+        Return CInt(Me.ds.GetValue("select autoid from t_firmenverwaltung where firma = @firma", {ds.GetNewParameter("firma", hersteller)}))
     End Function
     ''' <summary>
     ''' Writes every field whether changed or not. Inbetriebnahme goes to the column
@@ -128,17 +130,16 @@ Public Class WICommonEntry
             m.AddDataParameter("hid", HID.ToString)
         End If
 
-        ' For Date?, <> yields Nothing when either side is Nothing, and If treats that as False.
-        ' So a change to or from Nothing is not picked up here.
-        If existingData Is Nothing OrElse existingData.Anschaffungsdatum <> Anschaffungsdatum Then
+        ' For Date?, Nullable.Equals is used, so a change to or from Nothing is picked up here.
+        If existingData Is Nothing OrElse Not Nullable.Equals(existingData.Anschaffungsdatum, Anschaffungsdatum) Then
             m.AddDataParameter("anschaffungsdatum", Anschaffungsdatum)
             changed = True
         End If
-        If existingData Is Nothing OrElse existingData.Baujahr <> Baujahr Then
+        If existingData Is Nothing OrElse Not Nullable.Equals(existingData.Baujahr, Baujahr) Then
             changed = True
             m.AddDataParameter("baujahr", Baujahr)
         End If
-        If existingData Is Nothing OrElse existingData.Inbetriebnahme <> Inbetriebnahme Then
+        If existingData Is Nothing OrElse Not Nullable.Equals(existingData.Inbetriebnahme, Inbetriebnahme) Then
             changed = True
             m.AddDataParameter("inbetriebname", Inbetriebnahme)
         End If
@@ -147,7 +148,7 @@ Public Class WICommonEntry
             changed = True
             m.AddDataParameter("hersteller", Hersteller)
         End If
-        If existingData Is Nothing OrElse existingData.TechLebensende <> TechLebensende Then
+        If existingData Is Nothing OrElse Not Nullable.Equals(existingData.TechLebensende, TechLebensende) Then
             changed = True
             m.AddDataParameter("techlebensende", TechLebensende)
         End If
