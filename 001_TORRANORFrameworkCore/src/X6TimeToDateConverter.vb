@@ -14,7 +14,7 @@ Public Class X6TimeToDateConverter
         ' Only six-character values are converted, read as two digits each for hour, minute and
         ' second, placed on today's date. Example: "073015" gives today at 07:30:15. Non-digits or
         ' out-of-range parts throw.
-        If Not IsDBNull(value) AndAlso value.ToString.Length = 6 Then
+        If value IsNot Nothing AndAlso Not IsDBNull(value) AndAlso value.ToString.Length = 6 Then
             result = New Date(Now.Year, Now.Month, Now.Day, CInt(value.ToString.Substring(0, 2)), CInt(value.ToString.Substring(2, 2)), CInt(value.ToString.Substring(4, 2)))
         Else
             result = Nothing
