@@ -155,10 +155,10 @@ Public Class Pie
         context.ArcTo(outerEndPoint, outerArcSize, 0, isLargeArc, SweepDirection.Clockwise, True, True)
     End Sub
     ''' <summary>
-    ''' The shape claims all the space it is offered, and that space determines the radius.
+    ''' The shape claims all the finite space it is offered, and that space determines the radius.
     ''' </summary>
     Protected Overrides Function MeasureOverride(ByVal constraint As Size) As Size
-        Return constraint
+        Return New Size(If(Double.IsInfinity(constraint.Width), 0.0, constraint.Width), If(Double.IsInfinity(constraint.Height), 0.0, constraint.Height))
     End Function
 
     Private Sub Pie_MouseLeftButtonUp(ByVal sender As Object, ByVal e As MouseButtonEventArgs) Handles Me.MouseLeftButtonUp
