@@ -141,7 +141,7 @@ Public Class IPCalculator
     Private Sub iudMaskBits_ValueChanged(ByVal sender As Object, ByVal e As System.Windows.RoutedPropertyChangedEventArgs(Of Object)) Handles iudMaskBits.ValueChanged
         If m_Ip IsNot Nothing AndAlso m_Ip.getIp IsNot Nothing Then
             If Not m_Fill Then
-                If m_Ip.getNetworkClassPrefix <> -1 Then
+                If m_Ip.getNetworkClassPrefix <> -1 AndAlso Me.iudMaskBits.Value.HasValue Then
                     m_Ip.setNetworkPrefix(Me.iudMaskBits.Value.Value)
                     Me.FillIPCalc()
                 End If
