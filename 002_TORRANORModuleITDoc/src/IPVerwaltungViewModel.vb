@@ -204,7 +204,7 @@ Public Class IPVerwaltungViewModel
             End Select
 
         Catch ex As Exception
-
+            LogHandler.ShowError(GetType(IPVerwaltungViewModel), "Fehler beim Laden des Elements." & ex.Message, ex)
         End Try
 
     End Sub
