@@ -447,7 +447,7 @@ Public Class ITDocModule
         If m_AppSpace.CanCommandExecute(Commands.ITDOC_Reports, Nothing) Then
             ' This runs again whenever regions are re-handled. The old button is removed first, so
             ' an emptied setting also removes the button.
-            If m_RunReportButton IsNot Nothing Then
+            If m_RunReportButton IsNot Nothing AndAlso region.Views.Contains(m_RunReportButton) Then
                 region.Remove(m_RunReportButton)
             End If
 
@@ -708,7 +708,7 @@ Public Class ITDocModule
             Else
                 ' This compares the first five characters of the lower-cased name without
                 ' extension. For example "Label_Server.rdlc" gives "label" and gets QR codes.
-                If IO.Path.GetFileNameWithoutExtension(e.ReportName).ToLower.Substring(0, 5) = "Label".ToLower Then
+                If IO.Path.GetFileNameWithoutExtension(e.ReportName).ToLower.StartsWith("Label".ToLower) Then
                     ' Bilder in die QRCodes einfügen
                     e.UpdatedData = e.Data.Copy
 
@@ -730,7 +730,7 @@ Public Class ITDocModule
                                 ' The image is stored as BMP bytes so the report can show it from
                                 ' the byte column.
                                 newBitmap.Save(ms, Imaging.ImageFormat.Bmp)
-                                Dim imageByte(ms.Length) As Byte
+                                Dim imageByte(CInt(ms.Length) - 1) As Byte
 
                                 ms.Position = 0
                                 ms.Read(imageByte, 0, imageByte.Length)
@@ -1455,7 +1455,7 @@ Public Class ITDocModule
                 ' Komponente in Lager verschieben
                 If ToLager Then
                     Dim tblLager = DBLayerITDoc.SelectLagerByRKVID(m_ds, rkvId)
-                    DBLayerITDoc.StoreNewComponent(m_ds, hid, tblLager.Item("NAME").ToString, tblLager.Item("ID"), 0, m_AppSpace)
+                    DBLayerITDoc.StoreNewComponent(m_ds, hid, tblLager.Item("NAME").ToString, tblLager.Item("ID"), DRARALIOSecurityProvider.CurrentUser.ID, m_AppSpace)
                 End If
 
                 ' *** New: 28.07.2016
