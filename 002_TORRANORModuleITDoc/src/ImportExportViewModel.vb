@@ -273,9 +273,9 @@ Public Class ImportExportViewModel
             End If
             If padRight > 0 Then
                 If padRightStr <> String.Empty Then
-                    strVal = strVal.PadLeft(padRight, CChar(padRightStr))
+                    strVal = strVal.PadRight(padRight, CChar(padRightStr))
                 Else
-                    strVal = strVal.PadLeft(padRight)
+                    strVal = strVal.PadRight(padRight)
                 End If
             End If
 
@@ -436,8 +436,8 @@ Public Class ImportExportViewModel
 
 
                         ' The typed target column for ImportCheckDouble is created only when an
-                        ' AnschaffDatum column is present.
-                        If Not dt.Columns.Contains("AnschaffungsKosten") AndAlso dt.Columns.Contains("AnschaffDatum") Then
+                        ' AnschaffKosten column is present.
+                        If Not dt.Columns.Contains("AnschaffungsKosten") AndAlso dt.Columns.Contains("AnschaffKosten") Then
                             dt.Columns.Add("AnschaffungsKosten", GetType(Double))
                         End If
 
@@ -524,7 +524,7 @@ Public Class ImportExportViewModel
                                         AddError(dr, "Die Spalte Bezeichnung fehlt.", excelIndex, errorFailedRows)
                                     End If
                                 ElseIf Art = DBLayerITDoc.ImportType.Inventar Then
-                                    If dr("ImportType") = "INSERT" AndAlso Not dt.Columns.Contains("NAME") Then
+                                    If dr("ImportType").ToString = "INSERT" AndAlso Not dt.Columns.Contains("NAME") Then
                                         AddError(dr, "Die Spalte NAME fehlt.", excelIndex, errorFailedRows)
                                     End If
                                     ImportCheckLookup(dr, "Abteilung", abteilung, "Die Abteilung", excelIndex, errorFailedRows)
@@ -566,7 +566,8 @@ Public Class ImportExportViewModel
                                             ' searched in the application space only once per
                                             ' import.
                                             If errorObjectTypes.ContainsKey(dr("Art")) Then
-                                                dr("TYPE_UID") = errorObjectTypes(dr("Art")).TypeId
+                                                ObjectType = errorObjectTypes(dr("Art"))
+                                                dr("TYPE_UID") = ObjectType.TypeId
                                             Else
                                                 ObjectType = m_AppSpace.ObjectTypes.Values.Where(Function(OT) OT.Name = dr("Art")).FirstOrDefault
                                                 If Not (ObjectType Is Nothing) Then
@@ -622,7 +623,7 @@ Public Class ImportExportViewModel
                                         End If
                                     Else
                                         'wwenn in der excel datei die Spalte mit dem Lager fehlt --> die IT-Doc standard Lagerbezeichnung verwenden
-                                        If (dr.Table.Columns.Contains("LagerName")) OrElse (dr("ImportType") = "INSERT") Then
+                                        If (dr.Table.Columns.Contains("LagerName")) OrElse (dr("ImportType").ToString = "INSERT") Then
                                             lagerID = DBNull.Value
                                             lagerName = DBNull.Value
                                         End If
@@ -680,14 +681,15 @@ Public Class ImportExportViewModel
                                                 If objekt.Trim <> String.Empty Then
 
 
-                                                    ' Keyed by the object name alone, so the ID resolved
-                                                    ' for the first row with this name is reused for
+                                                    ' Keyed by property and object name, so the ID resolved
+                                                    ' for the first row with this pair is reused for
                                                     ' later rows.
-                                                    If rkvObjIDDic.ContainsKey(objekt) Then
-                                                        objID = rkvObjIDDic(objekt)
+                                                    Dim objKey As String = liegID & "|" & objekt
+                                                    If rkvObjIDDic.ContainsKey(objKey) Then
+                                                        objID = rkvObjIDDic(objKey)
                                                     Else
-                                                        rkvObjIDDic.Add(objekt, FMObjektLayer.GetObjIDByName(m_ds, objekt, liegID))
-                                                        objID = rkvObjIDDic(objekt)
+                                                        rkvObjIDDic.Add(objKey, FMObjektLayer.GetObjIDByName(m_ds, objekt, liegID))
+                                                        objID = rkvObjIDDic(objKey)
                                                     End If
 
 
@@ -909,7 +911,7 @@ Public Class ImportExportViewModel
                 End If
             End If
             'prüfen ob es Nummern Duplikate in der CSV gibt  
-            If Not csvDic.Add(CStr((dr("Nummer")))) Then
+            If dr("Nummer").ToString <> String.Empty AndAlso Not csvDic.Add(dr("Nummer").ToString) Then
                 AddError(dr, String.Format("Duplikate Nummer in CSV: {0}", dr("Nummer")), errorIndex, errorRows)
                 importWithError = False
             End If
@@ -1063,7 +1065,7 @@ Public Class ImportExportViewModel
                         qrsource.Dispose()
                         Using s As New IO.MemoryStream
                             qr.Save(s, Imaging.ImageFormat.Bmp)
-                            Dim res((CType(s.Length, Integer))) As Byte
+                            Dim res(CType(s.Length, Integer) - 1) As Byte
                             ' Save leaves the stream at its end, so it is rewound before reading
                             ' the bytes.
                             s.Position = 0
