@@ -123,7 +123,7 @@ Public Class InventarMainListViewModel
 
             EditStandort(rows)
         Catch ex As Exception
-
+            ShowError(GetType(InventarMainListViewModel), "Fehler beim Zuweisen des Raumes!" & vbNewLine & ex.Message, ex)
         End Try
     End Sub
 
@@ -140,7 +140,7 @@ Public Class InventarMainListViewModel
 
             EditLager(rows)
         Catch ex As Exception
-
+            ShowError(GetType(InventarMainListViewModel), "Fehler beim Einlagern!" & vbNewLine & ex.Message, ex)
         End Try
     End Sub
 
@@ -435,6 +435,10 @@ Public Class InventarMainListViewModel
         ' The query runs on a pool thread. The Await resumes on the UI thread, so the setter and
         ' PropertyChanged run there. A reload replaces the whole view, and rows from an earlier
         ' selection still refer to the old table.
-        InventarElements = Await Task.Run(AddressOf LoadInventarElements)
+        Try
+            InventarElements = Await Task.Run(AddressOf LoadInventarElements)
+        Catch ex As Exception
+            ShowError(GetType(InventarMainListViewModel), "Fehler beim Laden der Inventarliste!" & vbNewLine & ex.Message, ex)
+        End Try
     End Function
 End Class
