@@ -42,9 +42,8 @@ Public Class JALVOTIADeviceMailSelection
         If PNR <> "" Then
             ' Example: "1;2" becomes "1, 2".
             PNR = PNR.Replace(";", ", ")
-            ' Remove keeps only the last two characters. A value shorter than two characters makes
-            ' the count negative, and Remove throws ArgumentOutOfRangeException.
-            PNR = PNR.Remove(0, PNR.Count - 2)
+            ' A trailing separator, if any, is dropped.
+            PNR = PNR.TrimEnd(","c, " "c)
             PNRs = PNR
         End If
 
