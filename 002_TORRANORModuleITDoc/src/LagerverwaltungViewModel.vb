@@ -292,8 +292,8 @@ Public Class LagerverwaltungViewModel
                             Catch ex As Exception
                                 ' On failure, the deletion mark is undone as well as the
                                 ' transaction being rolled back.
-                                ModuleLayers.ITDoc.DBLayerITDoc.UnDeleteLager(m_ds, param("ID"))
                                 m_ds.RollbackTransaction()
+                                ModuleLayers.ITDoc.DBLayerITDoc.UnDeleteLager(m_ds, param("ID"))
                                 ISH.LogHandler.ShowError(GetType(LagerverwaltungViewModel), "Beim Auflösen des Lagers ist ein Fehler aufgetreten, die Änderungen werden rückgängig gemacht.", "Lager auflösen...", ex)
                             End Try
                         Else
@@ -355,6 +355,7 @@ Public Class LagerverwaltungViewModel
     ''' </summary>
     Private Sub Save()
         m_RejectEvents = True
+        Try
 
         Dim view As DataView = New DataView(Lager.Table, "", "", DataViewRowState.ModifiedCurrent)
         For Each row As DataRowView In view
@@ -377,7 +378,9 @@ Public Class LagerverwaltungViewModel
 
         System.Windows.Forms.Application.DoEvents()
 
-        m_RejectEvents = False
+        Finally
+            m_RejectEvents = False
+        End Try
 
         RaiseCanExecuteChanged()
     End Sub
