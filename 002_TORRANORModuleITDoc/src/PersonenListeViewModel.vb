@@ -94,7 +94,7 @@ Public Class PersonenListeViewModel : Inherits ViewModelBase
 			' On a query error the previous list stays bound.
 			PersonenListe = dt.DefaultView
 		Catch exp As Exception
-			LogHandler.ShowError(GetType(ImportExportViewModel), "Fehler beim Abfragen der Personenliste.", exp)
+			LogHandler.ShowError(GetType(PersonenListeViewModel), "Fehler beim Abfragen der Personenliste.", exp)
 		End Try
 	End Sub
 
