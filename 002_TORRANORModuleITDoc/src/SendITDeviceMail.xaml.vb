@@ -246,12 +246,13 @@ Public Class SendITDeviceMail
     ''' </summary>
     Public Sub WINewEmailTo(ds As ISHDataSource, PNRs As String, Abteilung As String, Personalbereich As String, Personalteilbereich As String, Email As String)
         Try
+            Dim Parameters = New JALVOTIASendITDeviceEmailParamter("", PNRs, Abteilung, Personalbereich,
+                                                               Personalteilbereich, Email, Alle:="False", NurEMail:=CStr(SendToMail))
             PMClient.CreateEventAbortExsisting(ds, "WI", "GeraeteBestaetigung", "WI",
-                                   Nothing,
+                                   Parameters,
                                    DRARALIOSecurityProvider.CurrentUser.ID)
 
         Catch ex As Exception
-            ' The event is created with no parameters.
             ShowError(GetType(SendITDeviceMail), "Fehler beim Speichern", ex)
         End Try
     End Sub
