@@ -122,9 +122,9 @@ Public Class SummaryViewModel
 
     Public Sub New(ByVal container As Unity.IUnityContainer, ByVal appSpace As TORRANOR.Framework.Core.ApplicationSpace, ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, ByVal ds As ISH.XMLStructure.ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
-        ' QueryComponents is not awaited here; the views are filled once its queries finish.
+        ' OnRefresh is not awaited here; the views are filled once its queries finish.
         RaiseCanExecuteChanged()
-        QueryComponents()
+        OnRefresh(Nothing)
     End Sub
 
     Dim m_CommandRefresh As New Microsoft.Practices.Prism.Commands.DelegateCommand(Of Object)(AddressOf OnRefresh)
@@ -471,7 +471,11 @@ Public Class SummaryViewModel
     End Function
 
     Private Async Sub OnRefresh(ByVal param As Object)
-        Await QueryComponents()
+        Try
+            Await QueryComponents()
+        Catch ex As Exception
+            ShowError(GetType(SummaryViewModel), "Fehler beim Laden der Übersicht.", ex)
+        End Try
     End Sub
 
 End Class
