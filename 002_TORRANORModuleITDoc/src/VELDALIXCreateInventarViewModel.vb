@@ -19,7 +19,7 @@ Public Class VELDALIXCreateInventarViewModel
 #Region "private members"
 	Private _Anzahl As Integer
 	Private _BANummer As String
-	Private _Datum As DateTime = Now
+	Private _Datum As Date? = Now
 	Private _Eigentuemer As String
 	Private _Firma As String
 	Private _Lager As Guid
@@ -130,10 +130,10 @@ Public Class VELDALIXCreateInventarViewModel
 
 	Public Property Datum As Date?
 		Get
-			Return New Date?(Me._Datum)
+			Return Me._Datum
 		End Get
 		Set(ByVal value As Date?)
-			Me._Datum = value.Value
+			Me._Datum = value
 			Me.OnPropertyChanged("Datum")
 		End Set
 	End Property
@@ -454,8 +454,6 @@ Public Class VELDALIXCreateInventarViewModel
 		entry.Anlagennummer = template.InventarEntry.Anlagennummer
 		entry.Anlagenklasse = template.InventarEntry.Anlagenklasse
 		entry.Anlagenklasse_Unter = template.InventarEntry.Anlagenklasse_Unter
-		entry.HerstellerId = template.InventarEntry.HerstellerId
-		entry.LieferantId = template.InventarEntry.LieferantId
 
 
 		Return entry
@@ -750,6 +748,7 @@ where Anforderungsnummer = @renr and BANFE = @posnr and AnschaffDatum = @redat"
 	Private Sub OnEditTemplates(param As Object)
 
 		Try
+			m_NewOEP = Nothing
 			Dim dialog = FDialog.CreateDialog(Of ucNewInventarTemplate)("Neue Inventar Vorlage",
 																						m_AppSpace.UnityContainer, True)
 			dialog.DataContext = Me
