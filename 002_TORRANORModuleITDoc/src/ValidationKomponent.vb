@@ -28,9 +28,9 @@ Public Class BarcodeValidationRule
                 ' Errors are set on the underlying DataRow itself, so anything else bound to
                 ' that row sees the same column error.
                 Dim rowb As System.Data.DataRow = CType(element.DataContext, DataRowViewWrapper).Row.Row
-                Dim strColumn As String = If(TypeOf (Me) Is BarcodeValidationRule, "Barcode", "Inventarnummer")
-                Dim strMessage As String = If(TypeOf (Me) Is BarcodeValidationRule, "Der angegebene Barcode ist nicht eindeutig.", "Die angegebene Inventarnummer ist nicht eindeutig.")
-                If Not DBLayerITDoc.IsBarcodeUnique(ds, rowb, value) Then
+                Dim strColumn As String = If(TypeOf (Me) Is InventarnummerValidationRule, "Inventarnummer", "Barcode")
+                Dim strMessage As String = If(TypeOf (Me) Is InventarnummerValidationRule, "Die angegebene Inventarnummer ist nicht eindeutig.", "Der angegebene Barcode ist nicht eindeutig.")
+                If Not If(TypeOf (Me) Is InventarnummerValidationRule, DBLayerITDoc.IsInventarnummerUnique(ds, rowb, value), DBLayerITDoc.IsBarcodeUnique(ds, rowb, value)) Then
                     rowb.SetColumnError(strColumn, strMessage)
                     Return New ValidationResult(False, strMessage)
                 End If
@@ -48,7 +48,7 @@ Public Class BarcodeValidationRule
 End Class
 
 ''' <summary>
-''' Adds no behaviour of its own; validation is the inherited barcode check.
+''' Adds no code of its own; the inherited check tests the inventory number for this type.
 ''' </summary>
 Public Class InventarnummerValidationRule
     Inherits BarcodeValidationRule
@@ -68,7 +68,7 @@ Public Class KomponentennummerValidationRule
                 Dim rowb As System.Data.DataRow = CType(element.DataContext, DataRowViewWrapper).Row.Row
                 If Not DBLayerITDoc.IsKomponentennummerUnique(ds, rowb, value) Then
                     rowb.SetColumnError("kom_komponente", "Die angegebene Nummer ist nicht eindeutig.")
-                    Return New ValidationResult(True, "Die angegebene Nummer ist nicht eindeutig.")
+                    Return New ValidationResult(False, "Die angegebene Nummer ist nicht eindeutig.")
                 End If
                 ' Clears a previous error on this column once the number is unique again.
                 rowb.SetColumnError("kom_komponente", Nothing)
@@ -94,7 +94,7 @@ Public Class SeriennrValidationRule
                 Dim rowb As System.Data.DataRow = CType(element.DataContext, DataRowViewWrapper).Row.Row
                 If Not DBLayerITDoc.IsSeriennummerUnique(ds, rowb, value) Then
                     rowb.SetColumnError("SERIALNR", "Die angegebene Seriennummer ist nicht eindeutig.")
-                    Return New ValidationResult(True, "Die angegebene Seriennummer ist nicht eindeutig.")
+                    Return New ValidationResult(False, "Die angegebene Seriennummer ist nicht eindeutig.")
                 End If
                 ' Clears a previous error on this column once the serial number is unique
                 ' again.
