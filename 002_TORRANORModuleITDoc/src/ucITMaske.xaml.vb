@@ -22,6 +22,7 @@ Public Class ucITMaske
         If m_Context IsNot Nothing Then 'vorherige Datasource entfernen
 
             RemoveHandler m_Context.PropertyChanged, AddressOf OnDataContexPropertyChanged
+            m_Context = Nothing
 
 
         End If
