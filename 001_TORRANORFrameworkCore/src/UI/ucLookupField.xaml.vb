@@ -102,6 +102,7 @@ Public Class ucLookupField
         grd.RowDefinitions(2).Height = GridLength.Auto
 
         If MultiSelect = False Then
+            m_SelectedValue = Nothing
             If ValueBinding IsNot Nothing Then
                 ' The list is reloaded on every click, so the dialog always shows the current
                 ' values.
@@ -134,8 +135,15 @@ Public Class ucLookupField
             m_DataGrid = dgTmp
         Else
 
-            ' Reuses m_ValueList from Loaded or DataContextChanged, the same table behind
-            ' dgValues, so checks made here show in the field at once.
+            ' Reuses m_ValueList from Loaded or DataContextChanged when present, the same table
+            ' behind dgValues, so checks made here show in the field at once.
+            If m_ValueList Is Nothing Then
+                If ValueBinding IsNot Nothing Then
+                    m_ValueList = DBLayerITDoc.SelectLookupValuesMultiSelectTable(m_ds, ValueBinding.Path.Path)
+                Else
+                    m_ValueList = DBLayerITDoc.SelectLookupValuesMultiSelectTable(m_ds, LookupName)
+                End If
+            End If
             Dim dgTmp As New ISH.Wpf.Controls.DataGrid
             dgTmp.CanUserAddRows = False
             dgTmp.CanUserDeleteRows = False
@@ -249,12 +257,14 @@ Public Class ucLookupField
             Dim b As System.Windows.Data.BindingExpression = txtValue.GetBindingExpression(TextBox.TextProperty)
 
             If MultiSelect = False Then
-                If b IsNot Nothing AndAlso b.DataItem IsNot Nothing Then
-                    ' Writes straight into the bound item under the binding path, the same path
-                    ' used for the lookup.
-                    b.DataItem(ValueBinding.Path.Path) = m_SelectedValue
-                Else
-                    txtValue.Text = m_SelectedValue
+                If m_SelectedValue IsNot Nothing Then
+                    If b IsNot Nothing AndAlso b.DataItem IsNot Nothing Then
+                        ' Writes straight into the bound item under the binding path, the same path
+                        ' used for the lookup.
+                        b.DataItem(ValueBinding.Path.Path) = m_SelectedValue
+                    Else
+                        txtValue.Text = m_SelectedValue
+                    End If
                 End If
                 m_Wnd.Close()
             Else
@@ -302,7 +312,27 @@ Public Class ucLookupField
         dlgLookupMngr = Nothing
 
         ' Reload after the manager closes so added or changed entries appear in the open dialog.
-        If ValueBinding IsNot Nothing Then
+        If MultiSelect Then
+            Dim checkedValues As New List(Of String)
+            If m_ValueList IsNot Nothing Then
+                For Each dr As DataRow In m_ValueList.Select("Checked = 1")
+                    checkedValues.Add(dr("VALUE2").ToString)
+                Next
+            End If
+            If ValueBinding IsNot Nothing Then
+                m_ValueList = DBLayerITDoc.SelectLookupValuesMultiSelectTable(m_ds, ValueBinding.Path.Path)
+            Else
+                m_ValueList = DBLayerITDoc.SelectLookupValuesMultiSelectTable(m_ds, LookupName)
+            End If
+            For Each dr As DataRow In m_ValueList.Rows
+                If checkedValues.Contains(dr("VALUE2").ToString) Then
+                    dr("Checked") = True
+                End If
+            Next
+            m_ValueList.AcceptChanges()
+            Me.dgValues.ItemsSource = New DataView(m_ValueList, "Checked <> 0", String.Empty, DataViewRowState.CurrentRows)
+            m_DataGrid.ItemsSource = m_ValueList.DefaultView
+        ElseIf ValueBinding IsNot Nothing Then
             m_DataGrid.ItemsSource = SelectLookupValuesDataView(m_ds, ValueBinding.Path.Path)
         Else
             m_DataGrid.ItemsSource = SelectLookupValuesDataView(m_ds, LookupName)
@@ -325,7 +355,7 @@ Public Class ucLookupField
                 Dim existingValues As String = Me.DataContext(ValueBinding.Path.Path).ToString
                 If existingValues <> String.Empty Then
                     For Each dr As DataRow In m_ValueList.Rows
-                        If existingValues.Contains(dr("VALUE2")) Then
+                        If Array.IndexOf(existingValues.Split(";"c), dr("VALUE2").ToString) >= 0 Then
                             dr("Checked") = True
                         End If
                     Next
@@ -380,7 +410,7 @@ Public Class ucLookupField
                     Dim existingValues As String = Me.DataContext(ValueBinding.Path.Path).ToString
                     If existingValues <> String.Empty Then
                         For Each dr As DataRow In m_ValueList.Rows
-                            If existingValues.Contains(dr("VALUE2")) Then
+                            If Array.IndexOf(existingValues.Split(";"c), dr("VALUE2").ToString) >= 0 Then
                                 dr("Checked") = True
                             End If
                         Next
