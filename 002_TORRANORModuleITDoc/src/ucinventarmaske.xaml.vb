@@ -49,6 +49,9 @@ Public Class ucInventarMaske
             m_Context = s
             AddHandler m_Context.PropertyChanged, AddressOf OnDataContexPropertyChanged
             UpdateIsTemplateValueReadOnly()
+        Else
+            m_Context = Nothing
+            UpdateIsTemplateValueReadOnly()
         End If
     End Sub
 
