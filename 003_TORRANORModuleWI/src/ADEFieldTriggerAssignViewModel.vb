@@ -227,7 +227,7 @@ Public Class ADEFieldTriggerAssignViewModel
 	Private Sub OnAssignField(ByVal parama As Object)
 		Try
 			Dim vm As New GarlaRen.VertragMain(True, False)
-			Dim frm As FProzessDocList = New FProzessDocList(vm)
+			Using frm As FProzessDocList = New FProzessDocList(vm)
 			vm.FromWI = True
 			vm.AssignHID = AssignHID
 			vm.HideDetails = True
@@ -244,6 +244,7 @@ Public Class ADEFieldTriggerAssignViewModel
 				LoadAssignedFields()
 				MsgBox("Verträge wurden erfolgreich zugewiesen.", MsgBoxStyle.Information, "Zuweisen...")
 			End If
+			End Using
 
 		Catch ex As Exception
 			ShowError(GetType(ADEFieldTriggerAssignViewModel), "Fehler beim laden der Vertragsauswahl.", ex)
@@ -266,7 +267,7 @@ Public Class ADEFieldTriggerAssignViewModel
 	Private Sub OnAssignExistingDoc(ByVal param As Object)
 		Try
 			Dim assignedNodes = ADECommon.DataInterface.GetAssignedNodes(AssignHID)
-			Dim selectionView As New GenericDataGridView(DataSource, assignedNodes)
+			Using selectionView As New GenericDataGridView(DataSource, assignedNodes)
 			' The row's ASSIGN_TYPE becomes the field name in AddRow. The dialog stays open, so
 			' several fields can be added in one go.
 			Dim selectedItem = Sub(rowview As DataGridViewRow, e As EventArgs)
@@ -299,6 +300,7 @@ Public Class ADEFieldTriggerAssignViewModel
 			selectionView.Datagrid.MultiSelect = False
 			selectionView.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent
 			selectionView.ShowDialog()
+			End Using
 
 		Catch ex As Exception
 			ShowError(GetType(ADEFieldTriggerAssignViewModel), "Fehler beim laden der Feldauswahl.", ex)
