@@ -62,6 +62,7 @@ Public Class FEPruef
             m_PruefArt = value
             If PruefArt = GePruefArt.Elektrisch Then
                 grdPruefEl.Visibility = Visibility.Visible
+                grdPruefMech.Visibility = Visibility.Collapsed
             Else
                 grdPruefEl.Visibility = Visibility.Collapsed
                 grdPruefMech.Visibility = Visibility.Visible
