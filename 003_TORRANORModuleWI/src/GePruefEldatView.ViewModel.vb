@@ -123,8 +123,18 @@ Public Class GePruefElDataViewModel
             Case "TORRANOR_Cancel"
                 If Not Me.ElDataRow Is Nothing Then
                     ' For a row that was added and never saved, RejectChanges removes it from its
-                    ' table.
-                    Me.ElDataRow.Row.RejectChanges()
+                    ' table, so a new row with the same key is added and bound in its place.
+                    Dim row As DataRow = Me.ElDataRow.Row
+                    Dim uid = row("PIDX_UID")
+                    row.RejectChanges()
+                    If row.RowState = DataRowState.Detached Then
+                        m_RejectEvent = True
+                        Dim newRow = row.Table.NewRow()
+                        newRow("PIDX_UID") = uid
+                        row.Table.Rows.Add(newRow)
+                        Me.ElDataRow = row.Table.DefaultView(0)
+                        m_RejectEvent = False
+                    End If
                     OnPropertyChanged("ElDataRow")
                 End If
         End Select
@@ -144,7 +154,7 @@ Public Class GePruefElDataViewModel
             OnPropertyChanged("IsMgdElementMatrixOption")
             ' With no stored data, a new row keyed by the context UID gives the form something to
             ' bind to. It stays Added until saved.
-            If dt Is Nothing OrElse dt.Rows.Count = 0 Then
+            If dt IsNot Nothing AndAlso dt.Rows.Count = 0 Then
                 Dim newRow = dt.NewRow()
                 newRow("PIDX_UID") = wrapper("UID")
                 dt.Rows.Add(newRow)
@@ -166,6 +176,7 @@ Public Class GePruefElDataViewModel
                 RemoveHandler Me.ElDataRow.Row.Table.RowChanged, AddressOf OnRowDataChanged
             End If
             Me.ElDataRow = Nothing
+            OnPropertyChanged("ElDataRow")
         End If
     End Sub
 
