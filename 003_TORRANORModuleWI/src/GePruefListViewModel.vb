@@ -595,9 +595,14 @@ Public Class GePruefListViewModel
             m_Container.RegisterInstance("CallingModule", "WI_IM_MGD")
             Dim dlg As FDialog = Reports.CreateReportWindow("Berichte Elektroprüfdaten...", m_Container)
             Dim ucReports As ISH.BLL.Reporting.ucReports = CType(CType(dlg.UIPart, Reports).DataContext, ReportsViewModel).ReportContent
-            ' Uses the selected element, not a list row, so an element must be selected, and
-            ' its GUID must be a parseable GUID string.
-            ShowReportEPruef(m_ds, m_AppSpace, dlg, ucReports, SelectedEPruefRows, SelectedEPruefRow, m_SelectedElement.HID.ToString(), New Guid(m_SelectedElement.GUID), SelectedTypeUid.Value)
+            ' Uses the list row's device when a row is selected, otherwise the selected element,
+            ' whose GUID must be a parseable GUID string.
+            If m_SelectedMGDListRow IsNot Nothing Then
+                Dim rowElement = TORRANOR.Framework.Core.DataElements.SelectElement(m_ds, New HID(SelectedHID), "")
+                ShowReportEPruef(m_ds, m_AppSpace, dlg, ucReports, SelectedEPruefRows, SelectedEPruefRow, SelectedHID, New Guid(rowElement.GUID), SelectedTypeUid.Value)
+            Else
+                ShowReportEPruef(m_ds, m_AppSpace, dlg, ucReports, SelectedEPruefRows, SelectedEPruefRow, m_SelectedElement.HID.ToString(), New Guid(m_SelectedElement.GUID), SelectedTypeUid.Value)
+            End If
         Catch ex As Exception
             ISH.LogHandler.ShowError(GetType(MGDListViewModel), "Fehler beim Öffnen des Berichts.", ex)
         End Try
