@@ -235,6 +235,8 @@ Public Class GeraeteFreigabeViewModel
 		' stored, with Accept as the result.
 		FMTicketLayer.UpdateTicketStatus(m_ds, FixedGUIDs.IGP_Internes_Geraet_TicketType.ToString, m_ElementRow("HID").ToString, "Abgeschlossen")
 		PMClient.CreateEventAbortExsisting(m_ds, "IGP", "Geraet_Erstpruefung", m_ElementRow("HID").ToString, Accept, DRARALIOSecurityProvider.CurrentUser.ID)
+		m_ElementRow = DataElements.SelectFullElement(m_ds, m_SelectedGeraetEntry)
+		RaiseCanExecuteChanged()
 
 	End Sub
 
