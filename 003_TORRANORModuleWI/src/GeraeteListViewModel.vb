@@ -342,17 +342,20 @@ Public Class GeraeteListViewModel
         Next
         If filter_typen.Length > 4 Then filter_typen = filter_typen.Substring(0, filter_typen.Length - 4)
         If filter_typen <> String.Empty AndAlso my_filter <> String.Empty Then filter_typen = " AND (" & filter_typen & " ) "
+        If filter_typen <> String.Empty AndAlso my_filter = String.Empty Then filter_typen = " (" & filter_typen & " ) "
 
         my_filter &= filter_typen
 
 
         'Abteilung
         Dim filter_abteilungen As String = ""
-        For Each rowview As DataRowView In m_Abteilungen
-            If rowview.Item("ischecked") = True Then
-                filter_abteilungen &= "DSTNRZK ='" & rowview.Item("DSTNRZK") & "' OR "
-            End If
-        Next
+        If m_Abteilungen IsNot Nothing Then
+            For Each rowview As DataRowView In m_Abteilungen
+                If rowview.Item("ischecked") = True Then
+                    filter_abteilungen &= "DSTNRZK ='" & rowview.Item("DSTNRZK") & "' OR "
+                End If
+            Next
+        End If
         If filter_abteilungen.Length > 4 Then filter_abteilungen = filter_abteilungen.Substring(0, filter_abteilungen.Length - 4)
         If filter_abteilungen <> String.Empty AndAlso my_filter <> String.Empty Then filter_abteilungen = " AND (" & filter_abteilungen & " ) "
 
@@ -607,11 +610,13 @@ Public Class GeraeteListViewModel
                     params.Add("@selectedHids", "(SELECT HID FROM ISH_TORRANOR.PIDX WHERE (HID='" & m_LastParentHID.Replace("'", "''") & "' OR LEFT(HID," & Len(m_LastParentHID) & ")='" & m_LastParentHID.Replace("'", "''") & "'))")
 
                     Dim sAbteilungen = ""
-                    For Each rowview As DataRowView In m_Abteilungen
-                        If rowview.Item("ischecked") = True Then
-                            sAbteilungen &= "'" & rowview.Item("DSTNRZK").ToString.Replace("'", "''") & "',"
-                        End If
-                    Next
+                    If m_Abteilungen IsNot Nothing Then
+                        For Each rowview As DataRowView In m_Abteilungen
+                            If rowview.Item("ischecked") = True Then
+                                sAbteilungen &= "'" & rowview.Item("DSTNRZK").ToString.Replace("'", "''") & "',"
+                            End If
+                        Next
+                    End If
                     sAbteilungen = sAbteilungen.TrimEnd(",")
 
                     ' With no department checked, the parameter stays empty and the report is not
@@ -674,9 +679,9 @@ Public Class GeraeteListViewModel
                 Dim sfd As New SaveFileDialog
                 sfd.Filter = "Excel|*.xlsx"
                 Dim dn = MyBase.ElementSelection.SelectedElement.Name
-                ' Characters that are invalid in paths are replaced by "_", so the element name
+                ' Characters that are invalid in file names are replaced by "_", so the element name
                 ' can be part of the proposed file name.
-                For Each c In Path.GetInvalidPathChars
+                For Each c In Path.GetInvalidFileNameChars
                     If dn.Contains(c) Then
                         dn = dn.Replace(c, "_")
                     End If
@@ -832,11 +837,12 @@ Public Class GeraeteListViewModel
                         Dim itemcache As New Dictionary(Of String, String)
                         'Standortcache da bei änderung ausgefragt werden muss ob gewechselt weden darf.
                         Dim standortcache As New Dictionary(Of String, String)
+                        Dim objektcache As New Dictionary(Of Tuple(Of String, String), String)
                         Dim standortabfragen As Boolean = False
 
                         For Each StammRow As DataRow In stamm_table.Rows
 
-                            If Not IsDBNull(StammRow.Item("GE_BARCODE")) Then
+                            If Not IsDBNull(StammRow.Item("GE_BARCODE")) AndAlso StammRow.Item("GE_BARCODE").ToString <> String.Empty Then
 
                                 Dim DefaultElementID As Object = StammRow.Item("GE_BARCODE")
 
@@ -859,16 +865,6 @@ Public Class GeraeteListViewModel
 
                                         Dim m_targetContainer As PIDXEntry
                                         Dim m_targetRow As DataRow
-
-                                        If p_carriesRKV = False Then
-                                            ' A new device gets a child HID built from a fresh
-                                            ' GUID, with hyphens replaced by underscores.
-                                            existingID = HID.Combine(selHid, Guid.NewGuid.ToString.Replace("-", "_"))
-                                            DataElements.InsertElement(m_ds, existingID, m_elTypeUID, StammRow.Item("ELART_BENUTZER_TEXT").ToString, m_elType.TableName, m_AppSpace.SecurityProvider.UID)
-
-                                        End If
-                                        m_targetContainer = DataElements.SelectElement(m_ds, New HID(existingID), "")
-                                        m_targetRow = DataElements.SelectFullElement(m_ds, m_targetContainer)
 
 
                                         'Standort ermitteln...
@@ -914,10 +910,11 @@ Public Class GeraeteListViewModel
                                                 If SL_Objekt.Trim = String.Empty Then
                                                     Continue For
                                                 Else
-                                                    If Not standortcache.ContainsKey(SL_Objekt) Then
-                                                        standortcache.Add(SL_Objekt, FMObjektLayer.GetObjIDByName(m_ds, SL_Objekt, SL_STDORT_LIEG_ID))
+                                                    Dim objektKey = Tuple.Create(SL_STDORT_LIEG_ID, SL_Objekt)
+                                                    If Not objektcache.ContainsKey(objektKey) Then
+                                                        objektcache.Add(objektKey, FMObjektLayer.GetObjIDByName(m_ds, SL_Objekt, SL_STDORT_LIEG_ID))
                                                     End If
-                                                    SL_STDORT_OBJ_ID = standortcache(SL_Objekt)
+                                                    SL_STDORT_OBJ_ID = objektcache(objektKey)
                                                 End If
 
                                                 If Not SL_STDORT_OBJ_ID = String.Empty Then
@@ -956,6 +953,16 @@ Public Class GeraeteListViewModel
                                             End If
                                         End If
 
+                                        If p_carriesRKV = False Then
+                                            ' A new device gets a child HID built from a fresh
+                                            ' GUID, with hyphens replaced by underscores.
+                                            existingID = HID.Combine(selHid, Guid.NewGuid.ToString.Replace("-", "_"))
+                                            DataElements.InsertElement(m_ds, existingID, m_elTypeUID, StammRow.Item("ELART_BENUTZER_TEXT").ToString, m_elType.TableName, m_AppSpace.SecurityProvider.UID)
+
+                                        End If
+                                        m_targetContainer = DataElements.SelectElement(m_ds, New HID(existingID), "")
+                                        m_targetRow = DataElements.SelectFullElement(m_ds, m_targetContainer)
+
                                         ' "hid;" keeps the sheet's HID column from overwriting the
                                         ' device HID.
                                         UpdateRow(StammRow, m_targetRow, lookuptabel_err_stamm, "hid;")
@@ -992,7 +999,7 @@ Public Class GeraeteListViewModel
 
                                             ' Inspection rows belong to a device through the
                                             ' barcode column.
-                                            For Each PruefRow As DataRow In pruef_table.Select("GE_BARCODE = '" & StammRow.Item("GE_BARCODE") & "'")
+                                            For Each PruefRow As DataRow In pruef_table.Select("GE_BARCODE = '" & StammRow.Item("GE_BARCODE").ToString.Replace("'", "''") & "'")
                                                 'Hier Prüfung updaten
 
                                                 Dim FehlerString As String = PruefRow.Item("PRUEF_DAT").ToString
@@ -1263,7 +1270,7 @@ Public Class GeraeteListViewModel
                         ' Boolean fields accept text starting with j or n, or empty text. Anything
                         ' else is reported and leaves the sink value unchanged.
                         If compareValue.ToLower.StartsWith("j") OrElse compareValue.ToLower.StartsWith("n") OrElse compareValue = String.Empty Then
-                            sinkRow.Item(imCol.ColumnName) = compareValue.StartsWith("j")
+                            sinkRow.Item(imCol.ColumnName) = compareValue.ToLower.StartsWith("j")
                         Else
                             If Not errors.ContainsKey(sourceRow.Item("ExcelRow")) Then errors.Add(sourceRow.Item("ExcelRow"), New List(Of String))
                             errors(sourceRow.Item("ExcelRow")).Add($"Der Wert '{compareValue}' in der Spalte '{imCol.ColumnName}' kann nicht in einen Boolschen Wert umgewandelt werden.")
@@ -1291,7 +1298,7 @@ Public Class GeraeteListViewModel
         ' Empty text yields False, not Nothing; Nothing is returned only for unrecognised text.
         ' Errors are recorded only when a list is passed and excelRow is positive.
         If value.ToLower.StartsWith("j") OrElse value.ToLower.StartsWith("n") OrElse value = String.Empty Then
-            ret = value.StartsWith("j")
+            ret = value.ToLower.StartsWith("j")
         Else
             If Not errors Is Nothing And excelRow > 0 Then
                 If Not errors.ContainsKey(excelRow) Then errors.Add(excelRow, New List(Of String))
