@@ -86,6 +86,8 @@ Public Class MGDEditTuevNumbersViewModel
                         Return False
                     End If
                 Next
+            Else
+                Return False
             End If
 
             Return True
@@ -120,6 +122,8 @@ Public Class MGDEditTuevNumbersViewModel
                         Return False
                     End If
                 Next
+            Else
+                Return False
             End If
 
             Return True
