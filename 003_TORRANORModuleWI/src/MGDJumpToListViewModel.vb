@@ -93,7 +93,7 @@ Public Class MGDJumpToListViewModel
             ' not of their own HID.
             If TypeOf m_SelectedElement Is PIDXViewEntry AndAlso CType(m_SelectedElement, PIDXViewEntry).OriginalHID <> String.Empty Then
                 parentHid = HID.GetHIDParent(DataElements.SelectElement(m_ds, New HID(CType(m_SelectedElement, PIDXViewEntry).OriginalHID), "").HID.ToString)
-            Else
+            ElseIf m_SelectedElement IsNot Nothing Then
                 parentHid = HID.GetHIDParent(m_SelectedElement.HID.ToString)
             End If
 
