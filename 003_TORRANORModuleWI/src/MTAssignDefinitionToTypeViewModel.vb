@@ -81,8 +81,7 @@ Public Class MTAssignDefinitionToTypeViewModel
         If "guelt_von;guelt_bis".Contains(e.Column.ColumnName) Then
             Dim guelt_von As Date? = If(IsDBNull(e.Row("guelt_von")), Nothing, e.Row("guelt_von"))
             Dim guelt_bis As Date? = If(IsDBNull(e.Row("guelt_bis")), Nothing, e.Row("guelt_bis"))
-            ' If either date is empty, the range counts as open and no error is set or
-            ' cleared.
+            ' If either date is empty, the range counts as open and no error is set.
             If guelt_von.HasValue AndAlso guelt_bis.HasValue Then
                 If guelt_von > guelt_bis Then
                     ' The error goes on the column being edited. For example, a "von" one day
@@ -94,6 +93,10 @@ Public Class MTAssignDefinitionToTypeViewModel
                     e.Row.SetColumnError("guelt_von", "")
                     e.Row.SetColumnError("guelt_bis", "")
                 End If
+            Else
+                ' An open range is valid, so an earlier range error goes too.
+                e.Row.SetColumnError("guelt_von", "")
+                e.Row.SetColumnError("guelt_bis", "")
             End If
             CommandSave.RaiseCanExecuteChanged()
         End If
@@ -125,7 +128,7 @@ Public Class MTAssignDefinitionToTypeViewModel
     Private Function OnCanSave(ByVal param As String) As Boolean
         ' GetChanges returns Nothing when no row is added or modified, which disables saving.
         ' Deleted rows are not counted.
-        Return AssignedDefinitions.Table.GetChanges(DataRowState.Added Or DataRowState.Modified) IsNot Nothing
+        Return AssignedDefinitions.Table.GetChanges(DataRowState.Added Or DataRowState.Modified) IsNot Nothing AndAlso Not AssignedDefinitions.Table.HasErrors
     End Function
 
     Private Sub OnSave(ByVal param As String)
@@ -148,6 +151,8 @@ Public Class MTAssignDefinitionToTypeViewModel
                 End If
             End If
         Next
+        GetAssignedDefinitions()
+        CommandSave.RaiseCanExecuteChanged()
     End Sub
 
     Public ReadOnly Property CommandJoinDefinitions() As Microsoft.Practices.Prism.Commands.DelegateCommand(Of String)
