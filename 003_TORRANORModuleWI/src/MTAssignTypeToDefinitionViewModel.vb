@@ -30,7 +30,7 @@ Public Class MTAssignTypeToDefinitionViewModel
             ' Each new definition reloads the list, replacing the view and its handlers'
             ' table.
             GetAssignedTypes()
-            OnPropertyChanged("MT_ID")
+            OnPropertyChanged("DefUid")
         End Set
     End Property
 
@@ -117,6 +117,8 @@ Public Class MTAssignTypeToDefinitionViewModel
                     End If
                 End If
             Next
+            GetAssignedTypes()
+            CommandSave.RaiseCanExecuteChanged()
         Catch ex As Exception
             ' The first failing call ends the loop, and the error is shown rather than thrown
             ' to the caller.
