@@ -16,6 +16,9 @@ Public Class MTDefinitionsTree
 
 	Private Sub MTDefinitionsTree_DataContextChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
 		'Change in Selected Item on DataContext change
+		If TypeOf e.OldValue Is MTDefinitionsTreeViewModel Then
+			RemoveHandler CType(e.OldValue, MTDefinitionsTreeViewModel).PropertyChanged, AddressOf OnDataContextPropertyChanged
+		End If
 		If TypeOf Me.DataContext Is MTDefinitionsTreeViewModel Then
 			AddHandler CType(Me.DataContext, MTDefinitionsTreeViewModel).PropertyChanged, AddressOf OnDataContextPropertyChanged
 		End If
