@@ -507,6 +507,7 @@ Public Class MTDefinitionsTreeViewModel
     Private Sub ReloadTree()
         Dim nodeId As String = m_SelectedNode("ID").ToString
         QueryMTDefinitions()
+        FilterTreeNodesWithMaintains(RootNode, m_FilterOnlyElementsWithMaintains)
         If RootNode.NodesDict.ContainsKey(nodeId) Then
             RootNode.NodesDict(nodeId).IsSelected = True
             SelectedNode = RootNode.NodesDict(nodeId)
