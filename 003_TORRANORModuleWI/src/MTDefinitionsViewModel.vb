@@ -161,7 +161,7 @@ Public Class MTDefinitionsViewModel
                             D.AcceptChanges()
                         End If
                     End If
-                    Me.Assigns = D.DefaultView
+                    Me.Assigns = If(D IsNot Nothing, D.DefaultView, Nothing)
                 Else
                     Me.Assigns = Nothing
                 End If
