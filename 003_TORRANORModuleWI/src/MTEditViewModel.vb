@@ -417,7 +417,7 @@ Public Class MTEditViewModel
 
             If Not Me.IsGlobal Then
                 Dim propValue = ModuleLayers.WI.DBLayerWI.SelectErweiterteZuweisung(Me.m_ds, Me.m_MTAssignId, Me.HID, "Auftraggeber")
-                Dim propValueStr = CStr(propValue)
+                Dim propValueStr = Convert.ToString(propValue)
                 Dim TestInt As Integer = 0
                 ' TryParse only checks the value, and the parsed number is not used. A stored
                 ' value that is empty or not numeric leaves the property as Nothing.
@@ -426,35 +426,35 @@ Public Class MTEditViewModel
                 End If
 
                 propValue = ModuleLayers.WI.DBLayerWI.SelectErweiterteZuweisung(Me.m_ds, Me.m_MTAssignId, Me.HID, "AuftrAnsprId")
-                propValueStr = CStr(propValue)
+                propValueStr = Convert.ToString(propValue)
                 TestInt = 0
                 If Integer.TryParse(propValueStr, TestInt) Then
                     Me.AuftraggeberAnsprech = CInt(propValue)
                 End If
 
                 propValue = ModuleLayers.WI.DBLayerWI.SelectErweiterteZuweisung(Me.m_ds, Me.m_MTAssignId, Me.HID, "AuftrPostId")
-                propValueStr = CStr(propValue)
+                propValueStr = Convert.ToString(propValue)
                 TestInt = 0
                 If Integer.TryParse(propValueStr, TestInt) Then
                     Me.AuftraggeberPost = CInt(propValue)
                 End If
 
                 propValue = ModuleLayers.WI.DBLayerWI.SelectErweiterteZuweisung(Me.m_ds, Me.m_MTAssignId, Me.HID, "Firma")
-                propValueStr = CStr(propValue)
+                propValueStr = Convert.ToString(propValue)
                 TestInt = 0
                 If Integer.TryParse(propValueStr, TestInt) Then
                     Me.Firma = CInt(propValue)
                 End If
 
                 propValue = ModuleLayers.WI.DBLayerWI.SelectErweiterteZuweisung(Me.m_ds, Me.m_MTAssignId, Me.HID, "FirmaAnsprId")
-                propValueStr = CStr(propValue)
+                propValueStr = Convert.ToString(propValue)
                 TestInt = 0
                 If Integer.TryParse(propValueStr, TestInt) Then
                     Me.FirmaAnsprech = CInt(propValue)
                 End If
 
                 propValue = ModuleLayers.WI.DBLayerWI.SelectErweiterteZuweisung(Me.m_ds, Me.m_MTAssignId, Me.HID, "FirmaPostId")
-                propValueStr = CStr(propValue)
+                propValueStr = Convert.ToString(propValue)
                 TestInt = 0
                 If Integer.TryParse(propValueStr, TestInt) Then
                     Me.FirmaPost = CInt(propValue)
