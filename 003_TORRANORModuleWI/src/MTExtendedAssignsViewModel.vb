@@ -507,6 +507,7 @@ Public Class MTExtendedAssignsViewModel
             ' ATVUKategorieID and ATVOKategorieID always come from the same value.
             ATVOKategorieID = ISH.BLL.FMAuftragsverwaltung.GetParentKategorie(m_ds, CInt(Value))
         End If
+        WarnAuftragskategorieVisible = If(valuesDifferent, Visibility.Visible, Visibility.Collapsed)
 
         Value = SelectErweiterteZuweisung(Me.MTAssignId, HID, "ATV_Bereich", valuesDifferent)
         strErrmsg = CType(Value, String)
