@@ -284,6 +284,7 @@ Public Class MTRefEditViewModel
             Else
                 DBLayerWI.DeleteMaintainReferenceFilterHID(m_ds, Me.MTAssignId, node.PIDXElement.HID.ToString())
             End If
+            RefreshFilterList()
 
         Catch ex As Exception
             LogHandler.LogError(GetType(MTRefEditViewModel), "OnTreeNodeIsChekcedChanged", ex)
