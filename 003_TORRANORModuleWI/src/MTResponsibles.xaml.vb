@@ -26,6 +26,7 @@ Public Class MTResponsibles
     Private m_dt As DataTable
     Private m_dataView As DataView
     Private m_personsDictionary As New Dictionary(Of String, String)
+    Private m_commandEvent As Events.CommandExecutedEvent
 
     Public Sub New(ByVal ds As ISHDataSource, container As IUnityContainer)
         MyBase.New()
@@ -35,7 +36,8 @@ Public Class MTResponsibles
         m_AppSpace = container.Resolve(Of ApplicationSpace)()
         ' True makes the aggregator hold a strong reference, so this dialog keeps receiving
         ' commands while subscribed.
-        container.Resolve(Of IEventAggregator)().GetEvent(Of Events.CommandExecutedEvent)().Subscribe(AddressOf OnCommandExecuted, True)
+        m_commandEvent = container.Resolve(Of IEventAggregator)().GetEvent(Of Events.CommandExecutedEvent)()
+        m_commandEvent.Subscribe(AddressOf OnCommandExecuted, True)
 
         ' Replays the first View or Edit command found in the history, so the current element is
         ' shown on opening. It is passed as a View command so that OnCommandExecuted accepts it.
@@ -59,6 +61,9 @@ Public Class MTResponsibles
     End Sub
 
     Private Sub MTResponsibles_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        If Not m_commandEvent.Contains(AddressOf OnCommandExecuted) Then
+            m_commandEvent.Subscribe(AddressOf OnCommandExecuted, True)
+        End If
         Try
 
             FillPersonTypes()
@@ -129,6 +134,10 @@ Public Class MTResponsibles
     End Sub
 
 
+    Private Sub MTResponsibles_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+        m_commandEvent.Unsubscribe(AddressOf OnCommandExecuted)
+    End Sub
+
     ''' <summary>
     ''' On failure the error is logged and the role column stays without items.
     ''' </summary>
@@ -186,13 +195,13 @@ Public Class MTResponsibles
     Private Sub cmdInsertCurrent_Click(sender As Object, e As RoutedEventArgs)
         If m_SelectedEntry IsNot Nothing Then
             DataResponsibles.InsertResponsibleElement(m_ds, m_SelectedEntry.HID.ToString)
-            LoadResponsibles()
+            MTResponsibles_Loaded(Me, Nothing)
         End If
     End Sub
 
     Private Sub cmdAddPNR_Click(sender As Object, e As RoutedEventArgs)
-        ' Acts on the grid's selected row, not on the row the button belongs to.
-        Dim rV As DataRowView = CType(dgPersons.SelectedItem, DataRowView)
+        ' Acts on the row the button belongs to.
+        Dim rV As DataRowView = CType(CType(sender, FrameworkElement).DataContext, DataRowView)
 
         Dim pnrSelector As New Persons.PersonSelector(rV("PNR").ToString, 30,
                                               m_ds, Persons.PersonSelector.FormContent.All, Persons.PersonSelector.FormInitialState.WithPnr,
@@ -220,12 +229,12 @@ Public Class MTResponsibles
             DataResponsibles.UpdateResponsibles(m_ds, CInt(rV("ID")), CStr(rV("PNR")), CInt(rV("PersonType")), CInt(CType(e.EditingElement, ComboBox).SelectedValue))
 
         ElseIf e.Column Is colTypes Then
-            DataResponsibles.UpdateResponsibles(m_ds, CInt(rV("ID")), CStr(rV("PNR")), CInt(CType(e.EditingElement, ComboBox).SelectedValue), CInt(rV("GewerkId")))
+            DataResponsibles.UpdateResponsibles(m_ds, CInt(rV("ID")), CStr(rV("PNR")), CInt(CType(e.EditingElement, ComboBox).SelectedValue), If(IsDBNull(rV("GewerkId")), 0, CInt(rV("GewerkId"))))
         End If
     End Sub
 
     Private Sub cmdRemove_Click(sender As Object, e As RoutedEventArgs)
-        Dim rV As DataRowView = CType(dgPersons.SelectedItem, DataRowView)
+        Dim rV As DataRowView = CType(CType(sender, FrameworkElement).DataContext, DataRowView)
 
         If MsgBox("Wollen Sie die Verantwortlichen wirklich löschen?", MsgBoxStyle.YesNo, "Verantwortliche löschen...") = MsgBoxResult.Yes Then
             ' The stored entry is deleted first. Then the row is removed and committed so it does

@@ -62,6 +62,21 @@ Namespace Global.Microsoft.Practices.Prism.Events
             End SyncLock
         End Sub
 
+        ''' <summary>
+        ''' Takes back every subscription of the same method on the same object.
+        ''' </summary>
+        Public Sub Unsubscribe(subscriber As Action(Of TPayload))
+            SyncLock m_Subscriptions
+                m_Subscriptions.RemoveAll(Function(s) s.IsFor(subscriber))
+            End SyncLock
+        End Sub
+
+        Public Function Contains(subscriber As Action(Of TPayload)) As Boolean
+            SyncLock m_Subscriptions
+                Return m_Subscriptions.Exists(Function(s) s.IsFor(subscriber))
+            End SyncLock
+        End Function
+
         Public Sub Publish(payload As TPayload)
             Dim actions As New List(Of Action(Of TPayload))
             SyncLock m_Subscriptions
@@ -102,6 +117,11 @@ Namespace Global.Microsoft.Practices.Prism.Events
                 Dim target As Object = m_Target.Target
                 If target Is Nothing Then Return Nothing
                 Return DirectCast([Delegate].CreateDelegate(GetType(Action(Of TPayload)), target, m_Method), Action(Of TPayload))
+            End Function
+
+            Public Function IsFor(subscriber As Action(Of TPayload)) As Boolean
+                Dim action As Action(Of TPayload) = GetAction()
+                Return action IsNot Nothing AndAlso action.Method.Equals(subscriber.Method) AndAlso Object.Equals(action.Target, subscriber.Target)
             End Function
         End Class
 
