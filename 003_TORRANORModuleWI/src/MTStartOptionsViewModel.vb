@@ -207,7 +207,7 @@ Public Class MTStartOptionsViewModel
             ' On a first start there is no processed date, so it is hidden and CheckDates skips
             ' its future-date question.
             ShowDateProcessed = Not value
-            OnPropertyChanged("IsContinuing")
+            OnPropertyChanged("IsMaintainFirstStart")
         End Set
     End Property
 
