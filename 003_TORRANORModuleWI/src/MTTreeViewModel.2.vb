@@ -149,7 +149,7 @@ Partial Public Class MTTreeViewModel
 
         If ShowSingleMTDefinitionView Then
             If ShowSingleMTDefinitionsRecursive Then
-                myresult = DBLayerWI.SelectMaintainListExtended(m_ds, m_SelectedElement.TypeId, selected_hid, ShowDeactivatedDefinitions, ShowSingleMTDefinitionsRecursive, False, True, FilterResponsible, ShowDeactivatedDefinitions, ShowIntervallOnlyDaily, includeClosed, token, showOnlyStarted)
+                myresult = DBLayerWI.SelectMaintainListExtended(m_ds, m_SelectedElement.TypeId, selected_hid, ShowDeactivatedDefinitions, ShowSingleMTDefinitionsRecursive, False, True, FilterResponsible, ShowExpiredDefinitions, ShowIntervallOnlyDaily, includeClosed, token, showOnlyStarted)
             Else
                 myresult = DBLayerWI.SelectMaintainListExtended(m_ds, m_SelectedElement.TypeId, selected_hid, ShowDeactivatedDefinitions, False, True, True, FilterResponsible, ShowExpiredDefinitions, ShowIntervallOnlyDaily, includeClosed, token, showOnlyStarted)
             End If
