@@ -114,6 +114,7 @@ Partial Public Class MTTreeViewModel
                     'Then delete only instances and the assign
                     TORRANOR.Framework.Core.ModuleLayers.WI.DBLayerWI.DeleteMaintainInstances(m_ds, SelectedMaintains(0)("PIDX_HID"), SelectedMaintains(0)("ASSIGN_UID"))
                     TORRANOR.Framework.Core.ModuleLayers.WI.DBLayerWI.DeleteAssign(m_ds, SelectedMaintains(0)("ASSIGN_UID"))
+                    QueryMaintainNodes()
                 Else
                     'First delete all instances
                     TORRANOR.Framework.Core.ModuleLayers.WI.DBLayerWI.DeleteMaintainInstances(m_ds, SelectedMaintains(0)("PIDX_HID"), SelectedMaintains(0)("ASSIGN_UID"))
@@ -121,7 +122,7 @@ Partial Public Class MTTreeViewModel
                     TORRANOR.Framework.Core.ModuleLayers.WI.DBLayerWI.DeleteAssign(m_ds, SelectedMaintains(0)("ASSIGN_UID"))
                     'Then delete the definition as it is manual
                     TORRANOR.Framework.Core.ModuleLayers.WI.DBLayerWI.DeleteMaintainDefinition(m_ds, SelectedMaintains(0)("DEF_UID"))
-                    ' The tree is refreshed only after a full delete.
+                    ' The tree is refreshed after the delete.
                     QueryMaintainNodes()
                 End If
             End If
