@@ -117,7 +117,7 @@ Partial Public Class MTTreeViewModel
         Dim tFilter As String = ""
 
 
-        ' This is an ElseIf chain, so only the first enabled filter with a value is applied. The
+        ' Every enabled filter with a value is applied, joined with AND. The
         ' order is Aufgabentraeger, Verantwortungstraeger, Funktionstraeger, Durchfuehrender, then
         ' FIRMA_NAME.
         If Me.FilterAufgabentager AndAlso
@@ -127,7 +127,8 @@ Partial Public Class MTTreeViewModel
             tFilter &= String.Format("Aufgabentraeger LIKE '%{0}%'", tFilterValue)
 
 
-        ElseIf _
+        End If
+        If _
            Me.FilterVerantwortungstrager AndAlso
             Not String.IsNullOrEmpty(Me.FilterVerantwortungstragerValue) Then
 
@@ -136,7 +137,8 @@ Partial Public Class MTTreeViewModel
 
             tFilter &= String.Format("Verantwortungstraeger LIKE '%{0}%'", tFilterValue)
 
-        ElseIf _
+        End If
+        If _
             Me.FilterFunktionstrager AndAlso
             Not String.IsNullOrEmpty(Me.FilterFunktionstragerValue) Then
 
@@ -145,7 +147,8 @@ Partial Public Class MTTreeViewModel
 
             tFilter &= String.Format("Funktionstraeger LIKE '%{0}%'", tFilterValue)
 
-        ElseIf _
+        End If
+        If _
             Me.FilterDurchfuehrender AndAlso
             Not String.IsNullOrEmpty(Me.FilterDurchfuehrenderValue) Then
 
@@ -154,7 +157,8 @@ Partial Public Class MTTreeViewModel
 
             tFilter &= String.Format("Durchfuehrender LIKE '%{0}%'", tFilterValue)
 
-        ElseIf _
+        End If
+        If _
             Me.FilterFirma AndAlso
             Not String.IsNullOrEmpty(Me.FilterFirmaValue) Then
 
