@@ -15,8 +15,8 @@ Partial Public Class MTTreeViewModel
     Private Function LoadData(token As CancellationToken) As Tuple(Of DataTable, Dictionary(Of String, String))
 
         ' The values are saved so the view's period can be put back once the export ends.
-        Dim tmpDateFrom = DTBeginn
-        Dim tmpDateTo = DTEnde
+        Dim tmpDateFrom = DateFrom
+        Dim tmpDateTo = DateTo
         ' Beim Export werden immer alle MTs unabhängig vom gewählten Zeitabschnitt exportiert
         ' Außerdem gibt es die Möglichkeit, auch die Fortschreibe-Sätze bei Intervall MTs in den Export zu übernehmen
         DateFrom = DTBeginn
