@@ -578,7 +578,7 @@ Partial Public Class MTTreeViewModel
             ' Requeries and re-evaluates commands on every assignment.
             QueryMaintainNodes()
             RaiseCanExecuteChanged()
-            OnPropertyChanged("ShowInactiveDefinitions")
+            OnPropertyChanged("ShowDeactivatedDefinitions")
         End Set
     End Property
 
@@ -590,7 +590,7 @@ Partial Public Class MTTreeViewModel
             m_ShowExpiredDefinitions = value
             QueryMaintainNodes()
             RaiseCanExecuteChanged()
-            OnPropertyChanged("ShowInvalidDefinitions")
+            OnPropertyChanged("ShowExpiredDefinitions")
         End Set
     End Property
 
@@ -922,7 +922,7 @@ Partial Public Class MTTreeViewModel
 
         ' DirectCast throws InvalidCastException if Param is not a
         ' SingleEntryCommandParameter. That, and any other exception from the selection or
-        ' query steps, is swallowed by the empty Catch after the debug line has been written.
+        ' query steps, is caught and written to the debug log.
         Try
             LogHandler.LogDebug(GetType(MTTreeViewModel), "CommandExecuted: " + e.Command.Name)
             Select Case e.Command.Name
@@ -958,7 +958,7 @@ Partial Public Class MTTreeViewModel
                     End If
             End Select
         Catch ex As Exception
-
+            LogHandler.LogDebug(GetType(MTTreeViewModel), "CommandExecuted failed: " + ex.ToString())
         End Try
 
     End Sub
