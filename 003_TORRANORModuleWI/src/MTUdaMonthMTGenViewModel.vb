@@ -100,6 +100,9 @@ Public Class MTUdaMonthMTGenViewModel
 #Region "Methods"
 
     Private Sub OnOK(param As Object)
+        If WorkInProgress Then
+            Return
+        End If
         ' Signals the earlier run to stop; GenerateATV checks its token only at the start of each
         ' group, so the old run keeps working until then.
         If (m_TaskQueryMaintainNodes IsNot Nothing) Then
@@ -296,6 +299,7 @@ Public Class MTUdaMonthMTGenViewModel
     Private Function GenerateATVCompleted(task As Task(Of Object)) As Object
         StatusInfo = ""
         StatusProgress = 0
+        WorkInProgress = False
         m_CloseOnOK = True
         m_DialogResult = True
         RaiseOKEvent(Me, EventArgs.Empty)
