@@ -44,7 +44,7 @@ Public Class RKVIGruppeViewModel
         End Get
         Set(ByVal value As DataView)
 
-            Dim exValue = value
+            Dim exValue = m_Items
             m_Items = value
             If exValue IsNot Nothing Then
                 RemoveHandler exValue.Table.RowChanged,
@@ -144,7 +144,7 @@ Public Class RKVIGruppeViewModel
         End Get
         Set(ByVal value As DataView)
 
-            Dim exValue = value
+            Dim exValue = m_Changes
             m_Changes = value
             If exValue IsNot Nothing Then
                 RemoveHandler exValue.Table.RowChanged,
@@ -391,8 +391,9 @@ Public Class RKVIGruppeViewModel
                                                  LoadItems()
                                              End If
 
-                                             IsItemsLoading = False
+                                             IsItemsLoading = m_TaskLoadItems IsNot Nothing
                                          Catch ex As Exception
+                                             IsItemsLoading = m_TaskLoadItems IsNot Nothing
                                              LogHandler.ShowError(GetType(DocumentViewerViewModel),
                                              "Fehler beim Laden der Dokumente.", ex)
                                          End Try
@@ -612,10 +613,8 @@ Public Class RKVIGruppeViewModel
         wnd.WindowStartupLocation = WindowStartupLocation.CenterScreen
 
         If wnd.ShowDialog() Then
-            ' AcceptChanges marks every pending change in the grid table as unchanged and drops
-            ' rows marked deleted. GetChanges in OnSaveTF then returns only rows edited from here
-            ' on, and earlier unsaved edits and deletions are no longer reported.
-            rowsByHID.Values.First.DataView.Table.AcceptChanges()
+            ' Pending changes stay in the grid table, so GetChanges in OnSaveTF reports earlier
+            ' unsaved edits and deletions together with the rows edited here.
             Try
                 For Each dv As DataRowView In rowsByHID.Values
                     'value prüfen...
