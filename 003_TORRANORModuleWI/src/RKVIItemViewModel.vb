@@ -67,11 +67,12 @@ Public Class RKVIItemViewModel
             ' AttributesFromTable writes the same separator. Example: "\nA:1\nB:2\n" gives
             ' rows A/1 and B/2.
             For Each eintrag In attributes.Split(New String() {"\n"}, StringSplitOptions.RemoveEmptyEntries)
-                ' Entries without a colon are dropped. Only the text between the first and
-                ' second colon becomes the value.
+                ' Entries without a colon are dropped. Everything after the first colon
+                ' becomes the value.
                 If eintrag.Contains(":") Then
-                    Dim tEintrag() As String = eintrag.Split(":"c)
+                    Dim tEintrag() As String = eintrag.Split(New Char() {":"c}, 2)
                     If Not tProps.ContainsKey(tEintrag(0)) Then
+                        tProps.Add(tEintrag(0), tEintrag(1))
                         Dim tNewRow = dt.NewRow
                         tNewRow.Item("NAME") = tEintrag(0)
                         tNewRow.Item("VALUE") = tEintrag(1)
@@ -94,7 +95,9 @@ Public Class RKVIItemViewModel
         ' With a Nothing table the comparison yields Nothing, which If treats as False.
         If dt?.Rows.Count > 0 Then
             For Each row In dt.Rows
-                tBuilder.Append("\n" & row("NAME").ToString & ":" & row("VALUE").ToString)
+                If DirectCast(row, DataRow).RowState <> DataRowState.Deleted Then
+                    tBuilder.Append("\n" & row("NAME").ToString & ":" & row("VALUE").ToString)
+                End If
             Next
         End If
         tBuilder.Append("\n")
