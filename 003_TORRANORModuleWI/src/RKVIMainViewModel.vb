@@ -54,6 +54,7 @@ Public Class RKVIMainViewModel
         Set(Value As DataRowView)
             m_SelectedLigAssign = Value
             OnPropertyChanged("SelectedLigAssign")
+            RaiseCanExecuteChanged()
         End Set
     End Property
 
