@@ -233,6 +233,7 @@ Public Class WIMTRangeMatrixAssignAdapter
             Next
         End If
 
+        Return True
     End Function
 
     ''' <summary>
