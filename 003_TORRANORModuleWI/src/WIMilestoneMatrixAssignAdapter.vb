@@ -203,7 +203,7 @@ Public Class WIMilestoneMatrixAssignAdapter
             ' example, ID "ab-1_cd-2" becomes "ASG_VALUE_AB_1_CD_2".
             colTopValue = dtMatrixDef.Columns.Add(("ASG_VALUE_" & row("ID").ToString.Replace("-", "_")).ToUpper, GetType(Guid))
             colTopValue.ExtendedProperties.Add("TOP_VALUE_ID", row("ID").ToString)
-            colTopValue.Caption = row("ColumnName").ToString
+            colTopValue.Caption = row("ColumnCaption").ToString
         Next
         Dim dtMatrixData As DataTable = SelectMatrixData(m_ds, AssignTypeUid, CInt(FilterSelectedValue))
         For Each row As Object In dtMatrixData.Rows
@@ -261,7 +261,7 @@ Public Class WIMilestoneMatrixAssignAdapter
             Next
         End If
 
-
+        Return True
     End Function
 
     Private Function InsertUpdateMatrixData(leftKey As String, topKey As String, value As String, userId As Integer, filterValue As String) As Guid
