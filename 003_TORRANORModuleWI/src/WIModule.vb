@@ -196,6 +196,7 @@ Public Class WIModule
     Private Sub AddMTListListView(ByVal e As RegionAddedEventArgs)
         If m_MTListViewContainer Is Nothing Then
             m_MTListViewContainer = m_Container.Resolve(Of MTListListViewContainer)()
+            e.Region.Add(m_MTListViewContainer)
         Else
             ' A WPF element can have only one logical parent. The reused view is therefore taken
             ' out of its previous ContentControl before it is added to the new region. Any other
@@ -583,7 +584,7 @@ Public Class WIModule
                     ElseIf (Not RKVViewQRLink.Trim.EndsWith("/")) Then
                         RKVViewQRLink = RKVViewQRLink.Trim & "/"
                     End If
-                    RKVViewQRLink = RKVViewQRLink & "#/goto?tga="
+                    If RKVViewQRLink <> "" Then RKVViewQRLink = RKVViewQRLink & "#/goto?tga="
                 End If
 
                 For Each dr As DataRow In e.UpdatedData.Rows
