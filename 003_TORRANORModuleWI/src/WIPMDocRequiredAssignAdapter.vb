@@ -241,6 +241,7 @@ Public Class WIPMDocRequiredAssignAdapter
             Next
         End If
 
+        Return True
     End Function
 
     ''' <summary>
