@@ -162,7 +162,7 @@ Public Class WIQualificationsMatrixAssignAdapter
             Dim column As DataColumn = dtMatrix.Columns.Add("ASG_VALUE_" & dr("ID").ToString.Replace("-", "_").ToUpper(), GetType(Boolean))
             ' Save takes the qualification ID from this property, not from the column name.
             column.ExtendedProperties.Add("TOP_VALUE_ID", dr("ID").ToString())
-            column.Caption = dr("ColumnName").ToString()
+            column.Caption = dr("ColumnCaption").ToString()
         Next
 
         '----------
@@ -238,6 +238,7 @@ Public Class WIQualificationsMatrixAssignAdapter
                 Next
             Next
         End If
+        Return True
     End Function
 
     ''' <summary>
