@@ -31,9 +31,9 @@ Public Class MGDArbeitsschritteToType
         m_container = container
         m_ds = ds
 
-        ' True keeps a strong subscriber reference, so the aggregator keeps this dialog alive.
+        ' False keeps a weak subscriber reference, so the aggregator does not keep this dialog alive.
         m_eventaggregator.GetEvent(Of TORRANOR.Framework.Core.Events.CommandExecutedEvent).Subscribe(
-                       AddressOf OnCommandExecuted, True)
+                       AddressOf OnCommandExecuted, False)
 
         ' Walks the history newest-first and replays only the latest view or edit entry. This
         ' makes the dialog start from the object last opened. The view command is passed for both
@@ -62,7 +62,13 @@ Public Class MGDArbeitsschritteToType
         ' ContentControl has no event for Content changes, so one is observed through its property
         ' descriptor.
         Dim dpd As DependencyPropertyDescriptor = DependencyPropertyDescriptor.FromProperty(ContentControl.ContentProperty, GetType(ContentControl))
+        dpd.RemoveValueChanged(contentTypes, AddressOf OnMyContentChanged)
         dpd.AddValueChanged(contentTypes, AddressOf OnMyContentChanged)
+    End Sub
+
+    Private Sub MTResponsibles_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+        Dim dpd As DependencyPropertyDescriptor = DependencyPropertyDescriptor.FromProperty(ContentControl.ContentProperty, GetType(ContentControl))
+        dpd.RemoveValueChanged(contentTypes, AddressOf OnMyContentChanged)
     End Sub
 
     Private Sub OnMyContentChanged(ByVal sender As Object, ByVal e As EventArgs)
@@ -114,6 +120,9 @@ Public Class MGDArbeitsschritteToType
     End Sub
 
     Private Sub Button_Click(sender As Object, e As RoutedEventArgs)
+        If m_dtArbeitsschritte Is Nothing Then
+            Exit Sub
+        End If
         For Each lRow As DataRow In m_dtArbeitsschritte.Rows
             Select Case lRow.RowState
                 Case DataRowState.Added, DataRowState.Modified
