@@ -127,7 +127,11 @@ Partial Public Class ucMGDSelectTuevNumber
             ' cleared and saved.
             ModuleLayers.WI.DBLayerMGD.UpdateReservedTuevNumberUsed(m_ds, TuevId, Nothing)
             TuevId = ""
-            m_AppSpace.GetCommand("TORRANOR_Save").Execute(New SingleEntryCommandParameter(CStr(m_SelectedElement.HID), m_SelectedElement.GUID, m_SelectedElement))
+            If IsMgdElementMatrixOption Then
+                ModuleLayers.WI.DBLayerMGD.InsertUpdateMgdElementTuevId(m_ds, PidxUid, Hid, TuevId)
+            Else
+                m_AppSpace.GetCommand("TORRANOR_Save").Execute(New SingleEntryCommandParameter(CStr(m_SelectedElement.HID), m_SelectedElement.GUID, m_SelectedElement))
+            End If
         End If
 
         CanChangeTuevId()
@@ -158,7 +162,9 @@ Partial Public Class ucMGDSelectTuevNumber
             If PidxUid IsNot Nothing AndAlso TypeOf PidxUid Is Guid Then
                 m_SelectedElement = DataElements.SelectElement(m_ds, PidxUid.ToString(), "")
                 ' Hid is taken from the element because both permission checks use Hid.
-                SetCurrentValue(HidProperty, m_SelectedElement.HID.ToString)
+                If m_SelectedElement IsNot Nothing Then
+                    SetCurrentValue(HidProperty, m_SelectedElement.HID.ToString)
+                End If
                 Dim mgdItem As DataRow = ModuleLayers.WI.DBLayerMGD.SelectMGDItemByPidxUid(m_ds, PidxUid)
                 If mgdItem IsNot Nothing Then
                     ' Without an MGD item the TÜV ID is empty, so removing is never offered.
