@@ -203,7 +203,6 @@ Public Class ucVertragAssignViewModel
                     Try
                         'Fehlende RKV-Nr wie "zugriff für alle" behandeln
                         If IsDBNull(row.Item("rkvid")) OrElse row.Item("rkvid") = "" Then
-                            removeDocsArray.Add(row)
                             Continue For
                         End If
                         Dim secpol As Secure.Interface.ISecurityPolicy = DRARALIOSecurityProvider.GetInheritedSecPolicyProjectDependend("ProzessDokumente_TORRANOR", row.Item("rkvid"))
