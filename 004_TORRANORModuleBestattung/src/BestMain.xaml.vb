@@ -60,6 +60,8 @@ Public Class BestMain
 
     Private Sub BestMain_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
 
+        If m_FilterColItems.Count > 0 Then Exit Sub
+
         ' Builds one checkable filter entry for each bound column that has both a header and a
         ' binding path; the Tag keeps the path.
         For Each col As DataGridColumn In lstPerson.Columns
