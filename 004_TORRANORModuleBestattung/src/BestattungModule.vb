@@ -239,9 +239,13 @@ Public Class BestattungModule
            ' then Kunde, then Interessent; a grave with no matching key is left unfilled.
            If found.Contains(String.Format("{0}_{1}_1", AssignTypes.Bestatteter, go.RKVId.ToLower())) Then
 
-             e.Graphics.FillPolygon(New SolidBrush(Color.FromArgb(150, Color.Red)), points)
+             Using br As New SolidBrush(Color.FromArgb(150, Color.Red))
+               e.Graphics.FillPolygon(br, points)
+             End Using
            ElseIf found.Contains(String.Format("{0}_{1}_0", AssignTypes.Bestatteter, go.RKVId.ToLower())) Then
-             e.Graphics.FillPolygon(New SolidBrush(Color.FromArgb(150, Color.Fuchsia)), points)
+             Using br As New SolidBrush(Color.FromArgb(150, Color.Fuchsia))
+               e.Graphics.FillPolygon(br, points)
+             End Using
            ElseIf found.Contains(String.Format("{0}_{1}_0", AssignTypes.Kunde, go.RKVId.ToLower())) Then
              e.Graphics.FillPolygon(Brushes.Green, points)
            ElseIf found.Contains(String.Format("{0}_{1}_0", AssignTypes.Interessent, go.RKVId.ToLower())) Then
