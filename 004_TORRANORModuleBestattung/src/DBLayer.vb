@@ -318,7 +318,7 @@ Public Class DBLayer
         listParams.Add(ds.GetNewParameter("@layer", Item.LayerName))
         ' UPDATE_DATE is written as a yyyyMMdd string.
         listParams.Add(ds.GetNewParameter("@updt", Now.ToString("yyyyMMdd")))
-        listParams.Add(ds.GetNewParameter("@upti", Now.ToString("hhmm")))
+        listParams.Add(ds.GetNewParameter("@upti", Now.ToString("HHmm")))
         listParams.Add(ds.GetNewParameter("@upus", PlugInManager.Instance.SecurityProvider.CurrentUser.User))
         listParams.Add(ds.GetNewParameter("@enddt", DBNull.Value))
         listParams.Add(ds.GetNewParameter("@arx1", DBNull.Value))
