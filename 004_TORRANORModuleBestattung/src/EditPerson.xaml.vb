@@ -80,7 +80,7 @@ Public Class EditPerson
             Dim Data As DataView = DBLayerLookup.SelectLookupValuesDataView(BestMainViewModel.DS, "BEST_ART_" & cmbBestArt.SelectedItem("LOOKUPID"), "LOOKUP_VALUES")
             AddLeerWert(Data.Table, "LOOKUPID", "VALUE")
 
-            If Data.Count > 0 Then
+            If Data.Count > 1 Then
                 cmbBestSubArt.ItemsSource = Data
                 cmbBestSubArt.IsEnabled = True
             Else
