@@ -57,8 +57,9 @@ Public Class EditTodesfaelle
             MsgBox("Die Änderungen wurden gespeichert.", MsgBoxStyle.Information)
             cmdSave.Enabled = False
         Catch ex As Exception
-            ' Errors are only logged; Save stays enabled so the user can try again.
+            ' Errors are logged and shown; Save stays enabled so the user can try again.
             ISH.LogHandler.LogError(GetType(EditTodesfaelle), $"Fehler beim Speichern: {ex}", ex)
+            MsgBox("Die Änderungen konnten nicht gespeichert werden.", MsgBoxStyle.Critical, "Todesfälle bearbeiten")
         End Try
 
     End Sub
@@ -69,12 +70,13 @@ Public Class EditTodesfaelle
             ' Digits and spaces only; the text is stored as entered.
             If Regex.IsMatch(tbAnzahl.Text, "^[0-9 ]+$") Then
                 m_dt.Rows.Add(DBNull.Value, tbAnzahl.Text, cmbJahr.SelectedItem)
+                Dim idx As Integer = cmbJahr.SelectedIndex
                 Jahre.RemoveAll(Function(d As Date) d = cmbJahr.SelectedItem)
                 ' Reset to Nothing first because a List(Of Date) raises no change notifications,
                 ' so rebinding the same list would not refresh the items.
                 cmbJahr.DataSource = Nothing
                 cmbJahr.DataSource = Jahre
-                cmbJahr.SelectedIndex = cmbJahr.SelectedIndex + 1
+                cmbJahr.SelectedIndex = Math.Min(idx, cmbJahr.Items.Count - 1)
                 cmbJahr.Refresh()
                 cmdSave.Enabled = True
             Else
@@ -94,6 +96,7 @@ Public Class EditTodesfaelle
 
         Try
             Dim dgCell As DataGridViewCell = dgTodesfaelleListe.Rows(e.RowIndex).Cells(e.ColumnIndex)
+            If dgCell.OwningColumn.Name <> "Anzahl" Then Return
 
             If Regex.IsMatch(CStr(e.FormattedValue), "^[0-9 ]+$") Then
                 cmdSave.Enabled = True
