@@ -55,9 +55,9 @@ Partial Public Class ATListTab
                 m_Bereich = value
                 If m_AuftragMainVM IsNot Nothing AndAlso m_AuftragMainVM.AuftraegeContext IsNot Nothing Then
                     ' A list that already contains the selected ID is not reapplied, so the
-                    ' user's choice is kept. Example: selected ID 5 and value "3;5;" contains
-                    ' "5;", so nothing changes.
-                    If Not value.Contains(m_AuftragMainVM?.AuftraegeContext?.SelectedBereich?("ID").ToString & ";") Then
+                    ' user's choice is kept. Example: selected ID 5 and value "3;5;" lists
+                    ' ID 5, so nothing changes.
+                    If m_AuftragMainVM.AuftraegeContext.SelectedBereich Is Nothing OrElse Not (";" & value).Contains(";" & m_AuftragMainVM?.AuftraegeContext?.SelectedBereich?("ID").ToString & ";") Then
                         SetBereich(value)
                     End If
                 Else
