@@ -134,7 +134,7 @@ Public Class ATListTabViewModel
                     End If
             End Select
         Catch ex As Exception
-
+            ISH.LogHandler.ShowError(GetType(ATListTabViewModel), "Fehler beim Aktualisieren der Aufträge." & vbNewLine & ex.Message, "Aufträge...", ex)
         End Try
     End Sub
 
