@@ -18,8 +18,8 @@ Public Class ATPosSummaryViewModel
     Private m_PosSummaryData As DataView
     Private m_CommandRefreshSummary As DelegateCommand(Of Object)
     ''' <summary>
-    ''' Status texts shown before the first query. The view/edit handler replaces the info text,
-    ''' and each refresh replaces both.
+    ''' Status texts shown before the first query. The view/edit handler resets both, and each
+    ''' refresh replaces both.
     ''' </summary>
     Private m_SummaryInfo As String = "Es wurden noch keine Daten abgefragt."
     Private m_PosSummarySum As String = "keine Summe"
@@ -81,8 +81,10 @@ Public Class ATPosSummaryViewModel
         If Not IsTemplateRegion Then
             If e.Command.Name = "TORRANOR_Object_View" Or e.Command.Name = "TORRANOR_Object_Edit" Then
                 PosSummaryData = Nothing
-                m_SummaryInfo = "Daten abgefragt am "
+                m_SummaryInfo = "Es wurden noch keine Daten abgefragt."
+                m_PosSummarySum = "keine Summe"
                 OnPropertyChanged("SummaryDataInfo")
+                OnPropertyChanged("PosSummarySum")
                 OnPropertyChanged("PosSummaryData")
             End If
         End If
