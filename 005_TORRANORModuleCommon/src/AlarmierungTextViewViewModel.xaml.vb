@@ -50,7 +50,10 @@ Public Class AlarmierungTextViewViewModel
                             End If
                         End If
                 End Select
-            Catch
+            Catch ex As Exception
+                AlarmText = String.Empty
+                OnPropertyChanged("AlarmText")
+                ISH.LogHandler.ShowError(GetType(AlarmierungTextViewViewModel), ex.Message, ex)
             End Try
         End If
     End Sub
