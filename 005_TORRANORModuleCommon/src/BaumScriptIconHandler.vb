@@ -348,6 +348,7 @@ Public Class BaumScriptIconHandler
                         stammUmnfangMeter = stammUmnfangMeter / System.Math.PI
                     Else
                         stammUmnfangMeter = CSng(stamm) / 100
+                        stammUmnfangMeter = stammUmnfangMeter / System.Math.PI
                     End If
                 End If
                 ' The value is rounded to an Integer. Empty values, and values outside 1 to 5,
@@ -377,18 +378,19 @@ Public Class BaumScriptIconHandler
                 Dim stammmUmfangPX As Integer = icon.Document.TransformDist2d(stammUmnfangMeter)
                 Dim stammmDmPX As Integer = icon.Document.TransformDist2d(stammUmnfangMeter * 2)
 
-                Dim p As New Pen(Brushes.Black, 1)
+                Using p As New Pen(Brushes.Black, 1), kroneFill As New SolidBrush(kroneBrush), vitalFill As New SolidBrush(vitalitaetBrush), stammFill As New SolidBrush(System.Drawing.Color.ForestGreen)
 
-                g.DrawEllipse(p, GraphPoint.X - CInt(kronenDmPx / 2), GraphPoint.Y - CInt(kronenDmPx / 2), kronenDmPx, kronenDmPx)
-                g.FillEllipse(New SolidBrush(kroneBrush), GraphPoint.X - CInt(kronenDmPx / 2), GraphPoint.Y - CInt(kronenDmPx / 2), kronenDmPx, kronenDmPx)
+                    g.DrawEllipse(p, GraphPoint.X - CInt(kronenDmPx / 2), GraphPoint.Y - CInt(kronenDmPx / 2), kronenDmPx, kronenDmPx)
+                    g.FillEllipse(kroneFill, GraphPoint.X - CInt(kronenDmPx / 2), GraphPoint.Y - CInt(kronenDmPx / 2), kronenDmPx, kronenDmPx)
 
-                ' The vitality ring is drawn before the stem so that the stem covers its
-                ' centre and only a coloured band stays visible.
-                g.FillEllipse(New SolidBrush(vitalitaetBrush), GraphPoint.X - CInt(stammmDmPX / 2), GraphPoint.Y - CInt(stammmDmPX / 2), stammmDmPX, stammmDmPX)
-                g.DrawEllipse(p, GraphPoint.X - CInt(stammmDmPX / 2), GraphPoint.Y - CInt(stammmDmPX / 2), stammmDmPX, stammmDmPX)
+                    ' The vitality ring is drawn before the stem so that the stem covers its
+                    ' centre and only a coloured band stays visible.
+                    g.FillEllipse(vitalFill, GraphPoint.X - CInt(stammmDmPX / 2), GraphPoint.Y - CInt(stammmDmPX / 2), stammmDmPX, stammmDmPX)
+                    g.DrawEllipse(p, GraphPoint.X - CInt(stammmDmPX / 2), GraphPoint.Y - CInt(stammmDmPX / 2), stammmDmPX, stammmDmPX)
 
-                g.FillEllipse(New SolidBrush(System.Drawing.Color.ForestGreen), GraphPoint.X - CInt(stammmUmfangPX / 2), GraphPoint.Y - CInt(stammmUmfangPX / 2), stammmUmfangPX, stammmUmfangPX)
-                g.DrawEllipse(p, GraphPoint.X - CInt(stammmUmfangPX / 2), GraphPoint.Y - CInt(stammmUmfangPX / 2), stammmUmfangPX, stammmUmfangPX)
+                    g.FillEllipse(stammFill, GraphPoint.X - CInt(stammmUmfangPX / 2), GraphPoint.Y - CInt(stammmUmfangPX / 2), stammmUmfangPX, stammmUmfangPX)
+                    g.DrawEllipse(p, GraphPoint.X - CInt(stammmUmfangPX / 2), GraphPoint.Y - CInt(stammmUmfangPX / 2), stammmUmfangPX, stammmUmfangPX)
+                End Using
 
 
                 ' The bounds are stored in screen pixels from the last Draw. PointInObject and
@@ -405,8 +407,10 @@ Public Class BaumScriptIconHandler
     End Sub
 
     Private Sub DrawSelectionBorder(ByVal g As System.Drawing.Graphics, ByVal basePoint As System.Drawing.PointF, ByVal width As Single, ByVal height As Single)
-        g.FillRectangle(New SolidBrush(Color.FromArgb(128, 200, 0, 0)), basePoint.X, basePoint.Y, width, height)
-        g.DrawRectangle(New System.Drawing.Pen(System.Drawing.Color.Red, 2), basePoint.X - 2, basePoint.Y - 2, width + 4, height + 4)
+        Using selFill As New SolidBrush(Color.FromArgb(128, 200, 0, 0)), selPen As New System.Drawing.Pen(System.Drawing.Color.Red, 2)
+            g.FillRectangle(selFill, basePoint.X, basePoint.Y, width, height)
+            g.DrawRectangle(selPen, basePoint.X - 2, basePoint.Y - 2, width + 4, height + 4)
+        End Using
     End Sub
 
     Public Overrides Function AreaIntersects(ByVal area As ISH.ISHGeometrics.ISHPoint(), ByVal icon As ISH.ISH2DEngine.ISHGraphObjects.ISHGScriptIcon) As Boolean
@@ -459,9 +463,9 @@ Public Class BaumScriptIconHandler
     Public Overrides Function PointInObject(ByVal Point As ISH.ISHGeometrics.ISHPoint, ByVal icon As ISH.ISH2DEngine.ISHGraphObjects.ISHGScriptIcon) As Boolean
         If icon.Tag IsNot Nothing Then
             Dim tagData = CType(icon.Tag, TagDataBaumScript)
-            Dim tmp As RectangleF = tagData.Bounds
+            Dim tmp As RectangleF = GetBounds(icon)
             Dim pp As PointF = tmp.Location
-            Dim ss As Size = New Size(tmp.Width, tmp.Height)
+            Dim ss As SizeF = New SizeF(tmp.Width, tmp.Height)
             If Point.X >= pp.X AndAlso Point.X <= pp.X + ss.Width AndAlso Point.Y >= pp.Y AndAlso Point.Y <= pp.Y + ss.Height Then
                 Return True
             Else
