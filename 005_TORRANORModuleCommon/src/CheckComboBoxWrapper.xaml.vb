@@ -35,6 +35,10 @@ Public Class CheckComboBoxWrapper
         DependencyPropertyDescriptor.FromProperty(ViewModelProperty, GetType(CheckComboBoxWrapper)).AddValueChanged(Me, AddressOf OnViewModelChanged)
     End Sub
 
+    Private Sub MyCheckBox_Unloaded(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles Me.Unloaded
+        DependencyPropertyDescriptor.FromProperty(ViewModelProperty, GetType(CheckComboBoxWrapper)).RemoveValueChanged(Me, AddressOf OnViewModelChanged)
+    End Sub
+
     Private Sub MyCheckBox_DataContextChanged(sender As System.Object, e As System.Windows.DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
 
     End Sub
