@@ -77,7 +77,7 @@ Public Structure Commands
         appSpace.InsertAndRegisterCommand(ds, CAM_Reports, "Berichte", "Berichte Kameras")
         appSpace.InsertAndRegisterCommand(ds, Documents_Show, "Dokumente anzeigen", "Dokumente anzeige")
         appSpace.InsertAndRegisterCommand(ds, Documents_Add, "Dokumente hinzufügen", "Dokumente hinzufügen")
-        appSpace.InsertAndRegisterCommand(ds, Documents_Edit, "Dokumente bearbeiten", "Rechtsregister bearbeiten")
+        appSpace.InsertAndRegisterCommand(ds, Documents_Edit, "Dokumente bearbeiten", "Dokumente bearbeiten")
         appSpace.InsertAndRegisterCommand(ds, Documents_Delete, "Dokumente löschen", "Dokumente löschen")
         appSpace.InsertAndRegisterCommand(ds, TORRANOR_ShowAssignHistory, "Zuweisungshistorie", "Zuweisungshistorie")
         appSpace.InsertAndRegisterCommand(ds, TORRANOR_SchildTypConfig, "Schildtypen konfigurieren", "Schildtypen konfigurieren")
