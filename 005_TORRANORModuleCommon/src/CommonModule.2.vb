@@ -160,7 +160,7 @@ Partial Public Class CommonModule
                     If (m_AppSpace.SecurityProvider.IsCommandAviable(Commands.ElementHervorhebenListeVerwalten)) Then
                         AddButtonToMainToolbar(e.Region, m_AppSpace.GetCommand(Commands.ElementHervorhebenListeVerwalten))
                     ElseIf (m_AppSpace.SecurityProvider.IsCommandAviable(Commands.ElementHervorhebenListeAnzeigen)) Then
-                        AddButtonToMainToolbar(e.Region, m_AppSpace.GetCommand(Commands.ElementHervorhebenListeVerwalten))
+                        AddButtonToMainToolbar(e.Region, m_AppSpace.GetCommand(Commands.ElementHervorhebenListeAnzeigen))
                     End If
 
                     AddRepresentationSelectToMainToolbar(e.Region)
