@@ -273,6 +273,9 @@ Partial Public Class CommonModule
 			ElementHost.EnableModelessKeyboardInterop(m_CopyForm)
 			m_CopyForm.Title = "Nachfolgeelement anlegen"
 			m_CopyForm.Show()
+			' This uses a different Closed handler from a plain copy, so deactivation and assign
+			' copying happen only for successors.
+			AddHandler m_CopyForm.Closed, AddressOf OnCreateSuccessorFormClosed
 
 			'Eigentlich müsste auch das Quellobjekt in der Objektverwaltung markiert werden.
 			'Allerdings habe ich noch keine Möglichkeit gefunden, das Objekt zu markieren,
@@ -289,9 +292,6 @@ Partial Public Class CommonModule
 				m_SelectInTreeCommand.Execute(parentParam)
 
 			End If
-			' This uses a different Closed handler from a plain copy, so deactivation and assign
-			' copying happen only for successors.
-			AddHandler m_CopyForm.Closed, AddressOf OnCreateSuccessorFormClosed
 		Catch ex As Exception
 			LogHandler.ShowError(GetType(CommonModule), "Fehler beim öffnen des kopierdialoges.", ex)
 		End Try
