@@ -99,7 +99,7 @@ Partial Public Class CommonModule
 
                         Dim OldType As ObjectType = m_AppSpace.ObjectTypes(m_SelectedElement.TypeId)
 
-                        If Not NewType.TableName = OldType.TableName Then
+                        If Not OldType.TableName = String.Empty AndAlso Not NewType.TableName = OldType.TableName Then
                             ' A changed table means the old type's data row is deleted and its
                             ' values are not carried over. When both types use the same table, the
                             ' row is kept as it is.
@@ -549,7 +549,7 @@ Partial Public Class CommonModule
                 ' REF_TEMPLATE_UID.
                 Dim TemplateElement As PIDXEntry = (From TemplateChild As PIDXEntry In TemplateParent.Children.Values
                                                    Where TemplateChild.HID.ToString = SourceTemplateHID
-                                                   ).First
+                                                   ).FirstOrDefault
 
                 If Not TemplateElement Is Nothing Then
                     'Added on existiert das element schon?
