@@ -35,7 +35,7 @@ Public Class CreateInventurViewModel
         End Get
         Set(value As ObservableCollection(Of PIDXEntry))
             m_SourceElements = value
-            OnPropertyChanged("SourceElements")
+            OnPropertyChanged("SourceItems")
         End Set
     End Property
     ''' <summary>
