@@ -153,10 +153,26 @@ Public Class LookupValueSelector
                 Else
                     Throw New InvalidOperationException("Der Bereichsmanager konnte nicht gefunden werden.")
                 End If
+            ElseIf m_IsLoaded AndAlso m_ds IsNot Nothing Then
+                ' Back in the visual tree: the handlers released at Unloaded are attached again and
+                ' the changes missed meanwhile are replayed.
+                DependencyPropertyDescriptor.FromProperty(ValueProperty, GetType(LookupValueSelector))?.AddValueChanged(Me, AddressOf OnValuePropertyChanged)
+                DependencyPropertyDescriptor.FromProperty(HIDProperty, GetType(LookupValueSelector))?.AddValueChanged(Me, AddressOf OnHIDChanged)
+                OnValuePropertyChanged(Me, EventArgs.Empty)
+                OnHIDChanged(Me, EventArgs.Empty)
             End If
         Catch ex As Exception
             ShowError(Me.GetType(), System.Reflection.MethodInfo.GetCurrentMethod().Name, ex)
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' The descriptors hold the control in a static table, so their handlers are released while it
+    ''' is out of the visual tree.
+    ''' </summary>
+    Private Sub LookupValueSelector_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+        DependencyPropertyDescriptor.FromProperty(ValueProperty, GetType(LookupValueSelector))?.RemoveValueChanged(Me, AddressOf OnValuePropertyChanged)
+        DependencyPropertyDescriptor.FromProperty(HIDProperty, GetType(LookupValueSelector))?.RemoveValueChanged(Me, AddressOf OnHIDChanged)
     End Sub
 
     ''' <summary>
