@@ -294,6 +294,29 @@ Namespace ITDoc
                          {"hid", "LagerName", "ASSIGN_Liegenschaft", "ASSIGN_Objekt", "ASSIGN_Geschoss", "ASSIGN_Raum"}.Select(Function(c) list.Rows(0)(c).ToString))
         End Sub
 
+        ''' <summary>I7: an inventory item keeps the stored values that a save or an update import does not carry.</summary>
+        <Fact>
+        Public Sub InventoryItemKeepsItsStoredValuesWhenSavedOrUpdatedByImport()
+            Dim ds = TestData.Open()
+            Dim unused As New ISH.PlugInLib.PlugInManager(Core.CoreData.User(Core.CoreData.UserId))
+            Dim uid = Guid.NewGuid
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.PIDX (UID,HID,HID_TYPEID,TYPE_UID,STATE,CHILDS,INTEND,NAME,COMMENT) VALUES (@uid,'INV-1',1,@uid,10,0,1,'Stuhl','Besprechung')",
+                                ds.GetNewParameter("@uid", uid))
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.OT_INVENTAR (UID,HID,Inventarnummer,Bezeichnung,Kostenstelle) VALUES (@uid,'INV-1','1','Drehstuhl','K-7')",
+                                ds.GetNewParameter("@uid", uid))
+
+            InventarEntry.Load(ds, uid).WriteToDB(ds, ISH.BLL.InsertUpateManager.Mode.Update)
+            Dim item = ds.RunQuery("SELECT p.COMMENT, i.Inventarnummer, i.Bezeichnung, i.Kostenstelle FROM ISH_TORRANOR.PIDX p JOIN ISH_TORRANOR.OT_INVENTAR i ON i.UID = p.UID").Rows(0)
+            Assert.Equal({"Besprechung", "1", "Drehstuhl", "K-7"}, {"COMMENT", "Inventarnummer", "Bezeichnung", "Kostenstelle"}.Select(Function(c) item(c).ToString))
+
+            Dim imported As New DataTable
+            For Each column In {DBLayerITDoc.ImportTypeColumn, "HID", "TYPE_UID", "Bezeichnung"}
+                imported.Columns.Add(column)
+            Next
+            DBLayerITDoc.ImportInventar(ds, imported.Rows.Add(DBLayerITDoc.ImportTypeUPDATE, "INV-1", uid.ToString, "Bürostuhl"), Core.CoreData.UserId, Nothing)
+            Assert.Equal({"1", "Bürostuhl"}, {"Inventarnummer", "Bezeichnung"}.Select(Function(c) ds.RunQuery("SELECT * FROM ISH_TORRANOR.OT_INVENTAR").Rows(0)(c).ToString))
+        End Sub
+
         <Fact>
         Public Sub PersonListShowsTheUsersDevicesWithTheirLatestConfirmation()
             Dim ds = TestData.Open()

@@ -53,6 +53,8 @@ Namespace WI
             ' Friday to Monday: the default week "xxxxx--" when the interval type has no config.
             Assert.Equal(D("2024-01-22 08:00"), DBLayerWI.CalculateNextDate(ds, 1, MTIntervalTypes.TaeglichWT, D("2024-01-19 08:00").Value))
             Assert.Equal(D("2024-01-16 07:00"), DBLayerWI.CalculateNextDate(ds, 1, MTIntervalTypes.TaeglichWT, D("2024-01-15 08:00").Value, "0700"))
+            ' Back from a Tuesday, the last date is the Monday before.
+            Assert.Equal(D("2024-01-15 08:00"), DBLayerWI.CalculateNextLast(ds, 1, MTIntervalTypes.TaeglichWT, D("2024-01-16 08:00").Value))
             ' Saturdays too when the type's config says so.
             ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.OT_MT_INTERVALLTYPES (ID, IntervallName, Config) VALUES (8, 'täglich', 'xxxxxx-')")
             Assert.Equal(D("2024-01-20 08:00"), DBLayerWI.CalculateNextDate(ds, 1, MTIntervalTypes.TaeglichWT, D("2024-01-19 08:00").Value))
@@ -69,6 +71,8 @@ Namespace WI
             Assert.False(DBLayerWI.CheckDates(Nothing, 1, MTIntervalTypes.Monatlich, dateMT, dateLast, D("2024-03-15 00:00").Value, True, "0930"))
             Assert.Equal(D("2024-03-15 09:30"), dateMT)
             Assert.Equal(D("2024-02-15 09:30"), dateLast)
+            Assert.False(DBLayerWI.CheckDates(Nothing, 1, MTIntervalTypes.ZweiWoechentlich, dateMT, dateLast, D("2024-01-29 00:00").Value, True))
+            Assert.Equal(D("2024-01-15 00:00"), dateLast)
             ' On demand there is no due date: the dates are not valid.
             Assert.True(DBLayerWI.CheckDates(Nothing, 1, MTIntervalTypes.Bedarf, dateMT, dateLast, D("2024-01-15 00:00").Value, False))
         End Sub

@@ -57,6 +57,21 @@ Namespace WI
             Assert.Equal({CInt(MTStates.Closed)}, Row(ds, type, "A-1", True).Select(Function(r) CInt(r("INS_STATE"))))
         End Sub
 
+        ''' <summary>W1: a maintenance that has no next date (interval 0) is closed and not continued.</summary>
+        <Fact>
+        Public Sub MaintenanceWithoutANextDateIsClosedWithoutAFollowingOne()
+            Dim ds = TestData.Open()
+            Dim type = Guid.NewGuid, definition As Guid
+            Dim assign = YearlyMaintenance(ds, type, definition)
+            ds.ExcecuteNonQuery("UPDATE ISH_TORRANOR.OT_MT_DEFINITIONS SET INTERVALL = 0")
+            Dim due As New Date(2030, 3, 1)
+            Dim started = DBLayerWI.InsertMaintainInstance(ds, assign, "A-1", Nothing, due, due.AddDays(-14), "", "", "", 0, "MAN", "")
+
+            DBLayerWI.CloseMaintainInstance(ds, started, True, New Date(2030, 2, 20))
+            Assert.True(IsDBNull(Row(ds, type, "A-1").Single()("INS_ID")))
+            Assert.Equal({CInt(MTStates.Closed)}, Row(ds, type, "A-1", True).Select(Function(r) CInt(r("INS_STATE"))))
+        End Sub
+
         ''' <summary>A maintenance deactivated for one element is marked on that element only.</summary>
         <Fact>
         Public Sub DeactivatedMaintenanceIsMarkedForItsElement()

@@ -18,6 +18,11 @@ Namespace WI
             Dim pump = New Guid(DataElements.SelectElement(ds, New HID("MGD-1-1")).GUID)
             Dim monitor = New Guid(DataElements.SelectElement(ds, New HID("MGD-1-2")).GUID)
 
+            ' A reservation holds for its element and those below it, not for a sibling whose key starts alike.
+            Assert.Equal(1, DBLayerMGD.SelectReservedTuevNumberByHID(ds, "MGD-1-1").Rows.Count)
+            Assert.Equal(0, DBLayerMGD.SelectReservedTuevNumberByHID(ds, "MGD-10").Rows.Count)
+            Assert.Equal("T-100", DBLayerMGD.SelectNextFreeReservedTuevNumber(ds, "MGD-1-1"))
+
             ' The control marks the number used, then stores it on the device; a second call changes the same row.
             DBLayerMGD.UpdateReservedTuevNumberUsed(ds, "T-100", Core.CoreData.UserId)
             DBLayerMGD.InsertUpdateMgdElementTuevId(ds, pump, "MGD-1-1", "T-99")
