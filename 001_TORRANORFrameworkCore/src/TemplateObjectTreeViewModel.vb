@@ -1340,7 +1340,7 @@ Public Class TemplateObjectTreeViewModel
                 ' Keys from an SQL or SQL_NOINC rule containing newid (any case) are fetched again
                 ' on each pass. Other keys get a numbered suffix: base X with delimiter "/" and
                 ' Amount 3 gives X/1, X/2, X/3.
-                If node.Type.NewHid <> String.Empty AndAlso (node.Type.NewHid.StartsWith("SQL:") OrElse node.Type.NewHid.StartsWith("SQL_NOINC:")) AndAlso node.Type.NewHid.ToLower().Contains("newid") Then
+                If node.Type.NewHid <> String.Empty AndAlso (node.Type.NewHid.ToUpper.StartsWith("SQL:") OrElse node.Type.NewHid.ToUpper.StartsWith("SQL_NOINC:")) AndAlso node.Type.NewHid.ToLower().Contains("newid") Then
                     baseHID = node.Type.GetNewHid(m_ds, ParentHID, oldParentHid)
                     newHID = baseHID
                 Else
