@@ -261,7 +261,7 @@ Public Class FCopyElement
                                 ' With an SQL NewHid rule that uses newid, every copy gets a
                                 ' freshly generated key. Any "-" in that key is replaced by the
                                 ' delimiter so it does not add HID levels.
-                                If sourceType.NewHid <> String.Empty AndAlso sourceType.NewHid.StartsWith("SQL:") AndAlso sourceType.NewHid.ToLower.Contains("newid") Then
+                                If sourceType.NewHid <> String.Empty AndAlso sourceType.NewHid.ToUpper.StartsWith("SQL:") AndAlso sourceType.NewHid.ToLower.Contains("newid") Then
                                     newHID = sourceType.GetNewHid(m_ds, "").Replace("-", cmbMultiCopyDelimiter.Text)
                                 Else
                                     ' The typed key plus the delimiter plus an index zero-padded
