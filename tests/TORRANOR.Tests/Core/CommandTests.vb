@@ -48,6 +48,26 @@ Namespace Core
             Assert.False(security.IsHidAssigned("A-10"))
         End Sub
 
+        <Fact>
+        Public Sub HidScopeKeepsNeighbourKeysApartAndGrantsTheParent()
+            Dim ds = TestData.Open()
+            For Each hid In {"A", "A-1", "A-1-2", "A-1-20", "A-10", "B", "B-1", "B-1-2"}
+                DataElements.InsertElement(ds, hid, Guid.NewGuid, hid, String.Empty, 1)
+            Next
+            For Each scope In {New With {.Scope = SecTreeAssignment.TreeScope.Subtree, .Hid = "A-1"}, New With {.Scope = SecTreeAssignment.TreeScope.Subtree, .Hid = "A-10"},
+                               New With {.Scope = SecTreeAssignment.TreeScope.Exclude, .Hid = "A-1-2"}, New With {.Scope = SecTreeAssignment.TreeScope.Exclude, .Hid = "A-1-20"},
+                               New With {.Scope = SecTreeAssignment.TreeScope.Parent, .Hid = "B-1-2"}}
+                CoreData.AddSecAssign(ds, scope.Scope, CoreData.GroupId.ToString, scope.Hid)
+            Next
+            Dim security = CoreData.GrantedSpace(ds).SecurityProvider
+
+            ' "A-10" and "A-1-20" don't lie below "A-1" and "A-1-2": the trees' filter keeps the one and drops the other.
+            Dim visible = ds.RunQuery("SELECT HID FROM ISH_TORRANOR.PIDX AS PIDX WHERE " & security.IsHidAssignedSQL("PIDX") & " ORDER BY HID")
+            Assert.Equal({"A-1", "A-10", "B-1"}, visible.Rows.Cast(Of DataRow).Select(Function(r) r("HID").ToString))
+            Assert.True(security.IsCommandAviable(CoreData.EditId, "B-1"))
+            Assert.False(security.IsCommandAviable(CoreData.EditId, "B-1-2"))
+        End Sub
+
     End Class
 
 End Namespace
