@@ -169,6 +169,12 @@ Namespace Core
             root.View_Name = "V_TEST"
             Dim children = DataElements.SelectElementsFromView(ds, "V_TEST", root, sp)
             Assert.Equal("A-1", Assert.Single(children).HID.ToString)
+
+            ' Expanding the node again reloads its children from the view.
+            root.LoadChildren(ds, sp, True)
+            Insert(ds, "A-2", "Raum 2", FixedGUIDs.PidxView_VirtualRoom_TypeUid)
+            root.LoadChildren(ds, sp, True)
+            Assert.Equal({"A-1", "A-2"}, root.Children.Values.Select(Function(c) c.HID.ToString).OrderBy(Function(h) h))
         End Sub
 
         ''' <summary>C5: the template tree lists the space's root templates, typed, and their children.</summary>
