@@ -12,6 +12,7 @@ Partial Public Class FCopyElement
     Dim m_CopySource As HID = Nothing
     Dim m_CopyDest As HID = Nothing
     Dim m_SourceEntry As PIDXEntry
+    Dim m_CommandEvent As Framework.Core.Events.CommandExecutedEvent
 #End Region
 
 #Region "Properties"
@@ -40,9 +41,10 @@ Partial Public Class FCopyElement
         InitializeComponent()
         m_ds = ds
         m_AppSpace = appSpace
-        ' Passing True keeps a strong reference, so the handler stays registered while the dialog
-        ' lives.
-        eventaggregator.GetEvent(Of Framework.Core.Events.CommandExecutedEvent).Subscribe(AddressOf OnCommandExecuted, True)
+        ' Passing True keeps a strong reference, so the handler stays registered until the dialog
+        ' is closed.
+        m_CommandEvent = eventaggregator.GetEvent(Of Framework.Core.Events.CommandExecutedEvent)
+        m_CommandEvent.Subscribe(AddressOf OnCommandExecuted, True)
 
         ' Prüfen ob die Operation überhaupt möglich ist
         Dim Param As SingleEntryCommandParameter = Nothing
@@ -201,6 +203,10 @@ Partial Public Class FCopyElement
     ''' other way.
     ''' </summary>
     Public Property Result As Boolean?
+    Private Sub FCopyElement_Closed(sender As Object, e As EventArgs) Handles Me.Closed
+        m_CommandEvent.Unsubscribe(AddressOf OnCommandExecuted)
+    End Sub
+
     Private Sub cmdCancel_Click(sender As Object, e As RoutedEventArgs) Handles cmdCancel.Click
         Result = False
         Close()
