@@ -951,10 +951,9 @@ Namespace ModuleLayers.RKVI
                                              row("GEWERK_ID").ToString, 0)
                     For Each att In items
                         If att.Contains(":") AndAlso att <> ":" Then
-                            ' Only the first two parts are used, so a value containing a colon is
-                            ' cut there: "B:x:y" gives value "x". Entries without a colon, and a
-                            ' lone ":", are skipped.
-                            Dim vals = att.Split(":"c)
+                            ' Everything after the first colon is the value: "B:x:y" gives value
+                            ' "x:y". Entries without a colon, and a lone ":", are skipped.
+                            Dim vals = att.Split(New Char() {":"c}, 2)
                             Dim attName = vals(0)
                             Dim attValue = vals(1)
                             ' For GEWERK_ID 188 or 120, an attribute named nummer in any letter
