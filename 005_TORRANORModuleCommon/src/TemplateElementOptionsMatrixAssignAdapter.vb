@@ -156,7 +156,7 @@ order by HID", whereCondition.Substring(4))
             ' Save finds option columns only by this property; the columns copied from LeftData do
             ' not have it.
             col.ExtendedProperties.Add("TOP_VALUE_ID", drv("ID").ToString)
-            col.Caption = drv("ColumnName").ToString
+            col.Caption = drv("ColumnCaption").ToString
         Next
 
         'get Values from SQL DB
@@ -244,6 +244,7 @@ order by HID", whereCondition.Substring(4))
 
         End If
 
+        Return True
     End Function
     Private Function InsertUpdateMatrixData(leftKey As String, topKey As String, value As String, userId As Integer) As Guid
         Dim params As New List(Of System.Data.Common.DbParameter)
