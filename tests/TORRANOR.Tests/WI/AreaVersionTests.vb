@@ -71,6 +71,18 @@ Namespace WI
             Assert.Equal(24.5, CDbl(row("FLAECHE")))
         End Sub
 
+        ''' <summary>W7: the group grid reads an attribute value holding a colon whole and saves it back as it was.</summary>
+        <Fact>
+        Public Sub AttributeValueWithAColonIsKeptByTheGroupGrid()
+            Dim items As New DataTable
+            items.Columns.Add("ATTRIBUTES", GetType(String))
+            items.Rows.Add("\nOEFFNUNG:07:30\n")
+            DBLayerRKVI.AttributesToTable(items, "ATTRIBUTES", "")
+            Assert.Equal("07:30", items.Rows(0)("ATT_VALUE_OEFFNUNG"))
+            DBLayerRKVI.AttributesFromTable(items)
+            Assert.Equal("\nOEFFNUNG:07:30\n", items.Rows(0)("ATTRIBUTES"))
+        End Sub
+
         ''' <summary>W7: a feature's usages are those of its norm and category; norm and category -1 list every usage.</summary>
         <Fact>
         Public Sub UsagesAreThoseOfTheNormAndCategoryOrAll()
