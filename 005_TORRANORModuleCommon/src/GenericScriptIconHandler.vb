@@ -451,8 +451,10 @@ Public Class GenericScriptIconHandler
     End Sub
 
     Private Sub DrawSelectionBorder(ByVal g As Graphics, ByVal basePoint As PointF, ByVal width As Single, ByVal height As Single)
-        g.FillRectangle(New SolidBrush(Color.FromArgb(128, 200, 0, 0)), basePoint.X, basePoint.Y, width, height)
-        g.DrawRectangle(New Pen(Color.Red, 2), basePoint.X - 2, basePoint.Y - 2, width + 4, height + 4)
+        Using selFill As New SolidBrush(Color.FromArgb(128, 200, 0, 0)), selPen As New Pen(Color.Red, 2)
+            g.FillRectangle(selFill, basePoint.X, basePoint.Y, width, height)
+            g.DrawRectangle(selPen, basePoint.X - 2, basePoint.Y - 2, width + 4, height + 4)
+        End Using
     End Sub
 
 #End Region
@@ -518,14 +520,14 @@ Public Class GenericScriptIconHandler
     End Sub
 
     ''' <summary>
-    ''' The pin is hit-tested against the last drawn bounds, edges included. Palette symbols
+    ''' The pin is hit-tested against GetBounds, in drawing units, edges included. Palette symbols
     ''' defer to their group instance.
     ''' </summary>
     Public Overrides Function PointInObject(Point As ISH.ISHGeometrics.ISHPoint, icon As ISH.ISH2DEngine.ISHGraphObjects.ISHGScriptIcon) As Boolean
         If icon.Tag IsNot Nothing Then
             Dim tagData = CType(icon.Tag, TagDataGenericScript)
             If tagData.PaletteItemInstance Is Nothing Then
-                Dim rect = CType(icon.Tag, TagDataGenericScript).Bounds
+                Dim rect = GetBounds(icon)
 
                 Dim leftTop = rect.Location
                 Dim size = New SizeF(rect.Width, rect.Height)
