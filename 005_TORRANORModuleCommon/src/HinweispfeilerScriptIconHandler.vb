@@ -305,8 +305,10 @@ Public Class HinweispfeilerScriptIconHandler
     End Sub
     Private Sub DrawSelectionBorder(ByVal g As Graphics, ByVal basePoint As PointF, ByVal width As Single, ByVal height As Single)
         ' Half-transparent red fill with a 2 px border drawn just outside the icon.
-        g.FillRectangle(New SolidBrush(Color.FromArgb(128, 200, 0, 0)), basePoint.X, basePoint.Y, width, height)
-        g.DrawRectangle(New Pen(Color.Red, 2), basePoint.X - 2, basePoint.Y - 2, width + 4, height + 4)
+        Using selFill As New SolidBrush(Color.FromArgb(128, 200, 0, 0)), selPen As New Pen(Color.Red, 2)
+            g.FillRectangle(selFill, basePoint.X, basePoint.Y, width, height)
+            g.DrawRectangle(selPen, basePoint.X - 2, basePoint.Y - 2, width + 4, height + 4)
+        End Using
     End Sub
 
     ''' <summary>
@@ -357,16 +359,16 @@ Public Class HinweispfeilerScriptIconHandler
     End Sub
 
     ''' <summary>
-    ''' Point is compared with Bounds, which hold screen coordinates; width and height are rounded
-    ''' to whole pixels. Without a Tag the result is False.
+    ''' Point is compared with GetBounds, in drawing units like Point. Without a Tag the result
+    ''' is False.
     ''' </summary>
     Public Overrides Function PointInObject(Point As ISHGeometrics.ISHPoint, icon As ISHGScriptIcon) As Boolean
         If DirectCast(icon, ISHGBase).Tag IsNot Nothing Then
             Dim dr = DirectCast(DirectCast(icon, ISHGBase).Tag, TagDataHinweisScript)
-            Dim bounds = dr.Bounds
+            Dim bounds = GetBounds(icon)
 
             Dim loc = bounds.Location
-            Dim siz = New Size(bounds.Width, bounds.Height)
+            Dim siz = New SizeF(bounds.Width, bounds.Height)
 
             If Point.X >= loc.X AndAlso Point.X <= (loc.X + siz.Width) _
                 AndAlso Point.Y >= loc.Y AndAlso Point.Y <= (loc.Y + siz.Height) Then
