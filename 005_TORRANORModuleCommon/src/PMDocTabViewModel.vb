@@ -75,7 +75,7 @@ Public Class PMDocTabViewModel
     End Sub
 
     ''' <summary>
-    ''' Errors are swallowed. If the lookup throws, AssignHID and the header keep their previous
+    ''' Errors are shown. If the lookup throws, AssignHID and the header keep their previous
     ''' values.
     ''' </summary>
     Protected Overrides Sub OnCommandExecuted(e As TORRANOR.Framework.Core.Events.CommandExecutedEventArgs)
@@ -93,6 +93,7 @@ Public Class PMDocTabViewModel
                 End If
             End If
         Catch ex As Exception
+            ISH.LogHandler.ShowError(GetType(PMDocTabViewModel), "Fehler beim Laden der Verträge." & vbNewLine & ex.Message, ex)
         End Try
     End Sub
 
