@@ -188,6 +188,8 @@ Namespace Bestattung
                 Assert.Equal(year, CType(dialog.Controls.Find("cmbJahr", True).Single, ComboBox).SelectedItem)
                 dialog.Controls.Find("tbAnzahl", True).Single.Text = "12"
                 CType(dialog.Controls.Find("btAddTodesfaelle", True).Single, Button).PerformClick()
+                ' The year after the added one is offered next.
+                Assert.Equal(year.AddYears(1), CType(dialog.Controls.Find("cmbJahr", True).Single, ComboBox).SelectedItem)
                 Dim save = CType(dialog.Controls.Find("cmdSave", True).Single, Button)
                 Assert.True(save.Enabled)
                 CloseMessageBoxesOf(dialog)
