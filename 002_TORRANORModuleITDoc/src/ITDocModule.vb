@@ -640,8 +640,8 @@ Public Class ITDocModule
                 Using ds = TORRANOR.Framework.Core.ModuleLayers.ITDoc.DBLayerITDoc.GetItDocUniverse(m_ds, False, False)
                     If ds IsNot Nothing AndAlso ds.Tables.Count > 0 AndAlso ds.Tables.Contains(DBLayerITDoc.ItDocUniTableNames.Komponenten) Then
                         ' The file goes into My Documents, named with the report name and a
-                        ' timestamp such as Name_yyyyMMddhhmmss.docx.
-                        Dim strOutput As String = IO.Path.Combine(System.Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), e.ReportName & "_" & DateAndTime.Now.ToString("yyyyMMddhhmmss") & ".docx")
+                        ' timestamp such as Name_yyyyMMddHHmmss.docx.
+                        Dim strOutput As String = IO.Path.Combine(System.Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), e.ReportName & "_" & DateAndTime.Now.ToString("yyyyMMddHHmmss") & ".docx")
 
                         ISH.BLL.Report.Word.NewWordFromTemplate(m_ds, e.ReportPath, strOutput, ds.Tables(DBLayerITDoc.ItDocUniTableNames.Komponenten))
                         If IO.File.Exists(strOutput) Then
