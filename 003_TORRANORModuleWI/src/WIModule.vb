@@ -598,7 +598,7 @@ Public Class WIModule
                     Dim myIMS As New IO.MemoryStream
 
                     picResult.Save(myIMS, Imaging.ImageFormat.Bmp)
-                    Dim QRB(myIMS.Length) As Byte
+                    Dim QRB(CInt(myIMS.Length) - 1) As Byte
                     ' The stream must be rewound after saving, or the read starts at its end and
                     ' returns nothing.
                     myIMS.Position = 0
