@@ -988,7 +988,7 @@ Public Class MGDMainViewModel
                 Dim errorsPrüfdaten As New Dictionary(Of Integer, List(Of String))
 
                 Dim cachedLiegenschaftsnummern As New Dictionary(Of String, String)
-                Dim cachedObjektNummern As New Dictionary(Of String, String)
+                Dim cachedObjektNummern As New Dictionary(Of Tuple(Of String, String), String)
                 Dim cachedRaumnummern As New Dictionary(Of String, String)
 
                 Dim useImportedSNRCheck As Boolean = False
@@ -1095,11 +1095,12 @@ Public Class MGDMainViewModel
                                             ' so the room check still runs.
                                             objSNRNew = "$empty$" 'Kein ObjektKNZ
                                         Else
-                                            If Not cachedObjektNummern.ContainsKey(objString) Then
-                                                cachedObjektNummern.Add(objString, FMObjektLayer.GetObjIDByName(m_ds, objString, liegSNRNew))
+                                            Dim objektKey = Tuple.Create(liegSNRNew, objString)
+                                            If Not cachedObjektNummern.ContainsKey(objektKey) Then
+                                                cachedObjektNummern.Add(objektKey, FMObjektLayer.GetObjIDByName(m_ds, objString, liegSNRNew))
                                             End If
 
-                                            objSNRNew = cachedObjektNummern(objString)
+                                            objSNRNew = cachedObjektNummern(objektKey)
                                         End If
 
                                         If objSNRNew <> String.Empty Then
