@@ -225,10 +225,10 @@ Partial Public Class DataElements
                 params.Add(ds.GetNewParameter("@newname", entry.Name))
                 ' @uid is bound to the user id and fills CHUID and CRUID; @hid selects the source
                 ' row and @newuid is the new element UID.
-                params.Add(ds.GetNewParameter("@uid ", userId2))
-                params.Add(ds.GetNewParameter("@hid ", entry.HID.ToString))
-                params.Add(ds.GetNewParameter("@newuid ", uid))
-                params.Add(ds.GetNewParameter("@reftempluid ", If(source.IsTemplate, entry.GUID, DBNull.Value)))
+                params.Add(ds.GetNewParameter("@uid", userId2))
+                params.Add(ds.GetNewParameter("@hid", entry.HID.ToString))
+                params.Add(ds.GetNewParameter("@newuid", uid))
+                params.Add(ds.GetNewParameter("@reftempluid", If(source.IsTemplate, entry.GUID, DBNull.Value)))
                 params.Add(ds.GetNewParameter("@comment", comment))
                 ' VB treats Nothing as equal to String.Empty, so a missing predecessor is stored
                 ' as NULL.
@@ -282,8 +282,8 @@ Partial Public Class DataElements
                     Dim params2 As New List(Of DbParameter)
 
                     params2.Add(ds.GetNewParameter("@newhid", newHid.ToString))
-                    params2.Add(ds.GetNewParameter("@newuid ", uid))
-                    params2.Add(ds.GetNewParameter("@hid ", entry.HID.ToString))
+                    params2.Add(ds.GetNewParameter("@newuid", uid))
+                    params2.Add(ds.GetNewParameter("@hid", entry.HID.ToString))
 
                     ' If the source has no type-table row, nothing is inserted and no error is
                     ' raised.
