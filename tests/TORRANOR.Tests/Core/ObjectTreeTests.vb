@@ -102,6 +102,9 @@ Namespace Core
             Dim state = Function(hid As String) CInt(DataElements.SelectElement(ds, New HID(hid), "").State)
             Assert.Equal({10, 20, 20, 10}, {state("A"), state("A-1"), state("A-1-1"), state("A-10")})
             Assert.NotNull(DataElements.SelectElement(ds, New HID("A-1-1"), "").AusDat)
+            ' So does the deactivation that a successor makes.
+            DataElements.DeactivateElement(ds, "A-1", "", 1)
+            Assert.Equal(10, state("A-10"))
         End Sub
 
         ''' <summary>C3: removing an element removes its children and its assignments, not its neighbour.</summary>
