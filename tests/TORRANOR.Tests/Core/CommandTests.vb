@@ -68,6 +68,18 @@ Namespace Core
             Assert.False(security.IsCommandAviable(CoreData.EditId, "B-1-2"))
         End Sub
 
+        ''' <summary>A group linked to the space twice grants its commands as if linked once.</summary>
+        <Fact>
+        Public Sub GroupLinkedTwiceToTheSpaceStillGrants()
+            Dim ds = TestData.Open()
+            Dim space = CoreData.GrantedSpace(ds)
+            CoreData.AddSecAssign(ds, SecAssignEnum.Appspace_Group, space.Id.ToString, CoreData.GroupId.ToString)
+
+            Dim security As New SecurityProvider(ds, space, CoreData.User(CoreData.UserId))
+            Assert.True(security.IsCommandAviable(CoreData.EditId))
+            Assert.Single(DataSec.SelectSecGroups(ds, space.Id))
+        End Sub
+
     End Class
 
 End Namespace
