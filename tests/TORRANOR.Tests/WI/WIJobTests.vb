@@ -31,6 +31,23 @@ Namespace WI
             Assert.Equal(0, DataResponsibles.SelectResponsibles(ds).Rows.Count)
         End Sub
 
+        ''' <summary>W1 own responsibilities: the list keeps the elements below a plant whose responsibles hold the PNR, a sole one too, and not those of another PNR.</summary>
+        <Fact>
+        Public Sub ResponsiblesFilterKeepsTheElementsOfThePnr()
+            Dim ds = TestData.Open()
+            Common.AddElement(ds, "ANL", "Anlage")
+            Common.AddElement(ds, "BAU", "Bau")
+            DataResponsibles.InsertResponsibleElement(ds, "ANL", "4711", 20)
+            DataResponsibles.InsertResponsibleElement(ds, "BAU", "14711", 20)
+            Dim list As New DataTable
+            list.Columns.Add("PIDX_HID")
+            list.Rows.Add("ANL-001")
+            list.Rows.Add("BAU-001")
+
+            DataResponsibles.ResponsiblesFilterList(ds, "PIDX_HID", "4711", list)
+            Assert.Equal("ANL-001", Assert.Single(list.Rows.Cast(Of DataRow))("PIDX_HID"))
+        End Sub
+
         ''' <summary>W5: a device test is recorded with its examiner, repeated, corrected and deleted.</summary>
         <Fact>
         Public Sub DeviceTestIsRecordedRepeatedCorrectedAndDeleted()
