@@ -462,7 +462,6 @@ Public Class BaumScriptIconHandler
 
     Public Overrides Function PointInObject(ByVal Point As ISH.ISHGeometrics.ISHPoint, ByVal icon As ISH.ISH2DEngine.ISHGraphObjects.ISHGScriptIcon) As Boolean
         If icon.Tag IsNot Nothing Then
-            Dim tagData = CType(icon.Tag, TagDataBaumScript)
             Dim tmp As RectangleF = GetBounds(icon)
             Dim pp As PointF = tmp.Location
             Dim ss As SizeF = New SizeF(tmp.Width, tmp.Height)

@@ -364,7 +364,6 @@ Public Class HinweispfeilerScriptIconHandler
     ''' </summary>
     Public Overrides Function PointInObject(Point As ISHGeometrics.ISHPoint, icon As ISHGScriptIcon) As Boolean
         If DirectCast(icon, ISHGBase).Tag IsNot Nothing Then
-            Dim dr = DirectCast(DirectCast(icon, ISHGBase).Tag, TagDataHinweisScript)
             Dim bounds = GetBounds(icon)
 
             Dim loc = bounds.Location
