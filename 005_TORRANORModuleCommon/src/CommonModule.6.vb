@@ -185,9 +185,10 @@ where HID in (select PNR from dbo.spSplitString(@HID, ';')) and isnull(LaufzeitB
                         Dim mangelpnt = New ISHPoint(CDbl(dr("X")), CDbl(dr("Y")))
                         Dim areas = FMWebPlan.GetAreas(e.Ds, dr("PROJECT_ID"), 49, dr("RKV_ID").ToString)
                         ' The row's X/Y is replaced by the label point of the first area found
-                        ' for its room. That point may be Nothing when no candidate qualifies.
+                        ' for its room. When no candidate qualifies, the row's X/Y is kept.
                         If areas?.Count > 0 Then
-                            mangelpnt = GetAnnPnt(areas(0).Points.ToArray(), False)
+                            Dim annPnt = GetAnnPnt(areas(0).Points.ToArray(), False)
+                            If annPnt IsNot Nothing Then mangelpnt = annPnt
                         End If
 
                         'Projekt Übersicht speichern
@@ -227,11 +228,10 @@ where HID in (select PNR from dbo.spSplitString(@HID, ';')) and isnull(LaufzeitB
                         For Each drcc As DataRow In dictImagesController(dr("HID").ToString)
                             lfd += 1
                             ' Single quotes in the HID are doubled so it can sit inside the
-                            ' filter literal. The row being processed always carries this HID,
-                            ' so each document of the HID is written to the first matching row
-                            ' in turn.
+                            ' filter literal. The first document of the HID is written to the
+                            ' first matching row, and each further document gets a new row.
                             Dim drExistingControllers = e.UpdatedData.Select($"HID = '{dr("HID").ToString.Replace("'", "''")}'")
-                            If drExistingControllers.Length > 0 Then
+                            If drExistingControllers.Length > 0 AndAlso lfd = 1 Then
                                 drExistingControllers(0)("bild1") = GetDocumentImageCorrected(e.Ds, CInt(drcc("id")), New Drawing.Size(0, 1000))
                                 ' Creation date as year.month.day with 24-hour time.
                                 drExistingControllers(0)("bild1Name") = CDate(drcc("CRDAT")).ToString("yyyy.MM.dd HH:mm")
@@ -245,7 +245,7 @@ where HID in (select PNR from dbo.spSplitString(@HID, ';')) and isnull(LaufzeitB
                                 newRow("bild1") = GetDocumentImageCorrected(e.Ds, CInt(drcc("id")), New Drawing.Size(0, 1000))
                                 newRow("bild1Name") = CDate(drcc("CRDAT")).ToString("yyyy.MM.dd HH:mm")
                                 newRow("BildLR") = If(lfd Mod 2 = 0, 2, 1)
-                                e.UpdatedData.Rows.Add(newRow)
+                                dtExtraTable.Add(newRow)
                             End If
                         Next
                     End If
@@ -337,15 +337,17 @@ where HID in (select PNR from dbo.spSplitString(@HID, ';')) and isnull(LaufzeitB
             Dim bestBewertung As Double = 0
             Dim bestAnnPnt As ISHPoint = Nothing
             Dim hoechsteBewertungPnts As New List(Of ISHPoint)
+            Dim bewertungen As New List(Of Double)
             For Each potAnnPnt In potAnnPnts
                 Dim bewertung = ISH2DEngine.Math.Math.GetPntBewertung(potAnnPnt, points)
-                ' The 90% threshold compares against the best score so far, so order matters.
-                ' Scores 10, 5, 9.5 keep 10 and 9.5, but scores 1 then 10 keep both. Only
-                ' scores above 0 are kept.
-                If bewertung > 0.9 * bestBewertung Then
-                    hoechsteBewertungPnts.Add(potAnnPnt)
-                    If bewertung > bestBewertung Then bestBewertung = bewertung
-                End If
+                bewertungen.Add(bewertung)
+                If bewertung > bestBewertung Then bestBewertung = bewertung
+            Next
+            ' The 90% threshold compares against the best score of all candidates.
+            ' Scores 10, 5, 9.5 keep 10 and 9.5, and scores 1 then 10 keep only 10. Only
+            ' scores above 0 are kept.
+            For j As Integer = 0 To potAnnPnts.Count - 1
+                If bewertungen(j) > 0.9 * bestBewertung Then hoechsteBewertungPnts.Add(potAnnPnts(j))
             Next
             bestBewertung = 0
             ' A single remaining candidate is taken as it is. Several are ranked by the second
