@@ -75,6 +75,7 @@ Public Class CreateInventur
         ' While IsDropping is true, OnSourceElementsChanged stays silent. The view is then
         ' refreshed once after all items are added instead of once per item.
         ViewModel.IsDropping = True
+        Try
         Dim vm As CreateInventurViewModel = Nothing
         If Not IsNothing(Me.DataContext) AndAlso TypeOf (Me.DataContext) Is CreateInventurViewModel Then
             vm = DataContext
@@ -131,6 +132,9 @@ Public Class CreateInventur
             ViewModel.IsDropping = False
             ViewModel.OnSourceElementsChanged()
         End If
+        Finally
+            ViewModel.IsDropping = False
+        End Try
     End Sub
 
 
