@@ -309,8 +309,8 @@ Public Class DBLayerSchilder
         End If
         'Update
         If isUpdate = False Then
-            sql = "INSERT INTO @schema.OT_HW_SCHILDER_TYPEN (NAME,VERRECHNEN)" & vbCrLf
-            sql += "VALUES (@nam,@ver)"
+            sql = "INSERT INTO @schema.OT_HW_SCHILDER_TYPEN (ID,NAME,VERRECHNEN)" & vbCrLf
+            sql += "VALUES (@id,@nam,@ver)"
         Else
             sql = "UPDATE @schema.OT_HW_SCHILDER_TYPEN SET NAME=@nam,VERRECHNEN=@ver WHERE ID = @id"
         End If
