@@ -36,7 +36,7 @@ Public Class DBLayer_ElementSheet
         sql += "left join QRR_FENSTER as qf on assigns.RKV_ID = qf.RKV_ID" & vbCrLf
         ' When both a window and a door match, the window's room wins.
         sql += "left join QRR_RAUM as qrr_i on case when qf.ZU_RAUM_INNEN IS NULL then qt.ZU_RAUM_INNEN else qf.ZU_RAUM_INNEN end = qrr_i.RKV_ID" & vbCrLf
-        sql += "left join QRR_RAUM as qrr_a on case when qf.ZU_RAUM_INNEN IS NULL then qt.ZU_RAUM_INNEN else qf.ZU_RAUM_INNEN end = qrr_a.RKV_ID" & vbCrLf
+        sql += "left join QRR_RAUM as qrr_a on case when qf.ZU_RAUM_AUSSEN IS NULL then qt.ZU_RAUM_AUSSEN else qf.ZU_RAUM_AUSSEN end = qrr_a.RKV_ID" & vbCrLf
         ' Rows need an RKV_ID of at least 10 characters, the building-level prefix.
         sql = sql & "where len(isnull(assigns.rkv_id,'') ) >= 10 and assigns.HID in (" & strHIDsInDBFormat & ")" & vbCrLf
 
