@@ -312,6 +312,7 @@ Public Class DatenuebernahmeViewModel
                                 gNode.ThemeFieldValColl("HID") = CStr(elements("HID"))
                                 ' ToString turns DBNull into an empty attribute value.
                                 gNode.ThemeFieldValColl("STRASSE") = elements("STRASSE").ToString
+                                gNode.ThemeFieldValColl("HAUSNR") = elements("HAUSNR").ToString
                                 gNode.ThemeFieldValColl("STANDORT") = elements("STANDORT").ToString
                                 gNode.ThemeFieldValColl("ART") = elements("ART").ToString
                                 gNode.ThemeFieldValColl("FOTO_NUMMER") = elements("FOTO_NUMMER").ToString
@@ -361,8 +362,6 @@ Public Class DatenuebernahmeViewModel
         ' the end.
         mStream.Position = 0 'this is important
         Dim img As System.Drawing.Image = System.Drawing.Image.FromStream(mStream)
-        mStream.Close()
-        mStream.Dispose()
         Return img
     End Function
 
