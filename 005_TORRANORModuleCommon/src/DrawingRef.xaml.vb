@@ -123,14 +123,18 @@ Partial Public Class DrawingRef
                 ' The sort key is the column's DisplayMemberBinding path, which is Nothing for
                 ' template columns such as the quick-open column.
                 Dim sortBy As String = (CType(oHeader.Column.DisplayMemberBinding, System.Windows.Data.Binding)?.Path?.Path)
-                Me.Sort(sortBy, direction)
-                ' Stored only after Sort returns, so a failed sort leaves the remembered
-                ' header and direction unchanged.
-                m_LastHeaderClicked = oHeader
-                m_LastDirection = direction
+                If Not String.IsNullOrEmpty(sortBy) Then
+                    Me.Sort(sortBy, direction)
+                    ' Stored only after Sort returns, so a failed sort leaves the remembered
+                    ' header and direction unchanged.
+                    m_LastHeaderClicked = oHeader
+                    m_LastDirection = direction
+                End If
             End If
         Catch ex As Exception
-
+            Dim failedView As ICollectionView = CollectionViewSource.GetDefaultView(lstRefs.ItemsSource)
+            If failedView IsNot Nothing Then failedView.SortDescriptions.Clear()
+            ISH.LogHandler.ShowError(GetType(DrawingRef), "Fehler beim Sortieren der Planverweise.", ex)
         End Try
         ' Set even after an exception so the header click does not bubble further.
         e.Handled = True
