@@ -50,11 +50,9 @@ Public Class DrawingRefUpdater
                 End If
             Next
 
-            ' With no HID objects the update is skipped entirely, so the open references of a
-            ' drawing that no longer contains any HID objects are not closed.
-            If Not (gobjs.Count <= 0) Then
-                InsertOrUpdateReferences(ds, gobjs, dwfPath, dwgName, layout)
-            End If
+            ' The update also runs with no HID objects, so the open references of a
+            ' drawing that no longer contains any HID objects are closed.
+            InsertOrUpdateReferences(ds, gobjs, dwfPath, dwgName, layout)
         Catch ex As Exception
             ' Errors are only logged and the caller is not told. Statements that already ran
             ' before the failure are not undone here.
@@ -314,7 +312,7 @@ Public Class DrawingRefUpdater
 
     Friend Shared Function GetDrawingReferences(ds As ISHDataSource, dwgName As String, layout As String) As DataTable
         Dim params As New List(Of DbParameter)
-        params.Add(ds.GetNewParameter("@dwg", dwgName))
+        params.Add(ds.GetNewParameter("@dwg", dwgName?.Substring(dwgName.LastIndexOf("\"c) + 1)))
         ' Only open references (END_DATE null) are loaded, so closed rows are never refreshed
         ' or reopened by this class.
         Dim qry As String = "SELECT * FROM Q_ITEMS_DRAWING_REF WHERE dbo.fnGetFileName(isnull(DWG_NAME,''),'\') = @dwg and END_DATE is NULL"
