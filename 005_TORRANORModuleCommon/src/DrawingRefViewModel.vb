@@ -80,7 +80,7 @@ Public Class DrawingRefViewModel : Inherits ViewModelBase
         End Get
         Set(ByVal value As IList)
             Me.m_SelectedDrawingRefs = value
-            Me.OnCanDeleteDrawingRef(Nothing)
+            Me.DeleteDrawingRefCommand.RaiseCanExecuteChanged()
         End Set
     End Property
 
@@ -418,7 +418,7 @@ Public Class DrawingRefViewModel : Inherits ViewModelBase
                     ViewDistance = 10
                 End If
 
-                Dim _activeXMLDoc As String = XMLDocument.XMLDoc.CurrentXMLDoc.XMLPath
+                Dim _activeXMLDoc As String = XMLDocument.XMLDoc.CurrentXMLDoc?.XMLPath
 
                 ' The zoom target is chosen by priority: RKV_ID first, then HID, then HANDLE.
                 ' A row with none of the three is not zoomed.
@@ -521,9 +521,9 @@ Public Class DrawingRefViewModel : Inherits ViewModelBase
     End Sub
 
     ''' <summary>
-    ''' Returns False without the TORRANOR_DeleteAssign permission. A single selection with a
-    ''' parseable REF_TYPEID is enough to return True. Otherwise every multi-selected row must
-    ''' have a parseable REF_TYPEID. With no selection at all, or after an exception, the result
+    ''' Returns False without the TORRANOR_DeleteAssign permission. Without a multi-selection, a
+    ''' single selection with a parseable REF_TYPEID is enough to return True. Otherwise every
+    ''' multi-selected row must have a parseable REF_TYPEID. With no selection at all, or after an exception, the result
     ''' stays at the Boolean default of False.
     ''' </summary>
     Private Function OnCanDeleteDrawingRef(ByVal param As Object) As Boolean
@@ -541,7 +541,8 @@ Public Class DrawingRefViewModel : Inherits ViewModelBase
 
 
             'Version für die Grafikobjekteselektion für einen
-            If Not Me.m_SelectedDrawingRef Is Nothing AndAlso Not IsDBNull(Me.m_SelectedDrawingRef("REF_TYPEID")) AndAlso
+            If (Me.m_SelectedDrawingRefs Is Nothing OrElse Me.m_SelectedDrawingRefs.Count = 0) AndAlso
+               Not Me.m_SelectedDrawingRef Is Nothing AndAlso Not IsDBNull(Me.m_SelectedDrawingRef("REF_TYPEID")) AndAlso
                Guid.TryParse(Me.m_SelectedDrawingRef("REF_TYPEID"), REF_TYPEID) Then
                 Return True
             End If
