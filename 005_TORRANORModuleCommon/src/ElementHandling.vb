@@ -28,6 +28,7 @@ Private m_ds As ISHDataSource
     Public Property ViewDistance As Double = 10
     Friend Property SelectedElement As PIDXEntry
     Private m_ContextMenuHandler As System.Delegate
+    Private m_AddedMenuItems As New List(Of ToolStripItem)
     Public Sub New(ds As ISHDataSource, container As Unity.IUnityContainer, pm As PluginManager)
         m_ds = ds
         m_PluginManager = pm
@@ -39,7 +40,13 @@ Private m_ds As ISHDataSource
 
     Public Sub OnViewerDocContextMenuOpening(sender As Object, e As CancelEventArgs)
         Try
-            ' With no selection or more than one selected element, the menu is left unchanged.
+            Dim menuToClean As ContextMenuStrip = CType(sender, ContextMenuStrip)
+            For Each oldItem As ToolStripItem In m_AddedMenuItems
+                menuToClean.Items.Remove(oldItem)
+                oldItem.Dispose()
+            Next
+            m_AddedMenuItems.Clear()
+            ' With no selection or more than one selected element, no plan links are added.
             If m_Elements IsNot Nothing AndAlso m_Elements.Count = 1 Then
                 Dim element As ISHGBase = CType(m_Elements(0), ISHGBase)
                 If element.HID <> String.Empty Then
@@ -68,10 +75,13 @@ Private m_ds As ISHDataSource
                                     ' the rows appear in reverse table order, just above the
                                     ' original separator.
                                     cm.Items.Insert(i, miNeu)
+                                    m_AddedMenuItems.Add(miNeu)
                                 Next
                                 ' Inserted last at index i, so it sits above the whole inserted
                                 ' block.
-                                cm.Items.Insert(i, New ToolStripSeparator)
+                                Dim sepNeu As New ToolStripSeparator
+                                cm.Items.Insert(i, sepNeu)
+                                m_AddedMenuItems.Add(sepNeu)
                                 Exit For
                             End If
                         Next
