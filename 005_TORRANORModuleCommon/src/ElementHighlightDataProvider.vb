@@ -340,9 +340,9 @@ Public Class ElementHighlightDataProvider
 
             Dim floorHIDS As List(Of String) = New List(Of String)
 
-            For Each dr As DataRow In dtRKV.Rows
-                If Not floorHIDS.Contains(dr("RKV_ID").substring(0, 14)) Then
-                    floorHIDS.Add(dr("RKV_ID").substring(0, 14))
+            For Each ge In groupData
+                If Not floorHIDS.Contains(ge.rkv_id.Substring(0, 14)) Then
+                    floorHIDS.Add(ge.rkv_id.Substring(0, 14))
                 End If
             Next
 
@@ -352,7 +352,7 @@ Public Class ElementHighlightDataProvider
                 If dtRKV.Rows.Count > 0 Then
                     Dim dr = dtRKV.Rows(0)
                     Dim currentFloorIds As String = BLL.Common.ObjectKeyProvider.GetFloorIds_FromROOMs_SQLIn
-                    Dim floorId As String = dr("RKV_ID").ToString.Substring(0, 14)
+                    Dim floorId As String = floorHIDS(0)
                     ' The floor list is an SQL IN-list with quoted values. Stripping the
                     ' quotes turns 'F1' into F1, so a single loaded floor compares equal to
                     ' floorId.
