@@ -73,10 +73,11 @@ Public Class ElementHistoryViewModel
         If Not Me.IsTemplateRegion AndAlso (e.Command.Name = "TORRANOR_Object_View" Or e.Command.Name = "TORRANOR_Object_Edit") Then
 
             HistData = Nothing
-            m_SummaryInfo = "Daten abgefragt am "
+            m_SummaryInfo = "Es wurden noch keine Daten abgefragt."
 
             OnPropertyChanged("SummaryDataInfo")
             OnPropertyChanged("HistData")
+            Me.CommandClipboard.RaiseCanExecuteChanged()
         End If
     End Sub
 
@@ -180,12 +181,12 @@ Public Class ElementHistoryViewModel
                 If dr("TYPE").ToString.ToLower = "element" And dr("ACTION").ToString.ToLower = "state" Then
                     ' The same numbers mean different states per TYPE: 20 is "Inaktiv" here and
                     ' "Abgebrochen" for maintenance. Codes not listed stay as stored.
-                    Select Case dr("oldvalue")
+                    Select Case If(IsDBNull(dr("oldvalue")), Nothing, dr("oldvalue"))
                         Case 10 : dr("oldvalue") = "Aktiv"
                         Case 20 : dr("oldvalue") = "Inaktiv"
                         Case 30 : dr("oldvalue") = "Gelöscht"
                     End Select
-                    Select Case dr("newvalue")
+                    Select Case If(IsDBNull(dr("newvalue")), Nothing, dr("newvalue"))
                         Case 10 : dr("newvalue") = "Aktiv"
                         Case 20 : dr("newvalue") = "Inaktiv"
                         Case 30 : dr("newvalue") = "Gelöscht"
@@ -193,12 +194,12 @@ Public Class ElementHistoryViewModel
                 End If
 
                 If dr("TYPE").ToString.ToLower = "mt" And dr("ACTION").ToString.ToLower = "state" Then
-                    Select Case dr("oldvalue")
+                    Select Case If(IsDBNull(dr("oldvalue")), Nothing, dr("oldvalue"))
                         Case 10 : dr("oldvalue") = "Offen"
                         Case 20 : dr("oldvalue") = "Abgebrochen"
                         Case 90 : dr("oldvalue") = "Abgeschlossen"
                     End Select
-                    Select Case dr("newvalue")
+                    Select Case If(IsDBNull(dr("newvalue")), Nothing, dr("newvalue"))
                         Case 10 : dr("newvalue") = "Offen"
                         Case 20 : dr("newvalue") = "Abgebrochen"
                         Case 90 : dr("newvalue") = "Abgeschlossen"
