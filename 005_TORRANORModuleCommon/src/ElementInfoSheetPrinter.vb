@@ -54,7 +54,7 @@ Public Class ElementInfoSheetPrinter
                 reportWindow.RunReport()
 
             Catch ex As Exception
-
+                Throw
             End Try
         Catch ex As Exception
             LogHandler.ShowError(GetType(ElementInfoSheetPrinter), "Fehler beim drucken des Elementinfoblatts.", ex)
@@ -207,7 +207,7 @@ Public Class ElementInfoSheetPrinter
                     Dim _image As Image = Nothing
                     Using _stream = BLL.Documents.DocumentHelper.OpenDocumentAsStream(CInt(previewRow("ID")), ds, True)
                         _image = Image.FromStream(_stream)
-                    End Using
+                        Using _image
 
                     ' Bild für Preview bereitstellen
                     If _image IsNot Nothing Then
@@ -215,10 +215,10 @@ Public Class ElementInfoSheetPrinter
                         ' The bitmap is 7.5 cm by 6 cm at 300 dpi. 7.5 / 2.54 * 300 = 885.8, so
                         ' the width is 886 px, and 6 / 2.54 * 300 = 708.7, so the height is 709
                         ' px.
-                        Dim resultBmp As Bitmap = New Bitmap(CInt(responseSize.Width / 2.54 * 300), CInt(responseSize.Height / 2.54 * 300))
+                        Using resultBmp As Bitmap = New Bitmap(CInt(responseSize.Width / 2.54 * 300), CInt(responseSize.Height / 2.54 * 300))
 
 
-                        Dim graphik As Graphics = Graphics.FromImage(resultBmp)
+                        Using graphik As Graphics = Graphics.FromImage(resultBmp)
                         ' The bitmap starts out transparent and JPEG keeps no alpha, so the border
                         ' around the scaled image is filled white first.
                         graphik.FillRectangle(Brushes.White, 0, 0, resultBmp.Width, resultBmp.Height)
@@ -236,7 +236,11 @@ Public Class ElementInfoSheetPrinter
                             graphik.DrawImage(_image, New Rectangle(0, CInt(resultBmp.Height / 2 - height / 2), resultBmp.Width, CInt(height)))
                         End If
                         row("PREVIEW_IMAGE") = ImageToBytes(resultBmp, System.Drawing.Imaging.ImageFormat.Jpeg)
+                        End Using
+                        End Using
                     End If
+                        End Using
+                    End Using
                 Catch ex As Exception
                 End Try
             End If
