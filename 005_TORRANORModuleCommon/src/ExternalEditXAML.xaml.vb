@@ -159,6 +159,7 @@ Partial Public Class ExternalEditXAML
     Private Sub cmdSaveXAML_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles cmdSaveXAML.Click
         ' The host closes on this event, and DialogClosing then reads back an externally saved
         ' file.
+        m_XAMLContent = txtXAML.Text
         RaiseEvent CloseDialog(Me, EventArgs.Empty)
     End Sub
 
@@ -173,7 +174,7 @@ Partial Public Class ExternalEditXAML
         ' In VB, Nothing also equals String.Empty, so missing content becomes a minimal
         ' UserControl the editor can open.
         If m_XAMLContent = String.Empty Then
-            m_XAMLContent = "<UserControl xmlns = ""http://schemas.microsoft.com/winfx/2006/xaml/presentation"" xmlns: x = ""http://schemas.microsoft.com/winfx/2006/xaml""></UserControl>"
+            m_XAMLContent = "<UserControl xmlns = ""http://schemas.microsoft.com/winfx/2006/xaml/presentation"" xmlns:x = ""http://schemas.microsoft.com/winfx/2006/xaml""></UserControl>"
         End If
 #Region "Copy Files & Items to TempFolder"
         ' The folder is prepared and stamped before the editor choice, even if no editor is
