@@ -116,6 +116,7 @@ Partial Public Class FCopyElement
                     End If
                 Else
                     m_CopyDest = CType(e.Param, TORRANOR.Framework.Core.SingleEntryCommandParameter).HID
+                    RKVID_Dest = String.Empty
                 End If
                 If m_CopyDest Is Nothing Then Exit Sub
                 Dim pidxDest As PIDXEntry = TORRANOR.Framework.Core.DataElements.SelectElement(m_ds, m_CopyDest, "")
@@ -143,6 +144,8 @@ Partial Public Class FCopyElement
                         ' Clearing the key makes ValidateNewHid fail until a valid destination is
                         ' chosen.
                         txtNewHid.Text = ""
+                        m_CopyDest = Nothing
+                        RKVID_Dest = String.Empty
                     End If
                 End If
 
@@ -222,6 +225,7 @@ Partial Public Class FCopyElement
 
                 Dim pidxSource As PIDXEntry = TORRANOR.Framework.Core.DataElements.SelectElement(m_ds, m_CopySource, "")
                 Dim objtype As ObjectType = m_AppSpace.ObjectTypes(pidxSource.TypeId)
+                Dim copiedHidText As String = txtNewHid.Text
 
                 If chkMultiCopy.IsChecked Then
                     'Mehrfachkopien erstellen und evtl. mit Nummernvergabe
@@ -232,7 +236,7 @@ Partial Public Class FCopyElement
                             Dim newHidText As String = ""
                             If chkMultiCopyUseDelimiter.IsChecked Then
                                 'Element_HID muss gleich bleiben und neue Nummer erzeugt werden
-                                If objtype.NewHid <> String.Empty AndAlso objtype.NewHid.StartsWith("SQL:") AndAlso objtype.NewHid.ToLower.Contains("newid") Then
+                                If objtype.NewHid <> String.Empty AndAlso objtype.NewHid.ToLower.StartsWith("sql:") AndAlso objtype.NewHid.ToLower.Contains("newid") Then
                                     ' Each pass draws a fresh generated key, with its "-" replaced
                                     ' by the delimiter so it stays a single HID segment.
                                     newHidText = objtype.GetNewHid(m_ds, "").Replace("-", cmbMultiCopyDelimiter.Text)
@@ -247,12 +251,13 @@ Partial Public Class FCopyElement
                             End If
 
                             Framework.Core.DataElements.CopyElement(m_ds, m_AppSpace, m_CopySource, m_CopyDest, newHidText, txtNewName.Text, chkCopySubElements.IsChecked, False, chkCopyDocuments.IsChecked, m_AppSpace.SecurityProvider.UID, chkCopyElZuw.IsChecked)
+                            copiedHidText = newHidText
 
                             If Not chkMultiCopyUseDelimiter.IsChecked = True Then
                                 Dim type As ObjectType = m_AppSpace.ObjectTypes(m_SourceEntry.TypeId)
                                 ' The key is regenerated after every copy, so the next pass
                                 ' without numbering does not reuse the key that was just created.
-                                If type.NewHid <> String.Empty Then txtNewHid.Text = type.GetNewHid(m_ds, m_CopyDest.ToString).Split("-").Last
+                                If type.NewHid <> String.Empty Then txtNewHid.Text = type.GetNewHid(m_ds, If(m_CopyDest Is Nothing, "", m_CopyDest.ToString)).Split("-").Last
                             End If
 
                             ' In VB, a Nothing string compares equal to String.Empty, so this is
@@ -267,9 +272,9 @@ Partial Public Class FCopyElement
 
                 End If
 
-                ' The copy command receives the source and the key currently in the textbox.
+                ' The copy command receives the source and the key of the last copy created.
                 ' Without a destination, the key stands alone.
-                Dim Param As New CopyEntryCommandParameter(m_CopySource, New HID(If(m_CopyDest Is Nothing, txtNewHid.Text, m_CopyDest.ToString & "-" & txtNewHid.Text)))
+                Dim Param As New CopyEntryCommandParameter(m_CopySource, New HID(If(m_CopyDest Is Nothing, copiedHidText, m_CopyDest.ToString & "-" & copiedHidText)))
 
                 m_AppSpace.GetCommand("TORRANOR_Object_Copy").Execute(Param)
                 Result = True
