@@ -200,6 +200,7 @@ Public Class ImportInventoryScanDataViewModel
 
     Private Sub LoadInventar()
         If m_Objekte.Count > 0 Then
+            Me.m_Inventar = Nothing
             For Each tObj As String In Me.m_Objekte
                 Dim tTable As DataTable = ITDoc.DBLayerInventar.SelectInventoryForRKVID(Me.m_ds, tObj)
                 ' The first query result becomes the working table itself, and later results are
@@ -315,7 +316,7 @@ Public Class ImportInventoryScanDataViewModel
     End Sub
 
     Private Sub AnalyseTable(dt As DataTable, Filename As String)
-        If dt IsNot Nothing Then
+        If dt IsNot Nothing AndAlso Me.m_Inventar IsNot Nothing Then
             Dim tRoomID As String = ""
             ' Rows are walked from last to first, so a room label applies to the item rows above
             ' it in the file until the next room label further up. Items below the last room label
@@ -336,7 +337,7 @@ Public Class ImportInventoryScanDataViewModel
                     ' one number, the scan changes nothing. Scanned twice, the occurrence nearer
                     ' the top of the file wins, and across files the later file in SelectedFiles
                     ' wins.
-                    If tExistingInvRows.Length = 1 Then
+                    If tExistingInvRows.Length = 1 AndAlso tExistingInvRows(0)("SORT").ToString <> "010" Then
                         tExistingInvRows(0)("ScannedRoomID") = tRoomID
                         tExistingInvRows(0)("ScannedRoom") = Me.m_RoomConverter.Convert(tRoomID, GetType(String), Nothing, Nothing)
                         tExistingInvRows(0)("Import") = True
@@ -457,7 +458,7 @@ Public Class ImportInventoryScanDataViewModel
         Me.RaiseCanExecuteChanged()
     End Sub
     Private Function OnCanSaveProtocolExcel(ByVal param As Object) As Boolean
-        Return AnalysedData IsNot Nothing AndAlso m_AllowSaveProtocoll AndAlso m_AppSpace.GetCommand(Commands.INV_ImportQRCodeScanData_ProtocolToExcel).CanExecute(Nothing)
+        Return AnalysedData IsNot Nothing AndAlso m_AppSpace.GetCommand(Commands.INV_ImportQRCodeScanData_ProtocolToExcel).CanExecute(Nothing)
     End Function
 
     Private Sub OnSaveProtocolExcel(ByVal param As Object)
