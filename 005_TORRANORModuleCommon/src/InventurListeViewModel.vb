@@ -255,7 +255,7 @@ Public Class InventurListeViewModel
                                 CType(param, DataRowView)("STATE") = 20
                                 Me.m_Inventur.Table.AcceptChanges()
                                 CommandCloseInventur.RaiseCanExecuteChanged()
-                                MsgBox("Inventur abgeschlossen!", MsgBoxStyle.Information + MsgBoxStyle.OkCancel, "Inventur abschließen ...")
+                                MsgBox("Inventur abgeschlossen!", MsgBoxStyle.Information + MsgBoxStyle.OkOnly, "Inventur abschließen ...")
                                 QueryInventur()
                             Else
                                 LogHandler.ShowError(GetType(InventurListeViewModel), "Fehler beim Anwenden der Inventur-Änderungsdaten.", Nothing)
@@ -316,6 +316,7 @@ Public Class InventurListeViewModel
     ''' </summary>
     Private Sub CreateInventur_Closing(sender As Object, e As System.ComponentModel.CancelEventArgs)
         Dim tInvUid As Guid? = Nothing
+        Try
         If (sender IsNot Nothing AndAlso TypeOf (sender) Is FDialog AndAlso TypeOf (CType(sender, FDialog).UIPart) Is CreateInventur) Then
             Dim tCreateInventur As CreateInventur = CType(CType(sender, FDialog).UIPart, CreateInventur)
             Dim tCreateInventurViewModel As CreateInventurViewModel = tCreateInventur.ViewModel
@@ -335,6 +336,9 @@ Public Class InventurListeViewModel
                 tInvUid = tCreateInventurViewModel.Inventur.Row("INVENTORY_UID")
             End If
         End If
+        Catch ex As Exception
+            LogHandler.ShowError(GetType(InventurListeViewModel), "Fehler beim Erstellen der Inventur.", ex)
+        End Try
         ' The reload happens on cancel too. It replaces the table, so the row added by AddNew is
         ' dropped. With tInvUid Nothing, the previous selection is kept.
         Relaod(tInvUid)
@@ -397,7 +401,7 @@ Public Class InventurListeViewModel
     ''' </summary>
     Private Sub OnExportInventoryElements(param As Object)
         Try
-            If SelectedInventuren IsNot Nothing Then
+            If SelectedInventuren IsNot Nothing AndAlso SelectedInventuren.Count > 0 Then
                 Dim sfd As New SaveFileDialog()
                 sfd.Filter = "Excel (xslx)|*.xlsx"
                 ' The default file name is "Inventurexport_" followed by today's year_month_day.
