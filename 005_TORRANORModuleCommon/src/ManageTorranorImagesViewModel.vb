@@ -28,7 +28,7 @@ Public Class ManageTorranorImagesViewModel
     End Sub
 
     Private Sub OnSaveImages(ByVal param As Object)
-        ' Any exception ends the whole export without a message; files already written stay.
+        ' Any exception ends the whole export with a message; files already written stay.
         Try
             Dim fbd As New FolderBrowserDialog()
             Dim result As DialogResult = fbd.ShowDialog
@@ -51,7 +51,7 @@ Public Class ManageTorranorImagesViewModel
                     ' "logo.png".
                     Dim filepath As String = System.IO.Path.Combine(fbd.SelectedPath, kvpImage.Name & kvpImage.Extension)
                     ' Existing files are kept and never overwritten.
-                    If Not File.Exists(filepath) Then
+                    If encoder IsNot Nothing AndAlso Not File.Exists(filepath) Then
                         encoder.Frames.Add(BitmapFrame.Create(kvpImage.Image))
                         Using fs As FileStream = New FileStream(filepath, FileMode.Create)
                             encoder.Save(fs)
@@ -63,7 +63,7 @@ Public Class ManageTorranorImagesViewModel
             End If
 
         Catch ex As Exception
-
+            LogHandler.ShowError(GetType(ManageTorranorImagesViewModel), "Fehler beim Speichern der Bilder.", ex)
         End Try
 
 
