@@ -319,7 +319,7 @@ Public Class MatrixAssignViewModel
                 Next
             End If
         Catch ex As Exception
-
+            LogHandler.ShowError(GetType(MatrixAssignViewModel), "Fehler beim Setzen der Zellwerte.", ex)
         End Try
     End Sub
 
