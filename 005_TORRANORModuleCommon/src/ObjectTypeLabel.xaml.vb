@@ -24,13 +24,13 @@ Public Partial Class ObjectTypeLabel
         Dim templateHID As Object = Nothing
         Dim ElementName As String = String.Empty
         If TypeOf (DataContext) Is DataRowView Then
-            templateId = CType(CType(DataContext, DataRowView)("TYPE_UID"), Guid?)
+            If Not IsDBNull(CType(DataContext, DataRowView)("TYPE_UID")) Then templateId = CType(CType(DataContext, DataRowView)("TYPE_UID"), Guid?)
             templateHID = CType(DataContext, DataRowView)("REF_TEMPLATE_UID")
-            ElementName = CType(CType(DataContext, DataRowView)("NAME"), String)
+            If Not IsDBNull(CType(DataContext, DataRowView)("NAME")) Then ElementName = CType(CType(DataContext, DataRowView)("NAME"), String)
         ElseIf TypeOf (DataContext) Is DataRowViewWrapper Then
-            templateId = CType(DirectCast(DataContext, DataRowViewWrapper)("TYPE_UID"), Guid?)
+            If Not IsDBNull(DirectCast(DataContext, DataRowViewWrapper)("TYPE_UID")) Then templateId = CType(DirectCast(DataContext, DataRowViewWrapper)("TYPE_UID"), Guid?)
             templateHID = DirectCast(DataContext, DataRowViewWrapper)("REF_TEMPLATE_UID")
-            ElementName = CType(DirectCast(DataContext, DataRowViewWrapper)("NAME"), String)
+            If Not IsDBNull(DirectCast(DataContext, DataRowViewWrapper)("NAME")) Then ElementName = CType(DirectCast(DataContext, DataRowViewWrapper)("NAME"), String)
 
         End If
 
