@@ -283,6 +283,7 @@ Public Class ObjectTypeViewModel
 				TORRANOR.Framework.Core.DataImages.DeleteImageAssign(m_ds, m_AppSpace.InfrastructureContainer, "OTYP_TREE", m_ObjectType.Image.ImageId, id)
 			End If
 			TORRANOR.Framework.Core.DataImages.AssignImage(m_ds, Me.m_AppSpace.InfrastructureContainer, "OTYP_TREE", value, id)
+			m_ImageId = value
 			Me.ImageAssign = TORRANOR.Framework.Core.DataImages.SelectImageAssign(m_ds, m_AppSpace, "OTYP_TREE", id)
 			OnChanged("ImageId")
 		End Set
@@ -310,7 +311,7 @@ Public Class ObjectTypeViewModel
 			If m_NewHidDefaultExpr <> String.Empty Then
 				' Wraps the default text as a constant SQL select, so "A-" becomes "SQL: SELECT
 				' 'A-'".
-				Me.m_ObjectType.NewHid = "SQL: SELECT '" & m_NewHidDefaultExpr & "'"
+				Me.m_ObjectType.NewHid = "SQL: SELECT '" & m_NewHidDefaultExpr.Replace("'", "''") & "'"
 			End If
 		Else
 			Me.m_ObjectType.NewHid = m_NewHIDExpr
@@ -321,7 +322,8 @@ Public Class ObjectTypeViewModel
 		m_ObjectType.NameExpression = m_NameExpr
 		' Guid.Empty means "no editor" and is stored as Nothing, mirroring the mapping done on
 		' load.
-		Me.m_ObjectType.EditId = If(m_EditId <> Guid.Empty, m_EditId, Nothing)
+		Me.m_ObjectType.EditId = If(m_EditId <> Guid.Empty, New Guid?(m_EditId), Nothing)
+		Me.m_ObjectType.SpezEditId = If(m_SpezEditId <> Guid.Empty, New Guid?(m_SpezEditId), Nothing)
 
 		m_HasChanged = False
 
