@@ -83,6 +83,11 @@ Public Class PIDXSortOrderViewModel
         If Not m_SelectedElement Is Nothing Then
             ' SortType is nullable. Nothing means no explicit sort order and selects
             ' SortByNULL.
+            SortByNULL = False
+            SortByName = False
+            SortByHID = False
+            SortByExpr = False
+            SortBySortValue = False
             If m_SelectedElement.SortType Is Nothing Then
                 SortByNULL = True
             Else
