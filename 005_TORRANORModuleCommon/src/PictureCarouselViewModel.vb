@@ -121,6 +121,7 @@ Public Class PictureCarouselViewModel
                         ' The picture is re-encoded as BMP in memory, so WPF decodes it without
                         ' the source format.
                         img2.Save(imagestream, System.Drawing.Imaging.ImageFormat.Bmp)
+                        imagestream.Position = 0
                     End Using
                 End Using
 
