@@ -129,7 +129,7 @@ Partial Public Class QRPresenter
                 ViewImage = Nothing
             End If
         Catch ex As Exception
-
+            ISH.LogHandler.LogError(GetType(QRPresenter), "Fehler bei LoadImage", ex)
         End Try
     End Sub
 
