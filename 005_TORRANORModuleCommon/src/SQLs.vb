@@ -280,7 +280,7 @@ SELECT pidx.uid
 	, [Nennleistung]
 	, [Volumen]
 FROM ISH_TORRANOR.OT_WI_COMMON wi
-LEFT JOIN #Sync_PIDX pidx ON (pidx.hid = replace(wi.hid, @templateliegid, @liegid))
+LEFT JOIN #Sync_PIDX pidx ON (pidx.hid = replace(wi.hid, @templateliegid, '01-' + @liegid))
 	OR pidx.hid = replace(wi.hid, @templaterkvid, @targetrkvid)
 WHERE wi.hid IN (
 		SELECT hid
