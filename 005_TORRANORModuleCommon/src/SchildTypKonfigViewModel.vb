@@ -91,6 +91,8 @@ Public Class SchildTypKonfigViewModel
             End If
         Catch ex As Exception
             MsgBox(ex.ToString, MsgBoxStyle.Exclamation)
+        Finally
+            If dlg IsNot Nothing Then dlg.Dispose()
         End Try
     End Sub
 
@@ -106,6 +108,8 @@ Public Class SchildTypKonfigViewModel
                 LoadSchildTypeConfig(selectedSchildType.Row("ID"))
             End If
         Catch ex As Exception
+            SchildTypeConfig = Nothing
+            MsgBox(ex.ToString, MsgBoxStyle.Exclamation)
 
         End Try
     End Sub
@@ -223,6 +227,7 @@ Public Class SchildTypKonfigViewModel
                     MsgBox("Es existiert bereits eine Konfiguration mit diesen Angaben!", MsgBoxStyle.Information, "Schildtypkonfiguration")
                 End If
             End If
+            dlg.Dispose()
         End If
     End Sub
 
@@ -231,7 +236,7 @@ Public Class SchildTypKonfigViewModel
     End Function
 
     ''' <summary>
-    ''' Returns False when the check throws.
+    ''' Returns True when the check throws, so an error asks before saving.
     ''' </summary>
     Public Function IsKostenReadOnly(ByVal schildTyp As Integer, ByVal year As Integer) As Boolean
         Dim bValue As Boolean
@@ -239,6 +244,7 @@ Public Class SchildTypKonfigViewModel
         Try
             bValue = DBLayerSchilder.IsSchildTypConfigUsed(m_ds, schildTyp, year)
         Catch ex As Exception
+            bValue = True
 
         End Try
 
