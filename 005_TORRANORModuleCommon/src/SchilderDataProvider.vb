@@ -107,7 +107,7 @@ Public Class SchilderDataProvider
                 PlugInManager.Instance.PublishInformation(DataCollectorAddress, TORRANORAddress, key, props)
             Next
         Catch ex As Exception
-
+            LogHandler.LogError(GetType(SchilderDataProvider), ex.ToString, ex)
         End Try
 
     End Function
@@ -148,7 +148,7 @@ Public Class SchilderDataProvider
 
     Public ReadOnly Property SupportsQuery() As Boolean Implements XMLStructure.IElementsDataProvider.SupportsQuery
         Get
-            Return True
+            Return False
         End Get
     End Property
 #End Region
