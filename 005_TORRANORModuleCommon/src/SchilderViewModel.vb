@@ -157,6 +157,8 @@ Public Class SchilderViewModel
     ''' </summary>
     Private Sub LoadSchilder()
 
+        If Me.m_SelectedElement Is Nothing Then Return
+
         'Handler entfernen!!!!
         m_RejectEvents = True
 
@@ -205,15 +207,17 @@ Public Class SchilderViewModel
 
         m_RejectEvents = True
 
-        DBLayerSchilder.SaveSchild(m_ds, dr)
-        dr.AcceptChanges()
-        ' The remark list is re-read after every save.
-        LoadAnmerkungen()
+        Try
+            DBLayerSchilder.SaveSchild(m_ds, dr)
+            dr.AcceptChanges()
+            ' The remark list is re-read after every save.
+            LoadAnmerkungen()
 
-        'Symbole in Zeichnung aktualisieren
-        AppSpace.GetCommand("TORRANOR_SaveHinweisschilder").Execute(Nothing)
-
-        m_RejectEvents = False
+            'Symbole in Zeichnung aktualisieren
+            AppSpace.GetCommand("TORRANOR_SaveHinweisschilder").Execute(Nothing)
+        Finally
+            m_RejectEvents = False
+        End Try
 
     End Sub
 #End Region
