@@ -47,6 +47,7 @@ Public Class SyncManager
     Private Sub SyncLiegenschaftenWorker_DoWork(sender As Object, e As DoWorkEventArgs) Handles SyncLiegenschaftenWorker.DoWork
         ' The transaction covers the temp tables and both final inserts, so a run stores either
         ' every property's objects or none.
+        liegenschaftenProgress = 0
         ds.BeginTransaction()
         Try
             Dim liegenschaften As DataTable
@@ -155,7 +156,7 @@ CREATE TABLE #Sync_OT_WI_COMMON(
         Finally
             ' The drop runs after either commit or rollback, so the same connection can create the
             ' temp tables again on a later run.
-            ds.RunQuery("drop table #sync_pidx; drop table #sync_ot_wi_common")
+            ds.RunQuery("if object_id('tempdb..#sync_pidx') is not null drop table #sync_pidx; if object_id('tempdb..#sync_ot_wi_common') is not null drop table #sync_ot_wi_common")
         End Try
 
     End Sub

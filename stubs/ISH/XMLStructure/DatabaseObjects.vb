@@ -212,9 +212,13 @@ Namespace ISH.XMLStructure
             Return ToX14Date(last.AddDays(period.TotalDays / n))
         End Function
 
-        ''' <summary>SQL Server's OBJECT_ID(name): a number for a table, view, function or procedure that the catalogue (sys.objects) holds; NULL else.</summary>
+        ''' <summary>SQL Server's OBJECT_ID(name): a number for a table, view, function or procedure that the catalogue (sys.objects) holds, or for a #table of the connection (tempdb..#t); NULL else.</summary>
         Private Function ObjectId(connection As SqliteConnection, name As Object) As Object
             If IsNull(name) Then Return Nothing
+            If ProcedureName(CStr(name)).StartsWith("#") Then
+                Dim temp = Query(connection, "SELECT -rowid FROM temp.sqlite_master WHERE type = 'table' AND name = @p0 COLLATE NOCASE", ProcedureName(CStr(name))).FirstOrDefault
+                Return If(temp Is Nothing, Nothing, temp(0))
+            End If
             Dim parts = CStr(name).Split("."c)
             Dim row = Query(connection, "SELECT n FROM (SELECT name, schema_name, ROW_NUMBER() OVER (ORDER BY schema_name, name) AS n FROM temp.sys_objects) WHERE name = @p0 AND (schema_name IS NULL OR @p1 IS NULL OR schema_name = @p1)",
                             ProcedureName(CStr(name)), If(parts.Length > 1, ProcedureName(parts(parts.Length - 2)), Nothing)).FirstOrDefault
