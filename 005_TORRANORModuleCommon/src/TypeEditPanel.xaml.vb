@@ -157,7 +157,7 @@ Partial Public Class TypeEditPanel
 
 #Region "DragAndDrop"
 
-    Private Sub dgTypes_MouseDown(sender As Object, e As MouseButtonEventArgs) Handles dgTypes.MouseDown
+    Private Sub dgTypes_MouseDown(sender As Object, e As MouseButtonEventArgs) Handles dgTypes.PreviewMouseDown
 
         m_IsInDragDrop = False
 
@@ -172,7 +172,7 @@ Partial Public Class TypeEditPanel
         Try
 
             ' DoDragDrop blocks until the drop ends. The flag stops a second drag from
-            ' starting in the same mouse press and is cleared only on the next MouseDown.
+            ' starting in the same mouse press and is cleared only on the next mouse press.
             If Not m_IsInDragDrop Then
                 If e.LeftButton = MouseButtonState.Pressed Then
                     Dim item As FrameworkElement = GetItemAtPosition(sender, e.GetPosition(CType(sender, IInputElement)))
