@@ -177,7 +177,7 @@ Public Class TypeEditPanelViewModel
             End If
 
             OnPropertyChanged("ObjectTypes")
-            OnPropertyChanged("ObjectTypeGroup")
+            OnPropertyChanged("SelectedGroup")
         End Set
     End Property
 
@@ -223,7 +223,7 @@ Public Class TypeEditPanelViewModel
 
             End If
 
-            Return m_SpezEdits
+            Return New List(Of KeyValuePair(Of Guid, String))(m_SpezEdits)
         End Get
     End Property
 
@@ -593,7 +593,7 @@ Public Class TypeEditPanelViewModel
             OnPropertyChanged("ObjectTypes")
             ' The reload also shows its own success message box.
             OnReloadObjectTypes(Nothing)
-            SelectedType = iTypeVM
+            SelectedType = m_Types.FirstOrDefault(Function(typevm) typevm.Id = iType.TypeId)
             OnPropertyChanged("SelectedType")
         End If
     End Sub
@@ -799,7 +799,9 @@ Public Class TypeEditPanelViewModel
                         ' image must have been loaded from a stream. Image.Save without a
                         ' format keeps the source encoding, or falls back to PNG, whatever
                         ' extension the chosen name has.
-                        CType(Drawing.Image.FromStream(CType(lType.Image, BitmapImage).StreamSource, True, True), Drawing.Bitmap).Save(iDlg.FileName)
+                        Using lBitmap = CType(Drawing.Image.FromStream(CType(lType.Image, BitmapImage).StreamSource, True, True), Drawing.Bitmap)
+                            lBitmap.Save(iDlg.FileName)
+                        End Using
                     End If
                 End If
             End If
@@ -882,12 +884,13 @@ Public Class TypeEditPanelViewModel
     Private Sub OnEditMaxAssigns(param As Object)
         If SelectedType IsNot Nothing Then
             Try
-                ' Exceptions from this dialog are swallowed without a message.
+                ' Exceptions from this dialog are reported to the user.
                 Dim iDialog = FDialog.CreateDialog(Of SetMaxAssign)("Zuweisungslimits...", m_Container)
 
                 CType(iDialog.UIPart, SetMaxAssign).TypeID = SelectedType.Id
                 iDialog.ShowDialog()
             Catch ex As Exception
+                LogHandler.ShowError(GetType(TypeEditPanelViewModel), "Fehler beim Bearbeiten der Zuweisungslimits.", ex)
             End Try
         End If
     End Sub
