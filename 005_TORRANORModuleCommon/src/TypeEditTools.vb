@@ -10,8 +10,8 @@ Public Class TypeEditTools
     Private m_MainToolBar As IRegion
 
     ''' <summary>
-    ''' Any exception during setup is swallowed, so a failed setup leaves the object partly
-    ''' initialized without notice.
+    ''' Any exception during setup is logged and then swallowed, so a failed setup leaves the
+    ''' object partly initialized.
     ''' </summary>
     Public Sub New(container As IUnityContainer, appSpace As ApplicationSpace)
         Try
@@ -27,7 +27,7 @@ Public Class TypeEditTools
             Next
             AddControls()
         Catch ex As Exception
-
+            LogHandler.LogError(GetType(TypeEditTools), "Fehler beim Einrichten der Typbearbeitung.", ex)
         End Try
 
     End Sub
