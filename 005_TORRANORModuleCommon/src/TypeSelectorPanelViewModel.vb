@@ -32,6 +32,8 @@ Public Class TypeSelectorPanelViewModel
         Set(ByVal value As Common.ObjectTypeViewModel)
             m_SelectedType = value
             OnPropertyChanged("SelectedType")
+            OnPropertyChanged("IsTypeSelected")
+            OnPropertyChanged("ObjectTypeFields")
         End Set
     End Property
 
@@ -94,7 +96,7 @@ Public Class TypeSelectorPanelViewModel
             End If
 
             OnPropertyChanged("ObjectTypes")
-            OnPropertyChanged("ObjectTypeGroup")
+            OnPropertyChanged("SelectedGroup")
         End Set
     End Property
     
