@@ -32,6 +32,7 @@ Public Class UriToChachedImageConverter
             Dim image As New System.Windows.Media.Imaging.BitmapImage()
             Dim stream As New IO.MemoryStream
             My.Resources.Resources.DocumentDefault.Save(stream, System.Drawing.Imaging.ImageFormat.Png)
+            stream.Position = 0
             image.BeginInit()
             image.StreamSource = stream
             image.EndInit()
