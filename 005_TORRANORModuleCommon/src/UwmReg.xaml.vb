@@ -18,6 +18,9 @@ Partial Public Class UwmReg
     ''' </summary>
     Private Sub UwmReg_DataContextChanged(ByVal sender As System.Object, ByVal e As System.Windows.DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
         '----------------------------------------
+        If TypeOf e.OldValue Is UwmRegViewModel Then
+            RemoveHandler DirectCast(e.OldValue, UwmRegViewModel).PropertyChanged, AddressOf OnViewModelPropertyChanged
+        End If
         If Me.DataContext IsNot Nothing AndAlso TypeOf Me.DataContext Is UwmRegViewModel Then
             Dim viewModel As UwmRegViewModel = DirectCast(Me.DataContext, UwmRegViewModel)
             AddHandler viewModel.PropertyChanged, AddressOf OnViewModelPropertyChanged
