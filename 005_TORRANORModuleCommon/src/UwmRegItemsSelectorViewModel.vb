@@ -43,7 +43,7 @@ Public Class UwmRegItemsSelectorViewModel
     End Get
     Set(ByVal value As DataView)
       m_RegCatalog = value
-      OnPropertyChanged("RegDefinitionen")
+      OnPropertyChanged("RegCatalogs")
     End Set
   End Property
 
@@ -53,7 +53,7 @@ Public Class UwmRegItemsSelectorViewModel
     End Get
     Set(ByVal value As Object)
       m_SelectedRegCatalog = value
-      OnPropertyChanged("SelectedRegDefinition")
+      OnPropertyChanged("SelectedRegDefinitionCatalog")
       ' The item table must be loaded first, because UnCheckDefinitonTable fills its IsChecked
       ' column from the current catalog and object type.
       LoadDefinitionItemsTable()
@@ -217,7 +217,7 @@ Public Class UwmRegItemsSelectorViewModel
           End If
       End Select
     Catch ex As Exception
-
+      ShowError(GetType(UwmRegItemsSelectorViewModel), "Fehler beim laden der Rechtsregister.", ex)
     End Try
   End Sub
 
@@ -261,18 +261,21 @@ Public Class UwmRegItemsSelectorViewModel
           ' bulk reset. Add throws if the key is already present, so each Add must be matched by
           ' the Remove below.
           Me.DefinitionTable.Table.ExtendedProperties.Add("Updating", "")
-          For Each rowview In Me.DefinitionTable
-            rowview("IsChecked") = False
-          Next
-          For Each row In typeitems.Rows
-            ' Assigned items that are not in the current catalog match no row and are ignored.
-            ' Only the first match is ticked.
-            Dim rows = Me.DefinitionTable.Table.Select("AutoId=" & row("ItemId"))
-            If Not rows Is Nothing AndAlso rows.Length > 0 Then
-              rows(0)("IsChecked") = True
-            End If
-          Next
-          Me.DefinitionTable.Table.ExtendedProperties.Remove("Updating")
+          Try
+            For Each rowview In Me.DefinitionTable
+              rowview("IsChecked") = False
+            Next
+            For Each row In typeitems.Rows
+              ' Assigned items that are not in the current catalog match no row and are ignored.
+              ' Only the first match is ticked.
+              Dim rows = Me.DefinitionTable.Table.Select("AutoId=" & row("ItemId"))
+              If Not rows Is Nothing AndAlso rows.Length > 0 Then
+                rows(0)("IsChecked") = True
+              End If
+            Next
+          Finally
+            Me.DefinitionTable.Table.ExtendedProperties.Remove("Updating")
+          End Try
           ' The grid is enabled only when an object type node is selected, since row ticks need
           ' its TypeId.
           Me.IsGridEnabled = True
