@@ -65,7 +65,7 @@ Public Class UwmRegViewModel
 
             End Select
         Catch ex As Exception
-
+            LogHandler.ShowError(GetType(UwmRegViewModel), "Fehler beim Laden der Rechtsregister.", ex)
         End Try
     End Sub
 
