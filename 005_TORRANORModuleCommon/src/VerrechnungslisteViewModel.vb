@@ -469,6 +469,7 @@ Public Class VerrechnungslisteViewModel
                 End If
             End If
         Catch ex As Exception
+            ISH.LogHandler.ShowError(GetType(VerrechnungslisteViewModel), "Fehler beim Verrechnen." & vbNewLine & ex.ToString, "Verrechnen...", ex)
         End Try
     End Sub
     Private Function OnCanVerrechnen(param As Object) As Boolean
