@@ -55,6 +55,8 @@ Public Class ImagePresenter
                 Height = Double.NaN
             Else
                 imgView.Source = m_Image.Image.Image
+                Width = Double.NaN
+                Height = Double.NaN
                 If m_Image.AssignedSize.HasValue Then
                     ' A stored size is applied only when its width is positive. The parent is
                     ' resized with it, so the hosting container matches the image.
@@ -176,16 +178,28 @@ Public Class ImagePresenter
             End If
 
         Catch ex As Exception
+            ISH.LogHandler.LogError(GetType(ImagePresenter), "Fehler beim Laden des Bildes.", ex)
 
         End Try
 
     End Sub
 
     Private Sub ImagePresenter_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        If m_Eventtoken Is Nothing Then
+            m_Eventtoken = m_Eventaggregator.GetEvent(Of Framework.Core.Events.CommandExecutedEvent).Subscribe(New Action(Of Framework.Core.Events.CommandExecutedEventArgs)(AddressOf OnCommandExecuted), True)
+            CheckCommandHistory(m_AppSpace)
+        End If
         ' Reloads on every Loaded, so re-attaching the control picks up changes made while it
         ' was detached.
         LoadImage()
 
+    End Sub
+
+    Private Sub ImagePresenter_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+        If m_Eventtoken IsNot Nothing Then
+            m_Eventaggregator.GetEvent(Of Framework.Core.Events.CommandExecutedEvent).Unsubscribe(m_Eventtoken)
+            m_Eventtoken = Nothing
+        End If
     End Sub
 
     Private Sub mnuAssign_Click(sender As Object, e As RoutedEventArgs)
