@@ -60,6 +60,7 @@ Public Class ucSchilderListe
       Else
         m_dv.DataSource = Nothing
       End If
+      m_OldRowIndex = -1
       '*** Reset NodeCheckOptions
       m_dv.MainGrid.ClearSelection()
       ' Find with True searches all levels of the category tree; only the first match is
@@ -113,7 +114,7 @@ Public Class ucSchilderListe
         m_ViewModel.LoadAll()
       End If
     Catch ex As Exception
-
+      LogHandler.ShowError(GetType(ucSchilderListe), "Fehler beim Laden der Schilder.", ex)
     End Try
   End Sub
 End Class
