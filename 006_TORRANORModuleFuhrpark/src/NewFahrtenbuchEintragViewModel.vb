@@ -35,6 +35,7 @@ Public Class NewFahrtenbuchEintragViewModel
 	Private m_Kilometer As Integer
 	Private m_CommandOK As DelegateCommand(Of String)
 	Private m_DialogResult As Boolean = False
+	Private m_LoadFailed As Boolean = False
 
 	Public Property HID As String
 		Get
@@ -117,9 +118,10 @@ Public Class NewFahrtenbuchEintragViewModel
 	End Sub
 
 	''' <summary>
-	''' Load errors are swallowed. If no row is found, the fields keep their current values.
+	''' A load error is shown and disables OK. If no row is found, the fields keep their current values.
 	''' </summary>
 	Private Sub LoadEintrag()
+		m_LoadFailed = False
 		Try
 			Dim dt As DataTable = DBLayer.SelectFahrtenbuchEintrag(m_ds, m_EntryId)
 			If Not dt Is Nothing Then
@@ -128,15 +130,17 @@ Public Class NewFahrtenbuchEintragViewModel
 					Anlass = r.Item("ANLASS").ToString()
 					DatumVon = ISH.BLL.FMCommon.FromX14Date(r.Item("DATUM_VON").ToString)
 					DatumBis = ISH.BLL.FMCommon.FromX14Date(r.Item("DATUM_BIS").ToString)
-					' If this column is DBNull, CInt throws; the catch then leaves Kilometer
+					' If this column is DBNull, Kilometer stays
 					' unchanged.
-					Kilometer = CInt(r.Item("Kilometer"))
+					If Not IsDBNull(r.Item("Kilometer")) Then Kilometer = CInt(r.Item("Kilometer"))
 				End If
 			End If
 
 		Catch ex As Exception
-
+			m_LoadFailed = True
+			ISH.LogHandler.ShowError(GetType(NewFahrtenbuchEintragViewModel), "Fehler beim Laden.", ex)
 		End Try
+		m_CommandOK.RaiseCanExecuteChanged()
 	End Sub
 
 	Private Sub OnOK(ByVal param As String)
@@ -151,6 +155,7 @@ Public Class NewFahrtenbuchEintragViewModel
 			End If
 			' An empty event id counts as "no Service event yet". This prevents creating a second
 			' one for the same HID.
+			Try
 			If PMClient.GetEventId(m_ds, "Fuhrparkmanagement", "Service", HID) = String.Empty Then
 				'Wenn km_pruef überschritten --> PM-Event created.
 				Dim pruf_km = TORRANOR.Framework.Core.DataElements.SelectFullElement(m_ds, m_AppSpace, TORRANOR.Framework.Core.DataElements.SelectElement(m_ds, New TORRANOR.Framework.Core.HID(HID), ""))("KM_PRUEF")
@@ -164,8 +169,11 @@ Public Class NewFahrtenbuchEintragViewModel
 					End If
 				End If
 			End If
+			Catch ex As Exception
+				ISH.LogHandler.ShowError(GetType(NewFahrtenbuchEintragViewModel), "Fehler beim Anlegen des Service-Ereignisses.", ex)
+			End Try
 
-			' This is reached only if saving and the event check succeed. Any exception shows the
+			' This is reached only if saving succeeds. An exception while saving shows the
 			' error and leaves DialogResult false.
 			m_DialogResult = True
 			RaiseEvent Ok(Me, New EventArgs)
@@ -175,8 +183,8 @@ Public Class NewFahrtenbuchEintragViewModel
 	End Sub
 
 	Private Function OnCanOK(ByVal param As String) As Boolean
-		' OK is always enabled because no field is validated here.
-		Return True
+		' No field is validated here; OK is disabled only if loading the entry failed.
+		Return Not m_LoadFailed
 	End Function
 
 	Public Event Cancel(sender As Object, e As System.EventArgs) Implements IDialogViewModel.Cancel
