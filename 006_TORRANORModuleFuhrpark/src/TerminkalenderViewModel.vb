@@ -108,9 +108,10 @@ Public Class TerminkalenderViewModel
                     m_SelectedElement = DataElements.SelectElement(m_ds, GUID, "")
 
                     QueryFahrzeuge()
+                    If m_Gantt IsNot Nothing Then m_Gantt.Invalidate()
             End Select
         Catch ex As Exception
-
+            LogHandler.ShowError(GetType(TerminkalenderViewModel), "Fehler beim Laden.", ex)
         End Try
     End Sub
 
