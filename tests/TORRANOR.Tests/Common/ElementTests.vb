@@ -41,6 +41,17 @@ Namespace Common
             Assert.Equal("Anlage | Pumpe | Motor", DataElements.SelectFullElementName(ds, "ANL-001-01", " | ", 0))
         End Sub
 
+        ''' <summary>The element sheet's assign info of a door: the rooms on its inner and on its outer side.</summary>
+        <Fact>
+        Public Sub ElementSheetNamesBothRoomsOfADoor()
+            Dim ds = TestData.Open()
+            ds.ExcecuteNonQuery("INSERT INTO rkv.QRR_RAUM (RKV_ID,TUERSNR,NUTZUNG) VALUES ('100001-001-001-01','1.01','Büro'),('100001-001-001-02','1.02','Flur')")
+            ds.ExcecuteNonQuery("INSERT INTO rkv.QRR_TUER (RKV_ID,TUERNUMMER,ZU_RAUM_INNEN,ZU_RAUM_AUSSEN) VALUES ('100001-001-001-T1','T1','100001-001-001-01','100001-001-001-02')")
+            AddAssign(ds, "ANL-001", "100001-001-001-T1")
+            Dim info = Assert.Single(Global.TORRANOR.[Module].Common.DBLayer_ElementSheet.SelectElementAssignInfo(ds, {"ANL-001"}).Rows.Cast(Of DataRow))
+            Assert.Equal({"T1", "Büro", "Flur"}, {info("TUERNUMMER"), info("RAUM_INNEN_BEZ"), info("RAUM_AUSSEN_BEZ")})
+        End Sub
+
         Private Shared Sub AddDrawingRef(ds As ISH.XMLStructure.ISHDataSource, hid As String, rkvId As String, handle As String, dwg As String, dwf As String, Optional endDate As String = Nothing)
             ds.ExcecuteNonQuery("INSERT INTO dbo.Q_ITEMS_DRAWING_REF (HID,RKV_ID,HANDLE,DWG_NAME,DWF_NAME,END_DATE) VALUES (@hid,@rkv,@handle,@dwg,@dwf,@end)",
                                 ds.GetNewParameter("@hid", hid), ds.GetNewParameter("@rkv", rkvId), ds.GetNewParameter("@handle", handle),
