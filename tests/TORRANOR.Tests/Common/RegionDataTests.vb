@@ -67,7 +67,8 @@ Namespace Common
         Public Sub SiteSynchronisationCopiesTheTemplateSiteOnceToEachSite()
             Dim ds = TestData.Open()
             ds.ExcecuteNonQuery("INSERT INTO dbo.T_LIEGENSCHAFT (LIEGID,WIRTSCHAFTSKOERPER) VALUES ('123456','Rathaus')")
-            AddElement(ds, "01-999999", "Musterliegenschaft", New Guid("29B8B402-AC84-4369-B203-6BD46A06FB15"))
+            Dim site = AddElement(ds, "01-999999", "Musterliegenschaft", New Guid("29B8B402-AC84-4369-B203-6BD46A06FB15"))
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.OT_WI_COMMON (UID,HID,Barcode) VALUES (@uid,'01-999999','L-1')", ds.GetNewParameter("@uid", site))
             AddElement(ds, "01-999999-001", "Musterobjekt", New Guid("C833182E-6602-4318-BC18-71D2EBC9B141"))
             Dim heating = AddElement(ds, "01-999999-001-HZG", "Heizung")
             ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.OT_WI_COMMON (UID,HID,Heizungsart,Barcode) VALUES (@uid,'01-999999-001-HZG','Gas','B-1')", ds.GetNewParameter("@uid", heating))
@@ -91,6 +92,8 @@ Namespace Common
             Dim device = TORRANOR.Framework.Core.WICommonEntry.Load(ds, New TORRANOR.Framework.Core.HID("01-123456-001-HZG"))
             Assert.Equal(copies(2)("UID").ToString, device.UID.ToString)
             Assert.Equal("B-1", device.Inventarnummer)
+            ' The site's own device data is copied to the site's copy.
+            Assert.Equal(copies(0)("UID").ToString, TORRANOR.Framework.Core.WICommonEntry.Load(ds, New TORRANOR.Framework.Core.HID("01-123456")).UID.ToString)
         End Sub
 
     End Class
