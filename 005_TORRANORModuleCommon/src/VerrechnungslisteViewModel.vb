@@ -468,6 +468,7 @@ Public Class VerrechnungslisteViewModel
                     LoadListe()
                 End If
             End If
+            fVr.Dispose()
         Catch ex As Exception
             ISH.LogHandler.ShowError(GetType(VerrechnungslisteViewModel), "Fehler beim Verrechnen." & vbNewLine & ex.ToString, "Verrechnen...", ex)
         End Try
@@ -495,6 +496,7 @@ Public Class VerrechnungslisteViewModel
                     LoadListe()
                 End If
             End If
+            fVr.Dispose()
         Catch ex As Exception
             MsgBox("Fehler beim Löschen der Verrechnung!" & vbNewLine & ex.ToString, vbExclamation + vbOKOnly, "Löschen ...")
         End Try
@@ -528,6 +530,7 @@ Public Class VerrechnungslisteViewModel
                     End If
                 End If
             End If
+            fVr.Dispose()
         Catch ex As Exception
             ISH.LogHandler.ShowError(GetType(VerrechnungslisteViewModel), "Fehler beim Verbuchen." & vbNewLine & ex.ToString, ex)
         End Try
