@@ -89,6 +89,45 @@ Namespace Common
             Assert.Equal({"C:\Plaene\OG.dwf", "C:\Plaene\Schema.dwf"}, links.OrderBy(Function(n) n))
         End Sub
 
+        ''' <summary>Reopening the viewer's menu shows the plan links of the selected symbol once.</summary>
+        <Fact>
+        Public Sub ReopeningTheViewerMenuListsThePlanLinksOnce()
+            Dim ds = TestData.Open()
+            AddDrawingRef(ds, "ANL-001", "", "7A1", "C:\Plaene\OG.dwg", "C:\Plaene\OG.dwf")
+            ISH.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc = New ISH.XMLStructure.XMLDocument.XMLDoc("EG.xml") With {.DWGPath = "C:\Plaene\EG.dwg"}
+            Dim symbols As New ISH.ISHCollections.ISHHashArrayList
+            symbols.Add(New ISH.ISH2DEngine.ISHGraphObjects.ISHGBase(ISH.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc, "p") With {.HID = "ANL-001", .AcadHandle = "4F2"}, "p")
+            Dim handler As New TORRANOR.Module.Common.ElementHandling(ds, Nothing, New ISH.PlugInLib.PlugInManager(Core.CoreData.User(Core.CoreData.UserId)))
+            handler.SelectedGraphElementsChanged(New Events.SelectedGraphElementsChangedEventArgs(symbols))
+            Using menu As New System.Windows.Forms.ContextMenuStrip
+                menu.Items.Add("Kopieren")
+                menu.Items.Add(New System.Windows.Forms.ToolStripSeparator)
+                handler.OnViewerDocContextMenuOpening(menu, New System.ComponentModel.CancelEventArgs)
+                handler.OnViewerDocContextMenuOpening(menu, New System.ComponentModel.CancelEventArgs)
+                Assert.Equal({"Kopieren", "", "(leer)", ""}, menu.Items.Cast(Of System.Windows.Forms.ToolStripItem).Select(Function(i) i.Text))
+            End Using
+        End Sub
+
+        ''' <summary>Each save of a drawing keeps one open reference per symbol and closes those whose symbol is gone.</summary>
+        <Fact>
+        Public Sub SavingADrawingKeepsOneReferencePerSymbolAndClosesTheRemovedOnes()
+            Dim ds = TestData.Open()
+            Dim doc As New ISH.XMLStructure.XMLDocument.XMLDoc("EG.xml") With {.DWGPath = "C:\Plaene\EG.dwg", .DWFPath = "C:\Plaene\EG.dwf"}
+            Dim pump As New ISH.ISH2DEngine.ISHGraphObjects.ISHGBase(doc.GraphDoc, "p") With {.HID = "ANL-001", .AcadHandle = "4F2"}
+            doc.GraphDoc.AddGraphObject(pump)
+            Dim handler As New TORRANOR.Module.Common.ElementHandling(ds, Nothing, Nothing)
+            Dim saved As New Events.XmlDocChangedEventArgs(doc)
+            Dim openRefs = Function() CInt(ds.GetValue("SELECT COUNT(*) FROM dbo.Q_ITEMS_DRAWING_REF WHERE END_DATE IS NULL"))
+
+            handler.XmlDocChanged(saved)
+            handler.XmlDocChanged(saved)
+            Assert.Equal(1, openRefs())
+
+            doc.GraphDoc.RemoveGraphObject(pump)
+            handler.XmlDocChanged(saved)
+            Assert.Equal(0, openRefs())
+        End Sub
+
     End Class
 
 End Namespace
