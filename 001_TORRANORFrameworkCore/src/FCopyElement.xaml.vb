@@ -251,6 +251,7 @@ Public Class FCopyElement
                 Dim sourceType As ObjectType = m_AppSpace.ObjectTypes(sourceItem.TypeId)
 
                 Dim userID As Integer = PlugInManager.Instance.SecurityProvider.CurrentUser.ID
+                Dim copiedHid As String = txtNewHid.Text
                 If chkMultiCopy.IsChecked Then
                     If IsNumeric(txtAmount.Text) Then
                         If CInt(txtAmount.Text) > 0 Then
@@ -270,6 +271,7 @@ Public Class FCopyElement
                                     newHID = txtNewHid.Text & cmbMultiCopyDelimiter.Text & (i + 1).ToString("D" & CInt(txtAmount.Text).ToString.Length)
                                 End If
                                 DataElements.CopyElement(m_ds, m_AppSpace, m_CopySource, m_CopyDest, newHID, txtNewName.Text, chkCopySubElements.IsChecked, False, False, m_AppSpace.SecurityProvider.UID, False)
+                                copiedHid = newHID
                                 ' m_CopyDest is set whenever m_DestinationValid is True, which was
                                 ' checked above.
                                 Dim fullHID As String = m_CopyDest.ToString & "-" & newHID
@@ -351,7 +353,7 @@ Public Class FCopyElement
                 End If
 
                 ' Elementverwaltungsereigniss
-                Dim ep As New CopyEntryCommandParameter(m_CopySource, If(m_CopyDest Is Nothing, New HID(txtNewHid.Text), New HID(m_CopyDest.ToString & "-" & txtNewHid.Text)))
+                Dim ep As New CopyEntryCommandParameter(m_CopySource, If(m_CopyDest Is Nothing, New HID(copiedHid), New HID(m_CopyDest.ToString & "-" & copiedHid)))
                 m_AppSpace.GetCommand("TORRANOR_Object_Copy").Execute(ep)
 
                 ' SelectInTree ist NICHT zulässig (Dieses Command muss nicht ausgeführt werden. Wird über das neue Element gemacht.)
