@@ -631,7 +631,7 @@ Public Class TypeEditPanelViewModel
                         ' "OT_Pumpe". An empty name stays empty.
                         Dim iTableName As String = CStr(IIf(iType.TableName <> String.Empty, "OT_" & iType.TableName, String.Empty))
                         ' A Guid.Empty edit id is stored as Nothing.
-                        DataTypes.SaveObjectType(m_ds, m_AppSpace, iType.ObjectType.TypeId, iType.Name, iType.Description, iTableName, iType.NewHIDExpr, iType.NameExpr, 0, If(iType.EditId = Guid.Empty, Nothing, iType.EditId),
+                        DataTypes.SaveObjectType(m_ds, m_AppSpace, iType.ObjectType.TypeId, iType.Name, iType.Description, iTableName, iType.NewHIDExpr, iType.NameExpr, 0, If(iType.EditId = Guid.Empty, Nothing, New Guid?(iType.EditId)),
                                                  iType.AllowSubElements, iType.SpezEditId)
                         ' This runs only after a successful save. A type that failed keeps
                         ' HasChanged, and its error is shown while the loop continues with the
