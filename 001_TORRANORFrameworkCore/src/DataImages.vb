@@ -567,6 +567,7 @@ Public Class DataImages
         ' Saving as PNG first lets WPF decode any System.Drawing image through a single format.
         Dim ms As New MemoryStream()
         image.Save(ms, ImageFormat.Png)
+        ms.Position = 0
 
         Dim b As New BitmapImage()
         b.BeginInit()
