@@ -105,6 +105,8 @@ Public Class TypeEditPanelViewModel
             Me.GetSymbRepresentations()
             OnPropertyChanged("SpezEdits")
             OnPropertyChanged("SelectedType")
+            OnPropertyChanged("IsTypeSelected")
+            OnPropertyChanged("ObjectTypeFields")
         End Set
     End Property
 
