@@ -99,6 +99,7 @@ Public Class GenericScriptIconHandler
                 ' Events are suspended for the bulk add and resumed after the loop.
                 doc.GraphDoc.SuspendAE()
                 doc.SuspendAE()
+                Try
 
                 ' X, Y and SCALE pass through CDbl, so a null in any of them raises, and the
                 ' remaining rows are not loaded.
@@ -171,8 +172,10 @@ Public Class GenericScriptIconHandler
                     End If
                 Next
 
+                Finally
                 doc.GraphDoc.ResumeAE()
                 doc.ResumeAE()
+                End Try
             End If
 
         Catch ex As Exception
@@ -356,6 +359,8 @@ Public Class GenericScriptIconHandler
                         Dim tSize = g.MeasureString("Zg", NameFont)
                         Dim HIDFont = New Font("Arial", CType(XMLDoc.CurrentXMLDoc.GraphDoc.TransformDist2d(0.15 * icon.ScaleY * txtsize), Single))
                         g.DrawString(HID, HIDFont, Brushes.Gray, CSng(offset.X), CSng(offset.Y + catH + tSize.Height + 5))
+                        NameFont.Dispose()
+                        HIDFont.Dispose()
                     End If
 
 
@@ -440,6 +445,8 @@ Public Class GenericScriptIconHandler
 
                         Dim HIDFont = New Font("Arial", CType(XMLDoc.CurrentXMLDoc.GraphDoc.TransformDist2d(0.15 * icon.ScaleY * txtsize), Single))
                         g.DrawString(HID, HIDFont, Brushes.Gray, CSng(ofX), CSng(CDbl(ofY + (tSize.Height * 1.05))))
+                        NameFont.Dispose()
+                        HIDFont.Dispose()
                     End If
 
                     g.Transform = oldTransform
