@@ -78,11 +78,13 @@ Public Class HinweispfeilerScriptIconHandler
                 ' Updates are batched until the matching ResumeAE calls after the loop.
                 xmlDoc.GraphDoc.SuspendAE()
                 xmlDoc.SuspendAE()
+                Try
 
                 Dim lblStreetIDList As New HashSet(Of String)
 
                 ' Every icon with the HINWEISPFEILER theme is removed before the rows in dt are
-                ' drawn again, whether or not dt was narrowed to one uid.
+                ' drawn again, unless dt was narrowed to one uid.
+                If dr Is Nothing OrElse dr("uid").ToString = String.Empty Then
                 For Each Baum As ISHGIcon In (From tBase As ISHGBase In xmlDoc.GraphDoc.GraphObjects Where TypeOf tBase Is ISHGIcon AndAlso
                                   tBase.AttachedObjects IsNot Nothing AndAlso
                                   TypeOf tBase.AttachedObjects Is XMLStructure.ISHGraphNode AndAlso
@@ -91,6 +93,7 @@ Public Class HinweispfeilerScriptIconHandler
 
                     xmlDoc.GraphDoc.GraphObjects.Remove(DirectCast(Baum, ISHGBase).GetKey)
                 Next
+                End If
 
                 For Each dRow As DataRow In dt.Rows
                     ' Only the first row per HID gets an icon; later rows with the same HID are
@@ -145,8 +148,10 @@ Public Class HinweispfeilerScriptIconHandler
                     End If
                 Next
 
+                Finally
                 xmlDoc.GraphDoc.ResumeAE()
                 xmlDoc.ResumeAE()
+                End Try
 
                 If PlugInManager.Instance.ElementsDataProviders.ContainsKey("BaseObjectData") Then
                     PlugInManager.Instance.ElementsDataProviders("BaseObjectData").PublishAll(xmlDoc)
