@@ -73,7 +73,18 @@ Public Class AssignedElementInfoBox
         End Try
     End Sub
     Private Sub AssignedElementInfoBox_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        If m_Eventtoken Is Nothing Then
+            m_Eventtoken = m_Eventaggregator.GetEvent(Of Events.CommandExecutedEvent)().Subscribe(AddressOf OnCommandExecuted, True)
+            Me.CheckCommandHistory(m_AppSpace)
+        End If
         Me.ShowInfo()
+    End Sub
+
+    Private Sub AssignedElementInfoBox_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+        If m_Eventtoken IsNot Nothing Then
+            m_Eventaggregator.GetEvent(Of Events.CommandExecutedEvent)().Unsubscribe(m_Eventtoken)
+            m_Eventtoken = Nothing
+        End If
     End Sub
 
     Private Sub ShowInfo()

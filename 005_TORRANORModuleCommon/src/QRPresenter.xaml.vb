@@ -138,7 +138,18 @@ Partial Public Class QRPresenter
     ''' shows the current state.
     ''' </summary>
     Private Sub ImagePresenter_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        If m_Eventtoken Is Nothing Then
+            m_Eventtoken = m_Eventaggregator.GetEvent(Of Framework.Core.Events.CommandExecutedEvent).Subscribe(AddressOf OnCommandExecuted, True)
+            CheckCommandHistory(m_AppSpace)
+        End If
         LoadImage()
+    End Sub
+
+    Private Sub QRPresenter_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+        If m_Eventtoken IsNot Nothing Then
+            m_Eventaggregator.GetEvent(Of Framework.Core.Events.CommandExecutedEvent).Unsubscribe(m_Eventtoken)
+            m_Eventtoken = Nothing
+        End If
     End Sub
 
 #End Region
