@@ -128,6 +128,25 @@ Namespace Common
             Assert.Equal(0, openRefs())
         End Sub
 
+        ''' <summary>The sign-posts on the city map: a post whose row has no key stops the drawing, and the map's events go on again.</summary>
+        <Fact>
+        Public Sub SignPostsAreDrawnOnTheCityMapAndAPostWithoutKeyLeavesItsEventsOn()
+            Dim ds = TestData.Open()
+            Dim unused As New ISH.PlugInLib.PlugInManager(Core.CoreData.User(Core.CoreData.UserId))
+            Dim map As New ISH.XMLStructure.XMLDocument.XMLDoc("C:\Plaene\Stadtplan.dat.xml")
+            ISH.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc = map
+            Dim handler As New TORRANOR.Module.Common.HinweispfeilerScriptIconHandler(ds, New Microsoft.Practices.Prism.Events.EventAggregator)
+            Dim addPost = Sub(hid As String) ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.OT_HW_HINWEISPFEILER (UID,HID,X,Y) VALUES (@uid,@hid,10,20)",
+                                                                 ds.GetNewParameter("@uid", AddElement(ds, If(hid, "HW-2"), "Pfeiler")), ds.GetNewParameter("@hid", If(hid, CObj(DBNull.Value))))
+            addPost("HW-1")
+            handler.DrawIcons(ds, Nothing, map)
+            Assert.Equal({"HW-1"}, map.GraphDoc.GraphObjects.Cast(Of ISH.ISH2DEngine.ISHGraphObjects.ISHGBase).Select(Function(o) o.HID))
+
+            addPost(Nothing)
+            handler.DrawIcons(ds, Nothing, map)
+            Assert.False(map.IsAESuspended)
+        End Sub
+
     End Class
 
 End Namespace
