@@ -350,7 +350,6 @@ Public Class ElementHighlightDataProvider
             ' the one already shown.
             If floorHIDS.Count = 1 Then
                 If dtRKV.Rows.Count > 0 Then
-                    Dim dr = dtRKV.Rows(0)
                     Dim currentFloorIds As String = BLL.Common.ObjectKeyProvider.GetFloorIds_FromROOMs_SQLIn
                     Dim floorId As String = floorHIDS(0)
                     ' The floor list is an SQL IN-list with quoted values. Stripping the

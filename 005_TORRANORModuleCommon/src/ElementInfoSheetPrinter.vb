@@ -20,8 +20,6 @@ Public Class ElementInfoSheetPrinter
             Dim patKurz As String
             patKurz = ""
 
-            Try
-
 
                 reportPath = PlugInLib.PlugInManager.ReportsPath
                 reportWindow = New FReports(reportPath, "TORRANOR", hids, ds.Connection, patKurz, PlugInLib.PlugInManager.Instance.SecurityProvider.CurrentUser.Name, ReportWindowStyle.ShowNewWindows, EnumReportAusgabe.ReportAusgabeUndefiniert)
@@ -52,10 +50,6 @@ Public Class ElementInfoSheetPrinter
                 reportWindow.StartPosition = FormStartPosition.CenterScreen
                 reportWindow.Show()
                 reportWindow.RunReport()
-
-            Catch ex As Exception
-                Throw
-            End Try
         Catch ex As Exception
             LogHandler.ShowError(GetType(ElementInfoSheetPrinter), "Fehler beim drucken des Elementinfoblatts.", ex)
         End Try
