@@ -463,13 +463,13 @@ Public Class GePruefListViewModel
                 abteilung = elemRow.Item("abteilung").ToString
                 ' This GUID is only passed to SelectAssignedElements below. The two device
                 ' families query with different values.
-                abteilungsGuid = New Guid("B7C825A2-19CC-4140-98AD-F9706326CD2E")
+                abteilungsGuid = TORRANOR.Framework.Core.FixedGUIDs.MGD_PIDX_ASSIGN_TYPE_Standort
 
             Case TORRANOR.Framework.Core.FixedGUIDs.IGP_Hausgeraet, TORRANOR.Framework.Core.FixedGUIDs.IGP_Internes_Geraet
 
                 besitzer = elemRow.Item("PERS_NAME").ToString
                 abteilung = elemRow.Item("AORT_ARBEITSSTAETTE").ToString
-                abteilungsGuid = New Guid("7a76cb2f-e6cc-4dcb-aa76-24c8f21749df")
+                abteilungsGuid = TORRANOR.Framework.Core.FixedGUIDs.IGP_PIDX_ASSIGN_TYPE_Standort
 
 
         End Select
