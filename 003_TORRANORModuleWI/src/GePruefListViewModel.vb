@@ -399,7 +399,7 @@ Public Class GePruefListViewModel
         Dim Normtext As String
         Dim ListeText As String
         Dim showTSBFreigabe As Boolean
-        Dim abteilungsGuid As Guid
+        Dim standortAssignTypeId As Guid
 
         Dim besitzer As String
         Dim abteilung As String
@@ -449,7 +449,7 @@ Public Class GePruefListViewModel
 
         End Select
 
-        abteilungsGuid = System.Guid.Empty
+        standortAssignTypeId = System.Guid.Empty
         besitzer = String.Empty
         abteilung = String.Empty
         raum = String.Empty
@@ -463,18 +463,18 @@ Public Class GePruefListViewModel
                 abteilung = elemRow.Item("abteilung").ToString
                 ' This GUID is only passed to SelectAssignedElements below. The two device
                 ' families query with different values.
-                abteilungsGuid = TORRANOR.Framework.Core.FixedGUIDs.MGD_PIDX_ASSIGN_TYPE_Standort
+                standortAssignTypeId = TORRANOR.Framework.Core.FixedGUIDs.MGD_PIDX_ASSIGN_TYPE_Standort
 
             Case TORRANOR.Framework.Core.FixedGUIDs.IGP_Hausgeraet, TORRANOR.Framework.Core.FixedGUIDs.IGP_Internes_Geraet
 
                 besitzer = elemRow.Item("PERS_NAME").ToString
                 abteilung = elemRow.Item("AORT_ARBEITSSTAETTE").ToString
-                abteilungsGuid = TORRANOR.Framework.Core.FixedGUIDs.IGP_PIDX_ASSIGN_TYPE_Standort
+                standortAssignTypeId = TORRANOR.Framework.Core.FixedGUIDs.IGP_PIDX_ASSIGN_TYPE_Standort
 
 
         End Select
 
-        Dim assignedElements = TORRANOR.Framework.Core.DataElements.SelectAssignedElements(ds, appSpace, abteilungsGuid,
+        Dim assignedElements = TORRANOR.Framework.Core.DataElements.SelectAssignedElements(ds, appSpace, standortAssignTypeId,
                                                                                                              New String() {elementHID.ToString()},
                                                                                                              DataElements.Side.Left, False)
 
