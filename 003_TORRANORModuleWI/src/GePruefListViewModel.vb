@@ -376,10 +376,9 @@ Public Class GePruefListViewModel
         dtTarget.Columns.Add("besitzer")
 
         dtTarget.Columns.Add("pruef_date", GetType(System.DateTime))
-        '##start 56068 - damit ein Feld für die editierbaren Snippets bleibt,
+        'damit ein Feld für die editierbaren Snippets bleibt,
         '  Respektive BenutzerkurzText drüberdrücken können.
         dtTarget.Columns.Add("Show_TSB_Freigabe", GetType(Boolean)).DefaultValue = False
-        '##ende 56068
 
         dtTarget.Columns.Add("EL_ENERGIEEFFIZIENZKLASSE")
 

@@ -629,7 +629,7 @@ Public Class MTExtendedAssignsViewModel
     Private Sub OnOK(ByVal param As Object)
         Dim errMsg As String = ""
 
-        'Aufgabe (FTS), etc. in Erweiterung eintragen, siehe Anf. 6133
+        'Aufgabe (FTS), etc. in Erweiterung eintragen
         SetErweiterteZuweisung(Me.MTAssignId, HID, "Auftraggeber", If(Me.Auftraggeber.HasValue, Me.Auftraggeber, String.Empty))
         SetErweiterteZuweisung(Me.MTAssignId, HID, "AuftrAnsprId", If(Me.AuftraggeberAnsprech.HasValue, Me.AuftraggeberAnsprech, String.Empty))
         SetErweiterteZuweisung(Me.MTAssignId, HID, "AuftrPostId", If(Me.AuftraggeberPost.HasValue, Me.AuftraggeberPost, String.Empty))
