@@ -260,7 +260,7 @@ Partial Public Class MTTreeViewModel
 
 		' "-1" means no template was chosen, and the default plan template under AppDataPath is
 		' used instead.
-		If (SelectedVorlage <> CStr("-1")) Then
+		If (SelectedVorlage <> "-1") Then
 			template = SelectedVorlage
 		Else
 			template = Path.Combine(PlugInManager.AppDataPath, "Templates\Report_Wartungsplan.xltx")
