@@ -479,8 +479,7 @@ Public Class GePruefListViewModel
 
         ' Only the first assigned element is used for the room name.
         If assignedElements IsNot Nothing AndAlso assignedElements.Rows.Count > 0 Then
-            Dim tmp As String = assignedElements.Rows(0).Item("ID2").ToString
-            raum = ISH.BLL.FMRKVLayer.GetRoomName(ds, tmp, True, "")
+            raum = ISH.BLL.FMRKVLayer.GetRoomName(ds, assignedElements.Rows(0).Item("ID2").ToString, True, "")
         End If
 
         For Each dr As DataRow In dtTarget.Rows

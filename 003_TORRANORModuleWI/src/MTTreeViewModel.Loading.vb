@@ -342,8 +342,7 @@ Partial Public Class MTTreeViewModel
             ' Only the first selected node is used for the sub-steps.
             Dim currentDataRow As DataRow = DirectCast(m_SelectedMaintains(0), ISH.Wpf.Controls.TreeGrid.HierachicalDataViewTreeNode).Row
 
-            Dim resuttable = DBLayerWI.SelectSubMaintainDefinition(m_ds, CType(currentDataRow("DEF_UID"), System.Guid))
-            SubMaintainList = resuttable.DefaultView
+            SubMaintainList = DBLayerWI.SelectSubMaintainDefinition(m_ds, CType(currentDataRow("DEF_UID"), System.Guid)).DefaultView
             SubMaintainList.Sort = "NUMBER"
         Else
             SubMaintainList = Nothing
