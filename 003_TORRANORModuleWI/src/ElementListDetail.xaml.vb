@@ -24,23 +24,23 @@ Partial Public Class ElementListDetail
             ' coordinates InputHitTest expects.
             Dim screenPos As Point = e.GetPosition(sender)
             Dim myHitTest As IInputElement = dgMaintainHistorie.InputHitTest(screenPos)
-            Dim oTargetCDVVM As DataRowView = Nothing
+            Dim oTargetHistoryRow As DataRowView = Nothing
 
             If myHitTest IsNot Nothing Then
                 ' A row is found only when the hit element's logical parent is a cell, so drops on
                 ' headers or empty space find no row.
                 Dim targetCell As ISH.Wpf.Controls.DataGridCell = TryCast(LogicalTreeHelper.GetParent(myHitTest), ISH.Wpf.Controls.DataGridCell)
                 If (targetCell Is Nothing = False) Then
-                    oTargetCDVVM = CType(CType(targetCell.Row, Controls.DataGridRow).DataContext, DataRowView)
+                    oTargetHistoryRow = CType(CType(targetCell.Row, Controls.DataGridRow).DataContext, DataRowView)
                 End If
             End If
 
             ' If there is no tree view model or no target row, the drop is ignored.
-            If TypeOf DataContext Is MTTreeViewModel AndAlso oTargetCDVVM Is Nothing = False Then
+            If TypeOf DataContext Is MTTreeViewModel AndAlso oTargetHistoryRow Is Nothing = False Then
 
                 Dim oMTTreeviewmodel As MTTreeViewModel = CType(DataContext, MTTreeViewModel)
                 Dim targetCDVViewModelInstances As DocumentViewerViewModel = oMTTreeviewmodel.DocumentViewerViewModelInstances
-                oMTTreeviewmodel.CMD("CommandAddDocumentToHistory").Execute(oTargetCDVVM)
+                oMTTreeviewmodel.CMD("CommandAddDocumentToHistory").Execute(oTargetHistoryRow)
 
             End If
         End If
