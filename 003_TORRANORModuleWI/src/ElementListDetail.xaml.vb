@@ -39,7 +39,6 @@ Partial Public Class ElementListDetail
             If TypeOf DataContext Is MTTreeViewModel AndAlso oTargetHistoryRow Is Nothing = False Then
 
                 Dim oMTTreeviewmodel As MTTreeViewModel = CType(DataContext, MTTreeViewModel)
-                Dim targetCDVViewModelInstances As DocumentViewerViewModel = oMTTreeviewmodel.DocumentViewerViewModelInstances
                 oMTTreeviewmodel.CMD("CommandAddDocumentToHistory").Execute(oTargetHistoryRow)
 
             End If
