@@ -1239,10 +1239,10 @@ Public Class MGDMainViewModel
                                             errorsPrüfdaten(drPruef("ExcelRow")).Add($"Der Wert '{prueDat_Str_tmp}' kann nicht in ein Datum umgewandelt werden.")
                                         Else
                                             'Prüfung existiert bereits ...
-                                            Dim drPruefVorh As DataTable = DBlayerGEPruef.SelectEPruef(m_ds, itemGuid)
+                                            Dim dtPruefVorh As DataTable = DBlayerGEPruef.SelectEPruef(m_ds, itemGuid)
                                             Dim drPV As DataRow
 
-                                            For Each drPV In drPruefVorh.Rows
+                                            For Each drPV In dtPruefVorh.Rows
                                                 Dim tmpDate As DateTime = prueDat_Date
 
                                                 If tmpDate.Date = CDate(drPV("PRUEF_DAT")).Date Then
