@@ -81,7 +81,7 @@ Public Class GeraetAusscheidenViewModel
         End If
         Dim dlg As FDialog = FDialog.CreateDialog(Of Ausscheidedatum)("Gerät ausscheiden...", m_Container)
         CType(dlg.UIPart, IUIPart).ViewModel = m_Container.Resolve(Of AusscheideDatumViewModel)()
-        CType(dlg, Window).SizeToContent = SizeToContent.WidthAndHeight
+        dlg.SizeToContent = SizeToContent.WidthAndHeight
         Dim vm As AusscheideDatumViewModel = CType(DirectCast(dlg.UIPart, IUIPart).ViewModel, AusscheideDatumViewModel)
         ' The dialog starts with the current date and time.
         vm.DateNextLast = Now

@@ -91,7 +91,7 @@ Public Class RKVIMainViewModel
         Try
             Dim tFDialog = FDialog.CreateDialog(Of NewElement)("Neue Version anlegen...", m_AppSpace.UnityContainer)
             Dim tVM = m_AppSpace.UnityContainer.Resolve(Of NewElementViewModel)()
-            CType(tFDialog, Window).Topmost = True
+            tFDialog.Topmost = True
             tFDialog.UIPart.ViewModel = tVM
             Dim tNewHID As String = DBLayerRKVI.GetNewVersionHID(m_ds)
             tVM.TypeUid = FixedGUIDs.RKVI_TypeID_Version
