@@ -114,7 +114,7 @@ Public Class GeraetAusscheidenViewModel
             Dim row As DataRow = DataElements.SelectFullElement(Me.m_ds, Me.m_SelectedElement)
             If row.Table.Columns.Contains("GE_AUSDAT") Then
                 '' nur Aktive Geräte sind ausscheidbar
-                If row IsNot Nothing AndAlso row("STATE") = 10 AndAlso row("GE_AUSDAT").ToString = String.Empty AndAlso CBool(row("GE_BETRIEB_JA")) AndAlso Me.m_SelectedElement IsNot Nothing Then
+                If row IsNot Nothing AndAlso row("STATE") = PIDXEntryState.None AndAlso row("GE_AUSDAT").ToString = String.Empty AndAlso CBool(row("GE_BETRIEB_JA")) AndAlso Me.m_SelectedElement IsNot Nothing Then
                     ' The return value of CanExecute is not used; enablement depends only on
                     ' LastError being empty after this probe of the abort command.
                     Me.m_AppSpace.GetCommand("WI_Request_Abort_MT").CanExecute(New MTCommandParameter(0, Me.m_SelectedElement, FixedGUIDs.IGP_Internes_Geraet_Pruefung_DEFUID, Nothing, Nothing, Nothing, Nothing, False))

@@ -156,7 +156,7 @@ Public Class GeraeteFreigabeViewModel
 					Me.m_ElementRow.Table.Columns.Contains("GE_BETRIEB_NEIN") AndAlso _
 					Me.m_ElementRow.Table.Columns.Contains("GE_BETRIEB_GRUND") AndAlso _
 					Not Me.m_ElementRow("GE_BETRIEB_JA") AndAlso Not Me.m_ElementRow("GE_BETRIEB_NEIN") AndAlso _
-					Me.m_ElementRow("STATE") = 10 Then
+					Me.m_ElementRow("STATE") = PIDXEntryState.None Then
 
 					Return True
 				End If

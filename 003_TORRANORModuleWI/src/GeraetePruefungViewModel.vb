@@ -120,7 +120,7 @@ Public Class GeraetePruefungViewModel
 		Try
 			If Me.m_ElementRow.Table.Columns.Contains("GE_AUSDAT") Then
 				If Me.m_ElementRow IsNot Nothing AndAlso _
-				   Me.m_ElementRow("STATE") = 10 AndAlso Me.m_ElementRow("GE_AUSDAT").ToString = String.Empty AndAlso _
+				   Me.m_ElementRow("STATE") = PIDXEntryState.None AndAlso Me.m_ElementRow("GE_AUSDAT").ToString = String.Empty AndAlso _
 				  CBool(Me.m_ElementRow("GE_BETRIEB_JA")) Then
 					If Me.m_SelectedElement IsNot Nothing Then
 						' The return value of CanExecute is not used; LastError is read right
