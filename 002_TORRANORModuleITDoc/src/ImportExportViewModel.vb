@@ -451,7 +451,7 @@ Public Class ImportExportViewModel
 
                         Dim hidsInCsv As New HashSet(Of String)
 
-                        Dim liegenschaften As List(Of String) = DBLayerLookup.SelectLookupValues(m_ds, "kom_lieferant")
+                        Dim lieferanten As List(Of String) = DBLayerLookup.SelectLookupValues(m_ds, "kom_lieferant")
                         Dim firmen As List(Of String) = DBLayerLookup.SelectLookupValues(m_ds, "kom_hersteller")
                         Dim models As List(Of String) = DBLayerLookup.SelectLookupValues(m_ds, "Model")
                         Dim abteilung As List(Of String) = DBLayerLookup.SelectLookupValues(m_ds, "Abteilung")
@@ -771,7 +771,7 @@ Public Class ImportExportViewModel
                                 If dt.Columns.Contains("kom_lieferant") Then
                                     Dim tmpLieferant As String = dr("kom_lieferant").ToString
                                     If tmpLieferant <> String.Empty Then
-                                        If Not liegenschaften.Contains(tmpLieferant) Then
+                                        If Not lieferanten.Contains(tmpLieferant) Then
                                             AddError(dr, String.Format("Der Lieferant ""{0}"" ist in der Datenbank nicht vorhanden.", tmpLieferant), excelIndex, errorFailedRows)
                                         End If
                                     End If
