@@ -338,7 +338,7 @@ Public Class ImportExportViewModel
                         End If
                     ElseIf CreateNewFirmen Then
                         If dr.Table.Columns.Contains(firmaColName) Then
-                            ' NewFirma runs during validation, before the transaction at 736, so a
+                            ' NewFirma runs during validation, before the import's transaction, so a
                             ' company created here remains even when the report later stops the
                             ' import.
                             dr(firmaColName) = FMFirmen.NewFirma(m_ds, firmaStr, gewerkStr)
@@ -410,7 +410,7 @@ Public Class ImportExportViewModel
                         End If
 
                         ' Without an RKV_ID column every row gets the marker
-                        ' "RKV_IDNichtVorhanden" at 417, which the check at 569 treats as no
+                        ' "RKV_IDNichtVorhanden", which the location check below treats as no
                         ' location, so the location is then derived from Liegenschaft, Objekt and
                         ' RaumText.
                         If Not dt.Columns.Contains("RKV_ID") Then
@@ -555,7 +555,7 @@ Public Class ImportExportViewModel
 
                                 ' Type resolution runs only for rows without an error so far; a
                                 ' row that already failed keeps TYPE_UID empty and gets no number
-                                ' at 741.
+                                ' when the rows are written.
                                 If IsDBNull(dr("Error")) Then
 
 
@@ -742,7 +742,7 @@ Public Class ImportExportViewModel
                                     If tmpSN <> String.Empty Then
                                         ' HID is filled from the existing record's number only for
                                         ' the uniqueness check, which receives the whole row; the
-                                        ' original value, empty or not, is restored at 663 so the
+                                        ' original value, empty or not, is restored after the check so the
                                         ' INSERT/UPDATE decision stays as it was.
                                         Dim tmpHid = dr("HID")
                                         If Not dr.Table.Columns.Contains("HID") OrElse dr("HID").ToString = String.Empty Then
