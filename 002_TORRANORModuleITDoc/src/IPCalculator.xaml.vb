@@ -108,10 +108,10 @@ Public Class IPCalculator
             Me.cmbMask.Items.Clear()
             Dim l_MaskOffset As Integer = m_Ip.getNetworkClassPrefix
             Dim l_iMin As Nullable(Of Integer) = Me.iudMaskBits.Minimum
-            Dim l_iMin2 As Nullable(Of Integer) = Me.iudMaskBits.Maximum
+            Dim l_iMax As Nullable(Of Integer) = Me.iudMaskBits.Maximum
             ' One entry per prefix from Minimum to Maximum, e.g. a class C address gives 24 to
             ' 30, seven masks.
-            For l_Step As Nullable(Of Integer) = l_iMin To l_iMin2 Step 1
+            For l_Step As Nullable(Of Integer) = l_iMin To l_iMax Step 1
                 Me.cmbMask.Items.Add(m_Ip.getNetworkMaskByPrefix(l_Step.Value))
             Next
 
