@@ -40,7 +40,7 @@ Public Class ucInventarMaske
 #End Region
 
 #Region "Private Methods"
-    Private Sub ucITMaske_DataContextChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
+    Private Sub ucInventarMaske_DataContextChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
         ' Detach from the previous row before taking the new one; otherwise the old row would keep
         ' raising its change events into this control.
         If m_Context IsNot Nothing Then RemoveHandler m_Context.PropertyChanged, AddressOf OnDataContexPropertyChanged
