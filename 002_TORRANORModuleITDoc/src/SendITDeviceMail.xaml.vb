@@ -44,7 +44,7 @@ Public Class SendITDeviceMail
             _Personen = value
             ' An empty value leaves the text box showing its previous text.
             If _Personen <> "" Then
-                test_txtbox.Text = _Personen
+                txtPersonen.Text = _Personen
             End If
         End Set
     End Property
@@ -120,7 +120,7 @@ Public Class SendITDeviceMail
             Personen = selform.Names
             ' The Personen setter skips empty values, so this line makes sure the text box is
             ' written even when Names is empty.
-            test_txtbox.Text = Personen
+            txtPersonen.Text = Personen
         End If
     End Sub
     Private Sub Abbrechen_Click(sender As Object, e As RoutedEventArgs)
