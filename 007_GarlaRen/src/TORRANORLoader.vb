@@ -462,15 +462,15 @@ Public Class TORRANORLoader
             ' maps (key, name) to (representation id, representation name). Ids not found in the
             ' data source get a fallback label.
             If Infrastructure.AppSpaces?.Count > 0 Then
-                Dim AppSpaces As Dictionary(Of Guid, String) = DataSec.GetSymbRepresentations(m_ds)
+                Dim RepresentationNames As Dictionary(Of Guid, String) = DataSec.GetSymbRepresentations(m_ds)
 
                 ' The fallback is reset for every app space below, so one app space's name never
                 ' carries over to the next.
                 Dim tRepresentationName As String = "Unbekannte Symboldarstellung"
 
                 For Each AppSpace In Infrastructure.AppSpaces
-                    If AppSpaces.ContainsKey(AppSpace.Value.RepresentationId) Then
-                        tRepresentationName = AppSpaces(AppSpace.Value.RepresentationId)
+                    If RepresentationNames.ContainsKey(AppSpace.Value.RepresentationId) Then
+                        tRepresentationName = RepresentationNames(AppSpace.Value.RepresentationId)
                     Else
                         tRepresentationName = "Unbekannte Symboldarstellung"
                     End If
