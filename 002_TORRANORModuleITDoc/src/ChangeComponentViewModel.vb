@@ -142,8 +142,7 @@ Public Class ChangeComponentViewModel
     End Property
 
     Private Sub QueryHistory()
-        Dim dt = DBLayerITDoc.SelectChangeHistory(m_ds)
-        History = dt.DefaultView
+        History = DBLayerITDoc.SelectChangeHistory(m_ds).DefaultView
     End Sub
 
 

@@ -142,9 +142,7 @@ Public Class ImportExportViewModel
 
     Private Sub QueryHistory()
 
-        Dim dt As DataTable = DBLayerITDoc.SelectImportLogHeaders(m_ds, Art)
-
-        ImportLogHeaders = dt.DefaultView
+        ImportLogHeaders = DBLayerITDoc.SelectImportLogHeaders(m_ds, Art).DefaultView
 
     End Sub
 

@@ -90,9 +90,8 @@ Public Class PersonenListeViewModel : Inherits ViewModelBase
 
 	Private Sub QueryPersonenListe()
 		Try
-			Dim dt As DataTable = DBLayerITDoc.SelectComponentConfirmations(m_ds)
 			' On a query error the previous list stays bound.
-			PersonenListe = dt.DefaultView
+			PersonenListe = DBLayerITDoc.SelectComponentConfirmations(m_ds).DefaultView
 		Catch exp As Exception
 			LogHandler.ShowError(GetType(PersonenListeViewModel), "Fehler beim Abfragen der Personenliste.", exp)
 		End Try

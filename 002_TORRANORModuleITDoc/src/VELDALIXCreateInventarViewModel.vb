@@ -472,8 +472,7 @@ Public Class VELDALIXCreateInventarViewModel
 							INNER JOIN ish_torranor.ot_inventar inv ON inv.uid = pidx.uid
 							WHERE pidx.hid LIKE '@inv-%'
 							ORDER BY displayname"
-			Dim tbl = m_ds.RunQuery(sql)
-			Me.TemplateTable = tbl
+			Me.TemplateTable = m_ds.RunQuery(sql)
 		Catch ex As Exception
 			LogHandler.LogError(Me.GetType(), String.Format("Fehler beim Abfragen der Vorlagen: {0}", ex))
 		End Try
