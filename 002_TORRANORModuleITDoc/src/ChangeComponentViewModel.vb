@@ -40,8 +40,7 @@ Public Class ChangeComponentViewModel
             ' An empty number clears the message without a lookup. Otherwise the message reflects
             ' whether the number exists and is unique.
             If OldNumber <> String.Empty Then
-                Dim result = DBLayerITDoc.IsKomponentennummerExistingUnique(m_ds, OldNumber)
-                OldNumberMessage = GetNumberMessage(result)
+                OldNumberMessage = GetNumberMessage(DBLayerITDoc.IsKomponentennummerExistingUnique(m_ds, OldNumber))
             Else
                 OldNumberMessage = ""
             End If
@@ -58,8 +57,7 @@ Public Class ChangeComponentViewModel
         Set(value As String)
             m_NewNumber = value
             If NewNumber <> String.Empty Then
-                Dim result = DBLayerITDoc.IsKomponentennummerExistingUnique(m_ds, NewNumber)
-                NewNumberMessage = GetNumberMessage(result)
+                NewNumberMessage = GetNumberMessage(DBLayerITDoc.IsKomponentennummerExistingUnique(m_ds, NewNumber))
             Else
                 NewNumberMessage = ""
             End If

@@ -138,8 +138,7 @@ Public Class IPVerwaltungViewModel
     Private Sub OnDeleteIP(param As Object)
         Try
 
-            Dim res = MsgBox("Möchten sie die ausgewählte IP wirklich löschen?", MsgBoxStyle.YesNo + MsgBoxStyle.Question, "IP löschen...")
-            If res = vbYes Then
+            If MsgBox("Möchten sie die ausgewählte IP wirklich löschen?", MsgBoxStyle.YesNo + MsgBoxStyle.Question, "IP löschen...") = vbYes Then
                 ' param must be a DataRowView; anything else throws and is only logged. The row
                 ' stays in the table as Deleted until Save, and the CurrentRows view hides it.
                 CType(param, DataRowView).Row.Delete()

@@ -678,8 +678,7 @@ order by MAC")
 		' answering No blocks the save. The question is asked even when other rules have already
 		' failed.
 		If RechnungAndPosExists() Then
-			Dim result = MsgBox("Rechnung und Position ist bereits vorhanden." & vbNewLine & "Wollen Sie dennoch diese Rechnung und Position verwenden?", CType(MsgBoxStyle.Critical + MsgBoxStyle.YesNo + MsgBoxStyle.Question, MsgBoxStyle), "Eingabeprüfung...")
-			If result = MsgBoxResult.No Then msg &= "Rechnung und Position ist bereits vorhanden." & vbNewLine
+			If MsgBox("Rechnung und Position ist bereits vorhanden." & vbNewLine & "Wollen Sie dennoch diese Rechnung und Position verwenden?", CType(MsgBoxStyle.Critical + MsgBoxStyle.YesNo + MsgBoxStyle.Question, MsgBoxStyle), "Eingabeprüfung...") = MsgBoxResult.No Then msg &= "Rechnung und Position ist bereits vorhanden." & vbNewLine
 		End If
 
 		If msg <> String.Empty Then
