@@ -504,9 +504,7 @@ Public Class ITDocModule
     End Sub
 
     Private Sub OnShowIPCalc(ByVal param As Object)
-        Dim IPCalculatorWindow As Window = FDialog.CreateDialog(Of IPCalculator)("IP Calculator", m_Container)
-
-        IPCalculatorWindow.Show()
+        FDialog.CreateDialog(Of IPCalculator)("IP Calculator", m_Container).Show()
     End Sub
 
 #End Region

@@ -47,8 +47,7 @@ Public Class JALVOTIADeviceMailSelection
             PNRs = PNR
         End If
 
-        Dim Personen = Window.Personen
-        Me.Personen = Personen
+        Me.Personen = Window.Personen
 
         Abteilungen = Window.Abteilungen_String
 

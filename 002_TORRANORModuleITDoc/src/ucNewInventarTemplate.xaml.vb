@@ -28,7 +28,6 @@ Public Class ucNewInventarTemplate
     End Sub
 
     Private Sub NewElement_CloseDialog(sender As Object, e As EventArgs) Handles MyBase.CloseDialog
-        Dim tmpDlg = TryCast(Parent, FDialog)
     End Sub
 
     Private Sub NewElement_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded

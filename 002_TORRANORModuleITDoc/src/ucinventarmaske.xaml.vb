@@ -45,8 +45,7 @@ Public Class ucInventarMaske
         ' raising its change events into this control.
         If m_Context IsNot Nothing Then RemoveHandler m_Context.PropertyChanged, AddressOf OnDataContexPropertyChanged
         If TypeOf e.NewValue Is DataRowViewWrapper Then
-            Dim s As DataRowViewWrapper = e.NewValue
-            m_Context = s
+            m_Context = e.NewValue
             AddHandler m_Context.PropertyChanged, AddressOf OnDataContexPropertyChanged
             UpdateIsTemplateValueReadOnly()
         Else
