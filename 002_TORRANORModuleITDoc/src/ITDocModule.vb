@@ -402,8 +402,8 @@ Public Class ITDocModule
             ' The UICommand is used as a Prism CompositeCommand. The Contains check stops the same
             ' DelegateCommand from being registered twice when a toolbar region is handled again;
             ' a double registration would run the handler twice per click.
-            If DirectCast(cmd, Microsoft.Practices.Prism.Commands.CompositeCommand).RegisteredCommands.Contains(command) = False Then
-                DirectCast(cmd, Microsoft.Practices.Prism.Commands.CompositeCommand).RegisterCommand(command)
+            If cmd.RegisteredCommands.Contains(command) = False Then
+                cmd.RegisterCommand(command)
             End If
 
             region.Add(b)
@@ -425,8 +425,8 @@ Public Class ITDocModule
 
                 mi.Command = cmd
                 mi.Header = cmd.Text
-                If DirectCast(cmd, Microsoft.Practices.Prism.Commands.CompositeCommand).RegisteredCommands.Contains(command) = False Then
-                    DirectCast(cmd, Microsoft.Practices.Prism.Commands.CompositeCommand).RegisterCommand(command)
+                If cmd.RegisteredCommands.Contains(command) = False Then
+                    cmd.RegisterCommand(command)
                 End If
                 region.Add(mi)
 
@@ -1364,7 +1364,7 @@ Public Class ITDocModule
 
     Private Function OnVELDALIXCreateInventar(ByVal param As Object) As Boolean
         Try
-            Dim wInventarCreate = CType(FDialog.CreateDialog(Of VELDALIXCreateInventar, VELDALIXCreateInventarViewModel)("Inventar anlegen", m_Container, True), System.Windows.Window)
+            Dim wInventarCreate = FDialog.CreateDialog(Of VELDALIXCreateInventar, VELDALIXCreateInventarViewModel)("Inventar anlegen", m_Container, True)
             ' The trees are reloaded only after the window has closed.
             AddHandler wInventarCreate.Closed, Sub(s, e)
                                                    For Each TV In ObjectTree.Instances(m_AppSpace).Values
