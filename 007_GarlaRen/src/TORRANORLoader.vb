@@ -436,10 +436,9 @@ Public Class TORRANORLoader
             Next
 
             For Each AppSpace In Infrastructure.AppSpaces.Values
-                Dim tEventAgg = AppSpace.UnityContainer.Resolve(Of Microsoft.Practices.Prism.Events.IEventAggregator)()
                 ' The empty string carries no data and only signals that the extension points were
                 ' rescanned.
-                tEventAgg.GetEvent(Of Events.ExtensionPointChangedEvent).Publish(String.Empty)
+                AppSpace.UnityContainer.Resolve(Of Microsoft.Practices.Prism.Events.IEventAggregator)().GetEvent(Of Events.ExtensionPointChangedEvent).Publish(String.Empty)
             Next
 
         End If
