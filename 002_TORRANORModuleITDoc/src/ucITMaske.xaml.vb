@@ -94,10 +94,10 @@ Public Class ucITMaske
 
                     Else
 
-                        Dim sp As FDialog = FDialog.CreateDialog(Of LagerSelector)("Lager auswählen",
+                        Dim dialog As FDialog = FDialog.CreateDialog(Of LagerSelector)("Lager auswählen",
                                oepViewModel.AppSpace.UnityContainer)
-                        sp.WindowStartupLocation = Windows.WindowStartupLocation.CenterScreen
-                        sp.SizeToContent = Windows.SizeToContent.WidthAndHeight
+                        dialog.WindowStartupLocation = Windows.WindowStartupLocation.CenterScreen
+                        dialog.SizeToContent = Windows.SizeToContent.WidthAndHeight
 
                         Dim LiegSchlüssel = ModuleLayers.ITDoc.DBLayerITDoc.GetRKV_IDbyHID(oepViewModel.DataSource, m_Context("ORIG_HID").ToString, oepViewModel.AppSpace)
 
@@ -105,14 +105,14 @@ Public Class ucITMaske
                         ' in the selector. Shorter keys are skipped so Substring cannot throw.
                         If LiegSchlüssel <> String.Empty AndAlso LiegSchlüssel.Length >= 6 Then
 
-                            CType(sp.UIPart, LagerSelector).SetLiegID(LiegSchlüssel.Substring(0, 6))
+                            CType(dialog.UIPart, LagerSelector).SetLiegID(LiegSchlüssel.Substring(0, 6))
 
                         End If
-                        sp.ShowDialog(Process.GetCurrentProcess.MainWindowHandle)
+                        dialog.ShowDialog(Process.GetCurrentProcess.MainWindowHandle)
 
-                        If sp.UIPart.DialogResult Then
+                        If dialog.UIPart.DialogResult Then
 
-                            RowLager = CType(sp.UIPart, LagerSelector).SelectedLager
+                            RowLager = CType(dialog.UIPart, LagerSelector).SelectedLager
 
 
                         End If

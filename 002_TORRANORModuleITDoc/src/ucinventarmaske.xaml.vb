@@ -84,22 +84,22 @@ Public Class ucInventarMaske
         Try
             Dim selectedLager As DataRowView = Nothing
             Lager = DBLayerITDoc.SelectLager(oepVM.DataSource).DefaultView
-            Dim lx As FDialog = FDialog.CreateDialog(Of LagerSelector)("Lager auswählen", oepVM.AppSpace.UnityContainer)
-            lx.WindowStartupLocation = WindowStartupLocation.CenterScreen
-            lx.SizeToContent = SizeToContent.WidthAndHeight
+            Dim dialog As FDialog = FDialog.CreateDialog(Of LagerSelector)("Lager auswählen", oepVM.AppSpace.UnityContainer)
+            dialog.WindowStartupLocation = WindowStartupLocation.CenterScreen
+            dialog.SizeToContent = SizeToContent.WidthAndHeight
 
             Dim liegID As String = DBLayerITDoc.GetRKV_IDbyHID(oepVM.DataSource, m_Context("HID").ToString, oepVM.AppSpace)
 
             ' Only the first six characters go to the selector; shorter IDs are not passed at all.
             If liegID <> String.Empty AndAlso liegID.Length >= 6 Then
-                CType(lx.UIPart, LagerSelector).SetLiegID(liegID.Substring(0, 6))
+                CType(dialog.UIPart, LagerSelector).SetLiegID(liegID.Substring(0, 6))
             End If
 
-            lx.ShowDialog(Process.GetCurrentProcess.MainWindowHandle)
+            dialog.ShowDialog(Process.GetCurrentProcess.MainWindowHandle)
 
             ' On cancel, selectedLager stays Nothing and nothing is stored.
-            If lx.UIPart.DialogResult Then
-                selectedLager = CType(lx.UIPart, LagerSelector).SelectedLager
+            If dialog.UIPart.DialogResult Then
+                selectedLager = CType(dialog.UIPart, LagerSelector).SelectedLager
             End If
 
             If selectedLager IsNot Nothing Then
