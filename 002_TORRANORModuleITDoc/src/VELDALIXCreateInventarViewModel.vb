@@ -512,7 +512,7 @@ Public Class VELDALIXCreateInventarViewModel
 		Dim insertUpdateMgr = New InsertUpateManager(ds, "ISH_TORRANOR.PIDX_INVENTORY_HEADER")
 		insertUpdateMgr.AddDataParameter("INVENTORY_UID", invUid)
 		insertUpdateMgr.AddDataParameter("APPSPACE_UID", appSpaceId)
-		insertUpdateMgr.AddDataParameter("STATE", 10)
+		insertUpdateMgr.AddDataParameter("STATE", DBLayerInventar.InventurOpen)
 		insertUpdateMgr.AddDataParameter("COMMENT", comment)
 		insertUpdateMgr.AddDataParameter("DATE_BEGINN", DateTime.Now)
 		insertUpdateMgr.AddDataParameter("DATE_END", DateTime.Now)
