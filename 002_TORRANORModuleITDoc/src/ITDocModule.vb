@@ -565,8 +565,8 @@ Public Class ITDocModule
             Dim person As New ISH.BLL.Persons.PersonSelector(String.Empty, 1, m_ds, ISH.BLL.Persons.PersonSelector.FormContent.EigenerListenContent, ISH.BLL.Persons.PersonSelector.FormInitialState.None, ISH.BLL.Persons.PersonSelector.ExternalActions.Close, Nothing)
             Dim DialogResult As System.Windows.Forms.DialogResult = person.ShowSelector(Nothing)
             If DialogResult = Forms.DialogResult.OK Then
-                Dim fIDialog3 As New Forms.FolderBrowserDialog
-                If fIDialog3.ShowDialog() = Forms.DialogResult.OK Then
+                Dim folderDialog As New Forms.FolderBrowserDialog
+                If folderDialog.ShowDialog() = Forms.DialogResult.OK Then
 
                     ' This selects the persons in the same ORGBEZ as the chosen person who appear
                     ' as users of at least one component. Only the first seven characters of
@@ -597,7 +597,7 @@ Public Class ITDocModule
                         ' The file is named <FNAM>_<VNAM>_yyyy_MM_dd.pdf. FileMode.Create
                         ' overwrites an existing file, so two persons with the same names on the
                         ' same day end up in one file.
-                        Dim filename As String = Path.Combine(fIDialog3.SelectedPath, dr.Item("FNAM").ToString() + "_" + dr.Item("VNAM").ToString() + "_" + Now.ToString("yyyy_MM_dd") + ".pdf")
+                        Dim filename As String = Path.Combine(folderDialog.SelectedPath, dr.Item("FNAM").ToString() + "_" + dr.Item("VNAM").ToString() + "_" + Now.ToString("yyyy_MM_dd") + ".pdf")
                         Using fs As New FileStream(filename, FileMode.Create)
                             fs.Write(bytes, 0, bytes.Length)
                         End Using
@@ -773,18 +773,18 @@ Public Class ITDocModule
     Private Sub OnImportCSV(ByVal param As Object)
         Try
 
-            Dim fIDialog3 As New OpenFileDialog()
-            fIDialog3.Filter = "CSV-Datei (*.csv)|*.csv"
+            Dim fileDialog As New OpenFileDialog()
+            fileDialog.Filter = "CSV-Datei (*.csv)|*.csv"
 
             ' ShowDialog returns a nullable Boolean. Cancel gives False and nothing is imported.
-            If fIDialog3.ShowDialog() Then
-                Dim tblIITDOC As DataTable = ReadCSV(fIDialog3.FileName)
+            If fileDialog.ShowDialog() Then
+                Dim tblIITDOC As DataTable = ReadCSV(fileDialog.FileName)
 
                 ' The whole import, including the log header, runs in one transaction. Any
                 ' exception rolls back every row already imported.
                 m_ds.BeginTransaction()
 
-                Dim ImportID As Guid = DBLayerITDoc.InsertImportLogHeader(m_ds, fIDialog3.FileName, DRARALIOSecurityProvider.CurrentUser.ID, DBLayerITDoc.ImportType.None)
+                Dim ImportID As Guid = DBLayerITDoc.InsertImportLogHeader(m_ds, fileDialog.FileName, DRARALIOSecurityProvider.CurrentUser.ID, DBLayerITDoc.ImportType.None)
 
                 ' Fehler sammlung
                 Dim dicErrors As New Dictionary(Of Integer, DataRow)
