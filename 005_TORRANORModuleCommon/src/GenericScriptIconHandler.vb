@@ -330,7 +330,7 @@ Public Class GenericScriptIconHandler
                     ' The height keeps the bitmap's aspect ratio. A 40 px target on a 160 px
                     ' wide bitmap gives scale 0.25, so a 240 px high bitmap is drawn 60 px
                     ' high.
-                    Dim scale = CDbl(catW / m_LocationPin.Width)
+                    Dim scale = catW / m_LocationPin.Width
                     Dim catH = m_LocationPin.Height * scale
 
                     ' The rotation is applied around the icon's transformed point.

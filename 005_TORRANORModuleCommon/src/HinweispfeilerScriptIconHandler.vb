@@ -91,7 +91,7 @@ Public Class HinweispfeilerScriptIconHandler
                                   DirectCast(tBase.AttachedObjects, XMLStructure.ISHGraphNode).ThemeStr = "HINWEISPFEILER"
                                   Select tBase).ToList
 
-                    xmlDoc.GraphDoc.GraphObjects.Remove(DirectCast(Baum, ISHGBase).GetKey)
+                    xmlDoc.GraphDoc.GraphObjects.Remove(Baum.GetKey)
                 Next
                 End If
 
@@ -124,11 +124,11 @@ Public Class HinweispfeilerScriptIconHandler
 
                             tmpIGI.ScriptName = TORRANOR.Module.Common.HinweispfeilerScriptIconHandler.HandlerName
                             ' Bounds start empty and are filled by Draw.
-                            DirectCast(tmpIGI, ISHGBase).Tag = New TagDataHinweisScript(dRow, New RectangleF())
+                            tmpIGI.Tag = New TagDataHinweisScript(dRow, New RectangleF())
 
 
-                            DirectCast(tmpIGI, ISH.ISH2DEngine.ISHGraphObjects.ISHGBase).HID = dRow("HID").ToString
-                            DirectCast(tmpIGI, ISH.ISH2DEngine.ISHGraphObjects.ISHGBase).IsReadonly = True
+                            tmpIGI.HID = dRow("HID").ToString
+                            tmpIGI.IsReadonly = True
 
                             ' Cancels the drawing's rotation on the icon.
                             If xmlDoc.GraphDoc.Rotation <> 0 Then
@@ -136,8 +136,8 @@ Public Class HinweispfeilerScriptIconHandler
                             End If
 
                             Dim tmpGN As New XMLStructure.ISHGraphNode
-                            DirectCast(tmpIGI, ISH.ISH2DEngine.ISHGraphObjects.ISHGBase).AttachedObjects = tmpGN
-                            tmpGN.GElement = DirectCast(tmpIGI, ISH.ISH2DEngine.ISHGraphObjects.ISHGBase)
+                            tmpIGI.AttachedObjects = tmpGN
+                            tmpGN.GElement = tmpIGI
                             ' Must match the filter used when removing old icons and the theme
                             ' name in AddTheme.
                             tmpGN.ThemeStr = "HINWEISPFEILER"
@@ -263,7 +263,7 @@ Public Class HinweispfeilerScriptIconHandler
         Try
             Dim pt = icon.Document.TransformPoint(icon)
 
-            Dim tag = DirectCast(DirectCast(icon, ISH.ISH2DEngine.ISHGraphObjects.ISHGBase).Tag, TagDataHinweisScript)
+            Dim tag = DirectCast(icon.Tag, TagDataHinweisScript)
             If tag Is Nothing Then Return
             Dim dr = tag.Row
 
@@ -350,12 +350,12 @@ Public Class HinweispfeilerScriptIconHandler
     ''' Tag must be a TagDataHinweisScript.
     ''' </summary>
     Public Overrides Function GetBounds(icon As ISHGScriptIcon) As RectangleF
-        Dim ret = DirectCast(DirectCast(icon, ISH.ISH2DEngine.ISHGraphObjects.ISHGBase).Tag, TagDataHinweisScript).Bounds
+        Dim ret = DirectCast(icon.Tag, TagDataHinweisScript).Bounds
         Dim r As New RectangleF
         r.X = icon.X
         r.Y = icon.Y
-        r.Width = DirectCast(icon, ISHGBase).Document.TransformDist2d(New Point(0, 0), New Point(ret.Width, 0)).X
-        r.Height = DirectCast(icon, ISHGBase).Document.TransformDist2d(New Point(0, 0), New Point(0, ret.Height)).Y
+        r.Width = icon.Document.TransformDist2d(New Point(0, 0), New Point(ret.Width, 0)).X
+        r.Height = icon.Document.TransformDist2d(New Point(0, 0), New Point(0, ret.Height)).Y
         Return r
     End Function
 
@@ -368,7 +368,7 @@ Public Class HinweispfeilerScriptIconHandler
     ''' is False.
     ''' </summary>
     Public Overrides Function PointInObject(Point As ISHGeometrics.ISHPoint, icon As ISHGScriptIcon) As Boolean
-        If DirectCast(icon, ISHGBase).Tag IsNot Nothing Then
+        If icon.Tag IsNot Nothing Then
             Dim bounds = GetBounds(icon)
 
             Dim loc = bounds.Location

@@ -45,7 +45,7 @@ Public Partial Class ObjectTypeLabel
             Dim parentText As String
             If objectType.GroupId IsNot Nothing Then
                 parentText = ""
-                Dim curGroup = CType(objectType.GroupId, Guid?)
+                Dim curGroup = objectType.GroupId
                 Dim groupPath As New List(Of String)
                 ' The loop walks up through RefGroupId and inserts each name at the front, so the
                 ' root comes first. It stops at an id that is not in Groups.
