@@ -266,9 +266,7 @@ select @@rowcount
         ' Newest changes come first.
         sql += "order by c.UpdateDate desc" & vbCrLf
 
-        Dim tbl = ds.RunQuery(Framework.Core.Data.PrepareSql(sql), ds.GetNewParameter("@uid", UID), ds.GetNewParameter("@tablename", TableName))
-
-        Return tbl
+        Return ds.RunQuery(Framework.Core.Data.PrepareSql(sql), ds.GetNewParameter("@uid", UID), ds.GetNewParameter("@tablename", TableName))
     End Function
 
     ''' <summary>The items of the selected stocktakings (their UIDs, each followed by a comma) as the Excel export writes them.</summary>

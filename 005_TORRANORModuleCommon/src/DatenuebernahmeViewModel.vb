@@ -361,8 +361,7 @@ Public Class DatenuebernahmeViewModel
         ' The stream is rewound after writing, otherwise Image.FromStream would start reading at
         ' the end.
         mStream.Position = 0 'this is important
-        Dim img As System.Drawing.Image = System.Drawing.Image.FromStream(mStream)
-        Return img
+        Return System.Drawing.Image.FromStream(mStream)
     End Function
 
 #End Region
