@@ -308,8 +308,8 @@ Partial Public Class CommonModule
 		If m_CopyForm.Result Then
 			DataElements.DeactivateElement(m_ds, m_CopyForm.SourceHID.ToString(), m_CopyForm.NewHID.ToString(), m_AppSpace.SecurityProvider.UID)
 			DataElements.CopyAssigns(m_ds, m_CopyForm.SourceHID.ToString(), m_CopyForm.NewHID.ToString())
-			Dim af As PIDXEntry = DataElements.SelectElement(m_ds, m_CopyForm.SourceHID, "")
-			Dim stateArgs As New ElementStateChangedEventArgs(af, PIDXEntryState.Inactive)
+			Dim deactivatedElement As PIDXEntry = DataElements.SelectElement(m_ds, m_CopyForm.SourceHID, "")
+			Dim stateArgs As New ElementStateChangedEventArgs(deactivatedElement, PIDXEntryState.Inactive)
 			m_EventAggregator.GetEvent(Of ElementStateChangedEvent).Publish(stateArgs)
 
 			Dim successorArgs As New SuccessorCreatedEventArgs(m_CopyForm.SourceHID.ToString(), m_CopyForm.NewHID.ToString())
@@ -368,8 +368,8 @@ Partial Public Class CommonModule
 		' The selected element is deactivated with the chosen sibling as its successor. It is then
 		' read again by GUID so the published state matches the store.
 		DataElements.DeactivateElement(m_ds, m_SelectedElement.HID.ToString(), param.HID.ToString(), m_AppSpace.SecurityProvider.UID)
-		Dim af As PIDXEntry = DataElements.SelectElement(m_ds, m_SelectedElement.GUID, "")
-		Dim stateArgs As New ElementStateChangedEventArgs(af, PIDXEntryState.Inactive)
+		Dim deactivatedElement As PIDXEntry = DataElements.SelectElement(m_ds, m_SelectedElement.GUID, "")
+		Dim stateArgs As New ElementStateChangedEventArgs(deactivatedElement, PIDXEntryState.Inactive)
 		m_EventAggregator.GetEvent(Of ElementStateChangedEvent).Publish(stateArgs)
 		For Each Element In ObjectTree.Instances(m_AppSpace).Values
 			Element.ViewModel.CommandReloadElements.Execute(Nothing)

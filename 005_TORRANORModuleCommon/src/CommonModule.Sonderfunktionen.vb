@@ -34,10 +34,10 @@ Partial Public Class CommonModule
                 If xAssign.LeftKey = AssignType.AssignSideKeyTypes.HID AndAlso xAssign.RightKey = AssignType.AssignSideKeyTypes.IFC Then
                     Dim dtElementeLaden = TORRANOR.Framework.Core.DataElements.SelectAssigns(m_ds, m_AppSpace, xAssign.Id)
                     If dtElementeLaden IsNot Nothing AndAlso dtElementeLaden.Rows.Count > 0 Then
-                        For Each drElviewverwuerfe In dtElementeLaden.Rows
-                            Dim xElementID As String = drElviewverwuerfe("ID2").ToString
+                        For Each drAssign In dtElementeLaden.Rows
+                            Dim xElementID As String = drAssign("ID2").ToString
                             If e.IfcViewer.Elements.ContainsKey(xElementID) Then
-                                e.IfcViewer.Elements(xElementID).SetHid(drElviewverwuerfe("ID1").ToString)
+                                e.IfcViewer.Elements(xElementID).SetHid(drAssign("ID1").ToString)
                             End If
                         Next
                     End If

@@ -194,38 +194,38 @@ Public Class VerrechnungslisteViewModel
 
     Private Sub LoadListe()
         m_RejectEvents = True
-        Dim tes As DataTable = DBLayerSchilder.SelectVerrechnungsliste(m_ds)
-        Dim tes1 As DataTable = DBLayerSchilder.SelectNichtVerrechnet(m_ds, DBLayerSchilder.SelectYearConfigs(m_ds))
-        ' Merges only when both tables exist. The sort below still expects tes itself to be
+        Dim dtListe As DataTable = DBLayerSchilder.SelectVerrechnungsliste(m_ds)
+        Dim dtNichtVerrechnet As DataTable = DBLayerSchilder.SelectNichtVerrechnet(m_ds, DBLayerSchilder.SelectYearConfigs(m_ds))
+        ' Merges only when both tables exist. The sort below still expects dtListe itself to be
         ' present.
-        If tes IsNot Nothing And tes1 IsNot Nothing Then
-            tes.Merge(tes1)
+        If dtListe IsNot Nothing And dtNichtVerrechnet IsNot Nothing Then
+            dtListe.Merge(dtNichtVerrechnet)
         End If
 
 
         ' The sort only takes effect through DefaultView.ToTable below, which fixes the order in
         ' Liste and m_FullList.
-        tes.DefaultView.Sort = "Jahr desc, Bestandnehmer"
+        dtListe.DefaultView.Sort = "Jahr desc, Bestandnehmer"
 
 
         ' Columns are dropped before m_FullList is copied, so neither the grid nor the filter sees
         ' them.
-        If tes.Columns.Contains("Adresse") Then tes.Columns.Remove("Adresse")
-        If tes.Columns.Contains("RechnungsID") Then tes.Columns.Remove("RechnungsID")
+        If dtListe.Columns.Contains("Adresse") Then dtListe.Columns.Remove("Adresse")
+        If dtListe.Columns.Contains("RechnungsID") Then dtListe.Columns.Remove("RechnungsID")
 
-        Liste = tes.DefaultView.ToTable
+        Liste = dtListe.DefaultView.ToTable
         m_FullList = m_Liste.Copy
         m_RejectEvents = False
         FilterDataGrid()
     End Sub
 
     Private Sub LoadBestandnehmer()
-        Dim tes As DataTable = DBLayerSchilder.SelectBestandnehmer(m_ds)
-        Dim nr As DataRow = tes.NewRow
+        Dim dtBestandnehmer As DataTable = DBLayerSchilder.SelectBestandnehmer(m_ds)
+        Dim nr As DataRow = dtBestandnehmer.NewRow
         nr.Item("Nummer") = 0
         nr.Item("Name") = "Alle Bestandnehmer"
-        tes.Rows.InsertAt(nr, 0)
-        Bestandnehmer = tes.DefaultView
+        dtBestandnehmer.Rows.InsertAt(nr, 0)
+        Bestandnehmer = dtBestandnehmer.DefaultView
         ' Selects the inserted "Alle Bestandnehmer" row and, through the setter, refilters.
         SelectedBestandnehmer = 0
     End Sub
