@@ -80,28 +80,28 @@ Public Class HinweispfeilerScriptIconHandler
                 xmlDoc.SuspendAE()
                 Try
 
-                Dim lblStreetIDList As New HashSet(Of String)
+                Dim drawnHIDs As New HashSet(Of String)
 
                 ' Every icon with the HINWEISPFEILER theme is removed before the rows in dt are
                 ' drawn again, unless dt was narrowed to one uid.
                 If dr Is Nothing OrElse dr("uid").ToString = String.Empty Then
-                For Each Baum As ISHGIcon In (From tBase As ISHGBase In xmlDoc.GraphDoc.GraphObjects Where TypeOf tBase Is ISHGIcon AndAlso
+                For Each pfeilerIcon As ISHGIcon In (From tBase As ISHGBase In xmlDoc.GraphDoc.GraphObjects Where TypeOf tBase Is ISHGIcon AndAlso
                                   tBase.AttachedObjects IsNot Nothing AndAlso
                                   TypeOf tBase.AttachedObjects Is XMLStructure.ISHGraphNode AndAlso
                                   DirectCast(tBase.AttachedObjects, XMLStructure.ISHGraphNode).ThemeStr = "HINWEISPFEILER"
                                   Select tBase).ToList
 
-                    xmlDoc.GraphDoc.GraphObjects.Remove(Baum.GetKey)
+                    xmlDoc.GraphDoc.GraphObjects.Remove(pfeilerIcon.GetKey)
                 Next
                 End If
 
                 For Each dRow As DataRow In dt.Rows
                     ' Only the first row per HID gets an icon; later rows with the same HID are
                     ' skipped.
-                    If lblStreetIDList.Contains(dRow("HID")) Then
+                    If drawnHIDs.Contains(dRow("HID")) Then
                         Continue For
                     End If
-                    lblStreetIDList.Add(dRow("HID"))
+                    drawnHIDs.Add(dRow("HID"))
 
                     Dim y = dRow("Y").ToString
                     Dim x = dRow("X").ToString
