@@ -262,9 +262,9 @@ Public Class ATPosSummaryViewModel
                     If person <> String.Empty Then
                         Dim Klartext As String = "SELECT RTRIM(IDENT) as IDENT FROM T_FMS_Person WHERE PNR = '" & EscapeSqlValue(person) & "'"
 
-                        Dim dr As DataTable = DS.RunQuery(Klartext)
-                        If (Not dr Is Nothing AndAlso dr.Rows.Count > 0) Then
-                            ident += dr.Rows(0).Item("IDENT").ToString & ", "
+                        Dim dtPerson As DataTable = DS.RunQuery(Klartext)
+                        If (Not dtPerson Is Nothing AndAlso dtPerson.Rows.Count > 0) Then
+                            ident += dtPerson.Rows(0).Item("IDENT").ToString & ", "
                         End If
                     End If
                 Next
@@ -277,9 +277,9 @@ Public Class ATPosSummaryViewModel
                     If person <> String.Empty Then
                         Dim Klartext As String = "SELECT RTRIM(IDENT) as IDENT FROM T_FMS_Person WHERE PNR = '" & EscapeSqlValue(person) & "'"
 
-                        Dim dr As DataTable = DS.RunQuery(Klartext)
-                        If (Not dr Is Nothing AndAlso dr.Rows.Count > 0) Then
-                            ident += dr.Rows(0).Item("IDENT").ToString & ", "
+                        Dim dtPerson As DataTable = DS.RunQuery(Klartext)
+                        If (Not dtPerson Is Nothing AndAlso dtPerson.Rows.Count > 0) Then
+                            ident += dtPerson.Rows(0).Item("IDENT").ToString & ", "
                         End If
                     End If
                 Next
