@@ -11,7 +11,7 @@ Imports TORRANOR.Module.Bestattung
 Namespace Bestattung
 
     ''' <summary>
-    ''' The cemetery's jobs (B1-B4, B6) through the module's data layer, view models, dialog and module code beneath
+    ''' The cemetery's jobs through the module's data layer, view models, dialog and module code beneath
     ''' its WPF views, and the rules they rest on.
     ''' </summary>
     Public Class BestattungTests
@@ -69,7 +69,7 @@ Namespace Bestattung
         End Sub
 
         ''' <summary>
-        ''' B1: the person list's filter beside a person with a remaining runtime. The view hands its bound columns with a header
+        ''' The person list's filter beside a person with a remaining runtime. The view hands its bound columns with a header
         ''' to FilterColumns (BestMain_Loaded), and BestMainViewModel.Filter joins "column LIKE '*text*'" with OR over them, as
         ''' here over the columns that its QueryPersons adds (Restlaufzeit a TimeSpan); neither view nor view model (it holds
         ''' WPF fields) loads under Mono.
@@ -113,7 +113,7 @@ Namespace Bestattung
         End Sub
 
         ''' <summary>
-        ''' B2: the person list's assign command asks DataElements.HasAssigns for each of its three types in the cemetery's space
+        ''' The person list's assign command asks DataElements.HasAssigns for each of its three types in the cemetery's space
         ''' of the start data, whose assign types are read here as its Initialize reads them (that needs the infrastructure
         ''' container, whose WPF fields don't load under Mono).
         ''' </summary>

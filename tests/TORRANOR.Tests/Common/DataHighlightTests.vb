@@ -7,7 +7,7 @@ Imports TORRANOR.Module.Common.DataHighlight
 
 Namespace Common
 
-    ''' <summary>M3: the managed list of data highlights, as its dialog saves and the module loads it, and its publishing to the drawing.</summary>
+    ''' <summary>The managed list of data highlights, as its dialog saves and the module loads it, and its publishing to the drawing.</summary>
     Public Class DataHighlightTests
 
         <Fact>

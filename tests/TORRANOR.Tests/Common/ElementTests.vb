@@ -2,7 +2,7 @@ Imports TORRANOR.Framework.Core
 
 Namespace Common
 
-    ''' <summary>M1 and M4: a successor from the tree menu, the element sheet's name and the plans an element is drawn on.</summary>
+    ''' <summary>A successor from the tree menu, the element sheet's name and the plans an element is drawn on.</summary>
     Public Class ElementTests
 
         ''' <summary>A pump with its motor below a plant.</summary>

@@ -2,7 +2,7 @@ Imports TORRANOR.Framework.Core.ModuleLayers.ITDoc
 
 Namespace Common
 
-    ''' <summary>M6: a stock-taking as the inventory list creates and closes it, with the scans read in between and an element's changes shown, and its Excel export.</summary>
+    ''' <summary>A stock-taking as the inventory list creates and closes it, with the scans read in between and an element's changes shown, and its Excel export.</summary>
     Public Class InventurTests
 
         Private Shared Function AddItem(ds As ISH.XMLStructure.ISHDataSource, hid As String, inventarnummer As String) As Guid

@@ -2,7 +2,7 @@ Imports TORRANOR.Module.Common
 
 Namespace Common
 
-    ''' <summary>M7: the region views' data: an element's data history, the environmental register's items and the water register's plants.</summary>
+    ''' <summary>The region views' data: an element's data history, the environmental register's items and the water register's plants.</summary>
     Public Class RegionDataTests
 
         Private Shared Sub AddChange(ds As ISH.XMLStructure.ISHDataSource, uid As Guid, table As String, field As String, oldValue As String, newValue As String, at As Date)

@@ -2,7 +2,7 @@ Imports TORRANOR.Module.Common
 
 Namespace Common
 
-    ''' <summary>M5: the signs of a sign-post, as the sign list of the post loads and saves them, their tenants and their billing.</summary>
+    ''' <summary>The signs of a sign-post, as the sign list of the post loads and saves them, their tenants and their billing.</summary>
     Public Class SchilderTests
 
         Private Shared Function AddSign(ds As ISH.XMLStructure.ISHDataSource, post As String, typ As Integer, von As Date, bis As Date?) As DataRow

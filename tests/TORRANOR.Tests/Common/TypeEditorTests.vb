@@ -2,10 +2,10 @@ Imports TORRANOR.Framework.Core
 
 Namespace Common
 
-    ''' <summary>The type editor's groups (M2) through DataTypeGroups.</summary>
+    ''' <summary>The type editor's groups through DataTypeGroups.</summary>
     Public Class TypeEditorTests
 
-        ''' <summary>M2: a group saved below another leaves the root groups; a group still holding one is not deleted.</summary>
+        ''' <summary>A group saved below another leaves the root groups; a group still holding one is not deleted.</summary>
         <Fact>
         Public Sub GroupsNestAndAUsedGroupIsNotDeleted()
             Dim ds = TestData.Open()

@@ -2,7 +2,7 @@ Imports TORRANOR.Module.Common
 
 Namespace Common
 
-    ''' <summary>M7: the environmental register's items assigned to element types, as the item selector ticks and unticks them.</summary>
+    ''' <summary>The environmental register's items assigned to element types, as the item selector ticks and unticks them.</summary>
     Public Class UwmTests
 
         <Fact>

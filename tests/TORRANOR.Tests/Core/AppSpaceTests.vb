@@ -2,7 +2,7 @@ Imports TORRANOR.Framework.Core
 
 Namespace Core
 
-    ''' <summary>C1: the app spaces a user gets from APPSPACES, SEC_ASSIGN and GROUPS.</summary>
+    ''' <summary>The app spaces a user gets from APPSPACES, SEC_ASSIGN and GROUPS.</summary>
     Public Class AppSpaceTests
 
         <Fact>

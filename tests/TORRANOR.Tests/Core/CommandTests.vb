@@ -4,7 +4,7 @@ Imports TORRANOR.Framework.Core.Events
 
 Namespace Core
 
-    ''' <summary>C2: a command's rights and vetoes, and the security scope of a HID.</summary>
+    ''' <summary>A command's rights and vetoes, and the security scope of a HID.</summary>
     Public Class CommandTests
 
         <Fact>

@@ -3,10 +3,10 @@ Imports TORRANOR.Framework.Core.ModuleLayers.ITDoc
 
 Namespace Core
 
-    ''' <summary>Copying an element (C7): the copy dialog's lookups and the number it writes.</summary>
+    ''' <summary>Copying an element: the copy dialog's lookups and the number it writes.</summary>
     Public Class CopyElementTests
 
-        ''' <summary>C7: the number given to a copy is taken from then on, but not by the copy itself.</summary>
+        ''' <summary>The number given to a copy is taken from then on, but not by the copy itself.</summary>
         <Fact>
         Public Sub CopyTakesItsNumber()
             Dim ds = TestData.Open()
@@ -17,7 +17,7 @@ Namespace Core
             Assert.True(DBLayerITDoc.IsKomponentennummerUnique(ds, ITDoc.ITDocData.Component(ds, "1006"), "1006"))
         End Sub
 
-        ''' <summary>C7: the copy dialog names the source by its path and offers the number after the highest of the type.</summary>
+        ''' <summary>The copy dialog names the source by its path and offers the number after the highest of the type.</summary>
         <Fact>
         Public Sub CopyDialogNamesTheSourceAndOffersTheNextNumber()
             Dim ds = TestData.Open()

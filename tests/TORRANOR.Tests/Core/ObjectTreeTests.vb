@@ -36,7 +36,7 @@ Namespace Core
             Return CInt(DataElements.SelectElement(ds, New HID(hid), "").State)
         End Function
 
-        ''' <summary>C3: a new element stands below its parent, and the tree counts the children of each node.</summary>
+        ''' <summary>A new element stands below its parent, and the tree counts the children of each node.</summary>
         <Fact>
         Public Sub TreeCountsTheChildrenOfCreatedElements()
             Dim ds = TestData.Open()
@@ -55,7 +55,7 @@ Namespace Core
             Assert.Equal(1, counts("A-1"))
         End Sub
 
-        ''' <summary>C3: expanding a node lists its own children, not its grandchildren.</summary>
+        ''' <summary>Expanding a node lists its own children, not its grandchildren.</summary>
         <Fact>
         Public Sub ExpandingANodeListsItsChildren()
             Dim ds = TestData.Open()
@@ -69,7 +69,7 @@ Namespace Core
             Assert.Equal({"A-1", "A-2"}, children.Select(Function(c) c.HID.ToString).OrderBy(Function(h) h))
         End Sub
 
-        ''' <summary>C3: delete marks the subtree deleted; restore brings it back, but not below a deleted parent.</summary>
+        ''' <summary>Delete marks the subtree deleted; restore brings it back, but not below a deleted parent.</summary>
         <Fact>
         Public Sub DeleteMarksTheSubtreeAndRestoreNeedsALiveParent()
             Dim ds = TestData.Open()
@@ -107,7 +107,7 @@ Namespace Core
             Assert.Equal(10, state("A-10"))
         End Sub
 
-        ''' <summary>C3: removing an element removes its children and its assignments, not its neighbour.</summary>
+        ''' <summary>Removing an element removes its children and its assignments, not its neighbour.</summary>
         <Fact>
         Public Sub RemoveTakesTheChildrenAndAssignsAlong()
             Dim ds = TestData.Open()
@@ -142,7 +142,7 @@ Namespace Core
             Assert.True(DataElements.ExsitsAssign(ds, RoomAssign, "B", "R-1"))
         End Sub
 
-        ''' <summary>C4: a view tree reads its roots and its child counts from the view.</summary>
+        ''' <summary>A view tree reads its roots and its child counts from the view.</summary>
         <Fact>
         Public Sub ViewTreeReadsRootsAndChildCountsFromTheView()
             Dim ds = TestData.Open()
@@ -158,7 +158,7 @@ Namespace Core
             Assert.Equal(1, counts("A"))
         End Sub
 
-        ''' <summary>C4: a node of a view tree lists the view's children below it.</summary>
+        ''' <summary>A node of a view tree lists the view's children below it.</summary>
         <Fact>
         Public Sub ViewNodeListsItsChildrenFromTheView()
             Dim ds = TestData.Open()
@@ -180,7 +180,7 @@ Namespace Core
             Assert.Equal({"A-1", "A-2"}, root.Children.Values.Select(Function(c) c.HID.ToString).OrderBy(Function(h) h))
         End Sub
 
-        ''' <summary>C5: the template tree lists the space's root templates, typed, and their children.</summary>
+        ''' <summary>The template tree lists the space's root templates, typed, and their children.</summary>
         <Fact>
         Public Sub TemplateTreeListsTheRootTemplatesOfTheSpaceAndTheirChildren()
             Dim ds = TestData.Open()
@@ -212,7 +212,7 @@ Namespace Core
             Assert.Equal({"@1-1", "@1-2"}, template.Children.Values.Select(Function(c) c.HID.ToString))
         End Sub
 
-        ''' <summary>C5: the templates of a type, at any depth below the space's template roots.</summary>
+        ''' <summary>The templates of a type, at any depth below the space's template roots.</summary>
         <Fact>
         Public Sub TemplatesOfATypeStandBelowTheSpacesRoots()
             Dim ds = TestData.Open()
@@ -229,7 +229,7 @@ Namespace Core
             Assert.Equal({"@1-1", "@1-1-1"}, templates.Select(Function(t) t.HID.ToString).OrderBy(Function(h) h))
         End Sub
 
-        ''' <summary>C6: the data sheet reads the element's row with the columns of its type's table.</summary>
+        ''' <summary>The data sheet reads the element's row with the columns of its type's table.</summary>
         <Fact>
         Public Sub DataSheetReadsTheElementWithItsTypesTable()
             Dim ds = TestData.Open()
@@ -245,7 +245,7 @@ Namespace Core
             Assert.Equal("5 kW", row("LEISTUNG"))
         End Sub
 
-        ''' <summary>C8: the selection panel lists each assignment of the selected rooms to an element that the user may see, until it is deleted.</summary>
+        ''' <summary>The selection panel lists each assignment of the selected rooms to an element that the user may see, until it is deleted.</summary>
         <Fact>
         Public Sub SelectionPanelListsTheVisibleElementsOfTheRooms()
             Dim ds = TestData.Open()
@@ -265,7 +265,7 @@ Namespace Core
             Assert.Equal({"A R-2"}, listed())
         End Sub
 
-        ''' <summary>C9: a change of location moves each element and its location keys; the list offers the types below its source element.</summary>
+        ''' <summary>A change of location moves each element and its location keys; the list offers the types below its source element.</summary>
         <Fact>
         Public Sub ListMovesElementsAndOffersTheTypesBelow()
             Dim ds = TestData.Open()
@@ -293,7 +293,7 @@ Namespace Core
             Assert.Equal(3, types.Rows.Count)
         End Sub
 
-        ''' <summary>C10: the document viewer lists an element's own documents, those of its sub-elements and those it inherits.</summary>
+        ''' <summary>The document viewer lists an element's own documents, those of its sub-elements and those it inherits.</summary>
         <Fact>
         Public Sub DocumentViewerListsOwnSubAndInheritedDocuments()
             Dim ds = TestData.Open()
@@ -318,7 +318,7 @@ Namespace Core
             End Try
         End Sub
 
-        ''' <summary>C10: an element without inherited documents lists its own; deleting one leaves the list empty.</summary>
+        ''' <summary>An element without inherited documents lists its own; deleting one leaves the list empty.</summary>
         <Fact>
         Public Sub DocumentsOfAnElementWithoutInheritedOnesAreListedAndDeleted()
             Dim ds = TestData.Open()
@@ -340,7 +340,7 @@ Namespace Core
             End Try
         End Sub
 
-        ''' <summary>C11: a position stands on its drawing, can be moved and removed.</summary>
+        ''' <summary>A position stands on its drawing, can be moved and removed.</summary>
         <Fact>
         Public Sub PositionIsStoredMovedAndRemoved()
             Dim ds = TestData.Open()
@@ -359,7 +359,7 @@ Namespace Core
             Assert.Equal(0, DataElementPosition.SelectPosition(ds, "EG.dwf", uid, Guid.Empty).Rows.Count)
         End Sub
 
-        ''' <summary>C11: a new position takes its type's symbol and handler, else those of the parent representation, else the defaults.</summary>
+        ''' <summary>A new position takes its type's symbol and handler, else those of the parent representation, else the defaults.</summary>
         <Fact>
         Public Sub NewPositionTakesTheSymbolOfItsTypeOrTheDefault()
             Dim ds = TestData.Open()
@@ -373,7 +373,7 @@ Namespace Core
             Assert.Equal({"Pumpe", "Pumpen"}, {DataElementPosition.SelectAssignedMarkupSymbolName(ds, TypeUid, representation), DataElementPosition.SelectAssignedScriptHandler(ds, TypeUid, representation)})
         End Sub
 
-        ''' <summary>C13: the lookup selector offers the values of its list for the app space and the global ones.</summary>
+        ''' <summary>The lookup selector offers the values of its list for the app space and the global ones.</summary>
         <Fact>
         Public Sub LookupOffersTheValuesOfTheAppSpaceAndTheGlobalOnes()
             Dim ds = TestData.Open()

@@ -6,7 +6,7 @@ Imports TORRANOR.Module.Fuhrpark
 Namespace Fuhrpark
 
     ''' <summary>
-    ''' The logbook (F1), the booking calendar (F2) and the current mileage (F3) through the fleet module's data layer,
+    ''' The logbook, the booking calendar and the current mileage through the fleet module's data layer,
     ''' which its view models and module call beneath the WPF views.
     ''' </summary>
     Public Class FuhrparkTests

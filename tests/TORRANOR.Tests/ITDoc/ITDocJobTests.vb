@@ -294,7 +294,7 @@ Namespace ITDoc
                          {"hid", "LagerName", "ASSIGN_Liegenschaft", "ASSIGN_Objekt", "ASSIGN_Geschoss", "ASSIGN_Raum"}.Select(Function(c) list.Rows(0)(c).ToString))
         End Sub
 
-        ''' <summary>I7: an inventory item keeps the stored values that a save or an update import does not carry.</summary>
+        ''' <summary>An inventory item keeps the stored values that a save or an update import does not carry.</summary>
         <Fact>
         Public Sub InventoryItemKeepsItsStoredValuesWhenSavedOrUpdatedByImport()
             Dim ds = TestData.Open()

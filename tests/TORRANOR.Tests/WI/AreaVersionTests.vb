@@ -3,10 +3,10 @@ Imports TORRANOR.Framework.Core.ModuleLayers.RKVI
 
 Namespace WI
 
-    ''' <summary>The RKVI area versions (W7) through their data layer.</summary>
+    ''' <summary>The RKVI area versions through their data layer.</summary>
     Public Class AreaVersionTests
 
-        ''' <summary>W7: the live versions are listed by name, templates left out; a part area's assignments are stored, found and removed one by one.</summary>
+        ''' <summary>The live versions are listed by name, templates left out; a part area's assignments are stored, found and removed one by one.</summary>
         <Fact>
         Public Sub VersionsAreListedAndTheirAssignsStoredAndRemoved()
             Dim ds = TestData.Open()
@@ -27,7 +27,7 @@ Namespace WI
         End Sub
 
         ''' <summary>
-        ''' W7: a new version gets the HID after the highest; a part area's attributes are stored and read back;
+        ''' A new version gets the HID after the highest; a part area's attributes are stored and read back;
         ''' the copy of a version takes its property assigns and its part areas' assigns to the new version.
         ''' </summary>
         <Fact>
@@ -54,7 +54,7 @@ Namespace WI
                                                      FixedGUIDs.RKVI_Zuweisung_Mietareal).Rows.Cast(Of DataRow).Single()("ID2"))
         End Sub
 
-        ''' <summary>W7: the rooms of a version are its part areas with the values of their attributes.</summary>
+        ''' <summary>The rooms of a version are its part areas with the values of their attributes.</summary>
         <Fact>
         Public Sub VersionRoomsShowTheirAttributes()
             Dim ds = TestData.Open()
@@ -71,7 +71,7 @@ Namespace WI
             Assert.Equal(24.5, CDbl(row("FLAECHE")))
         End Sub
 
-        ''' <summary>W7: the group grid reads an attribute value holding a colon whole and saves it back as it was.</summary>
+        ''' <summary>The group grid reads an attribute value holding a colon whole and saves it back as it was.</summary>
         <Fact>
         Public Sub AttributeValueWithAColonIsKeptByTheGroupGrid()
             Dim items As New DataTable
@@ -83,7 +83,7 @@ Namespace WI
             Assert.Equal("\nOEFFNUNG:07:30\n", items.Rows(0)("ATTRIBUTES"))
         End Sub
 
-        ''' <summary>W7: a feature's usages are those of its norm and category; norm and category -1 list every usage.</summary>
+        ''' <summary>A feature's usages are those of its norm and category; norm and category -1 list every usage.</summary>
         <Fact>
         Public Sub UsagesAreThoseOfTheNormAndCategoryOrAll()
             Dim ds = TestData.Open()

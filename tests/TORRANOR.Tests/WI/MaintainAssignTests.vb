@@ -3,11 +3,11 @@ Imports TORRANOR.Framework.Core.ModuleLayers.WI
 
 Namespace WI
 
-    ''' <summary>Maintenance definitions assigned to types and elements (W1, W2) through DBLayerWI.</summary>
+    ''' <summary>Maintenance definitions assigned to types and elements through DBLayerWI.</summary>
     Public Class MaintainAssignTests
 
         ''' <summary>
-        ''' W2: a definition assigned to a type is stored for the type and listed among the type's definitions, and counts
+        ''' A definition assigned to a type is stored for the type and listed among the type's definitions, and counts
         ''' as assigned unless that assign is left out.
         ''' </summary>
         <Fact>
@@ -27,7 +27,7 @@ Namespace WI
             Assert.False(DBLayerWI.HasDefinitionAssigns(ds, definition, assign))
         End Sub
 
-        ''' <summary>W1: a maintenance is deactivated for one element only, and reactivated.</summary>
+        ''' <summary>A maintenance is deactivated for one element only, and reactivated.</summary>
         <Fact>
         Public Sub MaintenanceIsDeactivatedForOneElementAndReactivated()
             Dim ds = TestData.Open()
@@ -43,7 +43,7 @@ Namespace WI
             Assert.False(DBLayerWI.IsAssignDeactivated(ds, assign, "A"))
         End Sub
 
-        ''' <summary>W2: a qualification is stored under the ID it is given and changed by that ID.</summary>
+        ''' <summary>A qualification is stored under the ID it is given and changed by that ID.</summary>
         <Fact>
         Public Sub QualificationIsInsertedAndChangedByItsId()
             Dim ds = TestData.Open()
@@ -58,7 +58,7 @@ Namespace WI
         End Sub
 
         ''' <summary>
-        ''' W2: a cell of the qualification matrix, saved as its adapter saves it (spInsertUpdateMatrixData), assigns the
+        ''' A cell of the qualification matrix, saved as its adapter saves it (spInsertUpdateMatrixData), assigns the
         ''' qualification to the maintenance assign; saved again as False it is no longer assigned.
         ''' </summary>
         <Fact>

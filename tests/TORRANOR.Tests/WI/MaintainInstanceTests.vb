@@ -3,7 +3,7 @@ Imports TORRANOR.Framework.Core.ModuleLayers.WI
 
 Namespace WI
 
-    ''' <summary>The maintenance list and its instances (W1) and the commands WI offers to callers (W3), through DBLayerWI.</summary>
+    ''' <summary>The maintenance list and its instances and the commands WI offers to callers, through DBLayerWI.</summary>
     Public Class MaintainInstanceTests
 
         ''' <summary>A yearly maintenance assigned to a type, and two elements of it: A and A-1.</summary>
@@ -22,7 +22,7 @@ Namespace WI
         End Function
 
         ''' <summary>
-        ''' W1: the type's maintenance is listed for each element below the root; started, it is open with its due date;
+        ''' The type's maintenance is listed for each element below the root; started, it is open with its due date;
         ''' closed, it goes on one interval later; aborted, it leaves nothing open and is not listed with the closed ones.
         ''' </summary>
         <Fact>
@@ -57,7 +57,7 @@ Namespace WI
             Assert.Equal({CInt(MTStates.Closed)}, Row(ds, type, "A-1", True).Select(Function(r) CInt(r("INS_STATE"))))
         End Sub
 
-        ''' <summary>W1: a maintenance that has no next date (interval 0) is closed and not continued.</summary>
+        ''' <summary>A maintenance that has no next date (interval 0) is closed and not continued.</summary>
         <Fact>
         Public Sub MaintenanceWithoutANextDateIsClosedWithoutAFollowingOne()
             Dim ds = TestData.Open()
@@ -85,7 +85,7 @@ Namespace WI
             Assert.Equal({"A"}, DBLayerWI.SelectMaintainList(ds, type, "A", False, True, True, True, False).Rows.Cast(Of DataRow).Select(Function(r) r("PIDX_HID").ToString))
         End Sub
 
-        ''' <summary>W1 Excel export: each row of the list carries its element's names by level, which the export splits into its level columns.</summary>
+        ''' <summary>The maintenance list's Excel export: each row of the list carries its element's names by level, which the export splits into its level columns.</summary>
         <Fact>
         Public Sub ListRowsCarryTheElementsLevelNames()
             Dim ds = TestData.Open()
@@ -94,7 +94,7 @@ Namespace WI
             Assert.Equal("Anlage||Kessel", Row(ds, type, "A-1").Single()("hidfullname2"))
         End Sub
 
-        ''' <summary>W1: a comment on a maintenance not yet started is kept on its assignment and listed as its comment; a started one shows its instance's.</summary>
+        ''' <summary>A comment on a maintenance not yet started is kept on its assignment and listed as its comment; a started one shows its instance's.</summary>
         <Fact>
         Public Sub CommentIsListedBeforeAndAfterTheStart()
             Dim ds = TestData.Open()
@@ -109,7 +109,7 @@ Namespace WI
         End Sub
 
         ''' <summary>
-        ''' W3: WI_Request_Start_MT finds the definition's row in the element's list and is allowed while the assign has
+        ''' WI_Request_Start_MT finds the definition's row in the element's list and is allowed while the assign has
         ''' no open instance, refused once one runs; then removing the element or its parent is vetoed.
         ''' </summary>
         <Fact>

@@ -4,7 +4,7 @@ Imports TORRANOR.Framework.Core.ModuleLayers.WI
 
 Namespace WI
 
-    ''' <summary>W4: the TÜV number of a medical device, as its selection control and the device list store it.</summary>
+    ''' <summary>The TÜV number of a medical device, as its selection control and the device list store it.</summary>
     Public Class MedicalDeviceTests
 
         <Fact>
@@ -39,7 +39,7 @@ Namespace WI
             Assert.IsType(Of DBNull)(ds.GetValue("SELECT USED_FROM FROM ISH_TORRANOR.OT_MGD_TUEV_NR_PRESERVED WHERE TUV_ID='T-100'"))
         End Sub
 
-        ''' <summary>W4: the device list holds the devices below the root with their type data and their last TÜV test, its defects on lines of their own.</summary>
+        ''' <summary>The device list holds the devices below the root with their type data and their last TÜV test, its defects on lines of their own.</summary>
         <Fact>
         Public Sub DeviceListShowsTheDevicesBelowTheRootWithTheirLastTest()
             Dim ds = TestData.Open()
@@ -65,7 +65,7 @@ Namespace WI
             Assert.Equal(New Date(2024, 3, 5), CDate(row("endeAm_Date")))
         End Sub
 
-        ''' <summary>W4: the reserved TÜV numbers are listed with their element's full name; used ones only when asked, with the user who took them.</summary>
+        ''' <summary>The reserved TÜV numbers are listed with their element's full name; used ones only when asked, with the user who took them.</summary>
         <Fact>
         Public Sub ReservedTuevNumbersListHidesUsedOnesUnlessAsked()
             Dim ds = TestData.Open()
@@ -83,7 +83,7 @@ Namespace WI
         End Sub
 
 
-        ''' <summary>W4: the results of a device's test report are shown in the test positions of its last TÜV test.</summary>
+        ''' <summary>The results of a device's test report are shown in the test positions of its last TÜV test.</summary>
         <Fact>
         Public Sub TestReportResultsAreShownInTheTestPositions()
             Dim ds = TestData.Open()
@@ -108,7 +108,7 @@ Namespace WI
             Assert.Equal({"Geräteableitstrom NEIN 0,12", "Sichtprüfung JA "}, positions.Cast(Of DataRowView).Select(Function(p) p("FKENN_11").ToString & " " & p("FKENN_434").ToString & " " & p("FKENN_435").ToString))
         End Sub
 
-        ''' <summary>W4: an instruction deleted from a device's list is removed from the database when the list is saved, as MGDListViewModel deletes and saves it.</summary>
+        ''' <summary>An instruction deleted from a device's list is removed from the database when the list is saved, as MGDListViewModel deletes and saves it.</summary>
         <Fact>
         Public Sub DeletedInstructionIsRemovedWhenTheListIsSaved()
             Dim ds = TestData.Open()

@@ -3,7 +3,7 @@ Imports TORRANOR.Framework.Core.ModuleLayers.WI
 
 Namespace WI
 
-    ''' <summary>The maintenance jobs (W1-W7) through the code beneath their views.</summary>
+    ''' <summary>The maintenance jobs through the code beneath their views.</summary>
     Public Class WIJobTests
 
         Private Shared Function SaveDeviceTest(ds As ISH.XMLStructure.ISHDataSource, id As Guid?, pnr As String, day As Date, comment As String, reason As GePruefGrund) As Guid
@@ -12,7 +12,7 @@ Namespace WI
                                                      False, "", "", "Sichtprüfung", True, True, False, False, "0,1", "2,0", "", "")
         End Function
 
-        ''' <summary>W2 responsibles: one set on a plant, changed, reaches its children, and is deleted.</summary>
+        ''' <summary>Responsibles: one set on a plant, changed, reaches its children, and is deleted.</summary>
         <Fact>
         Public Sub ResponsibleOfAPlantIsSetChangedAndCoversItsChildren()
             Dim ds = TestData.Open()
@@ -31,7 +31,7 @@ Namespace WI
             Assert.Equal(0, DataResponsibles.SelectResponsibles(ds).Rows.Count)
         End Sub
 
-        ''' <summary>W1 own responsibilities: the list keeps the elements below a plant whose responsibles hold the PNR, a sole one too, and not those of another PNR.</summary>
+        ''' <summary>Own responsibilities: the list keeps the elements below a plant whose responsibles hold the PNR, a sole one too, and not those of another PNR.</summary>
         <Fact>
         Public Sub ResponsiblesFilterKeepsTheElementsOfThePnr()
             Dim ds = TestData.Open()
@@ -48,7 +48,7 @@ Namespace WI
             Assert.Equal("ANL-001", Assert.Single(list.Rows.Cast(Of DataRow))("PIDX_HID"))
         End Sub
 
-        ''' <summary>W5: a device test is recorded with its examiner, repeated, corrected and deleted.</summary>
+        ''' <summary>A device test is recorded with its examiner, repeated, corrected and deleted.</summary>
         <Fact>
         Public Sub DeviceTestIsRecordedRepeatedCorrectedAndDeleted()
             Dim ds = TestData.Open()
@@ -69,7 +69,7 @@ Namespace WI
             Assert.Equal("Erstprüfung korrigiert", tests.Rows(0)("COMMENT"))
         End Sub
 
-        ''' <summary>W5 device data: the view's new row for a device is stored with its fields and loaded again; a second save changes it.</summary>
+        ''' <summary>Device data: the view's new row for a device is stored with its fields and loaded again; a second save changes it.</summary>
         <Fact>
         Public Sub DeviceDataIsStoredAndChanged()
             Dim ds = TestData.Open()
@@ -88,7 +88,7 @@ Namespace WI
         End Sub
 
         ''' <summary>
-        ''' W6: the device list holds the private and household devices below the HID, each with its kind, number and
+        ''' The device list holds the private and household devices below the HID, each with its kind, number and
         ''' status: a new private device waits for its check, an approved one whose test is due is pending.
         ''' </summary>
         <Fact>
