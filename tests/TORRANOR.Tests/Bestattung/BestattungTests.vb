@@ -63,7 +63,7 @@ Namespace Bestattung
 
             ' The element is marked deleted (STATE 30), the person leaves the host's person tables.
             DBLayer.DeletePerson(ds, listed, Core.CoreData.UserId)
-            Assert.Equal(30, CInt(PersonList(ds).Rows(0)("STATE")))
+            Assert.Equal(CInt(PIDXEntryState.Deleted), CInt(PersonList(ds).Rows(0)("STATE")))
             Assert.Equal("b000001", FMPerson.GetBestattungNextPNR(ds, "b"))
             Assert.Equal(0, CInt(ds.GetValue("SELECT COUNT(*) FROM T_FMS_PERSON WHERE PNR='b000001'")))
         End Sub

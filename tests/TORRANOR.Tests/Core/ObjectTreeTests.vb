@@ -32,8 +32,8 @@ Namespace Core
                                 ds.GetNewParameter("@t", type), ds.GetNewParameter("@name", name), ds.GetNewParameter("@table", table))
         End Sub
 
-        Private Shared Function State(ds As ISHDataSource, hid As String) As Integer
-            Return CInt(DataElements.SelectElement(ds, New HID(hid), "").State)
+        Private Shared Function State(ds As ISHDataSource, hid As String) As PIDXEntryState
+            Return DataElements.SelectElement(ds, New HID(hid), "").State
         End Function
 
         ''' <summary>A new element stands below its parent, and the tree counts the children of each node.</summary>
@@ -80,9 +80,9 @@ Namespace Core
             Insert(ds, "A-10", "Nachbar")
 
             DataElements.DeleteElement(ds, pump, CoreData.UserId)
-            Assert.Equal({10, 30, 30, 10}, {State(ds, "A"), State(ds, "A-1"), State(ds, "A-1-1"), State(ds, "A-10")})
+            Assert.Equal({PIDXEntryState.None, PIDXEntryState.Deleted, PIDXEntryState.Deleted, PIDXEntryState.None}, {State(ds, "A"), State(ds, "A-1"), State(ds, "A-1-1"), State(ds, "A-10")})
             DataElements.RestoreElement(ds, pump, CoreData.UserId)
-            Assert.Equal({10, 10}, {State(ds, "A-1"), State(ds, "A-1-1")})
+            Assert.Equal({PIDXEntryState.None, PIDXEntryState.None}, {State(ds, "A-1"), State(ds, "A-1-1")})
 
             DataElements.DeleteElement(ds, DataElements.SelectElement(ds, New HID("A"), "").GUID, CoreData.UserId)
             Assert.Throws(Of InvalidOperationException)(Sub() DataElements.RestoreElement(ds, pump, CoreData.UserId))
@@ -99,12 +99,12 @@ Namespace Core
             Insert(ds, "A-10", "Nachbar")
 
             DataElements.UpdateElementState(ds, pump, PIDXEntryState.Inactive, 1)
-            Dim state = Function(hid As String) CInt(DataElements.SelectElement(ds, New HID(hid), "").State)
-            Assert.Equal({10, 20, 20, 10}, {state("A"), state("A-1"), state("A-1-1"), state("A-10")})
+            Dim state = Function(hid As String) DataElements.SelectElement(ds, New HID(hid), "").State
+            Assert.Equal({PIDXEntryState.None, PIDXEntryState.Inactive, PIDXEntryState.Inactive, PIDXEntryState.None}, {state("A"), state("A-1"), state("A-1-1"), state("A-10")})
             Assert.NotNull(DataElements.SelectElement(ds, New HID("A-1-1"), "").AusDat)
             ' So does the deactivation that a successor makes.
             DataElements.DeactivateElement(ds, "A-1", "", 1)
-            Assert.Equal(10, state("A-10"))
+            Assert.Equal(PIDXEntryState.None, state("A-10"))
         End Sub
 
         ''' <summary>Removing an element removes its children and its assignments, not its neighbour.</summary>
