@@ -89,7 +89,7 @@ Namespace WI
             Dim ds = TestData.Open()
             ds.ExcecuteNonQuery("INSERT INTO dbo.T_FLNUTZ (FLNUTZ_ID, FLNORM_ID, FLNUTZ_KAT, FLNUTZ_TEXT) VALUES (1, 1, 2, 'Büro'), (2, 1, 3, 'Lager'), (3, 4, 2, 'Flur')")
             Assert.Equal({"Büro"}, DBLayerRKVI.Flaeche.GetNutzungen(ds, 1, "2").Rows.Cast(Of DataRow).Select(Function(r) r("FLNUTZ_TEXT").ToString))
-            Assert.Equal({"Büro", "Flur", "Lager"}, DBLayerRKVI.Flaeche.GetNutzungen(ds, -1, CStr(-1)).Rows.Cast(Of DataRow).Select(Function(r) r("FLNUTZ_TEXT").ToString))
+            Assert.Equal({"Büro", "Flur", "Lager"}, DBLayerRKVI.Flaeche.GetNutzungen(ds, -1, "-1").Rows.Cast(Of DataRow).Select(Function(r) r("FLNUTZ_TEXT").ToString))
         End Sub
 
     End Class
