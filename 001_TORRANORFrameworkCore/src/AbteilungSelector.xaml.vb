@@ -72,7 +72,7 @@ Public Class AbteilungSelector
         InitializeComponent()
     End Sub
 
-    Private Sub CompanySelector_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+    Private Sub AbteilungSelector_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
 
         Try
             Dim regionmanageer As TORRANORRegionManager = TORRANORRegionManager.FindRegionManager(Me)

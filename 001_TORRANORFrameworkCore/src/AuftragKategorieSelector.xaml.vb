@@ -176,17 +176,17 @@ Public Class AuftragKategorieSelector
             Dim filteredParts As IEnumerable(Of String) = parts.Where(Function(part) FMCommon.IsSomething(part))
             Dim fullText As String = String.Join(" - ", filteredParts)
 
-            Me.txtCompany.Text = fullText
+            Me.txtKategorie.Text = fullText
 
         Catch ex As Exception
             ' Any failing lookup replaces the whole text with this message instead of a partial
             ' result.
-            Me.txtCompany.Text = $"Fehler beim auswerten des Bereichs. ({ex.Message})"
+            Me.txtKategorie.Text = $"Fehler beim auswerten des Bereichs. ({ex.Message})"
         End Try
     End Sub
 
 
-    Private Sub cmdSelectCompany_Click(sender As Object, e As RoutedEventArgs) Handles cmdSelectCompany.Click
+    Private Sub cmdSelectKategorie_Click(sender As Object, e As RoutedEventArgs) Handles cmdSelectKategorie.Click
         Try
             Dim bereichIdValue As Integer?
             bereichIdValue = Nothing
@@ -225,7 +225,7 @@ Public Class AuftragKategorieSelector
         End Try
     End Sub
 
-    Private Sub cmdClearCompany_Click(sender As Object, e As RoutedEventArgs) Handles cmdClearCompany.Click
+    Private Sub cmdClearKategorie_Click(sender As Object, e As RoutedEventArgs) Handles cmdClearKategorie.Click
         Try
             ' Clearing sets Nothing rather than the DBNull default. Both paths above treat Nothing
             ' as empty.

@@ -96,11 +96,11 @@ Partial Public Class CoordinateSelector
     Public Shared Sub OnCoordChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
         ' Exceptions are swallowed here, so a failing cast leaves the previous text in place.
         Try
-            Dim CompanySelector As CoordinateSelector = CType(d, CoordinateSelector)
+            Dim selector As CoordinateSelector = CType(d, CoordinateSelector)
             ' Both text boxes are refreshed whichever coordinate changed. DBNull.Value, the
             ' default, renders as an empty string, just like Nothing.
-            CompanySelector.txtX.Text = If(CompanySelector.CoordX Is Nothing, String.Empty, CompanySelector.CoordX.ToString)
-            CompanySelector.txtY.Text = If(CompanySelector.CoordY Is Nothing, String.Empty, CompanySelector.CoordY.ToString)
+            selector.txtX.Text = If(selector.CoordX Is Nothing, String.Empty, selector.CoordX.ToString)
+            selector.txtY.Text = If(selector.CoordY Is Nothing, String.Empty, selector.CoordY.ToString)
         Catch ex As Exception
 
         End Try

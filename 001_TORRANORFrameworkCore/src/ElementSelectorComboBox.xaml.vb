@@ -179,7 +179,7 @@ Public Class ElementSelectorComboBox
     End Sub
 
 
-    Private Sub txtElement_LostFocus(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles cmbElement.LostFocus
+    Private Sub cmbElement_LostFocus(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles cmbElement.LostFocus
         ' Clears text that has no selection behind it, so the box never shows a value that is not
         ' stored.
         If cmbElement.SelectedValue Is Nothing Then
@@ -187,7 +187,7 @@ Public Class ElementSelectorComboBox
         End If
     End Sub
 
-    Private Sub txtElement_SelectionChanged(ByVal sender As System.Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs) Handles cmbElement.SelectionChanged
+    Private Sub cmbElement_SelectionChanged(ByVal sender As System.Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs) Handles cmbElement.SelectionChanged
         If m_RejectChanges Then Return
 
         ' With no selection this writes Nothing, not DBNull.Value, into ElementHID.

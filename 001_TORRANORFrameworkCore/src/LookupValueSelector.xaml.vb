@@ -293,7 +293,7 @@ Public Class LookupValueSelector
     ''' guard because clearing it raises SelectionChanged again. The text is rebuilt through the
     ''' Dispatcher so it runs after the combo finishes its own selection handling.
     ''' </summary>
-    Private Sub cmbEdit_SelectionChanged(ByVal sender As Object, ByVal e As SelectionChangedEventArgs) Handles cmbEditMulti.SelectionChanged
+    Private Sub cmbEditMulti_SelectionChanged(ByVal sender As Object, ByVal e As SelectionChangedEventArgs) Handles cmbEditMulti.SelectionChanged
         If Not m_SupressChange AndAlso IsMultiSelect Then
             m_SupressChange = True
             cmbEditMulti.SelectedItem = Nothing

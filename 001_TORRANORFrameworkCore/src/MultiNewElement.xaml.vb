@@ -44,7 +44,7 @@ Public Class MultiNewElement : Inherits DialogUIPart
         RaiseDialogCloseEvent(sender, EventArgs.Empty)
     End Sub
 
-	Private Sub NewElement_CloseDialog(sender As Object, e As System.EventArgs) Handles Me.CloseDialog
+	Private Sub MultiNewElement_CloseDialog(sender As Object, e As System.EventArgs) Handles Me.CloseDialog
 
 		'STORE POSITION OF WINDOW
 		If TypeOf (Parent) Is FDialog Then
@@ -58,7 +58,7 @@ Public Class MultiNewElement : Inherits DialogUIPart
 	''' Needs a MultiNewElementViewModel as DataContext whose TypeUid exists in the app space's
 	''' ObjectTypes. An X of 0 counts as no stored position.
 	''' </summary>
-	Private Sub NewElement_Loaded(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+	Private Sub MultiNewElement_Loaded(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles Me.Loaded
 
 		'START OF DIALOG SHIFT TO IT'S REMEMBERD POSITION
 		If m_DialogPosition.X <> 0.0 Then
