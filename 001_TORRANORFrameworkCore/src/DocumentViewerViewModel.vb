@@ -1038,7 +1038,7 @@ Public Class DocumentViewerViewModel
     Private m_TaskLoadDocuments As BLL.TaskHelper(Of DataTable)
     Public Sub FillDocumentsTask()
 
-        Dim doc1 = Function(token As System.Threading.CancellationToken)
+        Dim loadDocuments = Function(token As System.Threading.CancellationToken)
                        Dim documents As DataTable = Nothing
 
                        Try
@@ -1220,7 +1220,7 @@ Public Class DocumentViewerViewModel
                    End Function
 
 
-        Dim doc2 = Function(task As Task(Of DataTable))
+        Dim onDocumentsLoaded = Function(task As Task(Of DataTable))
                        Try
                            ' Read the cancel flag before clearing m_TaskLoadDocuments. Once the
                            ' field is Nothing, the FillDocumentsTask call below starts a new task
@@ -1260,7 +1260,7 @@ Public Class DocumentViewerViewModel
                 ' IsDocumentsLoading is set only when a new load starts. It stays true across
                 ' chained restarts and is cleared only in the completion handler.
                 IsDocumentsLoading = True
-                m_TaskLoadDocuments = BLL.TaskHelper(Of DataTable).Create(doc1, doc2)
+                m_TaskLoadDocuments = BLL.TaskHelper(Of DataTable).Create(loadDocuments, onDocumentsLoaded)
             End If
 
         End If

@@ -311,8 +311,8 @@ Public Class DragDropHandler
                 ' Collects the value of every handler on the element. SetData(Object) uses the
                 ' value's type full name as the format, so two values of the same type leave
                 ' only the last one.
-                For Each lValue As DragDropHandler In DragDropHandler.GetHandlers(m_DragElement)
-                    Dim value As Object = lValue.GetValue
+                For Each lHandler As DragDropHandler In DragDropHandler.GetHandlers(m_DragElement)
+                    Dim value As Object = lHandler.GetValue
                     If value IsNot Nothing Then
                         dragData.SetData(value)
                     End If

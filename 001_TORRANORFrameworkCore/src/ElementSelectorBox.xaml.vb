@@ -322,7 +322,7 @@ Public Class ElementSelectorBox
           Dim current = EvalElement()
           ' Both are evaluated before the dialog opens and captured by the handler below; the
           ' current element takes precedence over the RKV-ID match.
-          Dim rkvId = EvalRkvidEntry()
+          Dim rkvEntry = EvalRkvidEntry()
 
           Dim treeVM = vm.TreeViewModel
 
@@ -340,11 +340,11 @@ Public Class ElementSelectorBox
                           vm.ObjectTree.ViewModel.SelectNodeInTree(current)
                           node.IsChecked = True
                         End If
-                      ElseIf rkvId IsNot Nothing Then
+                      ElseIf rkvEntry IsNot Nothing Then
                         'aktueller Node ist nicht auf RKVID Ebene suchen wir uns den rkvId Node
-                        Dim rkvNode = vm.ObjectTree.ViewModel.FindNodeByEntry(rkvId)
+                        Dim rkvNode = vm.ObjectTree.ViewModel.FindNodeByEntry(rkvEntry)
                         If rkvNode IsNot Nothing Then
-                          vm.ObjectTree.ViewModel.SelectNodeInTree(rkvId)
+                          vm.ObjectTree.ViewModel.SelectNodeInTree(rkvEntry)
                           rkvNode.IsExpanded = True
                         End If
                       End If

@@ -161,10 +161,10 @@ Public Class ElementSelectorComboBox
             ' selection.
             m_ElementHID = ElementHID
 
-            Dim m_ds As ISHDataSource = XMLProject.ActiveProject.DefaultDataSource
+            Dim ds As ISHDataSource = XMLProject.ActiveProject.DefaultDataSource
 
-            If Not m_ds Is Nothing AndAlso Not StoredProcedureName Is Nothing AndAlso Not String.Empty.Equals(StoredProcedureName) Then
-                m_Data = m_ds.ExcecuteProcedureQuery(CStr(StoredProcedureName))
+            If Not ds Is Nothing AndAlso Not StoredProcedureName Is Nothing AndAlso Not String.Empty.Equals(StoredProcedureName) Then
+                m_Data = ds.ExcecuteProcedureQuery(CStr(StoredProcedureName))
 
                 Me.cmbElement.ItemsSource = m_Data.DefaultView
                 ' A value with no matching row leaves nothing selected. ElementHID keeps its value

@@ -339,11 +339,11 @@ Public Class LookupValueSelector
     Private Sub SetValueProperty(value As String)
         m_SupressChange = True
 
-        Dim x As BindingExpression = GetBindingExpression(ValueProperty)
-        Dim y As Binding = BindingOperations.GetBinding(Me, ValueProperty)
+        Dim expression As BindingExpression = GetBindingExpression(ValueProperty)
+        Dim binding As Binding = BindingOperations.GetBinding(Me, ValueProperty)
 
-        If x IsNot Nothing AndAlso x.DataItem IsNot Nothing Then
-            x.DataItem(y.Path.Path) = value
+        If expression IsNot Nothing AndAlso expression.DataItem IsNot Nothing Then
+            expression.DataItem(binding.Path.Path) = value
         End If
 
         m_SupressChange = False
