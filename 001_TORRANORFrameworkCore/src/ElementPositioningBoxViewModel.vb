@@ -256,7 +256,7 @@ Public Class ElementPositioningBoxViewModel
             With XMLDoc.CurrentXMLDoc.GraphDoc
                 If Not .ExistEventHandler(m_CommandCommitHandlerKey) Then
                     Dim eh As New ISHGDocument.CommandCommitAbort(AddressOf OnCommandCommitAbort)
-                    .AddEventHandler(m_CommandCommitHandlerKey, CType(eh, ISHDocuments.ISHGDocument.CommandCommitAbort))
+                    .AddEventHandler(m_CommandCommitHandlerKey, eh)
                 End If
             End With
 

@@ -43,7 +43,7 @@ Public Class ElementSelectorTreeViewModel
     End Sub
 
     Private Sub OnNodeIsCheckedChanged(sender As Object, e As IsCheckedChangedEventArgs)
-        Dim node = DirectCast(CObj(e.TreeNode), PIDXNode)
+        Dim node = DirectCast(e.TreeNode, PIDXNode)
         If e.TreeNode.IsChecked Then
             m_CheckedNodes(node.UID) = node
         Else
