@@ -303,8 +303,7 @@ Public Class InfrastructureContainer
 
                 ' Each workspace gets its own provider, wrapping the plug-in manager's
                 ' provider.
-                Dim secProvider As SecurityProvider = New SecurityProvider(ds, appspaceobj, PM.SecurityProvider)
-                appspaceobj.SecurityProvider = secProvider
+                appspaceobj.SecurityProvider = New SecurityProvider(ds, appspaceobj, PM.SecurityProvider)
 
                 LogPerfInfo(GetType(InfrastructureContainer), name, "SecProvider initialized.")
 
@@ -374,8 +373,7 @@ Public Class InfrastructureContainer
                                                         appspace("HELPLINK").ToString(), CType(appspace("IsGlobal"), Boolean), appspace("TemplateType").ToString())
                 m_AppSpaces.Add(appspace("APPSPACE_UID"), appspaceobj)
 
-                Dim spr As New SecurityProvider(ds, appspaceobj, secProvider)
-                appspaceobj.SecurityProvider = spr
+                appspaceobj.SecurityProvider = New SecurityProvider(ds, appspaceobj, secProvider)
 
                 Dim sortType As Short = 0
                 Short.TryParse(DataSettings.SelectSetting(ds, "APPSPACE_" & appspaceobj.Id.ToString(), "APPSPACE_DEFAULTSORTTYPE", appspaceobj.Id), sortType)

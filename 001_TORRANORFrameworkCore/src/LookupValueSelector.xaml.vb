@@ -187,9 +187,8 @@ Public Class LookupValueSelector
         ' Reached without a list only when LookUpId is empty. Such a context has no ValueChanged
         ' handler.
         If m_Context Is Nothing Then m_Context = New ItemWrapperContext(Delimiter)
-        Dim type As String = HID
         ' In VB, Nothing compares equal to String.Empty, so a null HID also skips the query.
-        If type <> String.Empty Then
+        If HID <> String.Empty Then
             If expression IsNot Nothing AndAlso expression.DataItem IsNot Nothing Then
 
                 Dim path As String = binding.Path.Path
@@ -488,16 +487,13 @@ Public Class DBLayerLookup
     Public Shared Function SelectLookupValuesDataView(ds As ISHDataSource, name As String, View_Name As String) As DataView
         Dim sql As String = "SELECT * FROM @schema." + View_Name + " WHERE NAME='" + Replace(name, "'", "''") + "' order by VALUE"
         Dim dt = ds.RunQuery(Data.PrepareSql(sql))
-        Dim dw As DataView
-        dw = dt.DefaultView
-        Return dw
+        Return dt.DefaultView
     End Function
 
     Public Shared Function SelectLookupValuesMultiSelectTable(ds As ISHDataSource, name As String, View_Name As String) As DataTable
         ' Prepends a false Checked bit column to every row.
         Dim sql As String = "SELECT Convert(bit,'0') as Checked,* FROM @schema." + View_Name + " WHERE NAME='" + Replace(name, "'", "''") + "' order by VALUE"
-        Dim dt = ds.RunQuery(Data.PrepareSql(sql))
-        Return dt
+        Return ds.RunQuery(Data.PrepareSql(sql))
     End Function
 
     Public Shared Sub DeleteLookupValue(ds As ISHDataSource, id As Integer)

@@ -107,8 +107,7 @@ Public Class MultiNewElementViewModel :
       ' Name is prefilled from the object type only when the type is known. Otherwise the
       ' previous name stays.
       If m_AppSpace.ObjectTypes.ContainsKey(m_TypeUid) Then
-        Dim objektType As ObjectType = m_AppSpace.ObjectTypes(m_TypeUid)
-        Name = objektType.Name
+        Name = m_AppSpace.ObjectTypes(m_TypeUid).Name
       End If
     End Set
   End Property

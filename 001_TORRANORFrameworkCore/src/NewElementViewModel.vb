@@ -163,8 +163,7 @@ Public Class NewElementViewModel
             ' With a preset key only its own part is shown. m_HID still receives typed values,
             ' but validation takes the preset key instead.
             If NewHID <> String.Empty Then
-                Dim newHidValue As New HID(NewHID)
-                Return newHidValue.Part
+                Return New HID(NewHID).Part
             Else
                 Return m_HID
             End If
