@@ -40,7 +40,6 @@ Public Class ItemsControlRegionAdapterSortable
         If (Not (factory) Is Nothing) Then
             Dim dependencyObject As DependencyObject = TryCast(regionTarget, DependencyObject)
             For Each behaviorKey As String In factory
-                ' 30-12-2014 HOPEIG-51
                 ' Bei einer ItemsControlRegion ist 'ActiveAware' unnötig und verlangsamt die Oberfläche
                 If behaviorKey = "ActiveAware" Then
                     Continue For
