@@ -828,7 +828,7 @@ Public Class BestMainViewModel
   Public Sub Sort()
     Dim sortText As String = ""
     For Each ks In m_SortedColumns.Keys
-      sortText &= ks & " " & If(CInt(m_SortedColumns(ks)) = ListSortDirection.Ascending, "ASC", "DESC") & ", "
+      sortText &= ks & " " & If(m_SortedColumns(ks) = ListSortDirection.Ascending, "ASC", "DESC") & ", "
     Next
     sortText = sortText.TrimEnd(", ".ToCharArray)
     Me.Persons.Sort = sortText

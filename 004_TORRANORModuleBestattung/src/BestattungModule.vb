@@ -166,7 +166,7 @@ Public Class BestattungModule
 
  Private Sub OnSelectedGraphElementsChanged(ByVal e As SelectedGraphElementsChangedEventArgs)
    If m_Main IsNot Nothing AndAlso m_Main.DataContext IsNot Nothing Then
-     CType(CType(m_Main.DataContext, BestMainViewModel).CommandEditTree, DelegateCommandBase).RaiseCanExecuteChanged()
+     CType(m_Main.DataContext, BestMainViewModel).CommandEditTree.RaiseCanExecuteChanged()
    End If
 
    ' Conversion needs exactly one selected element that does not already have GewerkID 500 with
