@@ -36,9 +36,8 @@ Public Class NewTermin
 		If Not m_DialogPosition.X = 0 Then
 			If TypeOf Me.Parent Is TORRANOR.Framework.Core.FDialog Then
 				Dim Dialog As TORRANOR.Framework.Core.FDialog = DirectCast(Me.Parent, TORRANOR.Framework.Core.FDialog)
-				Dim Window As Window = DirectCast(Dialog, Window)
-				Window.Left = m_DialogPosition.X
-				Window.Top = m_DialogPosition.Y
+				Dialog.Left = m_DialogPosition.X
+				Dialog.Top = m_DialogPosition.Y
 			End If
 		End If
 	End Sub
