@@ -512,10 +512,8 @@ Public Class BestMainViewModel
   ''' ZUW and the assignment list are refreshed even when the user answers No.
   ''' </summary>
   Private Sub OnDeleteAssign(ByVal param As Object)
-    Dim result As MsgBoxResult
     Dim _xid As Guid = New Guid(param.ToString())
-    result = MsgBox("Möchten Sie die Zuweisung zum aktuellen Grab wirklich löschen?", MsgBoxStyle.Question Or MsgBoxStyle.YesNo, "Zuweisung löschen...")
-    If result = MsgBoxResult.Yes Then
+    If MsgBox("Möchten Sie die Zuweisung zum aktuellen Grab wirklich löschen?", MsgBoxStyle.Question Or MsgBoxStyle.YesNo, "Zuweisung löschen...") = MsgBoxResult.Yes Then
       'delete assign
       DataElements.DeleteAssign(m_ds, _xid, SelectedPerson.Row("HID"), m_Graves(0).RKVId, m_AppSpace.SecurityProvider.UID)
     End If
@@ -571,8 +569,7 @@ Public Class BestMainViewModel
         _hashList.Add(s, Nothing)
       End If
     Next
-    Dim _vm As New BaumEditViewModel(m_ds, _hashList)
-    _dialog.UIPart.ViewModel = _vm
+    _dialog.UIPart.ViewModel = New BaumEditViewModel(m_ds, _hashList)
     If _dialog.ShowDialog Then
       'Da Bäume noch nirgend angezeigt werden stimmt das publishing nicht.
       BestattungModule.m_DataProvider.PublishTrees(_hashList.Keys.ToList, XMLDoc.CurrentXMLDoc)

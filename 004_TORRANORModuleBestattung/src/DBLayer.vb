@@ -184,7 +184,6 @@ Public Class DBLayer
         Return result
     End Function
     Public Shared Function SelectAssignedGravesTable(ds As ISHDataSource) As DataTable
-        Dim tblGraves As DataTable
         Dim queryDate = FMCommon.ToX14DateNulled(Now)
         ' AssignKey is "xid_id2_flag" in lower case. The flag is '1' when DATE_TO is set and
         ' DATEDIFF counts fewer than 5 year boundaries from today, and that includes dates already
@@ -203,17 +202,14 @@ Public Class DBLayer
 										STATE <> 30
 										OR STATE IS NULL
 										)"
-        tblGraves = ds.RunQuery(Data.PrepareSql(sqlGraves), New DbParameter() {ds.GetNewParameter("@now", queryDate)})
-        Return tblGraves
+        Return ds.RunQuery(Data.PrepareSql(sqlGraves), New DbParameter() {ds.GetNewParameter("@now", queryDate)})
     End Function
 
     Public Shared Function SelectBaumQualitaeten(ds As ISHDataSource, BaumIDs As String()) As DataTable
-        Dim tblBaeume As DataTable
         ' Single quotes in the IDs are doubled because the IDs are placed in the SQL text, not
         ' passed as parameters.
         Dim sqlBaeume As String = "SELECT * FROM @schema.OT_BEST_BAUM WHERE RKVID IN ('" & Join(BaumIDs.Select(Function(id) Replace(id, "'", "''")).ToArray(), "','") & "')"
-        tblBaeume = ds.RunQuery(Data.PrepareSql(sqlBaeume))
-        Return tblBaeume
+        Return ds.RunQuery(Data.PrepareSql(sqlBaeume))
     End Function
 
     Public Shared Sub UpdateBaumQualitaeten(ds As ISHDataSource, Baeume As Dictionary(Of String, String), Qualitaet As String)
@@ -345,9 +341,7 @@ Public Class DBLayer
         ' prefix "L-B" with "L-B-007" and "L-B-012" gives 13. The last three characters of every
         ' matching RKV_ID must convert to a number.
         Dim sql = "select Isnull(MAX(right(isnull(RKV_ID,@prefix + '-003-000'),3))+1,1) from T_ITEMS_AREA WHERE HANDLE like 'MAN%' and RKV_ID like @prefix + '%'"
-        Dim nextID As Integer = ds.GetValue(sql, New DbParameter() {ds.GetNewParameter("@prefix", LiegID & "-" & BerID)})
-
-        Return nextID
+        Return ds.GetValue(sql, New DbParameter() {ds.GetNewParameter("@prefix", LiegID & "-" & BerID)})
     End Function
 
     Public Shared Function IsGraveIDFree(ds As ISHDataSource, RKVID As String) As Boolean
@@ -418,27 +412,23 @@ Public Class DBLayer
 #Region "Rechnung"
     Public Shared Function GetBestatter(ds As ISHDataSource) As DataTable
         Dim sql = "SELECT * FROM ISH_TORRANOR.OT_BEST_Bestatter"
-        Dim result = ds.RunQuery(sql)
-        Return result
+        Return ds.RunQuery(sql)
     End Function
 
     Public Shared Function GetTodesfaelle(ds As ISHDataSource) As DataTable
         Dim sql = "SELECT * FROM ISH_TORRANOR.OT_BEST_Todesfaelle order by Jahr"
-        Dim result = ds.RunQuery(sql)
-        Return result
+        Return ds.RunQuery(sql)
     End Function
 
     Public Shared Function GetBestatterPreise(ds As ISHDataSource) As DataTable
         ' The left join keeps prices whose grave type has no lookup entry.
         Dim sql = "SELECT * FROM ISH_TORRANOR.OT_BEST_Bestatter_Preise preis left JOIN [ISH_TORRANOR].[LOOKUP_VALUES] lid on lid.LOOKUPID = preis.grabart"
-        Dim result = ds.RunQuery(sql)
-        Return result
+        Return ds.RunQuery(sql)
     End Function
 
     Public Shared Function GetGrabArten(ds As ISHDataSource) As DataTable
         Dim sql = "SELECT * FROM [ISH_TORRANOR].[LOOKUP_VALUES] where name = 'BEST_ART'"
-        Dim result = ds.RunQuery(sql)
-        Return result
+        Return ds.RunQuery(sql)
     End Function
 
 

@@ -50,8 +50,7 @@ Public Class EditTodesfaelle
 
         Try
             ' Passes the whole bound table, then reloads it so the grid shows the stored state.
-            Dim changes As DataTable = CType(dgTodesfaelleListe.DataSource, DataTable)
-            DBLayer.SaveTodesfaelle(m_ds, changes)
+            DBLayer.SaveTodesfaelle(m_ds, CType(dgTodesfaelleListe.DataSource, DataTable))
             m_dt = DBLayer.GetTodesfaelle(m_ds)
             dgTodesfaelleListe.DataSource = m_dt
             MsgBox("Die Änderungen wurden gespeichert.", MsgBoxStyle.Information)

@@ -23,11 +23,9 @@ Public Class LaufzeitConverter
                         Dim Jahre As Integer = 0
                         Dim Monate As Integer = 0
                         Dim Tage As Integer = 0
-                        Dim Laufzeit As TimeSpan = Nothing
                         ' The years, months and days filled in by TimeSpanToDate are discarded;
                         ' only the span is returned.
-                        Laufzeit = FMCommon.TimeSpanToDate(AuswahlEndDatum, Now, Jahre, Monate, Tage)
-                        Return Laufzeit
+                        Return FMCommon.TimeSpanToDate(AuswahlEndDatum, Now, Jahre, Monate, Tage)
                     End If
 
                 End With

@@ -8,8 +8,7 @@ Public Class XIDConverter
         Try
             ' The role comes from the last two characters of the ID. Any other ending gives an
             ' empty string. So does a null value, whose ToString throws inside the Try.
-            Dim tempString As String = Right(value.ToString, 2)
-            Select Case tempString
+            Select Case Right(value.ToString, 2)
                 Case "40"
                     Return "Kunde"
 

@@ -47,7 +47,6 @@ Public Class Zuweisungen
             dt.Columns.Add("Rest")
             For Each row As DataRow In dt.Rows
                 If Not IsDBNull(row("DATE_TO")) Then
-                    Dim rest As TimeSpan = BLL.FMCommon.FromX14Date(row("DATE_TO")) - BLL.FMCommon.FromX14Date(BLL.FMCommon.ToX14DateNulled(Now))
                     row("Rest") = BLL.FMCommon.TimeSpanToDate(Now, BLL.FMCommon.FromX14Date(row("DATE_TO")), , , )
                 End If
             Next
@@ -202,8 +201,7 @@ Public Class Zuweisungen
     Private Sub cmdChangeRuntime_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         Dim Id2 As String = dgZuw.SelectedItem("ID2").ToString
         Dim hid As String = m_Person("HID")
-        Dim rkvid As String = Id2
-        Dim myLZ As New Laufzeit(hid, rkvid, dgZuw.SelectedItem("XID"), m_ds)
+        Dim myLZ As New Laufzeit(hid, Id2, dgZuw.SelectedItem("XID"), m_ds)
         Dim dt As DataTable = TORRANOR.Framework.Core.ModuleLayers.Best.DBlayerBest.SelectPersonForGrab(m_ds, "'" & Id2 & "'", AssignTypes.Bestatteter)
         For Each row As DataRow In dt.Rows
             If Not IsDBNull(row("DATE_TO")) Then
