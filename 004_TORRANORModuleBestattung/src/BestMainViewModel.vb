@@ -362,7 +362,7 @@ Public Class BestMainViewModel
     Dim newPerNr As String = ISH.BLL.FMPerson.GetBestattungNextPNR(m_ds, "b")
     Dim drv As DataRowView = Persons.AddNew()
     drv.Row("UID") = Guid.NewGuid.ToString
-    drv.Row("HID") = "BEST-" & newPerNr
+    drv.Row("HID") = DBLayer.PersonPrefix & newPerNr
     drv.Row("PNR") = newPerNr
     drv.Row("HID_TYPEID") = 1
     drv.Row("TYPE_UID") = DBLayer.PersonTypeID
@@ -646,8 +646,8 @@ Public Class BestMainViewModel
         Case "Bestattung", "Grabpflege", "Rechnung", "Grabschmuck", "Grabbepflanzung", "Grabräumung"
           Dim hid As String = SelectedPerson("HID")
           ' CStr of a Guid gives the lowercase hyphenated form, so the text comparison matches the
-          ' literal.
-          Dim bKunde As Boolean = (CStr(SelectedPerson("PersType")) = "00000000-0000-0000-0009-000000000040")
+          ' text of AssignTypes.Kunde.
+          Dim bKunde As Boolean = (CStr(SelectedPerson("PersType")) = AssignTypes.Kunde.ToString)
           If Not bKunde AndAlso param = "Rechnung" Then
             MessageBox.Show("Rechnungen können nur für Kunden ausgegeben werden.", "Warnung", MessageBoxButton.OK, MessageBoxImage.Exclamation)
           Else

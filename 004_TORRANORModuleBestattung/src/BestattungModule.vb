@@ -104,7 +104,7 @@ Public Class BestattungModule
  Private Sub OnRegionAdded(ByVal sender As Object, ByVal e As RegionAddedEventArgs)
    Try
      Select Case e.RegionName
-       Case "Bestattung_Main"
+       Case Regions.Bestattung_BestMain
          AddMain(e)
 
        Case Framework.Core.Regions.MainToolBar

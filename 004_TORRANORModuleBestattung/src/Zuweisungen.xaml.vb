@@ -242,12 +242,11 @@ Public Class Zuweisungen
         ids.Add(dgZuw.SelectedItem("ID2"))
         BestattungModule.m_DataProvider.PublishAllInternal(BestattungModule.GetCurrentXMLDocISHGBaseListFromRKVIdHashSet(ids), False)
 
-        ' These strings equal AssignTypes.Bestatteter, Interessent and Kunde.
-        If dgZuw.SelectedItem("XID").ToString = "00000000-0000-0000-0009-000000000060" Then
+        If dgZuw.SelectedItem("XID").ToString = AssignTypes.Bestatteter.ToString Then
             DataContext("Bestatteter") = dgZuw.SelectedItem("ID2").ToString
-        ElseIf dgZuw.SelectedItem("XID").ToString = "00000000-0000-0000-0009-000000000050" Then
+        ElseIf dgZuw.SelectedItem("XID").ToString = AssignTypes.Interessent.ToString Then
             DataContext("Interessent") = dgZuw.SelectedItem("ID2").ToString
-        ElseIf dgZuw.SelectedItem("XID").ToString = "00000000-0000-0000-0009-000000000040" Then
+        ElseIf dgZuw.SelectedItem("XID").ToString = AssignTypes.Kunde.ToString Then
             DataContext("Kunde") = dgZuw.SelectedItem("ID2").ToString
         End If
 
