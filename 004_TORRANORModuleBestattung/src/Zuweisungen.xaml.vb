@@ -64,8 +64,7 @@ Public Class Zuweisungen
             End If
             ' ZUW is recomputed from the person row so the shown assignment summary follows the
             ' deletion.
-            Dim m_Conv = New HID2PersonTypeConverter
-            DataContext.Row("ZUW") = m_Conv.Convert(DataContext.Row, GetType(String), Nothing, CultureInfo.CurrentCulture)
+            DataContext.Row("ZUW") = (New HID2PersonTypeConverter).Convert(DataContext.Row, GetType(String), Nothing, CultureInfo.CurrentCulture)
 
             DBLayer.GetAssigns(m_ds, drv("XID"), DataContext)
             BestattungModule.m_DataProvider.PublishData(XMLDocument.XMLDoc.CurrentXMLDoc)
@@ -266,10 +265,9 @@ Public Class Zuweisungen
                     If Not DBLayer.ExistsZuweisung(m_ds, drv("Id1"), drv("Id2"), AssignTypes.Kunde) Then
                         DBLayer.InsertZuweisung(m_ds, AssignTypes.Kunde, drv("Id1"), drv("Id2"), Nothing, Nothing)
                     End If
-                    Dim m_Conv = New HID2PersonTypeConverter
                     ' PersType is set before the converter reads the same row to build ZUW.
                     DataContext.Row("PersType") = AssignTypes.Kunde
-                    DataContext.Row("ZUW") = m_Conv.Convert(DataContext.Row, GetType(String), Nothing, CultureInfo.CurrentCulture)
+                    DataContext.Row("ZUW") = (New HID2PersonTypeConverter).Convert(DataContext.Row, GetType(String), Nothing, CultureInfo.CurrentCulture)
 
                     ' Assignments are reloaded for both the old and the new type before the person
                     ' is saved.
