@@ -146,8 +146,8 @@ Public Class TerminkalenderViewModel
             group.GroupTitle = f.Name
             group.GroupHID = f.HID.ToString
 
-            Dim Fahrtenbuch = DBLayer.SelectTermine(m_ds, group.GroupHID, Nothing)
-            For Each dr As DataRow In Fahrtenbuch.Rows
+            Dim Termine = DBLayer.SelectTermine(m_ds, group.GroupHID, Nothing)
+            For Each dr As DataRow In Termine.Rows
                 Dim app As New Appointment(CInt(dr("ID")))
                 app.Title = New PNRNameConverter().Convert(dr("PNR"), GetType(String), Nothing, System.Globalization.CultureInfo.CurrentCulture)
                 app.StartTime = FMCommon.FromX14Date(CStr(dr("DATUM_VON")))
