@@ -138,7 +138,7 @@ Partial Public Class DataElements
                 Dim nameExprCols As New HashSet(Of String)
                 Dim nameExpr As String = ""
 
-                For Each atRow As DataRow In CType(tg.types, IEnumerable(Of DataRow))
+                For Each atRow As DataRow In tg.types
                     assignedTypes += "'" & atRow("TYPE_UID").ToString & "',"
 
                     If appSpace.ObjectTypes.ContainsKey(CType(atRow("TYPE_UID"), Guid)) Then
