@@ -21,9 +21,7 @@ Public Class DataAppSpaces
 		Dim parameter As System.Data.Common.DbParameter = ds.GetNewParameter("@userid", userId)
 		' The text holds @schema, which is not bound as a parameter, so it goes through PrepareSql
 		' before it runs.
-		Dim result As System.Data.DataTable = ds.RunQuery(PrepareSql(strSql), parameter)
-
-		Return result
+		Return ds.RunQuery(PrepareSql(strSql), parameter)
 	End Function
 
 

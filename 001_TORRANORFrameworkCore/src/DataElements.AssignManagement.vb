@@ -91,9 +91,7 @@ Partial Public Class DataElements
         Dim params As DbParameter() = {ds.GetNewParameter("@xid", AssignType), _
                                        ds.GetNewParameter("@id1", Id1), _
                                        ds.GetNewParameter("@id2", Id2)}
-        Dim success As Boolean = ds.ExcecuteNonQuery(sql, params)
-
-        Return success
+        Return ds.ExcecuteNonQuery(sql, params)
     End Function
 
     Public Shared Function DeleteAssignByHID(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal AssignTypeID As System.Guid, ByVal hid As String, ByVal appSpace As ApplicationSpace) As Boolean

@@ -44,8 +44,7 @@ Public Class DataImages
 
         If data.Rows.Count > 0 Then
             Dim row = data.Rows(0)
-            Dim mm_image = New TORRANORImage(row("ID"), DirectCast(row("IMAGEDATA"), Byte()), New System.Windows.Size(row("WIDTH"), row("HEIGHT")), row("NAME").ToString(), row("EXT").ToString())
-            Return mm_image
+            Return New TORRANORImage(row("ID"), DirectCast(row("IMAGEDATA"), Byte()), New System.Windows.Size(row("WIDTH"), row("HEIGHT")), row("NAME").ToString(), row("EXT").ToString())
         Else
             Return Nothing
         End If

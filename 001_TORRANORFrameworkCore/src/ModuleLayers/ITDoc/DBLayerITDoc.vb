@@ -74,8 +74,7 @@ Partial Public Class DBLayerITDoc
         ' The next id is the current maximum plus 1, and 1 on an empty table. For example, ids 3
         ' and 7 give 8.
         Dim sql As String = "SELECT isnull(max(LOOKUPID),0) + 1 FROM @schema.LOOKUP_VALUES"
-        Dim newId As Integer = ds.GetValue(PrepareSql(sql))
-        Return newId
+        Return ds.GetValue(PrepareSql(sql))
     End Function
 
 #End Region

@@ -239,9 +239,7 @@ Namespace ModuleLayers.RKVI
 
             ' Returns the UID created above, read back from the parameter list; nothing is queried
             ' from the database.
-            Dim uid = DirectCast(im.DataParameters("uid").Value, Guid)
-
-            Return uid
+            Return DirectCast(im.DataParameters("uid").Value, Guid)
 
         End Function
 

@@ -1940,8 +1940,7 @@ group by ins.ASSIGN_UID, p.UID"
                                         WHERE pers.IDENT = @person"
         Dim param(0) As DbParameter
         param(0) = ds.GetNewParameter("@person", pers)
-        Dim val As String = ds.GetValue(sql, param)
-        Return val
+        Return ds.GetValue(sql, param)
     End Function
 
     ' ######################################################################################################
