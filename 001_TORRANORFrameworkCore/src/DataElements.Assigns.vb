@@ -224,7 +224,7 @@ Partial Public Class DataElements
 
         Dim sql As String = "SELECT @distinct @select FROM @schema.PIDX_ASSIGNS AS ASG"
         Dim whereClausel As String = " WHERE ASG.XID='" & AssignTypeId.ToString() & "' AND ("
-        Dim resultField As Side = CType(If(ResultSide = Side.Left, 2, 1), Side)
+        Dim resultField As Side = If(ResultSide = Side.Left, Side.Right, Side.Left)
 
         Dim idGroups As Dictionary(Of Integer, List(Of String)) = GroupIds(Ids)
 

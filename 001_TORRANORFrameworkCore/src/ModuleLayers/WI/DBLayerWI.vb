@@ -581,7 +581,7 @@ Public Class DBLayerWI
         If Not ignoreAssignId Then
             sql &= " AND ASSIGN_UID=@assignid" & vbCrLf
         End If
-        If state <> 0 Then
+        If state <> MTStates.Undefined Then
             sql &= " AND INS_STATE=" & CInt(state)
         End If
 
@@ -2073,7 +2073,7 @@ group by ins.ASSIGN_UID, p.UID"
     ''' <returns>DateTime?</returns>
     ''' <remarks></remarks>
     Public Shared Function CalculateNextDate(ByVal ds As ISHDataSource, ByVal Interval As Single, ByVal IntervalType As MTIntervalTypes, ByVal DateLast As Date, Optional ByVal Zeit As String = "", Optional ByVal Endzeit As String = "") As Date?
-        If Interval = 0 OrElse IntervalType = 0 OrElse IntervalType = MTIntervalTypes.Bedarf Then Return Nothing
+        If Interval = 0 OrElse IntervalType = MTIntervalTypes.NichtDefiniert OrElse IntervalType = MTIntervalTypes.Bedarf Then Return Nothing
 
         Dim tsp As TimeSpan
         Dim result As Date
@@ -2171,7 +2171,7 @@ group by ins.ASSIGN_UID, p.UID"
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Shared Function CalculateNextLast(ByVal ds As ISHDataSource, ByVal Interval As Single, ByVal IntervalType As MTIntervalTypes, ByVal DateMT As Date, Optional Zeit As String = "", Optional Endzeit As String = "") As DateTime?
-        If Interval = 0 OrElse IntervalType = 0 OrElse IntervalType = MTIntervalTypes.Bedarf Then Return Nothing
+        If Interval = 0 OrElse IntervalType = MTIntervalTypes.NichtDefiniert OrElse IntervalType = MTIntervalTypes.Bedarf Then Return Nothing
 
         Dim tsp As TimeSpan
         Dim result As Date
