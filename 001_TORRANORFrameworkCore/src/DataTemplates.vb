@@ -117,7 +117,7 @@ Public Class DataTemplates
             vbTab & vbTab & "where m.ASSIGN_TYPE_UID = '{0}'" & vbCrLf &
             vbTab & vbTab & "and m.TOP_VALUE = '{1}'" & vbCrLf &
             vbTab & vbTab & "and m.VALUE = 'True'"
-        Dim typeUIDWE As String = "05584EB4-5CAD-48B1-B357-C6109DAE8355"   ' Spalte UID
+        Dim typeUIDWE As String = FixedGUIDs.MatrixTemplateElementOptions.AssignTypeUid   ' Spalte UID
         Dim rowUID As Guid = FixedGUIDs.MatrixTemplateElementOptions.ReferenceAsMGDElement   'Spalte Value
         Dim result As HashSet(Of Guid)
         sSql = String.Format(sSql, typeUIDWE, rowUID.ToString)

@@ -56,7 +56,7 @@ Public Class DBLayerMGD
 							And m.VALUE = 'True'
 						) And 
 						({2})
-					)", "05584EB4-5CAD-48B1-B357-C6109DAE8355", FixedGUIDs.MatrixTemplateElementOptions.ReferenceAsMGDElement.ToString, subtreeHidsString)
+					)", FixedGUIDs.MatrixTemplateElementOptions.AssignTypeUid, FixedGUIDs.MatrixTemplateElementOptions.ReferenceAsMGDElement.ToString, subtreeHidsString)
         End If
 
         ' The last-inspection date is parsed from dd.mm.yyyy (style 104), the maximum is taken as
@@ -361,7 +361,7 @@ where pidx.UID in
 	({2})
 )
 
-order by pidx.name desc", "05584EB4-5CAD-48B1-B357-C6109DAE8355", FixedGUIDs.MatrixTemplateElementOptions.ReferenceAsMGDElement.ToString, subtreeHidsString)
+order by pidx.name desc", FixedGUIDs.MatrixTemplateElementOptions.AssignTypeUid, FixedGUIDs.MatrixTemplateElementOptions.ReferenceAsMGDElement.ToString, subtreeHidsString)
             Return ds.RunQuery(PrepareSql(sql))
         Else
             Return Nothing
@@ -829,7 +829,7 @@ where pidx.UID in
 	({2})
 )
 
-order by pidx.name,mgd.tuv_id--,right(k.fkenn_138,4) desc", "05584EB4-5CAD-48B1-B357-C6109DAE8355", FixedGUIDs.MatrixTemplateElementOptions.ReferenceAsMGDElement.ToString, subtreeHidsString)
+order by pidx.name,mgd.tuv_id--,right(k.fkenn_138,4) desc", FixedGUIDs.MatrixTemplateElementOptions.AssignTypeUid, FixedGUIDs.MatrixTemplateElementOptions.ReferenceAsMGDElement.ToString, subtreeHidsString)
         Return ds.RunQuery(PrepareSql(sql), paramList.ToArray)
     End Function
 
