@@ -548,7 +548,7 @@ Namespace ModuleLayers.ITDoc
             Dim sql As String = "SELECT typ.NAME, Count(*) as Anzahl, typ.NAME + ' (' + CONVERT(nvarchar,Count(*)) + ')' as Anzeige FROM ISH_TORRANOR.pidx" & vbNewLine
             sql &= "INNER JOIN @schema.TYPES as typ on pidx.TYPE_UID = typ.TYPE_UID" & vbNewLine
             sql &= "INNER JOIN @schema.OT_IT_KOMPONENTE as kom on pidx.UID = kom.UID" & vbNewLine
-            sql &= "INNER JOIN ish_torranor.PIDX_ASSIGNS as pas on pidx.HID = pas.ID1 and pas.XID = '" & "00000000-0000-0000-0004-000000000050" & "'" & vbNewLine
+            sql &= "INNER JOIN ish_torranor.PIDX_ASSIGNS as pas on pidx.HID = pas.ID1 and pas.XID = '" & FixedGUIDs.QuadrigaStandortAssignType.ToString() & "'" & vbNewLine
             sql &= "WHERE pidx.[STATE] = 10 AND pidx.HID like 'Komponenten%' AND kom.LagerID is NULL --AND pas.ID2 not in (select RKV_ID from ISH_TORRANOR.OT_IT_LAGER)" & vbNewLine
             sql &= "GROUP BY typ.NAME" & vbNewLine
             sql &= "ORDER BY Anzahl DESC"
