@@ -356,7 +356,7 @@ Public Class DataSec
 
     Public Shared Sub AssignSymbRepresentationToAppspace(ds As ISHDataSource, symbRepId As Guid, appspaceId As Guid)
         Dim iup As New ISH.BLL.InsertUpateManager(ds, "ish_torranor.SEC_ASSIGN")
-        iup.AddDataParameter("XID", 11)
+        iup.AddDataParameter("XID", SecAssignEnum.SymbRepresentation_Appspace)
         iup.AddDataParameter("ID1", symbRepId)
         iup.AddDataParameter("ID2", appspaceId)
         iup.PerformInsert()
