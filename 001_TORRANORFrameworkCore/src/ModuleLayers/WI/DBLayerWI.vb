@@ -2280,7 +2280,7 @@ group by ins.ASSIGN_UID, p.UID"
         End If
 
 
-        Return Not dateMT.HasValue OrElse (intervallType <> 7 AndAlso Not dateLast.HasValue)
+        Return Not dateMT.HasValue OrElse (intervallType <> MTIntervalTypes.Bedarf AndAlso Not dateLast.HasValue)
     End Function
 
     Public Shared Function SelectIncompleteMaintains(ByVal ds As ISHDataSource, ByVal useDateRemindAsNextDate As Boolean) As DataTable
