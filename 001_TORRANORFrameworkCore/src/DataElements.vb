@@ -283,9 +283,7 @@ Partial Public Class DataElements
         Parameters(1) = ds.GetNewParameter("@delimter", nodeDelimiter)
         Parameters(2) = ds.GetNewParameter("@depth", anchestorDepth)
 
-        Dim temp = ds.GetValue("select ish_torranor.GetFullElementName(@hid,@delimter,@depth)", Parameters)
-
-        Return CStr(temp)
+        Return CStr(ds.GetValue("select ish_torranor.GetFullElementName(@hid,@delimter,@depth)", Parameters))
     End Function
     Public Shared Function SelectFullElements(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal HIDs As List(Of String), ByVal viewName As String) As DataSet
         Return SelectFullElements(ds, HIDs, viewName, True)

@@ -72,8 +72,7 @@ Public Class DataSec
         Dim Parameters(1) As Common.DbParameter
         Parameters(0) = ds.GetNewParameter("@hid", HID)
         Parameters(1) = ds.GetNewParameter("@id2", AppSpaceUID)
-        Dim dt As DataTable = ds.RunQuery(PrepareSql(sql), Parameters)
-        Return dt.Rows.Count > 0
+        Return ds.RunQuery(PrepareSql(sql), Parameters).Rows.Count > 0
     End Function
 
     Public Shared Function SelectAssignedAppSpaceByRootHID(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal HID As String) As String
@@ -228,8 +227,7 @@ Public Class DataSec
         param(0) = ds.GetNewParameter("@xid", XID)
         param(1) = ds.GetNewParameter("@id1", CStr(GroupID))
         param(2) = ds.GetNewParameter("@id2", HID)
-        Dim value As Object = ds.GetValue(sql, param)
-        Return CInt(value) > 0
+        Return CInt(ds.GetValue(sql, param)) > 0
     End Function
 
     ''' <summary>

@@ -91,9 +91,7 @@ Namespace ModuleLayers.ITDoc
 
             Dim p1 As DbParameter = ds.GetNewParameter("@name", Name)
 
-            Dim Ret As Object = ds.GetValue(PrepareSql(sql), p1)
-
-            Return Ret = 0
+            Return ds.GetValue(PrepareSql(sql), p1) = 0
         End Function
 
         Public Shared Function SelectLagerByRKVID(ByVal ds As ISHDataSource, ByVal RKVID As String) As DataRow
