@@ -36,9 +36,9 @@ Public Class HID
 			' -1. A delimiter at index 0 stops the count, so "-A" is 0.
 			If m_HID = String.Empty Then Return -1
 			Dim s = 0
-			Dim lvl = m_HID.IndexOf(Delimiter)
-			While lvl > 0
-				lvl = m_HID.IndexOf(Delimiter, lvl + 1)
+			Dim delimiterIndex = m_HID.IndexOf(Delimiter)
+			While delimiterIndex > 0
+				delimiterIndex = m_HID.IndexOf(Delimiter, delimiterIndex + 1)
 				s += 1
 			End While
 			Return s
