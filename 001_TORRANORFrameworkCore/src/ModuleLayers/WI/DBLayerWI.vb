@@ -1389,11 +1389,11 @@ group by ins.ASSIGN_UID, p.UID"
                     If ins("INS_STATE") <> MTStates.Incomplete Then
 
                         ' damit man sieht ob ein Abschlusstermin eingetragen wurde
-                        Dim data1 As Date = ISH.BLL.FMCommon.FromX14Date(ins("INS_DATEMT"))
-                        Dim data2 As Date = ISH.BLL.FMCommon.FromX14Date(ins("INS_DATEREMIND"))
-                        Dim diffDate As TimeSpan = data1 - data2
+                        Dim dateMT As Date = ISH.BLL.FMCommon.FromX14Date(ins("INS_DATEMT"))
+                        Dim dateRemind As Date = ISH.BLL.FMCommon.FromX14Date(ins("INS_DATEREMIND"))
+                        Dim diffDate As TimeSpan = dateMT - dateRemind
 
-                        Dim nextMTDate As Date? = If(dateNextMT.HasValue, dateNextMT, DBLayerWI.CalculateNextDate(ds, ins("INTERVALL"), ins("ITYPE_ID"), data1, ins("DEF_ZEIT").ToString, ins("DEF_ENDZEIT").ToString))
+                        Dim nextMTDate As Date? = If(dateNextMT.HasValue, dateNextMT, DBLayerWI.CalculateNextDate(ds, ins("INTERVALL"), ins("ITYPE_ID"), dateMT, ins("DEF_ZEIT").ToString, ins("DEF_ENDZEIT").ToString))
                         If Not nextMTDate.HasValue Then Return returnValue
                         Dim newMTDate As Date = nextMTDate.Value
                         Dim newDateRemind As Date = newMTDate - diffDate
@@ -1403,7 +1403,7 @@ group by ins.ASSIGN_UID, p.UID"
                         End If
 
                         If DBLayerWI.IsMaintainGueltig(ds, ins("DEF_UID"), newMTDate) Then
-                            returnValue = DBLayerWI.InsertMaintainInstance(ds, ins("ASSIGN_UID"), ins("PIDX_HID").ToString, data1, newMTDate, newDateRemind,
+                            returnValue = DBLayerWI.InsertMaintainInstance(ds, ins("ASSIGN_UID"), ins("PIDX_HID").ToString, dateMT, newMTDate, newDateRemind,
                                                                            ins("INS_REMINDPNR").ToString, ins("INS_REMINDMAIL").ToString, ins("COMMENT").ToString, ins("INS_TREESCOPE"),
                                                                            ins("INS_CRTYPE"), ins("INS_CRTYPEID").ToString, UserID)
                         End If
