@@ -467,7 +467,6 @@ Public Class ObjectList
             End If
         End If
         If dlg.ShowDialog Then
-            'ISHCM-1528
             For Each drvToChange As DataRowView In rowsByHID.Values
                 ' The real HID is taken from the row through Tools instead of the HID column
                 ' directly.
@@ -491,7 +490,6 @@ Public Class ObjectList
                 Dim tblAssign As DataTable = DataElements.SelectAssignFromRoomInfoView(m_ds, realHid, standortSelector.AssignType)
 
                 If tblAssign IsNot Nothing AndAlso tblAssign.Rows.Count > 0 Then
-                    'ISHCM-1128
                     drvToChange("ASSIGN_Liegenschaft") = tblAssign.Rows(0)("ASSIGN_Liegenschaft")
                     drvToChange("ASSIGN_Objekt") = tblAssign.Rows(0)("ASSIGN_Objekt")
                     drvToChange("ASSIGN_Geschoss") = tblAssign.Rows(0)("ASSIGN_Geschoss")
@@ -547,7 +545,6 @@ Public Class ObjectList
                         Dim tblAssign As DataTable = DataElements.SelectAssignFromRoomInfoView(m_ds, realHid, typeUid)
 
                         If tblAssign IsNot Nothing AndAlso tblAssign.Rows.Count > 0 Then
-                            'ISHCM-1128
                             drvToChange("ASSIGN_Liegenschaft") = tblAssign.Rows(0)("ASSIGN_Liegenschaft")
                             drvToChange("ASSIGN_Objekt") = tblAssign.Rows(0)("ASSIGN_Objekt")
                             drvToChange("ASSIGN_Geschoss") = tblAssign.Rows(0)("ASSIGN_Geschoss")

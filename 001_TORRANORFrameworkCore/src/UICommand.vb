@@ -99,7 +99,7 @@ Public Class UICommand
         Const WI_MGD_SelectMGDElement As String = "WI_MGD_SelectMGDElement"
 
 
-        'TFS 37275 Speichern Hinweisschilder in den Menuband aufnehmen
+        'Speichern Hinweisschilder in den Menuband aufnehmen
         Const SaveCommandHinweisschilder As String = "TORRANOR_SaveHinweisschilder"
 
 

@@ -332,7 +332,7 @@ Namespace UI
             Dim CmdView = m_AppSpace.GetCommand("TORRANOR_Object_View")
             Dim CmdEdit = m_AppSpace.GetCommand("TORRANOR_Object_Edit")
 
-            'TORRANOR-1307: Abfrage der Rechte
+            'Abfrage der Rechte
             Dim CanView As Boolean
             Dim CanEdit As Boolean
 
@@ -510,7 +510,7 @@ Namespace UI
                 'Das passierte nachweislich nicht, wenn der Ausgewählte Eintrag bereits in der Wortliste angehakt war
                 m_ObjectPanelEditModelView.EntryParam = param
 
-                'TORRANOR-502 Wenn Element editierbar UND dazu leere template-Elements bearbeitbar sind
+                'Wenn Element editierbar UND dazu leere template-Elements bearbeitbar sind
 
                 Dim EditTemplatesCmd = m_AppSpace.GetCommand("TORRANOR_EditTemplates")
                 'Mit HID.IsTemplate wird auf einen endenden @ getestet.

@@ -135,7 +135,7 @@ Partial Public Class TORRANORStandortSelector
             If TypeOf Me.DataContext Is DataRowViewWrapper Then
                 Dim drv As DataRowViewWrapper = DirectCast(Me.DataContext, DataRowViewWrapper)
 
-                'TFS 8048: Im Attributtab wird beim ändern des HIDs nun der Standort nicht mehr zurückgesetzt.
+                'Im Attributtab wird beim ändern des HIDs nun der Standort nicht mehr zurückgesetzt.
                 'Ursache: Standort kann nicht in Beziehung zum bisherigem HID gefunden werde
                 Try
                     ' Any exception in the lookup leaves dt Nothing, which clears the selection
@@ -153,7 +153,7 @@ Partial Public Class TORRANORStandortSelector
             ' Only the first assigned row counts, and its Id2 becomes RKVID. When nothing is
             ' found, m_OldRKVID keeps its previous value.
             If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
-                'TFS 10886: bei mehrere Instanzen des Standortselectors können diese direkt in der Tabelle angezeigt werden
+                'bei mehrere Instanzen des Standortselectors können diese direkt in der Tabelle angezeigt werden
                 Me.m_OldRKVID = dt.Rows(0)("Id2").ToString()
                 Me.m_Selector.RKVID = dt.Rows(0)("Id2").ToString()
             Else
