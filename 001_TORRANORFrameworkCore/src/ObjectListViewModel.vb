@@ -706,11 +706,11 @@ Public Class ObjectListViewModel
                     ' A direct row both limits the grid to this assign type and makes its
                     ' columns visible. An "(alle)" row only adds the type to the visible list.
                     ' When both rows of one type are checked, the uid is added twice.
-                    If row("InnerJoin") = CBool(True) Then
+                    If row("InnerJoin") = True Then
                         assignfilter &= "(ASSIGN_TYPE_UID ='" & row("AssignTypeUid").ToString & "') OR "
                         visibleAssignTypeUids &= "'" & row("AssignTypeUid").ToString & "',"
 
-                    ElseIf row("InnerJoin") = CBool(False) Then
+                    ElseIf row("InnerJoin") = False Then
 
                         visibleAssignTypeUids &= "'" & row("AssignTypeUid").ToString & "',"
                     End If

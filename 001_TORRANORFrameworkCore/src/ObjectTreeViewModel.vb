@@ -461,7 +461,7 @@ Public Class ObjectTreeViewModel
                 If m_SelectObjectTypeField.Key <= 0 Then
                     field = New ObjectTypeFieldDefinition(-1000, Guid.Empty, "ALLE", GetType(String).Name, 500, False, String.Empty, "Standardeigenschaften", "Alle Felder...", Nothing, Nothing, False, True, False, 100, False, False, Nothing)
                 Else
-                    field = m_AppSpace.ObjectTypes(m_SelectObjectType.Key).Fields(CInt(m_SelectObjectTypeField.Key))
+                    field = m_AppSpace.ObjectTypes(m_SelectObjectType.Key).Fields(m_SelectObjectTypeField.Key)
                 End If
                 Dim found = DataElements.SelectElementsByFilter(m_ds, m_AppSpace, m_SelectObjectType.Key, field, SearchText, False, "PIDX", "", ShowDeletedElements)
                 If found IsNot Nothing Then

@@ -369,9 +369,9 @@ Public Class ObjectViewTreeViewModel
                 ' Keys of zero or below are looked up in the temporary type, which holds only the
                 ' "ALLE" field under key -1000.
                 If m_SelectObjectTypeField.Key <= 0 Then
-                    field = objectType.Fields(CInt(m_SelectObjectTypeField.Key))
+                    field = objectType.Fields(m_SelectObjectTypeField.Key)
                 Else
-                    field = m_AppSpace.ObjectTypes(m_SelectObjectType.Key).Fields(CInt(m_SelectObjectTypeField.Key))
+                    field = m_AppSpace.ObjectTypes(m_SelectObjectType.Key).Fields(m_SelectObjectTypeField.Key)
                 End If
 
                 Dim rootNodeIds As New List(Of String)

@@ -108,7 +108,7 @@ Public Class SpezEditingPanelViewModel
                 Dim p As SingleEntryCommandParameter = e.Param
 
                 'Reaktion darauf nur, wenn der gewählte Objekttyp angezeigt wird
-                m_TypeId = CType(e.Param, SingleEntryCommandParameter).PIDXEntry.TypeId
+                m_TypeId = p.PIDXEntry.TypeId
 
                 ' m_TypeId is already updated for every single-entry command, including names not
                 ' handled below. The setters later load the mask for it.

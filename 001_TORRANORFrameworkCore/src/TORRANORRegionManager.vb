@@ -59,7 +59,7 @@ Public Class TORRANORRegionManager
     Public Shared ReadOnly RegionConfigProperty As DependencyProperty = DependencyProperty.RegisterAttached("RegionConfig", GetType(String), GetType(TORRANORRegionManager), New PropertyMetadata(New PropertyChangedCallback(AddressOf OnSetRegionConfigCallback)))
 
     Public Shared Sub SetRegionConfig(target As DependencyObject, value As String)
-        target.SetValue(RegionConfigProperty, DirectCast(value, String))
+        target.SetValue(RegionConfigProperty, value)
     End Sub
 
     Public Shared Function GetRegionConfig(target As DependencyObject) As String

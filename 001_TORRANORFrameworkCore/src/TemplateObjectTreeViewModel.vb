@@ -1426,7 +1426,7 @@ Public Class TemplateObjectTreeViewModel
                 ' A root drop counts as depth -1, so only Intend 0 elements can become root
                 ' templates. Elsewhere the source must be exactly one level deeper than the
                 ' target. A depth mismatch aborts all remaining nodes, not just this one.
-                Dim parentIntend As Integer = If(parentNode Is Nothing, -1, CType((parentNode.PIDXElement), PIDXEntry).Intend) ' intend einzufügendes Knoten - intend ZielKnoten
+                Dim parentIntend As Integer = If(parentNode Is Nothing, -1, parentNode.PIDXElement.Intend) ' intend einzufügendes Knoten - intend ZielKnoten
                 Dim NodeIntend As Integer = node.PIDXElement.Intend - parentIntend
                 If NodeIntend <> 1 Then
                     MsgBox("Element kann nicht in diese Tiefe des Vorlagenbaumes gezogen werden.", MsgBoxStyle.Information)
