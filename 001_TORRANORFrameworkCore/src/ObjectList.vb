@@ -108,11 +108,11 @@ Public Class ObjectList
         m_tsbSelectInTree = New ToolStripMenuItem("Elemente im Baum selektieren", Nothing, AddressOf OnSelectInTree)
         m_dv.MainGridMenu.Items.Add(m_tsbSelectInTree)
 
-        ' Outside IT/INV, sync defaults to on and the show-deleted box and Button2 are hidden.
+        ' Outside IT/INV, sync defaults to on and the show-deleted box and cmdSelectAllData are hidden.
         If IsAppspaceITorINV() = False Then
             chkSync.IsChecked = True
             chkShowDeleted.Visibility = Windows.Visibility.Collapsed
-            Button2.Visibility = Windows.Visibility.Collapsed
+            cmdSelectAllData.Visibility = Windows.Visibility.Collapsed
         End If
     End Sub
 
