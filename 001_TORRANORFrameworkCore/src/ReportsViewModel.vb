@@ -285,11 +285,11 @@ Public Class ReportsViewModel
                         strSelectedHid = strSelectedHid.Replace("PIDX", CType(m_SelectedEntries.Rows(0).Item("PIDXENTRY"), PIDXViewEntry).View_Name).Replace(" HID ", " ORIG_HID ")
                         strRootHids = strRootHids.Replace("PIDX", CType(m_SelectedEntries.Rows(0).Item("PIDXENTRY"), PIDXViewEntry).View_Name).Replace(" HID ", " ORIG_HID ")
                     End If
-                    For Each dt As DataRow In m_SelectedEntries.Rows
+                    For Each dr As DataRow In m_SelectedEntries.Rows
                         ' Single quotes are doubled for the SQL literal; Len uses the raw HID,
                         ' which has the same length once SQL reads the literal.
-                        Dim hidValue As String = CStr(dt.Item("HID")).Replace("'", "''")
-                        strSelectedHid = strSelectedHid & "(HID='" & hidValue & "' OR LEFT(HID," & Len(dt.Item("HID")) + 1 & ")='" & hidValue & "-') OR "
+                        Dim hidValue As String = CStr(dr.Item("HID")).Replace("'", "''")
+                        strSelectedHid = strSelectedHid & "(HID='" & hidValue & "' OR LEFT(HID," & Len(dr.Item("HID")) + 1 & ")='" & hidValue & "-') OR "
 
                         strRootHids = strRootHids & "HID='" & hidValue & "' OR "
                     Next

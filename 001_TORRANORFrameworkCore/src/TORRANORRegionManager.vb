@@ -38,16 +38,16 @@ Public Class TORRANORRegionManager
 
     Public Shared Function FindRegionName(hostcontrol As DependencyObject) As String
         Dim targetElement As DependencyObject = hostcontrol
-        Dim regionmanager As String
+        Dim regionName As String
 
         Do
             ' Nearest region name on the path upward; Nothing when no element sets one.
-            regionmanager = CStr(targetElement.GetValue(Microsoft.Practices.Prism.Regions.RegionManager.RegionNameProperty))
+            regionName = CStr(targetElement.GetValue(Microsoft.Practices.Prism.Regions.RegionManager.RegionNameProperty))
             Dim parent As DependencyObject = LogicalTreeHelper.GetParent(targetElement)
             If parent Is Nothing Then parent = (VisualTreeHelper.GetParent(targetElement))
             targetElement = parent
-        Loop While regionmanager Is Nothing AndAlso Not targetElement Is Nothing
-        Return regionmanager
+        Loop While regionName Is Nothing AndAlso Not targetElement Is Nothing
+        Return regionName
     End Function
 
     Public Shared Sub SetRegionManager(c As DependencyObject, r As IRegionManager)

@@ -238,8 +238,8 @@ Public Class UICommand
             ' canExecute stays False.
             Case Commands.DeleteAssign, Commands.Assign
                 If (IsNothing(param) = False) AndAlso TypeOf param Is AssignCommandParameter Then
-                    Dim p3 As AssignCommandParameter = param
-                    canExecute = Me.m_AppSpace.SecurityProvider.IsCommandAviable(m_Id, p3.Id1)
+                    Dim assignParameter As AssignCommandParameter = param
+                    canExecute = Me.m_AppSpace.SecurityProvider.IsCommandAviable(m_Id, assignParameter.Id1)
                 End If
 
             Case Else

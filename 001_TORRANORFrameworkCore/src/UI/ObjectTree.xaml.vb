@@ -402,17 +402,17 @@ Partial Public Class ObjectTree
         ' The view model gets the first chance. Only when it does not handle the drop do the
         ' built-in cases run, with ObjectTypeNode taking precedence over TORRANORDropEventData.
         If m_ViewModel IsNot Nothing AndAlso Not m_ViewModel.OnDropLowLevel(n, e) Then
-            Dim d1 As ObjectTypeNode = e.Data.GetData(GetType(ObjectTypeNode))
-            Dim d9 As TORRANORDropEventData = e.Data.GetData(GetType(TORRANORDropEventData))
-            If n IsNot Nothing AndAlso (d1 IsNot Nothing OrElse d9 IsNot Nothing) Then
-                If d1 IsNot Nothing Then
-                    m_ViewModel.OnDrop(d1, n)
-                ElseIf d9 IsNot Nothing Then
-                    d9.DropTargets.Add("ParentNode", n)
-                    d9.HandleDropCallback(sender, e)
+            Dim typeNode As ObjectTypeNode = e.Data.GetData(GetType(ObjectTypeNode))
+            Dim dropEventData As TORRANORDropEventData = e.Data.GetData(GetType(TORRANORDropEventData))
+            If n IsNot Nothing AndAlso (typeNode IsNot Nothing OrElse dropEventData IsNot Nothing) Then
+                If typeNode IsNot Nothing Then
+                    m_ViewModel.OnDrop(typeNode, n)
+                ElseIf dropEventData IsNot Nothing Then
+                    dropEventData.DropTargets.Add("ParentNode", n)
+                    dropEventData.HandleDropCallback(sender, e)
                 End If
-            ElseIf n Is Nothing AndAlso d9 IsNot Nothing AndAlso m_ViewModel.AppSpace.GetCommand("TORRANOR_Object_AddRoot").CanExecute(Nothing) Then
-                d9.HandleDropCallback(sender, e)
+            ElseIf n Is Nothing AndAlso dropEventData IsNot Nothing AndAlso m_ViewModel.AppSpace.GetCommand("TORRANOR_Object_AddRoot").CanExecute(Nothing) Then
+                dropEventData.HandleDropCallback(sender, e)
             End If
         End If
 
