@@ -139,7 +139,7 @@ Public Class SecurityProvider
     End Sub
 
     Private Sub LoadAssignment()
-        Dim tblIds As DataTable = DataSec.SelectSecAssigment(m_ds, 100, 140)
+        Dim tblIds As DataTable = DataSec.SelectSecAssigment(m_ds, SecTreeAssignment.TreeScope.Element, SecTreeAssignment.TreeScope.Exclude)
 
         For Each row As DataRow In tblIds.Rows
             ' Rows whose id1 is not one of the user's group ids are skipped, so only the user's
