@@ -827,8 +827,8 @@ Public Class TemplateObjectTreeViewModel
 
 
     Private Sub OnDeleteTemplate(param As Object)
-        Dim MsgBoxResult = MsgBox("Wollen sie diese Vorlage wirklich löschen?", MsgBoxStyle.YesNo Or MsgBoxStyle.Question)
-        If MsgBoxResult = MsgBoxResult.Yes Then
+        Dim answer = MsgBox("Wollen sie diese Vorlage wirklich löschen?", MsgBoxStyle.YesNo Or MsgBoxStyle.Question)
+        If answer = MsgBoxResult.Yes Then
 
             Dim node = SelectedNode
             ' Only root templates (Intend 0) carry the app-space assignment. It is removed before
@@ -851,8 +851,8 @@ Public Class TemplateObjectTreeViewModel
     End Sub
 
     Private Sub OnRestoreTemplate(param As Object)
-        Dim MsgBoxResult = MsgBox("Wollen sie diese Vorlage wirklich wiederherstellen?", MsgBoxStyle.YesNo Or MsgBoxStyle.Question)
-        If MsgBoxResult = MsgBoxResult.Yes Then
+        Dim answer = MsgBox("Wollen sie diese Vorlage wirklich wiederherstellen?", MsgBoxStyle.YesNo Or MsgBoxStyle.Question)
+        If answer = MsgBoxResult.Yes Then
 
             Dim node = SelectedNode
             ' Mirrors delete: a root template's assignment is restored before the element itself.
@@ -1486,8 +1486,8 @@ Public Class TemplateObjectTreeViewModel
             newHID = InputBox("Bitte geben Sie einen Schlüssel ein:", "Neuen Teilschlüssel ermitteln...")
             If Not newHID.Contains("-") Then
                 If newHID = String.Empty Then
-                    Dim AP As MsgBoxResult = MsgBox("Der neue Schlüsselteil darf nicht leer sein." & vbNewLine & "Wollen Sie den Vorgang abbrechen?", MsgBoxStyle.Critical Or MsgBoxStyle.Question Or MsgBoxStyle.YesNo, "Neuer Teilschlüssel...")
-                    If AP = MsgBoxResult.Yes Then
+                    Dim answer As MsgBoxResult = MsgBox("Der neue Schlüsselteil darf nicht leer sein." & vbNewLine & "Wollen Sie den Vorgang abbrechen?", MsgBoxStyle.Critical Or MsgBoxStyle.Question Or MsgBoxStyle.YesNo, "Neuer Teilschlüssel...")
+                    If answer = MsgBoxResult.Yes Then
                         Throw New Exception("Der Vorgang wurde abgebrochen.")
                     End If
                 End If
