@@ -292,8 +292,8 @@ Public Class ObjectListViewModel
 
                 ' Sorting goes through a view, and ToTable keeps the sorted order. That way
                 ' the "(Alle ...)" row can be placed at index 0 and stays first.
-                Dim ds As New DataView(dt, "", "TYPE_NAME", DataViewRowState.CurrentRows)
-                Dim dt2 As DataTable = ds.ToTable()
+                Dim dv As New DataView(dt, "", "TYPE_NAME", DataViewRowState.CurrentRows)
+                Dim dt2 As DataTable = dv.ToTable()
 
                 Dim dr2 As DataRow = dt2.NewRow
                 ' Guid.Empty marks "all templates"; the query methods then apply no template
@@ -1115,13 +1115,13 @@ where p.REF_TEMPLATE_UID in
                     objectType = "OT_INVENTAR"
                 End If
 
-                Dim ds As DataTable = DataTypes.SelectTypeTableFields(m_ds, objectType)
+                Dim dtFields As DataTable = DataTypes.SelectTypeTableFields(m_ds, objectType)
 
                 For Each col As DataColumn In dt.Columns
                     ' A column containing "_TEXT" is looked up under its name without it;
                     ' STATUS_TEXT uses the STATUS field. Such columns keep their caption and
                     ' only take the category.
-                    Dim rows = ds.Select("NAME='" & col.ColumnName.Replace("_TEXT", "") & "'")
+                    Dim rows = dtFields.Select("NAME='" & col.ColumnName.Replace("_TEXT", "") & "'")
                     If rows.Length > 0 Then
                         Dim displayName As String = If(col.ColumnName.Contains("_TEXT"), "", rows(0)("DISPLAY_NAME").ToString)
                         Dim category As String = rows(0)("CATEGORY").ToString
