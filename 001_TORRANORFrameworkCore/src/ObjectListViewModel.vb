@@ -939,7 +939,7 @@ where p.REF_TEMPLATE_UID in
 	and m.VALUE = 'True'
 ) AND "
             'Query mit matrix dag=True top=ElementPosIsMandatory left=Plantyp als OT
-            Dim q As String = String.Format(sql, "05584EB4-5CAD-48B1-B357-C6109DAE8355", FixedGUIDs.MatrixTemplateElementOptions.ElementPosMandatory.ToString)
+            Dim q As String = String.Format(sql, FixedGUIDs.MatrixTemplateElementOptions.AssignTypeUid, FixedGUIDs.MatrixTemplateElementOptions.ElementPosMandatory.ToString)
 
             q &= filterpart
             Dim dtHelper As DataTable = m_ds.RunQuery(q)
