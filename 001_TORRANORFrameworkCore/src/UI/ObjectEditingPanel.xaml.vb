@@ -280,7 +280,7 @@ Namespace UI
 
 
         Private Sub ObjectEditingPanel_Loaded(sender As Object, e As System.Windows.RoutedEventArgs) Handles Me.Loaded
-            'TORRANOR-1: Kommandos laden, ViewModel laden und die 4 UI-Commands registrieren
+            'Kommandos laden, ViewModel laden und die 4 UI-Commands registrieren
 
             Try
 
