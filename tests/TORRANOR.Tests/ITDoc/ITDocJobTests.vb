@@ -185,6 +185,14 @@ Namespace ITDoc
             Dim stock = tables.Tables("Hauptlager;").Rows(0)
             Assert.Equal({"PC (Computer)  (1)", "1", "3", "-2"}, {stock("Anzeige").ToString, stock("Anzahl").ToString, stock("Mindestbestand").ToString, stock("Rest").ToString})
             Assert.Equal(store, tables.Tables("Hauptlager;").ExtendedProperties("LagerId"))
+
+            ' A store on a property is listed only while a user who holds the property is signed in.
+            ds.ExcecuteNonQuery("INSERT INTO T_FMS_USER_PROJECT (USER_ID,RKV_KEY) VALUES (@user,'123456')", ds.GetNewParameter("@user", Core.CoreData.UserId))
+            DBLayerITDoc.InsertLager(ds, "123456-A01-001", "Nebenlager")
+            For Each user In {8, Core.CoreData.UserId, 8}
+                Dim signedIn As New ISH.PlugInLib.PlugInManager(Core.CoreData.User(user))
+                Assert.Equal(user = Core.CoreData.UserId, DBLayerITDoc.SelectLagerTables(ds, DBLayerITDoc.ImportType.IT).Tables.Contains("Nebenlager;123456-A01-001"))
+            Next
         End Sub
 
         <Fact>

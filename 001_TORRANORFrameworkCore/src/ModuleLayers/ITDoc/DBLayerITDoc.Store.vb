@@ -574,8 +574,8 @@ Namespace ModuleLayers.ITDoc
             sql &= "INNER JOIN ish_torranor.PIDX_ASSIGNS as pas on pidx.HID = pas.ID1 and pas.XID = '" & FixedGUIDs.INV_RaumzuweisungAssignUID.ToString() & "'" & vbNewLine
             sql &= "WHERE pidx.[STATE] = 10 AND pidx.HID like 'INV-%' AND inv.LagerID is NULL --AND pas.ID2 not in (select RKV_ID from ISH_TORRANOR.OT_IT_LAGER)" & vbNewLine
 
-            ' LoadLiegList refills the shared m_LiegSqlIN on every call. When it stays empty, no
-            ' room filter is applied.
+            ' LoadLiegList refills the shared m_LiegSqlIN when another user has become current.
+            ' When it stays empty, no room filter is applied.
             LoadLiegList(ds)
             If Not m_LiegSqlIN = String.Empty Then
                 ' The list text is inserted verbatim into the SQL and compared with the first six

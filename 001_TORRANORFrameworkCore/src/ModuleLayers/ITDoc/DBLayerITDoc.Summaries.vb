@@ -11,6 +11,9 @@ Namespace ModuleLayers.ITDoc
 
 #Region "IT-Doc"
 
+        ' The user whose property list m_LiegList and m_LiegSqlIN hold.
+        Private Shared m_LiegUserID As Integer
+
 #End Region
 
 #End Region
@@ -490,11 +493,12 @@ Namespace ModuleLayers.ITDoc
         End Sub
 
         ''' <summary>
-        ''' Fills the property list only on the first call in the process. Later calls, for any
-        ''' user, reuse the list and SQL fragment built for the user who was current then.
+        ''' Fills the property list on the first call in the process and again whenever another
+        ''' user has become current; calls for the same user reuse the list and SQL fragment.
         ''' </summary>
         Private Shared Function LoadLiegList(ByVal ds As ISHDataSource)
-            If m_LiegList Is Nothing Then
+            If m_LiegList Is Nothing OrElse m_LiegUserID <> PlugInManager.Instance.SecurityProvider.CurrentUser.ID Then
+                m_LiegUserID = PlugInManager.Instance.SecurityProvider.CurrentUser.ID
                 m_LiegList = New HashSet(Of String)
 
                 Dim dt As DataTable = FMCommon.GetProjectsByUserID(ds, PlugInManager.Instance.SecurityProvider.CurrentUser.ID)
