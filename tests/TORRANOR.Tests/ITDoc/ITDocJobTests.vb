@@ -223,6 +223,16 @@ Namespace ITDoc
 
             Assert.Equal(1, headers.Rows.Count)
             Assert.Equal({header.ToString, "komponenten.csv", "Admin"}, {headers.Rows(0)("UID").ToString, headers.Rows(0)("Filename").ToString, headers.Rows(0)("User").ToString})
+
+            ' An imported row's contract number assigns the newest contract of that number to the device.
+            Dim hid = ITDocData.AddComponent(ds, "K1", "", "R-1")
+            ds.ExcecuteNonQuery("INSERT INTO T_PM_DOC (ID,NUMMER) VALUES (3,'V-7'),(4,'V-7'),(5,'V-8')")
+            Dim imported As New DataTable
+            For Each column In {DBLayerITDoc.ImportTypeColumn, "HID", "TYPE_UID", "Nummer", "Vertragsnummer"}
+                imported.Columns.Add(column)
+            Next
+            DBLayerITDoc.Import(ds, imported.Rows.Add(DBLayerITDoc.ImportTypeUPDATE, hid, Guid.NewGuid.ToString, "K1", "V-7"), Core.CoreData.UserId, Nothing)
+            Assert.Equal({4}, ISH.BLL.FMProzessDokumente.GetAssignedPMDocFromHID(ds, hid).Keys)
         End Sub
 
         <Fact>

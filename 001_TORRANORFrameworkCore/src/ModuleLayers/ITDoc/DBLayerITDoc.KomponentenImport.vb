@@ -525,7 +525,7 @@ Namespace ModuleLayers.ITDoc
                 ' Es wird das neueste Searchkey genommen für Assign. Daher ist auch normalerweise nur das neues Doku assigned
                 For Each DocNumber As String In DocNumbers
                     If Not assignedDocs.ContainsValue(DocNumber) Then
-                        Dim sk = assignedDocs.First(Function(x) x.Value = DocNumber).Key
+                        Dim sk = CInt(ds.GetValue("SELECT MAX(ID) FROM T_PM_DOC WHERE LOWER(NUMMER) = @nr", ds.GetNewParameter("@nr", DocNumber)))
                         ISH.BLL.FMProzessDokumente.AssignPMDocToHID(ds, sk, HID, Nothing)
                     End If
                 Next
