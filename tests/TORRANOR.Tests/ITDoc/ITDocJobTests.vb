@@ -178,6 +178,8 @@ Namespace ITDoc
             Dim store = CType(DBLayerITDoc.SelectLagerByName(ds, "Hauptlager")("ID"), Guid)
             DBLayerITDoc.StoreComponent(ds, "K1", space, "", store, Core.CoreData.UserId)
             DBLayerITDoc.UpdateMindestbestand(ds, store, device, 3)
+            ' Another store's minimum of the same device counts nothing here.
+            DBLayerITDoc.UpdateMindestbestand(ds, Guid.NewGuid, device, 5)
 
             Dim tables = DBLayerITDoc.SelectLagerTables(ds, DBLayerITDoc.ImportType.IT)
 

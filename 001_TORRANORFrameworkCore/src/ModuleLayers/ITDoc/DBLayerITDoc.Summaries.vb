@@ -86,9 +86,9 @@ Namespace ModuleLayers.ITDoc
             sql &= "INNER JOIN ISH_TORRANOR.OT_IT_KOMPONENTE as kom on lager.ID = kom.LagerID" & vbCrLf
             sql &= "INNER JOIN ISH_TORRANOR.PIDX as pidx on kom.UID = pidx.UID" & vbCrLf
             sql &= "INNER JOIN ISH_TORRANOR.TYPES as typ on pidx.TYPE_UID = typ.TYPE_UID" & vbCrLf
-            ' Components are linked to minimum stock through the template they were created from,
-            ' not through their own UID.
-            sql &= "left join ISH_TORRANOR.OT_IT_LAGER_MINDESTBESTAND as mind on pidx.REF_TEMPLATE_UID = mind.KompID" & vbCrLf
+            ' Components are linked to this storage's minimum stock through the template they were
+            ' created from, not through their own UID.
+            sql &= "left join ISH_TORRANOR.OT_IT_LAGER_MINDESTBESTAND as mind on pidx.REF_TEMPLATE_UID = mind.KompID and mind.LagerID = lager.ID" & vbCrLf
             ' Items in state 30 are counted only when the storage is flagged IsElimination.
             sql &= "where (pidx.[STATE] = 10 or (pidx.[STATE] = 30 and lager.IsElimination = 1)) AND lager.id = '" & lagerID.ToString & "'" & vbCrLf
             sql &= "GROUP BY typ.NAME, pidx.NAME" & vbCrLf
