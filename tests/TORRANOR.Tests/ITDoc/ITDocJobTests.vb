@@ -188,6 +188,14 @@ Namespace ITDoc
             Assert.Equal({"PC (Computer)  (1)", "1", "3", "-2"}, {stock("Anzeige").ToString, stock("Anzahl").ToString, stock("Mindestbestand").ToString, stock("Rest").ToString})
             Assert.Equal(store, tables.Tables("Hauptlager;").ExtendedProperties("LagerId"))
 
+            ' The inventory table of the store counts an inventory item of the device the same way.
+            Dim item = Guid.NewGuid
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.PIDX (UID,HID,HID_TYPEID,TYPE_UID,STATE,CHILDS,INTEND,NAME,REF_TEMPLATE_UID) VALUES (@uid,'INV-1',1,@type,10,0,1,'PC 1',@device)",
+                                ds.GetNewParameter("@uid", item), ds.GetNewParameter("@type", computer), ds.GetNewParameter("@device", device))
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.OT_INVENTAR (UID,HID,Inventarnummer,LagerID) VALUES (@uid,'INV-1','1',@store)", ds.GetNewParameter("@uid", item), ds.GetNewParameter("@store", store))
+            stock = DBLayerITDoc.SelectLagerTables(ds, DBLayerITDoc.ImportType.Inventar).Tables("Hauptlager;").Rows(0)
+            Assert.Equal({"PC (Computer)  (1)", "1", "3", "-2"}, {stock("Anzeige").ToString, stock("Anzahl").ToString, stock("Mindestbestand").ToString, stock("Rest").ToString})
+
             ' A store on a property is listed only while a user who holds the property is signed in.
             ds.ExcecuteNonQuery("INSERT INTO T_FMS_USER_PROJECT (USER_ID,RKV_KEY) VALUES (@user,'123456')", ds.GetNewParameter("@user", Core.CoreData.UserId))
             DBLayerITDoc.InsertLager(ds, "123456-A01-001", "Nebenlager")

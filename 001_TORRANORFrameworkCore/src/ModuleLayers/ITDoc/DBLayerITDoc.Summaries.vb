@@ -132,7 +132,7 @@ Namespace ModuleLayers.ITDoc
             sql &= "INNER JOIN ISH_TORRANOR.OT_INVENTAR as inv on lager.ID = inv.LagerID" & vbCrLf
             sql &= "INNER JOIN ISH_TORRANOR.PIDX as pidx on inv.UID = pidx.UID" & vbCrLf
             sql &= "INNER JOIN ISH_TORRANOR.TYPES as typ on pidx.TYPE_UID = typ.TYPE_UID" & vbCrLf
-            sql &= "left join ISH_TORRANOR.OT_IT_LAGER_MINDESTBESTAND as mind on pidx.REF_TEMPLATE_UID = mind.KompID" & vbCrLf
+            sql &= "left join ISH_TORRANOR.OT_IT_LAGER_MINDESTBESTAND as mind on pidx.REF_TEMPLATE_UID = mind.KompID and mind.LagerID = lager.ID" & vbCrLf
             sql &= "where (pidx.[STATE] = 10 or (pidx.[STATE] = 30 and lager.IsElimination = 1)) AND lager.id = '" & lagerID.ToString & "'" & vbCrLf
             sql &= "GROUP BY typ.NAME, pidx.NAME" & vbCrLf
             sql &= "" & vbCrLf
