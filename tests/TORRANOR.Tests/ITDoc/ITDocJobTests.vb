@@ -147,6 +147,9 @@ Namespace ITDoc
             Dim minimum = DBLayerITDoc.SelectLagerMindestbestand(ds, store).Rows(0)
 
             Assert.Equal({"PC (Computer)", "3"}, {minimum("NAME").ToString, minimum("Mindestbestand").ToString})
+            ' Another store, without a minimum of its own, lists the device with 0.
+            minimum = DBLayerITDoc.SelectLagerMindestbestand(ds, Guid.NewGuid).Rows(0)
+            Assert.Equal({"PC (Computer)", "0"}, {minimum("NAME").ToString, minimum("Mindestbestand").ToString})
         End Sub
 
         <Fact>

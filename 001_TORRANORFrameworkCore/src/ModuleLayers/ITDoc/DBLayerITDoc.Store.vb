@@ -495,15 +495,14 @@ Namespace ModuleLayers.ITDoc
 
         ''' <summary>
         ''' Lists standard-device templates with their minimum for this store, or 0 when none is
-        ''' set. The ISNULL filter keeps templates with no minimum row and templates with a row for
-        ''' this store. A template whose minimum rows all belong to other stores is left out.
+        ''' set. Only this store's minimum rows are joined, so the ISNULL filter keeps every template.
         ''' </summary>
         Public Shared Function SelectLagerMindestbestand(ByVal ds As ISHDataSource, ByVal LagerID As Guid) As DataTable
 
             Dim sql As String = "select pidx.NAME + ' (' + t.NAME + ')' as NAME, PIDX.UID,ISNULL(mind.Mindestbestand,0) as Mindestbestand" & vbNewLine
             sql &= "from @schema.PIDX" & vbNewLine
             sql &= "left join @schema.TYPES as t on PIDX.TYPE_UID = t.TYPE_UID" & vbNewLine
-            sql &= "left join @schema.OT_IT_LAGER_MINDESTBESTAND as mind on pidx.UID = mind.kompid" & vbNewLine
+            sql &= "left join @schema.OT_IT_LAGER_MINDESTBESTAND as mind on pidx.UID = mind.kompid and mind.LagerID = @lagerid" & vbNewLine
             sql &= "where PIDX.HID like '%standardgeraete%' and PIDX.INTEND = 2 and ISNULL(mind.LagerID,@lagerid) = @lagerid" & vbNewLine
             sql &= "order by NAME" & vbNewLine
 
