@@ -65,6 +65,30 @@ Namespace WI
             Assert.Equal(New Date(2024, 3, 5), CDate(row("endeAm_Date")))
         End Sub
 
+        ''' <summary>The export lists a device that a template's matrix option references in the room of the root, its values in their own columns.</summary>
+        <Fact>
+        Public Sub ExportListsMatrixReferencedDevicesInTheirColumns()
+            Dim ds = TestData.Open()
+            Dim deviceType = Guid.NewGuid
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.TYPES (TYPE_UID, NAME) VALUES (@uid, 'Medizingerät')", ds.GetNewParameter("@uid", deviceType))
+            For Each element In {("MGD", "Medizingeräte"), ("R", "Raum 1"), ("V", "Vorlage"), ("R-1", "Deckenversorgung")}
+                DataElements.InsertElement(ds, element.Item1, deviceType, element.Item2, String.Empty, 1)
+            Next
+            Dim template = New Guid(DataElements.SelectElement(ds, New HID("V")).GUID)
+            ds.ExcecuteNonQuery("UPDATE ISH_TORRANOR.PIDX SET RKV_ID = 'R1' WHERE HID IN ('MGD', 'R')")
+            ds.ExcecuteNonQuery("UPDATE ISH_TORRANOR.PIDX SET REF_TEMPLATE_UID = @tpl WHERE HID = 'R-1'", ds.GetNewParameter("@tpl", template))
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.MATRIX_DATA (ASSIGN_UID, ASSIGN_TYPE_UID, LEFT_VALUE, TOP_VALUE, VALUE) VALUES (@uid, @type, @left, @top, 'True')",
+                                ds.GetNewParameter("@uid", Guid.NewGuid), ds.GetNewParameter("@type", New Guid(FixedGUIDs.MatrixTemplateElementOptions.AssignTypeUid)),
+                                ds.GetNewParameter("@left", template.ToString.ToLower), ds.GetNewParameter("@top", FixedGUIDs.MatrixTemplateElementOptions.ReferenceAsMGDElement.ToString))
+            ds.ExcecuteNonQuery("INSERT INTO ISH_TORRANOR.OT_WI_GEELDAT (PIDX_UID, MGD_OBERGRUPPE, EL_TYPE) VALUES (@uid, 'Versorgung', 'DV 2')",
+                                ds.GetNewParameter("@uid", New Guid(DataElements.SelectElement(ds, New HID("R-1")).GUID)))
+
+            Dim row = DBLayerMGD.SelectMGDExportTables(ds, "MGD").Tables("Stammdaten").Rows.Cast(Of DataRow).Single
+            Assert.Equal("Deckenversorgung", row("NAME"))
+            Assert.Equal("DV 2", row("EL_TYPE"))
+            Assert.Equal("Medizingerät", row("MGD_TYPE"))
+        End Sub
+
         ''' <summary>The reserved TÜV numbers are listed with their element's full name; used ones only when asked, with the user who took them.</summary>
         <Fact>
         Public Sub ReservedTuevNumbersListHidesUsedOnesUnlessAsked()

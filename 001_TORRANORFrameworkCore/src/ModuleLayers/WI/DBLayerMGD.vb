@@ -239,13 +239,14 @@ ORDER BY mgd.HID", whereRoot)
 
         If Not dt2 Is Nothing Then
             For Each dr2 As DataRow In dt2.Rows
-                ' Rows are appended by position, not by column name.
-                ' SelectMGDExportTablesMatrixOptions must return the same number of columns, in
-                ' the same order, as the Stammdaten query (mgd.*, p.*, geeldat.*, then the
-                ' computed columns). A column added to OT_MGD, PIDX or OT_WI_GEELDAT must also be
-                ' added to the explicit list there. If it is not, the values shift or Rows.Add
-                ' throws.
-                dt.Rows.Add(dr2.ItemArray)
+                ' Rows are appended by column name: a column of OT_MGD, PIDX or OT_WI_GEELDAT that
+                ' SelectMGDExportTablesMatrixOptions does not list (such as MGD_OBERGRUPPE) stays
+                ' empty in the appended rows.
+                Dim dr As DataRow = dt.NewRow
+                For Each col As DataColumn In dt2.Columns
+                    dr(col.ColumnName) = dr2(col)
+                Next
+                dt.Rows.Add(dr)
             Next
             ' Clears the Added state of the merged rows, so the table carries no pending changes.
             dt.AcceptChanges()
@@ -289,9 +290,8 @@ ORDER BY mgd.HID", whereRoot)
             ' Same as above: with no HID besides the root, a clause that matches nothing is used.
             If subtreeHidsString = "" Then subtreeHidsString = "1=0 or "
             subtreeHidsString = subtreeHidsString.Substring(0, subtreeHidsString.Length - 4)
-            ' LetztePruefung and NaechstePruefung are NULL only to keep the column positions
-            ' aligned with Stammdaten. Manufacturer and supplier come from T_FIRMENVERWALTUNG, not
-            ' from OT_WI_GEELDAT.
+            ' LetztePruefung and NaechstePruefung are NULL. Manufacturer and supplier come from
+            ' T_FIRMENVERWALTUNG, not from OT_WI_GEELDAT.
             Dim sql As String = String.Format("select 
 
 pidx.[UID],pidx.[HID],mgd.[tuv_id],mgd.[hersteller],mgd.[lieferant],mgd.[type],mgd.[fabr_nr],mgd.[inv_nr],mgd.[kst],mgd.[abteilung]
