@@ -47,7 +47,7 @@ Public Class DataEdits
 	''' </summary>
 	Public Shared Sub DeleteTypeEdit(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal editUid As Guid)
 		ds.ExcecuteNonQuery("DELETE FROM ISH_TORRANOR.TYPE_EDITS WHERE EDIT_UID=@edituid", New System.Data.Common.DbParameter() {ds.GetNewParameter("@edituid", editUid)})
-		ds.ExcecuteNonQuery("UPDATE ISH_TORRANOR.TYPES SET EDIT_ID=NULL WHERE EDIT_UID=@edituid", New System.Data.Common.DbParameter() {ds.GetNewParameter("@edituid", editUid)})
+		ds.ExcecuteNonQuery("UPDATE ISH_TORRANOR.TYPES SET EDIT_UID=NULL WHERE EDIT_UID=@edituid", New System.Data.Common.DbParameter() {ds.GetNewParameter("@edituid", editUid)})
 	End Sub
 
 #End Region
