@@ -320,16 +320,16 @@ Public Class DBLayerCPS
     ''' <summary>
     ''' überprüfen ob auf einem cp "Last" anderen cp noch nicht angebunden sind
     ''' </summary>
-    Public Shared Function CheckFreeCPs(ds As ISHDataSource, FirstCPID As Guid, Last As Integer) As List(Of Integer)
+    Public Shared Function CheckFreeCPs(ds As ISHDataSource, FirstCPID As Guid, Last As Integer) As List(Of Guid)
         Dim cp1 As DataRow = SelectCPInstance(ds, FirstCPID)
 
         Dim cp2 As DataRow
-        Dim freeCPs As New List(Of Integer)
+        Dim freeCPs As New List(Of Guid)
         For i As Integer = cp1("Portnummer") To cp1("Portnummer") + (Last - 1)
             cp2 = SelectCPInstance(ds, cp1("INT_INS_UID"), i)
 
             If cp2 Is Nothing OrElse IsConnected(ds, New ElementNode(cp2("CP_UID").ToString, "", ElementType.Connectionpoint, Nothing, Guid.Empty)) Then
-                Return New List(Of Integer)
+                Return New List(Of Guid)
             End If
 
             freeCPs.Add(cp2("CP_UID"))
@@ -447,11 +447,11 @@ Public Class DBLayerCPS
             sSql &= "VALUES (@source, @medid, 1, 0)" & vbNewLine & vbNewLine
             ConnectedCPs.Add(SourceCPID)
         Else
-            Dim newCPs As List(Of Integer) = CheckFreeCPs(ds, SourceCPID, SinkLast)
+            Dim newCPs As List(Of Guid) = CheckFreeCPs(ds, SourceCPID, SinkLast)
             ConnectedCPs.AddRange(newCPs)
-            For Each cp As Integer In newCPs
+            For Each cp As Guid In newCPs
                 sSql &= "INSERT INTO @schema.OD_CPMEDIUM_INSTANCES_ASSIGN (CP_UID, MEDIUM_UID, Source, Sink)" & vbNewLine
-                sSql &= "VALUES ('" & cp & "', @medid, 1, 0)" & vbNewLine & vbNewLine
+                sSql &= "VALUES ('" & cp.ToString & "', @medid, 1, 0)" & vbNewLine & vbNewLine
             Next
         End If
 
@@ -461,10 +461,10 @@ Public Class DBLayerCPS
             sSql &= "INSERT INTO @schema.OD_CPMEDIUM_INSTANCES_ASSIGN (CP_UID, MEDIUM_UID, Source, Sink)" & vbNewLine
             sSql &= "VALUES (@sink, @medid, 0, 1)"
         Else
-            Dim newCPs As List(Of Integer) = CheckFreeCPs(ds, SinkCPID, SourceLast)
-            For Each cp As Integer In newCPs
+            Dim newCPs As List(Of Guid) = CheckFreeCPs(ds, SinkCPID, SourceLast)
+            For Each cp As Guid In newCPs
                 sSql &= "INSERT INTO @schema.OD_CPMEDIUM_INSTANCES_ASSIGN (CP_UID, MEDIUM_UID, Source, Sink)" & vbNewLine
-                sSql &= "VALUES ('" & cp & "', @medid, 0, 1)"
+                sSql &= "VALUES ('" & cp.ToString & "', @medid, 0, 1)"
             Next
         End If
 
