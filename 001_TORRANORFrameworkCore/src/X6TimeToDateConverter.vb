@@ -50,8 +50,8 @@ Public Class X6TimeToDateConverter
     ''' <param name="value"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Shared Function ConvertBackS(ByVal value As Object) As Date
-        Dim result As Date
+    Public Shared Function ConvertBackS(ByVal value As Object) As String
+        Dim result As String
         If value IsNot Nothing AndAlso TypeOf (value) Is Date Then
             result = Right(BLL.FMCommon.ToX14Date(value), 6)
         Else
