@@ -76,8 +76,10 @@ Public Class ucMultiChangeComponent
 
         Dim vm As ChangeComponentViewModel = DirectCast(DataContext, ChangeComponentViewModel)
 
-        ' The drag payload is read as a TreeNode array, and each element is cast to PIDXNode.
+        ' The drag payload is read as a TreeNode array, and each element is cast to PIDXNode. A
+        ' payload of anything else, such as a file or text, changes nothing.
         Dim Nodes() As ISH.Wpf.Controls.VTreeView.TreeNode = DirectCast(e.Data.GetData(GetType(ISH.Wpf.Controls.VTreeView.TreeNode())), ISH.Wpf.Controls.VTreeView.TreeNode())
+        If Nodes Is Nothing Then Exit Sub
         Dim newNodes As List(Of PIDXNode) = Nodes.Select(Function(tNode) CType(tNode, PIDXNode)).ToList()
 
         If row Is Nothing Then 'Neue Zeile einfügen dazu einfügen
