@@ -178,7 +178,7 @@ Public Class ITDocModule
 
         m_ITDOC_VELDALIXCreateInventar = New DelegateCommand(Of Object)(AddressOf OnVELDALIXCreateInventar, AddressOf OnCanVELDALIXCreateInventar)
 
-        m_ITDOC_JALVOTIASendInventurMail = New DelegateCommand(Of Object)(AddressOf OnVELDALIXCreateInventar, AddressOf OnCanVELDALIXCreateInventar)
+        m_ITDOC_JALVOTIASendInventurMail = New DelegateCommand(Of Object)(AddressOf OnSendITDeviceMail, AddressOf OnCanJALVOTIASendInventurMail)
     End Sub
 
 #End Region
@@ -1302,7 +1302,7 @@ Public Class ITDocModule
     End Function
 
     Private Function OnCanJALVOTIASendInventurMail(ByVal param As Object) As Boolean
-        Return m_AppSpace.SecurityProvider.IsCommandAviable(Commands.ITDOC_VELDALIXCreateInventar) OrElse m_AppSpace.SecurityProvider.IsCommandAviable(Commands.ITDOC_VELDALIXCreateInventar)
+        Return m_AppSpace.SecurityProvider.IsCommandAviable(Commands.ITDOC_JALVOTIASendInventurMail) OrElse m_AppSpace.SecurityProvider.IsCommandAviable(Commands.ITDOC_JALVOTIASendInventurMail)
     End Function
 
     ''' <summary>
