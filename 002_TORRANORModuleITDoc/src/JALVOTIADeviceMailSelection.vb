@@ -35,7 +35,8 @@ Public Class JALVOTIADeviceMailSelection
             _Personen = value
         End Set
     End Property
-    Public Sub New()
+    Public Sub New(ds As ISHDataSource)
+        Me.ds = ds
         Dim Window = New SendITDeviceMail(ds)
 
         Dim PNR = Window.PNR
