@@ -761,7 +761,7 @@ Public Class MGDListViewModel
 
     Private Sub OnSelectMGDElement(ByVal param As Object)
         Try
-            If m_SelectedItem.Pidx_Hid Like "MGD%" Then
+            If m_SelectedItem.Pidx_Hid Like "MGD*" Then
                 Dim syncCommand As UICommand = m_AppSpace.GetCommand("TORRANOR_SelectInObjectTree")
 
                 If Not syncCommand Is Nothing Then
