@@ -329,15 +329,18 @@ Public Class MGDListViewModel
             Select Case e.Command.Name
                 Case "TORRANOR_Object_View", "TORRANOR_Object_Edit"
                     Dim selectedGuid As String = (DirectCast(e.Param, SingleEntryCommandParameter)).GUID
-                    ' m_SelectedElement is replaced for every viewed or edited element, not
-                    ' only the main type. Later fills, for example from filter toggles, read
-                    ' this element's HID.
-                    m_SelectedElement = DataElements.SelectElement(m_ds, selectedGuid, "")
+                    ' m_SelectedElement is replaced only by an element of the main overview
+                    ' type, so later fills, for example from filter toggles, stay below the
+                    ' overview the list shows. While that type is unknown, as in the base
+                    ' constructor's replay of the last view, any element is taken.
+                    Dim viewedElement As PIDXEntry = DataElements.SelectElement(m_ds, selectedGuid, "")
+                    If m_TypeMGDMain Is Nothing Then m_SelectedElement = viewedElement
 
                     ' A refill happens only when the viewed or edited element is of the main
                     ' overview type. When that type is missing, nothing is refilled.
-                    If ((Not m_SelectedElement Is Nothing) AndAlso (Not m_TypeMGDMain Is Nothing)) Then
-                        If (m_SelectedElement.TypeId = m_TypeMGDMain.TypeId) Then
+                    If ((Not viewedElement Is Nothing) AndAlso (Not m_TypeMGDMain Is Nothing)) Then
+                        If (viewedElement.TypeId = m_TypeMGDMain.TypeId) Then
+                            m_SelectedElement = viewedElement
                             FillMGDList()
                         End If
                     End If
