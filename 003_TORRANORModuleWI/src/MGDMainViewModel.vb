@@ -552,7 +552,7 @@ Public Class MGDMainViewModel
                                     ' on are reported after the commit has already run.
                                     If dr_dev IsNot Nothing AndAlso stammdaten_drs IsNot Nothing AndAlso stammdaten_drs.Length > 0 AndAlso Not stammdaten_drs(0)("FKENN_68").ToString = String.Empty Then
                                         'There exists a date and maintain ...
-                                        Dim mai_dt As DataTable = DBLayerWI.SelectMaintainInstances(m_ds, CStr(dr_dev("HID")), Guid.Empty, MTStates.Closed, False, True, False)
+                                        Dim mai_dt As DataTable = DBLayerWI.SelectMaintainInstances(m_ds, CStr(dr_dev("HID")), Guid.Empty, MTStates.Opened, False, True, False)
                                         Dim date_import As DateTime = FMCommon.FromReadableDate(stammdaten_drs(0)("FKENN_68"))
 
                                         If Not mai_dt Is Nothing AndAlso mai_dt.Rows.Count > 0 Then
