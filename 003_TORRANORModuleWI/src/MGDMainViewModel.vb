@@ -596,8 +596,7 @@ Public Class MGDMainViewModel
                                             End Select
 
                                             If (maintianAssignUID <> Guid.Empty) Then
-                                                date_import.AddMonths(-stammdaten_drs(0)("FKENN_72"))
-                                                date_import.AddDays(-14)
+                                                DBLayerWI.InsertMaintainInstance(m_ds, maintianAssignUID, CStr(dr_dev("HID")), date_import.AddMonths(-stammdaten_drs(0)("FKENN_72")), date_import, date_import.AddDays(-14), String.Empty, String.Empty, String.Empty, 0, "MAN", CStr(0), m_AppSpace.SecurityProvider.UID)
                                             End If
                                         End If
                                     ElseIf dr_dev Is Nothing Then
