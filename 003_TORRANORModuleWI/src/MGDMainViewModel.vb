@@ -1364,11 +1364,11 @@ Public Class MGDMainViewModel
 
                                                         If pDate.HasValue = True Then
                                                             Dim nextdate As Date? = DBLayerWI.CalculateNextDate(m_ds, CSng(drMT("INTERVALL")), drMT("ITYPE_ID"), pDate, "", "")
-                                                            ' A Closed instance is closed again with the
+                                                            ' An open instance is closed with the
                                                             ' inspection date and the next date. Otherwise a new
                                                             ' instance is inserted with a lead date 14 days
                                                             ' before the inspection date.
-                                                            If Not IsDBNull(drMT("INS_STATE")) AndAlso drMT("INS_STATE") = ModuleLayers.WI.MTStates.Closed Then
+                                                            If Not IsDBNull(drMT("INS_STATE")) AndAlso drMT("INS_STATE") = ModuleLayers.WI.MTStates.Opened Then
                                                                 DBLayerWI.CloseMaintainInstance(m_ds, CInt(drMT("INS_ID")), True, True, pDate, nextdate, ISH.PlugInLib.PlugInManager.Instance.SecurityProvider.CurrentUser.ID, False)
                                                             Else
                                                                 DBLayerWI.InsertMaintainInstance(m_ds, drMT("ASSIGN_UID"), itemGuid, pDate, nextdate, pDate.Value.AddDays(-14), "", "", "", 0, "MAN", 0, ISH.PlugInLib.PlugInManager.Instance.SecurityProvider.CurrentUser.ID)
