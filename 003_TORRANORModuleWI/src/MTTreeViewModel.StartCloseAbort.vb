@@ -143,7 +143,7 @@ Partial Public Class MTTreeViewModel : Inherits ViewModelBase
       Dim NextDate As Date? = DBLayerWI.CalculateNextDate(m_ds, CSng(SelectedMaintain("INTERVALL")), CType(CInt(SelectedMaintain("ITYPE_ID")), MTIntervalTypes), dateNextToClose, SelectedMaintain("DEF_ZEIT").ToString(), SelectedMaintain("DEF_ENDZEIT").ToString())
       Dim NextDateReminder As Date? = DBLayerWI.CalculateNextDate(m_ds, CSng(SelectedMaintain("INTERVALL")), CType(CInt(SelectedMaintain("ITYPE_ID")), MTIntervalTypes), DateReminded.Value, SelectedMaintain("DEF_ZEIT").ToString(), SelectedMaintain("DEF_ENDZEIT").ToString())
 
-      If SelectedMaintain("ITYPE_ID") = MTIntervalTypes.MonatlichAnfangEnde OrElse SelectedMaintain("ITYPE_ID") = MTIntervalTypes.QuartalAnfangEnde Then
+      If NextDate.HasValue AndAlso (SelectedMaintain("ITYPE_ID") = MTIntervalTypes.MonatlichAnfangEnde OrElse SelectedMaintain("ITYPE_ID") = MTIntervalTypes.QuartalAnfangEnde) Then
 
         ' For monthly first-day and last-day intervals, the calculated reminder is replaced by
         ' the 1st of NextDate's month at NextDate's time. For example, a next due date on the
