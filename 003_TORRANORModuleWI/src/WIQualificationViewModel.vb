@@ -154,6 +154,8 @@ Public Class WIQualificationViewModel
         Next
         ' Marks every bound row Unchanged, so OnCanSaveQualifications returns False afterwards.
         Qualifications.Table.AcceptChanges()
+        ' The reload gives the new rows the IDs they were stored under, so later edits update them.
+        LoadQualifications()
 
     End Sub
 
