@@ -80,8 +80,8 @@ Public Class BestDataProvider
    End Sub
 
    Friend Sub PublishAllInternal(Graves As List(Of ISHGBase), Optional ClearPrevData As Boolean = True)
-		' A static local keeps the last published table between calls. A call with
-		' ClearPrevData False still replaces it with its own table.
+		' A static local keeps the rows published since the last full publish between calls. A
+		' call with ClearPrevData False adds its rows to them.
 		Static prevData As DataTable = Nothing
      Try
 
@@ -205,7 +205,7 @@ Public Class BestDataProvider
 
          ' Stored before publishing, so the next full publish clears these ids even if
          ' PublishData fails partway.
-         prevData = dt
+         If ClearPrevData OrElse prevData Is Nothing Then prevData = dt Else prevData.Merge(dt)
          PublishData(dt.Select())
        End If
      Catch ex As Exception

@@ -258,6 +258,31 @@ Namespace Bestattung
             Assert.Equal({5, 12, 3}, {grave("BEST_Bereich").Value, grave("BEST_Spalte").Value, grave("BEST_Reihe").Value})
         End Sub
 
+        ''' <summary>
+        ''' A tree saved in its dialog between two full publishes: BaumEditViewModel's save hands its trees to PublishTrees
+        ''' through BestattungModule, whose fields don't load under Mono, so it is called here directly.
+        ''' </summary>
+        <Fact>
+        Public Sub FullPublishClearsAGraveGoneSinceTheLastOneAfterATreeWasSaved()
+            Dim ds = OpenWithUser()
+            Dim host As New PlugInManager(Core.CoreData.User(Core.CoreData.UserId))
+            Dim collector As New Collector
+            host.PlugIns.Add(collector)
+            Dim provider As New BestDataProvider(host, ds)
+            Dim tree As New ISHGBase(Nothing, "t") With {.RKVId = "300001-001-002-001-001", .GewerkID = ISH.GewerkIDs.Gewerk_Location}
+            Dim doc As New XMLDocument.XMLDoc("plan.xml")
+            doc.GraphDoc.AddGraphObject(New ISHGBase(Nothing, "g") With {.RKVId = Grave1, .GewerkID = ISH.GewerkIDs.Gewerk_Location})
+            doc.GraphDoc.AddGraphObject(tree)
+            provider.PublishAll(doc)
+            GetType(BestDataProvider).GetMethod("PublishTrees", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(provider, {New List(Of String) From {"300001-001-002-001"}, doc})
+
+            Dim withoutGrave As New XMLDocument.XMLDoc("plan.xml")
+            withoutGrave.GraphDoc.AddGraphObject(tree)
+            provider.PublishAll(withoutGrave)
+            Assert.Null(collector.Published(Grave1))
+            Assert.NotNull(collector.Published(tree.RKVId))
+        End Sub
+
 
 
     End Class
