@@ -462,7 +462,7 @@ Public Class BestMainViewModel
         'jetzt zuweisung insert
         DBLayer.InsertZuweisung(m_ds, _xid, SelectedPerson.Row("HID"), _grabNode.RKVId, Nothing, Nothing)
         ' Nodes with GewerkID 502 also get an assignment to the id stored in the attached node's
-        ' ZU_GRAB_ID field.
+        ' ZU_GRAB_ID field, when one is stored there.
         If _grabNode.GewerkID = 502 Then
           Dim _Ids As String = ""
           If TypeOf _grabNode.AttachedObjects Is ISHGraphNode Then
@@ -475,7 +475,7 @@ Public Class BestMainViewModel
             End If
           End If
 
-          If Not DBLayer.ExistsZuweisung(m_ds, SelectedPerson.Row("HID"), _Ids, _xid) Then
+          If _Ids <> String.Empty AndAlso Not DBLayer.ExistsZuweisung(m_ds, SelectedPerson.Row("HID"), _Ids, _xid) Then
             DBLayer.InsertZuweisung(m_ds, _xid, SelectedPerson.Row("HID"), _Ids, Nothing, Nothing)
           End If
         End If
