@@ -179,11 +179,11 @@ Partial Public Class ExternalEditXAML
 #Region "Copy Files & Items to TempFolder"
         ' The folder is prepared and stamped before the editor choice, even if no editor is
         ' started afterwards.
-        Dim SlnFile = CreateTemplateFolderWithItems()
+        Dim XAMLFile = CreateTemplateFolderWithItems()
         If optUserdefined.IsChecked Then
             If System.IO.File.Exists(txtUserdefined.Text) Then
                 ' Quoted so a path with spaces reaches the editor as one argument.
-                StartAndWatchProcess(Me.txtUserdefined.Text, """" & SlnFile & """")
+                StartAndWatchProcess(Me.txtUserdefined.Text, """" & XAMLFile & """")
             Else
                 MsgBox("Es wurde kein Programm zur Bearbeitung gewählt, oder es wurde nicht gefunden!", MsgBoxStyle.ApplicationModal + MsgBoxStyle.Exclamation, "Bearbeiten...")
             End If
@@ -196,11 +196,11 @@ Partial Public Class ExternalEditXAML
             Catch ex As Exception
             End Try
             If VisualStudioPath <> String.Empty Then
-                StartAndWatchProcess(IO.Path.Combine(VisualStudioPath, "devenv.exe"), """" & SlnFile & """")
+                StartAndWatchProcess(IO.Path.Combine(VisualStudioPath, "devenv.exe"), """" & XAMLFile & """")
             Else
-                ' Without a known install path the .sln is started through its shell file
+                ' Without a known install path the XAML file is started through its shell file
                 ' association.
-                StartAndWatchProcess(SlnFile, "")
+                StartAndWatchProcess(XAMLFile, "")
             End If
         End If
 #End Region
@@ -251,7 +251,7 @@ Partial Public Class ExternalEditXAML
         IO.File.WriteAllText(XAMLFile, m_XAMLContent)
         m_FileDate = New IO.FileInfo(XAMLFile).LastWriteTime.ToString("yyyyMMddHHmmss")
         m_XAMLFile = XAMLFile
-        Return SlnFile
+        Return XAMLFile
     End Function
 
     Private Sub StartAndWatchProcess(StartParam As String, Arguments As String)
