@@ -29,7 +29,7 @@ Public Class FahrtenbuchViewModel
 
     Public Property FahrtenbuchEintraege As DataView
         Get
-            Return m_Fahrtenbuch.DefaultView
+            Return m_Fahrtenbuch?.DefaultView
         End Get
         Set(value As DataView)
             ' The view comes from m_Fahrtenbuch and is rebuilt by QueryFahrtenbuch, so setting
