@@ -39,7 +39,11 @@ Partial Public Class ElementListDetail
             If TypeOf DataContext Is MTTreeViewModel AndAlso oTargetHistoryRow Is Nothing = False Then
 
                 Dim oMTTreeviewmodel As MTTreeViewModel = CType(DataContext, MTTreeViewModel)
-                oMTTreeviewmodel.CMD("CommandAddDocumentToHistory").Execute(oTargetHistoryRow)
+                ' Each dropped file is added to the row in its own document dialog.
+                For Each sFile As String In afiledroplist
+                    oMTTreeviewmodel.HistoryDocumentFileName = sFile
+                    oMTTreeviewmodel.CMD("CommandAddDocumentToHistory").Execute(oTargetHistoryRow)
+                Next
 
             End If
         End If

@@ -28,6 +28,11 @@ Partial Public Class MTTreeViewModel
 
 #Region "Member & Properties"
 
+    ''' <summary>
+    ''' The file that a drop on the history grid hands to OnAddDocumentToHistory.
+    ''' </summary>
+    Public Property HistoryDocumentFileName As String = ""
+
 #End Region
 
 
@@ -60,7 +65,7 @@ Partial Public Class MTTreeViewModel
                     End If
                 End If
 
-                Dim a = New ISH.BLL.Documents.FDocAdd(Me.m_ds, ISH.PlugInLib.PlugInManager.Instance.SecurityProvider.CurrentUser, cats, words, "")
+                Dim a = New ISH.BLL.Documents.FDocAdd(Me.m_ds, ISH.PlugInLib.PlugInManager.Instance.SecurityProvider.CurrentUser, cats, words, HistoryDocumentFileName)
                 If iDefaultCat > 0 Then
                     a.SelectedCategory = iDefaultCat
                 End If
