@@ -478,7 +478,7 @@ Public Class MGDMainViewModel
                                 drPos("GUID") = Guid.NewGuid
                                 drPos("GUID_KOPF") = drKopf("GUID")
 
-                            Loop While linecounter + 1 < exportData.Length - 1 AndAlso Not exportData(linecounter + 1).StartsWith("6" & defDelimiter)
+                            Loop While linecounter + 1 < exportData.Length AndAlso Not exportData(linecounter + 1).StartsWith("6" & defDelimiter)
                             linecounter -= 1 'Um eins zurückstellen, damit nicht ein Stammdatum übersprungen wird
                         ElseIf data.StartsWith("1" & defDelimiter) Then
                             Dim el As New ExportLine(data, defDelimiter)
