@@ -893,7 +893,7 @@ Public Class MGDMainViewModel
 
                     If b.ToLower.StartsWith("j") OrElse b.ToLower.StartsWith("n") OrElse b = String.Empty Then
                         ' Empty text is stored as False, not DBNull.
-                        sinkRow(dc.ColumnName) = b.StartsWith("j")
+                        sinkRow(dc.ColumnName) = b.ToLower.StartsWith("j")
                     Else
                         If Not errors.ContainsKey(sourceRow("ExcelRow")) Then
                             errors.Add(sourceRow("ExcelRow"), New List(Of String))
