@@ -933,7 +933,7 @@ Public Class MGDMainViewModel
         Dim result As Boolean? = Nothing
 
         If value.ToLower.StartsWith("j") OrElse value.ToLower.StartsWith("n") OrElse value = String.Empty Then
-            result = value.StartsWith("j")
+            result = value.ToLower.StartsWith("j")
         ElseIf errors IsNot Nothing And excelRow > 0 Then
             If Not errors.ContainsKey(excelRow) Then
                 errors.Add(excelRow, New List(Of String))
