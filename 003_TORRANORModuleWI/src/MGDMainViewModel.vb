@@ -915,6 +915,10 @@ Public Class MGDMainViewModel
                         Try
                             sinkRow(dc.ColumnName) = sourceRow(dc.ColumnName)
                         Catch ex As Exception
+                            If Not errors.ContainsKey(sourceRow("ExcelRow")) Then
+                                errors.Add(sourceRow("ExcelRow"), New List(Of String))
+                            End If
+
                             errors(sourceRow("ExcelRow")).Add(ex.Message)
                         End Try
                     End If
