@@ -237,6 +237,8 @@ Partial Public Class MTTreeViewModel : Inherits ViewModelBase
       ' date. Entries that are not valid are collected for the warning.
       For Each MaintainNode As HierachicalDataViewTreeNode In SelectedMaintains
         Dim SelectedMaintain As DataRow = MaintainNode.Row
+        ' A grouping row has no instance and no dates, so it is not checked.
+        If IsDBNull(SelectedMaintain("INS_ID")) Then Continue For
 
         ' next to close
         Dim dateNextToClose As Date = FMCommon.FromX14Date(CStr(SelectedMaintain("INS_DATEMT")))
@@ -273,7 +275,7 @@ Partial Public Class MTTreeViewModel : Inherits ViewModelBase
           Next
         End If
 
-      ElseIf warning.Count = SelectedMaintains.Count Then
+      ElseIf warning.Count = SelectedMaintains.Cast(Of HierachicalDataViewTreeNode).Count(Function(n) Not IsDBNull(n.Row("INS_ID"))) Then
         ' Abschließen wirklich abgeschlossen wird
         Dim DlgStartOptions As FDialog = FDialog.CreateDialog(Of MTStartOptions)(CType(ISHResourceManager.SR.GetResource("TORRANOR.Modules.WI.DialogHeader$END_MT"), String), m_Container)
         CType(DlgStartOptions.UIPart, IUIPart).ViewModel = m_Container.Resolve(Of MTStartOptionsViewModel)()
