@@ -78,8 +78,8 @@ Partial Public Class SysTime
 
     Private Sub sldTime_ValueChanged(sender As Object, e As System.Windows.RoutedPropertyChangedEventArgs(Of Double)) Handles sldTime.ValueChanged
         ' The slider value is a day offset from the From date, and a fractional value adds part of
-        ' a day. An empty From picker makes .Value throw.
-        m_CurrentTime = datVon.SelectedDate.Value.AddDays(sldTime.Value)
+        ' a day. An empty From picker uses the last From date picked.
+        m_CurrentTime = datVon.SelectedDate.GetValueOrDefault(DateFrom).AddDays(sldTime.Value)
         DisplayDateAndNotify()
     End Sub
 
@@ -111,7 +111,7 @@ Partial Public Class SysTime
         If (chkUseNow.IsChecked) Then
             m_CurrentTime = Now
         Else
-            m_CurrentTime = datVon.SelectedDate.Value.AddDays(sldTime.Value)
+            m_CurrentTime = datVon.SelectedDate.GetValueOrDefault(DateFrom).AddDays(sldTime.Value)
         End If
 
         DisplayDateAndNotify()
