@@ -246,7 +246,7 @@ Public Class TORRANORLoader
             End If
             If LastGraphElement Is Nothing Then
                 ' Element selektieren
-                ResultElement = ElementsView.Item(0)("NAME")
+                If ElementsView.Count > 0 Then ResultElement = ElementsView.Item(0)("NAME")
             Else
                 ' Stepping wraps around. With 3 rows, forward from index 2 gives index 0 and
                 ' backward from index 0 gives index 2. The first row whose name equals the

@@ -47,6 +47,12 @@ Namespace GarlaRen
             Assert.Equal("B", SelectedName(doc))
             ApplicationSpace.OnSelectNextPrevGraphicElement(Me, New SelectNextPrevGraphicElementEventArgs(TORRANORGewerk.TGA, "", -1))
             Assert.Equal("A", SelectedName(doc))
+
+            ' A loader that first steps on a drawing with no element of the trade and nothing selected selects nothing.
+            XMLDoc.CurrentXMLDoc = New XMLDoc("plan.xml")
+            Assert.NotNull(New Global.GarlaRen.TORRANORLoader())
+            ApplicationSpace.OnSelectNextPrevGraphicElement(Me, New SelectNextPrevGraphicElementEventArgs(TORRANORGewerk.TGA, "", 1))
+            Assert.Equal(0, XMLDoc.CurrentXMLDoc.GraphDoc.SelectedObjects.Count)
         End Sub
 
         <Fact>
