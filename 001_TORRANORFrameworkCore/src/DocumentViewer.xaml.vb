@@ -254,11 +254,10 @@ Public Class DocumentViewer
 
 
                 For Each file As String In formData
-                    ' The same DocumentWord from the button's Tag is reused for every file, with
-                    ' only File changed on each pass.
+                    ' Each file gets its own DocumentWord with the category and word of the button's
+                    ' Tag, so the Tag keeps no file for a later click.
                     Dim docWord As DocumentWord = DirectCast(sender, Button).Tag
-                    docWord.File = file
-                    vm.AddDocumentCommand.Execute(docWord)
+                    vm.AddDocumentCommand.Execute(New DocumentWord With {.CategoryId = docWord.CategoryId, .Category = docWord.Category, .WordId = docWord.WordId, .Word = docWord.Word, .File = file})
                 Next
             End If
         End If
