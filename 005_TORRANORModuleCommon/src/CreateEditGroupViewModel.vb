@@ -18,9 +18,10 @@ Public Class CreateEditGroupViewModel
         m_SaveCommand = New DelegateCommand(Of Object)(AddressOf OnSave, AddressOf OnCanSave)
 
         ' GroupId Guid.Empty means a new group. A RefGroupId of Guid.Empty gives the new group no
-        ' parent.
+        ' parent. An existing group is edited as a copy, so the space's group changes only on save.
         If GroupId <> Guid.Empty Then
-            m_ObjectGroup = appSpace.Groups(GroupId)
+            Dim g = appSpace.Groups(GroupId)
+            m_ObjectGroup = New TORRANOR.Framework.Core.ObjectTypeGroup(g.Id, g.Name, g.Description, g.Comment, g.RefGroupId)
         Else
             m_ObjectGroup = New TORRANOR.Framework.Core.ObjectTypeGroup(Guid.Empty, "", "", "", IIf(RefGroupId <> Guid.Empty, RefGroupId, Nothing))
         End If
